@@ -1,0 +1,4 @@
+Imports Telerik.Windows.Controls
+
+Partial Class CameraStatusContent
+End Class

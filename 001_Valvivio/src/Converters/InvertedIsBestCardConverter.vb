@@ -1,0 +1,51 @@
+Imports System.Globalization
+Imports System.Windows
+Imports System.Windows.Data
+
+Namespace Converters
+''' <summary>
+''' Always the opposite of IsBestCardConverter. Shows only when no card format can be reached from
+''' the bound value.
+''' </summary>
+Friend Class InvertedIsBestCardConverter
+    Implements IValueConverter
+
+    Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
+
+        Dim selectedFormat As CardFormat = Nothing
+        If TypeOf value Is Credential Then
+            selectedFormat = DirectCast(value, Credential).CardFormat
+        ElseIf TypeOf value Is CredentialSettingsBySite Then
+            ' Settings without a credential leave selectedFormat as Nothing, so the element shows.
+            If (DirectCast(value, CredentialSettingsBySite).Credential IsNot Nothing) Then
+                selectedFormat = DirectCast(value, CredentialSettingsBySite).Credential.CardFormat
+            End If
+        ElseIf TypeOf value Is CardFormat Then
+            selectedFormat = (DirectCast(value, CardFormat))
+        End If
+
+        ' Any card format at all hides the element. Its type is not examined.
+        If selectedFormat IsNot Nothing Then
+            Select Case targetType
+                Case GetType(Boolean) : Return False
+                Case GetType(Visibility) : Return Visibility.Collapsed
+                Case Else : Return False
+            End Select
+        End If
+
+        ' Reached for Nothing, unknown types, or a credential whose CardFormat is Nothing.
+        Select Case targetType
+            Case GetType(Boolean) : Return True
+            Case GetType(Visibility) : Return Visibility.Visible
+            Case Else : Return True
+        End Select
+    End Function
+
+    ''' <summary>
+    ''' Works one way only. Converting back throws.
+    ''' </summary>
+    Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
+        Throw New NotImplementedException()
+    End Function
+End Class
+End Namespace

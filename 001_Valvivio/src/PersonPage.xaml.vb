@@ -1,0 +1,148 @@
+Imports System.Collections.ObjectModel
+Imports System.ComponentModel
+Imports System.Windows
+Imports System.Windows.Controls
+Imports System.Windows.Controls.Primitives
+Imports System.Windows.Data
+Imports System.Windows.Input
+
+<Microsoft.VisualBasic.CompilerServices.DesignerGenerated>
+Partial Public Class PersonPage
+    Inherits Page
+    Implements INotifyPropertyChanged
+    Private clickSenderPopup As Popup
+    Private _currentPrincipal As ValvivioPrincipal
+    ''' <summary>
+    ''' These collections are Shared, so there is one copy per type rather than per page. Every
+    ''' PersonPage instance in the process reads and writes the same view-model lists and the same
+    ''' transaction model. Anything one page puts here is what another page sees.
+    ''' </summary>
+    Private Shared _credentialsiteVMs As ObservableCollection(Of CredentialSiteViewModel)
+    Private Shared _personsiteVMs As ObservableCollection(Of PersonSiteViewModel)
+    Private Shared _previewfieldVMs As ObservableCollection(Of PreviewOptionalFieldViewModel)
+    Private Shared _transactions As PersonTransactionViewModel
+    Private _pagingSource As Telerik.Windows.Data.QueryableCollectionView
+    Private _selectedCredential As Credential
+    Private _startPosition As Point
+
+    ''' <summary>
+    ''' Bindings that use this page as their source only refresh when this event is raised with the
+    ''' changed property's name.
+    ''' </summary>
+    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
+    Private _scanTypes As ScanTypeVM
+    Private groupPasteBehaviour As Enums.CopyBehaviourOptions
+    Private tempOptsPasteBehaviour As Enums.CopyBehaviourOptions
+    Private bestOptsPasteBehaviour As Enums.CopyBehaviourOptions
+    Private credSiteSettings As CredentialSettingsBySite
+    Private sitesToCloneTo As List(Of Site)
+    Private cloneSitesWorker As BackgroundWorker
+    Private progressWindow As ValvivioDialogWindow
+
+    ''' <summary>
+    ''' WithEvents attaches every handler with a Handles clause on one of these fields to whatever
+    ''' object is currently assigned. Assigning a different object moves those handlers to it.
+    ''' Renaming a field breaks every Handles clause that names it.
+    ''' </summary>
+    Friend WithEvents AddPerson As CommandBinding
+    Friend WithEvents RemovePerson As CommandBinding
+    Friend WithEvents PreviousPerson As CommandBinding
+    Friend WithEvents NextPerson As CommandBinding
+    Friend WithEvents AddCredentialFromTransaction As CommandBinding
+    Friend WithEvents PrintVisitorCard As CommandBinding
+    Friend WithEvents Scan As CommandBinding
+    Friend WithEvents OpenMobileBLECredentialsFile As CommandBinding
+    Friend WithEvents SendToPhone As CommandBinding
+    ''' <summary>
+    ''' The controls from here on are also WithEvents fields, so the same rule about renaming and
+    ''' reassignment applies to each of them.
+    ''' </summary>
+    Friend WithEvents PersonContent As DockPanel
+    Friend WithEvents PersonInfoDockPanel As Grid
+    Friend WithEvents PersonInfo As Grid
+    Friend WithEvents PhotoSection As Grid
+    Friend WithEvents PhotoControls As Grid
+    Friend WithEvents AddPhoto As Button
+    Friend WithEvents EditPhoto As Button
+    Friend WithEvents DeletePhoto As Button
+    Friend WithEvents DisplayPhoto As Image
+    Friend WithEvents FullSizeImagePopup As Popup
+    Friend WithEvents FullSizeImage As Image
+    Friend WithEvents PhotoSelector As ListBox
+    Friend WithEvents ScanningControls As StackPanel
+    Friend WithEvents ScanTypeButton As Telerik.Windows.Controls.RadSplitButton
+    Friend WithEvents PersonInfoStackPanel As StackPanel
+    Friend WithEvents MiddleName As TextBox
+    Friend WithEvents CustomPersonIDFields As StackPanel
+    Friend WithEvents CustomPersonIDLabel As Label
+    Friend WithEvents CustomPersonID As TextBox
+    Friend WithEvents SecurityLevel As ComboBox
+    Friend WithEvents PersonActiveCheckBox As CheckBox
+    Friend WithEvents LastUpdateButton As Button
+    Friend WithEvents PersonPager As Grid
+    Friend WithEvents PersonTabs As TabControl
+    Friend WithEvents CredentialsTab As TabItem
+    Friend WithEvents CredentialInfoSection As GroupBox
+    Friend WithEvents AddCredential As Telerik.Windows.Controls.RadSplitButton
+    Friend WithEvents OtherCredentialTypes As ListBox
+    Friend WithEvents PrintCredential As Button
+    Friend WithEvents DeleteCredential As Button
+    ''' <summary>
+    ''' A BindingGroup validates and commits the bindings that belong to it together. The
+    ''' card-number fields are therefore accepted or rejected as one unit.
+    ''' </summary>
+    Friend WithEvents CredentialNumberBindingGroup As BindingGroup
+    Friend WithEvents BatchDockPanel As DockPanel
+    Friend WithEvents CardBatch As TextBox
+    Friend WithEvents CardNumberDockPanel As DockPanel
+    Friend WithEvents OpenMobileBLEFileButton As Button
+    Friend WithEvents PINDockPanel As DockPanel
+    Friend WithEvents CardPin As TextBox
+    ''' <summary>
+    ''' PasswordBox.Password is not a dependency property and cannot be the target of a data
+    ''' binding. The masked PIN in this box has to be read and set through this field.
+    ''' </summary>
+    Friend WithEvents MaskedPINNumber As PasswordBox
+    Friend WithEvents CredentialDescriptionDockPanel As DockPanel
+    Friend WithEvents CredentialDescription As TextBox
+    Friend WithEvents CloneCredential As Telerik.Windows.Controls.RadSplitButton
+    Friend WithEvents CloneAs As ListBox
+    Friend WithEvents CredentialPagerStackPanel As DockPanel
+    Friend WithEvents PreviousCredential As Button
+    Friend WithEvents NextCredential As Button
+    Friend WithEvents CredentialPageSelector As ComboBox
+    Friend WithEvents ActiveCheckBox As CheckBox
+    Friend WithEvents CredentialAssignment As GroupBox
+    Friend WithEvents CredentialAssignmentContent As ContentControl
+    Friend WithEvents CredentialSettingsBySiteItemsControl As ListBox
+    Friend WithEvents OptionalFieldsTab As TabItem
+    Friend WithEvents CommonOptionalFieldsItemsControl As ItemsControl
+    Friend WithEvents OptionalFields As ListBox
+    Friend WithEvents GeneralInfoTab As TabItem
+    Friend WithEvents CommentDockPanel As DockPanel
+    Friend WithEvents CommentTextBox As TextBox
+    Friend WithEvents SiteEnrolmentTab As TabItem
+    Friend WithEvents SiteChangeCommandBinding As CommandBinding
+    Friend WithEvents IntrusionUserComboBoxColumn As Telerik.Windows.Controls.GridViewBoundColumnBase
+    Friend WithEvents TransactionsTab As TabItem
+    Friend WithEvents TransactionInfo As Grid
+    Friend WithEvents IsLiveCheckBox As CheckBox
+    Friend WithEvents IncludeNotFound As CheckBox
+    Friend WithEvents TransactionRefreshDisplay As TextBlock
+    Friend WithEvents TransRefresh As Button
+    Friend WithEvents TransactionsGrid As DataGrid
+    Friend WithEvents Visits As TabItem
+    Friend WithEvents ScheduleVisit As Button
+    Friend WithEvents ScheduledVisitsGridView As Telerik.Windows.Controls.RadGridView
+    Friend WithEvents VisitDetailsGroupbox As GroupBox
+    Friend WithEvents VisitEditPanel As Grid
+    Friend WithEvents AttendeesGroupBox As GroupBox
+    Friend WithEvents ShowAddAttendeePopUp As Button
+    Friend WithEvents AddAttendeePopup As Popup
+    Friend WithEvents VisitorPersonNameCriteria As TextBox
+    Friend WithEvents VisitCommentDockPanel As DockPanel
+    Friend WithEvents Comment As TextBox
+    Friend WithEvents PreviewOptionalFieldsGroupBox As GroupBox
+    Friend WithEvents PreviewOptionalFieldsItemsControl As ItemsControl
+
+End Class

@@ -1,0 +1,50 @@
+#Region " Imports "
+
+
+Imports System.ComponentModel
+Imports Telerik.Windows.Controls
+Imports System.Data.SqlClient
+Imports System.Windows.Threading
+Imports Telerik.Reporting
+Imports Telerik.ReportViewer.Wpf
+Imports Telerik.Reporting.Cloud
+Imports Telerik.Windows.Data
+Imports Telerik.Windows.Controls.GridView
+Imports ValvivioClient.DAL
+Imports Valvivio.Globals
+Imports Telerik.Windows.Drag
+Imports ValvivioClient.BLL
+Imports Valvivio.ResourceTools
+
+#End Region
+
+
+Partial Public Class TransactionReportPage
+    Inherits System.Windows.Controls.Page
+
+    Public Delegate Sub PropertyChangedEventHandler(sender As Object, e As PropertyChangedEventArgs)
+
+End Class
+
+
+Friend Class TransTypes
+
+    Private _friendlyName As String
+
+    Public ReadOnly Property EnumValue As Enums.TransactionType
+
+    Public ReadOnly Property FriendlyName As String
+        Get
+            ' The resource lookup runs on first read and is then kept for this instance. If it
+            ' returns Nothing, the lookup repeats on every read.
+            If _friendlyName Is Nothing Then _friendlyName = EnumValue.GetEnumResource
+            Return _friendlyName
+        End Get
+    End Property
+
+    Public Sub New(ByVal value As Enums.TransactionType)
+        ' A ReadOnly auto-property can only be assigned here, through its backing field.
+        _EnumValue = value
+    End Sub
+
+End Class

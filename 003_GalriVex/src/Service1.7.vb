@@ -1,0 +1,677 @@
+Imports System.Data.Common
+Imports GalriVex.DAL
+Imports System.Net
+
+Partial Friend Class Service1
+    Inherits System.ServiceProcess.ServiceBase
+    Public IsAmazon As Boolean
+
+    Public Const GO_ONLINE As Integer = 115
+    Public Const GO_OFFLINE As Integer = 132
+    Public Const CYVORIA_GO_ONLINE As Integer = 122
+    Public Const TRIGGER_CARDCOUNT As Integer = 155
+    Public Const TOGGLE_LD As Integer = 156
+
+    Public Const SETPANEL_AUTODIALCOMMAND As Integer = 28
+    Public Const SETPANEL_NEWPASSWORD As Integer = 34
+    Public Const SETPANEL_UPLOADCHANGEDCARDS As Integer = 49
+    Public Const READERACCESS_STATUS As Integer = 61
+    Public Const TOGGLE_TZON As Integer = 78
+    Public Const SetAntiPassBackResetTimer As Integer = 92
+    Public Const SETPANEL_Version As Integer = 100
+
+    Public Sub CreateUpdateCardPackage(ByRef Index As Integer, _
+                                  ByRef CPkg As String, _
+                                  ByRef PKgLen As Integer, _
+                                  ByRef PkgChkSum As Long, _
+                                  ByRef datalen As Integer, _
+                                  ByVal EGroup As Integer, _
+                                  ByVal UpdateAllCards As Boolean)
+
+        'receiving, or verifying received data
+        Dim src As Integer, srcrx As Integer
+        Dim datastart As Integer
+        Dim counter As Integer
+        Dim CardEnd As Long
+        Dim tmpField As String
+        Dim CardNumber As String
+
+        ' datalen is not reset here, so the caller sets its starting value. CPkg, PKgLen and
+        ' PkgChkSum always restart from empty and zero. Empty entries in the array are skipped.
+        CardEnd = UBound(UpldCardArray)
+        CardNumber = ""
+        datastart = 84
+        CPkg = Nothing
+        PKgLen = 0
+        PkgChkSum = 0
+        ' Index -1 asks for a single blank record with bytes 16 and 18 set to 16 (each escaped to
+        ' two bytes). It returns before Index is moved, so Index stays -1.
+        If Index = -1 Then
+            For src = 1 To datastart
+                If src = 18 Or src = 16 Then
+                    tmpField = Chr(16)
+                Else
+                    tmpField = Chr(0)
+                End If
+
+                CPkg = CPkg & tmpField
+                datalen = datalen + 1
+                ' Any byte equal to 16 is sent twice. The duplicate is counted in datalen and
+                ' added to the checksum again, so one such byte adds 32.
+                PkgChkSum = PkgChkSum + AscB(tmpField)
+                If AscB(tmpField) = 16 Then
+                    CPkg = CPkg & tmpField
+                    datalen = datalen + 1
+                    PkgChkSum = PkgChkSum + 16
+                End If
+            Next
+            PKgLen = PKgLen + 1
+            Exit Sub
+        ElseIf Index <= CardEnd Then
+            For src = Index To CardEnd
+                If UpldCardArray(src) <> CardNumber Then
+                    For srcrx = 1 To datastart
+                        tmpField = ChrW(AscB(Mid(UpldCardArray(src), srcrx, 1)))
+                        CPkg = CPkg & tmpField
+                        datalen = datalen + 1
+                        PkgChkSum = PkgChkSum + AscB(tmpField)
+                        If AscB(tmpField) = 16 Then
+                            CPkg = CPkg & tmpField
+                            datalen = datalen + 1
+                            PkgChkSum = PkgChkSum + 16
+                        End If
+                    Next srcrx
+                    PKgLen = PKgLen + 1
+                    ' The check runs after a record is added. It stops once another unescaped
+                    ' 84-byte record would pass 1260. Index then resumes at the card after the
+                    ' last one added.
+                    If datalen + datastart > 1260 Then Exit For
+                End If
+            Next src
+
+            ' src passes CardEnd when the loop ran out of cards, and equals CardEnd when the last
+            ' card hit the size limit. In either case, a full upload gets the end record below.
+            ' This can happen even when the size limit was just reached.
+            If UpdateAllCards And src >= CardEnd Then
+                For counter = 1 To datastart
+                    If counter = 18 Or counter = 16 Then
+                        tmpField = Chr(32)
+                    Else
+                        ' In 17-byte mode the end record carries 255 in bytes 22 to 24. All other
+                        ' bytes except 16 and 18 are zero.
+                        If In17ByteMode Then
+                            If counter = 22 OrElse counter = 23 OrElse counter = 24 Then
+                                tmpField = ChrW(255)
+                                GoTo jmpContinue
+                            End If
+                        End If
+                        tmpField = Chr(0)
+                    End If
+
+jmpContinue:
+                    CPkg = CPkg & tmpField
+                    datalen = datalen + 1
+                    PkgChkSum = PkgChkSum + AscB(tmpField)
+                    If AscB(tmpField) = 16 Then
+                        CPkg = CPkg & tmpField
+                        datalen = datalen + 1
+                        PkgChkSum = PkgChkSum + 16
+                    End If
+                Next counter
+                PKgLen = PKgLen + 1
+            End If
+        End If
+
+        Index = src + 1
+
+    End Sub
+
+    Public Sub CreateDelCardPackage(ByRef Index As Integer, _
+                                  ByRef CPkg As String, _
+                                  ByRef PKgLen As Integer, _
+                                  ByRef PkgChkSum As Long, _
+                                  ByRef datalen As Integer)
+        'removing, or verifying removed data
+        Dim src As Integer, srcrx As Integer
+        Dim CardEnd As Long
+        Dim CardNumber As String
+
+        CardEnd = UBound(UpldCardArray)
+        CardNumber = ""
+        CPkg = Nothing
+        PKgLen = 0
+        PkgChkSum = 0
+        If Index <= CardEnd Then
+            For src = Index To CardEnd
+                If UpldCardArray(src) <> CardNumber Then
+                    ' Only the first 8 characters of each entry form a delete record.
+                    For srcrx = 1 To 8
+                        CPkg = CPkg & ChrW(AscB(Mid(UpldCardArray(src), srcrx, 1)))
+                        datalen = datalen + 1
+                        PkgChkSum = PkgChkSum + AscB(Mid(UpldCardArray(src), srcrx, 1))
+                        If AscB(Mid(UpldCardArray(src), srcrx, 1)) = 16 Then
+                            CPkg = CPkg & ChrW(AscB(Mid(UpldCardArray(src), srcrx, 1)))
+                            PkgChkSum = PkgChkSum + 16
+                            datalen = datalen + 1
+                        End If
+                    Next srcrx
+                    PKgLen = PKgLen + 1
+                    'removed table and where entries can be up to 6 enties each taking up 7-8 chars so put limit
+                    '61 works across all panels both those with tables and those without
+                    If datalen + 3 >= 61 Then Exit For
+                End If
+            Next src
+            ' Index only moves when there was a card left to send. Otherwise the caller's Index is
+            ' unchanged.
+            Index = src + 1
+        End If
+
+    End Sub
+    Public Sub MakeCardPackage(VoidCard As Integer, ByRef pkg As String, ByRef PKgLen As Integer, ByRef PkgChkSum As Long, ByRef datalen As Integer, ByRef SNum As String, ByVal UpdateAllCards As Boolean)
+
+        'making a card upload package
+        Dim s1 As String
+        Dim s2 As String
+        If UpdateAllCards Then
+            ' Frame header: 16,2, the 7-character serial, the command byte, 255, then the record
+            ' count. The +5 below covers every header byte except the serial.
+            s1 = Chr(16) & Chr(2) & SNum & Chr(71) & ChrW(255) & ChrW(PKgLen)
+            PkgChkSum = PkgChkSum + 16 + 2 + 71 + 255 + PKgLen
+        Else
+            s1 = Chr(16) & Chr(2) & SNum & ChrW(IIf(VoidCard, 37, 56)) & ChrW(255) & ChrW(PKgLen)
+            PkgChkSum = PkgChkSum + 16 + 2 + IIf(VoidCard, 37, 56) + 255 + PKgLen
+        End If
+
+        datalen = datalen + 5
+        ' A record count of 16 is escaped like data. The extra byte is counted in both datalen and
+        ' the checksum.
+        If PKgLen = 16 Then
+            datalen = datalen + 1
+            s1 = s1 & Chr(16)
+            PkgChkSum = PkgChkSum + 16
+        End If
+        Dim i As Integer
+        ' SNum must be exactly 7 characters. Its bytes are summed here and counted as 7 below, but
+        ' they are not escaped.
+        For i = 1 To 7
+            PkgChkSum = PkgChkSum + AscB(Mid(SNum, i, 1))
+        Next i
+        datalen = datalen + 7
+        PkgChkSum = PkgChkSum + 16 + 3
+        datalen = datalen + 2
+        Dim l As Integer = datalen Mod 256
+        Dim h As Integer = (datalen \ 256) Mod 256
+        PkgChkSum = PkgChkSum + l + h
+        s2 = Chr(16) & Chr(3) & ChrW(l)
+        If l = 16 Then
+            s2 = s2 & Chr(16)
+            PkgChkSum = PkgChkSum + 16
+        End If
+        s2 = s2 & ChrW(h)
+        If h = 16 Then
+            s2 = s2 & Chr(16)
+            PkgChkSum = PkgChkSum + 16
+        End If
+        ' Only the low 16 bits of the running sum are sent, low byte first. The escape byte added
+        ' after a checksum byte is not part of the sum.
+        Dim l2 As Integer = PkgChkSum Mod 256
+        Dim h2 As Integer = (PkgChkSum \ 256) Mod 256
+        s2 = s2 & ChrW(l2)
+        If l2 = 16 Then s2 = s2 & Chr(16)
+        s2 = s2 & ChrW(h2)
+        If h2 = 16 Then s2 = s2 & Chr(16)
+        ' Bytes 16 and 3 close the frame. The two length bytes count everything from the leading
+        ' 16,2 up to this 16,3, including escape bytes. The length bytes' own escapes are not
+        ' counted. Example: datalen 300 gives l = 44 and h = 1.
+        pkg = s1 & pkg & s2
+    End Sub
+
+    Public Sub SetCardUploadStatus(ByRef thisstatus As String, _
+                                    ByRef thiscardid As String, _
+                                    ByRef Site_ID As Guid, _
+                                    ByRef Panel_ID As Guid)
+
+        Dim ignore As String = Nothing
+
+        On Error GoTo jmpout
+
+        ' Any error raised while building the package is swallowed.
+        CreatePackage(SETPANEL_UPLOADCHANGEDCARDS, thiscardid, 0, 0, ignore, thisstatus, Panel_ID, Site_ID)
+
+jmpout:
+
+    End Sub
+
+    Public Sub CreateDeleteAllCardPackage(ByRef Index As Integer, _
+                                          ByRef CPkg As String, _
+                                          ByRef PKgLen As Integer, _
+                                          ByRef PkgChkSum As Long, _
+                                          ByRef datalen As Integer)
+
+        Dim counter As Integer
+        CPkg = Nothing
+        PKgLen = 0
+        PkgChkSum = 0
+        ' A single 84-byte record. With Index -1, bytes 16 and 18 are 16; otherwise they are
+        ' spaces, as in the full-upload end record. Index itself is never changed here.
+        For counter = 1 To 84
+            Dim tmpField As String
+            If counter = 18 Or counter = 16 Then
+                If Index = -1 Then
+                    tmpField = Chr(16)
+                Else
+                    tmpField = Chr(32)
+                End If
+            Else
+                tmpField = Chr(0)
+            End If
+            CPkg = CPkg & tmpField
+            datalen = datalen + 1
+            PkgChkSum = PkgChkSum + AscB(tmpField)
+            If AscB(tmpField) = 16 Then
+                CPkg = CPkg & tmpField
+                datalen = datalen + 1
+                PkgChkSum = PkgChkSum + 16
+            End If
+        Next
+        PKgLen = PKgLen + 1
+
+    End Sub
+
+    Public Function CheckIfCardCountDownEnabled(SerialNumber As String, ACUType As Integer) As Boolean
+        Dim MSite As String = String.Empty
+        Dim DataOut As String = String.Empty
+
+        'Checking RTESupv DataField(2.8) to see if the control bit(7) within is enabled.  Simmies within include
+        'disable capability, not necessary here, but useful feature for the future, maybe.
+
+        Select Case ACUType
+            ' Any failed read, or data shorter than 8 binary digits, falls through to False.
+            Case 3, 10, 12 To 14
+                Dim DesiredPollType As Long = 32848
+                Dim desiredDescriptor As Long = 1
+                Dim successfulRead As Boolean = PollPanelTypeStatus(SerialNumber, MSite, DesiredPollType, desiredDescriptor, 0, 0, DataOut)
+                If successfulRead Then
+                    Dim tmpData As String = LongToBinary(AscB(DataOut), True)
+                    If Len(tmpData) > 7 Then
+                        tmpData = Right(tmpData, 8)
+                        If Mid(tmpData, 2, 1) = "1" Then Return True
+                    End If
+                End If
+            Case Else
+                Dim proceed As Boolean = False
+                Dim DesiredPollType As Long = &H80F0
+                Dim desiredDescriptor As Long = 6
+                Dim successfulRead As Boolean = PollPanelTypeStatus(SerialNumber, MSite, DesiredPollType, desiredDescriptor, 0, 0, DataOut)
+                Dim LC As String
+
+                If successfulRead Then
+                    LC = calcden2hex(AscB(Mid(DataOut, 1, 1))) &
+                             calcden2hex(AscB(Mid(DataOut, 2, 1))) &
+                             calcden2hex(AscB(Mid(DataOut, 3, 1))) &
+                             calcden2hex(AscB(Mid(DataOut, 4, 1))) &
+                             calcden2hex(AscB(Mid(DataOut, 5, 1))) &
+                             calcden2hex(AscB(Mid(DataOut, 6, 1)))
+                    ' Characters 3 and 4 of LC come from the second byte read. Val reads them as
+                    ' decimal text, and 6 or more selects the &HF6 poll.
+                    If Val(Mid(LC, 3, 2)) >= 6 Then proceed = True
+                End If
+                If proceed Then
+                    DesiredPollType = &HF6
+                    desiredDescriptor = 1
+                    successfulRead = PollPanelTypeStatus(SerialNumber, MSite, DesiredPollType, desiredDescriptor, 0, 0, DataOut)
+                    If successfulRead Then
+                        DataOut = AscB(DataOut)
+                        If Not IsNumeric(DataOut) Then GoTo jmpQuit
+
+                        Dim tmpData As String = LongToBinary(CLng(DataOut))
+                        If Len(tmpData) > 7 Then
+                            tmpData = Right(tmpData, 8)
+                            If Mid(tmpData, 2, 1) = "1" Then Return True
+                        End If
+                    End If
+                Else
+
+                    DesiredPollType = 32848
+                    successfulRead = PollPanelTypeStatus(SerialNumber, MSite, DesiredPollType, 1, 0, 0, DataOut)
+                    If successfulRead Then
+                        Dim tmpData As String = LongToBinary(AscB(DataOut), True)
+
+
+                        Dim TmpReverseDataCopy As String = ""
+                        If Len(tmpData) > 7 Then
+                            tmpData = Right(tmpData, 8)
+                            For x As Integer = 8 To 1 Step -1
+                                TmpReverseDataCopy = TmpReverseDataCopy & Mid(tmpData, x, 1)
+                            Next
+                            ' Reversing the eight characters makes the 7th character of the copy
+                            ' the 2nd of the original. Example: "01000000" becomes "00000010",
+                            ' which returns True. This tests the same position as the other
+                            ' branches.
+                            If Mid(TmpReverseDataCopy, 7, 1) = "1" Then Return True
+                        End If
+
+                    End If
+                End If
+        End Select
+jmpQuit:
+
+        Return False
+    End Function
+
+    Public Sub TriggerCardCount(ByRef tmpserialnumber As String, _
+                            ByRef tmpacupass As String, _
+                            ByRef succup As Integer)
+
+        CancelPackage()
+        Dim tmpsvrpackage As String = GsAssembleDataPackage(TRIGGER_CARDCOUNT, tmpserialnumber, tmpacupass)
+        Dim tmpsentack As Integer, y As Integer, tmpsvrpackagerecv As Long
+
+        succup = 0
+        ' Retries stop at the first nonzero send result. A -3 skips receiving and verifying.
+        For y = 0 To 2
+            If succup = 0 Then
+                Senddata(tmpsvrpackage, succup)
+            End If
+        Next
+        tmpsvrpackage = ""
+        If succup = -3 Then GoTo jmpoutquit
+        ReceiveDataPkg(tmpserialnumber, tmpsvrpackagerecv, tmpsentack, False)
+        If tmpsentack = -3 Then
+            tmpsvrpackage = ""
+            GoTo jmpoutquit
+        End If
+        tmpsentack = 0
+        VerifyData(tmpserialnumber, tmpsvrpackagerecv, 0, tmpsentack)
+
+jmpoutquit:
+        ' The pending package is cancelled when the serial is empty or VerifyData left a nonzero
+        ' ack.
+        If Len(tmpserialnumber) = 0 Or tmpsentack Then
+            CancelPackage()
+        End If
+    End Sub
+    Public Function ElevatorFloorControl(tmpsvrpackageserial As String, tmpsvrpackage As String, _
+                                         tmpsvrpackagememamount As Long, _
+                                        tmpSecureFloor As Boolean) As Integer
+        tmpsvrpackage = gsAssembleDataPackageElvFloorControl(154, tmpsvrpackageserial, tmpsvrpackagememamount, tmpSecureFloor)
+        Dim tmpsentack As Integer, ctr As Integer, timeout As Single
+        ctr = 0
+        ' Sends up to 3 times, stopping at the first nonzero send result.
+        While ctr < 3 And tmpsentack = 0
+            Senddata(tmpsvrpackage, tmpsentack)
+            ctr = ctr + 1
+        End While
+        timeout = CSng(Timer)
+        ' Waits up to 5 seconds for commloc() to turn nonzero. Timer resets at midnight. If the
+        ' start time is then ahead of Timer, it is moved to 3 seconds back, so the wait ends about
+        ' 2 seconds later.
+        While ((Timer <= timeout + 5) And (commloc() = 0))
+            If (timeout > (Timer + 5)) Then timeout = CSng(Timer - 3)
+        End While
+
+        Select Case ctr
+            Case 0
+                ElevatorFloorControl = 0
+                Exit Function
+            Case Else
+                ElevatorFloorControl = CheckAck()
+                Exit Function
+        End Select
+
+    End Function
+    Public Sub UnlockUnit(ByRef SNum As String, ByRef Password As String, ByRef Succ As Integer)
+
+        Dim DataPkg As String = GsAssembleDataPackage(If(IsCYVORIA = True, CYVORIA_GO_ONLINE, GO_ONLINE), SNum, Password)
+
+        Succ = 0
+
+        For i As Integer = 0 To 2
+            If Succ = 0 Then
+                CancelPackage()
+                Senddata(DataPkg, Succ)
+                If Succ Then
+                    Succ = CheckAck()
+                    ' A -3 ack is reported as 0 and ends at once without retrying.
+                    If Succ = -3 Then
+                        Succ = 0
+                        Exit Sub
+                    End If
+
+                    ' A TOGGLE_TZON ack is passed back as-is and stops further retries because it
+                    ' is nonzero.
+                    If Succ = TOGGLE_TZON Then
+                        Succ = TOGGLE_TZON
+                    Else
+                        ' A True comparison is -1 in an Integer, so only an ack equal to
+                        ' MemoryViewer ends the retries with a nonzero result. Any other ack
+                        ' leaves 0 and the send is tried again, up to 3 times.
+                        Succ = (Succ = MemoryViewer)
+                    End If
+
+                Else
+                    Succ = 0
+                    Exit Sub
+                End If
+            End If
+
+        Next
+
+    End Sub
+
+    Public Sub LockUnit(ByRef SNum As String, ByRef Succ As Integer)
+
+        Dim DataPkg As String = GsAssembleDataPackage(GO_OFFLINE, SNum, "")
+        Dim counter As Integer
+        Succ = 0
+
+        For counter = 0 To 2
+            If Succ = 0 Then
+                CancelPackage()
+                Senddata(DataPkg, Succ)
+                If Succ Then
+                    Succ = CheckAck()
+                    ' Unlike UnlockUnit, a -3 ack is left in Succ, so callers see -3 here.
+                    If Succ = -3 Then Exit For
+                    Succ = (Succ = MemoryViewer)
+                Else
+                    Exit For
+                End If
+            End If
+
+        Next
+
+    End Sub
+
+    Public Sub SetUploadACUPassword(ByRef Site_ID As Guid, ByRef Panel_ID As Guid, ACUType As Integer)
+        Dim tmpByte As Byte = 0
+        Dim DataB As String = Nothing
+        Dim ignore As String = Nothing
+        Dim MinBypassMode As String = "00111111"
+        Dim ACUPassword As String = ""
+        Dim byteIOCB As Byte = &B10000000
+        Dim byteLD As Byte = &B1000000
+        Dim byteRL As Byte = &B100000
+        Dim byteEX As Byte = &B10000
+        Dim byteCL As Byte = &B1000
+
+        ' Any error skips every later upload in this method without notice.
+        On Error GoTo jmpout
+
+        'Update the panel with the password stored in the DB
+        Using dbCon1 As DbCommand = Common.GetNewCommand("SELECT * FROM Panel WITH (NOLOCK) WHERE ID = @Panel_ID ", _
+                                Common.GetNewConnection)
+
+            dbCon1.Parameters.Add(Common.CreateParameterWithValue( _
+                                        "@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+
+            dbCon1.Connection.Open()
+
+            Using dbReader As DbDataReader = dbCon1.ExecuteReader()
+
+                If dbReader.HasRows Then
+                    While dbReader.Read()
+                        If Not IsDBNull(dbReader.Item("Password")) Then ACUPassword = dbReader.Item("Password")
+                        ' A blank password ends the whole upload. No flags, anti-passback timer or
+                        ' addresses are sent.
+                        If Trim(ACUPassword) = "" Then Exit Sub
+
+
+                        ignore = ""
+                        DataB = Nothing
+                        ' The password is padded to 7 characters after a CR and then closed with
+                        ' 3, which makes the 8 bytes sent.
+                        DataB = PadN(RTrim(ACUPassword) & Chr(13), 7) & Chr(3)
+                        CreatePackage(SETPANEL_NEWPASSWORD, 1288, 0, 8, ignore, DataB, Panel_ID, Site_ID)
+
+                        'ok! here we go baby! WE HAVE ACCESS CONTROL UNIT TYPE UPDATE PACKAGE CALL!!
+                        Select Case ACUType
+                            ' For these panel types, only the password is uploaded.
+                            Case 3, 10, 12
+                                'AA panels don't support RTE flags so leave as is for them
+                                'AM panels don't support AUTO dial backup so leave as is
+                                Exit Sub
+                            Case Else
+
+                                MinBypassMode = "00111111"
+
+                                ' tmpByte starts at 0 and each bit is touched once, so Xor here
+                                ' only sets bits.
+                                If dbReader.Item("IOCBComms") = True Then tmpByte = tmpByte Xor byteIOCB
+                                If dbReader.Item("CardCountdown") = True Then tmpByte = tmpByte Xor byteLD
+                                If dbReader.Item("LockdownLED") = True Then tmpByte = tmpByte Xor byteRL
+                                If dbReader.Item("ReaderLED") = True Then tmpByte = tmpByte Xor byteEX
+                                If dbReader.Item("ExtendedEntryRelay") = True Then tmpByte = tmpByte Xor byteCL
+                                If dbReader.Item("CardLockoutSkip") = True Then tmpByte = tmpByte Xor &H4
+                                ' SupervisionMode 0 sets bits 1 and 2 (value 3), and 1 sets only
+                                ' 2. Any other value leaves them clear.
+                                Select Case dbReader.Item("SupervisionMode")
+                                    Case 0
+                                        tmpByte = tmpByte Xor &H1
+                                        tmpByte = tmpByte Xor &H2
+                                    Case 1
+                                        tmpByte = tmpByte Xor &H2
+                                End Select
+
+                                If Not dbReader.Item("ReaderJumpers") Is DBNull.Value Then
+                                    MinBypassMode = ZPad(dbReader.Item("ReaderJumpers").ToString(), 6)
+                                    Dim x As Integer
+                                    ' Each 0 and 1 is swapped, and "01" is put in front. Example:
+                                    ' "000101" becomes "111010" and is sent as "01111010".
+                                    For x = 1 To 6
+                                        If Mid(MinBypassMode, x, 1) = "0" Then
+                                            'changing by bits % value in bits position
+                                            Mid(MinBypassMode, x, 1) = "1"
+                                        ElseIf Mid(MinBypassMode, x, 1) = "1" Then
+                                            'changing by bits % value in bits position
+                                            Mid(MinBypassMode, x, 1) = "0"
+                                        End If
+                                    Next x
+                                    MinBypassMode = "01" & MinBypassMode
+                                End If
+
+                        End Select
+                    End While
+                Else
+                    ' With no panel row, the flag byte sent is 3 and the bypass mode keeps its
+                    ' default "00111111".
+                    tmpByte = tmpByte Xor &H1
+                    tmpByte = tmpByte Xor &H2
+                End If
+            End Using
+            dbCon1.Connection.Close()
+        End Using
+
+
+        DataB = ChrW(tmpByte) & ChrW(calcbin2den(MinBypassMode))
+        CreatePackage(SETPANEL_NEWPASSWORD, 246, 0, 2, ignore, DataB, Panel_ID, Site_ID)
+
+        'set antipassback reset timer to be same as it is in the DB
+
+        DataB = Nothing
+        ignore = Nothing
+        Using dbCon As DbConnection = Common.GetNewConnection
+            Using dbCmd As DbCommand = Common.GetNewCommand("SELECT ResetAntiPassbackTime FROM Site WHERE ID = @Site_ID", dbCon)
+                dbCmd.Parameters.Add(Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                dbCon.Open()
+                Using dbR As DbDataReader = dbCmd.ExecuteReader
+                    If dbR.HasRows Then
+                        dbR.Read()
+                        ' A stored -1 is sent as 255. Other values are sent as their own byte.
+                        ' With no site row, DataB stays Nothing and is still passed on.
+                        If dbR.Item("ResetAntiPassbackTime") = -1 Then
+                            DataB = ChrW(&HFF)
+                        Else
+                            DataB = ChrW(CInt(dbR("ResetAntiPassbackTime")))
+                        End If
+                    End If
+                End Using
+                dbCon.Close()
+            End Using
+        End Using
+        CreatePackage(SetAntiPassBackResetTimer, 151, 0, 1, ignore, DataB, Panel_ID, Site_ID)
+
+        'update primary and backup com devices
+        DataB = Nothing
+        Dim tmpPort As String = Nothing
+        ignore = Nothing
+        Dim tmpMain As String = String.Empty
+        Dim tmpBackup As String = String.Empty
+
+        Using dbCon As DbConnection = Common.GetNewConnection
+            Using dbCmd As DbCommand = Common.GetNewCommand("SELECT CommsFailoverIPAddress, CommsReceiverIPAddress, CommsPort FROM Panel WHERE ID = @Panel_ID", dbCon)
+                dbCmd.Parameters.Add(Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                dbCon.Open()
+                Using dbR As DbDataReader = dbCmd.ExecuteReader
+                    If dbR.HasRows Then
+                        dbR.Read()
+                        ' The port is left-padded to 4 characters, e.g. "80" becomes "  80".
+                        tmpPort = dbR.Item("CommsPort").ToString.PadLeft(4)
+                        tmpMain = dbR.Item("CommsReceiverIPAddress")
+                        tmpBackup = dbR.Item("CommsFailoverIPAddress")
+                    End If
+                End Using
+                dbCon.Close()
+            End Using
+        End Using
+        CreatePackage(SETPANEL_AUTODIALCOMMAND, 240, 0, 4, ignore, tmpPort, Panel_ID, Site_ID)
+
+        Dim address As IPAddress = Nothing
+
+        ' The 200-byte form is used only when IsAmazon is set and at least one address is not an
+        ' IP literal. Each address gets a CR when it is shorter than 100 characters and is then
+        ' space-padded to 100. PadRight never shortens, so longer values pass through whole.
+        If IsAmazon = True AndAlso ((IPAddress.TryParse(tmpMain, address) = False) OrElse (IPAddress.TryParse(tmpBackup, address) = False)) Then
+            DataB = (If(tmpMain.Length < 100, tmpMain & Chr(13), tmpMain)).PadRight(100, " "c)
+            DataB &= (If(tmpBackup.Length < 100, tmpBackup & Chr(13), tmpBackup)).PadRight(100, " "c)
+            CreatePackage(SETPANEL_AUTODIALCOMMAND, 11520, 0, 200, ignore, DataB, Panel_ID, Site_ID)
+        Else
+            ' Each address plus CR is padded to 16, making the 32 bytes sent at 208.
+            DataB = Pad(tmpMain & Chr(13), 16) & Pad(tmpBackup & Chr(13), 16)
+            CreatePackage(SETPANEL_AUTODIALCOMMAND, 208, 0, 32, ignore, DataB, Panel_ID, Site_ID)
+        End If
+
+jmpout:
+
+    End Sub
+
+    Public Function ToggleLD(tmpsvrpackageserial As String, tmpsvrpackage As String, _
+                             ByRef LDState As Boolean) As Integer
+        tmpsvrpackage = gsAssembleDataPackageToggleLD(TOGGLE_LD, tmpsvrpackageserial, LDState)
+        Dim tmpsentack As Integer, ctr As Integer
+        ctr = 0
+        ' Sends up to 3 times until a send result is nonzero, then returns the ack from CheckAck.
+        While ctr < 3 And tmpsentack = 0
+            Senddata(tmpsvrpackage, tmpsentack)
+            ctr = ctr + 1
+        End While
+        Select Case ctr
+            Case 0
+                ToggleLD = 0
+                Exit Function
+            Case Else
+                ToggleLD = CheckAck()
+                Exit Function
+        End Select
+    End Function
+End Class

@@ -1,0 +1,9 @@
+Namespace Enums
+''' <summary>
+''' MagneticStripe is 0, the default of an unset field.
+''' </summary>
+Public Enum CardFormatTypes
+    <LocalizedDescription("MagneticStripe", GetType(My.Resources.EnumResource))> MagneticStripe = 0
+    <LocalizedDescription("Wiegand", GetType(My.Resources.EnumResource))> Wiegand = 1
+End Enum
+End Namespace

@@ -1,0 +1,28 @@
+Namespace Enums
+''' <summary>
+''' Values are explicit and not in listing order, so moving lines shifts nothing. PanelACUType,
+''' PanelECUType and PanelICUType divide exactly these numbers under the same names. A model added
+''' here therefore needs its number in one of them. An unset variable reads as CA8000.
+''' </summary>
+Public Enum PanelType
+    <LocalizedDescription("CA8000", GetType(My.Resources.EnumResource))> CA8000 = 0
+    <LocalizedDescription("CA4000", GetType(My.Resources.EnumResource))> CA4000 = 1
+    <LocalizedDescription("CA200", GetType(My.Resources.EnumResource))> CA200 = 2
+    <LocalizedDescription("CA100", GetType(My.Resources.EnumResource))> CA100 = 3
+    <LocalizedDescription("CA8WLS", GetType(My.Resources.EnumResource))> CA8WLS = 10
+    <LocalizedDescription("CA150WLN", GetType(My.Resources.EnumResource))> CA150WLN = 12
+    <LocalizedDescription("EC1000", GetType(My.Resources.EnumResource))> EC1000 = 4
+    <LocalizedDescription("EC2000", GetType(My.Resources.EnumResource))> EC2000 = 5
+    <LocalizedDescription("DSCPC1616", GetType(My.Resources.EnumResource))> DSCPC1616 = 6
+    <LocalizedDescription("DSCPC1832", GetType(My.Resources.EnumResource))> DSCPC1832 = 7
+    <LocalizedDescription("DSCPC1864", GetType(My.Resources.EnumResource))> DSCPC1864 = 8
+    <LocalizedDescription("DSCMaxsys", GetType(My.Resources.EnumResource))> DSCMaxsys = 9
+    <LocalizedDescription("DMPXR550", GetType(My.Resources.EnumResource))> DMPXR550 = 11
+    <LocalizedDescription("CA150EVKX", GetType(My.Resources.EnumResource))> CA150EVKX = 13
+    <LocalizedDescription("CA150EVTX", GetType(My.Resources.EnumResource))> CA150EVTX = 14
+    <LocalizedDescription("Jalvaro", GetType(My.Resources.EnumResource))> Jalvaro = 50
+    <LocalizedDescription("KC2A", GetType(My.Resources.EnumResource))> KC2A = 15
+    <LocalizedDescription("KC4A", GetType(My.Resources.EnumResource))> KC4A = 16
+    <LocalizedDescription("KC8A", GetType(My.Resources.EnumResource))> KC8A = 17
+End Enum
+End Namespace
