@@ -1,8 +1,5 @@
 using System;
 using System.Runtime.InteropServices;
-using Symelor.Lodging.Common.Interfaces;
-using Symelor.Wireless.BLayer.DataTypesTools;
-using Symelor.Lodging.BLayer.ToolBox;
 
 namespace Symelor.Wireless.BLayer.WirelessTools
 {

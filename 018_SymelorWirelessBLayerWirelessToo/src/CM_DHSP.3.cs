@@ -1,4 +1,3 @@
-using CBaseClass;
 using System;
 using System.IO;
 using System.Linq;
@@ -6,7 +5,6 @@ using System.Runtime.InteropServices;
 using System.Text;
 using System.Xml;
 using System.Xml.XPath;
-using WirelessToolsExtension;
 
 namespace Symelor.Wireless.BLayer.WirelessTools
 {

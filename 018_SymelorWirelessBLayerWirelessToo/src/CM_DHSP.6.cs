@@ -2,10 +2,6 @@ using System;
 using System.ComponentModel;
 
 using Symelor.Framework.Toolbox;
-using Symelor.PMS.Common.Data.Meta;
-using Symelor.PMS.Common.Data;
-using Symelor.PMS.Common.EnumTypes;
-using Symelor.PMS.BLayer.WirelessTools;
 
 
 namespace Symelor.Wireless.BLayer.WirelessTools

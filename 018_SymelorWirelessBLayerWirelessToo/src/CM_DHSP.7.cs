@@ -1,8 +1,6 @@
 using System;
 using System.Linq;
 using System.Runtime.InteropServices;
-using Symelor.Lodging.BCrypt;
-using Symelor.Lodging.XmlCommon;
 
 namespace Symelor.Wireless.BLayer.WirelessTools
 {
@@ -432,7 +430,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                 // message and from a card buffer line up.
                 byte key_level = (byte)(this.KeyUsed_Level - 1);
 
-                sREFKEY = MakeKeyREF(key_level, this.KeyUsed_ID, this.KeyUsed_Type, this.KeyUsed_Index, this.KeyUsed_Seq, this.ConvertToDateTime(this.KeyUsed_newkeyTime), this.KeyUsed_PropertyID);
+                sREFKEY = MakeKeyREF(key_level, this.KeyUsed_ID, this.KeyUsed_Type, this.KeyUsed_Index, this.KeyUsed_Seq, ConvertToDateTime(this.KeyUsed_newkeyTime), this.KeyUsed_PropertyID);
 
                 return true;
             }
@@ -459,7 +457,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                 // This also changes the instance into a key-used message built from the decoded
                 // card, with the current local time as the used time.
                 this.eMessageType = eMHAL_MSG_TYPE.MHAL_MSG_CLASS_KEY_USED;
-                base.CreateKeyUsedMessage(bKeyID, usKeyIndex, bKeyLevel, usKeySequence, bKeyType, 0x08, base.ConvertDateTimeToMessenger(dtNewKeyTime), base.ConvertDateTimeToMessenger(System.DateTime.Now), usPropertyID);
+                CreateKeyUsedMessage(bKeyID, usKeyIndex, bKeyLevel, usKeySequence, bKeyType, 0x08, ConvertDateTimeToMessenger(dtNewKeyTime), ConvertDateTimeToMessenger(System.DateTime.Now), usPropertyID);
 
                 return true;
             }

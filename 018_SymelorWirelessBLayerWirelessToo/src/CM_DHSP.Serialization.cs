@@ -2,8 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Runtime.InteropServices;
-using Symelor.Wireless.BLayer.Storage;
-using EventLogService;
 
 
 namespace Symelor.Wireless.BLayer.WirelessTools

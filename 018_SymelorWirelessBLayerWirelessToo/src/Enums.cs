@@ -883,6 +883,8 @@ namespace Symelor.Wireless.BLayer.WirelessTools
         /// <summary>
         /// Undefined Message Class.
         /// </summary>
+        METADATA_REQUEST = 0x1003,
+        METADATA_XML_DATA = 0x1004,
         UNDEFINDED = 0xFFFF,
     }
     #endregion

@@ -103,7 +103,9 @@ namespace Symelor.Wireless.BLayer.WirelessTools
         [StringValue("Send Floor Lock Down")]
         SND_FLOOR_LOCK_DOWN,
         [StringValue("Change Elevator Mask")]
-        CHANGE_ELEVATOR_MASK
+        CHANGE_ELEVATOR_MASK,
+        [StringValue("Manual")]
+        MHAL_MANUAL
     }
 
     /// <summary>
@@ -150,7 +152,11 @@ namespace Symelor.Wireless.BLayer.WirelessTools
         //Message Unsupported
         Message_Unsupported = 0XFEF2,
 
-        UNDEFINDED = 0xFFFF
+        UNDEFINDED = 0xFFFF,
+
+        // The names the client library uses.
+        GatewayConfig = Gateway_Configuration,
+        GatewayControl = Gateway_Control
     };
 
     /// <summary>

@@ -1,6 +1,5 @@
 using System;
 using Symelor.Framework.Toolbox;
-using Symelor.Cube.BLayer;
 
 namespace Symelor.Wireless.BLayer.WirelessTools
 {

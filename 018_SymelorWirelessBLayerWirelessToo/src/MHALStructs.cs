@@ -71,7 +71,9 @@ namespace Symelor.Wireless.BLayer.WirelessTools
         ZCL_BACNET_OID_ATTRIBUTE_TYPE = 0xea,
         ZCL_IEEE_ADDRESS_ATTRIBUTE_TYPE = 0xf0,
         EPLEX_CUSTOM_BLOB_ATTRIBUTE_TYPE = 0xfe,
-        ZCL_UNKNOWN_ATTRIBUTE_TYPE = 0xff
+        ZCL_UNKNOWN_ATTRIBUTE_TYPE = 0xff,
+        // The attribute ID (not a type) that carries the transaction ID.
+        ATTRIBUTE_TRANSACTION_ID = 0xF000
     }
 
     /// <summary>
@@ -89,7 +91,8 @@ namespace Symelor.Wireless.BLayer.WirelessTools
         [StringValue("Invalid Message Type and size")]
         INVALID_MESSAGE_TYPE_SIZE,
         [StringValue("Invalid Message Marshaling")]
-        INVALID_MESSAGE_MARSHALING
+        INVALID_MESSAGE_MARSHALING,
+        NoError = DHSP_VALID
     }
 
     /// <summary>

@@ -718,47 +718,6 @@ namespace Symelor.Wireless.BLayer.WirelessTools
     }
 
 
-    /// <summary>
-    /// Values are implicit and run on from CHECK_IN = 0, so inserting a member renumbers everything
-    /// after it on the wire.
-    /// </summary>
-    internal enum eTransOperationType
-    {
-        CHECK_IN = 0,
-        CHECK_OUT,
-        ROOM_CHANGE,
-        VIP_666,
-        DECEASED,
-        REGULAR_GUEST,
-        DND_OFF,
-        DND_ON,
-        GROUND_ROOM,
-        UNGROUND_ROOM,
-        CLEANING_CARD,
-        CHG_STATE,
-        CHG_LVL,
-        TEST_CARD,
-        CHG_TIME,
-        TEST_CARD_REQ,
-        TEST_CARD_RSP,
-        CHG_KEY_TRACE,
-        TEST_CARD_AUTH_REQ,
-        TEST_CARD_AUTH_RSP,
-        NO_ACTION,
-        INTR_CONFIG,
-        INTR_PUB_KEY,
-        INTR_HRL,
-        INTR_POLICY,
-        INTR_LOCK_INFO,
-        SET_FIXED_PIN,
-        DW_CMD,
-        CHG_TIME_ONLY,
-        CHG_DAYLIGHT,
-        CHG_PUB_KEY,
-        CHG_HRL,
-        CHG_POLICY,
-        CHG_CS_CTRL_CNT
-    }
 
   
 
@@ -862,15 +821,6 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 
         [MarshalAs(UnmanagedType.ByValArray, SizeConst = 22, ArraySubType = UnmanagedType.U1)]
         public Byte[] rec;
-    }
-
-    /// <summary>
-    /// A one-byte placeholder so the union member has a non-zero size.
-    /// </summary>
-    [StructLayout(LayoutKind.Sequential, Pack = 1)]
-    internal struct MHAL_HUB_START
-    {
-        Byte start ;
     }
 
     [Serializable()]

@@ -111,7 +111,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools {
                 Hex hex = new Hex();
                 string buffer = String.Empty;
                 // GatewayUniqueID is shown as a hex display string rather than as raw bytes.
-                hex.ConvertByteArrayToHexDisplayString(m_MsgObj.GatewayUniqueID, out buffer);
+                hex.ConvertByteArrayToHexDisplayString(m_MsgObj.GatewayUniqueID, ref buffer);
                 strData += "Gateway Unique ID =" + buffer + System.Environment.NewLine;
                 strData += "Priority =" + m_MsgObj.Priority.ToString() + System.Environment.NewLine;
                 strData += "Transaction ID =" + m_MsgObj.TransactionID.ToString() + System.Environment.NewLine;

@@ -1,4 +1,3 @@
-using Symelor.Lodging.XmlCommon;
 
 namespace Symelor.Wireless.BLayer.WirelessTools
 {

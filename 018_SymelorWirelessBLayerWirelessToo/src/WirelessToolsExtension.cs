@@ -390,6 +390,41 @@ namespace Symelor.Wireless.BLayer.WirelessTools
         Idle12Hour = 84,
         [StringValue("eWirelessCommandType.ChangeZigbeeChannel")]
         ChangeZigbeeChannel = 114,
+
+        // The names the door, door group and gateway commands of the client library use.
+        eAudit = AuditLock,
+        eOutOfService = OutOfService,
+        ePage = RemotePageDoor,
+        eUnlock = RemoteUnlock,
+        eEnableLockDown = RemoteLockdown,
+        eDisableLockdown = CancelPassageLockDown,
+        eIdentify = RequestIdentityLocks,
+        eRefreshStatus = RequestStatusLocks,
+        eSyncClock = SendTimeSynch,
+        ControlCommand_JoinOn = JoinModeON,
+        ControlCommand_SetZigbeeChannel = ChangeZigbeeChannel,
+        [StringValue("eWirelessCommandType.Lock")]
+        eLock = 115,
+        [StringValue("eWirelessCommandType.Pulse")]
+        ePulse = 116,
+        [StringValue("eWirelessCommandType.Sync")]
+        eSync = 117,
+        [StringValue("eWirelessCommandType.DownloadAllPackages")]
+        DownloadAllPackages = 118,
+        [StringValue("eWirelessCommandType.GetDoorGroupDoorStatus")]
+        GetDoorGroupDoorStatus = 119,
+        [StringValue("eWirelessCommandType.DirectTimeSync")]
+        ControlCommand_DirectTimeSync = 120,
+        [StringValue("eWirelessCommandType.FetchLastAuditsCommand")]
+        ControlCommand_FetchLastAuditsCommand = 121,
+        [StringValue("eWirelessCommandType.ClearFirmware")]
+        ControlCommand_ClearFirmware = 122,
+        [StringValue("eWirelessCommandType.BiometricEnroll")]
+        ControlCommand_BiometricEnroll = 123,
+        [StringValue("eWirelessCommandType.BiometricVerify")]
+        ControlCommand_BiometricVerify = 124,
+        [StringValue("eWirelessCommandType.BiometricMultiSync")]
+        ControlCommand_BiometricMultiSync = 125,
     };
 
     /// <summary>

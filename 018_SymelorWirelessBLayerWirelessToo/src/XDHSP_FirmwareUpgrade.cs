@@ -1,8 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Runtime.InteropServices;
-using Utils;
-using Core;
 
 namespace Symelor.Wireless.BLayer.WirelessTools
   {

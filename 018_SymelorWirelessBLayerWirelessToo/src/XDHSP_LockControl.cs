@@ -1,14 +1,9 @@
 using System;
 using System.Collections.Generic;
-using Symelor.Wireless.Toolbox;
 using System.Runtime.InteropServices;
 using System.Xml.Serialization;
-using Symelor.Lodging.Tool.Helper;
 using System.Data.SqlClient;
-using Symelor.Wireless.ToolBox.DBHelper;
-using Symelor.Lodging.Common.Interfaces;
 using Symelor.Framework.Toolbox;
-using Utilities.CryptoSvcProv;
 
 namespace Symelor.Wireless.BLayer.WirelessTools
 {

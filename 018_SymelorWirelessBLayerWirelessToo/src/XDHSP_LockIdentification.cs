@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Text;
 using System.Runtime.InteropServices;
 using Symelor.Framework.Toolbox;
-using Symelor.Framework.EventLogger;
 using Symelor.Wireless.BLayer.WirelessTools;
 
 

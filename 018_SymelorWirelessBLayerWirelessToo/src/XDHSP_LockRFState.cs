@@ -1,7 +1,6 @@
 using System;
 using System.Runtime.InteropServices;
 using Symelor.Framework.Toolbox;
-using Symelor.Framework.EventLogger;
 namespace Symelor.Wireless.BLayer.WirelessTools
 {
     /// <summary>

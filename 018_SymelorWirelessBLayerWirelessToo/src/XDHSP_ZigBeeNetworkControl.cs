@@ -1,11 +1,7 @@
 using System;
-using Symelor.Wireless.Toolbox;
 using System.Runtime.InteropServices;
 using System.Xml.Serialization;
-using Symelor.Lodging.Tool.Helper;
 using System.Data.SqlClient;
-using Symelor.Wireless.ToolBox.DBHelper;
-using Symelor.Lodging.Common.Interfaces;
 
 namespace Symelor.Wireless.BLayer.WirelessTools
 {

@@ -1,9 +1,7 @@
 using System;
 using System.Runtime.Serialization.Formatters.Binary;
 using System.Runtime.InteropServices;
-using Symelor.Framework.Database;
 using Symelor.Framework.Toolbox;
-using Symelor.Lodging.Common.Interfaces;
 
 namespace Symelor.Wireless.BLayer.WirelessTools
 {

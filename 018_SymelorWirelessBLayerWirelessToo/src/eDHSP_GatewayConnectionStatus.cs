@@ -1,5 +1,4 @@
 using Symelor.Framework.Toolbox;
-using Symelor.Lodging.Common.Interfaces;
 using System;
 using System.Text;
 

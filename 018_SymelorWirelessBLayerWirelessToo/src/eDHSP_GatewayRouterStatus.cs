@@ -1,4 +1,3 @@
-using Symelor.Lodging.Helper;
 using System;
 using System.Collections;
 using System.Collections.Generic;

@@ -1,4 +1,3 @@
-using Symelor.Lodging.Helper;
 using System;
 using System.Runtime.InteropServices;
 

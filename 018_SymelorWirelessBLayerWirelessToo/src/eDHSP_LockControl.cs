@@ -6,10 +6,8 @@ using System.Xml.Serialization;
 
 using System.Runtime.InteropServices;
 
-using Symelor.Lodging.SalesProviders.BLayer.Common;
 
 using Symelor.Framework.Toolbox;
-using Symelor.Cube.BLayer;
 
 namespace Symelor.Wireless.BLayer.WirelessTools
 {

@@ -1,6 +1,5 @@
 using System;
 using System.Runtime.InteropServices;
-using Symelor.Lodging.Common.Interfaces;
 
 namespace Symelor.Wireless.BLayer.WirelessTools
 {

@@ -251,7 +251,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             }
             catch (Exception ex)
             {
-                this.m_EventLog.LogError("eDHSP_ZigbeeNetworkTopology:AddToList failed: ", ex);
+                m_EventLog.LogError("eDHSP_ZigbeeNetworkTopology:AddToList failed: ", ex);
             }
 
         }

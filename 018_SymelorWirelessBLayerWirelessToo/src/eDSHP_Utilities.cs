@@ -1,4 +1,3 @@
-using Symelor.Lodging.Common.Interfaces;
 using System.Text;
 
 namespace Symelor.Wireless.BLayer.WirelessTools

@@ -1,6 +1,5 @@
 using System;
 using System.Linq;
-using Symelor.Lodging.Common.Interfaces;
 
 namespace Symelor.Wireless.BLayer.WirelessTools
 {

@@ -1,5 +1,4 @@
 using System;
-using Symelor.Lodging.Tool.Helper;
 
 namespace Symelor.Wireless.BLayer.WirelessTools
 {

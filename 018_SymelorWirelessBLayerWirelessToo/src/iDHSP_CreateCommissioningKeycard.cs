@@ -1,6 +1,5 @@
 using System;
 using System.Text;
-using Symelor.Lodging.Tool.Helper;
 
 namespace Symelor.Wireless.BLayer.WirelessTools
 {

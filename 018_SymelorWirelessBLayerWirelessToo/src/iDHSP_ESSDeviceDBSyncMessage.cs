@@ -1,6 +1,5 @@
 using System;
 using System.Runtime.InteropServices;
-using Symelor.Hardware.Toolbox;
 using Symelor.Framework.Toolbox;
 using System.Text;
 using System.Globalization;

@@ -1,6 +1,5 @@
 using System;
 using System.Text;
-using Symelor.Lodging.Tool.Helper;
 using Symelor.Framework.Toolbox; // use of StringValueAtrribute
 
 namespace Symelor.Wireless.BLayer.WirelessTools

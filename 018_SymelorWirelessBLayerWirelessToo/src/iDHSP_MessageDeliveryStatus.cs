@@ -1,5 +1,4 @@
 using System;
-using Symelor.Lodging.Tool.Helper;
 using Symelor.Framework.Toolbox; // use of StringValueAtrribute
 
 namespace Symelor.Wireless.BLayer.WirelessTools

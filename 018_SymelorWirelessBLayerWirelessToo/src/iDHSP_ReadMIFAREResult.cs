@@ -33,7 +33,9 @@ namespace Symelor.Wireless.BLayer.WirelessTools
         {
             Timeout = 0,
             ReadError,
-            Success
+            Success,
+            Invalid,
+            OK = Success
 
 
         }
@@ -170,7 +172,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             }
             catch (Exception ex)
             {
-                this.m_EventLog.LogError("iDHSP_ReadMIFAREResult:AddToList failed:", ex);
+                m_EventLog.LogError("iDHSP_ReadMIFAREResult:AddToList failed:", ex);
             }
         }
 
