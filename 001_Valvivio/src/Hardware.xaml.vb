@@ -3,7 +3,7 @@ Imports System.Windows.Controls
 Imports System.Windows.Input
 Imports Valvivio.DAL
 
-Partial Public Class ao
+Partial Public Class HardwareSetup
     Inherits System.Windows.Controls.Page
     Implements IAuroraSetupControl
 

@@ -3,7 +3,7 @@ Imports System.Windows.Controls
 ''' <summary>
 ''' Interaction logic for HardwareSetup.xaml
 ''' </summary>
-Partial Public Class ao
+Partial Public Class HardwareSetup
     Inherits Page
     Implements IAuroraSetupControl
 

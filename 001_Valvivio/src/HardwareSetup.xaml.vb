@@ -4,7 +4,7 @@ Imports System.Windows
 Imports System.Windows.Markup
 
 <Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
-Partial Public Class ao
+Partial Public Class HardwareSetup
 	Inherits Page
 	Implements IAuroraSetupControl, IComponentConnector
 
@@ -22,7 +22,7 @@ Partial Public Class ao
 	''' </summary>
 	Friend Shared SiteViewModelProperty As DependencyProperty = DependencyProperty.Register("SiteVM",
 																							GetType(SiteViewModel),
-																							GetType(ao))
+																							GetType(HardwareSetup))
 
 	''' <summary>
 	''' Filled only in the constructor, by setting Source to a pack URI after InitializeComponent. A

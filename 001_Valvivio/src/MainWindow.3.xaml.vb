@@ -97,10 +97,10 @@ Partial Public Class MainWindow
         End Get
     End Property
 
-    Private ReadOnly Property hardwareSetup() As ReaderSearch
+    Private ReadOnly Property hardwareSetup() As HardwareSetup
         Get
             If _hardwareSetup Is Nothing Then
-                _hardwareSetup = New ReaderSearch
+                _hardwareSetup = New HardwareSetup
                 ' The list view shows only the refresh control, and the details view shows the
                 ' update controls. The time zone, transaction and scheduled task pages below
                 ' follow the same pattern.
@@ -337,9 +337,9 @@ Partial Public Class MainWindow
         End Get
     End Property
 
-    Private ReadOnly Property present3Setup() As PresentO3Setup
+    Private ReadOnly Property present3Setup() As Present3Setup
         Get
-            If _present3Setup Is Nothing Then _present3Setup = New PresentO3Setup
+            If _present3Setup Is Nothing Then _present3Setup = New Present3Setup
             Return _present3Setup
         End Get
     End Property

@@ -203,7 +203,7 @@ Partial Public Class MainWindow
         BackButton.SetValue(UIElement.IsEnabledProperty, True)
 
         ' Matching is on the exact page type, so a subclass of a listed page falls through. Pages
-        ' with an empty Case or no Case, such as ReaderSetup, TransactionSetup and TimeZoneSetup,
+        ' with an empty Case or no Case, such as Present3Setup, TransactionSetup and TimeZoneSetup,
         ' keep whatever Save/Refresh visibility the previous page left.
         Select Case e.Content.GetType
             Case GetType(PersonSearch)
@@ -229,7 +229,7 @@ Partial Public Class MainWindow
                 ' principal is only dereferenced when working-site features are on, because
                 ' AndAlso stops at the first False.
                 If cmacFeaturesEnabled AndAlso principal.Sites.CanWorkWithMultipleSites AndAlso principal.Sites.IsWorkingWithAllSites Then BubbleBarMenu.Visibility = Windows.Visibility.Hidden
-            Case GetType(ReaderSetup)
+            Case GetType(Present3Setup)
             Case GetType(SoundSetup), GetType(LockdownSetup)
                 ShowUpdateControls()
             Case GetType(PrioritySetup)
@@ -248,7 +248,7 @@ Partial Public Class MainWindow
                 ShowUpdateControls()
             Case GetType(SiteHolidaySetup)
                 ShowUpdateControls()
-            Case GetType(ActiveMapSetup)
+            Case GetType(ActiveMapTemplateEditor)
                 ShowUpdateControls()
             Case GetType(DeviceImageSetup)
                 ShowRefreshControlOnly()
@@ -313,11 +313,11 @@ Partial Public Class MainWindow
             ' are hidden.
             Case GetType(PeopleInOutReport), GetType(CumulativeHoursReport), GetType(DeletedPeopleReportPage), GetType(DoorAccessGrantedReportPage), GetType(DoorInOutSummaryReport), GetType(DoorAccessSummaryReport), GetType(CredentialUnusedSinceReportPage), GetType(CredentialActiveOrExpiredReportPage), GetType(GroupStatusReportPage), GetType(GroupAccessReport), GetType(HolidayReports), GetType(PeopleInformationReport), GetType(VisitorInformationReport), GetType(VisitReport), GetType(PersonReaderAccessReport), GetType(ReaderAccessReport), GetType(SiteSetupReport), GetType(SystemLogReportPage), GetType(FirstUsageReport), GetType(TimeZoneAssignmentReport), GetType(EPlexDoorAccessReport), GetType(EPlexBatteryLevelReport), GetType(BestAvailableGuestCredentialsReport), GetType(BestAvailableGuestRangesReport), GetType(BestUsedGuestRangesReport), GetType(BestDoorAccessReport), GetType(BestGuestDoorAccessReport), GetType(BestDoorCredentialAssignmentReport), GetType(BestCredentialHistoryReport), GetType(GatewayInformationReportPage)
                 HideUpdateControls()
-            Case GetType(AttendanceReportPage), GetType(TotalPeopleByHourReportPage)
+            Case GetType(TotalPeopleByHourReportPage)
                 ShowUpdateControls()
             Case GetType(TransactionReportPage)
                 ShowSaveControlOnly()
-            Case GetType(TransactionReportManual), GetType(AlarmReportPage), GetType(PersonHistoryReport), GetType(BlockLoadPage)
+            Case GetType(BlockLoadPage)
                 HideUpdateControls()
 
 #End Region

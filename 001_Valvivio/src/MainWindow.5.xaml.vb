@@ -570,7 +570,7 @@ Partial Public Class MainWindow
                                     Case Enums.VideoDeviceManufacturerEnum.Nuuo, Enums.VideoDeviceManufacturerEnum.OpenEye, Enums.VideoDeviceManufacturerEnum.Paragon, Enums.VideoDeviceManufacturerEnum.OpenEyeCompatible
                                         DisplayDVRHelper.ShowOpenEye(selectedDevice, 1, DateTime.MinValue)
 
-                                    Case Enums.VideoDeviceManufacturerEnum.OwsCloud
+                                    Case Enums.VideoDeviceManufacturerEnum.OpenEyeOWS
                                         DisplayDVRHelper.ShowOpenEyeOwsDVR(selectedDevice)
 
                                     Case Enums.VideoDeviceManufacturerEnum.i3International
@@ -579,7 +579,7 @@ Partial Public Class MainWindow
                                     Case Enums.VideoDeviceManufacturerEnum.OnSSi
                                         onssiChannelSelectionWindow = True
 
-                                    Case Enums.VideoDeviceManufacturerEnum.Valvivio_Spec0
+                                    Case Enums.VideoDeviceManufacturerEnum.ValvivioSpec
                                         DisplayDVRHelper.ShowValvivioSpecDVR(selectedDevice)
 
                                     Case Enums.VideoDeviceManufacturerEnum.Salient

@@ -155,13 +155,13 @@ Partial Public Class MainWindow
 			Select Case ContentFrame.Content.GetType()
 				Case GetType(PersonPage)
 					personPage.Save()
-				Case GetType(SiteInformationPage)
+				Case GetType(SiteInformation)
 					If siteInformation.Save() Then
 						' After a successful save, a user without the View-SiteInformation role is
 						' sent back, but only when there is history to go back to.
 						If Not Thread.CurrentPrincipal.IsInRole("View-SiteInformation") AndAlso ContentFrame.NavigationService.CanGoBack Then ContentFrame.NavigationService.GoBack()
 					End If
-				Case GetType(HardwareSetupPage)
+				Case GetType(HardwareSetup)
 					hardwareSetup.Save("")
 				Case GetType(SoundSetup)
 					soundSetup.Save()
@@ -252,9 +252,9 @@ Partial Public Class MainWindow
 						personSearchPage.Refresh()
 					Case GetType(PersonPage)
 						personPage.Refresh()
-					Case GetType(SiteInformationPage)
+					Case GetType(SiteInformation)
 						siteInformation.Refresh()
-					Case GetType(HardwareSetupPage)
+					Case GetType(HardwareSetup)
 						hardwareSetup.Refresh()
 					Case GetType(SoundSetup)
 						soundSetup.Refresh()
@@ -589,9 +589,9 @@ Partial Public Class MainWindow
 					Select Case ContentFrame.Content.GetType
 						Case GetType(PersonPage)
 							b = personPage.ConfirmExit()
-						Case GetType(SiteInformationPage)
+						Case GetType(SiteInformation)
 							b = siteInformation.ConfirmExit()
-						Case GetType(HardwareSetupPage)
+						Case GetType(HardwareSetup)
 							b = hardwareSetup.ConfirmExit()
 						Case GetType(SoundSetup)
 							b = soundSetup.ConfirmExit()

@@ -59,7 +59,7 @@ Partial Public Class MainWindow
     Private WithEvents _timeZoneAssignmentReport As TimeZoneAssignmentReport
     Private WithEvents _transactionReportPage As TransactionReportPage
     Private WithEvents _readerAccessReport As ReaderAccessReport
-    Private WithEvents _present3Setup As ReaderSetup ' Reader setup...
+    Private WithEvents _present3Setup As Present3Setup ' Reader setup...
     Private WithEvents _applicationUtilities As ApplicationUtilities
     Private WithEvents _importPeopleSetup As ImportPeopleSetup
     Private WithEvents _exportPeopleSetup As ExportPeopleSetup
@@ -149,80 +149,22 @@ Partial Public Class MainWindow
     ''' These control fields are Nothing until they are assigned. Handles clauses on them do not
     ''' fire before that, and code that runs earlier must not use them.
     ''' </summary>
-    Friend WithEvents MainDockPanel As Grid
     Friend WithEvents TopBar As Grid
-    Friend WithEvents ClickableGlobe As Button
     Friend WithEvents GlobeImage As Image
-    Friend WithEvents Popup As Primitives.Popup
     Friend WithEvents SubmenuBorder As Border
     Friend WithEvents HealthProblemsItemsControl As ItemsControl
     Friend WithEvents NewTransactions As TextBlock
     Friend WithEvents OldDbHealthProblem As TextBlock
     Friend WithEvents NumberOfInactivePanelsText As TextBlock
     Friend WithEvents NumberOfLowBatteriesText As TextBlock
-    Friend WithEvents PanelConnectionCount As TextBlock
-    Friend WithEvents HealthProblemsSoftwareRegistrationText As TextBlock
     Friend WithEvents DatabaseSizeTextBlock As TextBlock
     Friend WithEvents NoBackupHealthProblem As TextBlock
-    Friend WithEvents IsRegisteredInfo As TextBlock
-    Friend WithEvents DatabaseConnection As TextBlock
-    Friend WithEvents PageTitle As TextBlock
-    Friend WithEvents UserOptionsSection As StackPanel
-    Friend WithEvents MenuToggle As Primitives.ToggleButton
-    Friend WithEvents WorkingSitesCountImage As Image
-    Friend WithEvents UserWorkingSitesItem As MenuItem
-    Friend WithEvents CurrentWorkingSitesManager As ManageCurrentWorkingSites
-    Friend WithEvents UserPreferencesItem As MenuItem
-    Friend WithEvents ResetStatusWindowItem As MenuItem
-    Friend WithEvents LanguageOpts As MenuItem
-    Friend WithEvents ToolsItem As MenuItem
-    Friend WithEvents ToolsNetworkConnItem As MenuItem
-    Friend WithEvents ToolsWindowServicesItem As MenuItem
-    Friend WithEvents ToolsDeviceManagerItem As MenuItem
-    Friend WithEvents ToolsEventViewerItem As MenuItem
-    Friend WithEvents ToolsWindowsFirewallItem As MenuItem
-    Friend WithEvents ToolsWindowsSysInfoItem As MenuItem
-    Friend WithEvents HelpItem As MenuItem
-    Friend WithEvents AuroraHelpItem As MenuItem
-    Friend WithEvents DemonstrationItem As MenuItem
-    Friend WithEvents AboutItem As MenuItem
-    Friend WithEvents QuitItem As MenuItem
-    Friend WithEvents CurrentSitesInfo As Expander
-    Friend WithEvents CurrentSitesText As TextBlock
     Friend WithEvents CurrentSitesPopup As Primitives.Popup
     Friend WithEvents CurrentSitesPopupContent As Border
-    Friend WithEvents CurrentSiteDetails As ItemsControl
-    Friend WithEvents ContentFrame As Frame
     Friend WithEvents BottomBar As Grid
     Friend WithEvents RefreshAndLastUpdateDetails As StackPanel
-    Friend WithEvents RefreshButton As Button
     Friend WithEvents SaveExitButtons As StackPanel
-    Friend WithEvents SaveButton As Button
-    ''' <summary>
-    ''' A RadSplitButton has a main click action and a separate drop-down part. Both must be handled
-    ''' if each is meant to navigate.
-    ''' </summary>
-    Friend WithEvents BackButton As Telerik.Windows.Controls.RadSplitButton
     Friend WithEvents LoginControls As Grid
     Friend WithEvents LoginSection As Grid
-    Friend WithEvents UserNamelbl As Label
-    Friend WithEvents UserName As TextBox
-    Friend WithEvents Passwordlbl As Label
-    ''' <summary>
-    ''' PasswordBox.Password is not a dependency property, so it cannot be bound. It has to be read
-    ''' in code at the point of use.
-    ''' </summary>
-    Friend WithEvents UserPassword As PasswordBox
-    Friend WithEvents NewPasswordlbl As Label
-    Friend WithEvents NewPassword As PasswordBox
-    Friend WithEvents ReenterPasswordlbl As Label
-    Friend WithEvents ReenterPassword As PasswordBox
-    Friend WithEvents LoginButton As Button
-    Friend WithEvents LoginMessage As TextBlock
-    Friend WithEvents BubbleBarSection As Grid
-    Friend WithEvents MainPageLargeToolTip As Grid
-    Friend WithEvents HighlightedItemFeature As TextBlock
-    Friend WithEvents HighlightedItemDetails As TextBlock
-    Friend WithEvents BubbleBarMenu As BubbleBarMenu
 
 End Class

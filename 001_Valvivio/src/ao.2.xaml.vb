@@ -18,7 +18,7 @@ Imports Telerik.Reporting.Drawing
 Imports Valvivio.Enums
 Imports System.Data.Entity.SqlServer
 
-Partial Public Class ao
+Partial Public Class HardwareSetup
     Inherits Page
     Implements IAuroraSetupControl
 

@@ -6,11 +6,11 @@ Imports Telerik.Windows.Controls.DataVisualization
 Imports Telerik.Windows.Controls.Docking
 Imports Valvivio.Enums
 
-Partial Public Class ao
+Partial Public Class HardwareSetup
     Inherits System.Windows.Controls.Page
     Implements IAuroraSetupControl
 
-    Friend WithEvents HardwareSetup As Global.Valvivio.ao
+    Friend WithEvents HardwareSetup As Global.Valvivio.HardwareSetup
     Friend WithEvents Root As Global.System.Windows.Controls.Grid
     Friend WithEvents WindowContent As Global.System.Windows.Controls.Grid
     Friend WithEvents SiteInfoSection As Global.System.Windows.Controls.Grid

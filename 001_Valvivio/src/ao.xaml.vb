@@ -6,7 +6,7 @@ Imports Valvivio.Enums
 Imports Valvivio.ResourceTools
 Imports Microsoft.Win32
 
-Partial Public Class ao
+Partial Public Class HardwareSetup
     Inherits System.Windows.Controls.Page
 
     Public Function Save(Optional ByVal tabName As String = "") As Boolean

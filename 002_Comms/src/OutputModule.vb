@@ -84,7 +84,7 @@ Class OutputModule
                 "WHERE ID = @ID",
                 conn2
             )
-                comm2.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DAL.DbDataType.UniqueIdentifier, 16, commsID))
+                comm2.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, commsID))
 
                 conn2.Open()
                 Using rdr As System.Data.Common.DbDataReader = comm2.ExecuteReader()

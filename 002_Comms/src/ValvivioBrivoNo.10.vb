@@ -42,8 +42,8 @@ Partial Friend Class ValvivioBrivoNo
                 Dim StrADT As String = Nothing
 
 
-                command = Comms.DAL.Common.GetNewCommand("SELECT * FROM Door WHERE Panel_ID = @Panel_ID ORDER BY Number", Comms.DAL.Common.GetNewConnection())
-                command.Parameters.Add(Comms.DAL.Common.CreateParameterWithValue("@Panel_ID", Comms.DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                command = DAL.Common.GetNewCommand("SELECT * FROM Door WHERE Panel_ID = @Panel_ID ORDER BY Number", DAL.Common.GetNewConnection())
+                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                 adapter.SelectCommand = command
                 Dim rsGetDoors As New DataTable
                 adapter.Fill(rsGetDoors)
@@ -125,11 +125,11 @@ Partial Friend Class ValvivioBrivoNo
                 Next
 
                 'get reader info
-                command = Comms.DAL.Common.GetNewCommand("SELECT Reader.*, Door.Number AS DNum " + _
+                command = DAL.Common.GetNewCommand("SELECT Reader.*, Door.Number AS DNum " + _
                                         " FROM Reader INNER JOIN Panel ON Panel.ID = Reader.Panel_ID" + _
                                         " INNER JOIN DoorReaders ON DoorReaders.reader_ID = Reader.ID INNER JOIN Door ON Door.ID = DoorReaders.Door_ID" + _
-                                        " WHERE Reader.Panel_ID = @Panel_ID ORDER BY Reader.Number ", Comms.DAL.Common.GetNewConnection())
-                command.Parameters.Add(Comms.DAL.Common.CreateParameterWithValue("@Panel_ID", Comms.DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                                        " WHERE Reader.Panel_ID = @Panel_ID ORDER BY Reader.Number ", DAL.Common.GetNewConnection())
+                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                 adapter.SelectCommand = command
                 rsTemp = New DataTable
                 adapter.Fill(rsTemp)
@@ -233,8 +233,8 @@ Partial Friend Class ValvivioBrivoNo
                 Dim StrOutputData As String = New String(ChrW("0"), SETPANEL_ASSIGNOUTPUTREADERKEYPAD)
                 Dim StrADATZ As String = New String(ChrW("0"), SETPANEL_ASSIGNOUTPUTREADERKEYPAD)
                 DoInputPinWiegand = False
-                command = Comms.DAL.Common.GetNewCommand(sqlQ, Comms.DAL.Common.GetNewConnection())
-                command.Parameters.Add(Comms.DAL.Common.CreateParameterWithValue("@Panel_ID", Comms.DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                command = DAL.Common.GetNewCommand(sqlQ, DAL.Common.GetNewConnection())
+                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                 adapter.SelectCommand = command
                 Dim rsPRes As New DataTable
                 adapter.Fill(rsPRes)
@@ -284,8 +284,8 @@ Partial Friend Class ValvivioBrivoNo
                             " INNER JOIN Present3Groups On Present3.ID = Present3Groups.Present3_ID" + _
                             " INNER JOIN [Group] ON [Group].ID = Present3Groups.Group_ID" + _
                             " WHERE Reader.Panel_ID = @Panel_ID "
-                    command = Comms.DAL.Common.GetNewCommand(sqlQ, Comms.DAL.Common.GetNewConnection())
-                    command.Parameters.Add(Comms.DAL.Common.CreateParameterWithValue("@Panel_ID", Comms.DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                    command = DAL.Common.GetNewCommand(sqlQ, DAL.Common.GetNewConnection())
+                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                     adapter.SelectCommand = command
                     Dim rsG1 As New DataTable
                     adapter.Fill(rsG1)
@@ -333,9 +333,9 @@ Partial Friend Class ValvivioBrivoNo
                             " INNER JOIN Present3TimeZones ON Present3TimeZones.TimeZone_ID = SiteTimeZones.TimeZone_ID" + _
                             " INNER JOIN Reader ON Reader.Present3_ID = Present3TimeZones.Present3_ID" + _
                             " WHERE Reader.ID = @Reader_ID AND Reader.Panel_ID = @Panel_ID "
-                    command = Comms.DAL.Common.GetNewCommand(sqlQ, Comms.DAL.Common.GetNewConnection())
-                    command.Parameters.Add(Comms.DAL.Common.CreateParameterWithValue("@Panel_ID", Comms.DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                    command.Parameters.Add(Comms.DAL.Common.CreateParameterWithValue("@Reader_ID", Comms.DAL.DbDataType.UniqueIdentifier, 16, rowPRes!ID))
+                    command = DAL.Common.GetNewCommand(sqlQ, DAL.Common.GetNewConnection())
+                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Reader_ID", DbDataType.UniqueIdentifier, 16, rowPRes!ID))
                     adapter.SelectCommand = command
                     Dim rs3 As New DataTable
                     adapter.Fill(rs3)
@@ -388,8 +388,8 @@ Partial Friend Class ValvivioBrivoNo
                 sqlQ = "SELECT AntiPassback.ID, AntiPassback.AntiPassbackMode, AntiPassback.AntiPassbackTimedMinutes " + _
                             "FROM AntiPassback INNER JOIN ACU ON ACU.AntiPassback_ID = AntiPassback.ID " + _
                             "WHERE ACU.Panel_ID  = @Panel_ID "
-                command = Comms.DAL.Common.GetNewCommand(sqlQ, Comms.DAL.Common.GetNewConnection())
-                command.Parameters.Add(Comms.DAL.Common.CreateParameterWithValue("@Panel_ID", Comms.DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                command = DAL.Common.GetNewCommand(sqlQ, DAL.Common.GetNewConnection())
+                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                 adapter.SelectCommand = command
                 Dim rs1 As New DataTable
                 adapter.Fill(rs1)
@@ -434,8 +434,8 @@ Partial Friend Class ValvivioBrivoNo
                                 " ORDER BY [Group].Number "
                         Dim t5 As Integer = 0 : Dim t6 As Integer = 0
 
-                        command = Comms.DAL.Common.GetNewCommand(sqlQ, Comms.DAL.Common.GetNewConnection())
-                        command.Parameters.Add(Comms.DAL.Common.CreateParameterWithValue("AntiPassback_ID", Comms.DAL.DbDataType.UniqueIdentifier, 16, rowApb!ID))
+                        command = DAL.Common.GetNewCommand(sqlQ, DAL.Common.GetNewConnection())
+                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("AntiPassback_ID", DbDataType.UniqueIdentifier, 16, rowApb!ID))
                         adapter.SelectCommand = command
                         Dim rs2 As New DataTable
                         adapter.Fill(rs2)
@@ -472,8 +472,8 @@ Partial Friend Class ValvivioBrivoNo
                 sqlQ = "SELECT Door.Number, (SELECT Number FROM AuxiliaryOutput WHERE ID = Door.DoorHeldOpenOutput_ID) AS AuxHeld" +
                         ", (SELECT Number FROM AuxiliaryOutput WHERE ID = Door.ForcedEntryOutput_ID) AS AuxForced" +
                         " FROM Door WITH (NOLOCK) WHERE Door.Panel_ID = @Panel_ID "
-                command = Comms.DAL.Common.GetNewCommand(sqlQ, Comms.DAL.Common.GetNewConnection())
-                command.Parameters.Add(Comms.DAL.Common.CreateParameterWithValue("@Panel_ID", Comms.DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                command = DAL.Common.GetNewCommand(sqlQ, DAL.Common.GetNewConnection())
+                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                 adapter.SelectCommand = command
                 Dim rs5 As New DataTable
                 adapter.Fill(rs5)

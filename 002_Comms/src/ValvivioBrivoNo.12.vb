@@ -16,7 +16,6 @@ Partial Friend Class ValvivioBrivoNo
 
     Public Const ENTER_COMMAND As Integer = 99
     Public Const SETPANEL_DOORTIMER2 As Integer = 20
-    Public Const SETPANEL_NEWPASSWORD As Integer = 34
     Public Const READERDIAG_ENTRY As Integer = 64
 
     ''' <summary>
@@ -134,6 +133,11 @@ Partial Friend Class ValvivioBrivoNo
     ''' Writes a Comms entry to SystemTransaction. Any failure goes to the event log and is not
     ''' rethrown.
     ''' </summary>
+    ' ProcessPackage, shared with 003, logs with the site's Guid.
+    Private Sub WriteSystemLog(ByVal Site_ID As Guid, ByVal SysTransType As Integer, ByVal Description As String)
+        WriteSystemLog(Site_ID.ToString, SysTransType, Description)
+    End Sub
+
     Private Sub WriteSystemLog(ByVal Site_ID As String, ByVal SysTransType As Integer, ByVal Description As String)
         Try
             ' Keeps the Description parameter from being null.

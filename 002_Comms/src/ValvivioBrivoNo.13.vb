@@ -361,14 +361,14 @@ Partial Friend Class ValvivioBrivoNo
             tmpscratchcounter = tmpscratchcounter + 1
         End While
 
-        tmptimer = Timer
+        tmptimer = DateAndTime.Timer
         ' Waits about 5 seconds of Timer while commloc() returns 0. Timer counts seconds since
         ' midnight, so across midnight the start would sit far ahead of now.
-        While (((Timer) <= (tmptimer + 5)) And (commloc() = 0))
+        While (((DateAndTime.Timer) <= (tmptimer + 5)) And (commloc() = 0))
             ' When Timer wraps past midnight, the start is moved to 3 seconds ago. That leaves
             ' about 2 more seconds of waiting instead of an endless loop.
-            If (tmptimer > Timer + 5) Then
-                tmptimer = Timer - 3
+            If (tmptimer > DateAndTime.Timer + 5) Then
+                tmptimer = DateAndTime.Timer - 3
             End If
         End While
 

@@ -6,11 +6,9 @@ Partial Friend Class ValvivioBrivoNo
     Inherits System.ServiceProcess.ServiceBase
 
     Public Const SETPANEL_ASSIGNOUTPUTREADERKEYPAD As Int32 = &H20
-    Public Const READERDIAG_ENTRY As Int32 = &H40
     ''' <summary>
     ''' 100 is also used as a panel type code in PollAIStatus, where it selects a tmpdatavalue of 2.
     ''' </summary>
-    Public Const SETPANEL_Version As Int32 = 100
 
     ''' <summary>
     ''' Requests a block of panel memory and decodes it into one status letter per point in

@@ -15,7 +15,6 @@ Partial Friend Class ValvivioBrivoNo
     ' B is reader modes
     ' A is for Analogue Inputs
     'R is for Tz status
-    Public Const READERACCESS_STATUS = 61 ' Reader Access Status
 #End Region
 
 #Region "Update Statii"
@@ -25,8 +24,8 @@ Partial Friend Class ValvivioBrivoNo
 
         'Get all devices connected to the pump
         command = DAL.Common.GetNewCommand("SELECT IOCB.ID, IOCB.Number FROM IOCB WHERE IOCB.Panel_ID = @Panel_ID AND IOCB.Type = @Type ORDER BY IOCB.Number", DAL.Common.GetNewConnection)
-        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Type", DAL.DbDataType.Int, 4, Type))
+        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Type", DbDataType.Int, 4, Type))
         adapter.SelectCommand = command
         Dim ciom As New Data.DataTable
         adapter.Fill(ciom)
@@ -84,9 +83,9 @@ Partial Friend Class ValvivioBrivoNo
             ' Each device row opens its own connection and runs one update.
             Using thiscn As DbConnection = DAL.Common.GetNewConnection
                 Using thiscm As DbCommand = DAL.Common.GetNewCommand(thiscommand, thiscn)
-                    thiscm.Parameters.Add(DAL.Common.CreateParameterWithValue("@IOCB_ID", DAL.DbDataType.UniqueIdentifier, 16, ciomrow("ID")))
+                    thiscm.Parameters.Add(DAL.Common.CreateParameterWithValue("@IOCB_ID", DbDataType.UniqueIdentifier, 16, ciomrow("ID")))
                     ' The time is stored in UTC.
-                    thiscm.Parameters.Add(DAL.Common.CreateParameterWithValue("@ArmedStatusUpdateOn", DAL.DbDataType.DateTime, 8, Date.UtcNow))
+                    thiscm.Parameters.Add(DAL.Common.CreateParameterWithValue("@ArmedStatusUpdateOn", DbDataType.DateTime, 8, Date.UtcNow))
 
                     thiscn.Open()
 
@@ -105,9 +104,9 @@ Partial Friend Class ValvivioBrivoNo
 
         Using cn As DbConnection = DAL.Common.GetNewConnection
             Using cm As DbCommand = DAL.Common.GetNewCommand("UPDATE TimeZoneStatus SET TimeZoneStatus.Status = @Status WHERE Panel_ID = @Panel_ID AND TimeZone_ID = @TimeZone_ID ", cn)
-                cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@TimeZone_ID", DAL.DbDataType.UniqueIdentifier, 16, thistimezone))
-                cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Status", DAL.DbDataType.Int, 4, thisstatus))
+                cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@TimeZone_ID", DbDataType.UniqueIdentifier, 16, thistimezone))
+                cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Status", DbDataType.Int, 4, thisstatus))
 
                 cn.Open()
                 cm.ExecuteNonQuery()
@@ -128,9 +127,9 @@ fin:
 
         Using cn As DbConnection = DAL.Common.GetNewConnection
             Using cm As DbCommand = DAL.Common.GetNewCommand(comm, cn)
-                cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@ActiveCredentials", DAL.DbDataType.Int, 4, reply(0)))
-                cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@InactiveCredentials", DAL.DbDataType.Int, 4, reply(1)))
-                cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@ActiveCredentials", DbDataType.Int, 4, reply(0)))
+                cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@InactiveCredentials", DbDataType.Int, 4, reply(1)))
+                cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                 cn.Open()
                 cm.ExecuteNonQuery()
                 cn.Close()
@@ -154,7 +153,7 @@ fin:
         End If
         Using cn As DbConnection = DAL.Common.GetNewConnection
             Using cm As DbCommand = DAL.Common.GetNewCommand(comm, cn)
-                cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
 
                 cn.Open()
                 cm.ExecuteNonQuery()
@@ -169,7 +168,7 @@ fin:
         ' Surrounding spaces are removed so that position 1 is the first reader's character.
         Answer = Answer.Trim
         command = DAL.Common.GetNewCommand("SELECT Reader.ID, Reader.Number FROM Reader WHERE Reader.Panel_ID = @Panel_ID ORDER BY Reader.Number", DAL.Common.GetNewConnection)
-        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
         adapter.SelectCommand = command
         Dim rows As New Data.DataTable
         adapter.Fill(rows)
@@ -178,9 +177,9 @@ fin:
         Dim i As Integer = 1    'position in the answer
         Using cn As DbConnection = DAL.Common.GetNewConnection
             Using cm As DbCommand = DAL.Common.GetNewCommand("UPDATE DeviceStatus SET Status = @Status, ArmedStatusUpdateOn = @ArmedStatusUpdateOn WHERE Device_ID = @Reader_ID ", cn)
-                cm.Parameters.Add(DAL.Common.CreateParameter("@Reader_ID", DAL.DbDataType.UniqueIdentifier, 16))
-                cm.Parameters.Add(DAL.Common.CreateParameter("@ArmedStatusUpdateOn", DAL.DbDataType.DateTime, 8))
-                cm.Parameters.Add(DAL.Common.CreateParameter("@Status", DAL.DbDataType.Int, 4))
+                cm.Parameters.Add(DAL.Common.CreateParameter("@Reader_ID", DbDataType.UniqueIdentifier, 16))
+                cm.Parameters.Add(DAL.Common.CreateParameter("@ArmedStatusUpdateOn", DbDataType.DateTime, 8))
+                cm.Parameters.Add(DAL.Common.CreateParameter("@Status", DbDataType.Int, 4))
 
 
 
@@ -245,7 +244,7 @@ fin:
             & "WHERE Door.Panel_ID = @Panel_ID "
 
                 Using thiscm As DbCommand = DAL.Common.GetNewCommand(thiscommand, thiscn)
-                    thiscm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                    thiscm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                     thiscm.ExecuteNonQuery()
 
                     'clear input statuses
@@ -295,7 +294,7 @@ fin:
 
                 Using thiscn As DbConnection = DAL.Common.GetNewConnection()
                     Using thiscm As DbCommand = DAL.Common.GetNewCommand(thiscommand, thiscn)
-                        thiscm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                        thiscm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                         thiscn.Open()
                         thiscm.ExecuteNonQuery()
                         thiscn.Close()
@@ -318,7 +317,7 @@ fin:
 
             Using thiscn As DbConnection = DAL.Common.GetNewConnection()
                 Using thiscm As DbCommand = DAL.Common.GetNewCommand(thiscommand, thiscn)
-                    thiscm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                    thiscm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                     thiscn.Open()
                     thiscm.ExecuteNonQuery()
                     thiscn.Close()
@@ -337,7 +336,7 @@ fin:
 
             Using thiscn As DbConnection = DAL.Common.GetNewConnection()
                 Using thiscm As DbCommand = DAL.Common.GetNewCommand(thiscommand, thiscn)
-                    thiscm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                    thiscm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                     thiscn.Open()
                     thiscm.ExecuteNonQuery()
                     thiscn.Close()
@@ -407,8 +406,8 @@ fin:
                     'And Transactions are disabled if they are "INACTIVE"
             End Select
             Using thiscm As DbCommand = DAL.Common.GetNewCommand(comm, thiscn)
-                thiscm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_ID", DAL.DbDataType.UniqueIdentifier, 16, Device_ID))
-                thiscm.Parameters.Add(DAL.Common.CreateParameterWithValue("@TransType", DAL.DbDataType.Int, 4, TransType))
+                thiscm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, Device_ID))
+                thiscm.Parameters.Add(DAL.Common.CreateParameterWithValue("@TransType", DbDataType.Int, 4, TransType))
                 thiscn.Open()
 
 
@@ -442,7 +441,7 @@ fin:
         Dim LoggingSettingsOff_ID As Guid = Guid.Empty
         Using thiscn As DbConnection = DAL.Common.GetNewConnection
             Using thiscm As DbCommand = DAL.Common.GetNewCommand("SELECT LoggingFilter.TimeZone_ID, LoggingFilter.LoggingSettingsOn_ID, LoggingFilter.LoggingSettingsOff_ID FROM LoggingFilter WITH (NOLOCK) WHERE LoggingFilter.TransactionSettings_ID = @TransSetting_ID ", thiscn)
-                thiscm.Parameters.Add(DAL.Common.CreateParameterWithValue("@TransSetting_ID", DAL.DbDataType.UniqueIdentifier, 16, TransSetting_ID))
+                thiscm.Parameters.Add(DAL.Common.CreateParameterWithValue("@TransSetting_ID", DbDataType.UniqueIdentifier, 16, TransSetting_ID))
                 thiscn.Open()
                 Using thisdr As DbDataReader = thiscm.ExecuteReader
                     If thisdr.HasRows Then

@@ -23,12 +23,12 @@ Partial Friend Class ValvivioBrivoNo
         Using holcon As System.Data.Common.DbConnection = DAL.Common.GetNewConnection(),
       holcom As System.Data.Common.DbCommand = DAL.Common.GetNewCommand("IF @IsCYVORIA = 1 OR (SELECT TOP 1 FirmwareVersion FROM Panel WHERE Deleted = 0 and ID = @Panel_ID) >= 9.47 BEGIN SELECT SiteHolidays.HolidayType, Holiday.* FROM SiteHolidays INNER JOIN Holiday ON Holiday.ID = SiteHolidays.Holiday_ID WHERE SiteHolidays.Site_ID = @Site_ID AND ((Holiday.HolidayDate = @TransDate AND Holiday.RecurrenceMode = 0) OR (DATEPART(MONTH, Holiday.HolidayDate) = DATEPART(MONTH, @TransDate) AND DATEPART(DAY, Holiday.HolidayDate) = DATEPART(DAY, @TransDate) AND Holiday.RecurrenceMode = 1) OR (Holiday.HolidayDate IS NULL) OR (@TransDate BETWEEN Holiday.HolidayDate AND Holiday.HolidayEndDate AND Holiday.RecurrenceMode = 0) OR (DATEPART(MONTH, @TransDate) BETWEEN DATEPART(MONTH, Holiday.HolidayDate) AND DATEPART(MONTH,Holiday.HolidayEndDate) AND DATEPART(DAY, @TransDate) BETWEEN DATEPART(DAY, Holiday.HolidayDate) AND DATEPART(DAY,Holiday.HolidayEndDate) AND Holiday.RecurrenceMode = 1)) END ELSE BEGIN SELECT SiteHolidays.HolidayType, Holiday.* FROM SiteHolidays INNER JOIN Holiday ON Holiday.ID = SiteHolidays.Holiday_ID WHERE SiteHolidays.Site_ID = @Site_ID AND ((Holiday.HolidayDate = @TransDate AND Holiday.RecurrenceMode = 0 AND Holiday.HolidayEndDate IS NULL) OR (DATEPART(MONTH, Holiday.HolidayDate) = DATEPART(MONTH, @TransDate) AND DATEPART(DAY, Holiday.HolidayDate) = DATEPART(DAY, @TransDate) AND Holiday.RecurrenceMode = 1 AND Holiday.HolidayEndDate IS NULL) OR (Holiday.HolidayDate IS NULL)) END ", holcon)
 
-            holcom.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-            holcom.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
+            holcom.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+            holcom.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
             ' The time of day is dropped so the holiday comparisons in SQL run on the calendar day
             ' only. The hour and minute are checked later against the schedule rows.
-            holcom.Parameters.Add(DAL.Common.CreateParameterWithValue("@TransDate", DAL.DbDataType.DateTime, 8, Format(TransDate.Date, "yyyy-MM-dd")))
-            holcom.Parameters.Add(DAL.Common.CreateParameterWithValue("@IsCYVORIA", DAL.DbDataType.Bit, 1, IsCYVORIA))
+            holcom.Parameters.Add(DAL.Common.CreateParameterWithValue("@TransDate", DbDataType.DateTime, 8, Format(TransDate.Date, "yyyy-MM-dd")))
+            holcom.Parameters.Add(DAL.Common.CreateParameterWithValue("@IsCYVORIA", DbDataType.Bit, 1, IsCYVORIA))
 
             holcon.Open()
             Using holdr As System.Data.Common.DbDataReader = holcom.ExecuteReader
@@ -87,7 +87,7 @@ Partial Friend Class ValvivioBrivoNo
           ' replace each other's command. Fill opens and closes the connection itself because it
           ' is passed in closed.
           command = DAL.Common.GetNewCommand("SELECT Schedule.* FROM [TimeZone] WITH (NOLOCK) INNER JOIN Schedule WITH (NOLOCK) ON Schedule.TimeZone_ID = [TimeZone].ID WHERE [TimeZone].ID = @TimeZone_ID AND Schedule.IsDefaultOffSchedule = 0 ", DAL.Common.GetNewConnection)
-          command.Parameters.Add(DAL.Common.CreateParameterWithValue("@TimeZone_ID", DAL.DbDataType.UniqueIdentifier, 16, TZ_ID))
+          command.Parameters.Add(DAL.Common.CreateParameterWithValue("@TimeZone_ID", DbDataType.UniqueIdentifier, 16, TZ_ID))
           adapter.SelectCommand = command
           schedTable = New DataTable
           adapter.Fill(schedTable)
@@ -288,7 +288,7 @@ Partial Friend Class ValvivioBrivoNo
 
         Using lscon As System.Data.Common.DbConnection = DAL.Common.GetNewConnection(),
       lscom As System.Data.Common.DbCommand = DAL.Common.GetNewCommand("SELECT LoggingSettings.Type FROM LoggingSettings WITH (NOLOCK) WHERE LoggingSettings.ID = @Settings_ID ", lscon)
-            lscom.Parameters.Add(DAL.Common.CreateParameterWithValue("@Settings_ID", DAL.DbDataType.UniqueIdentifier, 16, Settings_ID))
+            lscom.Parameters.Add(DAL.Common.CreateParameterWithValue("@Settings_ID", DbDataType.UniqueIdentifier, 16, Settings_ID))
 
             lscon.Open()
             Using lsdr As System.Data.Common.DbDataReader = lscom.ExecuteReader
@@ -322,7 +322,7 @@ Partial Friend Class ValvivioBrivoNo
                         " (SELECT COUNT(ID)  FROM EmergencyContact WITH (NOLOCK) WHERE ResponseInstruction_ID = ResponseInstruction.ID) AS EmergencyContact " &
                         " FROM ResponseInstruction WITH (NOLOCK) WHERE ResponseInstruction.TransactionSettings_ID = @TransSetting_ID ", tscon)
 
-            tscom.Parameters.Add(DAL.Common.CreateParameterWithValue("@TransSetting_ID", DAL.DbDataType.UniqueIdentifier, 16, TransSetting_ID))
+            tscom.Parameters.Add(DAL.Common.CreateParameterWithValue("@TransSetting_ID", DbDataType.UniqueIdentifier, 16, TransSetting_ID))
 
             tscon.Open()
             Using tsdr As System.Data.Common.DbDataReader = tscom.ExecuteReader

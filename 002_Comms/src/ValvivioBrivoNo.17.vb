@@ -9,7 +9,7 @@ Imports System.Data.Common
 Partial Class ValvivioBrivoNo
     Inherits System.ServiceProcess.ServiceBase
 
-    Private WithEvents ConnectionStatusTimer As System.Timers.Timer
+    Private WithEvents _connectionStatusTimer As System.Timers.Timer
 
     Public Shared Function IsSQLServerExpress() As Boolean
         Try

@@ -122,9 +122,9 @@ Partial Class ValvivioBrivoNo
                                                                               "Set Name = @Name " &
                                                                               "WHERE ID = @Panel_ID ", connection)
 
-                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
 
-                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Name", DAL.DbDataType.NVarChar, DOORALARM_STATUS, returnstr.TrimEnd))
+                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Name", DbDataType.NVarChar, DOORALARM_STATUS, returnstr.TrimEnd))
 
                         connection.Open()
                         command.ExecuteNonQuery()
@@ -422,7 +422,7 @@ Partial Class ValvivioBrivoNo
 
                 query = query & "WHERE Panel_ID = '" & Panel_ID.ToString & "' AND Number = '" & TempCounter & "' "
                 command = DAL.Common.GetNewCommand(query, DAL.Common.GetNewConnection)
-                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Name", DAL.DbDataType.NVarChar, DOORALARM_STATUS, DoorNames(TempCounter - 1).TrimEnd))
+                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Name", DbDataType.NVarChar, DOORALARM_STATUS, DoorNames(TempCounter - 1).TrimEnd))
                 command.Connection.Open()
                 command.ExecuteNonQuery()
                 command.Connection.Close()
@@ -467,9 +467,9 @@ Partial Class ValvivioBrivoNo
                             Using command As DbCommand = DAL.Common.GetNewCommand("DELETE FROM DualCustodyGroups " &
                             "WHERE Door_ID = (SELECT ID FROM Door WITH (NOLOCK) WHERE Panel_ID = @Panel_ID AND Number = @Number)  ", connection)
 
-                                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
 
-                                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, _DoorCount))
+                                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, _DoorCount))
 
                                 connection.Open()
                                 command.ExecuteNonQuery()
@@ -517,7 +517,7 @@ Partial Class ValvivioBrivoNo
                                                    "AND [TimeZone].Deleted = 0 " &
                                                    "AND SiteTimeZones.TimeZoneNumber = '" & _trimmedID & "' ", connection)
 
-                                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
 
                                         connection.Open()
                                         Using reader As DbDataReader = command.ExecuteReader
@@ -765,8 +765,8 @@ Partial Class ValvivioBrivoNo
                     "WHERE ACU.Panel_ID = '" & Panel_ID.ToString & "' "
 
                     command = DAL.Common.GetNewCommand(query, DAL.Common.GetNewConnection())
-                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@AntiPassbackMode", DAL.DbDataType.NVarChar, 10, AntiPassBackType))
-                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@AntiPassbackTimedMinutes", DAL.DbDataType.NVarChar, 10, AntiPassBackTimedMinutes))
+                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@AntiPassbackMode", DbDataType.NVarChar, 10, AntiPassBackType))
+                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@AntiPassbackTimedMinutes", DbDataType.NVarChar, 10, AntiPassBackTimedMinutes))
                     command.Connection.Open()
                     command.ExecuteNonQuery()
                     command.Connection.Close()
@@ -780,7 +780,7 @@ Partial Class ValvivioBrivoNo
                                           "INNER JOIN ACU ON ACU.AntiPassback_ID = AntiPassback.ID " &
                                           "WHERE ACU.Panel_ID = @Panel_ID ", connection)
 
-                                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
 
                                 connection.Open()
                                 command.ExecuteNonQuery()
@@ -854,11 +854,11 @@ Partial Class ValvivioBrivoNo
                                                                             "Set Name = @Name " &
                                                                             "WHERE Panel_ID = @Panel_ID AND Number = @Number ", connection)
 
-                                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
 
-                                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Name", DAL.DbDataType.NVarChar, DOORALARM_STATUS, returnstr.TrimEnd))
+                                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Name", DbDataType.NVarChar, DOORALARM_STATUS, returnstr.TrimEnd))
 
-                                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, _clock))
+                                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, _clock))
 
                                         connection.Open()
                                         command.ExecuteNonQuery()
@@ -908,11 +908,11 @@ Partial Class ValvivioBrivoNo
                                                                             "Set Name = @Name " &
                                                                             "WHERE Panel_ID = @Panel_ID AND Number = @Number ", connection)
 
-                                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
 
-                                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Name", DAL.DbDataType.NVarChar, DOORALARM_STATUS, returnstr.TrimEnd))
+                                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Name", DbDataType.NVarChar, DOORALARM_STATUS, returnstr.TrimEnd))
 
-                                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, _clock))
+                                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, _clock))
 
                                         connection.Open()
                                         command.ExecuteNonQuery()
@@ -1099,8 +1099,8 @@ Partial Class ValvivioBrivoNo
 
                         Using connection As DbConnection = DAL.Common.GetNewConnection()
                             Using command As DbCommand = DAL.Common.GetNewCommand("SELECT TOP 1 ID FROM Door WHERE Panel_ID = @Panel_ID AND Number = @Number", connection)
-                                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, _DoorCount))
+                                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, _DoorCount))
 
                                 connection.Open()
                                 Using reader As DbDataReader = command.ExecuteReader
@@ -1120,7 +1120,7 @@ Partial Class ValvivioBrivoNo
 
                             Using connection As DbConnection = DAL.Common.GetNewConnection()
                                 Using command As DbCommand = DAL.Common.GetNewCommand("DELETE FROM FirstPersonInGroups WHERE Door_ID = @Door_ID  ", connection)
-                                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Door_ID", DAL.DbDataType.UniqueIdentifier, 16, _Door_ID))
+                                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Door_ID", DbDataType.UniqueIdentifier, 16, _Door_ID))
                                     connection.Open()
                                     command.ExecuteNonQuery()
                                     connection.Close()
@@ -1146,9 +1146,9 @@ Partial Class ValvivioBrivoNo
                                                                                       "WHERE Door.ID = @Door_ID " &
                                                                                       "AND  [Group].Number BETWEEN @startGroup AND @endGroup", connection)
 
-                                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Door_ID", DAL.DbDataType.UniqueIdentifier, 16, _Door_ID))
-                                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@startGroup", DAL.DbDataType.Int, 4, _gr_start))
-                                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@endGroup", DAL.DbDataType.Int, 4, _gr_end))
+                                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Door_ID", DbDataType.UniqueIdentifier, 16, _Door_ID))
+                                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@startGroup", DbDataType.Int, 4, _gr_start))
+                                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@endGroup", DbDataType.Int, 4, _gr_end))
                                         connection.Open()
                                         command.ExecuteNonQuery()
                                         connection.Close()
@@ -1402,7 +1402,7 @@ Partial Class ValvivioBrivoNo
                         Using command As DbCommand = DAL.Common.GetNewCommand("DELETE FROM IORule " &
                                                                           "WHERE Panel_ID = @Panel_ID ", connection)
 
-                            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
 
                             connection.Open()
                             command.ExecuteNonQuery()
@@ -1453,7 +1453,7 @@ Partial Class ValvivioBrivoNo
                                                        "WHERE SerialNumber LIKE @SerialNumber " &
                                                        "AND (Type = 0 OR type = 1) AND Deleted = 0 ", connection)
 
-                                panelCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@SerialNumber", DAL.DbDataType.NVarChar, 50, "%" & _SerialID))
+                                panelCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@SerialNumber", DbDataType.NVarChar, 50, "%" & _SerialID))
 
                                 connection.Open()
                                 Using reader As DbDataReader = panelCommand.ExecuteReader
@@ -1678,7 +1678,7 @@ Partial Class ValvivioBrivoNo
             Using connection As DbConnection = DAL.Common.GetNewConnection()
                 Using command As DbCommand = DAL.Common.GetNewCommand("SELECT DefaultTimeZone_ID FROM Site WITH (NOLOCK) WHERE ID = @Site_ID ", connection)
 
-                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
+                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
 
                     connection.Open()
                     Using reader As DbDataReader = command.ExecuteReader
@@ -1733,7 +1733,7 @@ Partial Class ValvivioBrivoNo
 
             Using connection As DbConnection = DAL.Common.GetNewConnection()
                 Using command As DbCommand = DAL.Common.GetNewCommand("SELECT DefaultTimeZone_ID FROM Site WITH (NOLOCK) WHERE ID = @Site_ID ", connection)
-                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
+                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
                     connection.Open()
                     Using reader As DbDataReader = command.ExecuteReader
                         If reader.HasRows Then

@@ -48,7 +48,7 @@ Partial Class ValvivioBrivoNo
             ' panel, whatever its number, for the deletes below.
             Using Command As DbCommand = DAL.GetNewCommand(
                 "SELECT Present3_ID FROM Reader WITH (NOLOCK) WHERE Panel_ID = @Panel_ID ", Connection)
-                Command.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                Command.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                 Connection.Open()
                 Using reader As DbDataReader = Command.ExecuteReader()
                     If reader.HasRows() Then
@@ -70,17 +70,17 @@ Partial Class ValvivioBrivoNo
             For Each Present3_ID As Guid In TimeZones
                 Dim Delete1 As DbCommand = DAL.GetNewCommand( _
                     "DELETE FROM Present3Groups WHERE Present3_ID = @P3_ID", conn)
-                Delete1.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DAL.DbDataType.UniqueIdentifier, 16, Present3_ID))
+                Delete1.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, Present3_ID))
                 Delete1.ExecuteNonQuery()
 
                 Dim Delete2 As DbCommand = DAL.GetNewCommand( _
                     "DELETE FROM Present3TimeZones WHERE Present3_ID = @P3_ID", conn)
-                Delete2.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DAL.DbDataType.UniqueIdentifier, 16, Present3_ID))
+                Delete2.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, Present3_ID))
                 Delete2.ExecuteNonQuery()
 
                 Dim Delete3 As DbCommand = DAL.GetNewCommand( _
                     "DELETE FROM Present3IntrusionPartitions WHERE Present3_ID = @P3_ID", conn)
-                Delete3.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DAL.DbDataType.UniqueIdentifier, 16, Present3_ID))
+                Delete3.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, Present3_ID))
                 Delete3.ExecuteNonQuery()
             Next
 
@@ -105,8 +105,8 @@ Partial Class ValvivioBrivoNo
                 Using connection As DbConnection = DAL.GetNewConnection
                     Using Command As DbCommand = DAL.GetNewCommand(
                         "SELECT Present3_ID FROM Reader WITH (NOLOCK) WHERE Panel_ID = @Panel_ID AND Number = @Number ", connection)
-                        Command.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                        Command.Parameters.Add(DAL.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, R))
+                        Command.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                        Command.Parameters.Add(DAL.CreateParameterWithValue("@Number", DbDataType.Int, 4, R))
                         connection.Open()
                         Using reader As DbDataReader = Command.ExecuteReader()
                             If reader.HasRows() Then
@@ -140,8 +140,8 @@ Partial Class ValvivioBrivoNo
                     Using Connection As DbConnection = DAL.GetNewConnection
                         Using Command As DbCommand = DAL.GetNewCommand(
                             "Update Present3 Set Mode = @Mode WHERE ID = @P3_ID ", Connection)
-                            Command.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DAL.DbDataType.UniqueIdentifier, 16, PresentThreeID))
-                            Command.Parameters.Add(DAL.CreateParameterWithValue("@Mode", DAL.DbDataType.Int, 4, ExtendedMode))
+                            Command.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, PresentThreeID))
+                            Command.Parameters.Add(DAL.CreateParameterWithValue("@Mode", DbDataType.Int, 4, ExtendedMode))
                             Connection.Open()
                             Command.ExecuteNonQuery()
                             Connection.Close()
@@ -174,8 +174,8 @@ Partial Class ValvivioBrivoNo
                " INNER JOIN Panel WITH (NOLOCK) ON Panel.Site_ID = SiteTimeZones.Site_ID " & _
                " WHERE Panel.ID = @Panel_ID" & _
                " AND [TimeZone].Deleted = 0 AND SiteTimeZones.TimeZoneNumber = @TZ_Num ", connection)
-                                        Command.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                                        Command.Parameters.Add(DAL.CreateParameterWithValue("@TZ_Num", DAL.DbDataType.Int, 4, CInt(ass)))
+                                        Command.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                                        Command.Parameters.Add(DAL.CreateParameterWithValue("@TZ_Num", DbDataType.Int, 4, CInt(ass)))
                                         connection.Open()
                                         Using reader As DbDataReader = Command.ExecuteReader()
                                             If reader.HasRows() Then
@@ -194,8 +194,8 @@ Partial Class ValvivioBrivoNo
                     Using connection As DbConnection = DAL.GetNewConnection
                         connection.Open()
                         Using Insert As DbCommand = DAL.GetNewCommand("INSERT INTO Present3TimeZones VALUES (@P3_ID, @sch_ID)", connection)
-                            Insert.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DAL.DbDataType.UniqueIdentifier, 16, PresentThreeID))
-                            Insert.Parameters.Add(DAL.CreateParameter("@sch_ID", DAL.DbDataType.UniqueIdentifier, 16))
+                            Insert.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, PresentThreeID))
+                            Insert.Parameters.Add(DAL.CreateParameter("@sch_ID", DbDataType.UniqueIdentifier, 16))
                             For Each tz_id As Guid In Timezones2
                                 Insert.Parameters("@sch_ID").Value = tz_id
                                 Insert.ExecuteNonQuery()
@@ -218,9 +218,9 @@ Partial Class ValvivioBrivoNo
                                 "INNER JOIN SiteGroups WITH (NOLOCK) On SiteGroups.Group_ID = [Group].ID " &
                                 "INNER JOIN Panel WITH (NOLOCK) ON Panel.Site_ID = SiteGroups.Site_ID WHERE Panel.ID = @Panel_ID" &
                                     " AND [Group].Number = @Group_Num) ,0)", connection)
-                            GroupInsert1.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DAL.DbDataType.UniqueIdentifier, 16, PresentThreeID))
-                            GroupInsert1.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                            GroupInsert1.Parameters.Add(DAL.CreateParameterWithValue("@Group_Num", DAL.DbDataType.Int, 4, Group1))
+                            GroupInsert1.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, PresentThreeID))
+                            GroupInsert1.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                            GroupInsert1.Parameters.Add(DAL.CreateParameterWithValue("@Group_Num", DbDataType.Int, 4, Group1))
                             GroupInsert1.ExecuteNonQuery()
                             If Not Group1 = Group2 Then
                                 Dim GroupInsert2 As DbCommand = DAL.GetNewCommand(
@@ -230,9 +230,9 @@ Partial Class ValvivioBrivoNo
                                     "INNER JOIN SiteGroups WITH (NOLOCK) On SiteGroups.Group_ID = [Group].ID " &
                                     "INNER JOIN Panel WITH (NOLOCK) ON Panel.Site_ID = SiteGroups.Site_ID WHERE Panel.ID = @Panel_ID" &
                                         " AND [Group].Number = @Group_Num) ,0)", connection)
-                                GroupInsert2.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DAL.DbDataType.UniqueIdentifier, 16, PresentThreeID))
-                                GroupInsert2.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                                GroupInsert2.Parameters.Add(DAL.CreateParameterWithValue("@Group_Num", DAL.DbDataType.Int, 4, Group2))
+                                GroupInsert2.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, PresentThreeID))
+                                GroupInsert2.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                                GroupInsert2.Parameters.Add(DAL.CreateParameterWithValue("@Group_Num", DbDataType.Int, 4, Group2))
                                 GroupInsert2.ExecuteNonQuery()
                             End If
                         End If
@@ -250,9 +250,9 @@ Partial Class ValvivioBrivoNo
                                     "INNER JOIN SiteGroups WITH (NOLOCK) On SiteGroups.Group_ID = [Group].ID " &
                                     "INNER JOIN Panel WITH (NOLOCK) ON Panel.Site_ID = SiteGroups.Site_ID WHERE Panel.ID = @Panel_ID" &
                                         " AND [Group].Number = @Group_Num) ,1)", connection)
-                            GroupInsert3.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DAL.DbDataType.UniqueIdentifier, 16, PresentThreeID))
-                            GroupInsert3.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                            GroupInsert3.Parameters.Add(DAL.CreateParameterWithValue("@Group_Num", DAL.DbDataType.Int, 4, Group3))
+                            GroupInsert3.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, PresentThreeID))
+                            GroupInsert3.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                            GroupInsert3.Parameters.Add(DAL.CreateParameterWithValue("@Group_Num", DbDataType.Int, 4, Group3))
                             GroupInsert3.ExecuteNonQuery()
                             If Not Group3 = Group4 Then
                                 Dim GroupInsert4 As DbCommand = DAL.GetNewCommand(
@@ -262,9 +262,9 @@ Partial Class ValvivioBrivoNo
                                         "INNER JOIN SiteGroups WITH (NOLOCK) On SiteGroups.Group_ID = [Group].ID " &
                                         "INNER JOIN Panel WITH (NOLOCK) ON Panel.Site_ID = SiteGroups.Site_ID WHERE Panel.ID = @Panel_ID" &
                                             " AND [Group].Number = @Group_Num) ,1)", connection)
-                                GroupInsert4.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DAL.DbDataType.UniqueIdentifier, 16, PresentThreeID))
-                                GroupInsert4.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                                GroupInsert4.Parameters.Add(DAL.CreateParameterWithValue("@Group_Num", DAL.DbDataType.Int, 4, Group4))
+                                GroupInsert4.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, PresentThreeID))
+                                GroupInsert4.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                                GroupInsert4.Parameters.Add(DAL.CreateParameterWithValue("@Group_Num", DbDataType.Int, 4, Group4))
                                 GroupInsert4.ExecuteNonQuery()
                             End If
                         End If
@@ -280,7 +280,7 @@ Partial Class ValvivioBrivoNo
                         ' so after the earlier deletes it has none.
                         Using Command As DbCommand = DAL.GetNewCommand(
                             "Update Present3 Set Mode = 0 WHERE ID = @P3_ID", Connection)
-                            Command.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DAL.DbDataType.UniqueIdentifier, 16, PresentThreeID))
+                            Command.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, PresentThreeID))
                             Connection.Open()
                             Command.ExecuteNonQuery()
                             Connection.Close()
@@ -313,7 +313,7 @@ Partial Class ValvivioBrivoNo
             Using Connection1 As DbConnection = DAL.GetNewConnection
                 Using Delete As DbCommand = DAL.GetNewCommand(
                     "DELETE FROM FirstPersonIn FROM FirstPersonIn INNER JOIN Reader ON Reader.ID = FirstPersonIn.Reader_ID WHERE Reader.Panel_ID = @Panel_ID ", Connection1)
-                    Delete.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                    Delete.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                     Connection1.Open()
                     Delete.ExecuteNonQuery()
                     Connection1.Close()
@@ -327,10 +327,10 @@ Partial Class ValvivioBrivoNo
                     "INSERT INTO FirstPersonIn (Reader_ID, TimeZone_ID) VALUES ( " &
                     "(SELECT ID FROM Reader WITH (NOLOCK) WHERE Panel_ID = @Panel_ID AND Number = @Counter), " &
                     "(SELECT TimeZone_ID FROM SiteTimeZones WITH (NOLOCK) WHERE Site_ID = @Site_ID AND TimeZoneNumber = @TZ_Num))", Insert)
-                    Command.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                    Command.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
-                    Command.Parameters.Add(DAL.CreateParameter("@TZ_Num", DAL.DbDataType.Int, 4))
-                    Command.Parameters.Add(DAL.CreateParameter("@Counter", DAL.DbDataType.Int, 4))
+                    Command.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                    Command.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                    Command.Parameters.Add(DAL.CreateParameter("@TZ_Num", DbDataType.Int, 4))
+                    Command.Parameters.Add(DAL.CreateParameter("@Counter", DbDataType.Int, 4))
                     Insert.Open()
 
                     For index_a As Integer = 1 To 255
@@ -410,12 +410,12 @@ Partial Class ValvivioBrivoNo
                     "FROM SiteTimeZones WITH (NOLOCK) " &
                     "WHERE Site_ID = @Site_ID AND TimeZoneNumber = @TZ_Num) ")) &
                         ", Mode = @Mode WHERE Panel_ID = @Panel_ID AND Number = @Number", objConnection)
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, i))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@TZ_Num", DAL.DbDataType.Int, 4, CInt(AscB(Mid(Timezones, i, 1)))))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Mode", DAL.DbDataType.Int, 4, IsShuntOnly))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Default_TimeZone_ID", DAL.DbDataType.UniqueIdentifier, 16, Default_TimeZone_ID))
+                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Number", DbDataType.Int, 4, i))
+                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@TZ_Num", DbDataType.Int, 4, CInt(AscB(Mid(Timezones, i, 1)))))
+                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Mode", DbDataType.Int, 4, IsShuntOnly))
+                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Default_TimeZone_ID", DbDataType.UniqueIdentifier, 16, Default_TimeZone_ID))
                 objCommand.ExecuteNonQuery()
             Next
             objConnection.Close()
@@ -460,11 +460,11 @@ Partial Class ValvivioBrivoNo
                         "FROM SiteTimeZones WITH (NOLOCK) " &
                         "WHERE Site_ID = @Site_ID AND TimeZoneNumber = @TZ_Num) ")) &
                     "WHERE Panel_ID = @Panel_ID AND Number = @Number", objConnection)
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, i))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@TZ_Num", DAL.DbDataType.Int, 4, CInt(AscB(Mid(Timezones, i, 1)))))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Default_TimeZone_ID", DAL.DbDataType.UniqueIdentifier, 16, Default_TimeZone_ID))
+                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Number", DbDataType.Int, 4, i))
+                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@TZ_Num", DbDataType.Int, 4, CInt(AscB(Mid(Timezones, i, 1)))))
+                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Default_TimeZone_ID", DbDataType.UniqueIdentifier, 16, Default_TimeZone_ID))
                 objCommand.ExecuteNonQuery()
             Next
             objConnection.Close()
@@ -512,12 +512,12 @@ Partial Class ValvivioBrivoNo
                         "FROM SiteTimeZones WITH (NOLOCK) " &
                         "WHERE Site_ID = @Site_ID AND TimeZoneNumber = @TZ_Num) ")) &
                     ", ShuntOnly = @ShuntOnly WHERE Panel_ID = @Panel_ID AND Number = @Number", objConnection)
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, i))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@TZ_Num", DAL.DbDataType.Int, 4, CInt(AscB(Mid(Timezones, i + 1, 1)))))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@ShuntOnly", DAL.DbDataType.Int, 4, CInt(Mid(BitString, MaskCount, 1))))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Default_TimeZone_ID", DAL.DbDataType.UniqueIdentifier, 16, Default_TimeZone_ID))
+                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Number", DbDataType.Int, 4, i))
+                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@TZ_Num", DbDataType.Int, 4, CInt(AscB(Mid(Timezones, i + 1, 1)))))
+                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@ShuntOnly", DbDataType.Int, 4, CInt(Mid(BitString, MaskCount, 1))))
+                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Default_TimeZone_ID", DbDataType.UniqueIdentifier, 16, Default_TimeZone_ID))
                 objCommand.ExecuteNonQuery()
 
                 MaskCount = MaskCount - 1
@@ -568,15 +568,15 @@ Partial Class ValvivioBrivoNo
                         "FROM SiteTimeZones WITH (NOLOCK) " &
                         "WHERE Site_ID = @Site_ID AND TimeZoneNumber = @TZ_Num) ")) &
                     ", TimeZoneOnMode = @OnMode, TimeZoneOffMode = @OffMode WHERE Panel_ID = @Panel_ID AND Number = @Number", objConnection)
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, i))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@TZ_Num", DAL.DbDataType.Int, 4, CInt(AscB(Mid(Timezones, i, 1)))))
+                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Number", DbDataType.Int, 4, i))
+                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@TZ_Num", DbDataType.Int, 4, CInt(AscB(Mid(Timezones, i, 1)))))
                 ' Stored modes are one less than the panel byte. For example, an on-mode byte of 3
                 ' for reader 2 stores 2, and that reader's off mode is read from position 10.
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@OnMode", DAL.DbDataType.Int, 4, AscB(Mid(Modes, i, 1)) - 1))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@OffMode", DAL.DbDataType.Int, 4, AscB(Mid(Modes, (i + 8), 1)) - 1))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Default_TimeZone_ID", DAL.DbDataType.UniqueIdentifier, 16, Default_TimeZone_ID))
+                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@OnMode", DbDataType.Int, 4, AscB(Mid(Modes, i, 1)) - 1))
+                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@OffMode", DbDataType.Int, 4, AscB(Mid(Modes, (i + 8), 1)) - 1))
+                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Default_TimeZone_ID", DbDataType.UniqueIdentifier, 16, Default_TimeZone_ID))
                 objCommand.ExecuteNonQuery()
 
             Next

@@ -17,13 +17,12 @@ Partial Friend Class ValvivioBrivoNo
     Public Const SETPANEL_AUTOCOLLECTACTIVITIES As Integer = 29
     Public Const SETPANEL_SETREADERACCESSMODES As Integer = 33
     Public Const MemoryViewer As Integer = 89
-    Public Const TOGGLE_LDOFF As Integer = 91
 
     Private Sub Process(ByVal IP As String)
         nicConnection = 0
         Socket = New Chilkat.Socket
 
-        adapter = Comms.DAL.Common.GetNewDataAdapter()
+        adapter = DAL.Common.GetNewDataAdapter()
 
         TryInactivePanelsCOM = Date.UtcNow
 
@@ -32,9 +31,9 @@ Partial Friend Class ValvivioBrivoNo
 
             Try
                 ' Start by getting a table of sites
-                Dim dbConnection As System.Data.Common.DbConnection = Comms.DAL.Common.GetNewConnection()
-                command = Comms.DAL.Common.GetNewCommand("SELECT DISTINCT(Site.ID), Site.Name, Site.Deleted FROM Site WITH (NOLOCK) INNER JOIN Panel WITH (NOLOCK) ON Panel.Site_ID = Site.ID INNER JOIN CommunicationServers WITH (NOLOCK) ON CommunicationServers.ID = Panel.CommsLocation WHERE Site.Deleted = 0 AND Site.PollingSuspended = 0 AND Panel.CommsType = 1 AND Panel.CommsIPAddress = @IP AND Panel.CommsLocation = @ID ", dbConnection)
-                command.Parameters.Add(Comms.DAL.Common.CreateParameterWithValue("@ID", Comms.DAL.DbDataType.UniqueIdentifier, 16, CommsID))
+                Dim dbConnection As System.Data.Common.DbConnection = DAL.Common.GetNewConnection()
+                command = DAL.Common.GetNewCommand("SELECT DISTINCT(Site.ID), Site.Name, Site.Deleted FROM Site WITH (NOLOCK) INNER JOIN Panel WITH (NOLOCK) ON Panel.Site_ID = Site.ID INNER JOIN CommunicationServers WITH (NOLOCK) ON CommunicationServers.ID = Panel.CommsLocation WHERE Site.Deleted = 0 AND Site.PollingSuspended = 0 AND Panel.CommsType = 1 AND Panel.CommsIPAddress = @IP AND Panel.CommsLocation = @ID ", dbConnection)
+                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, CommsID))
                 Dim ipParameter As System.Data.Common.DbParameter = command.CreateParameter()
                 ipParameter.ParameterName = "@IP"
                 ' A missing IP is sent as an empty string, so the parameter is never null.
@@ -60,7 +59,7 @@ Partial Friend Class ValvivioBrivoNo
                     Dim ACUList() As ACUListType
 
                     If guSiteID <> Guid.Empty Then
-                        ProcessPackage(IP, guSiteID)
+                        ProcessPackage(Guid.Empty, guSiteID, IP)
                         LoadACUList(guSiteID, ACUList, IP)
 
                         GetTrans(guSiteID, ACUList)
@@ -136,10 +135,10 @@ Partial Friend Class ValvivioBrivoNo
         End If
 
         'open a connection to the database
-        Using dbConnection As System.Data.Common.DbConnection = Comms.DAL.Common.GetNewConnection()
-            Using tmpCommand As System.Data.Common.DbCommand = Comms.DAL.Common.GetNewCommand(sql, dbConnection)
-                tmpCommand.Parameters.Add(Comms.DAL.Common.CreateParameterWithValue("@Site_ID", Comms.DAL.DbDataType.UniqueIdentifier, 16, pSiteID))
-                tmpCommand.Parameters.Add(Comms.DAL.Common.CreateParameterWithValue("@ID", Comms.DAL.DbDataType.UniqueIdentifier, 16, CommsID))
+        Using dbConnection As System.Data.Common.DbConnection = DAL.Common.GetNewConnection()
+            Using tmpCommand As System.Data.Common.DbCommand = DAL.Common.GetNewCommand(sql, dbConnection)
+                tmpCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, pSiteID))
+                tmpCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, CommsID))
                 If Not IP Is Nothing Then
                     Dim ipParameter As System.Data.Common.DbParameter = tmpCommand.CreateParameter()
                     ipParameter.ParameterName = "@IP"
@@ -250,209 +249,7 @@ Partial Friend Class ValvivioBrivoNo
 L0:
     End Function
 
-    Public Sub CreateUploadPackage(ByVal SNum As String, ByRef pkg As String, ByVal MemLoc As Int64, ByVal MemBank As Integer)
-        '' This procedure basically takes a package like this:
-        '' 10HEX 2HEX SNum HEX UU UU Count Loop
-        ''this procedure processes the count loop of the above package.
-        ''it replaces all the 16units in the loop with 1616 hex
-        Dim Counter As Integer
-        Dim Pkglen As Integer
-        Dim ttlen As Integer
-        Dim PkCheckSum As Int64
-        Dim TT As Integer
 
-        ' ttlen keeps the unstuffed length, which becomes the length field. Example: payload 65,
-        ' 16, 66 becomes 65, 16, 16, 66, with checksum 65+16+16+66 = 163 and length 3.
-        ttlen = Len(pkg)
-        Pkglen = ttlen
-
-        PkCheckSum = 0
-
-        TT = 0
-
-        ' The For bound is evaluated once, so the loop visits each original character exactly once
-        ' even though Pkglen grows. TT skips the inserted copy so it is not doubled again.
-        For Counter = 1 To Pkglen
-
-            TT = TT + 1
-            Dim ThisASC As Integer
-            ThisASC = AscB(Mid(pkg, TT, 1))
-            PkCheckSum = PkCheckSum + ThisASC
-            If ThisASC = 16 Then
-                pkg = Left(pkg, TT) & Chr(16) & Mid(pkg, TT + 1)
-                PkCheckSum = PkCheckSum + 16
-                Pkglen = Pkglen + 1
-                TT = TT + 1
-            End If
-        Next Counter
-
-        MakeUpdatePackage(SNum, pkg, PkCheckSum, ttlen, MemLoc, MemBank)
-    End Sub
-
-    Public Sub MakeUpdatePackage(ByVal SNum As String, ByRef Package As String, ByRef PkgChkSum As Int64, ByRef PKgLen As Integer, ByVal MemLoc As Int64, ByVal MemBank As Integer)
-        Dim lenhigh As Integer
-        Dim lenlow As Integer
-        Dim loc As Integer
-        Dim parta As Integer
-        Dim partb As Integer
-        Dim Counter As Integer
-        Dim PKno As Integer
-        Dim Cstype As Integer
-        Dim checkpkg As String
-        Dim endpkg As String
-        Dim a As Integer
-        Dim b As Integer
-
-
-        lenlow = PKgLen Mod 256
-        lenhigh = (PKgLen \ 256) Mod 256
-        parta = MemLoc Mod 256
-        partb = (MemLoc \ 256) Mod 256
-
-
-        PKno = Len(Package)
-        ' The header is 16, 2, the seven serial characters, 22, address low and high, length low
-        ' and high, then the bank. Address 4660 is sent as 52 then 18.
-        checkpkg = Chr(16) & Chr(2) & SNum & Chr(22) & ChrW(parta) & ChrW(partb) & ChrW(lenlow) & ChrW(lenhigh) & ChrW(MemBank)
-
-        PkgChkSum = PkgChkSum + 16 + 2 + 22 + parta + partb + lenlow + lenhigh + MemBank
-        ' The frame length counts the stuffed payload, seven serial characters and the eight other
-        ' header bytes. The 2 added below is the closing 16, 3.
-        PKno = PKno + 7 + 8
-
-
-        For Counter = 1 To 7
-            PkgChkSum = PkgChkSum + AscB(Mid(SNum, Counter, 1))
-        Next Counter
-
-        ' Scanning starts at position 8, so the doubling covers the last two serial characters,
-        ' the 22 and the five address, length and bank bytes. This assumes SNum is seven
-        ' characters.
-        a = 8
-        For b = 8 To 15
-            If AscB(Mid(checkpkg, a, 1)) = 16 Then
-                checkpkg = Left(checkpkg, a) & Chr(16) & Mid(checkpkg, a + 1)
-                PKno = PKno + 1
-                PkgChkSum = PkgChkSum + 16
-                a = a + 1
-            End If
-            a = a + 1
-        Next
-
-
-        PKno = PKno + 2
-        lenlow = PKno Mod 256
-        lenhigh = (PKno \ 256) Mod 256
-
-        endpkg = Chr(16) & Chr(3) & ChrW(lenlow)
-        ' The checksum takes in both length bytes and any 16 doubled for them, but not the
-        ' doubling added after the checksum bytes.
-        PkgChkSum = PkgChkSum + 16 + 3 + lenlow + lenhigh
-        If lenlow = 16 Then
-            endpkg = endpkg & Chr(16)
-            PkgChkSum = PkgChkSum + 16
-        End If
-        endpkg = endpkg & ChrW(lenhigh)
-        If lenhigh = 16 Then
-            endpkg = endpkg & Chr(16)
-            PkgChkSum = PkgChkSum + 16
-        End If
-
-        ' The checksum is the byte sum modulo 65536, sent low byte first.
-        Cstype = PkgChkSum Mod 256
-        loc = (PkgChkSum \ 256) Mod 256
-
-        endpkg = endpkg & ChrW(Cstype)
-        If Cstype = 16 Then
-            endpkg = endpkg & Chr(16)
-        End If
-        endpkg = endpkg & ChrW(loc)
-        If loc = 16 Then
-            endpkg = endpkg & Chr(16)
-        End If
-
-        Package = checkpkg & Package & endpkg
-    End Sub
-
-    Public Sub CreateDownloadPackage(ByVal SNum As String, ByRef Package As String, ByVal MemLoc As Int64, ByVal NumBytes As Integer, ByVal Bank As Integer)
-        '' uploads a 36 byte message to the acu from a given memory location
-        '' DO NOT send control code as part of the sub-package
-
-        'creates an upload package of this format
-        '' 10HEX 2HEX SNum 16HEX MemAddr Bytes Count Loop
-        '' Memory address is 4HEX
-        '' Bytes to download is 3HEX
-        '' Count Loop is 5HEX
-
-        ''First step is to put the Memory location bytes in the correct order
-
-        Dim Counter As Integer
-        Dim parta As Integer
-        Dim partb As Integer
-        Dim lenhigh As Integer
-        Dim lenlow As Integer
-        Dim PkgChkSum As Int64
-
-        parta = MemLoc Mod 256
-        partb = (MemLoc \ 256) Mod 256
-
-        ' Example: NumBytes 36 gives count bytes 36 and 0.
-        lenlow = NumBytes Mod 256
-        lenhigh = (NumBytes \ 256) Mod 256
-        Package = Chr(16) & Chr(2) & SNum & "I" & ChrW(parta) & ChrW(partb) & ChrW(lenlow) & ChrW(lenhigh) & _
-           ChrW(Bank) & Chr(16) & Chr(3)
-
-        ' 91 is 16 + 2 + 73, the code of "I". The 16 + 3 covers the closing pair.
-        PkgChkSum = 91 + parta + partb + lenlow + lenhigh + Bank + 16 + 3
-        Dim a As Integer
-        ' 17 is the unstuffed frame length: 2 start bytes, 7 serial characters, the command, the 5
-        ' address, count and bank bytes, and 2 end bytes. Each doubled 16 adds one.
-        a = 17
-        For Counter = 1 To 7
-            PkgChkSum = PkgChkSum + AscB(Mid(SNum, Counter, 1))
-        Next Counter
-
-        Dim pos As Integer
-        pos = 11
-        For Counter = 11 To 15
-            If AscB(Mid(Package, pos, 1)) = 16 Then
-                Package = Left(Package, pos) & Chr(16) & Mid(Package, pos + 1)
-                a = a + 1
-                PkgChkSum = PkgChkSum + 16
-                pos = pos + 1
-            End If
-            pos = pos + 1
-        Next Counter
-
-        lenlow = a Mod 256
-        lenhigh = (a \ 256) Mod 256
-
-        PkgChkSum = PkgChkSum + lenlow + lenhigh
-        Package = Package & ChrW(lenlow)
-        If lenlow = 16 Then
-            Package = Package & Chr(16)
-            PkgChkSum = PkgChkSum + 16
-        End If
-
-        Package = Package & ChrW(lenhigh)
-        If lenhigh = 16 Then
-            Package = Package & Chr(16)
-            PkgChkSum = PkgChkSum + 16
-        End If
-
-        lenlow = PkgChkSum Mod 256
-        lenhigh = (PkgChkSum \ 256) Mod 256
-
-        Package = Package & ChrW(lenlow)
-        If lenlow = 16 Then
-            Package = Package & Chr(16)
-        End If
-
-        Package = Package & ChrW(lenhigh)
-        If lenhigh = 16 Then
-            Package = Package & Chr(16)
-        End If
-    End Sub
 
     Public Sub SendPackage(ByVal ui As Integer, ByRef UpSucc As Integer, ByRef SendPkg As String)
         Dim Cntr As Integer
@@ -491,173 +288,4 @@ L0:
         End If
     End Sub
 
-    Public Sub Senddata(ByRef package As String, ByRef success As Boolean)
-        ' i is a Short, so a package must stay within 32767 characters.
-        Dim i As Short
-
-        i = 0
-        While i < Len(package)
-            i = i + 1
-
-            'send the packet
-            Commprint(Mid(package, i, 1))
-        End While
-
-        ' Only the serial link waits after sending, so the panel can process. The network path
-        ' goes straight on to reading.
-        If usingnic = False Then
-            'wait for the panel to process
-            System.Threading.Thread.Sleep(SendRecWaitTimer)
-        End If
-
-        success = True
-    End Sub
-
-    Public Sub ReceivePkg()
-        'I added this because otherwise the nic will not work
-        If usingnic = True Then
-            Socket.ReceivedCount = 0
-
-            RecPkg = Socket.ReceiveBytes()
-        Else
-            Try
-                RecPkg = valvivioSerialPort.readBytes(0)
-            Catch ex As Exception
-                ' A failed serial read yields an empty array, which ReceiveDataPkg counts as an
-                ' empty poll.
-                ReDim RecPkg(-1)
-
-            End Try
-
-        End If
-
-    End Sub
-
-    Public Sub ReceiveDataPkg(ByRef PkgData As String, ByRef chksum As Integer, ByRef RErr As Integer, Optional ByVal Transactions As Boolean = False)
-        Dim ThisChar As String
-        Dim DataPkgStage As Short
-        Dim counter As Integer
-        Dim cntr As Integer
-        Dim ByteCount As Integer
-
-        PkgData = Nothing
-
-        DataPkgStage = 0
-        chksum = 0
-        ByteCount = 0
-        RErr = 0
-        For counter = 1 To 11
-            Call ReceivePkg()
-
-            If RecPkg.Length <> 0 Then
-                ' Any data resets the poll count. Reading gives up after ten consecutive empty
-                ' polls following the last data, or eleven if nothing arrives at all.
-                counter = 1
-            Else
-                If Not usingnic Then
-                    Thread.Sleep(SendRecWaitTimer)
-                End If
-            End If
-
-            cntr = 0
-
-            While RecPkg.Length > cntr
-                If cntr < RecPkg.Length Then
-                    ThisChar = RecPkg(cntr)
-                    cntr = cntr + 1
-                Else
-                    ThisChar = Nothing
-                End If
-                ByteCount = ByteCount + 1
-                PkgData = PkgData & ChrW(ThisChar)
-                chksum = chksum + ThisChar
-                ' Stage 0 waits for a 16, stage 1 expects 2, stages 2 and 3 read the body where a
-                ' doubled 16 is one data byte, stages 4 to 7 read the length low and high bytes,
-                ' and stages 8 to 11 read the checksum low and high bytes. Stages 5, 7, 9 and 11
-                ' consume the extra 16 that follows a trailer byte equal to 16.
-                Select Case DataPkgStage
-                    Case 0
-                        If ThisChar = 16 Then
-                            DataPkgStage = 1
-                        End If
-                    Case 1
-                        If ThisChar = 2 Then
-                            DataPkgStage = 2
-                        Else
-                            DataPkgStage = 0
-                        End If
-                        ByteCount = 2
-                        chksum = 18
-                        ' Restarting the buffer here drops anything received before the frame
-                        ' start, so chksum begins at 16 + 2 = 18.
-                        PkgData = Chr(16) & Chr(2)
-                    Case 2
-                        If ThisChar = 16 Then
-                            DataPkgStage = 3
-                        End If
-                    Case 3
-                        If ThisChar = 16 Then
-                            DataPkgStage = 2
-                        Else
-                            DataPkgStage = 4
-                        End If
-                    Case 4
-                        If ThisChar = 16 Then
-                            DataPkgStage = 5
-                        Else
-                            DataPkgStage = 6
-                        End If
-                        ' Trailer bytes are taken off ByteCount, leaving it as the frame length
-                        ' through the closing 16, 3.
-                        ByteCount = ByteCount - 1
-                    Case 5
-                        DataPkgStage = 6
-                        ByteCount = ByteCount - 1
-                    Case 6
-                        If ThisChar = 16 Then
-                            DataPkgStage = 7
-                        Else
-                            DataPkgStage = 8
-                        End If
-                        ByteCount = ByteCount - 1
-                    Case 7
-                        DataPkgStage = 8
-                        ByteCount = ByteCount - 1
-                    Case 8
-                        If ThisChar = 16 Then
-                            DataPkgStage = 9
-                        Else
-                            DataPkgStage = 10
-                        End If
-                        ' Checksum bytes are subtracted back out, so chksum ends as the sum of
-                        ' every byte through the length field, doubled 16s included, which is what
-                        ' the package builders add up.
-                        chksum = chksum - ThisChar
-                        ByteCount = ByteCount - 1
-                    Case 9
-                        DataPkgStage = 10
-                        chksum = chksum - ThisChar
-                        ByteCount = ByteCount - 1
-                    Case 10
-                        chksum = chksum - ThisChar
-                        ByteCount = ByteCount - 1
-                        If ThisChar = 16 Then
-                            DataPkgStage = 11
-                        Else
-                            ' A checksum high byte other than 16 ends the frame. A 16 needs its
-                            ' duplicate read in stage 11 first.
-                            Exit For
-                        End If
-
-                    Case 11
-                        chksum = chksum - ThisChar
-                        ByteCount = ByteCount - 0
-                        Exit Sub
-
-                End Select
-
-            End While
-
-        Next counter
-    End Sub
 End Class

@@ -9,11 +9,9 @@ Partial Class ValvivioBrivoNo
   Inherits System.ServiceProcess.ServiceBase
 
   'Communications Constants
-  Public Const gcCOM_DATAPENDING = 8192
 
   '#########################################################################
 
-  Public Const SETPANEL_TZ As Integer = 40
 
   '############################################################################################
 

@@ -8,22 +8,6 @@ Partial Class ValvivioBrivoNo
 
 #Region "Opcodes"
 
-    Public Const TRANS_ACK As Integer = &H95
-    Public Const GO_ONLINE As Integer = &H73
-    Public Const GO_ONLINEKEPP As Integer = &H72
-    Public Const CYVORIA_GO_ONLINE As Integer = &H7A
-    Public Const SETPANEL_ACUNAME As Integer = &HA
-    Public Const SETPANEL_MASTERPIN As Integer = &HB
-    Public Const SETPANEL_DOORNAMES As Integer = &HC
-    Public Const SETPANEL_AUXINPUTNAMES As Integer = &HD
-    Public Const SETPANEL_SUPINPUTNAMES As Integer = &HE
-    Public Const SETPANEL_READERNAMES As Integer = &HF
-    Public Const SETPANEL_AUXOUTPUTNAMES As Integer = &H12
-    Public Const SETPANEL_TZ As Integer = &H28
-    Public Const SETPANEL_UPLOADALLCARDS As Integer = &H30
-    Public Const SETPANEL_UPLOADCHANGEDCARDS As Integer = &H31
-    Public Const CLIENTTEST_PANELS As Integer = &H35
-    Public Const DOOR_TIMEDUNLOCK As Integer = &H41
 
 
 #End Region
@@ -357,15 +341,15 @@ Partial Class ValvivioBrivoNo
 
             Using cn As System.Data.Common.DbConnection = DAL.Common.GetNewConnection()
                 Using cm As System.Data.Common.DbCommand = DAL.Common.GetNewCommand(cquery, cn)
-                    cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@NewID", DAL.DbDataType.UniqueIdentifier, 16, Guid.NewGuid))
-                    cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
-                    cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                    cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Package", DAL.DbDataType.NVarChar, 4000, If(rpackage <> vbNullString, rpackage, DBNull.Value)))
-                    cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Action", DAL.DbDataType.Int, 4, requestedaction))
-                    cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Location", DAL.DbDataType.NVarChar, SETPANEL_TZ, memlocation))
-                    cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Bank", DAL.DbDataType.Int, 4, MemBank))
-                    cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Amount", DAL.DbDataType.Int, 4, memamount))
-                    cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Answer", DAL.DbDataType.NVarChar, 500, If(Answer <> vbNullString, Answer, DBNull.Value)))
+                    cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@NewID", DbDataType.UniqueIdentifier, 16, Guid.NewGuid))
+                    cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                    cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                    cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Package", DbDataType.NVarChar, 4000, If(rpackage <> vbNullString, rpackage, DBNull.Value)))
+                    cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Action", DbDataType.Int, 4, requestedaction))
+                    cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Location", DbDataType.NVarChar, SETPANEL_TZ, memlocation))
+                    cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Bank", DbDataType.Int, 4, MemBank))
+                    cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Amount", DbDataType.Int, 4, memamount))
+                    cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Answer", DbDataType.NVarChar, 500, If(Answer <> vbNullString, Answer, DBNull.Value)))
 
                     cn.Open()
                     cm.ExecuteNonQuery()

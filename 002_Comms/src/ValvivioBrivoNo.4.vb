@@ -152,8 +152,8 @@ Partial Friend Class ValvivioBrivoNo
                 If sql IsNot Nothing Then
                     Using dbConn As DbConnection = DAL.GetNewConnection
                         Using cmd As DbCommand = DAL.GetNewCommand(sql, dbConn)
-                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel.ID))
-                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, MyTransaction.DeviceNumber))
+                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel.ID))
+                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Number", DbDataType.Int, 4, MyTransaction.DeviceNumber))
 
                             dbConn.Open()
                             Using dbReader As DbDataReader = cmd.ExecuteReader()
@@ -226,8 +226,8 @@ SkipHereForSystemEvents:
                                   "WHERE Reader.Number = @Number AND Reader.Panel_ID = @Panel_ID "
                             Using dbConn As DbConnection = DAL.GetNewConnection
                                 Using cmd As DbCommand = DAL.GetNewCommand(sql, dbConn)
-                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel.ID))
-                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, MyTransaction.DeviceNumber))
+                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel.ID))
+                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@Number", DbDataType.Int, 4, MyTransaction.DeviceNumber))
 
                                     dbConn.Open()
                                     Using dbReader As DbDataReader = cmd.ExecuteReader()
@@ -280,7 +280,7 @@ SkipHereForSystemEvents:
                                   "WHERE PersonCredentials.Credential_ID = @Credential_ID "
                             Using dbConn As DbConnection = DAL.GetNewConnection
                                 Using cmd As DbCommand = DAL.GetNewCommand(sql, dbConn)
-                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@Credential_ID", DAL.DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
+                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
 
                                     dbConn.Open()
                                     Using dbReader As DbDataReader = cmd.ExecuteReader()
@@ -340,8 +340,8 @@ SkipHereForSystemEvents:
 
                             Using dbConn As DbConnection = DAL.GetNewConnection
                                 Using cmd As DbCommand = DAL.GetNewCommand(sql, dbConn)
-                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
-                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@CardNumber", DAL.DbDataType.NVarChar, DOORALARM_STATUS, If(MyTransaction.CardNumber, String.Empty)))
+                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@CardNumber", DbDataType.NVarChar, DOORALARM_STATUS, If(MyTransaction.CardNumber, String.Empty)))
 
                                     dbConn.Open()
                                     Using dbReader As DbDataReader = cmd.ExecuteReader()
@@ -407,9 +407,9 @@ SkipHereForSystemEvents:
                                 "WHERE (REPLICATE('0',  34-LEN(Credential.HexNumber)) + Credential.HexNumber) = @CardHex AND CSBS.Site_ID = @Site_ID AND CSBS.CredentialNumber = @SettingsCredNum"
                             Using dbConn As DbConnection = DAL.GetNewConnection
                                 Using cmd As DbCommand = DAL.GetNewCommand(sql, dbConn)
-                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@CardHex", DAL.DbDataType.NVarChar, DOORALARM_STATUS, MyTransaction.CardNumber))
-                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@SettingsCredNum", DAL.DbDataType.Int, 4, MyTransaction.SettingSiteNumber))
-                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
+                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@CardHex", DbDataType.NVarChar, DOORALARM_STATUS, MyTransaction.CardNumber))
+                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@SettingsCredNum", DbDataType.Int, 4, MyTransaction.SettingSiteNumber))
+                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
 
                                     dbConn.Open()
                                     Using dbReader As DbDataReader = cmd.ExecuteReader()
@@ -474,9 +474,9 @@ SkipHereForSystemEvents:
 
                             Using dbConn As DbConnection = DAL.GetNewConnection
                                 Using cmd As DbCommand = DAL.GetNewCommand(sql, dbConn)
-                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
-                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@CardNumber", DAL.DbDataType.NVarChar, DOORALARM_STATUS, If(MyTransaction.CardNumber, String.Empty)))
-                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@PaddedCardNumber", DAL.DbDataType.NVarChar, DOORALARM_STATUS, paddedCardNumber))
+                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@CardNumber", DbDataType.NVarChar, DOORALARM_STATUS, If(MyTransaction.CardNumber, String.Empty)))
+                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@PaddedCardNumber", DbDataType.NVarChar, DOORALARM_STATUS, paddedCardNumber))
 
                                     dbConn.Open()
                                     Using dbReader As DbDataReader = cmd.ExecuteReader()
@@ -712,7 +712,7 @@ SkipHereForSystemEvents:
                             "INNER JOIN IntrusionArea ON IntrusionArea.ID = Present3IntrusionAreas.IntrusionArea_ID " & _
                             "WHERE Reader.ID = @Reader_ID ) s ", DAL.GetNewConnection())
 
-                            command.Parameters.Add(DAL.CreateParameterWithValue("@Reader_ID", DAL.DbDataType.UniqueIdentifier, 16, ReaderGuid))
+                            command.Parameters.Add(DAL.CreateParameterWithValue("@Reader_ID", DbDataType.UniqueIdentifier, 16, ReaderGuid))
                             adapter.SelectCommand = command
 
 
@@ -736,9 +736,9 @@ SkipHereForSystemEvents:
                                     dbConn2.Open()
 
                                     Using dbCmd As DbCommand = DAL.GetNewCommand(sql, dbConn2)
-                                        dbCmd.Parameters.Add(DAL.CreateParameterWithValue("@Credential_ID", DAL.DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
-                                        dbCmd.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
-                                        dbCmd.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, r("Panel_ID")))
+                                        dbCmd.Parameters.Add(DAL.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
+                                        dbCmd.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                                        dbCmd.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, r("Panel_ID")))
                                         Using dbReader As DbDataReader = dbCmd.ExecuteReader
                                             If dbReader.HasRows = True Then
                                                 dbReader.Read()
@@ -948,23 +948,23 @@ SkipHereForSystemEvents:
 
                         Using dbConn As DbConnection = DAL.GetNewConnection
                             Using cmd As DbCommand = DAL.GetNewCommand("INSERT INTO Alarm (ID, Credential_Number, GivenName, Surname, Type, [DateTime], Status, DateTimeDone, Site_ID, Panel_ID, TransType, AccessType_ID, Credential_ID, Person_ID, Direction, Location, DeviceType, Device_Number) VALUES (NewID(), @Credential_Number, @GivenName, @Surname, @Type, @DateTime, @Status, @DateTimeDone, @Site_ID, @Panel_ID, @TransType, @AccessType_ID, @Credential_ID, @Person_ID, @readerdirection, @Location, @DeviceType, @Device_Number)", dbConn)
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Credential_Number", DAL.DbDataType.NVarChar, DOORALARM_STATUS, If(String.IsNullOrWhiteSpace(MyTransaction.CardNumber), DBNull.Value, MyTransaction.CardNumber)))
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@GivenName", DAL.DbDataType.NVarChar, DOORALARM_STATUS, If(Trim(givenName) = "", DBNull.Value, givenName)))
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Surname", DAL.DbDataType.NVarChar, DOORALARM_STATUS, If(Trim(lastName) = "", DBNull.Value, lastName)))
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Type", DAL.DbDataType.Int, 4, If(Alarm, 1, 2)))
+                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Credential_Number", DbDataType.NVarChar, DOORALARM_STATUS, If(String.IsNullOrWhiteSpace(MyTransaction.CardNumber), DBNull.Value, MyTransaction.CardNumber)))
+                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@GivenName", DbDataType.NVarChar, DOORALARM_STATUS, If(Trim(givenName) = "", DBNull.Value, givenName)))
+                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Surname", DbDataType.NVarChar, DOORALARM_STATUS, If(Trim(lastName) = "", DBNull.Value, lastName)))
+                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Type", DbDataType.Int, 4, If(Alarm, 1, 2)))
                                 ' ToUniversalTime treats a stamp not marked as UTC as server-local
                                 ' time. DateTime and DateTimeDone both store the same UTC value,
                                 ' including any regional shift applied above.
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@DateTime", DAL.DbDataType.DateTime, 8, MyTransaction.TimeStamp.ToUniversalTime))
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Status", DAL.DbDataType.NVarChar, 1, InOrOut))
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@DateTimeDone", DAL.DbDataType.DateTime, 8, MyTransaction.TimeStamp.ToUniversalTime))
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel.ID))
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@TransType", DAL.DbDataType.Int, 4, commandid))
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@AccessType_ID", DAL.DbDataType.UniqueIdentifier, 16, If(ReaderGuid <> Guid.Empty, ReaderGuid, DBNull.Value)))
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Credential_ID", DAL.DbDataType.UniqueIdentifier, 16, If(MyTransaction.CredentialID <> Guid.Empty, MyTransaction.CredentialID, DBNull.Value)))
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Person_ID", DAL.DbDataType.UniqueIdentifier, 16, If(Person_ID <> Guid.Empty, Person_ID, DBNull.Value)))
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Device_Number", DAL.DbDataType.Int, 4, MyTransaction.DeviceNumber))
+                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@DateTime", DbDataType.DateTime, 8, MyTransaction.TimeStamp.ToUniversalTime))
+                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Status", DbDataType.NVarChar, 1, InOrOut))
+                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@DateTimeDone", DbDataType.DateTime, 8, MyTransaction.TimeStamp.ToUniversalTime))
+                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel.ID))
+                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@TransType", DbDataType.Int, 4, commandid))
+                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@AccessType_ID", DbDataType.UniqueIdentifier, 16, If(ReaderGuid <> Guid.Empty, ReaderGuid, DBNull.Value)))
+                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, If(MyTransaction.CredentialID <> Guid.Empty, MyTransaction.CredentialID, DBNull.Value)))
+                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Person_ID", DbDataType.UniqueIdentifier, 16, If(Person_ID <> Guid.Empty, Person_ID, DBNull.Value)))
+                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Device_Number", DbDataType.Int, 4, MyTransaction.DeviceNumber))
 
                                 ' Direction is stored only for device type 1 and this list of
                                 ' transaction types, which differs from the list used for the
@@ -974,21 +974,21 @@ SkipHereForSystemEvents:
                                     Case 1
                                         Select Case MyTransaction.TransactionType
                                             Case 1, 2, 3, 4, 5, 6, 7, 8, 9, 10, 55, 86, 87, 88, 89, 90, 123
-                                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@readerdirection", DAL.DbDataType.Int, 4, readerDirection))
+                                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@readerdirection", DbDataType.Int, 4, readerDirection))
                                             Case Else
-                                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@readerdirection", DAL.DbDataType.Int, 4, DBNull.Value))
+                                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@readerdirection", DbDataType.Int, 4, DBNull.Value))
                                         End Select
                                     Case Else
-                                        cmd.Parameters.Add(DAL.CreateParameterWithValue("@readerdirection", DAL.DbDataType.Int, 4, DBNull.Value))
+                                        cmd.Parameters.Add(DAL.CreateParameterWithValue("@readerdirection", DbDataType.Int, 4, DBNull.Value))
                                 End Select
 
                                 ' In VB a Nothing string equals "", so an unresolved name is also
                                 ' stored as NULL. The name parameters above follow the same rule
                                 ' through Trim, which returns "" for Nothing.
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Location", DAL.DbDataType.NVarChar, SETPANEL_AUXOUTPUTDOORALARMS2, If(DeviceName = "", DBNull.Value, DeviceName)))
+                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Location", DbDataType.NVarChar, SETPANEL_AUXOUTPUTDOORALARMS2, If(DeviceName = "", DBNull.Value, DeviceName)))
                                 ' Device type 0 is stored as NULL and 5 is stored as 8. Types
                                 ' rewritten to 1 earlier are stored as 1.
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@DeviceType", DAL.DbDataType.Int, 4, If(MyTransaction.DeviceType = 0, DBNull.Value, If(MyTransaction.DeviceType = 5, 8, CInt(MyTransaction.DeviceType)))))
+                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@DeviceType", DbDataType.Int, 4, If(MyTransaction.DeviceType = 0, DBNull.Value, If(MyTransaction.DeviceType = 5, 8, CInt(MyTransaction.DeviceType)))))
 
                                 dbConn.Open()
                                 cmd.ExecuteNonQuery()
@@ -1022,8 +1022,8 @@ SkipHereForSystemEvents:
                                           "WHERE Credential_ID = @Credential_ID AND Site_ID = @Site_ID AND IsTemporary = 1 "
                                     Using dbConn As DbConnection = DAL.GetNewConnection
                                         Using cmd As DbCommand = DAL.GetNewCommand(sql, dbConn)
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Credential_ID", DAL.DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
+                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
+                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
 
                                             dbConn.Open()
                                             Using dbReader As DbDataReader = cmd.ExecuteReader
@@ -1046,9 +1046,9 @@ SkipHereForSystemEvents:
                                                                         ' same fixed principal id used by the command 85
                                                                         ' update.
                                                                         Using cmd2 As DbCommand = DAL.GetNewCommand("UPDATE CredentialSettingsBySite SET LimitedUses = @LimitedUses WHERE CredentialSettingsBySite.Credential_ID = @Credential_ID; Update Person Set LastUpdate = GETUTCDATE(), LastUpdateBy = @PrincipalID WHERE ID = (SELECT TOP 1 Person_ID FROM PersonCredentials WHERE Credential_ID = @Credential_ID ) ", dbConn2)
-                                                                            cmd2.Parameters.Add(DAL.CreateParameterWithValue("@Credential_ID", DAL.DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
-                                                                            cmd2.Parameters.Add(DAL.CreateParameterWithValue("@LimitedUses", DAL.DbDataType.Int, 4, nLimitedUses - 1))
-                                                                            cmd2.Parameters.Add(DAL.CreateParameterWithValue("@PrincipalID", DAL.DbDataType.UniqueIdentifier, 16, New Guid("afcba8ca-6327-4e6b-b7a5-dc04c7df884b")))
+                                                                            cmd2.Parameters.Add(DAL.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
+                                                                            cmd2.Parameters.Add(DAL.CreateParameterWithValue("@LimitedUses", DbDataType.Int, 4, nLimitedUses - 1))
+                                                                            cmd2.Parameters.Add(DAL.CreateParameterWithValue("@PrincipalID", DbDataType.UniqueIdentifier, 16, New Guid("afcba8ca-6327-4e6b-b7a5-dc04c7df884b")))
                                                                             dbConn2.Open()
                                                                             cmd2.ExecuteNonQuery()
                                                                             dbConn2.Close()
@@ -1064,8 +1064,8 @@ SkipHereForSystemEvents:
                                                                     sql = "EXEC [sp_CredentialSitePackages] @CredentialID = @Credential_ID, @SiteID = @Site_ID, @UpdateType = 'U'; EXEC [sp_MarkLocksDirtyByCredential] @Credential_ID; "
                                                                     Using dbConn2 As DbConnection = DAL.GetNewConnection
                                                                         Using cmd2 As DbCommand = DAL.GetNewCommand(sql, dbConn2)
-                                                                            cmd2.Parameters.Add(DAL.CreateParameterWithValue("@Credential_ID", DAL.DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
-                                                                            cmd2.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
+                                                                            cmd2.Parameters.Add(DAL.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
+                                                                            cmd2.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
                                                                             dbConn2.Open()
                                                                             cmd2.ExecuteNonQuery()
                                                                             dbConn2.Close()
@@ -1110,8 +1110,8 @@ SkipHereForSystemEvents:
                             If Not MyTransaction.CredentialID = Guid.Empty Then
                                 Using dbConn As DbConnection = DAL.GetNewConnection
                                     Using cmd As DbCommand = DAL.GetNewCommand("UPDATE Credential SET IsActive = 0, LastUpdate = GetUTCDate(), LastUpdateBy = @PrincipalID WHERE ID = @Credential_ID; Update Person Set LastUpdate = GETUTCDATE(), LastUpdateBy = @PrincipalID WHERE ID = (SELECT TOP 1 Person_ID FROM PersonCredentials WHERE Credential_ID = @Credential_ID ) ", dbConn)
-                                        cmd.Parameters.Add(DAL.CreateParameterWithValue("@Credential_ID", DAL.DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
-                                        cmd.Parameters.Add(DAL.CreateParameterWithValue("@PrincipalID", DAL.DbDataType.UniqueIdentifier, 16, New Guid("afcba8ca-6327-4e6b-b7a5-dc04c7df884b")))
+                                        cmd.Parameters.Add(DAL.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
+                                        cmd.Parameters.Add(DAL.CreateParameterWithValue("@PrincipalID", DbDataType.UniqueIdentifier, 16, New Guid("afcba8ca-6327-4e6b-b7a5-dc04c7df884b")))
                                         dbConn.Open()
                                         cmd.ExecuteNonQuery()
                                         dbConn.Close()
@@ -1121,7 +1121,7 @@ SkipHereForSystemEvents:
                                 sql = "EXEC [sp_CredentialPackages] @CredentialID = @Credential_ID, @UpdateType = 'U'; EXEC [sp_MarkLocksDirtyByCredential] @Credential_ID; "
                                 Using dbConn As DbConnection = DAL.GetNewConnection
                                     Using cmd As DbCommand = DAL.GetNewCommand(sql, dbConn)
-                                        cmd.Parameters.Add(DAL.CreateParameterWithValue("@Credential_ID", DAL.DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
+                                        cmd.Parameters.Add(DAL.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
                                         dbConn.Open()
                                         cmd.ExecuteNonQuery()
                                         dbConn.Close()
@@ -1161,10 +1161,10 @@ SkipHereForSystemEvents:
                                     sql = "UPDATE DeviceStatus SET ArmedStatus = @ArmedStatus, ArmedStatusReason = @ArmedStatusReason, ArmedStatusUpdateOn = @ArmedStatusUpdateOn WHERE Device_ID = @Device_ID "
                                     Using dbConn As DbConnection = DAL.GetNewConnection
                                         Using cmd As DbCommand = DAL.GetNewCommand(sql, dbConn)
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Device_ID", DAL.DbDataType.UniqueIdentifier, 16, ReaderGuid))
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@ArmedStatus", DAL.DbDataType.Int, 4, nArmedStatus))
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@ArmedStatusReason", DAL.DbDataType.Int, 4, nArmedReason))
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@ArmedStatusUpdateOn", DAL.DbDataType.DateTime, 8, DateTime.UtcNow))
+                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, ReaderGuid))
+                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@ArmedStatus", DbDataType.Int, 4, nArmedStatus))
+                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@ArmedStatusReason", DbDataType.Int, 4, nArmedReason))
+                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@ArmedStatusUpdateOn", DbDataType.DateTime, 8, DateTime.UtcNow))
                                             dbConn.Open()
                                             cmd.ExecuteNonQuery()
                                             dbConn.Close()
@@ -1203,11 +1203,11 @@ SkipHereForSystemEvents:
 
                                     Using dbConn As DbConnection = DAL.GetNewConnection
                                         Using cmd As DbCommand = DAL.GetNewCommand(sql, dbConn)
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Device_ID", DAL.DbDataType.UniqueIdentifier, 16, ReaderGuid))
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Status", DAL.DbDataType.Int, 4, nDeviceStatus))
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@ArmedStatus", DAL.DbDataType.Int, 4, nArmedStatus))
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@ArmedStatusReason", DAL.DbDataType.Int, 4, nArmedReason))
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@ArmedStatusUpdateOn", DAL.DbDataType.DateTime, 8, DateTime.UtcNow))
+                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, ReaderGuid))
+                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Status", DbDataType.Int, 4, nDeviceStatus))
+                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@ArmedStatus", DbDataType.Int, 4, nArmedStatus))
+                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@ArmedStatusReason", DbDataType.Int, 4, nArmedReason))
+                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@ArmedStatusUpdateOn", DbDataType.DateTime, 8, DateTime.UtcNow))
                                             dbConn.Open()
                                             cmd.ExecuteNonQuery()
                                             dbConn.Close()
@@ -1223,7 +1223,7 @@ SkipHereForSystemEvents:
                                 Case 1
                                     Using dbConn As DbConnection = DAL.GetNewConnection
                                         Using cmd As DbCommand = DAL.GetNewCommand("UPDATE DeviceStatus SET TroubleStatus = 3 WHERE Device_ID = @Device_ID ", dbConn)
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Device_ID", DAL.DbDataType.UniqueIdentifier, 16, credID))
+                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, credID))
                                             dbConn.Open()
                                             cmd.ExecuteNonQuery()
                                             dbConn.Close()
@@ -1233,7 +1233,7 @@ SkipHereForSystemEvents:
                                 Case 2, 8, 24 To SETPANEL_TZAO, 46, 60, READERACCESS_STATUS, VIEWMEMORYLOOPBACK
                                     Using dbConn As DbConnection = DAL.GetNewConnection
                                         Using cmd As DbCommand = DAL.GetNewCommand("UPDATE DeviceStatus SET Status = 4 WHERE Device_ID = @Device_ID ", dbConn)
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Device_ID", DAL.DbDataType.UniqueIdentifier, 16, ReaderGuid))
+                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, ReaderGuid))
                                             dbConn.Open()
                                             cmd.ExecuteNonQuery()
                                             dbConn.Close()
@@ -1259,12 +1259,12 @@ SkipHereForSystemEvents:
                                                 ' TimedUnlock.
                                                 Using cmd As DbCommand = DAL.GetNewCommand("[InsertServerPackage]", dbConn)
                                                     cmd.CommandType = CommandType.StoredProcedure
-                                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@ID", DAL.DbDataType.UniqueIdentifier, 16, Guid.NewGuid()))
-                                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel.ID))
-                                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
-                                                    cmd.Parameters.Add(DAL.CreateParameter("@RequestedAction", DAL.DbDataType.Int, 4))
-                                                    cmd.Parameters.Add(DAL.CreateParameter("@MemoryLocation", DAL.DbDataType.NVarChar, SETPANEL_TZ))
-                                                    cmd.Parameters.Add(DAL.CreateParameter("@MemoryAmount", DAL.DbDataType.Int, 4))
+                                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, Guid.NewGuid()))
+                                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel.ID))
+                                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                                                    cmd.Parameters.Add(DAL.CreateParameter("@RequestedAction", DbDataType.Int, 4))
+                                                    cmd.Parameters.Add(DAL.CreateParameter("@MemoryLocation", DbDataType.NVarChar, SETPANEL_TZ))
+                                                    cmd.Parameters.Add(DAL.CreateParameter("@MemoryAmount", DbDataType.Int, 4))
                                                     If MyTransaction.DeviceType = 8 Then
                                                         cmd.Parameters("@RequestedAction").Value = 5
                                                         cmd.Parameters("@MemoryLocation").Value = 769
@@ -1321,9 +1321,9 @@ SkipHereForSystemEvents:
                                     If Not String.IsNullOrWhiteSpace(strSQL) Then
                                         Using dbConn As DbConnection = DAL.GetNewConnection
                                             Using cmd As DbCommand = DAL.GetNewCommand(strSQL, dbConn)
-                                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@ArmedStatusUpdateOn", DAL.DbDataType.DateTime, 8, DateTime.UtcNow))
-                                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@ArmedStatusReason", DAL.DbDataType.Int, 4, nArmedReason))
-                                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Device_ID", DAL.DbDataType.UniqueIdentifier, 16, ReaderGuid))
+                                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@ArmedStatusUpdateOn", DbDataType.DateTime, 8, DateTime.UtcNow))
+                                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@ArmedStatusReason", DbDataType.Int, 4, nArmedReason))
+                                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, ReaderGuid))
                                                 dbConn.Open()
                                                 cmd.ExecuteNonQuery()
                                                 dbConn.Close()
@@ -1345,8 +1345,8 @@ SkipHereForSystemEvents:
                                             ' 40, 41, 43, 44 and 45 already called
                                             ' UpdateTimeZoneStatus in the mapping above, before
                                             ' this update.
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@TimeZone_ID", DAL.DbDataType.UniqueIdentifier, 16, ReaderGuid))
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel.ID))
+                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@TimeZone_ID", DbDataType.UniqueIdentifier, 16, ReaderGuid))
+                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel.ID))
                                             dbConn.Open()
                                             cmd.ExecuteNonQuery()
                                             dbConn.Close()
@@ -1358,7 +1358,7 @@ SkipHereForSystemEvents:
                                 Case 124
                                     Using dbConn As DbConnection = DAL.GetNewConnection
                                         Using cmd As DbCommand = DAL.GetNewCommand("UPDATE DeviceStatus SET TroubleStatus = 0 WHERE Device_ID = @Device_ID ", dbConn)
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Device_ID", DAL.DbDataType.UniqueIdentifier, 16, ReaderGuid))
+                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, ReaderGuid))
                                             dbConn.Open()
                                             cmd.ExecuteNonQuery()
                                             dbConn.Close()
@@ -1382,8 +1382,8 @@ SkipHereForSystemEvents:
 
                                     Using dbConn As DbConnection = DAL.GetNewConnection
                                         Using cmd As DbCommand = DAL.GetNewCommand("UPDATE DeviceStatus SET Status = @Status WHERE Device_ID = @Device_ID ", dbConn)
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Device_ID", DAL.DbDataType.UniqueIdentifier, 16, ReaderGuid))
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Status", DAL.DbDataType.Int, 4, nDeviceStatus))
+                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, ReaderGuid))
+                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Status", DbDataType.Int, 4, nDeviceStatus))
                                             dbConn.Open()
                                             cmd.ExecuteNonQuery()
                                             dbConn.Close()

@@ -19,7 +19,7 @@ Partial Friend Class ValvivioBrivoNo
 
         Using DBConn As DbConnection = DAL.Common.GetNewConnection
             Using DBComm As DbCommand = DAL.Common.GetNewCommand("SELECT TOP 1 LastSeen FROM PersonLastSeen WITH (NOLOCK) WHERE Person_ID = @Person_ID ", DBConn)
-                DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Person_ID", DAL.DbDataType.UniqueIdentifier, 16, Person_ID))
+                DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Person_ID", DbDataType.UniqueIdentifier, 16, Person_ID))
                 DBConn.Open()
                 Using DBDr As DbDataReader = DBComm.ExecuteReader
                     If DBDr.HasRows Then
@@ -47,13 +47,13 @@ Partial Friend Class ValvivioBrivoNo
         If sSQL <> Nothing Then
             Using DBConn2 As DbConnection = DAL.Common.GetNewConnection
                 Using DBComm2 As DbCommand = DAL.Common.GetNewCommand(sSQL, DBConn2)
-                    DBComm2.Parameters.Add(DAL.Common.CreateParameterWithValue("@Person_ID", DAL.DbDataType.UniqueIdentifier, 16, Person_ID))
-                    DBComm2.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DAL.DbDataType.UniqueIdentifier, 16, Credential_ID))
-                    DBComm2.Parameters.Add(DAL.Common.CreateParameterWithValue("@Reader_ID", DAL.DbDataType.UniqueIdentifier, 16, Reader_ID))
-                    DBComm2.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
+                    DBComm2.Parameters.Add(DAL.Common.CreateParameterWithValue("@Person_ID", DbDataType.UniqueIdentifier, 16, Person_ID))
+                    DBComm2.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, Credential_ID))
+                    DBComm2.Parameters.Add(DAL.Common.CreateParameterWithValue("@Reader_ID", DbDataType.UniqueIdentifier, 16, Reader_ID))
+                    DBComm2.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
                     ' Written at the same whole-second precision used by the comparison above, so
                     ' a later call compares like with like.
-                    DBComm2.Parameters.Add(DAL.Common.CreateParameterWithValue("@LastSeen", DAL.DbDataType.DateTime, 8, Format(TransDate, "yyyy-MM-dd HH:mm:ss")))
+                    DBComm2.Parameters.Add(DAL.Common.CreateParameterWithValue("@LastSeen", DbDataType.DateTime, 8, Format(TransDate, "yyyy-MM-dd HH:mm:ss")))
                     DBConn2.Open()
                     DBComm2.ExecuteNonQuery()
                     DBConn2.Close()
@@ -70,7 +70,7 @@ Partial Friend Class ValvivioBrivoNo
 
         Using DBConn As DbConnection = DAL.Common.GetNewConnection
             Using DBComm As DbCommand = DAL.Common.GetNewCommand("SELECT SerialNumber, (SELECT DuplicatePINS FROM ApplicationSettings) AS DuplicatePINS FROM Panel WHERE ID = @Panel_ID", DBConn)
-                DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                 DBConn.Open()
                 Using DBDr As DbDataReader = DBComm.ExecuteReader
                     If DBDr.HasRows Then
@@ -109,7 +109,7 @@ Partial Friend Class ValvivioBrivoNo
 
         Using DBConn As DbConnection = DAL.Common.GetNewConnection
             Using DBComm As DbCommand = DAL.Common.GetNewCommand("SELECT SerialNumber, ExtendedMemory FROM Panel WITH (NOLOCK) WHERE ID = @Panel_ID ", DBConn)
-                DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                 DBConn.Open()
                 Using DBDr As DbDataReader = DBComm.ExecuteReader
                     If DBDr.HasRows Then
@@ -137,7 +137,7 @@ Partial Friend Class ValvivioBrivoNo
                         ' Sets the flag on both the panel and its site in one batch, so the two
                         ' cannot be left differing by this call.
                         Using DBComm As DbCommand = DAL.Common.GetNewCommand("UPDATE Panel SET ExtendedMemory = 1 WHERE ID = @Panel_ID; UPDATE Site SET ExtendedMemory = 1 FROM Site INNER JOIN Panel ON Panel.Site_ID = Site.ID WHERE Panel.ID = @Panel_ID; ", DBConn)
-                            DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                            DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                             DBConn.Open()
                             DBComm.ExecuteNonQuery()
                             DBConn.Close()
@@ -153,14 +153,14 @@ Partial Friend Class ValvivioBrivoNo
             Using DBConn As DbConnection = DAL.Common.GetNewConnection
                 Using DBComm As DbCommand = DAL.Common.GetNewCommand("sp_singleAutoDeleteOnExpiry", DBConn)
                     DBComm.CommandType = CommandType.StoredProcedure
-                    DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Person_ID", DAL.DbDataType.UniqueIdentifier, 16, Person_ID))
-                    DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DAL.DbDataType.UniqueIdentifier, 16, Credential_ID))
-                    DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
-                    DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Principal_ID", DAL.DbDataType.UniqueIdentifier, 16, New Guid("afcba8ca-6327-4e6b-b7a5-dc04c7df884b")))
+                    DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Person_ID", DbDataType.UniqueIdentifier, 16, Person_ID))
+                    DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, Credential_ID))
+                    DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                    DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Principal_ID", DbDataType.UniqueIdentifier, 16, New Guid("afcba8ca-6327-4e6b-b7a5-dc04c7df884b")))
                     ' Uses whatever AutoDeleteOnExpiryType holds at call time, so it must be set
                     ' before this runs.
-                    DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@AutoDeleteType", DAL.DbDataType.Int, 4, AutoDeleteOnExpiryType))
-                    DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Workstation", DAL.DbDataType.NVarChar, -1, System.Environment.MachineName))
+                    DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@AutoDeleteType", DbDataType.Int, 4, AutoDeleteOnExpiryType))
+                    DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Workstation", DbDataType.NVarChar, -1, System.Environment.MachineName))
                     DBConn.Open()
                     DBComm.ExecuteNonQuery()
                     DBConn.Close()
@@ -182,7 +182,7 @@ Partial Friend Class ValvivioBrivoNo
         ' Stays 60 when the panel row is missing or its CallbackTime is NULL.
         Dim ReturnCallBackTime As Integer = SETPANEL_AUXOUTPUTDOORALARMS2
         Using dbComm As DbCommand = DAL.Common.GetNewCommand("SELECT CallbackTime FROM [Panel] WHERE ID = @Panel_ID", DAL.Common.GetNewConnection())
-            dbComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+            dbComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
             dbComm.Connection.Open()
 
             Using DBDR As DbDataReader = dbComm.ExecuteReader()
@@ -250,9 +250,9 @@ Partial Friend Class ValvivioBrivoNo
         End If
         Dim newDt As New DataTable
         Using DBComm As DbCommand = DAL.Common.GetNewCommand(sSQL, DAL.Common.GetNewConnection)
-            DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
-            DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DAL.DbDataType.UniqueIdentifier, 16, credID))
-            DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Amount", DAL.DbDataType.Int, 4, If(ExtendedMemory, 90000, 45000)))
+            DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+            DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, credID))
+            DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Amount", DbDataType.Int, 4, If(ExtendedMemory, 90000, 45000)))
             DBComm.Connection.Open()
             Using DBDR As DbDataReader = DBComm.ExecuteReader
                 newDt.Load(DBDR)

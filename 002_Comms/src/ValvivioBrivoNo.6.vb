@@ -5,15 +5,6 @@ Imports Comms.DAL.Common
 
 Partial Friend Class ValvivioBrivoNo
     Inherits System.ServiceProcess.ServiceBase
-    Public Const SETPANEL_AUXINPUTNAMES = 13
-    Public Const SETPANEL_DOORTIMER1 = 19
-    Public Const SETPANEL_DOORTIMER3 = 21
-    Public Const SETPANEL_AUXOUTPUTAUXINPUT = 23
-    Public Const SETPANEL_AUXOUTPUTDOORALARMS = 25
-    Public Const SETPANEL_DAYLIGHT = 27
-    Public Const SETPANEL_AUXOUTPUTPOWERFAILURE = 31
-    Public Const SETPANEL_NEWPASSWORD = 34
-    Public Const ELV_FLOOR_SECURE = 84
 
     ''' <summary>
     ''' Builds the 84-character card record, in which each character carries one byte value. Returns

@@ -4,20 +4,8 @@ Partial Class ValvivioBrivoNo
     Inherits System.ServiceProcess.ServiceBase
 
 
-    Public Const SETPANEL_MASTERPIN As Integer = &HB
-    Public Const SETPANEL_READERNAMES As Integer = &HF
-    Public Const DOOR_UNLOCK_ALL_PANELS As Integer = &H11
-    Public Const SETPANEL_DOORTIMER1 As Integer = &H13
-    Public Const SETPANEL_DOORTIMER3 As Integer = &H15
-    Public Const SETPANEL_AUXOUTPUTAUXINPUT As Integer = &H17
-    Public Const SETPANEL_AUXOUTPUTDOORALARMS As Integer = &H19
-    Public Const SETPANEL_DAYLIGHT As Integer = &H1B
-    Public Const SETPANEL_AUTOCOLLECTACTIVITIES As Integer = &H1D
-    Public Const SETPANEL_AUXOUTPUTPOWERFAILURE As Integer = &H1F
-    Public Const SETPANEL_ASSIGNOUTPUTREADERKEYPAD As Integer = 32
 
 
-    Public Const ELV_FLOOR_SECURE As Integer = &H54
 
     ''' <summary>
     ''' Builds one card record as a string whose character codes are the byte values. With a 40-byte
@@ -240,7 +228,7 @@ Partial Class ValvivioBrivoNo
                 If Not IsDBNull(r("TemporaryGroup_ID")) And r("IsTemporary") Then
                     Using connection As DbConnection = DAL.Common.GetNewConnection()
                         Using command As DbCommand = DAL.Common.GetNewCommand("SELECT [Group].Number FROM [Group] WITH (NOLOCK) WHERE [Group].ID = @Group_ID ", connection)
-                            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Group_ID", DAL.DbDataType.UniqueIdentifier, 16, r("TemporaryGroup_ID")))
+                            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Group_ID", DbDataType.UniqueIdentifier, 16, r("TemporaryGroup_ID")))
                             connection.Open()
                             Using reader As DbDataReader = command.ExecuteReader()
 
@@ -288,8 +276,8 @@ Close_Connection:
 
                 command = DAL.Common.GetNewCommand("SELECT [Group].Number FROM [Group]  WITH (NOLOCK) INNER JOIN CredentialSiteGroups WITH (NOLOCK) ON CredentialSiteGroups.Group_ID = [Group].ID WHERE CredentialSiteGroups.Credential_ID = @Credential_ID AND CredentialSiteGroups.Site_ID = @Site_ID ORDER BY [Group].Number ", DAL.Common.GetNewConnection())
 
-                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DAL.DbDataType.UniqueIdentifier, 16, r("ID")))
-                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
+                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, r("ID")))
+                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
                 adapter.SelectCommand = command
 
                 Dim ret As New DataTable

@@ -7,19 +7,7 @@ Partial Class ValvivioBrivoNo
 
 #Region "Pending File Upload Vars"
 
-    Public Const GO_OFFLINE As Integer = &H84
 
-    Public Const SETPANEL_DOORNAMES As Integer = &HC
-    Public Const DOOR_UNLOCK_ALL_PANELS As Integer = &H11
-    Public Const SETPANEL_AUXOUTPUTNAMES As Integer = &H12
-    Public Const SETPANEL_NEWPASSWORD As Integer = &H22
-    Public Const SETPANEL_UPLOADCHANGEDCARDS As Int32 = &H31
-    Public Const READERACCESS_STATUS As Integer = &H3D
-    Public Const TOGGLE_TZON As Integer = &H4E
-    Public Const MemoryViewer As Integer = &H59
-    Public Const SetAntiPassBackResetTimer As Integer = &H5C
-    Public Const TRIGGER_CARDCOUNT As Integer = &H9B
-    Public Const TOGGLE_LD As Integer = &H9C
 #End Region
 
 #Region " Valvivio Comms Code "

@@ -8,7 +8,6 @@ Partial Class ValvivioBrivoNo
     ''' LoadGroup also uses this value as the last index when padding an elevator group array.
     ''' </summary>
     Public Const SETPANEL_GROUPUPDATE As Integer = 39
-    Public Const SETPANEL_UPLOADALLCARDS As Integer = 48
     Public Const SETPANEL_ELVTZALL As Integer = 57
     Public Const SYNC_CLOCK As Integer = 152
 #End Region
@@ -116,12 +115,12 @@ Partial Class ValvivioBrivoNo
         ' is not 9 and carries on when no panel row is found.
         If DSCUserCode = -1 Then
             ' Jump if the panel is not a DSC
-            Using con As DbConnection = Comms.DAL.Common.GetNewConnection
+            Using con As DbConnection = DAL.Common.GetNewConnection
 
                 ' This Using variable hides the shared command field, so that field is left
                 ' unchanged.
-                Using command As DbCommand = Comms.DAL.Common.GetNewCommand("SELECT Type FROM Panel WHERE ID = @Panel_ID ", con)
-                    command.Parameters.Add(Comms.DAL.Common.CreateParameterWithValue("@Panel_ID", Comms.DAL.DbDataType.UniqueIdentifier, 16, DSCPanel_ID))
+                Using command As DbCommand = DAL.Common.GetNewCommand("SELECT Type FROM Panel WHERE ID = @Panel_ID ", con)
+                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, DSCPanel_ID))
                     con.Open()
 
                     Using row As DbDataReader = command.ExecuteReader
@@ -245,8 +244,8 @@ ErrorHandler:
 
         ' This replaces the thread's shared command. Fill opens the closed connection itself and
         ' closes it again after reading.
-        command = Comms.DAL.Common.GetNewCommand(sqlQuery, Comms.DAL.Common.GetNewConnection())
-        command.Parameters.Add(Comms.DAL.Common.CreateParameterWithValue("@Panel_ID", Comms.DAL.DbDataType.UniqueIdentifier, 16, unitID))
+        command = DAL.Common.GetNewCommand(sqlQuery, DAL.Common.GetNewConnection())
+        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, unitID))
         adapter.SelectCommand = command
 
 
@@ -376,8 +375,8 @@ ErrorHandler:
                 "ORDER BY Reader.Number, [Group].Number"
         End If
 
-        command = Comms.DAL.Common.GetNewCommand(sres, Comms.DAL.Common.GetNewConnection)
-        command.Parameters.Add(Comms.DAL.Common.CreateParameterWithValue("@Panel_ID", Comms.DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+        command = DAL.Common.GetNewCommand(sres, DAL.Common.GetNewConnection)
+        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
         adapter.SelectCommand = command
 
         Dim dt As New DataTable

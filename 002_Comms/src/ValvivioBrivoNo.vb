@@ -23,9 +23,9 @@ Partial Friend Class ValvivioBrivoNo
     ''' themselves.
     ''' </summary>
     <ThreadStatic> Private Shared nicConnection As Integer
-    <ThreadStatic> Private Shared command As Common.DbCommand
+    <ThreadStatic> Private Shared command As System.Data.Common.DbCommand
     <ThreadStatic> Private Shared Socket As New Chilkat.Socket
-    <ThreadStatic> Private Shared adapter As Common.DbDataAdapter = Common.GetNewDataAdapter()
+    <ThreadStatic> Private Shared adapter As System.Data.Common.DbDataAdapter = Common.GetNewDataAdapter()
     <ThreadStatic> Private Shared TryInactivePanelsCOM As DateTime = DateTime.UtcNow
     <ThreadStatic> Private Shared UpldCardArray() As String
     <ThreadStatic> Private Shared usingnic As Boolean
@@ -42,118 +42,6 @@ Partial Friend Class ValvivioBrivoNo
 
     Public OutputModuleSettings As OutputModule
 
-    Public Const DLE = &H10 : Public Const STX = &H2
-    Public Const ETX = &H3 : Public Const ACK = &H6
-    ''' <summary>
-    ''' &amp;H1FFF covers bits 0 to 12 (values 0 to 8191) and &amp;H2000 is bit 13, so a unit ID and
-    ''' this flag never overlap.
-    ''' </summary>
-    Public Const gcCOM_UNITID = &H1FFF
-    Public Const gcCOM_DATAPENDING = &H2000
-    Public Const VOID_CARDS = 37
-    Public Const ENABLE_CARDS = 56
-    Public Const DOWNLOAD_TO_ACU = 22
-    Public Const UPLOAD_FROM_ACU = 73
-    Public Const TEST_COMMS = 85
-    Public Const SWITCH_UNIT = 116
-    Public Const CANCEL_DATA = 24
-    Public Const TRANS_REQ = 8
-    Public Const TRANS_ACK = 149
-    Public Const ALARM_REQ = 118
-    Public Const ALARM_ACK = 81
-    Public Const GO_ONLINE = 115
-    Public Const GO_OFFLINE = 132
-    Public Const GO_ONLINEKEPP = 114
-    Public Const CYVORIA_GO_ONLINE = 122
-    'door relay status types
-    Public Const DOOR_LOCK = 0
-    Public Const DOOR_UNLOCK = 1
-    Public Const DOOR_PULSE = 2
-    Public Const DOOR_LOCK_ALL = 3
-    Public Const DOOR_UNLOCK_ALL = 4
-    Public Const DOOR_STATUS = 5
-    Public Const AUXOUTPUT_STATUS = 6
-    Public Const AUXOUTPUT_UPDATESTATUS = 7
-    'download codes
-    Public Const SETPANEL_TIME_OLD = 8
-    Public Const SETPANEL_TIME = 9
-    Public Const SETPANEL_AUXINPUTNAMES = 13
-    Public Const SETPANEL_SUPINPUTNAMES = 14
-    Public Const DOOR_LOCK_ALL_PANELS = 16
-    Public Const SETPANEL_DOORTIMER1 = 19
-    Public Const SETPANEL_DOORTIMER3 = 21
-    Public Const SETPANEL_HOLIDAYS = 22
-    Public Const SETPANEL_AUXOUTPUTAUXINPUT = 23
-    Public Const SETPANEL_AUXOUTPUTSUPINPUT = 24
-    Public Const SETPANEL_AUXOUTPUTDOORALARMS = 25
-    Public Const SETPANEL_READERINFO = 26
-    Public Const SETPANEL_DAYLIGHT = 27
-    Public Const SETPANEL_AUTODIALCOMMAND = 28
-    Public Const SETPANEL_FACILITYCODES = 30
-    Public Const SETPANEL_AUXOUTPUTPOWERFAILURE = 31
-    Public Const SETPANEL_NEWPASSWORD = 34
-    Public Const CARD_INOUTSTATUS = 35
-    Public Const AI_STATUS = 36
-    Public Const SI_STATUS = 37
-    Public Const TZ_STATUS = 38
-    Public Const SETPANEL_TZ = 40
-    Public Const SETPANEL_TZAI = 41
-    Public Const SETPANEL_TZAO = 42
-    Public Const SETPANEL_TZDOORS = 43
-    Public Const SETPANEL_TZSI = 44
-    Public Const SETPANEL_TZREADERS = 45
-    Public Const SETPANEL_ELVTZ = 46
-    Public Const SETPANEL_ELVTZFLOORS = 47
-    Public Const SETPANEL_UPLOADALLCARDS = 48
-    Public Const SETPANEL_UPLOADCHANGEDCARDS = 49
-    'status
-    'new
-    Public Const AUXINPUT_STATUS = 51
-    Public Const SUPERINPUT_STATUS = 52
-    'triggers
-    Public Const CLIENTTEST_PANELS = 53
-    Public Const CHECKCOMM_SERVERSTATUS = 54
-    Public Const RESETAP_STATUS = 55
-    'PAGE1 - version 1.57
-    Public Const SETPANEL_TZALL = 56
-    Public Const SETPANEL_DOORTIMER4 = 58
-    Public Const SETPANEL_DOORTIMER5 = 59
-    Public Const READERACCESS_STATUS = 61
-    Public Const DMA_DATA_REQUEST = 62
-    Public Const RESET_TRANSACTION_POINTERS = 63
-    Public Const DOOR_TIMEDUNLOCK = 65
-    Public Const LOCKER_STATUS = 66
-    Public Const LOCKER_SHUNTSTATUS = 67
-    Public Const IOCBOUTPUT_STATUS = 68
-    Public Const IOCBINPUT_STATUS = 69
-    Public Const SDIM_STATUS = 70
-    Public Const VIEWMEMORY = 71
-    Public Const VIEWMEMORYLOOPBACK = 72
-    Public Const PULSE_IOCBOUTPUT = 73
-    Public Const SETPANEL_TZALLDELETE = 74
-    Public Const SETPANEL_ELVTZALLDELETE = 75
-    Public Const DOORALARM_STATUSR11 = 76
-    Public Const SETPANEL_ELVTZFLOORSMANUAL = 77
-    Public Const TOGGLE_TZON = 78
-    Public Const TOGGLE_TZOFF = 79
-    Public Const CLEAR_PARKINGCOUNTERS = 80
-    Public Const SET_PARKINGCOUNTERS = 81
-    Public Const PULSE_BRKS = 82
-    Public Const PULSE_BRKSDENIED = 83
-    Public Const ELV_FLOOR_SECURE = 84
-    Public Const ELV_FLOOR_UNSECURE = 85
-    Public Const GETCARD_COUNT = 86
-    Public Const WatchDog = 87
-    Public Const JumperSettings = 88
-    Public Const TOGGLE_LDON = 90
-    Public Const SetAntiPassBackResetTimer = 92
-    Public Const InputAccessDenied = 93
-
-    Private Const CallbackTime As Integer = 131
-
-    Public Const TRIGGER_CARDCOUNT = 155
-    Public Const TOGGLE_LD = 156
-    Public Const DoorBulkLockUnlock As Integer = 157
 
     Public In17ByteMode As Boolean = False
     Public IsCYVORIA As Boolean = False
@@ -202,7 +90,7 @@ Partial Friend Class ValvivioBrivoNo
         Try
             EventLog1.WriteEntry("Valvivio BrivoNo Stopped")
             ' The Try ensures that a failing log or status write still lets exitloop be set.
-            WriteSystemLog(Nothing, SystemLogType.ServerStopped, Nothing)
+            WriteSystemLog(vbNullString, SystemTransactionType.Stopped, Nothing)
             ' The timer is stopped first so that no new tick starts UpdateLastSeen after the final
             ' status is written.
             ConnectionStatusTimer.Stop()
@@ -215,65 +103,6 @@ Partial Friend Class ValvivioBrivoNo
 
     Public CommsID As Guid = Guid.Empty
 
-    Private Sub MidNightSync()
-        Try
-
-            'Determine whether the database is full
-            If IsSQLServerExpress() Then
-                ' This check can only set DatabaseFull; it never clears it.
-                If DatabaseSize() >= 9.5 Then
-                    DatabaseFull = True
-                End If
-            End If
-
-            ' The cursor queues one server package, each with its own NEWID, for every panel this
-            ' server serves. A panel qualifies if it is not deleted, has a status other than 1,
-            ' uses comms type 0 or 1, and has one of the listed types. Unlike the polling queries,
-            ' this one does not exclude sites with polling suspended.
-            Dim sql As String = "DECLARE @PanelID uniqueidentifier; " &
-                "DECLARE @SiteID uniqueidentifier; " &
-                "DECLARE @NewID uniqueidentifier; " &
-                "Declare PanelCursor CURSOR FOR " &
-                "SELECT Panel.ID, Panel.Site_ID FROM Panel " &
-                "INNER JOIN DeviceStatus ds ON ds.Device_ID = Panel.ID " &
-                "INNER JOIN CommunicationServers On CommunicationServers.ID = Panel.CommsLocation " &
-                "WHERE Panel.Deleted = 0 And ds.[Status] <> 1 " &
-                "AND (Panel.CommsType = 1 OR Panel.CommsType = 0) " &
-                "AND CommunicationServers.ID = @ID " &
-                "AND Panel.[Type] IN (0, 1, 2, 3, 4, 5, 10, 12); " &
-                "OPEN PanelCursor " &
-                "FETCH NEXT FROM PanelCursor INTO @PanelID, @SiteID " &
-                "WHILE @@FETCH_STATUS = 0 " &
-                "BEGIN " &
-                    "SET @NewID = NEWID(); " &
-                    "EXEC [InsertServerPackage] @ID = @NewID, @Site_ID = @SiteID, @Panel_ID = @PanelID, @RequestedAction = 9, @MemoryLocation = 32865; " &
-                    "FETCH NEXT FROM PanelCursor INTO  @PanelID, @SiteID " &
-                "END " &
-                "CLOSE PanelCursor " &
-                "DEALLOCATE PanelCursor"
-            Using connection As Common.DbConnection = Common.GetNewConnection()
-                Using command As Common.DbCommand = Common.GetNewCommand(sql, connection)
-                    command.Parameters.Add(Common.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, CommsID))
-                    connection.Open()
-                    command.ExecuteNonQuery()
-                    connection.Close()
-                End Using
-            End Using
-            Using connection As Common.DbConnection = Common.GetNewConnection()
-                ' History older than 24 hours is removed, measured against the database server's
-                ' UTC clock.
-                Using command As Common.DbCommand = Common.GetNewCommand("DELETE FROM ServerPackageHistory WHERE DateCreated < DATEADD(Hour, -24, GETUTCDATE());", connection)
-                    connection.Open()
-                    command.ExecuteNonQuery()
-                    connection.Close()
-                End Using
-            End Using
-        Catch ex As Exception
-            ' The error is logged and swallowed, so the main loop carries on. The queued packages
-            ' may already be committed when the history delete fails.
-            EventLog1.WriteEntry("Nightly sync failed " & Now, EventLogEntryType.Error)
-        End Try
-    End Sub
 
     Private Sub MainThread()
         Dim databaseStatus As Boolean = False
@@ -281,7 +110,7 @@ Partial Friend Class ValvivioBrivoNo
         ' another ServerStarted log entry and status update.
         While Not databaseStatus
             Try
-                WriteSystemLog(Nothing, SystemLogType.ServerStarted, Nothing)
+                WriteSystemLog(vbNullString, SystemTransactionType.Started, Nothing)
                 UpdateConnectionStatus(True, True)
 
                 'Determine whether the database is full
@@ -297,8 +126,8 @@ Partial Friend Class ValvivioBrivoNo
                 ' If no row matched, this machine registers itself under its name, listening on
                 ' port 3001.
                 If CommsID = Guid.Empty Then
-                    Using connection As Common.DbConnection = Common.GetNewConnection()
-                        Using command As Common.DbCommand = Common.GetNewCommand("INSERT INTO CommunicationServers (ID, Name, ListenPort) VALUES (@ID, @Name, @Port)", connection)
+                    Using connection As System.Data.Common.DbConnection = Common.GetNewConnection()
+                        Using command As System.Data.Common.DbCommand = Common.GetNewCommand("INSERT INTO CommunicationServers (ID, Name, ListenPort) VALUES (@ID, @Name, @Port)", connection)
                             Dim newID As Guid = Guid.NewGuid()
                             command.Parameters.Add(Common.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, newID))
                             command.Parameters.Add(Common.CreateParameterWithValue("@Name", DbDataType.NVarChar, 50, System.Environment.MachineName))
@@ -313,8 +142,8 @@ Partial Friend Class ValvivioBrivoNo
 
                 OutputModuleSettings = New OutputModule(CommsID)
 
-                Using connection As Common.DbConnection = Common.GetNewConnection()
-                    Using command As Common.DbCommand = Common.GetNewCommand("Select Top 1 SymelorMode, AutoDeleteOnExpiry FROM ApplicationSettings", connection)
+                Using connection As System.Data.Common.DbConnection = Common.GetNewConnection()
+                    Using command As System.Data.Common.DbCommand = Common.GetNewCommand("Select Top 1 SymelorMode, AutoDeleteOnExpiry FROM ApplicationSettings", connection)
                         connection.Open()
                         Using reader = command.ExecuteReader()
                             ' With no settings row, In17ByteMode stays False and
@@ -329,8 +158,8 @@ Partial Friend Class ValvivioBrivoNo
                     End Using
                 End Using
 
-                Using connection As Common.DbConnection = Common.GetNewConnection()
-                    Using command As Common.DbCommand = Common.GetNewCommand("Select Top 1 LicenseValue FROM License WHERE LicenseValue = 'LICENSE-KEY-PLACEHOLDER' ", connection)
+                Using connection As System.Data.Common.DbConnection = Common.GetNewConnection()
+                    Using command As System.Data.Common.DbCommand = Common.GetNewCommand("Select Top 1 LicenseValue FROM License WHERE LicenseValue = 'LICENSE-KEY-PLACEHOLDER' ", connection)
                         connection.Open()
                         Using reader = command.ExecuteReader()
                             ' IsCYVORIA is True only when a matching license row exists.
@@ -394,8 +223,8 @@ Partial Friend Class ValvivioBrivoNo
                     "INNER JOIN DeviceStatus ON DeviceStatus.Device_ID = Panel.ID " &
                     "INNER JOIN Site WITH (NOLOCK) ON Site.ID = Panel.Site_ID " &
                     "WHERE Panel.Deleted = 0 AND DeviceStatus.Status <> 1 AND Panel.CommsType = 1 AND (Panel.Type BETWEEN 0 AND 5 OR Panel.Type = 10 OR Panel.Type = 12) AND  Panel.CommsLocation = @ID AND Site.PollingSuspended = 0 "
-                Using connection As Common.DbConnection = Common.GetNewConnection()
-                    Using command As Common.DbCommand = Common.GetNewCommand(sql, connection)
+                Using connection As System.Data.Common.DbConnection = Common.GetNewConnection()
+                    Using command As System.Data.Common.DbCommand = Common.GetNewCommand(sql, connection)
                         command.Parameters.Add(Common.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, CommsID))
                         connection.Open()
                         Using reader = command.ExecuteReader
@@ -407,7 +236,7 @@ Partial Friend Class ValvivioBrivoNo
                                     ' value.
                                     If Not IPConnected.Contains(ip) Then
                                         IPConnected.Add(ip)
-                                        Dim threadnic As New System.Threading.Thread(Sub() Nic(ip))
+                                        Dim threadnic As New System.Threading.Thread(Sub() Process(ip))
                                         threadnic.Start()
                                     End If
                                 End While
@@ -437,8 +266,8 @@ Partial Friend Class ValvivioBrivoNo
                                     "SET @ID = (SELECT TOP 1 ID FROM CommunicationServers WHERE Name IN ({0})); " &
                                     "SELECT @ID AS ID "
 
-        Using connection As Common.DbConnection = Common.GetNewConnection()
-            Using command As Common.DbCommand = Common.GetNewCommand(commandText, connection)
+        Using connection As System.Data.Common.DbConnection = Common.GetNewConnection()
+            Using command As System.Data.Common.DbCommand = Common.GetNewCommand(commandText, connection)
                 command.Parameters.Add(Common.CreateParameterWithValue("@MachineName", DbDataType.NVarChar, -1, System.Environment.MachineName))
                 command.Parameters.Add(Common.CreateParameterWithValue("@Name0", DbDataType.NVarChar, -1, System.Environment.MachineName))
 

@@ -3,11 +3,6 @@ Imports System.Data.Common
 Partial Friend Class Service1
     Inherits System.ServiceProcess.ServiceBase
 
-    Public Const SETPANEL_TZAI As Integer = 41
-    Public Const SETPANEL_TZAO As Integer = 42
-    Public Const SETPANEL_TZDOORS As Integer = 43
-    Public Const SETPANEL_TZREADERS As Integer = 45
-    Public Const SETPANEL_ELVTZFLOORS As Integer = 47
     Public Const READERDIAG_ENTRY As Integer = 64
 
     ''' <summary>
@@ -30,7 +25,7 @@ Partial Friend Class Service1
 
             command = DAL.Common.GetNewCommand("SELECT Floor.Number, Floor.TimeZone_ID, (SELECT SiteTimeZones.TimeZoneNumber FROM SiteTimeZones WHERE SiteTimeZones.TimeZone_ID = Floor.TimeZone_ID) AS TimeZone_Number " & _
                                        " FROM ECU INNER JOIN BankFloors ON BankFloors.Bank_ID = ECU.Bank_ID INNER JOIN Floor ON Floor.ID = BankFloors.Floor_ID WHERE ECU.Panel_ID = @Panel_ID ORDER BY Floor.Number ", DAL.Common.GetNewConnection)
-            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
             adapter.SelectCommand = command
 
             Dim floorTZTable As New DataTable
@@ -82,7 +77,7 @@ Partial Friend Class Service1
             '''''''''''''''''
             command = DAL.Common.GetNewCommand("SELECT Reader.Number, Reader.TimeZone_ID, Reader.TimeZoneOnMode, Reader.TimeZoneOffMode, (SELECT SiteTimeZones.TimeZoneNumber FROM SiteTimeZones WHERE SiteTimeZones.TimeZone_ID = Reader.TimeZone_ID) AS TimeZone_Number " & _
                                       " FROM Reader WHERE Reader.Panel_ID = @Panel_ID ORDER BY Reader.Number ", DAL.Common.GetNewConnection)
-            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
 
             adapter.SelectCommand = command
 
@@ -128,7 +123,7 @@ Partial Friend Class Service1
 
             command = DAL.Common.GetNewCommand("SELECT Door.Number, Door.TimeZone_ID, Door.ShuntOnly, (SELECT SiteTimeZones.TimeZoneNumber FROM SiteTimeZones WHERE SiteTimeZones.TimeZone_ID = Door.TimeZone_ID) AS TimeZone_Number " & _
                                        " FROM Door WHERE Door.Panel_ID = @Panel_ID ORDER BY Door.Number ", DAL.Common.GetNewConnection)
-            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
             adapter.SelectCommand = command
 
             Dim DoorTimeZoneTable As New DataTable
@@ -177,7 +172,7 @@ Partial Friend Class Service1
             '''''''''''''''''
             command = DAL.Common.GetNewCommand("SELECT Reader.Number, Reader.TimeZone_ID, Reader.TimeZoneOnMode, Reader.TimeZoneOffMode, (SELECT SiteTimeZones.TimeZoneNumber FROM SiteTimeZones WHERE SiteTimeZones.TimeZone_ID = Reader.TimeZone_ID) AS TimeZone_Number " & _
                                     " FROM Reader WHERE Reader.Panel_ID = @Panel_ID ORDER BY Reader.Number ", DAL.Common.GetNewConnection)
-            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
             adapter.SelectCommand = command
 
             Dim AIReaderTimeZoneTable As New DataTable
@@ -214,7 +209,7 @@ Partial Friend Class Service1
                 '''''''''''''''''
                 command = DAL.Common.GetNewCommand("SELECT Input.Number, Input.TimeZone_ID, Input.Mode, (SELECT SiteTimeZones.TimeZoneNumber FROM SiteTimeZones WHERE SiteTimeZones.TimeZone_ID = Input.TimeZone_ID) AS TimeZone_Number " & _
                                      " FROM Input WHERE Input.Panel_ID = @Panel_ID ORDER BY Input.Number ", DAL.Common.GetNewConnection)
-                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                 adapter.SelectCommand = command
 
                 Dim InputTZTable As New DataTable
@@ -271,7 +266,7 @@ Partial Friend Class Service1
                 '''''''''''''''''
                 command = DAL.Common.GetNewCommand("SELECT AuxiliaryOutput.Number, AuxiliaryOutput.TimeZone_ID, (SELECT SiteTimeZones.TimeZoneNumber FROM SiteTimeZones WHERE SiteTimeZones.TimeZone_ID = AuxiliaryOutput.TimeZone_ID) AS TimeZone_Number " & _
                                             " FROM AuxiliaryOutput WHERE AuxiliaryOutput.Panel_ID = @Panel_ID ORDER BY AuxiliaryOutput.Number ", DAL.Common.GetNewConnection)
-                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                 adapter.SelectCommand = command
 
                 Dim AOTimeZoneTable As New DataTable
@@ -306,7 +301,7 @@ Partial Friend Class Service1
                     '''''''''''''''''
                     command = DAL.Common.GetNewCommand("SELECT IOCB.Number, IOCB.TimeZone_ID, (SELECT SiteTimeZones.TimeZoneNumber FROM SiteTimeZones WHERE SiteTimeZones.TimeZone_ID = IOCB.TimeZone_ID) AS TimeZone_Number " & _
                                           " FROM IOCB WHERE IOCB.Panel_ID = @Panel_ID AND IOCB.Type = 1 ORDER BY IOCB.Number ", DAL.Common.GetNewConnection)
-                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                     adapter.SelectCommand = command
 
                     Dim DSITimeZoneTable As New DataTable
@@ -338,7 +333,7 @@ Partial Friend Class Service1
                     '''''''''''''''''
                     command = DAL.Common.GetNewCommand("SELECT IOCB.Number, IOCB.TimeZone_ID, (SELECT SiteTimeZones.TimeZoneNumber FROM SiteTimeZones WHERE SiteTimeZones.TimeZone_ID = IOCB.TimeZone_ID) AS TimeZone_Number " & _
                                           " FROM IOCB WHERE IOCB.Panel_ID = @Panel_ID AND IOCB.Type = 0 ORDER BY IOCB.Number ", DAL.Common.GetNewConnection)
-                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                     adapter.SelectCommand = command
 
                     Dim CSITimeZoneTable As New DataTable

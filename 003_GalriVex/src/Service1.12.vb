@@ -18,13 +18,11 @@ Partial Friend Class Service1
 #Region " (CLIENTTEST_PANELS) Action request(s)"
 
     'CLIENTTEST_PANELS
-    Public Const CLIENTTEST_PANELS As Integer = 53
 
 #End Region
 
 #Region " (GETPANEL) READERDIAG_Entry"
 
-    Public Const DOOR_TIMEDUNLOCK As Integer = 65
 
     ''' <summary>
     ''' Requests a download package from the panel, sends it with up to three tries and, when the
@@ -509,7 +507,7 @@ Partial Friend Class Service1
                 cmd_item_use.Parameters.Add(CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
                 cmd_item_use.Parameters.Add(CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                 ' A package of Nothing is stored as NULL.
-                cmd_item_use.Parameters.Add(CreateParameterWithValue("@Package", DbDataType.VarBinary, 4000, IIf(rpackage <> Nothing, rpackage, DBNull.Value)))
+                cmd_item_use.Parameters.Add(CreateParameterWithValue("@Package", DbDataType.Image, 4000, IIf(rpackage <> Nothing, rpackage, DBNull.Value)))
 
                 cmd_item_use.Parameters.Add(CreateParameterWithValue("@Action", DbDataType.Int, 4, requestedaction))
                 cmd_item_use.Parameters.Add(CreateParameterWithValue("@Location", DbDataType.NVarChar, 40, memlocation))

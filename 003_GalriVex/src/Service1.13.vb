@@ -5,7 +5,7 @@ Imports System.IO.Ports
 Imports System.Environment
 
 Imports GalriVex.DAL
-Imports GalriVex.DAL.DbDataType
+Imports DbDataType
 Imports GalriVex.DAL.Common
 
 Partial Class Service1

@@ -8,12 +8,6 @@ Partial Class Service1
     Public Const SETPANEL_DOORNAMES = &HC   '12
     Public Const SETPANEL_READERNAMES = &HF    '15
     Public Const SETPANEL_ASSIGNOUTPUTREADERKEYPAD = &H20  '32
-    Public Const AI_STATUS = &H24   '36
-    Public Const SETPANEL_UPLOADALLCARDS = &H30 '48
-    Public Const READERACCESS_STATUS = &H3D '61
-    Public Const READERDIAG_ENTRY = &H40    '64
-    Public Const IOCBOUTPUT_STATUS = &H44
-    Public Const IOCBINPUT_STATUS = &H45
 
     Public encryptionkey128 As String
     Public encryptionkey192 As String
@@ -27,7 +21,7 @@ Partial Class Service1
 
         Answer = Answer.Trim
         command = DAL.Common.GetNewCommand("SELECT Reader.ID, Reader.Number FROM Reader WHERE Reader.Panel_ID = @Panel_ID ORDER BY Reader.Number", DAL.Common.GetNewConnection())
-        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
         adapter.SelectCommand = command
         Dim table As New DataTable()
         adapter.Fill(table)
@@ -35,9 +29,9 @@ Partial Class Service1
         Dim j As Integer = 1
         Using thiscon As DbConnection = DAL.Common.GetNewConnection()
             Using thiscom As DbCommand = DAL.Common.GetNewCommand("UPDATE DeviceStatus SET Status = @Status, ArmedStatusUpdateOn = @ArmedStatusUpdateOn WHERE Device_ID = @Reader_ID ", thiscon)
-                thiscom.Parameters.Add(DAL.Common.CreateParameter("@Reader_ID", DAL.DbDataType.UniqueIdentifier, 16))
-                thiscom.Parameters.Add(DAL.Common.CreateParameter("@ArmedStatusUpdateOn", DAL.DbDataType.DateTime, 8))
-                thiscom.Parameters.Add(DAL.Common.CreateParameter("@Status", DAL.DbDataType.Int, 4))
+                thiscom.Parameters.Add(DAL.Common.CreateParameter("@Reader_ID", DbDataType.UniqueIdentifier, 16))
+                thiscom.Parameters.Add(DAL.Common.CreateParameter("@ArmedStatusUpdateOn", DbDataType.DateTime, 8))
+                thiscom.Parameters.Add(DAL.Common.CreateParameter("@Status", DbDataType.Int, 4))
                 thiscon.Open()
 
                 For Each myrow As DataRow In table.Rows
@@ -70,19 +64,19 @@ Partial Class Service1
             command = DAL.Common.GetNewCommand("UPDATE DeviceStatus SET ArmedStatusReason = 5 FROM DeviceStatus " & _
                                                "INNER JOIN Door ON Door.ID = DeviceStatus.Device_ID " & _
                                                "WHERE Door.Panel_ID = @Panel_ID ", concheck)
-            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, thisunitid))
+            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, thisunitid))
             command.ExecuteNonQuery()
 
             command = DAL.Common.GetNewCommand("UPDATE DeviceStatus SET ArmedStatusReason = 5 FROM DeviceStatus " & _
                                                "INNER JOIN Input ON Input.ID = DeviceStatus.Device_ID " & _
                                                "WHERE Input.Panel_ID = @Panel_ID ", concheck)
-            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, thisunitid))
+            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, thisunitid))
             command.ExecuteNonQuery()
 
             command = DAL.Common.GetNewCommand("UPDATE DeviceStatus SET ArmedStatusReason = 5 FROM DeviceStatus " & _
                                                "INNER JOIN AuxiliaryOutput ON AuxiliaryOutput.ID = DeviceStatus.Device_ID " & _
                                                "WHERE AuxiliaryOutput.Panel_ID = @Panel_ID ", concheck)
-            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, thisunitid))
+            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, thisunitid))
             command.ExecuteNonQuery()
 
             concheck.Close()
@@ -97,7 +91,7 @@ Partial Class Service1
                 command = DAL.Common.GetNewCommand("UPDATE DeviceStatus SET ArmedStatusReason = 5 FROM DeviceStatus " & _
                                                    "INNER JOIN IOCB ON IOCB.ID = DeviceStatus.Device_ID " & _
                                                    "WHERE IOCB.Panel_ID = @Panel_ID ", DAL.Common.GetNewConnection)
-                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, thisunitid))
+                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, thisunitid))
                 command.Connection.Open()
                 command.ExecuteNonQuery()
                 command.Connection.Close()
@@ -112,7 +106,7 @@ Partial Class Service1
                                                "INNER JOIN BankFloors ON BankFloors.Floor_ID = Floor.ID " & _
                                                "INNER JOIN ECU ON ECU.Bank_ID = BankFloors.Bank_ID " & _
                                                "WHERE ECU.Panel_ID = @Panel_ID", DAL.Common.GetNewConnection)
-            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, thisunitid))
+            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, thisunitid))
             command.Connection.Open()
             command.ExecuteNonQuery()
             command.Connection.Close()
@@ -125,7 +119,7 @@ Partial Class Service1
             command = DAL.Common.GetNewCommand("UPDATE DeviceStatus SET ArmedStatusReason = 5 FROM DeviceStatus " & _
                                                "INNER JOIN Door ON Door.ID = DeviceStatus.Device_ID " & _
                                                "WHERE Door.Panel_ID = @Panel_ID ", concheck)
-            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, thisunitid))
+            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, thisunitid))
             command.ExecuteNonQuery()
             concheck.Close()
 

@@ -21,10 +21,6 @@ Partial Friend Class Service1
     Public ConnectionStatusTimer As System.Timers.Timer
     Public CommsID As Guid
 
-    Public Const GO_ONLINE = 115
-    Public Const GO_ONLINEKEPP = 114
-    Public Const CYVORIA_GO_ONLINE = 122
-    Public Const TOGGLE_LDON = 90
 
     Private returncode As Integer
 
@@ -64,12 +60,12 @@ Partial Friend Class Service1
                 ' Register this machine on first run with listen port 3001. Later runs find the
                 ' row by machine name or IPv4 address.
                 If CommsID.Equals(Guid.Empty) Then
-                    Using conn As Common.DbConnection = DAL.Common.GetNewConnection,
-                        cmd As Common.DbCommand = DAL.Common.GetNewCommand("INSERT INTO CommunicationServers (ID, Name, ListenPort) VALUES (@ID, @Name, @Port)", conn)
+                    Using conn As System.Data.Common.DbConnection = DAL.Common.GetNewConnection,
+                        cmd As System.Data.Common.DbCommand = DAL.Common.GetNewCommand("INSERT INTO CommunicationServers (ID, Name, ListenPort) VALUES (@ID, @Name, @Port)", conn)
                         Dim id = Guid.NewGuid
-                        cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DAL.DbDataType.UniqueIdentifier, 16, id))
-                        cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Name", DAL.DbDataType.NVarChar, 50, Environment.MachineName))
-                        cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Port", DAL.DbDataType.Int, 4, 3001))
+                        cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, id))
+                        cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Name", DbDataType.NVarChar, 50, Environment.MachineName))
+                        cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Port", DbDataType.Int, 4, 3001))
                         conn.Open()
                         cmd.ExecuteNonQuery()
                         CommsID = id
@@ -78,10 +74,10 @@ Partial Friend Class Service1
 
                 OutputModuleSettings = New OutputModule(CommsID)
                 ' Mode: SymelorMode True = 17 Byte Mode False = 30 Byte Mode
-                Using conn As Common.DbConnection = DAL.Common.GetNewConnection,
-                      cmd As Common.DbCommand = DAL.Common.GetNewCommand("Select Top 1 SymelorMode, AutoDeleteOnExpiry FROM ApplicationSettings", conn)
+                Using conn As System.Data.Common.DbConnection = DAL.Common.GetNewConnection,
+                      cmd As System.Data.Common.DbCommand = DAL.Common.GetNewCommand("Select Top 1 SymelorMode, AutoDeleteOnExpiry FROM ApplicationSettings", conn)
                     conn.Open()
-                    Using reader As Common.DbDataReader = cmd.ExecuteReader()
+                    Using reader As System.Data.Common.DbDataReader = cmd.ExecuteReader()
                         ' With no settings row, the mode and expiry type keep their previous
                         ' values, False and 0 on first start.
                         If reader.HasRows Then
@@ -93,20 +89,20 @@ Partial Friend Class Service1
                     conn.Close()
                 End Using
 
-                Using conn As Common.DbConnection = DAL.Common.GetNewConnection,
-                      cmd As Common.DbCommand = DAL.Common.GetNewCommand("Select Top 1 LicenseValue FROM License WHERE LicenseValue = 'AUR150-42799-81319-58587-87211' ", conn)
+                Using conn As System.Data.Common.DbConnection = DAL.Common.GetNewConnection,
+                      cmd As System.Data.Common.DbCommand = DAL.Common.GetNewCommand("Select Top 1 LicenseValue FROM License WHERE LicenseValue = 'AUR150-42799-81319-58587-87211' ", conn)
                     conn.Open()
-                    Using reader As Common.DbDataReader = cmd.ExecuteReader()
+                    Using reader As System.Data.Common.DbDataReader = cmd.ExecuteReader()
                         ' The flag is set only when that exact license row exists.
                         IsCYVORIA = reader.HasRows
                     End Using
                     conn.Close()
                 End Using
 
-                Using conn As Common.DbConnection = DAL.Common.GetNewConnection,
-                      cmd As Common.DbCommand = DAL.Common.GetNewCommand("Select Top 1 LicenseValue FROM License WHERE LicenseValue = 'AUR150-51020-75813-68693-43732' ", conn)
+                Using conn As System.Data.Common.DbConnection = DAL.Common.GetNewConnection,
+                      cmd As System.Data.Common.DbCommand = DAL.Common.GetNewCommand("Select Top 1 LicenseValue FROM License WHERE LicenseValue = 'AUR150-51020-75813-68693-43732' ", conn)
                     conn.Open()
-                    Using reader As Common.DbDataReader = cmd.ExecuteReader()
+                    Using reader As System.Data.Common.DbDataReader = cmd.ExecuteReader()
                         IsAmazon = reader.HasRows
                     End Using
                     conn.Close()
@@ -142,7 +138,7 @@ Partial Friend Class Service1
 
         Try
             command = DAL.Common.GetNewCommand("SELECT * FROM CommunicationServers WHERE ID = @ID", DAL.Common.GetNewConnection())
-            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DAL.DbDataType.UniqueIdentifier, 16, CommsID))
+            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, CommsID))
             adapter.SelectCommand = command
             Dim settings As New DataTable
             adapter.Fill(settings)
@@ -202,10 +198,10 @@ Partial Friend Class Service1
                            "SET @ID = (SELECT TOP 1 ID FROM CommunicationServers WHERE Name IN ({0})); " &
                            "SELECT @ID AS ID "
 
-        Using conn As Common.DbConnection = DAL.Common.GetNewConnection,
-            cmd As Common.DbCommand = DAL.Common.GetNewCommand(sql, conn)
-            cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@MachineName", DAL.DbDataType.NVarChar, -1, Environment.MachineName))
-            cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Name0", DAL.DbDataType.NVarChar, -1, Environment.MachineName))
+        Using conn As System.Data.Common.DbConnection = DAL.Common.GetNewConnection,
+            cmd As System.Data.Common.DbCommand = DAL.Common.GetNewCommand(sql, conn)
+            cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@MachineName", DbDataType.NVarChar, -1, Environment.MachineName))
+            cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Name0", DbDataType.NVarChar, -1, Environment.MachineName))
             Dim nameParams As New List(Of String)
             nameParams.Add("@Name0")
             ' If the DNS lookup fails, only the machine name is matched.
@@ -221,7 +217,7 @@ Partial Friend Class Service1
                     ' Numbering continues after @Name0 because it uses the current list count.
                     Dim paramName = String.Format("@Name{0}", nameParams.Count())
                     nameParams.Add(paramName)
-                    cmd.Parameters.Add(DAL.Common.CreateParameterWithValue(paramName, DAL.DbDataType.NVarChar, -1, ipAddr.ToString()))
+                    cmd.Parameters.Add(DAL.Common.CreateParameterWithValue(paramName, DbDataType.NVarChar, -1, ipAddr.ToString()))
                 Next
             Catch ex As System.Exception
                 System.Console.WriteLine(ex.ToString())
@@ -232,7 +228,7 @@ Partial Friend Class Service1
             cmd.CommandText = String.Format(sql, String.Join(",", nameParams))
 
             conn.Open()
-            Using reader As Common.DbDataReader = cmd.ExecuteReader()
+            Using reader As System.Data.Common.DbDataReader = cmd.ExecuteReader()
                 If reader.HasRows Then
                     reader.Read()
                     If Not IsDBNull(reader.Item("ID")) Then
@@ -250,7 +246,7 @@ Partial Friend Class Service1
 
     Public Sub CheckIfConnectionIsGood(checkSocket As Chilkat.Socket, KeyLength As Integer, Key As String)
         Dim conditionTable As New DataTable
-        Dim adapter As Common.DbDataAdapter = DAL.Common.GetNewDataAdapter()
+        Dim adapter As System.Data.Common.DbDataAdapter = DAL.Common.GetNewDataAdapter()
         Try
             ' The thread-static Socket lets the send and receive helpers on this thread use this
             ' connection.
@@ -314,8 +310,8 @@ Partial Friend Class Service1
 
             If Not String.IsNullOrWhiteSpace(Trim(ReturnedACUSerialNumber)) Then
                 command = DAL.Common.GetNewCommand("SELECT * FROM Panel WHERE SerialNumber = @SerialNumber AND Deleted = 0 AND CommsType = 2 AND (Type BETWEEN 0 AND 5 OR Type = 10 OR Type = 12) AND CommsLocation = @ID ", DAL.Common.GetNewConnection())
-                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DAL.DbDataType.UniqueIdentifier, 16, CommsID))
-                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@SerialNumber", DAL.DbDataType.NVarChar, 50, ReturnedACUSerialNumber))
+                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, CommsID))
+                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@SerialNumber", DbDataType.NVarChar, 50, ReturnedACUSerialNumber))
                 adapter.SelectCommand = command
                 adapter.Fill(conditionTable)
 
@@ -490,10 +486,10 @@ err_GsGetReverseACUSerialNumber:
             Dim sql As String = "IF NOT EXISTS (SELECT TOP 1 ID FROM [Panel] WHERE SerialNumber = @SerialNumber AND CommsLocation = @CommsID) " &
                                 "UPDATE [Panel] SET CommsLocation = @CommsID FROM [Panel] WHERE [Panel].Deleted = 0 AND (SerialNumber = @SerialNumber OR CommsMasterPanel_ID = (SELECT TOP 1 ID FROM [Panel] WHERE Deleted = 0 AND SerialNumber = @SerialNumber)) "
 
-            Using conn As Common.DbConnection = DAL.Common.GetNewConnection,
-                cmd As Common.DbCommand = DAL.Common.GetNewCommand(sql, conn)
-                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@CommsID", DAL.DbDataType.UniqueIdentifier, 16, CommsID))
-                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@SerialNumber", DAL.DbDataType.NVarChar, 50, ReverseIPSerialNumber))
+            Using conn As System.Data.Common.DbConnection = DAL.Common.GetNewConnection,
+                cmd As System.Data.Common.DbCommand = DAL.Common.GetNewCommand(sql, conn)
+                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@CommsID", DbDataType.UniqueIdentifier, 16, CommsID))
+                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@SerialNumber", DbDataType.NVarChar, 50, ReverseIPSerialNumber))
                 conn.Open()
                 cmd.ExecuteNonQuery()
                 conn.Close()

@@ -6,11 +6,9 @@ Imports System.Data.SqlClient
 Partial Friend Class Service1
     Inherits System.ServiceProcess.ServiceBase
 
-    Public Const SETPANEL_FACILITYCODES As Integer = 30
 
     Public Const DOORALARM_STATUS As Integer = 50
 
-    Public Const PULSE_BRKSDENIED As Integer = 83
 
     ''' <summary>
     ''' ThreadStatic gives each thread its own flag, which starts False on a new thread. When True,
@@ -82,9 +80,9 @@ Partial Friend Class Service1
 
         Using DBCon As DbConnection = DAL.Common.GetNewConnection,
         DBCmd As DbCommand = DAL.Common.GetNewCommand(SQL, DBCon)
-            DBCmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DAL.DbDataType.UniqueIdentifier, 16, CommsID))
-            DBCmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, pSiteID))
-            DBCmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Master_ID", DAL.DbDataType.UniqueIdentifier, 16, Master_ID))
+            DBCmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, CommsID))
+            DBCmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, pSiteID))
+            DBCmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Master_ID", DbDataType.UniqueIdentifier, 16, Master_ID))
             DBCon.Open()
             Using rdr As DbDataReader = DBCmd.ExecuteReader
                 If rdr.HasRows Then
@@ -191,8 +189,8 @@ LoadACUList_Error:
                 DBCmd As DbCommand = DAL.Common.GetNewCommand(SQL, DBCon)
                     ' DOORALARM_STATUS supplies the parameter size by value, so the IP text takes
                     ' up to 50 characters.
-                    DBCmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@IP", DAL.DbDataType.NVarChar, DOORALARM_STATUS, IP))
-                    DBCmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Master_ID", DAL.DbDataType.UniqueIdentifier, 16, Master_ID))
+                    DBCmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@IP", DbDataType.NVarChar, DOORALARM_STATUS, IP))
+                    DBCmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Master_ID", DbDataType.UniqueIdentifier, 16, Master_ID))
                     DBCon.Open()
                     DBCmd.ExecuteNonQuery()
                     DBCon.Close()
@@ -222,7 +220,7 @@ LoadACUList_Error:
             SQL.Append("EXEC [sp_UpdateReversePanelsNotCommunicatingErrorCount] @PanelIDs = @PanelIDs, @CommsID = @CommsID;")
             Using DBCon As DbConnection = DAL.Common.GetNewConnection,
                     DBCmd As DbCommand = DAL.Common.GetNewCommand(SQL.ToString, DBCon)
-                DBCmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@CommsID", DAL.DbDataType.UniqueIdentifier, 16, CommsID))
+                DBCmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@CommsID", DbDataType.UniqueIdentifier, 16, CommsID))
                 DBCon.Open()
                 ' The rows returned are the alerts passed on below.
                 dt.Load(DBCmd.ExecuteReader())
@@ -240,26 +238,6 @@ LoadACUList_Error:
         End If
     End Sub
 
-
-    Private Sub DeleteFailedServerPackages()
-        Try
-            Using DBCon As DbConnection = DAL.Common.GetNewConnection,
-                        DBCmd As DbCommand = DAL.Common.GetNewCommand("DELETE FROM ServerPackage " &
-                                                               "WHERE Status = 20 " &
-                                                               "AND (DateCompleted < @DateTime OR DateCompleted IS NULL) ", DBCon)
-                ' The cutoff is five minutes back in UTC. At 12:00 UTC, status 20 packages
-                ' completed before 11:55 are deleted, along with those that have no completion
-                ' date.
-                DBCmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DAL.DbDataType.DateTime, 8, Date.UtcNow.AddMinutes(-5)))
-                DBCon.Open()
-                DBCmd.ExecuteNonQuery()
-                DBCon.Close()
-            End Using
-        Catch ex As Exception
-            ' A failure goes only to the console.
-            Console.WriteLine("Failed to Delete FailedServerPackages")
-        End Try
-    End Sub
 
     ''' <summary>
     ''' For the listed transaction types, the settings belong to the door that the reader serves, so
@@ -289,8 +267,8 @@ LoadACUList_Error:
                                   "AND TransactionSettings.Active = 1 "
             End Select
             Using DBCmd As DbCommand = DAL.Common.GetNewCommand(SQL, DBCon)
-                DBCmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_ID", DAL.DbDataType.UniqueIdentifier, 16, Device_ID))
-                DBCmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@TransType", DAL.DbDataType.Int, 4, TransType))
+                DBCmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, Device_ID))
+                DBCmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@TransType", DbDataType.Int, 4, TransType))
                 DBCon.Open()
                 Using dbr As DbDataReader = DBCmd.ExecuteReader
                     If dbr.HasRows Then
@@ -318,7 +296,7 @@ LoadACUList_Error:
                                                     "LoggingFilter.LoggingSettingsOff_ID " &
                                                "FROM LoggingFilter WITH (NOLOCK) " &
                                                "WHERE LoggingFilter.TransactionSettings_ID = @TransSetting_ID ", DBCon)
-            DBCmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@TransSetting_ID", DAL.DbDataType.UniqueIdentifier, 16, TransSetting_ID))
+            DBCmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@TransSetting_ID", DbDataType.UniqueIdentifier, 16, TransSetting_ID))
             DBCon.Open()
             Using dbr As DbDataReader = DBCmd.ExecuteReader
                 If dbr.HasRows Then

@@ -65,7 +65,7 @@ Partial Friend Class Service1
                             ' A row with no HolidayDate holds a rule, the Nth RecurrenceDay of
                             ' RecurrenceMonth. Only Weekday mode is evaluated; other dateless rows
                             ' are ignored.
-                            If HolidayReader.Item("RecurrenceMode") = RecurrenceMode.Weekday Then
+                            If HolidayReader.Item("RecurrenceMode") = HolidayRecurrenceMode.AnnuallyBasedOnPattern Then
                                 Dim TempStartDate As Date
                                 ' The target month is taken in the current year unless it has
                                 ' already passed, in which case next year is used. The year comes

@@ -6,7 +6,11 @@ Imports GalriVex.DAL
 Imports GalriVex.DAL.Common
 Imports GalriVex.Enums
 
+#If REVERSE_NETWORKING Then
 Partial Class Service1
+#Else
+Partial Class ValvivioBrivoNo
+#End If
     Inherits System.ServiceProcess.ServiceBase
 
     ''' <summary>
@@ -15,7 +19,7 @@ Partial Class Service1
     ''' the requested action, record the outcome, lock the panel again. Any runtime error jumps
     ''' to L18 and ends the whole call, so rows after the failing one wait for the next call.
     ''' </summary>
-    Public Sub ProcessPackage(Master_ID As Guid, Site_ID As Guid)
+    Public Sub ProcessPackage(Master_ID As Guid, Site_ID As Guid, Optional IP As String = Nothing)
         ' With On Error GoTo, every failure in this method lands at L18 instead of reaching
         ' the caller. That covers database errors, bad GUID or number text, and missing time
         ' zones. Nothing after the failing statement runs for the current row or for any later
@@ -118,6 +122,24 @@ Partial Class Service1
                   "AND (Panel.Type BETWEEN 0 AND 5 OR Panel.Type = 10 OR Panel.Type = 12) " &
                   "AND (DeviceStatus.Status = 0 OR (DeviceStatus.Status = 3 AND ServerPackage.RequestedAction = 62)) " &
                   "ORDER BY ServerPackage.[Priority], ServerPackage.DateCreated "
+        ElseIf Master_ID.Equals(Guid.Empty) Then
+            ' 002 passes no master panel: its panels at the IP address the thread serves
+            ' (CommsType 1) or, with no address, on the serial port (CommsType 0), of the site
+            ' given or, with no site, of every site.
+            SQL = "SELECT Top 5 ServerPackage.* " &
+                  "FROM ServerPackage WITH (READPAST) " &
+                  "INNER JOIN Panel WITH (NOLOCK) ON Panel.ID = ServerPackage.Panel_ID " &
+                  "INNER JOIN DeviceStatus WITH (NOLOCK) ON Device_ID = Panel.ID " &
+                  "INNER JOIN Site WITH (NOLOCK) ON Site.ID = Panel.Site_ID " &
+                  "WHERE Site.PollingSuspended = 0 " &
+                  "AND Panel.Deleted = 0 " &
+                  "AND (ServerPackage.Status = 1 OR ServerPackage.Status = 30) " &
+                  If(Site_ID.Equals(Guid.Empty), "", "AND Panel.Site_ID = @Site_ID ") &
+                  "AND Panel.CommsLocation = @ID " &
+                  If(IP Is Nothing, "AND Panel.CommsType = 0 ", "AND Panel.CommsType = 1 AND Panel.CommsIPAddress = @IP ") &
+                  "AND (Panel.Type BETWEEN 0 AND 5 OR Panel.Type = 10 OR Panel.Type = 12) " &
+                  "AND (DeviceStatus.Status = 0 OR (DeviceStatus.Status = 3 AND ServerPackage.RequestedAction = 62)) " &
+                  "ORDER BY ServerPackage.[Priority], ServerPackage.DateCreated "
         End If
 
         ' Kept for the whole call because the bulk lock path updates row statuses in it while
@@ -128,6 +150,7 @@ Partial Class Service1
             cmdGetPackages.Parameters.Add(CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, CommsID))
             cmdGetPackages.Parameters.Add(CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
             cmdGetPackages.Parameters.Add(CreateParameterWithValue("@Master_ID", DbDataType.UniqueIdentifier, 16, Master_ID))
+            cmdGetPackages.Parameters.Add(CreateParameterWithValue("@IP", DbDataType.NVarChar, -1, If(IP, "")))
 
             adapter.SelectCommand = cmdGetPackages
             adapter.Fill(PackageTable)
@@ -2458,6 +2481,26 @@ L18:
                 Call UpdateServerPackageStatus(ID, PackageStatus.Failed)
             End If
         End If
+    End Sub
+
+    Private Sub DeleteFailedServerPackages()
+        Try
+            Using DBCon As DbConnection = DAL.Common.GetNewConnection,
+                        DBCmd As DbCommand = DAL.Common.GetNewCommand("DELETE FROM ServerPackage " &
+                                                               "WHERE Status = 20 " &
+                                                               "AND (DateCompleted < @DateTime OR DateCompleted IS NULL) ", DBCon)
+                ' The cutoff is five minutes back in UTC. At 12:00 UTC, status 20 packages
+                ' completed before 11:55 are deleted, along with those that have no completion
+                ' date.
+                DBCmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DbDataType.DateTime, 8, Date.UtcNow.AddMinutes(-5)))
+                DBCon.Open()
+                DBCmd.ExecuteNonQuery()
+                DBCon.Close()
+            End Using
+        Catch ex As Exception
+            ' A failure goes only to the console.
+            Console.WriteLine("Failed to Delete FailedServerPackages")
+        End Try
     End Sub
 
 End Class

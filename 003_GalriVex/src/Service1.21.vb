@@ -16,7 +16,6 @@ Partial Class Service1
     Inherits System.ServiceProcess.ServiceBase
 
 #Region "BankBoard WorkStation Commands"
-    Public Const gcCOM_DATAPENDING As Integer = 8192
 #End Region
 
 #Region "Disaster Recovery Methods"

@@ -26,10 +26,7 @@ Partial Class Service1
     ''' <summary>
     ''' CreateUpdateCardArray sends CYVORIA_CHECK_STATUS instead of CHECK_STATUS when IsCYVORIA is set.
     ''' </summary>
-    Public Const CHECK_STATUS As Integer = &H90
-    Public Const CYVORIA_CHECK_STATUS As Integer = &H9F
     Public Const SETPANEL_AUXOUTPUTDOORALARMS2 As Integer = &H3C
-    Private Const CallbackTime As Integer = &H83
     <ThreadStatic()>
     Private Shared Socket As Chilkat.Socket
     <ThreadStatic()>
@@ -48,7 +45,7 @@ Partial Class Service1
         Using Connection As Data.Common.DbConnection = DAL.Common.GetNewConnection, _
          Command As Data.Common.DbCommand = DAL.Common.GetNewCommand("SELECT LastSeen FROM PersonLastSeen WITH (NOLOCK) WHERE Person_ID = @Person_ID ", Connection)
 
-            Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Person_ID", DAL.DbDataType.UniqueIdentifier, 16, Person_ID))
+            Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Person_ID", DbDataType.UniqueIdentifier, 16, Person_ID))
 
             Connection.Open()
 
@@ -84,13 +81,13 @@ Partial Class Service1
             Using Connection As Data.Common.DbConnection = DAL.Common.GetNewConnection, _
                 Command As Data.Common.DbCommand = DAL.Common.GetNewCommand(SQL, Connection)
 
-                Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Person_ID", DAL.DbDataType.UniqueIdentifier, 16, Person_ID))
-                Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DAL.DbDataType.UniqueIdentifier, 16, Credential_ID))
-                Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Reader_ID", DAL.DbDataType.UniqueIdentifier, 16, Reader_ID))
-                Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
+                Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Person_ID", DbDataType.UniqueIdentifier, 16, Person_ID))
+                Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, Credential_ID))
+                Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Reader_ID", DbDataType.UniqueIdentifier, 16, Reader_ID))
+                Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
                 ' LastSeen is stored at whole-second precision, the same precision used in the
                 ' comparison above.
-                Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@LastSeen", DAL.DbDataType.DateTime, 8, Format(TransDate, "yyyy-MM-dd HH:mm:ss")))
+                Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@LastSeen", DbDataType.DateTime, 8, Format(TransDate, "yyyy-MM-dd HH:mm:ss")))
 
                 Connection.Open()
                 Command.ExecuteNonQuery()
@@ -110,7 +107,7 @@ Partial Class Service1
         Dim ASCII_Response As String = Nothing, SerialNumber As String = Nothing, DuplicatePINS As Boolean = Nothing
 
         command = DAL.Common.GetNewCommand("SELECT SerialNumber, (SELECT DuplicatePINS FROM ApplicationSettings) AS DuplicatePINS FROM Panel WHERE ID = @Panel_ID ", DAL.Common.GetNewConnection)
-        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
         adapter.SelectCommand = command
         Dim dt As New DataTable
         adapter.Fill(dt)
@@ -151,7 +148,7 @@ Partial Class Service1
         Using Connection As Data.Common.DbConnection = DAL.Common.GetNewConnection, _
             Command As Data.Common.DbCommand = DAL.Common.GetNewCommand("SELECT SerialNumber, ExtendedMemory FROM Panel WITH (NOLOCK) WHERE ID = @Panel_ID ", Connection)
 
-            Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+            Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
 
             Connection.Open()
 
@@ -189,7 +186,7 @@ Partial Class Service1
                                                                "FROM Site " & _
                                                                "INNER JOIN Panel ON Panel.Site_ID = Site.ID " & _
                                                                "WHERE Panel.ID = @Panel_ID; ", DAL.Common.GetNewConnection)
-                            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                             command.Connection.Open()
                             command.ExecuteNonQuery()
                             command.Connection.Close()
@@ -212,14 +209,14 @@ Partial Class Service1
 
                 Command.CommandType = CommandType.StoredProcedure
 
-                Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Person_ID", DAL.DbDataType.UniqueIdentifier, 16, Person_ID))
-                Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DAL.DbDataType.UniqueIdentifier, 16, Credential_ID))
-                Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
+                Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Person_ID", DbDataType.UniqueIdentifier, 16, Person_ID))
+                Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, Credential_ID))
+                Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
                 ' The same principal ID is sent on every call, and the workstation is this
                 ' machine's name.
-                Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Principal_ID", DAL.DbDataType.UniqueIdentifier, 16, New Guid("AFCBA8CA-6327-4e6b-B7A5-DC04C7DF884B")))
-                Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@AutoDeleteType", DAL.DbDataType.Int, 4, AutoDeleteOnExpiryType))
-                Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Workstation", DAL.DbDataType.NVarChar, -1, System.Environment.MachineName))
+                Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Principal_ID", DbDataType.UniqueIdentifier, 16, New Guid("AFCBA8CA-6327-4e6b-B7A5-DC04C7DF884B")))
+                Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@AutoDeleteType", DbDataType.Int, 4, AutoDeleteOnExpiryType))
+                Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Workstation", DbDataType.NVarChar, -1, System.Environment.MachineName))
                 Connection.Open()
                 Command.ExecuteNonQuery()
                 Connection.Close()
@@ -241,7 +238,7 @@ Partial Class Service1
             ' Used as the value when the panel row is missing or its CallbackTime is NULL.
             Command = SETPANEL_AUXOUTPUTDOORALARMS2
             Using CallbackCommand As System.Data.Common.DbCommand = DAL.Common.GetNewCommand("SELECT CallbackTime FROM [Panel] WHERE ID = @Panel_ID", DAL.Common.GetNewConnection)
-                CallbackCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                CallbackCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                 CallbackCommand.Connection.Open()
                 Using Reader As System.Data.Common.DbDataReader = CallbackCommand.ExecuteReader
                     If Reader.HasRows Then
@@ -324,9 +321,9 @@ Partial Class Service1
 
         Dim Persons As New DataTable
         Using sqlComm As Data.Common.DbCommand = DAL.Common.GetNewCommand(SQL, DAL.Common.GetNewConnection)
-            sqlComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
-            sqlComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DAL.DbDataType.UniqueIdentifier, 16, Credential_id))
-            sqlComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Amount", DAL.DbDataType.Int, 4, If(ExtendedMemory, 90000, 45000)))
+            sqlComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+            sqlComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, Credential_id))
+            sqlComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Amount", DbDataType.Int, 4, If(ExtendedMemory, 90000, 45000)))
             sqlComm.Connection.Open()
             Using reader As Data.Common.DbDataReader = sqlComm.ExecuteReader()
                 Persons.Load(reader)

@@ -9,17 +9,8 @@ Partial Friend Class Service1
     'Datasets
 
     Public Const DOOR_UNLOCK_ALL_PANELS As Integer = 17
-    Public Const SETPANEL_DOORTIMER1 As Integer = 19
-    Public Const SETPANEL_DOORTIMER3 As Integer = 21
-    Public Const SETPANEL_AUXOUTPUTAUXINPUT As Integer = 23
-    Public Const SETPANEL_AUXOUTPUTDOORALARMS As Integer = 25
-    Public Const SETPANEL_DAYLIGHT As Integer = 27
     Public Const SETPANEL_AUTOCOLLECTACTIVITIES As Integer = 29
-    Public Const SETPANEL_AUXOUTPUTPOWERFAILURE As Integer = 31
-    Public Const SETPANEL_ASSIGNOUTPUTREADERKEYPAD As Integer = 32
     Public Const SETPANEL_SETREADERACCESSMODES As Integer = 33
-    Public Const SETPANEL_TZ As Integer = 40
-    Public Const ELV_FLOOR_SECURE As Integer = 84
 
     ''' <summary>
     ''' Builds the 84-character card record, one character per byte. For a card with no temporary

@@ -6,18 +6,7 @@ Partial Friend Class Service1
     Inherits System.ServiceProcess.ServiceBase
     Public IsAmazon As Boolean
 
-    Public Const GO_ONLINE As Integer = 115
-    Public Const GO_OFFLINE As Integer = 132
-    Public Const CYVORIA_GO_ONLINE As Integer = 122
-    Public Const TRIGGER_CARDCOUNT As Integer = 155
-    Public Const TOGGLE_LD As Integer = 156
 
-    Public Const SETPANEL_AUTODIALCOMMAND As Integer = 28
-    Public Const SETPANEL_NEWPASSWORD As Integer = 34
-    Public Const SETPANEL_UPLOADCHANGEDCARDS As Integer = 49
-    Public Const READERACCESS_STATUS As Integer = 61
-    Public Const TOGGLE_TZON As Integer = 78
-    Public Const SetAntiPassBackResetTimer As Integer = 92
     Public Const SETPANEL_Version As Integer = 100
 
     Public Sub CreateUpdateCardPackage(ByRef Index As Integer, _

@@ -13,7 +13,6 @@ Partial Class Service1
 
     Public Const SYNC_CLOCK As Integer = 152
     Public Const SETPANEL_GROUPUPDATE As Integer = 39
-    Public Const SETPANEL_UPLOADALLCARDS As Integer = 48
     Public Const SETPANEL_ELVTZALL As Integer = 57
 
     ''' <summary>
@@ -126,7 +125,7 @@ Partial Class Service1
         If DSCUserCode = -1 Then
             Using DB As DbConnection = DAL.Common.GetNewConnection
                 Using DBA As DbCommand = DAL.Common.GetNewCommand("SELECT Type FROM Panel WHERE ID = @Panel_ID ", DB)
-                    DBA.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, DSCPanel_ID))
+                    DBA.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, DSCPanel_ID))
                     DB.Open()
                     Using dsTypeCheck As DbDataReader = DBA.ExecuteReader
                         If dsTypeCheck.HasRows Then
@@ -195,7 +194,7 @@ toperror:
 
             ' Add the parameters
 
-            ACUDAL.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+            ACUDAL.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
 
             ACUDAL.Connection.Open()
 
@@ -297,7 +296,7 @@ toperror:
         End If
 
         command = DAL.Common.GetNewCommand(sSql, DAL.Common.GetNewConnection)
-        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
 
         ' adapter must already be set on this thread. Fill opens and closes the connection
         ' itself, so it is not opened here.

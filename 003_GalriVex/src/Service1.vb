@@ -170,16 +170,7 @@ Partial Friend Class Service1
 
     End Sub
 
-    Public Const TRANS_ACK As Integer = &H95 ' Standard ACK response
-    Public Const GO_ONLINE As Integer = &H73                ' GO_ONLINE command
-    Public Const GO_ONLINEKEPP As Integer = &H72                ' GO_ONLINE command
-    Public Const CYVORIA_GO_ONLINE As Integer = &H7A                ' CYVORIA_GO_ONLINE command
-    Public Const SETPANEL_ACUNAME As Integer = 10
     Public Const SETPANEL_MASTERPIN As Integer = 11
-    Public Const SETPANEL_DOORNAMES As Integer = 12
-    Public Const SETPANEL_AUXINPUTNAMES As Integer = 13
-    Public Const SETPANEL_SUPINPUTNAMES As Integer = 14
-    Public Const SETPANEL_READERNAMES As Integer = 15
     Public Const SETPANEL_AUXOUTPUTNAMES As Integer = 18
     Public Const MemoryViewer As Integer = 89
 

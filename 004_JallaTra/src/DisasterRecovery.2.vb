@@ -51,7 +51,7 @@ Partial Friend Class DisasterRecovery
 
         Using DBConn As DbConnection = DAL.Common.GetNewConnection
             Using DBcmd As DbCommand = DAL.Common.GetNewCommand("SELECT Present3_ID FROM Reader WITH (NOLOCK) WHERE Panel_ID = @Panel_ID ", DBConn)
-                DBcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                DBcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                 DBConn.Open()
 
                 Using DR_Group As DbDataReader = DBcmd.ExecuteReader
@@ -72,17 +72,17 @@ Partial Friend Class DisasterRecovery
             DBConn.Open()
             For Each P3 As Guid In P3_IDs
                 With DAL.Common.GetNewCommand("DELETE FROM Present3Groups WHERE Present3_ID = @P3_ID", DBConn)
-                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DAL.DbDataType.UniqueIdentifier, 16, P3))
+                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, P3))
                     .ExecuteNonQuery()
                 End With
 
                 With DAL.Common.GetNewCommand("DELETE FROM Present3TimeZones WHERE Present3_ID = @P3_ID", DBConn)
-                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DAL.DbDataType.UniqueIdentifier, 16, P3))
+                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, P3))
                     .ExecuteNonQuery()
                 End With
 
                 With DAL.Common.GetNewCommand("DELETE FROM Present3IntrusionPartitions WHERE Present3_ID = @P3_ID", DBConn)
-                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DAL.DbDataType.UniqueIdentifier, 16, P3))
+                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, P3))
                     .ExecuteNonQuery()
                 End With
             Next
@@ -96,8 +96,8 @@ Partial Friend Class DisasterRecovery
                     ' The Present3 row is looked up per reader by its number on this panel.
                     ' The ID is needed by every update and insert below.
                     Using DBcmd As DbCommand = DAL.Common.GetNewCommand("SELECT Present3_ID FROM Reader WITH (NOLOCK) WHERE Panel_ID = @Panel_ID AND Number = @Number ", DBConn)
-                        DBcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                        DBcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, ReaderCount))
+                        DBcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                        DBcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, ReaderCount))
                         DBConn.Open()
 
                         Using DR_Group As DbDataReader = DBcmd.ExecuteReader
@@ -132,8 +132,8 @@ Partial Friend Class DisasterRecovery
 
                     Using DBConn As DbConnection = DAL.Common.GetNewConnection
                         Using DBcmd As DbCommand = DAL.Common.GetNewCommand("Update Present3 Set Mode = @Mode WHERE ID = @P3_ID ", DBConn)
-                            DBcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DAL.DbDataType.UniqueIdentifier, 16, P3_ID))
-                            DBcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Mode", DAL.DbDataType.Int, 4, P3Mode_Update))
+                            DBcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, P3_ID))
+                            DBcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Mode", DbDataType.Int, 4, P3Mode_Update))
                             DBConn.Open()
 
                             DBcmd.ExecuteNonQuery()
@@ -163,11 +163,11 @@ Partial Friend Class DisasterRecovery
                                     Using DBcmd As DbCommand = DAL.Common.GetNewCommand("SELECT [TimeZone].ID FROM [TimeZone] WITH (NOLOCK) INNER JOIN SiteTimeZones WITH (NOLOCK) ON SiteTimeZones.TimeZone_ID = [TimeZone].ID " & _
                                                                                  " INNER JOIN Panel WITH (NOLOCK) ON Panel.Site_ID = SiteTimeZones.Site_ID " & _
                                                                                  " WHERE Panel.ID = @Panel_ID AND [TimeZone].Deleted = 0 AND SiteTimeZones.TimeZoneNumber = @TZ_Num ", DBConn)
-                                        DBcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                                        DBcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                                         ' The byte value was stored as a string in Timezones
                                         ' and is converted back to the site timezone number
                                         ' here.
-                                        DBcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@TZ_Num", DAL.DbDataType.Int, 4, CInt(TimeZone)))
+                                        DBcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@TZ_Num", DbDataType.Int, 4, CInt(TimeZone)))
                                         DBConn.Open()
 
                                         Using DR_TimeZone As DbDataReader = DBcmd.ExecuteReader
@@ -188,8 +188,8 @@ Partial Friend Class DisasterRecovery
                         ' The insert is prepared once, and only @sch_ID changes for each
                         ' timezone ID.
                         Using DBcmd As DbCommand = DAL.Common.GetNewCommand("INSERT INTO Present3TimeZones VALUES (@P3_ID, @sch_ID)", DBConn)
-                            DBcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DAL.DbDataType.UniqueIdentifier, 16, P3_ID))
-                            DBcmd.Parameters.Add(DAL.Common.CreateParameter("@sch_ID", DAL.DbDataType.UniqueIdentifier, 16))
+                            DBcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, P3_ID))
+                            DBcmd.Parameters.Add(DAL.Common.CreateParameter("@sch_ID", DbDataType.UniqueIdentifier, 16))
                             For Each TZ_ID As Guid In TimeZone_IDs
                                 DBcmd.Parameters("@sch_ID").Value = TZ_ID
                                 DBcmd.ExecuteNonQuery()
@@ -211,17 +211,17 @@ Partial Friend Class DisasterRecovery
                                 ' The last value, 0, marks rows from the first pair. Rows from
                                 ' the second pair at 202 get 1.
                                 With DAL.Common.GetNewCommand("INSERT INTO Present3Groups VALUES (@P3_ID, (SELECT [Group].ID FROM [Group] WITH (NOLOCK) INNER JOIN SiteGroups WITH (NOLOCK) On SiteGroups.Group_ID = [Group].ID INNER JOIN Panel WITH (NOLOCK) ON Panel.Site_ID = SiteGroups.Site_ID WHERE Panel.ID = @Panel_ID AND [Group].Number = @Number) ,0)", DBConn)
-                                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DAL.DbDataType.UniqueIdentifier, 16, P3_ID))
-                                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, Day_Group_Start1))
+                                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, P3_ID))
+                                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, Day_Group_Start1))
                                     .ExecuteNonQuery()
                                 End With
 
                                 If Not Day_Group_Start1 = Day_Group_End1 Then
                                     With DAL.Common.GetNewCommand("INSERT INTO Present3Groups VALUES (@P3_ID, (SELECT [Group].ID FROM [Group] WITH (NOLOCK) INNER JOIN SiteGroups WITH (NOLOCK) On SiteGroups.Group_ID = [Group].ID INNER JOIN Panel WITH (NOLOCK) ON Panel.Site_ID = SiteGroups.Site_ID WHERE Panel.ID = @Panel_ID AND [Group].Number = @Number) ,0)", DBConn)
-                                        .Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DAL.DbDataType.UniqueIdentifier, 16, P3_ID))
-                                        .Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                                        .Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, Day_Group_End1))
+                                        .Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, P3_ID))
+                                        .Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                                        .Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, Day_Group_End1))
                                         .ExecuteNonQuery()
                                     End With
                                 End If
@@ -236,17 +236,17 @@ Partial Friend Class DisasterRecovery
                         If Day_Group_Start2 <= Day_Group_End2 Then
                             If Day_Group_Start2 <> 0 AndAlso Day_Group_End2 <> 0 Then
                                 With DAL.Common.GetNewCommand("INSERT INTO Present3Groups VALUES (@P3_ID, (SELECT [Group].ID FROM [Group] WITH (NOLOCK) INNER JOIN SiteGroups WITH (NOLOCK) On SiteGroups.Group_ID = [Group].ID INNER JOIN Panel WITH (NOLOCK) ON Panel.Site_ID = SiteGroups.Site_ID WHERE Panel.ID = @Panel_ID AND [Group].Number = @Number) ,1)", DBConn)
-                                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DAL.DbDataType.UniqueIdentifier, 16, P3_ID))
-                                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, Day_Group_Start2))
+                                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, P3_ID))
+                                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, Day_Group_Start2))
                                     .ExecuteNonQuery()
                                 End With
 
                                 If Not Day_Group_Start2 = Day_Group_End2 Then
                                     With DAL.Common.GetNewCommand("INSERT INTO Present3Groups VALUES (@P3_ID, (SELECT [Group].ID FROM [Group] WITH (NOLOCK) INNER JOIN SiteGroups WITH (NOLOCK) On SiteGroups.Group_ID = [Group].ID INNER JOIN Panel WITH (NOLOCK) ON Panel.Site_ID = SiteGroups.Site_ID WHERE Panel.ID = @Panel_ID AND [Group].Number = @Number) ,1)", DBConn)
-                                        .Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DAL.DbDataType.UniqueIdentifier, 16, P3_ID))
-                                        .Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                                        .Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, Day_Group_End2))
+                                        .Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, P3_ID))
+                                        .Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                                        .Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, Day_Group_End2))
                                         .ExecuteNonQuery()
                                     End With
                                 End If
@@ -261,7 +261,7 @@ Partial Friend Class DisasterRecovery
                     ' stay deleted.
                     Using DBConn As DbConnection = DAL.Common.GetNewConnection
                         Using DBcmd As DbCommand = DAL.Common.GetNewCommand("Update Present3 Set Mode = 0 WHERE ID = @P3_ID", DBConn)
-                            DBcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DAL.DbDataType.UniqueIdentifier, 16, P3_ID))
+                            DBcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, P3_ID))
                             DBConn.Open()
 
                             DBcmd.ExecuteNonQuery()
@@ -296,7 +296,7 @@ Partial Friend Class DisasterRecovery
                 ' Existing First Person In rows for the panel's readers are removed only after
                 ' a successful poll, then rebuilt from the panel data.
                 Using DBcmd As DbCommand = DAL.Common.GetNewCommand("DELETE FROM FirstPersonIn FROM FirstPersonIn INNER JOIN Reader ON Reader.ID = FirstPersonIn.Reader_ID WHERE Reader.Panel_ID = @Panel_ID ", DBConn)
-                    DBcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                    DBcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                     DBConn.Open()
                     DBcmd.ExecuteNonQuery()
                     DBConn.Close()
@@ -308,10 +308,10 @@ Partial Friend Class DisasterRecovery
                                                              "(SELECT ID FROM Reader WITH (NOLOCK) WHERE Panel_ID = @Panel_ID AND Number = @Counter), " & _
                                                              "(SELECT TimeZone_ID FROM SiteTimeZones WITH (NOLOCK) WHERE Site_ID = @Site_ID AND TimeZoneNumber = @TZ_Num))", DBConn)
 
-                    DBcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                    DBcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
-                    DBcmd.Parameters.Add(DAL.Common.CreateParameter("@TZ_Num", DAL.DbDataType.Int, 4))
-                    DBcmd.Parameters.Add(DAL.Common.CreateParameter("@Counter", DAL.DbDataType.Int, 4))
+                    DBcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                    DBcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                    DBcmd.Parameters.Add(DAL.Common.CreateParameter("@TZ_Num", DbDataType.Int, 4))
+                    DBcmd.Parameters.Add(DAL.Common.CreateParameter("@Counter", DbDataType.Int, 4))
                     DBConn.Open()
 
                     ' The 255 bytes are indexed by timezone number, so byte i holds the
@@ -391,14 +391,14 @@ Partial Friend Class DisasterRecovery
                                        " THEN (SELECT TimeZone_ID FROM SiteTimeZones WITH (NOLOCK) WHERE Site_ID = @Site_ID AND TimeZoneNumber = @TZ_Num) " & _
                                        "ELSE  @Default_TimeZone_ID END FROM SiteTimeZones WITH (NOLOCK) WHERE Site_ID = @Site_ID AND TimeZoneNumber = @TZ_Num) ")) & _
                                        ", Mode = @Mode WHERE Panel_ID = @Panel_ID AND Number = @Number", tmpDBConnection)
-                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
-                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, i))
+                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, i))
                     ' @TZ_Num is sent even when the SQL uses a fixed ID and does not reference
                     ' it.
-                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@TZ_Num", DAL.DbDataType.Int, 4, CInt(Utils.AscB(CChar(Mid(InputBankrt_Addr, i, 1))))))
-                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Mode", DAL.DbDataType.Int, 4, Mode))
-                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Default_TimeZone_ID", DAL.DbDataType.UniqueIdentifier, 16, Default_TimeZone_ID))
+                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@TZ_Num", DbDataType.Int, 4, CInt(Utils.AscB(CChar(Mid(InputBankrt_Addr, i, 1))))))
+                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Mode", DbDataType.Int, 4, Mode))
+                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Default_TimeZone_ID", DbDataType.UniqueIdentifier, 16, Default_TimeZone_ID))
                     .ExecuteNonQuery()
                 End With
             Next
@@ -437,11 +437,11 @@ Partial Friend Class DisasterRecovery
                                   " THEN (SELECT TimeZone_ID FROM SiteTimeZones WITH (NOLOCK) WHERE Site_ID = @Site_ID AND TimeZoneNumber = @TZ_Num) " & _
                                   "ELSE  @Default_TimeZone_ID END FROM SiteTimeZones WITH (NOLOCK) WHERE Site_ID = @Site_ID AND TimeZoneNumber = @TZ_Num) ")) & _
                                   "WHERE Panel_ID = @Panel_ID AND Number = @Number", tmpDBConnection)
-                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
-                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, i))
-                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@TZ_Num", DAL.DbDataType.Int, 4, CInt(Utils.AscB(CChar(Mid(AuxOutputBankrt_Addr, i, 1))))))
-                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Default_TimeZone_ID", DAL.DbDataType.UniqueIdentifier, 16, Default_TimeZone_ID))
+                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, i))
+                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@TZ_Num", DbDataType.Int, 4, CInt(Utils.AscB(CChar(Mid(AuxOutputBankrt_Addr, i, 1))))))
+                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Default_TimeZone_ID", DbDataType.UniqueIdentifier, 16, Default_TimeZone_ID))
                     .ExecuteNonQuery()
                 End With
             Next
@@ -489,12 +489,12 @@ Partial Friend Class DisasterRecovery
                                   " THEN (SELECT TimeZone_ID FROM SiteTimeZones WITH (NOLOCK) WHERE Site_ID = @Site_ID AND TimeZoneNumber = @TZ_Num) " & _
                                   "ELSE  @Default_TimeZone_ID END FROM SiteTimeZones WITH (NOLOCK) WHERE Site_ID = @Site_ID AND TimeZoneNumber = @TZ_Num) ")) & _
                                   ", ShuntOnly = @ShuntOnly WHERE Panel_ID = @Panel_ID AND Number = @Number", tmpDBConnection)
-                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
-                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, i))
-                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@TZ_Num", DAL.DbDataType.Int, 4, CInt(Utils.AscB(CChar(Mid(DoorBankrt_Addr, i + 1, 1))))))
-                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@ShuntOnly", DAL.DbDataType.Int, 4, CInt(Mid(ShuntModes, ShuntBit, 1))))
-                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Default_TimeZone_ID", DAL.DbDataType.UniqueIdentifier, 16, Default_TimeZone_ID))
+                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, i))
+                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@TZ_Num", DbDataType.Int, 4, CInt(Utils.AscB(CChar(Mid(DoorBankrt_Addr, i + 1, 1))))))
+                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@ShuntOnly", DbDataType.Int, 4, CInt(Mid(ShuntModes, ShuntBit, 1))))
+                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Default_TimeZone_ID", DbDataType.UniqueIdentifier, 16, Default_TimeZone_ID))
                     .ExecuteNonQuery()
                 End With
                 ShuntBit = ShuntBit - 1
@@ -537,17 +537,17 @@ Partial Friend Class DisasterRecovery
                                   " THEN (SELECT TimeZone_ID FROM SiteTimeZones WITH (NOLOCK) WHERE Site_ID = @Site_ID AND TimeZoneNumber = @TZ_Num) " & _
                                   "ELSE  @Default_TimeZone_ID END FROM SiteTimeZones WITH (NOLOCK) WHERE Site_ID = @Site_ID AND TimeZoneNumber = @TZ_Num) ")) & _
                                   ", TimeZoneOnMode = @OnMode, TimeZoneOffMode = @OffMode WHERE Panel_ID = @Panel_ID AND Number = @Number", tmpDBConnection)
-                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
-                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, i))
-                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@TZ_Num", DAL.DbDataType.Int, 4, CInt(Utils.AscB(CChar(Mid(ReaderBankrt_Addr, i, 1))))))
+                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, i))
+                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@TZ_Num", DbDataType.Int, 4, CInt(Utils.AscB(CChar(Mid(ReaderBankrt_Addr, i, 1))))))
                     ' Panel mode bytes are one-based. A byte of 1 stores 0, and a byte of 3
                     ' stores 2.
-                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@OnMode", DAL.DbDataType.Int, 4, Utils.AscB(CChar(Mid(StartofDay_Addr, i, 1))) - 1))
+                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@OnMode", DbDataType.Int, 4, Utils.AscB(CChar(Mid(StartofDay_Addr, i, 1))) - 1))
                     ' The off-mode of reader n sits 8 bytes after its on-mode, so reader 2
                     ' uses character 10.
-                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@OffMode", DAL.DbDataType.Int, 4, Utils.AscB(CChar(Mid(StartofDay_Addr, i + 8, 1))) - 1))
-                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Default_TimeZone_ID", DAL.DbDataType.UniqueIdentifier, 16, Default_TimeZone_ID))
+                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@OffMode", DbDataType.Int, 4, Utils.AscB(CChar(Mid(StartofDay_Addr, i + 8, 1))) - 1))
+                    .Parameters.Add(DAL.Common.CreateParameterWithValue("@Default_TimeZone_ID", DbDataType.UniqueIdentifier, 16, Default_TimeZone_ID))
                     .ExecuteNonQuery()
                 End With
             Next

@@ -1,7 +1,7 @@
 Option Strict Off
 Option Explicit On
 
-Imports JallaTra.DAL
+Imports Valvivio.DAL
 
 Partial Class DisasterRecovery
 

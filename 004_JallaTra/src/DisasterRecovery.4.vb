@@ -25,7 +25,7 @@ Partial Friend Class DisasterRecovery
 
         Using DB As DbConnection = DAL.Common.GetNewConnection
             Using CMD As DbCommand = DAL.Common.GetNewCommand("SELECT ExtendedMemory FROM Panel WHERE ID = @Panel_ID ", DB)
-                CMD.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                CMD.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
 
                 DB.Open()
                 Using RDR As DbDataReader = CMD.ExecuteReader

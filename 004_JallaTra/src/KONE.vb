@@ -239,8 +239,8 @@ Friend Class KONE
                                                                                              "AND ECU.Floor_Number = @Floor_Number " &
                                                                                              "AND Panel.Type = 13 " &
                                                                                              "AND Panel.Deleted = 0 ", con)
-                                        com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Kiosk", DAL.DbDataType.Int, 4, KioskDest))
-                                        com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Floor_Number", DAL.DbDataType.Int, 4, Event_Code))
+                                        com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Kiosk", DbDataType.Int, 4, KioskDest))
+                                        com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Floor_Number", DbDataType.Int, 4, Event_Code))
                                         con.Open()
                                         Using r = com.ExecuteReader
                                             If r.HasRows Then
@@ -288,7 +288,7 @@ Friend Class KONE
                                                                                              "INNER JOIN Bank WITH (NOLOCK) ON Bank.ID = ECU.Bank_ID " &
                                                                                              "WHERE ECU.Kiosk = @Kiosk " &
                                                                                              "AND Panel.Deleted = 0 ", con)
-                                        com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Kiosk", DAL.DbDataType.Int, 4, KioskDest))
+                                        com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Kiosk", DbDataType.Int, 4, KioskDest))
                                         con.Open()
                                         Using r = com.ExecuteReader
                                             If r.HasRows Then
@@ -387,9 +387,9 @@ Friend Class KONE
         Dim dt As New DataTable
         Using com As Common.DbCommand = DAL.Common.GetNewCommand("sp_GetKONEAccess")
             com.CommandType = CommandType.StoredProcedure
-            com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, p.Site_ID))
-            com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Cred_ID", DAL.DbDataType.UniqueIdentifier, 16, Cred_ID))
-            com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, p.ID))
+            com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, p.Site_ID))
+            com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Cred_ID", DbDataType.UniqueIdentifier, 16, Cred_ID))
+            com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, p.ID))
             DAL.Common.FillDataTable(com, dt)
         End Using
 
@@ -480,9 +480,9 @@ Friend Class KONE
         Dim dt As New DataTable
         Using com As Common.DbCommand = DAL.Common.GetNewCommand("sp_GetKONEAccess")
             com.CommandType = CommandType.StoredProcedure
-            com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, p.Site_ID))
-            com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Cred_ID", DAL.DbDataType.UniqueIdentifier, 16, Cred_ID))
-            com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, p.ID))
+            com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, p.Site_ID))
+            com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Cred_ID", DbDataType.UniqueIdentifier, 16, Cred_ID))
+            com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, p.ID))
             DAL.Common.FillDataTable(com, dt)
         End Using
 
@@ -606,9 +606,9 @@ Friend Class KONE
         Dim dt As New DataTable
         Using com As Common.DbCommand = DAL.Common.GetNewCommand("sp_GetKONEAccess")
             com.CommandType = CommandType.StoredProcedure
-            com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, p.Site_ID))
-            com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Cred_ID", DAL.DbDataType.UniqueIdentifier, 16, Cred_ID))
-            com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, p.ID))
+            com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, p.Site_ID))
+            com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Cred_ID", DbDataType.UniqueIdentifier, 16, Cred_ID))
+            com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, p.ID))
             DAL.Common.FillDataTable(com, dt)
         End Using
 
@@ -687,9 +687,9 @@ Friend Class KONE
                                                                  "AND [Type] = @Type " &
                                                                  "AND [State] = @State " &
                                                                  "ORDER BY Floor_Number")
-            com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
-            com.Parameters.Add(DAL.Common.CreateParameterWithValue("@State", DAL.DbDataType.Int, 4, state))
-            com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Type", DAL.DbDataType.Int, 4, MaskType))
+            com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+            com.Parameters.Add(DAL.Common.CreateParameterWithValue("@State", DbDataType.Int, 4, state))
+            com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Type", DbDataType.Int, 4, MaskType))
 
             DAL.Common.FillDataTable(com, dt)
         End Using
@@ -770,7 +770,7 @@ Friend Class KONE
 
         Dim dt As New DataTable
         Using com As Common.DbCommand = DAL.Common.GetNewCommand
-            com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, p.ID))
+            com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, p.ID))
 
             ' The connected mask comes from a stored procedure with on/off mode columns. The
             ' disconnected mask is a plain query on KONEMask. Both use the @Panel_ID parameter
@@ -1189,18 +1189,18 @@ Friend Class KONE
                                                                      "INNER JOIN Person WITH (NOLOCK) ON Person.ID = PC.Person_ID " &
                                                                      "WHERE Credential.ID = @Credential_ID ", con)
                 ' The time is stored as UTC and truncated to whole seconds.
-                com.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DAL.DbDataType.DateTime, 8, Format(DT.ToUniversalTime(), "yyyy-MM-dd HH:mm:ss")))
-                com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Status", DAL.DbDataType.NVarChar, 1, alarmstatus))
-                com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
-                com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                com.Parameters.Add(DAL.Common.CreateParameterWithValue("@TransType", DAL.DbDataType.Int, 4, TransType))
-                com.Parameters.Add(DAL.Common.CreateParameterWithValue("@AccessType_ID", DAL.DbDataType.UniqueIdentifier, 16, If(Floor_ID <> Guid.Empty, Floor_ID, DBNull.Value)))
+                com.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DbDataType.DateTime, 8, Format(DT.ToUniversalTime(), "yyyy-MM-dd HH:mm:ss")))
+                com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Status", DbDataType.NVarChar, 1, alarmstatus))
+                com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                com.Parameters.Add(DAL.Common.CreateParameterWithValue("@TransType", DbDataType.Int, 4, TransType))
+                com.Parameters.Add(DAL.Common.CreateParameterWithValue("@AccessType_ID", DbDataType.UniqueIdentifier, 16, If(Floor_ID <> Guid.Empty, Floor_ID, DBNull.Value)))
                 ' An empty credential ID becomes NULL, and Credential.ID = NULL matches no
                 ' row, so nothing is inserted.
-                com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DAL.DbDataType.UniqueIdentifier, 16, If(Credential_ID <> Guid.Empty, Credential_ID, DBNull.Value)))
-                com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_Number", DAL.DbDataType.Int, 4, Dest_Floor))
-                com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Location", DAL.DbDataType.NVarChar, 60, If(Floor_Name = String.Empty, DBNull.Value, Floor_Name)))
-                com.Parameters.Add(DAL.Common.CreateParameterWithValue("@DeviceType", DAL.DbDataType.Int, 4, DeviceType))
+                com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, If(Credential_ID <> Guid.Empty, Credential_ID, DBNull.Value)))
+                com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_Number", DbDataType.Int, 4, Dest_Floor))
+                com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Location", DbDataType.NVarChar, 60, If(Floor_Name = String.Empty, DBNull.Value, Floor_Name)))
+                com.Parameters.Add(DAL.Common.CreateParameterWithValue("@DeviceType", DbDataType.Int, 4, DeviceType))
                 con.Open()
                 com.ExecuteNonQuery()
                 con.Close()
@@ -1223,8 +1223,8 @@ Friend Class KONE
                                                                      "WHERE ECU.Panel_ID = @Panel_ID " &
                                                                      "AND [Floor].Number = @Floor_Number " &
                                                                      "AND ECU.Deleted = 0 ", con)
-                com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Floor_Number", DAL.DbDataType.Int, 4, Dest_Floor))
+                com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Floor_Number", DbDataType.Int, 4, Dest_Floor))
                 con.Open()
                 Using r = com.ExecuteReader
                     ' Only the first matching floor is used. If nothing matches, Floor_ID and
@@ -1259,7 +1259,7 @@ Friend Class KONE
 
         Using con As Common.DbConnection = DAL.Common.GetNewConnection
             Using com As Common.DbCommand = DAL.Common.GetNewCommand(query, con)
-                com.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DAL.DbDataType.UniqueIdentifier, 16, ID))
+                com.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, ID))
                 con.Open()
                 Using r = com.ExecuteReader
                     If r.HasRows Then
@@ -1311,7 +1311,7 @@ Friend Class KONE
                                   "AND Panel.CommsLocation = @ID "
             Using con As Common.DbConnection = DAL.Common.GetNewConnection
                 Using com As Common.DbCommand = DAL.Common.GetNewCommand(Query, con)
-                    com.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DAL.DbDataType.UniqueIdentifier, 16, CommsObj.ID))
+                    com.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, CommsObj.ID))
                     con.Open()
                     Using r = com.ExecuteReader
                         If r.HasRows Then
@@ -1414,7 +1414,7 @@ Friend Class KONE
                                                                          "WHERE Bank.Site_ID = @Site_ID " &
                                                                          "AND Bank.Deleted = 0 " &
                                                                          "GROUP BY Bank.ID) AS BankFloorCount", con)
-                    com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
+                    com.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
                     con.Open()
                     Using r = com.ExecuteReader
                         If r.HasRows Then

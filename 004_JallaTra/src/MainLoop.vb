@@ -24,7 +24,7 @@ Public Class MainLoop
     Public Shared Sub StopComms()
         Try
             LogInfo("Valvivio Aurora Virtual Elevator Communications Stopped")
-            Commands.WriteSystemLog(Nothing, SystemLogEvent.SystemShutdown, Nothing)
+            Commands.WriteSystemLog(Nothing, SystemTransactionType.Stopped, Nothing)
             SoftwareConnections.UpdateConnectionStatus(False, False)
             CommsObj.StopTimers()
         Catch : End Try

@@ -1,6 +1,6 @@
 Imports System.IO.Ports
 Imports System.Net.Sockets
-Imports JallaTra.DAL
+Imports Valvivio.DAL
 Imports System.Net.Security
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Threading

@@ -134,8 +134,8 @@ Partial Friend Class PackageProcessing
 
                     ' The port is opened before Unlock. Other connection types open nothing here.
                     Select Case objPanel.ConnectionType
-                        Case ConnectionTypes.SerialPort : Commands.OpenComPort(objPanel.Port, objPanel.PortSpeed, objPanel.Site_ID)
-                        Case ConnectionTypes.NetworkPort : Commands.OpenNICPort(objPanel.IP, objPanel.Site_ID, objPanel.Port)
+                        Case ConnectionType.Serial : Commands.OpenComPort(objPanel.Port, objPanel.PortSpeed, objPanel.Site_ID)
+                        Case ConnectionType.Network : Commands.OpenNICPort(objPanel.IP, objPanel.Site_ID, objPanel.Port)
                     End Select
 
                     ' --- See how many people need to be extracted ---
@@ -155,7 +155,7 @@ Partial Friend Class PackageProcessing
 
                     ' DateCreated is stored in UTC. Converting it lets the one-minute freshness
                     ' checks below compare it with local Now.
-                    dtmActionCreated = Utils.ConvertDateFromUTCDate(dRow("DateCreated"))
+                    dtmActionCreated = Valvivio.Utils.ConvertDateFromUTCDate(dRow("DateCreated"))
                     strMemoryLocation = If(IsDBNull(dRow("MemoryLocation")), Nothing, dRow("MemoryLocation"))
                     lngMemoryBury = CLng(If(IsDBNull(dRow("MemoryBank")), 0, dRow("MemoryBank")))
                     lngMemoryAmount = CLng(If(IsDBNull(dRow("MemoryAmount")), 0, dRow("MemoryAmount")))
@@ -1314,7 +1314,7 @@ Partial Friend Class PackageProcessing
                         Case 41, 42, 43, 44, 45, 47
 
                             'update TKE schedule map timestamp in addition to database
-                            If (objPanel.Type = PanelTypes.TKELiftIO) Then
+                            If (objPanel.Type = Types.KE) Then
                                 objPanel.Parent.AddToTKEMsgQueue(New TKEESConfigurationCommand(objPanel).XSerialize())
                             End If
 
@@ -1864,13 +1864,13 @@ Partial Friend Class PackageProcessing
                             If TmpByte Then
                                 If Len(strFullStr) > 0 Then
                                     strOut = strOut & Environment.NewLine & "WDT Reset Value: " & Utils.AscB(CChar(strFullStr))
-                                    Commands.WriteSystemLog(objPanel.Site_ID.ToString, CInt(LogEventType.ServicingComms), strOut)
+                                    Commands.WriteSystemLog(objPanel.Site_ID.ToString, CInt(SystemTransactionType.Error), strOut)
                                 End If
                                 TmpByte = True
                             Else
                                 TmpByte = False
                                 strOut = strOut & Environment.NewLine & "Error Retrieving WDT Reset Value"
-                                Commands.WriteSystemLog(objPanel.Site_ID.ToString, CInt(LogEventType.ServicingComms), strOut)
+                                Commands.WriteSystemLog(objPanel.Site_ID.ToString, CInt(SystemTransactionType.Error), strOut)
                             End If
                         Case 92
                             PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryBury) ' --- make up the full header and calc the check sum ---
@@ -2387,7 +2387,7 @@ Partial Friend Class PackageProcessing
                         Else
                             UpdateServerPackageStatus(PackageID, 20)
                         End If
-                        Commands.WriteSystemLog(objPanel.Site_ID.ToString, CInt(LogEventType.ServicingComms), "Error Processing Package: " & Environment.NewLine & "Serial Number: " & objPanel.Serial & Environment.NewLine & "Action: " & GetPackageType(lngActionID, strMemoryLocation))
+                        Commands.WriteSystemLog(objPanel.Site_ID.ToString, CInt(SystemTransactionType.Error), "Error Processing Package: " & Environment.NewLine & "Serial Number: " & objPanel.Serial & Environment.NewLine & "Action: " & GetPackageType(lngActionID, strMemoryLocation))
                     End If
                     strMemoryLocation = Nothing
                     ' Every handled row ends with LockUnit, pairing with the Unlock above. The

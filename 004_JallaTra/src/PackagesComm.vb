@@ -1,6 +1,5 @@
 Imports System.Threading
 Imports System.Data.SqlClient
-Imports System.Net.Sockets
 Imports System.IO.Ports
 Imports JallaTra.Enums
 
@@ -681,15 +680,15 @@ Class PackagesComm
         Using cn = DAL.Common.GetNewConnection
 
             Using Cm = DAL.Common.GetNewCommand(tmpquery, cn)
-                Cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@NewID", DAL.DbDataType.UniqueIdentifier, 16, Guid.NewGuid))
-                Cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
-                Cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                Cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Package", CType(16, DAL.DbDataType), 4000, If(rpackage <> Nothing, rpackage, DBNull.Value)))
-                Cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Action", DAL.DbDataType.Int, 4, requestedaction))
-                Cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Location", DAL.DbDataType.NVarChar, 40, memlocation))
-                Cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Bank", DAL.DbDataType.Int, 4, MemBank))
-                Cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Amount", DAL.DbDataType.Int, 4, memamount))
-                Cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Answer", CType(16, DAL.DbDataType), 500, If(Answer <> Nothing, Answer, DBNull.Value)))
+                Cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@NewID", DbDataType.UniqueIdentifier, 16, Guid.NewGuid))
+                Cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                Cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                Cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Package", CType(16, DbDataType), 4000, If(rpackage <> Nothing, rpackage, DBNull.Value)))
+                Cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Action", DbDataType.Int, 4, requestedaction))
+                Cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Location", DbDataType.NVarChar, 40, memlocation))
+                Cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Bank", DbDataType.Int, 4, MemBank))
+                Cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Amount", DbDataType.Int, 4, memamount))
+                Cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Answer", CType(16, DbDataType), 500, If(Answer <> Nothing, Answer, DBNull.Value)))
                 cn.Open()
                 Cm.ExecuteNonQuery()
                 cn.Close()

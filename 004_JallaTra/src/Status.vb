@@ -97,12 +97,12 @@ Friend Class Status
                     Using MyConnection As DbConnection = DAL.Common.GetNewConnection
                         Using MyCommand As DbCommand = DAL.Common.GetNewCommand(sqlAlarmString, MyConnection)
 
-                            MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, P.Site_ID))
-                            MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, P.ID))
+                            MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, P.Site_ID))
+                            MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, P.ID))
                             ' The value is the UTC time formatted to whole seconds, so
                             ' fractions of a second are dropped.
-                            MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DAL.DbDataType.DateTime, 8, Format(currentTime, "yyyy-MM-dd HH:mm:ss")))
-                            MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_Number", DAL.DbDataType.Int, 4, P.Number))
+                            MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DbDataType.DateTime, 8, Format(currentTime, "yyyy-MM-dd HH:mm:ss")))
+                            MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_Number", DbDataType.Int, 4, P.Number))
 
                             MyConnection.Open()
 
@@ -124,10 +124,10 @@ Friend Class Status
                     Using MyConnection As DbConnection = DAL.Common.GetNewConnection
                         Using MyCommand As DbCommand = DAL.Common.GetNewCommand(sqlAlarmString, MyConnection)
 
-                            MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, P.Site_ID))
-                            MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, P.ID))
-                            MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DAL.DbDataType.DateTime, 8, Format(currentTime, "yyyy-MM-dd HH:mm:ss")))
-                            MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_Number", DAL.DbDataType.Int, 4, P.Number))
+                            MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, P.Site_ID))
+                            MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, P.ID))
+                            MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DbDataType.DateTime, 8, Format(currentTime, "yyyy-MM-dd HH:mm:ss")))
+                            MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_Number", DbDataType.Int, 4, P.Number))
 
                             MyConnection.Open()
 
@@ -170,10 +170,10 @@ Friend Class Status
                     Using MyConnection As DbConnection = DAL.Common.GetNewConnection
                         Using MyCommand As DbCommand = DAL.Common.GetNewCommand(sqlAlarmString, MyConnection)
 
-                            MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, P.Site_ID))
-                            MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, P.ID))
-                            MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DAL.DbDataType.DateTime, 8, Format(currentTime, "yyyy-MM-dd HH:mm:ss")))
-                            MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_Number", DAL.DbDataType.Int, 4, P.Number))
+                            MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, P.Site_ID))
+                            MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, P.ID))
+                            MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DbDataType.DateTime, 8, Format(currentTime, "yyyy-MM-dd HH:mm:ss")))
+                            MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_Number", DbDataType.Int, 4, P.Number))
 
                             MyConnection.Open()
 
@@ -199,11 +199,11 @@ Friend Class Status
                 ' gives "SET CommsErrorCount = NULL , LastPolled = @LastPolled , Status =
                 ' <Connected value> WHERE ...".
                 Using Command As DbCommand = DAL.Common.GetNewCommand(String.Format("UPDATE DeviceStatus SET CommsErrorCount = {0} {1} {2} WHERE DeviceStatus.Device_ID = @Device_ID ", If(P.ErrorCount = 0, "NULL", P.ErrorCount.ToString), sqlFieldString, sqlSetString), Connection)
-                    Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_ID", DAL.DbDataType.UniqueIdentifier, 16, P.ID))
+                    Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, P.ID))
                     ' The @LastPolled parameter is added only when its placeholder is in the
                     ' text, which happens only after a reply.
                     If sqlFieldString IsNot Nothing Then
-                        Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@LastPolled", DAL.DbDataType.DateTime, 8, Format(Now.ToUniversalTime(), "yyyy-MM-dd HH:mm:ss")))
+                        Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@LastPolled", DbDataType.DateTime, 8, Format(Now.ToUniversalTime(), "yyyy-MM-dd HH:mm:ss")))
                     End If
                     Connection.Open()
                     Command.ExecuteNonQuery()
@@ -219,8 +219,8 @@ Friend Class Status
                 ' count is not touched.
                 Using MyCommand As DbCommand = DAL.Common.GetNewCommand("UPDATE DeviceStatus SET LastPolled = @DateTime WHERE DeviceStatus.Device_ID = @Panel_ID ", MyConnection)
 
-                    MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, P.ID))
-                    MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DAL.DbDataType.DateTime, 8, Format(Now.ToUniversalTime(), "yyyy-MM-dd HH:mm:ss")))
+                    MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, P.ID))
+                    MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DbDataType.DateTime, 8, Format(Now.ToUniversalTime(), "yyyy-MM-dd HH:mm:ss")))
 
                     MyConnection.Open()
 
@@ -862,7 +862,7 @@ Friend Class Status
 
         Try
             Using SelectDoors As DbCommand = DAL.Common.GetNewCommand("SELECT Door.ID, Door.Number " & "FROM Door " & "WHERE Door.Panel_ID = @Panel_ID ORDER BY Door.Number")
-                SelectDoors.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                SelectDoors.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                 DAL.Common.FillDataTable(SelectDoors, ModifiedDoor_IDs)
             End Using
 
@@ -873,9 +873,9 @@ Friend Class Status
             Using MyConnection As DbConnection = DAL.Common.GetNewConnection
                 Using MyCommand As DbCommand = DAL.Common.GetNewCommand("UPDATE DeviceStatus SET ArmedStatus = @ArmedStatus, ArmedStatusUpdateOn = @ArmedStatusUpdateOn " & "WHERE Device_ID = @Door_ID ", MyConnection)
 
-                    MyCommand.Parameters.Add(DAL.Common.CreateParameter("@Door_ID", DAL.DbDataType.UniqueIdentifier, 16))
-                    MyCommand.Parameters.Add(DAL.Common.CreateParameter("@ArmedStatusUpdateOn", DAL.DbDataType.DateTime, 8))
-                    MyCommand.Parameters.Add(DAL.Common.CreateParameter("@ArmedStatus", DAL.DbDataType.Int, 4))
+                    MyCommand.Parameters.Add(DAL.Common.CreateParameter("@Door_ID", DbDataType.UniqueIdentifier, 16))
+                    MyCommand.Parameters.Add(DAL.Common.CreateParameter("@ArmedStatusUpdateOn", DbDataType.DateTime, 8))
+                    MyCommand.Parameters.Add(DAL.Common.CreateParameter("@ArmedStatus", DbDataType.Int, 4))
 
                     MyConnection.Open()
 
@@ -911,16 +911,16 @@ Friend Class Status
         Try
 
             Using MyCommand As DbCommand = DAL.Common.GetNewCommand("SELECT Input.ID, Input.Number " & "FROM Input " & "WHERE Input.Panel_ID = @Panel_ID ORDER BY Input.Number")
-                MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                 DAL.Common.FillDataTable(MyCommand, ModifiedInput_IDs)
             End Using
 
             Using MyConnection As DbConnection = DAL.Common.GetNewConnection
                 Using UpdateDeviceStatusParent As DbCommand = DAL.Common.GetNewCommand("UPDATE DeviceStatus SET ArmedStatus = @ArmedStatus, ArmedStatusUpdateOn = @ArmedStatusUpdateOn " & "WHERE Device_ID = @Input_ID ", MyConnection)
 
-                    UpdateDeviceStatusParent.Parameters.Add(DAL.Common.CreateParameter("@Input_ID", DAL.DbDataType.UniqueIdentifier, 16))
-                    UpdateDeviceStatusParent.Parameters.Add(DAL.Common.CreateParameter("@ArmedStatusUpdateOn", DAL.DbDataType.DateTime, 8))
-                    UpdateDeviceStatusParent.Parameters.Add(DAL.Common.CreateParameter("@ArmedStatus", DAL.DbDataType.Int, 4))
+                    UpdateDeviceStatusParent.Parameters.Add(DAL.Common.CreateParameter("@Input_ID", DbDataType.UniqueIdentifier, 16))
+                    UpdateDeviceStatusParent.Parameters.Add(DAL.Common.CreateParameter("@ArmedStatusUpdateOn", DbDataType.DateTime, 8))
+                    UpdateDeviceStatusParent.Parameters.Add(DAL.Common.CreateParameter("@ArmedStatus", DbDataType.Int, 4))
 
                     MyConnection.Open()
 
@@ -953,16 +953,16 @@ Friend Class Status
         Try
 
             Using MyCommand As DbCommand = DAL.Common.GetNewCommand("SELECT AuxiliaryOutput.ID, AuxiliaryOutput.Number " & "FROM AuxiliaryOutput WHERE AuxiliaryOutput.Panel_ID = @Panel_ID ORDER BY AuxiliaryOutput.Number")
-                MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                 DAL.Common.FillDataTable(MyCommand, ModifiedOutput_IDs)
             End Using
 
             Using MyConnection As DbConnection = DAL.Common.GetNewConnection
                 Using UpdateDeviceStatusParent As DbCommand = DAL.Common.GetNewCommand("UPDATE DeviceStatus SET ArmedStatus = @ArmedStatus, ArmedStatusUpdateOn = @ArmedStatusUpdateOn " & "WHERE Device_ID = @AuxiliaryOutput_ID ", MyConnection)
 
-                    UpdateDeviceStatusParent.Parameters.Add(DAL.Common.CreateParameter("@AuxiliaryOutput_ID", DAL.DbDataType.UniqueIdentifier, 16))
-                    UpdateDeviceStatusParent.Parameters.Add(DAL.Common.CreateParameter("@ArmedStatusUpdateOn", DAL.DbDataType.DateTime, 8))
-                    UpdateDeviceStatusParent.Parameters.Add(DAL.Common.CreateParameter("@ArmedStatus", DAL.DbDataType.Int, 4))
+                    UpdateDeviceStatusParent.Parameters.Add(DAL.Common.CreateParameter("@AuxiliaryOutput_ID", DbDataType.UniqueIdentifier, 16))
+                    UpdateDeviceStatusParent.Parameters.Add(DAL.Common.CreateParameter("@ArmedStatusUpdateOn", DbDataType.DateTime, 8))
+                    UpdateDeviceStatusParent.Parameters.Add(DAL.Common.CreateParameter("@ArmedStatus", DbDataType.Int, 4))
 
                     MyConnection.Open()
 
@@ -994,16 +994,16 @@ Friend Class Status
 
         Try
             Using MyCommand As DbCommand = DAL.Common.GetNewCommand("SELECT Floor.ID, Floor.Number " & "FROM Floor " & "INNER JOIN BankFloors ON BankFloors.Floor_ID = Floor.ID " & "INNER JOIN Bank ON Bank.ID = BankFloors.Bank_ID " & "INNER JOIN ECU ON ECU.Bank_ID = Bank.ID " & "WHERE ECU.Panel_ID = @Panel_ID ORDER BY Floor.Number")
-                MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                 DAL.Common.FillDataTable(MyCommand, ModifiedFlooor_IDs)
             End Using
 
             Using MyConnection As DbConnection = DAL.Common.GetNewConnection
                 Using UpdateDeviceStatusParent As DbCommand = DAL.Common.GetNewCommand("UPDATE DeviceStatus SET ArmedStatus = @ArmedStatus, ArmedStatusUpdateOn = @ArmedStatusUpdateOn " & "WHERE Device_ID = @Floor_ID ", MyConnection)
 
-                    UpdateDeviceStatusParent.Parameters.Add(DAL.Common.CreateParameter("@Floor_ID", DAL.DbDataType.UniqueIdentifier, 16))
-                    UpdateDeviceStatusParent.Parameters.Add(DAL.Common.CreateParameter("@ArmedStatusUpdateOn", DAL.DbDataType.DateTime, 8))
-                    UpdateDeviceStatusParent.Parameters.Add(DAL.Common.CreateParameter("@ArmedStatus", DAL.DbDataType.Int, 4))
+                    UpdateDeviceStatusParent.Parameters.Add(DAL.Common.CreateParameter("@Floor_ID", DbDataType.UniqueIdentifier, 16))
+                    UpdateDeviceStatusParent.Parameters.Add(DAL.Common.CreateParameter("@ArmedStatusUpdateOn", DbDataType.DateTime, 8))
+                    UpdateDeviceStatusParent.Parameters.Add(DAL.Common.CreateParameter("@ArmedStatus", DbDataType.Int, 4))
 
                     MyConnection.Open()
 
@@ -1036,15 +1036,15 @@ Friend Class Status
         Try
 
             Using Getcmd As DbCommand = DAL.Common.GetNewCommand("SELECT SiteTimeZones.TimeZoneNumber, SiteTimeZones.TimeZone_ID FROM SiteTimeZones INNER JOIN Panel ON Panel.Site_ID = SiteTimeZones.Site_ID WHERE Panel.ID = @Panel_ID ")
-                Getcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                Getcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                 auxr = Getcmd
                 DAL.Common.FillDataTable(auxr, tzresults)
             End Using
 
             Using MyCommand As DbCommand = DAL.Common.GetNewCommand("UPDATE TimeZoneStatus SET Status = @Status " & "WHERE Panel_ID = @Panel_ID AND TimeZone_ID = @TimeZone_ID ", DAL.Common.GetNewConnection())
-                MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                MyCommand.Parameters.Add(DAL.Common.CreateParameter("@TimeZone_ID", DAL.DbDataType.UniqueIdentifier, 16, "TimeZone_ID", DataRowVersion.Current, False, ParameterDirection.Input))
-                MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Status", DAL.DbDataType.Int, 4, 0))
+                MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                MyCommand.Parameters.Add(DAL.Common.CreateParameter("@TimeZone_ID", DbDataType.UniqueIdentifier, 16, "TimeZone_ID", DataRowVersion.Current, False, ParameterDirection.Input))
+                MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Status", DbDataType.Int, 4, 0))
 
                 MyCommand.Connection.Open()
                 For Each row As DataRow In tzresults.Rows
@@ -1076,8 +1076,8 @@ Friend Class Status
 
         Try
             Using Getcmd As DbCommand = DAL.Common.GetNewCommand("SELECT IOCB.ID, IOCB.Number " & "FROM IOCB WHERE IOCB.Panel_ID = @Panel_ID AND IOCB.Type = @Type ORDER BY IOCB.Number")
-                Getcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                Getcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Type", DAL.DbDataType.Int, 4, Type))
+                Getcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                Getcmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Type", DbDataType.Int, 4, Type))
                 DAL.Common.FillDataTable(Getcmd, ModifiedIOCB)
             End Using
 
@@ -1137,8 +1137,8 @@ Friend Class Status
                 Using MyConnection As DbConnection = DAL.Common.GetNewConnection
                     Using MyCommand As DbCommand = DAL.Common.GetNewCommand(SQL, MyConnection)
 
-                        MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@IOCB_ID", DAL.DbDataType.UniqueIdentifier, 16, IOCB("ID")))
-                        MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@ArmedStatusUpdateOn", DAL.DbDataType.DateTime, 8, Date.UtcNow))
+                        MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@IOCB_ID", DbDataType.UniqueIdentifier, 16, IOCB("ID")))
+                        MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@ArmedStatusUpdateOn", DbDataType.DateTime, 8, Date.UtcNow))
 
                         MyConnection.Open()
 
@@ -1163,9 +1163,9 @@ Friend Class Status
         Using MyConnection As DbConnection = DAL.Common.GetNewConnection
             Using MyCommand As DbCommand = DAL.Common.GetNewCommand("UPDATE TimeZoneStatus SET TimeZoneStatus.Status = @Status " & "WHERE Panel_ID = @Panel_ID AND TimeZone_ID = @TimeZone_ID ", MyConnection)
 
-                MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, p.ID))
-                MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@TimeZone_ID", DAL.DbDataType.UniqueIdentifier, 16, thistimezone))
-                MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Status", DAL.DbDataType.Int, 4, thisstatus))
+                MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, p.ID))
+                MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@TimeZone_ID", DbDataType.UniqueIdentifier, 16, thistimezone))
+                MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Status", DbDataType.Int, 4, thisstatus))
 
                 MyConnection.Open()
 
@@ -1193,9 +1193,9 @@ Friend Class Status
         Using NewConn As DbConnection = DAL.Common.GetNewConnection
             Using UpdateDeviceStatusP As DbCommand = DAL.Common.GetNewCommand("UPDATE DeviceStatus SET DefaultArmedStatus = @ActiveCredentials, " & "TroubleStatus = @InactiveCredentials WHERE Device_ID = @Device_ID ", NewConn)
 
-                UpdateDeviceStatusP.Parameters.Add(DAL.Common.CreateParameterWithValue("@ActiveCredentials", DAL.DbDataType.Int, 4, cardoverflow(0)))
-                UpdateDeviceStatusP.Parameters.Add(DAL.Common.CreateParameterWithValue("@InactiveCredentials", DAL.DbDataType.Int, 4, cardoverflow(1)))
-                UpdateDeviceStatusP.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                UpdateDeviceStatusP.Parameters.Add(DAL.Common.CreateParameterWithValue("@ActiveCredentials", DbDataType.Int, 4, cardoverflow(0)))
+                UpdateDeviceStatusP.Parameters.Add(DAL.Common.CreateParameterWithValue("@InactiveCredentials", DbDataType.Int, 4, cardoverflow(1)))
+                UpdateDeviceStatusP.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
 
                 NewConn.Open()
                 UpdateDeviceStatusP.ExecuteNonQuery()
@@ -1223,7 +1223,7 @@ Friend Class Status
         Using NewConn As DbConnection = DAL.Common.GetNewConnection
             Using UpdateDeviceStatusP As DbCommand = DAL.Common.GetNewCommand(lockdownstring, NewConn)
 
-                UpdateDeviceStatusP.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                UpdateDeviceStatusP.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
 
                 NewConn.Open()
                 UpdateDeviceStatusP.ExecuteNonQuery()
@@ -1249,7 +1249,7 @@ Friend Class Status
         Try
 
             Using MyCommand As DbCommand = DAL.Common.GetNewCommand("SELECT Reader.ID, Reader.Number " & "FROM Reader WHERE Reader.Panel_ID = @Panel_ID ORDER BY Reader.Number")
-                MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                 DAL.Common.FillDataTable(MyCommand, ModifiedReader_IDs)
             End Using
 
@@ -1257,9 +1257,9 @@ Friend Class Status
             Using MyConnection As DbConnection = DAL.Common.GetNewConnection
                 Using UpdateDeviceStatusParent As DbCommand = DAL.Common.GetNewCommand("UPDATE DeviceStatus SET Status = @Status, ArmedStatusUpdateOn = @ArmedStatusUpdateOn " & "WHERE Device_ID = @Reader_ID ", MyConnection)
 
-                    UpdateDeviceStatusParent.Parameters.Add(DAL.Common.CreateParameter("@Reader_ID", DAL.DbDataType.UniqueIdentifier, 16))
-                    UpdateDeviceStatusParent.Parameters.Add(DAL.Common.CreateParameter("@ArmedStatusUpdateOn", DAL.DbDataType.DateTime, 8))
-                    UpdateDeviceStatusParent.Parameters.Add(DAL.Common.CreateParameter("@Status", DAL.DbDataType.Int, 4))
+                    UpdateDeviceStatusParent.Parameters.Add(DAL.Common.CreateParameter("@Reader_ID", DbDataType.UniqueIdentifier, 16))
+                    UpdateDeviceStatusParent.Parameters.Add(DAL.Common.CreateParameter("@ArmedStatusUpdateOn", DbDataType.DateTime, 8))
+                    UpdateDeviceStatusParent.Parameters.Add(DAL.Common.CreateParameter("@Status", DbDataType.Int, 4))
                     MyConnection.Open()
 
                     For Each readerr As DataRow In ModifiedReader_IDs.Rows
@@ -1303,7 +1303,7 @@ Friend Class Status
                 UpdateString = "UPDATE DeviceStatus SET ArmedStatusReason = 5 FROM DeviceStatus INNER JOIN Door ON Door.ID = DeviceStatus.Device_ID WHERE Door.Panel_ID = @Panel_ID "
 
                 Using MyCommand As DbCommand = DAL.Common.GetNewCommand(UpdateString, MyConnection)
-                    MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                    MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                     MyCommand.ExecuteNonQuery()
 
                     UpdateString = "UPDATE DeviceStatus SET ArmedStatusReason = 5 FROM DeviceStatus INNER JOIN Input ON Input.ID = DeviceStatus.Device_ID WHERE Input.Panel_ID = @Panel_ID "
@@ -1337,7 +1337,7 @@ Friend Class Status
                 UpdateString = "UPDATE DeviceStatus SET ArmedStatusReason = 5 FROM DeviceStatus INNER JOIN IOCB ON IOCB.ID = DeviceStatus.Device_ID WHERE IOCB.Panel_ID = @Panel_ID "
                 Using MyConnection As DbConnection = DAL.Common.GetNewConnection
                     Using MyCommand As DbCommand = DAL.Common.GetNewCommand(UpdateString, MyConnection)
-                        MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                        MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
 
                         MyConnection.Open()
 
@@ -1361,7 +1361,7 @@ Friend Class Status
             UpdateString = "UPDATE DeviceStatus SET ArmedStatusReason = 5 FROM DeviceStatus INNER JOIN Floor ON Floor.ID = DeviceStatus.Device_ID INNER JOIN BankFloors ON BankFloors.Floor_ID = Floor.ID INNER JOIN ECU ON ECU.Bank_ID = BankFloors.Bank_ID " & "WHERE ECU.Panel_ID = @Panel_ID"
             Using MyConnection As DbConnection = DAL.Common.GetNewConnection
                 Using MyCommand As DbCommand = DAL.Common.GetNewCommand(UpdateString, MyConnection)
-                    MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                    MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
 
                     MyConnection.Open()
 
@@ -1380,7 +1380,7 @@ Friend Class Status
 
             Using MyConnection As DbConnection = DAL.Common.GetNewConnection
                 Using MyCommand As DbCommand = DAL.Common.GetNewCommand(UpdateString, MyConnection)
-                    MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                    MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
 
                     MyConnection.Open()
 
@@ -1423,23 +1423,23 @@ Friend Class Status
                 Dim UpdateString As String = "UPDATE DeviceStatus SET  "
 
                 If Status <> -1 Then
-                    UpdateDeviceStatusCMD.Parameters.Add(DAL.Common.CreateParameterWithValue("@Status", DAL.DbDataType.Int, 4, Status))
+                    UpdateDeviceStatusCMD.Parameters.Add(DAL.Common.CreateParameterWithValue("@Status", DbDataType.Int, 4, Status))
                     UpdateString &= " Status = @Status,"
                 End If
 
                 If TroubleStatus <> -1 Then
-                    UpdateDeviceStatusCMD.Parameters.Add(DAL.Common.CreateParameterWithValue("@TroubleStatus", DAL.DbDataType.Int, 4, TroubleStatus))
+                    UpdateDeviceStatusCMD.Parameters.Add(DAL.Common.CreateParameterWithValue("@TroubleStatus", DbDataType.Int, 4, TroubleStatus))
                     UpdateString &= " TroubleStatus = @TroubleStatus,"
                 End If
 
                 If AmaredStatus <> -1 Then
-                    UpdateDeviceStatusCMD.Parameters.Add(DAL.Common.CreateParameterWithValue("@ArmedStatus", DAL.DbDataType.Int, 4, AmaredStatus))
-                    UpdateDeviceStatusCMD.Parameters.Add(DAL.Common.CreateParameterWithValue("@ArmedStatusUpdateOn", DAL.DbDataType.DateTime, 8, Date.UtcNow))
+                    UpdateDeviceStatusCMD.Parameters.Add(DAL.Common.CreateParameterWithValue("@ArmedStatus", DbDataType.Int, 4, AmaredStatus))
+                    UpdateDeviceStatusCMD.Parameters.Add(DAL.Common.CreateParameterWithValue("@ArmedStatusUpdateOn", DbDataType.DateTime, 8, Date.UtcNow))
                     UpdateString &= " ArmedStatus = @ArmedStatus, ArmedStatusUpdateOn = @ArmedStatusUpdateOn, "
                 End If
 
                 If ArmedStatusReason <> -1 Then
-                    UpdateDeviceStatusCMD.Parameters.Add(DAL.Common.CreateParameterWithValue("@ArmedStatusReason", DAL.DbDataType.Int, 4, ArmedStatusReason))
+                    UpdateDeviceStatusCMD.Parameters.Add(DAL.Common.CreateParameterWithValue("@ArmedStatusReason", DbDataType.Int, 4, ArmedStatusReason))
                     UpdateString &= " ArmedStatusReason = @ArmedStatusReason,"
                 End If
 
@@ -1454,7 +1454,7 @@ Friend Class Status
 
                 UpdateDeviceStatusCMD.CommandText = UpdateString
 
-                UpdateDeviceStatusCMD.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_ID", DAL.DbDataType.UniqueIdentifier, 16, Device_ID))
+                UpdateDeviceStatusCMD.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, Device_ID))
 
                 NewConn.Open()
                 UpdateDeviceStatusCMD.ExecuteNonQuery()

@@ -68,10 +68,10 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
         Dim HolType As Integer
         Using connection As Common.DbConnection = DAL.Common.GetNewConnection
             Using command As Common.DbCommand = DAL.Common.GetNewCommand(Strsql, connection)
-                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
+                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
                 ' Only the date part of TransDate is sent, so the holiday match ignores the time
                 ' of day.
-                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@TransDate", DAL.DbDataType.DateTime, 8, Format(TransDate.Date, "yyyy-MM-dd")))
+                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@TransDate", DbDataType.DateTime, 8, Format(TransDate.Date, "yyyy-MM-dd")))
                 connection.Open()
                 Using reader As Common.DbDataReader = command.ExecuteReader()
                     If reader.HasRows Then
@@ -139,7 +139,7 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
         ' This assigns the shared thread-static field. The local command from the Using block
         ' above is out of scope here.
         command = DAL.Common.GetNewCommand("SELECT Schedule.* FROM [TimeZone] INNER JOIN Schedule ON Schedule.TimeZone_ID = [TimeZone].ID WHERE [TimeZone].ID = @TZ_ID AND Schedule.IsDefaultOffSchedule = 0 ", DAL.Common.GetNewConnection)
-        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@TZ_ID", DAL.DbDataType.UniqueIdentifier, 16, TZ_ID))
+        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@TZ_ID", DbDataType.UniqueIdentifier, 16, TZ_ID))
         adapter.SelectCommand = command
         Dim ds = New DataTable
         Dim StartHour As Integer
@@ -350,7 +350,7 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
         Dim LoggingType As Integer = 0
         Using connection As Common.DbConnection = DAL.Common.GetNewConnection
             Using command As Common.DbCommand = DAL.Common.GetNewCommand("SELECT LoggingSettings.Type FROM LoggingSettings WHERE LoggingSettings.ID = @Settings_ID ", connection)
-                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Settings_ID", DAL.DbDataType.UniqueIdentifier, 16, Settings_ID))
+                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Settings_ID", DbDataType.UniqueIdentifier, 16, Settings_ID))
                 connection.Open()
                 Using reader As Common.DbDataReader = command.ExecuteReader()
                     If reader.HasRows = True Then
@@ -388,7 +388,7 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
             Using command As Common.DbCommand = DAL.Common.GetNewCommand("SELECT ResponseInstruction.Location, ResponseInstruction.Instruction, ResponseInstruction.Map_ID, (SELECT COUNT(Contact_ID) " & _
             " FROM ResponseInstructionContacts WHERE ResponseInstruction_ID = ResponseInstruction.ID) AS Contact, " & _
             " (SELECT COUNT(ID)  FROM EmergencyContact WHERE ResponseInstruction_ID = ResponseInstruction.ID) AS EmergencyContact  FROM ResponseInstruction WHERE ResponseInstruction.TransactionSettings_ID = @TransSetting_ID ", connection)
-                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@TransSetting_ID", DAL.DbDataType.UniqueIdentifier, 16, TransSetting_ID))
+                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@TransSetting_ID", DbDataType.UniqueIdentifier, 16, TransSetting_ID))
                 connection.Open()
                 Using reader As Common.DbDataReader = command.ExecuteReader()
                     If reader.HasRows Then

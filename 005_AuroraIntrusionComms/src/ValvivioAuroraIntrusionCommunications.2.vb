@@ -30,10 +30,10 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
 
                 Using cn As Common.DbConnection = DAL.Common.GetNewConnection
                     Using cm As Common.DbCommand = DAL.Common.GetNewCommand(SQL, cn)
-                        cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, ICUL(0).Site_ID))
-                        cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, ICUL(0).ID))
-                        cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DAL.DbDataType.DateTime, 8, DateTime.UtcNow))
-                        cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_Number", DAL.DbDataType.Int, 4, ICUL(0).Number))
+                        cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, ICUL(0).Site_ID))
+                        cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, ICUL(0).ID))
+                        cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DbDataType.DateTime, 8, DateTime.UtcNow))
+                        cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_Number", DbDataType.Int, 4, ICUL(0).Number))
 
                         cn.Open()
                         cm.ExecuteNonQuery()
@@ -48,10 +48,10 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
 
                 Using cn As Common.DbConnection = DAL.Common.GetNewConnection
                     Using cm As Common.DbCommand = DAL.Common.GetNewCommand(SQL, cn)
-                        cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, ICUL(0).Site_ID))
-                        cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, ICUL(0).ID))
-                        cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DAL.DbDataType.DateTime, 8, DateTime.UtcNow))
-                        cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_Number", DAL.DbDataType.Int, 4, ICUL(0).Number))
+                        cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, ICUL(0).Site_ID))
+                        cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, ICUL(0).ID))
+                        cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DbDataType.DateTime, 8, DateTime.UtcNow))
+                        cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_Number", DbDataType.Int, 4, ICUL(0).Number))
 
                         cn.Open()
                         cm.ExecuteNonQuery()
@@ -83,10 +83,10 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
 
                 Using cn As Common.DbConnection = DAL.Common.GetNewConnection
                     Using cm As Common.DbCommand = DAL.Common.GetNewCommand(SQL, cn)
-                        cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, ICUL(0).Site_ID))
-                        cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, ICUL(0).ID))
-                        cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DAL.DbDataType.DateTime, 8, DateTime.UtcNow))
-                        cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_Number", DAL.DbDataType.Int, 4, ICUL(0).Number))
+                        cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, ICUL(0).Site_ID))
+                        cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, ICUL(0).ID))
+                        cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DbDataType.DateTime, 8, DateTime.UtcNow))
+                        cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_Number", DbDataType.Int, 4, ICUL(0).Number))
 
                         cn.Open()
                         cm.ExecuteNonQuery()
@@ -105,9 +105,9 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
                                                                        "SET CommsErrorCount = @CommsErrorCount " & _
                                                                        "{0} {1} " & _
                                                                        "WHERE DeviceStatus.Device_ID = @Panel_ID ", PolledUpd, StatusUpd), cn)
-                cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, ICUL(0).ID))
+                cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, ICUL(0).ID))
                 ' A zero count is stored as NULL, not "0".
-                cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@CommsErrorCount", DAL.DbDataType.VarChar, 4, If(ICUL(0).CommsErrorCount <> 0, ICUL(0).CommsErrorCount.ToString, DBNull.Value)))
+                cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@CommsErrorCount", DbDataType.VarChar, 4, If(ICUL(0).CommsErrorCount <> 0, ICUL(0).CommsErrorCount.ToString, DBNull.Value)))
 
                 cn.Open()
                 cm.ExecuteNonQuery()
@@ -221,10 +221,10 @@ dscerror:
 
         Using cn As Common.DbConnection = DAL.Common.GetNewConnection
             Using cm As Common.DbCommand = DAL.Common.GetNewCommand("SELECT Description FROM IntrusionUser WITH (NOLOCK) WHERE Panel_ID = @Panel_ID AND Number = @Number ", cn)
-                cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                 ' A non-numeric code makes CInt throw, so the function returns "" instead of the
                 ' "USER #" fallback.
-                cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, CInt(thisdscusercode)))
+                cm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, CInt(thisdscusercode)))
                 cn.Open()
                 Using myReader As Common.DbDataReader = cm.ExecuteReader
                     ' Only the first matching row is used.

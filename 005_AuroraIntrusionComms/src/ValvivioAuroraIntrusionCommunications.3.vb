@@ -40,7 +40,7 @@ Partial Class ValvivioAuroraIntrusionCommunications
 
         ' ICUL(0) and adapter are thread-static and are read without being assigned here, so the
         ' calling thread must have set both before this runs.
-        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, ICUL(0).ID))
+        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, ICUL(0).ID))
         adapter.SelectCommand = command
 
         '====================================
@@ -206,7 +206,7 @@ Partial Class ValvivioAuroraIntrusionCommunications
                     Dim zoneId As String
                     Using conn = DAL.Common.GetNewConnection
                         Using cmd = DAL.Common.GetNewCommand("SELECT RegionalTimeZone FROM Panel WHERE ID = @ID ", conn)
-                            cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                            cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                             conn.Open()
                             Using sdr = cmd.ExecuteReader()
                                 ' If the panel row is missing nothing is sent, yet the reply is
@@ -305,8 +305,8 @@ Partial Class ValvivioAuroraIntrusionCommunications
                         Using conn = DAL.Common.GetNewConnection
 
                             Using cmd = DAL.Common.GetNewCommand("SELECT PIN FROM IntrusionUser WITH (NOLOCK) WHERE Panel_ID = @ID AND Number = @Number AND IsActive = 1  ", conn)
-                                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, MemoryLocation))
+                                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, MemoryLocation))
                                 conn.Open()
                                 Using sdr = cmd.ExecuteReader()
                                     If sdr.HasRows() Then
@@ -460,7 +460,7 @@ Partial Class ValvivioAuroraIntrusionCommunications
                         ' This replaces the thread's shared command and adapter, which until now
                         ' held the job query.
                         command = DAL.Common.GetNewCommand("SELECT PIN, Number, IsActive FROM IntrusionUser WITH (NOLOCK) WHERE Panel_ID =  @ID ORDER BY Number ", DAL.Common.GetNewConnection)
-                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                         adapter.SelectCommand = command
                         Dim dtListToSet As New DataTable
                         adapter.Fill(dtListToSet)

@@ -1,5 +1,5 @@
-Imports AuroraIntrusionComms.DAL
-Imports AuroraIntrusionComms.DAL.DbDataType
+Imports Valvivio.DAL.Common
+Imports Valvivio.Enums.DbDataType
 Imports Chilkat
 
 Partial Friend Class ValvivioAuroraIntrusionCommunications

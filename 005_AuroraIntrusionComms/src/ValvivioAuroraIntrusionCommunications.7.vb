@@ -200,7 +200,7 @@ Partial Class ValvivioAuroraIntrusionCommunications
                                                 ' If the command throws, the outer Catch ends the
                                                 ' batch.
                                                 command = DAL.Common.GetNewCommand("UPDATE DeviceStatus SET DeviceStatus.Status = 4 FROM DeviceStatus INNER JOIN IntrusionZone ON IntrusionZone.ID = DeviceStatus.Device_ID WHERE IntrusionZone.Panel_ID = @PanelID  ", DAL.Common.GetNewConnection())
-                                                command.Parameters.AddWithValue("@PanelID", ICUL(0).ID)
+                                                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@PanelID", DbDataType.UniqueIdentifier, 16, ICUL(0).ID))
                                                 command.Connection.Open()
                                                 command.ExecuteNonQuery()
                                                 command.Connection.Close()

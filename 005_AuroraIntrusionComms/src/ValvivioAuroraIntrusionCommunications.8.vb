@@ -33,8 +33,8 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
 
             Using DB_Connection As DbConnection = DAL.Common.GetNewConnection()
                 Using DB_Command As DbCommand = DAL.Common.GetNewCommand(SQL_DeviceID, DB_Connection)
-                    DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                    DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, Device_Number))
+                    DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                    DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, Device_Number))
 
                     DB_Connection.Open()
 
@@ -53,8 +53,8 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
 
             Using DB_Connection As DbConnection = DAL.Common.GetNewConnection()
                 Using DB_Command As DbCommand = DAL.Common.GetNewCommand(SQL_DeviceID, DB_Connection)
-                    DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                    DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, Device_Number))
+                    DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                    DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, Device_Number))
 
                     DB_Connection.Open()
 
@@ -72,8 +72,8 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
 
             Using DB_Connection As DbConnection = DAL.Common.GetNewConnection()
                 Using DB_Command As DbCommand = DAL.Common.GetNewCommand(SQL_DeviceID, DB_Connection)
-                    DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                    DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, Device_Number))
+                    DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                    DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, Device_Number))
 
                     DB_Connection.Open()
 
@@ -116,8 +116,8 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
         On Error Resume Next
         Using DB_Connection As DbConnection = DAL.Common.GetNewConnection()
             Using DB_Command As DbCommand = DAL.Common.GetNewCommand(SQL, DB_Connection)
-                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@CurrentStatus", DAL.DbDataType.Int, 4, currentstatus))
-                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_ID", DAL.DbDataType.UniqueIdentifier, 16, DeviceID))
+                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@CurrentStatus", DbDataType.Int, 4, currentstatus))
+                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, DeviceID))
                 DB_Connection.Open()
                 DB_Command.ExecuteNonQuery()
                 DB_Connection.Close()
@@ -164,8 +164,8 @@ ErrorHandler:
             If Type = 0 Or Type = 1 Or Type = 2 Then 'its zone, partition or area
                 Using DB_Connection As DbConnection = DAL.Common.GetNewConnection
                     Using DB_Command As DbCommand = DAL.Common.GetNewCommand(DeviceSql, DB_Connection)
-                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, Device_Number))
+                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, Device_Number))
 
                         DB_Connection.Open()
 
@@ -203,7 +203,7 @@ ErrorHandler:
 
                 Using DB_Connection As DbConnection = DAL.Common.GetNewConnection
                     Using DB_Command As DbCommand = DAL.Common.GetNewCommand(DeviceSql, DB_Connection)
-                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_ID", DAL.DbDataType.UniqueIdentifier, 16, DeviceID))
+                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, DeviceID))
 
                         DB_Connection.Open()
 
@@ -241,8 +241,8 @@ ErrorHandler:
                 If Not String.IsNullOrWhiteSpace(UserNumber) AndAlso IsNumeric(UserNumber) Then
                     Using DB_Connection As DbConnection = DAL.Common.GetNewConnection
                         Using DB_Command As DbCommand = DAL.Common.GetNewCommand("SELECT Name FROM IntrusionUser WHERE Panel_ID = @Panel_ID AND Number = @UserNumber ", DB_Connection)
-                            DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                            DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@UserNumber", DAL.DbDataType.Int, 4, UserNumber))
+                            DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                            DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@UserNumber", DbDataType.Int, 4, UserNumber))
                             DB_Connection.Open()
                             Using DB_DataReader As DbDataReader = DB_Command.ExecuteReader()
                                 If DB_DataReader.HasRows = True Then
@@ -260,22 +260,22 @@ ErrorHandler:
                                                                              " VALUES (NewID(), @Site_ID, @Panel_ID, @TransType, @DateTime, @Status, @DateTimeDone, @Type, @AccessType_ID, @Location, @DeviceType, @UserName, @Device_Number)", DB_Connection)
                         ' A blank user name or location is stored as NULL rather than an empty
                         ' string.
-                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@UserName", DAL.DbDataType.NVarChar, 50, If(String.IsNullOrWhiteSpace(UserName), DBNull.Value, UserName)))
-                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Type", DAL.DbDataType.Int, 4, If(Alarm, 1, 2))) '1 = Alarm, 2 = Restore 
+                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@UserName", DbDataType.NVarChar, 50, If(String.IsNullOrWhiteSpace(UserName), DBNull.Value, UserName)))
+                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Type", DbDataType.Int, 4, If(Alarm, 1, 2))) '1 = Alarm, 2 = Restore 
                         ' Both timestamps are UTC at insert time, formatted to whole seconds.
-                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DAL.DbDataType.DateTime, 8, Format(DateTime.UtcNow, "yyyy-MM-dd HH:mm:ss")))
-                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Status", DAL.DbDataType.NVarChar, 1, TransType))
-                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTimeDone", DAL.DbDataType.DateTime, 8, Format(DateTime.UtcNow, "yyyy-MM-dd HH:mm:ss")))
-                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
-                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
+                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DbDataType.DateTime, 8, Format(DateTime.UtcNow, "yyyy-MM-dd HH:mm:ss")))
+                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Status", DbDataType.NVarChar, 1, TransType))
+                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTimeDone", DbDataType.DateTime, 8, Format(DateTime.UtcNow, "yyyy-MM-dd HH:mm:ss")))
+                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                         ' The numeric transaction code goes into the TransType column, while the
                         ' letter held in the TransType variable is stored in Status.
-                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@TransType", DAL.DbDataType.Int, 4, TransCode))
+                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@TransType", DbDataType.Int, 4, TransCode))
                         ' The AccessType_ID column receives the resolved device ID, or NULL when
                         ' there is none, not the AccessType_ID returned by GetTransactionSettings.
-                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@AccessType_ID", DAL.DbDataType.UniqueIdentifier, 16, If(Not Object.Equals(DeviceID, Guid.Empty), DeviceID, DBNull.Value)))
-                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Location", DAL.DbDataType.NVarChar, 60, If(String.IsNullOrWhiteSpace(Device_Name), DBNull.Value, Device_Name)))
-                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_Number", DAL.DbDataType.Int, 4, Device_Number))
+                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@AccessType_ID", DbDataType.UniqueIdentifier, 16, If(Not Object.Equals(DeviceID, Guid.Empty), DeviceID, DBNull.Value)))
+                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Location", DbDataType.NVarChar, 60, If(String.IsNullOrWhiteSpace(Device_Name), DBNull.Value, Device_Name)))
+                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_Number", DbDataType.Int, 4, Device_Number))
                         Dim DeviceType As Integer
                         ' Device type codes are 30 for a zone, 31 for a partition, 32 for an area
                         ' and 6 for anything else.
@@ -284,7 +284,7 @@ ErrorHandler:
                         ElseIf Type = 2 Then : DeviceType = 32
                         Else : DeviceType = 6
                         End If
-                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@DeviceType", DAL.DbDataType.Int, 4, DeviceType))
+                        DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@DeviceType", DbDataType.Int, 4, DeviceType))
 
                         DB_Connection.Open()
                         DB_Command.ExecuteNonQuery()
@@ -305,9 +305,9 @@ ErrorHandler:
         On Error GoTo ErrorHandler
         Using DB_Connection As DbConnection = DAL.Common.GetNewConnection
             Using DB_Command As DbCommand = DAL.Common.GetNewCommand("UPDATE IntrusionZone SET Name = @Name WHERE Number = @Number AND Panel_ID = @Panel_ID ", DB_Connection)
-                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, Zone_Number))
-                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Name", DAL.DbDataType.NVarChar, 50, Name))
+                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, Zone_Number))
+                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Name", DbDataType.NVarChar, 50, Name))
                 DB_Connection.Open()
                 DB_Command.ExecuteNonQuery()
                 DB_Connection.Close()
@@ -325,9 +325,9 @@ ErrorHandler:
         On Error GoTo ErrorHandler
         Using DB_Connection As DbConnection = DAL.Common.GetNewConnection
             Using DB_Command As DbCommand = DAL.Common.GetNewCommand("UPDATE IntrusionPartition SET Name = @Name WHERE Number = @Number AND Panel_ID = @Panel_ID ", DB_Connection)
-                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DAL.DbDataType.Int, 4, Partition_Number))
-                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Name", DAL.DbDataType.NVarChar, 50, Name))
+                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, Partition_Number))
+                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Name", DbDataType.NVarChar, 50, Name))
                 DB_Connection.Open()
                 DB_Command.ExecuteNonQuery()
                 DB_Connection.Close()
@@ -384,9 +384,9 @@ ErrorHandler:
         ' 3 does. The flag is thread-static, so it starts False on every thread.
         Using DB_Connection As DbConnection = DAL.Common.GetNewConnection
             Using DB_Command As DbCommand = DAL.Common.GetNewCommand(SQL, DB_Connection)
-                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DAL.DbDataType.UniqueIdentifier, 16, Me.CommsID))
-                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, pSiteID))
-                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@IP", DAL.DbDataType.NVarChar, -1, IP))
+                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, Me.CommsID))
+                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, pSiteID))
+                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@IP", DbDataType.NVarChar, -1, IP))
                 DB_Connection.Open()
 
                 Using DB_DataReader As DbDataReader = DB_Command.ExecuteReader
@@ -472,13 +472,13 @@ ErrorHandler:
             ' Any exception from here on is caught and discarded, so a failed log write is silent.
             command = DAL.Common.GetNewCommand(Sql, DAL.Common.GetNewConnection)
             If Site_ID IsNot Nothing Then
-                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, New Guid(Site_ID)))
+                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, New Guid(Site_ID)))
             End If
-            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DAL.DbDataType.DateTime, 8, Format(Now.ToUniversalTime, "yyyy-MM-dd HH:mm:ss")))
-            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@SysTransType", DAL.DbDataType.Int, 4, SysTransType))
-            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Description", DAL.DbDataType.NVarChar, -1, Description))
+            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DbDataType.DateTime, 8, Format(Now.ToUniversalTime, "yyyy-MM-dd HH:mm:ss")))
+            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@SysTransType", DbDataType.Int, 4, SysTransType))
+            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Description", DbDataType.NVarChar, -1, Description))
             ' The machine name fills both ObjectString and Workstation.
-            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Workstation", DAL.DbDataType.NVarChar, -1, System.Environment.MachineName))
+            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Workstation", DbDataType.NVarChar, -1, System.Environment.MachineName))
             command.Connection.Open()
             command.ExecuteNonQuery()
             command.Connection.Close()
@@ -494,10 +494,10 @@ ErrorHandler:
         Using DB_Connection As DbConnection = DAL.Common.GetNewConnection
             Using DB_Command As DbCommand = DAL.Common.GetNewCommand("[InsertServerPackage]", DB_Connection)
                 DB_Command.CommandType = CommandType.StoredProcedure
-                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DAL.DbDataType.UniqueIdentifier, 16, Guid.NewGuid()))
-                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, Panel_ID))
-                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, Site_ID))
-                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@RequestedAction", DAL.DbDataType.Int, 4, DSC_SETDATETIME))
+                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, Guid.NewGuid()))
+                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                DB_Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@RequestedAction", DbDataType.Int, 4, DSC_SETDATETIME))
                 DB_Command.Connection.Open()
                 DB_Command.ExecuteNonQuery()
                 DB_Command.Connection.Close()
@@ -529,10 +529,5 @@ ErrorHandler:
             Return False
         End Try
     End Function
-
-    ''' <summary>
-    ''' Requested action code passed to InsertServerPackage for the time-sync request.
-    ''' </summary>
-    Public Const DSC_SETDATETIME As Integer = 209
 
 End Class

@@ -340,7 +340,7 @@ Partial Class ValvivioAuroraIntrusionCommunications
                                             "AND Panel.Type BETWEEN 6 AND 9 " &
                                             "AND Panel.CommsLocation = @ID ", DAL.Common.GetNewConnection)
 
-        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DAL.DbDataType.UniqueIdentifier, 16, CommsID))
+        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, CommsID))
 
         Dim NewAdapter As DbDataAdapter = DAL.Common.GetNewDataAdapter
         NewAdapter.SelectCommand = command
@@ -356,7 +356,7 @@ Partial Class ValvivioAuroraIntrusionCommunications
                         ' Only the first row for user number 40 is read. A panel with no such
                         ' user, or with an empty PIN, gets no date/time package.
                         Using newcommand As DbCommand = DAL.Common.GetNewCommand("SELECT PIN FROM IntrusionUser WHERE Panel_ID = @Panel_ID AND Number = 40 ", newconnection)
-                            newcommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, row("ID")))
+                            newcommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, row("ID")))
                             newconnection.Open()
                             Using newreader As DbDataReader = newcommand.ExecuteReader
                                 If newreader.HasRows Then
@@ -373,12 +373,12 @@ Partial Class ValvivioAuroraIntrusionCommunications
 
                             newcommand.CommandType = CommandType.StoredProcedure
 
-                            newcommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DAL.DbDataType.UniqueIdentifier, 16, Guid.NewGuid))
-                            newcommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DAL.DbDataType.UniqueIdentifier, 16, row("ID")))
-                            newcommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DAL.DbDataType.UniqueIdentifier, 16, row("Site_ID")))
-                            newcommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@RequestedAction", DAL.DbDataType.Int, 4, DSC_SETDATETIME))
+                            newcommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, Guid.NewGuid))
+                            newcommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, row("ID")))
+                            newcommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, row("Site_ID")))
+                            newcommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@RequestedAction", DbDataType.Int, 4, DSC_SETDATETIME))
                             ' The set-time package carries the user 40 PIN in @MemoryAmount.
-                            newcommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@MemoryAmount", DAL.DbDataType.Int, 4, MasterPIN))
+                            newcommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@MemoryAmount", DbDataType.Int, 4, MasterPIN))
 
                             newcommand.Connection.Open()
                             newcommand.ExecuteNonQuery()
@@ -452,9 +452,9 @@ Partial Class ValvivioAuroraIntrusionCommunications
                     Using newconnection As DbConnection = DAL.Common.GetNewConnection()
                         Using newcommand As DbCommand = DAL.Common.GetNewCommand("INSERT INTO CommunicationServers (ID, Name, ListenPort) VALUES (@ID, @Name, @Port)", newconnection)
                             Dim newguid As Guid = Guid.NewGuid()
-                            newcommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DAL.DbDataType.UniqueIdentifier, 16, newguid))
-                            newcommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Name", DAL.DbDataType.NVarChar, 50, System.Environment.MachineName))
-                            newcommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Port", DAL.DbDataType.Int, 4, 3001))
+                            newcommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, newguid))
+                            newcommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Name", DbDataType.NVarChar, 50, System.Environment.MachineName))
+                            newcommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Port", DbDataType.Int, 4, 3001))
 
                             newconnection.Open()
                             newcommand.ExecuteNonQuery()
@@ -502,7 +502,7 @@ Partial Class ValvivioAuroraIntrusionCommunications
                                                 "AND Panel.CommsLocation = @ID " &
                                                 "AND Site.PollingSuspended = 0", DAL.Common.GetNewConnection)
 
-                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DAL.DbDataType.UniqueIdentifier, 16, CommsID))
+                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, CommsID))
 
                 adapter.SelectCommand = command
 
@@ -559,9 +559,9 @@ Partial Class ValvivioAuroraIntrusionCommunications
         Using newconnection As DbConnection = DAL.Common.GetNewConnection
             Using newcommand As DbCommand = DAL.Common.GetNewCommand(baseQuery, newconnection)
 
-                newcommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@MachineName", DAL.DbDataType.NVarChar, -1, System.Environment.MachineName))
+                newcommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@MachineName", DbDataType.NVarChar, -1, System.Environment.MachineName))
 
-                newcommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Name0", DAL.DbDataType.NVarChar, -1, System.Environment.MachineName))
+                newcommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Name0", DbDataType.NVarChar, -1, System.Environment.MachineName))
                 list.Add("@Name0")
 
                 Try
@@ -569,7 +569,7 @@ Partial Class ValvivioAuroraIntrusionCommunications
                     For Each ip As IPAddress In System.Net.Dns.GetHostEntry(System.Environment.MachineName).AddressList.Where(Function(x) x.AddressFamily = AddressFamily.InterNetwork)
                         Dim paramName As String = $"@Name{list.Count}"
                         list.Add(paramName)
-                        newcommand.Parameters.Add(DAL.Common.CreateParameterWithValue(paramName, DAL.DbDataType.NVarChar, -1, ip.ToString()))
+                        newcommand.Parameters.Add(DAL.Common.CreateParameterWithValue(paramName, DbDataType.NVarChar, -1, ip.ToString()))
                     Next
                 Catch ex As Exception
                     Console.WriteLine(ex.ToString())

@@ -767,7 +767,7 @@ Public Class ACU
     ''' accepts changes; the caller must call AcceptChanges after a commit or RejectChanges after a
     ''' rollback.
     ''' </summary>
-    Friend Overloads Sub Save(ByVal transaction As Common.DbTransaction)
+    Friend Overloads Sub Save(ByVal transaction As DbTransaction)
         Dim isAddedNonDeletedACU = Me.IsNew
         Dim ACUwasDeleted As Boolean = Me.RowWasDeletedInDatabase
         If Me._wasModified Then
@@ -931,7 +931,7 @@ Public Class ACU
     ''' <summary>
     ''' IOCB lists are saved only for the panel types that carry them.
     ''' </summary>
-    Private Sub SaveChildren(ByVal transaction As Common.DbTransaction)
+    Private Sub SaveChildren(ByVal transaction As DbTransaction)
         If Not Me._readers Is Nothing Then Me._readers.Save(transaction)
         If Not Me._doors Is Nothing Then Me._doors.Save(transaction, True)
         If Not Me._inputs Is Nothing Then Me._inputs.Save(transaction)

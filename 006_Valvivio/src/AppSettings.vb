@@ -762,7 +762,7 @@ Public Class AppSettings
 
         ' Sizes are compared only when both settings resize. The over-size threshold must not
         ' be a smaller enum value than the target size.
-        If (ReducePhotosOverSize = ReducePhotos.NoResize OrElse ReducePhotosToSize = ReducePhotos.NoResize) Then
+        If (ReducePhotosOverSize = ReducePhotos.NotUsed OrElse ReducePhotosToSize = ReducePhotos.NotUsed) Then
             Return result
         End If
 

@@ -89,7 +89,7 @@ Public Class AssignableLicense
     DAL.AvailableLicenses.Delete(_row)
   End Sub
 
-  Protected Friend Overridable Sub Save(transaction As Common.DbTransaction)
+  Protected Friend Overridable Sub Save(transaction As DbTransaction)
     DAL.AvailableLicenses.Save(_row, transaction)
   End Sub
 
@@ -199,7 +199,7 @@ Public Class AssignablePrincipalLicense
   ''' A principal licence is never saved or deleted directly. It is written back only through
   ''' Release.
   ''' </summary>
-  Protected Friend Overrides Sub Save(transaction As Common.DbTransaction)
+  Protected Friend Overrides Sub Save(transaction As DbTransaction)
     Throw New InvalidOperationException("You cannot Save an AssignablePrincipalLicense")
   End Sub
 
@@ -207,7 +207,7 @@ Public Class AssignablePrincipalLicense
     Throw New InvalidOperationException("You cannot Delete an AssignablePrincipalLicense")
   End Sub
 
-  Friend Sub Release(transaction As Common.DbTransaction)
+  Friend Sub Release(transaction As DbTransaction)
     DAL.AvailableLicenses.Release(_row, transaction)
   End Sub
 
@@ -256,13 +256,13 @@ Public Class AssignableReverseNetworkLicense
 #End Region
 
 #Region "Methods"
-  Friend Sub Claim(transaction As Common.DbTransaction)
+  Friend Sub Claim(transaction As DbTransaction)
     ' The DAL returns the row to keep from now on, which replaces the current one. Parent must
     ' be the Panel that owns the licence.
     _row = DAL.AvailableLicenses.ClaimReverseNetworkLicense(Parent, _row, transaction)
   End Sub
 
-  Friend Sub Release(transaction As Common.DbTransaction)
+  Friend Sub Release(transaction As DbTransaction)
     _row = DAL.AvailableLicenses.ReleaseReverseNetwork(Parent, _row, transaction)
   End Sub
 
@@ -279,7 +279,7 @@ Public Class AssignableReverseNetworkLicense
     _row = Nothing
   End Sub
 
-  Protected Friend Overrides Sub Save(transaction As Common.DbTransaction)
+  Protected Friend Overrides Sub Save(transaction As DbTransaction)
     Throw New InvalidOperationException("You cannot save an AssignableReverseNetworkLicense")
   End Sub
 
@@ -326,11 +326,11 @@ Public Class AssignableEnterpriseLicense
 #End Region
 
 #Region "Methods"
-  Friend Sub Claim(transaction As Common.DbTransaction)
+  Friend Sub Claim(transaction As DbTransaction)
     _row = DAL.AvailableLicenses.ClaimEnterpriseLockoutLicense(Parent, _row, transaction)
   End Sub
 
-  Friend Sub Release(transaction As Common.DbTransaction)
+  Friend Sub Release(transaction As DbTransaction)
     _row = DAL.AvailableLicenses.ReleaseEnterpriseLockout(Parent, _row, transaction)
   End Sub
 
@@ -344,7 +344,7 @@ Public Class AssignableEnterpriseLicense
     _row = Nothing
   End Sub
 
-  Protected Friend Overrides Sub Save(transaction As Common.DbTransaction)
+  Protected Friend Overrides Sub Save(transaction As DbTransaction)
     Throw New InvalidOperationException("You cannot save an AssignableEliteEditionLicense")
   End Sub
 

@@ -158,7 +158,7 @@ Public Class AuxiliaryOutputList
         MyBase.ClearItems()
     End Sub
 
-    Protected Friend Overloads Sub Save(transaction As Common.DbTransaction)
+    Protected Friend Overloads Sub Save(transaction As DbTransaction)
         If Me.parent.GetType = GetType(ACU) Then
             ' Deletions are written before the packages and the remaining items, all in the same
             ' transaction.

@@ -297,7 +297,7 @@ Imports System.Runtime.Serialization
     ''' <summary>
     ''' Saves the data associated with this object to the Elevator Bank table in the database.
     ''' </summary>
-    Public Sub Save(Optional ByVal trans As Common.DbTransaction = Nothing)
+    Public Sub Save(Optional ByVal trans As DbTransaction = Nothing)
 
         If _wasModified Then
             ' The stored row is checked for deletion before validation or any write.
@@ -330,7 +330,7 @@ Imports System.Runtime.Serialization
                 If DAL.DbExtensions.DatabaseState.CanConnect Then
                     Try
 
-                        Using cnn As Common.DbConnection = DAL.Common.GetNewConnection()
+                        Using cnn As DbConnection = DAL.Common.GetNewConnection()
                             cnn.Open()
 
                             Using trn = cnn.BeginTransaction
@@ -421,7 +421,7 @@ Imports System.Runtime.Serialization
             Try
                 DeleteBank()
 
-                Using cnn As Common.DbConnection = DAL.Common.GetNewConnection()
+                Using cnn As DbConnection = DAL.Common.GetNewConnection()
                     cnn.Open()
 
                     Using trn = cnn.BeginTransaction
@@ -679,7 +679,7 @@ Imports System.Runtime.Serialization
 
         If DAL.DbExtensions.DatabaseState.CanConnect Then
             Try
-                Using cnn As Common.DbConnection = DAL.Common.GetNewConnection()
+                Using cnn As DbConnection = DAL.Common.GetNewConnection()
                     cnn.Open()
 
                     Using trn = cnn.BeginTransaction
@@ -962,7 +962,7 @@ Imports System.Runtime.Serialization
 
         Me.OnPropertyChanged(NameEventArgs)
     End Sub
-    Private Function SaveMembers(ByVal transaction As Common.DbTransaction, ByVal isNewBank As Boolean) As Boolean
+    Private Function SaveMembers(ByVal transaction As DbTransaction, ByVal isNewBank As Boolean) As Boolean
         Dim type As Valvivio.Enums.SystemTransactionType = Nothing
 
         ' The audit type is taken from the row state before DAL.Bank.Add and Save change it.

@@ -63,7 +63,7 @@ Public Class BankList
 
     End Function
 
-    Public Function Delete(ByVal item As Bank)
+    Public Overloads Function Delete(ByVal item As Bank)
         If Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Delete-Banks") Then
             Throw New Security.SecurityException()
         End If

@@ -617,7 +617,7 @@ Public Class BestDoorGroup
         Return Validate(validationErrors, ignore)
     End Function
 
-    Public Function [Validate](validationErrors As List(Of ValvivioValidationError), ByRef guestRangeConflicts As Boolean) As Boolean
+    Public Overloads Function [Validate](validationErrors As List(Of ValvivioValidationError), ByRef guestRangeConflicts As Boolean) As Boolean
         MyBase.Validate(validationErrors)
         ' This calls the default Item indexer, which returns the validation message for the
         ' property or an empty string.

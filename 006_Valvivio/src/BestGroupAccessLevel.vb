@@ -98,7 +98,7 @@ Public Class BestGroupAccessLevel
     rowsToDelete.Add(_row)
   End Sub
 
-  Friend Sub Save(transaction As Common.DbTransaction)
+  Friend Sub Save(transaction As DbTransaction)
     DAL.BestGroupAccessLevel.Save({_row}, transaction)
   End Sub
 
@@ -108,7 +108,7 @@ Public Class BestGroupAccessLevel
 
   Private _savedSystemTransaction As SystemTransaction = Nothing
 
-  Friend Sub SystemLogging(ByVal transaction As Common.DbTransaction)
+  Friend Sub SystemLogging(ByVal transaction As DbTransaction)
 
     Dim type As Enums.SystemTransactionType = New Enums.SystemTransactionType()
 

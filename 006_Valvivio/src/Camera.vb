@@ -157,6 +157,20 @@ Public Class Camera
         DAL.Camera.Delete(_row)
     End Sub
 
+    ''' <summary>
+    ''' Writes the camera row inside the video device's transaction, with its change record.
+    ''' </summary>
+    Friend Sub Save(ByVal transaction As DbTransaction)
+        If _row.RowState = DataRowState.Unchanged Then Return
+        Dim type = If(_row.RowState = DataRowState.Detached, Enums.SystemTransactionType.Created, If(_row.RowState = DataRowState.Deleted, Enums.SystemTransactionType.Deleted, Enums.SystemTransactionType.Updated))
+        If _row.RowState <> DataRowState.Deleted Then PreSave()
+        DAL.Camera.Save(_row, transaction)
+        If _propertyHistory.Count > 0 OrElse type = Enums.SystemTransactionType.Deleted Then
+            _savedSystemTransaction = PropertyHistory.CreateSystemTransaction(type, New List(Of Object)({Me}), _propertyHistory, TryCast(Parent.Parent, Site), "", Parent.Name)
+            _savedSystemTransaction.Save(transaction)
+        End If
+    End Sub
+
     Protected Friend Overrides Sub CheckForChanges(ByVal maxRowVersion As Long)
         ' Property changes are raised only when this row's stored version is newer. For example,
         ' version 120 against a maximum of 100 raises them, while 90 does not.

@@ -89,7 +89,7 @@ Public Class CameraList
 
     End Function
 
-    Protected Friend Sub Save(ByVal transaction As Common.DbTransaction)
+    Protected Friend Sub Save(ByVal transaction As DbTransaction)
 
         ' Removed cameras are marked deleted so their own Save removes the row. Both lists keep
         ' their contents until AcceptChanges, so a failed transaction can still be rejected.

@@ -1196,6 +1196,21 @@ Public Class CardFormat
     ''' Commits the row unless it is detached, then commits and drops any saved system transaction
     ''' and clears the modified flag.
     ''' </summary>
+    ''' <summary>
+    ''' Writes the card format row inside the caller's transaction, with its change record.
+    ''' </summary>
+    Friend Sub Save(ByVal transaction As DbTransaction)
+        Dim type = If(_row.RowState = DataRowState.Detached, Enums.SystemTransactionType.Created, If(_row.RowState = DataRowState.Deleted, Enums.SystemTransactionType.Deleted, Enums.SystemTransactionType.Updated))
+        If _row.RowState <> DataRowState.Deleted Then PreSave()
+        If _row.RowState = DataRowState.Unchanged Then Return
+        If _row.RowState = DataRowState.Detached Then Valvivio.DAL.CardFormat.Add(_row)
+        Valvivio.DAL.CardFormat.Save(_row, transaction)
+        If _propertyHistory.Count > 0 OrElse type = Enums.SystemTransactionType.Deleted Then
+            _savedSystemTransaction = PropertyHistory.CreateSystemTransaction(type, New List(Of Object)({Me}), _propertyHistory)
+            _savedSystemTransaction.Save(transaction)
+        End If
+    End Sub
+
     Friend Sub AcceptChanges()
         If _row.RowState <> DataRowState.Detached Then
             Valvivio.DAL.CardFormat.AcceptChanges(_row)

@@ -162,7 +162,7 @@ Partial Public Class CardTemplate
 
 #End Region
 
-    Public Sub Save()
+    Public Overloads Sub Save()
         ' Permission is checked before any connection is opened.
         If Not TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Edit-CardTemplates") Then Throw New Security.SecurityException
 

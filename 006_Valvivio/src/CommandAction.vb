@@ -80,7 +80,7 @@ Public Class CommandAction
 #End Region
 
 #Region "Methods"
-  Friend Overrides Sub Save(transaction As Common.DbTransaction)
+  Friend Overrides Sub Save(transaction As DbTransaction)
     Dim systemTransactionType As Enums.SystemTransactionType = Nothing
     ' The history type is taken from the row state before saving, because saving can change that
     ' state.

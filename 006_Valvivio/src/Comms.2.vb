@@ -33,7 +33,7 @@ Partial Public Class Comms
             ElseIf tz = TimeZone.NotApplicable Then
                 Mid(PackageData, floor.Number, 1) = Chr(0)
             Else
-                Dim timeZoneAddress As TimeZoneSettingsBySite = CType(e.Parent, Site).TimeZones.FirstOrDefault(Function(z) z.Number = CInt(floor.AssignedTimeZone.TimeZoneNumInPanel))
+                Dim timeZoneAddress As TimeZoneSettingsBySite = CType(e.Parent, Site).TimeZones.FirstOrDefault(Function(z) z.TimeZone IsNot Nothing AndAlso z.TimeZone.ID = floor.AssignedTimeZone.ID)
                 ' When the site has no zone with that panel number, the floor byte stays 0.
                 If timeZoneAddress IsNot Nothing Then
                     Mid(PackageData, floor.Number, 1) = ChrW(timeZoneAddress.Number)

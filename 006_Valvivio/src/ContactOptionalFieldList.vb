@@ -27,7 +27,7 @@ Public Class ContactOptionalFieldList
         AddHandler JoinContactOptionalFields.RowAddedEvent, AddressOf RowAddedEventHandler
         AddHandler JoinContactOptionalFields.RowDeletedEvent, AddressOf RowDeletedEventHandler
 
-        AddHandler PersonOptionalFields.PersonOptionalFieldDeleted, AddressOf OptionalFieldRemoved
+        AddHandler DAL.PersonOptionalFields.PersonOptionalFieldDeleted, AddressOf OptionalFieldRemoved
         AddHandler PersonOptionalFieldsSite.PersonOptionalFieldDeleted, AddressOf OptionalFieldRemoved
     End Sub
 

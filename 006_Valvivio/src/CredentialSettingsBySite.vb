@@ -756,7 +756,7 @@ Public Class CredentialSettingsBySite
     ''' AcceptChanges or RejectChanges. Otherwise the pending system transaction is rejected on the
     ''' next Save.
     ''' </summary>
-    Public Overloads Sub Save(transaction As Common.DbTransaction)
+    Public Overloads Sub Save(transaction As DbTransaction)
         If Not _site Is Nothing Then
             If MarkedForDeletion Then
                 'Make sure the credential lists are built, if they aren't built yet then the credential assignments to sites are not loaded

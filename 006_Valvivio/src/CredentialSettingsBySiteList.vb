@@ -149,7 +149,7 @@ Public Class CredentialSettingsBySiteList
             End If
 
             'If we're in do-not-copy groups mode then check the number of existing groups at the site. If the site has enough space to add the settings with their groups then go for it.
-            If groupPasteBehaviour = Enums.CopyBehaviourOptions.DoNotCopyGroups Then
+            If groupPasteBehaviour = Enums.CopyBehaviourOptions.DoNothing Then
 
                 ' This checks the settings at every remaining selected site, not only the current
                 ' one, so the same check repeats on each outer iteration.
@@ -311,7 +311,7 @@ Public Class CredentialSettingsBySiteList
 			Return False
 		End If
 	End Function
-	Public Sub Save(ByVal transaction As Common.DbTransaction)
+	Public Sub Save(ByVal transaction As DbTransaction)
 		' ToArray is needed because MyBase.Remove changes Items during the loop.
 		For Each csSetting As CredentialSettingsBySite In Me.Items.ToArray
 			If csSetting.MarkedForDeletion Then

@@ -184,7 +184,7 @@ Public Class CustomTransactionName
     ''' The log type comes from the row state. Call this before the row is accepted, because
     ''' Detached maps to Created and Deleted maps to Deleted.
     ''' </summary>
-    Friend Sub SystemLoggingSave(transaction As Common.DbTransaction)
+    Friend Sub SystemLoggingSave(transaction As DbTransaction)
         Dim tt = New SystemTransactionType
         If _row.RowState = DataRowState.Detached Then
             tt = SystemTransactionType.Created

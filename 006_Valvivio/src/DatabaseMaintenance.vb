@@ -149,7 +149,7 @@ Public Class DatabaseMaintenance
                 DAL.AvailableLicenses.ReleaseAll()
                 DAL.SoftwareConnections.ClearAllConnections()
                 ' this need to go on the transaction table
-                Valvivio.SystemTransaction.InsertNew(21, ObjectType.SystemTransaction, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                Valvivio.SystemTransaction.InsertNew(21, ObjectType.SystemLog, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Catch ex As Exception
                 'ignore, can not log an error into the log
             End Try

@@ -519,7 +519,7 @@ Public MustInherit Class Device
     ''' Status
     ''' </summary>
     ''' <value></value>
-    Public Overridable Property Status As [Enum]
+    Public Overridable Property Status As Object
         Get
 
             ' Unknown is returned when either row is deleted, the status row is missing or the
@@ -556,7 +556,7 @@ Public MustInherit Class Device
             End If
 
         End Get
-        Set(value As [Enum])
+        Set(value As Object)
 
             ' The enum value is written straight into the status row.
             StatusRow("Status") = value

@@ -36,8 +36,8 @@ Public Class DeviceTransactionList
         parent = parentTransactionSettings
 
         'Add the handlers for when rows are added / deleted due to a refresh from the database
-        AddHandler DAL.DeviceTransaction.RowAdded, AddressOf RowAddedEventHandler
-        AddHandler DAL.DeviceTransaction.RowDeleted, AddressOf RowDeletedEventHandler
+        AddHandler DAL.DeviceTransaction.RowAddedEvent, AddressOf RowAddedEventHandler
+        AddHandler DAL.DeviceTransaction.RowDeletedEvent, AddressOf RowDeletedEventHandler
 
         'Add the rejected handler to all items already created
         For Each item As DeviceTransaction In Items

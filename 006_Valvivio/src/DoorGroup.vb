@@ -485,7 +485,7 @@ Public Class DoorGroup
             Throw New SecurityException()
         End If
 
-        EPlexIntegration.SendDoorGroupCommand(Thread.CurrentPrincipal, KIM.Wireless.BLayer.WirelessTools.eWirelessCommandType.DownloadAllPackages, Me, 1)
+        EPlexIntegration.SendDoorGroupCommand(Thread.CurrentPrincipal, Symelor.Wireless.BLayer.WirelessTools.eWirelessCommandType.DownloadAllPackages, Me, 1)
 
         ' Audit.
         Dim uploadTransaction As New SystemTransaction(SystemTransactionType.Attempt, Utils.GetEnumResource(UploadType.FullUpload), New System.Collections.Generic.List(Of Object) From {Me}, Parent, "", Nothing)
@@ -514,7 +514,7 @@ Public Class DoorGroup
             Throw New SecurityException()
         End If
 
-        EPlexIntegration.SendDoorGroupCommand(Thread.CurrentPrincipal, KIM.Wireless.BLayer.WirelessTools.eWirelessCommandType.GetDoorGroupDoorStatus, Me, 1)
+        EPlexIntegration.SendDoorGroupCommand(Thread.CurrentPrincipal, Symelor.Wireless.BLayer.WirelessTools.eWirelessCommandType.GetDoorGroupDoorStatus, Me, 1)
         ' No audit.
     End Sub
     Public Overrides Function ToString() As String

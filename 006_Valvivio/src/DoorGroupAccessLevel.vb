@@ -99,11 +99,11 @@ Public Class DoorGroupAccessLevel
   End Sub
 
 
-  Friend Sub Save(transaction As Common.DbTransaction)
+  Friend Sub Save(transaction As DbTransaction)
       DAL.DoorGroupAccessLevel.Save({_row}, transaction)
   End Sub
 
-  Friend Sub SystemLogging(transaction As Common.DbTransaction)
+  Friend Sub SystemLogging(transaction As DbTransaction)
     Dim operation As SystemTransactionType = Nothing
     ' A detached row was never added to a table, so logging it records a creation.
     If _row.RowState = DataRowState.Detached Then

@@ -368,10 +368,10 @@ Public Class ECU
                 ' deleted flag instead of as new.
                 Dim isNew As Boolean = Me.IsNew And (Not Me.RowWasDeletedInDatabase)
                 If DAL.DbExtensions.DatabaseState.CanConnect Then
-                    Using dbConnection As Common.DbConnection = DAL.Common.GetNewConnection()
+                    Using dbConnection As DbConnection = DAL.Common.GetNewConnection()
                         Try
                             dbConnection.Open()
-                            Using _transaction As Common.DbTransaction = dbConnection.BeginTransaction
+                            Using _transaction As DbTransaction = dbConnection.BeginTransaction
                                 Try
                                     Me.Save(_transaction)
 
@@ -424,7 +424,7 @@ Public Class ECU
         End If
     End Sub
 
-    Friend Overloads Sub Save(transaction As Common.DbTransaction)
+    Friend Overloads Sub Save(transaction As DbTransaction)
         If Me.WasModified Then
             If Me._validationErrors Is Nothing Then _validationErrors = New List(Of ValvivioValidationError)
             If Me._row.RowState <> DataRowState.Deleted Then

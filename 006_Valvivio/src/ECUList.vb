@@ -291,7 +291,7 @@ Public Class ECUList
 		Me.Clear()
 	End Sub
 
-	Friend Sub Save(transaction As Common.DbTransaction)
+	Friend Sub Save(transaction As DbTransaction)
 		'Delete all items that are maked for deletion
 		For Each ecu In Me.deletedItems
 			'Mark for deletion

@@ -1,5 +1,5 @@
 Imports EPLEXTools.EPlexCommand
-Imports EVVETIA.Wireless.BLayer.WirelessTools
+Imports Symelor.Wireless.BLayer.WirelessTools
 
 Imports System.ComponentModel.DataAnnotations
 Imports System.ComponentModel

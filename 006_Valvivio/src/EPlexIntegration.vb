@@ -18,7 +18,7 @@ Imports KIM.EPLEX.BLayer
 Imports KIM.EPLEX.BLayer.EPLEXTools
 Imports KIM.EPLEX.BLayer.ServerInterfaces
 Imports KIM.Wireless.BLayer.ServerInterface
-Imports KIM.Wireless.BLayer.WirelessTools
+Imports Symelor.Wireless.BLayer.WirelessTools
 
 Partial Public NotInheritable Class EPlexIntegration
     Private Shared m_tools As KIM.GEN.Tools.KIMTools = New KIM.GEN.Tools.KIMTools
@@ -617,7 +617,7 @@ Partial Public NotInheritable Class EPlexIntegration
 
                 If GatewayDiscovery.InitializeUSBConnection() Then
 
-                    If Not GatewayDiscovery.IsLegacy AndAlso gate.ConnectionType = eConnectionTypes.Direct Then
+                    If Not GatewayDiscovery.IsLegacy AndAlso gate.ConnectionType = ConnectionType.USB Then
                         Throw New IO.InvalidDataException(Utils.GetDataValidationResource("MultiSegmentGatewayNetworkOnly"))
                     End If
 
@@ -1032,7 +1032,7 @@ Partial Public NotInheritable Class EPlexIntegration
         bSettingsBufferPartOne(3) = 0
         bSettingsBufferPartOne(4) = 2
         bSettingsBufferPartOne(5) = 15
-        gst = TimeZone.CurrentTimeZone.GetDaylightChanges(DateTime.Now.Year)
+        gst = System.TimeZone.CurrentTimeZone.GetDaylightChanges(DateTime.Now.Year)
         If gst.Delta.Ticks > 0 Then
             bSettingsBufferPartOne(6) = Convert.ToByte(gst.Start.Year Mod 100)
             bSettingsBufferPartOne(7) = Convert.ToByte(gst.Start.Month)
@@ -3247,6 +3247,38 @@ Partial Public NotInheritable Class EPlexIntegration
         End Function
 
 #End Region
+
+        ''' <summary>
+        ''' The gateway announced a message (ENQ): it is answered with ACK, the reports that follow
+        ''' are joined (the first byte of each report is its ID) and deserialized. A router
+        ''' identification is kept for IsDeviceIdentified.
+        ''' </summary>
+        Private Sub ReceiveMessageFromUSBGateway()
+            Dim tempbyte(0) As Byte
+            tempbyte(0) = CByte(eHandShake.ACK)
+            If Me.SendUSB(tempbyte) <> 1 Then Return
+
+            Dim message As New List(Of Byte)
+            Dim report As Byte() = Nothing
+            While Me.ReadUSB(report, 500) > 1
+                message.AddRange(report.Skip(1))
+            End While
+            If message.Count = 0 Then Return
+
+            If IsLegacy Then
+                Dim received As New M_XDHSP()
+                If received.DeSerialize(message.ToArray(), True) AndAlso TypeOf received.GetMessage() Is XDHSP_GatewayRouterIdentification Then
+                    GatewayRouterIdentificationLegacy = DirectCast(received.GetMessage(), XDHSP_GatewayRouterIdentification)
+                    bGatewayRouterIdentified = True
+                End If
+            Else
+                Dim received As New M_uDHSP()
+                If received.DeSerialize(message.ToArray(), True) AndAlso TypeOf received.GetMessage() Is uDHSP_GatewayRouterIdentification Then
+                    GatewayRouterIdentification = DirectCast(received.GetMessage(), uDHSP_GatewayRouterIdentification)
+                    bGatewayRouterIdentified = True
+                End If
+            End If
+        End Sub
 
         Public Function IsDeviceConnected(ByRef sDeviceSerialNumber As String) As Boolean
             sDeviceSerialNumber = Me.sDeviceSN

@@ -132,7 +132,7 @@ Public Class EmailAction
   ''' The history type is taken from the row state before saving, because saving can change that
   ''' state.
   ''' </summary>
-  Friend Overrides Sub Save(transaction As Common.DbTransaction)
+  Friend Overrides Sub Save(transaction As DbTransaction)
     Dim systemTransactionType As Enums.SystemTransactionType = Nothing
     If _row.RowState = DataRowState.Detached Then
       systemTransactionType = Enums.SystemTransactionType.Created

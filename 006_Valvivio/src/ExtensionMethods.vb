@@ -15,7 +15,7 @@ Public Module ExtensionMethods
     ''' Returns Nothing for Nothing. The unmanaged copy is zeroed and freed in Finally, even if
     ''' conversion throws.
     ''' </summary>
-    Public Function ToUnsecureString(ByVal sender As SecureString) As String
+    <Runtime.CompilerServices.Extension()> Public Function ToUnsecureString(ByVal sender As SecureString) As String
         If sender Is Nothing Then Return Nothing
         Dim valuePtr As IntPtr = IntPtr.Zero
         Try
@@ -30,7 +30,7 @@ Public Module ExtensionMethods
     ''' Returns Nothing for Nothing, and an empty string gives an empty SecureString. The result is
     ''' not made read-only.
     ''' </summary>
-    Public Function ToSecureString(ByVal sender As String) As SecureString
+    <Runtime.CompilerServices.Extension()> Public Function ToSecureString(ByVal sender As String) As SecureString
         If sender Is Nothing Then Return Nothing
         Dim secure As New SecureString()
         For Each character As Char In sender
@@ -42,7 +42,7 @@ Public Module ExtensionMethods
     ''' <summary>
     ''' Returns False if either argument is Nothing, including when both are.
     ''' </summary>
-    Public Function SecureStringEquals(ByVal sender As SecureString, ByVal other As SecureString) As Boolean
+    <Runtime.CompilerServices.Extension()> Public Function SecureStringEquals(ByVal sender As SecureString, ByVal other As SecureString) As Boolean
         If sender Is Nothing OrElse other Is Nothing Then Return False
 
         Dim isEqual As Boolean = False
@@ -157,7 +157,7 @@ Public Module ExtensionMethods
     ''' gives "", and values below -1 make Substring throw. Example: "My Report?.csv" with 6 gives
     ''' "MyRepo".
     ''' </summary>
-    Public Function FriendlyFileNameWithoutSpaces(ByVal fileName As String, Optional ByVal fileLength As Integer = -1) As String
+    <Runtime.CompilerServices.Extension()> Public Function FriendlyFileNameWithoutSpaces(ByVal fileName As String, Optional ByVal fileLength As Integer = -1) As String
         For Each invalidChar As Char In Path.GetInvalidFileNameChars()
             fileName = fileName.Replace(CStr(invalidChar), "")
         Next

@@ -185,6 +185,11 @@ Public Class Floor
         _previousRowVersion = OriginalRowVersion
     End Sub
 
+    ''' <summary>Checks against the version this floor last saw.</summary>
+    Friend Overloads Sub CheckForChanges()
+        CheckForChanges(_previousRowVersion)
+    End Sub
+
     Friend Overrides Sub AcceptChanges()
         MyBase.AcceptChanges()
         If _row.RowState <> DataRowState.Detached Then

@@ -77,7 +77,7 @@ Public Class GatewayList
 
 #Region " Save/Accept/Reject "
 
-	Public Sub Save(ByVal transaction As Common.DbTransaction)
+	Public Sub Save(ByVal transaction As DbTransaction)
 
 		' Loops over a copy because HavePermissionsToSave can take items out of _removedItems.
 		For Each x In _removedItems.ToList

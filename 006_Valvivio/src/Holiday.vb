@@ -676,7 +676,7 @@ Public Class Holiday
         DAL.Holiday.Add(_row)
     End Sub
 
-    Friend Overridable Sub Save(ByVal transaction As Common.DbTransaction)
+    Friend Overridable Sub Save(ByVal transaction As DbTransaction)
         DAL.Holiday.Save(_row, transaction)
     End Sub
 

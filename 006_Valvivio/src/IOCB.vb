@@ -151,7 +151,7 @@ Public Class IOCB
     ''' <summary>
     ''' Saves changes to the database
     ''' </summary>
-    Protected Friend Overloads Sub Save(transaction As Common.DbTransaction)
+    Protected Friend Overloads Sub Save(transaction As DbTransaction)
         Dim objType As Enums.SystemTransactionType = Nothing
 
         If Me.WasModified Then

@@ -308,7 +308,7 @@ Public Class IORule
     ''' Unmodified rules are not written. A deleted row skips PreSave, so it is not added to the
     ''' DAL again before the delete is saved.
     ''' </summary>
-    Protected Friend Sub Save(ByVal transaction As Common.DbTransaction)
+    Protected Friend Sub Save(ByVal transaction As DbTransaction)
         If WasModified Then
             If _row.RowState <> DataRowState.Deleted Then
                 PreSave()

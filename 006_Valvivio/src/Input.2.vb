@@ -159,7 +159,7 @@ Public Class Input
     ''' <summary>
     ''' Saves changes to the database
     ''' </summary>
-    Protected Friend Overloads Sub Save(transaction As Common.DbTransaction)
+    Protected Friend Overloads Sub Save(transaction As DbTransaction)
         ' The row state picks the audit type: detached means never added (Created), deleted means
         ' Deleted, anything else is Updated.
         Dim objType As Enums.SystemTransactionType = Nothing

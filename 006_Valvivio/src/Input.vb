@@ -67,7 +67,7 @@ Public Class InputList
     ''' Deleted inputs are saved first. Packages and remaining inputs go into the same
     ''' transaction, so a rollback undoes all of them together.
     ''' </summary>
-    Protected Friend Sub Save(transaction As Common.DbTransaction)
+    Protected Friend Sub Save(transaction As DbTransaction)
 
         For Each deletedInput In deletedItems
             deletedInput.Delete()
@@ -324,7 +324,7 @@ Public Class IOCBList
     ''' <summary>
     ''' Saves all changes to the DB
     ''' </summary>
-    Protected Friend Sub Save(transaction As Common.DbTransaction)
+    Protected Friend Sub Save(transaction As DbTransaction)
 
         ' Delete all items in the deleted list
         For Each deletedItem In deletedItems

@@ -138,7 +138,7 @@ Public Class IntrusionAreaList
     End Sub
 
 #Region "Database Methods"
-    Protected Friend Sub Save(transaction As Common.DbTransaction)
+    Protected Friend Sub Save(transaction As DbTransaction)
         Dim parentType = _parent.GetType
 
         ' For an ICU owner, deleted areas are saved before the remaining ones. For a Present3

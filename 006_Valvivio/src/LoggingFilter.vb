@@ -186,7 +186,7 @@ Public Class LoggingFilter
         If _timeZoneOffMode IsNot Nothing Then _timeZoneOffMode.PreSave()
     End Sub
 
-    Friend Sub Save(ByVal transaction As Common.DbTransaction)
+    Friend Sub Save(ByVal transaction As DbTransaction)
         Dim type As Valvivio.Enums.SystemTransactionType = Nothing
 
         ' The audit type is taken from the row state before the DAL save runs. A detached row

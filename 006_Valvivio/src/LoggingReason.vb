@@ -119,7 +119,7 @@ Public Class LoggingReason
     ''' A prepared deletion record takes precedence over property history. Any record from an
     ''' earlier attempt is rolled back first.
     ''' </summary>
-    Friend Sub SystemLogging(transaction As Common.DbTransaction)
+    Friend Sub SystemLogging(transaction As DbTransaction)
         Dim type As Valvivio.Enums.SystemTransactionType = Nothing
 
         If _row.RowState = DataRowState.Detached Then

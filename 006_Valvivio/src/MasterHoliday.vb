@@ -21,7 +21,7 @@ Public Class MasterHoliday
         Name = String.Format("{0} # {1}", Utils.GetResource("MasterHoliday"), ApplicationSettings.MasterHolidays.Count + 1)
     End Sub
 
-    Friend Overrides Sub Save(transaction As Common.DbTransaction)
+    Friend Overrides Sub Save(transaction As DbTransaction)
         Dim stt As Enums.SystemTransactionType = Nothing
         ' The transaction type is read from RowState before MyBase.Save runs.
         If _row.RowState = DataRowState.Detached Then

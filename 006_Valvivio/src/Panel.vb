@@ -335,7 +335,7 @@ Public MustInherit Class Panel
 #Region " Status "
 
     Private StatusValidationContext As Object = New ValidationContext(Me, Nothing, Nothing) With {.MemberName = "Status"}
-    Public Overrides Property Status As [Enum]
+    Public Overrides Property Status As Object
         Get
             ' Without a readable status row, the panel reports Disabled.
             If Not _row.RowState = DataRowState.Deleted AndAlso Not StatusRow Is Nothing AndAlso Not StatusRow.RowState = DataRowState.Deleted AndAlso Not StatusRow.RowState = DataRowState.Detached Then
@@ -345,7 +345,7 @@ Public MustInherit Class Panel
             End If
         End Get
 
-        Set(ByVal value As [Enum])
+        Set(ByVal value As Object)
             _propertyHistory.Add("Status", Status, Me, False, "", True)
 
             StatusRow("Status") = value
@@ -526,7 +526,7 @@ Public MustInherit Class Panel
 
     End Property
 
-    Public Property ReaderJumpers As [Enum]
+    Public Property ReaderJumpers As Object
         Get
             If PanelType = Enums.PanelType.KC2A OrElse PanelType = Enums.PanelType.KC4A OrElse PanelType = Enums.PanelType.KC8A Then
                 Return CType(_row("ReaderJumpers"), WeigandFormats)
@@ -534,7 +534,7 @@ Public MustInherit Class Panel
                 Return CType(_row("ReaderJumpers"), Valvivio.Enums.ReaderJumpers)
             End If
         End Get
-        Set(ByVal value As [Enum])
+        Set(ByVal value As Object)
             _propertyHistory.Add("ReaderJumpers", ReaderJumpers, Me, False, "", True)
 
             _row("ReaderJumpers") = value
@@ -883,7 +883,7 @@ Public MustInherit Class Panel
         Throw New NotImplementedException("Update is not yet implemented")
     End Function
 
-    Protected Overloads Sub Save(ByVal wasChanged As Boolean, transaction As Common.DbTransaction)
+    Protected Overloads Sub Save(ByVal wasChanged As Boolean, transaction As DbTransaction)
         ' Only save this panel if the item base class has been modified
         If Me.WasModified Then
 
@@ -1443,7 +1443,7 @@ Public MustInherit Class Panel
     ''' </summary>
     ''' <param name="transaction">The transaction object, if any</param>
     ''' <remarks>This is to be used even if there is no transaction</remarks>
-    Protected Sub ManageLicenses(ByVal transaction As Common.DbTransaction)
+    Protected Sub ManageLicenses(ByVal transaction As DbTransaction)
         ' A deleted panel leaves its licences untouched.
         If Not _row.RowState = DataRowState.Deleted Then
             If Communication.Type = Enums.PanelCommunicationType.ReverseNetwork Then

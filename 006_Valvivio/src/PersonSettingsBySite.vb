@@ -124,7 +124,7 @@ Public Class PersonSettingsBySite
         directTable = table
     End Sub
 
-    Public Overloads Sub Save(transaction As Common.DbTransaction)
+    Public Overloads Sub Save(transaction As DbTransaction)
         ' Visitors always pass this gate. Other people pass only when the principal has neither
         ' visitor-only role. Otherwise nothing is saved and no error is raised.
         If Person.Type.IsVisitor OrElse Not (Threading.Thread.CurrentPrincipal.IsInRole("ViewVisitorsOnly") OrElse Threading.Thread.CurrentPrincipal.IsInRole("EditVisitorsOnly")) Then

@@ -115,7 +115,7 @@ Public Class PersonSettingsBySiteList
 
 #Region " Save/Accept/Reject "
 
-    Friend Overloads Sub Save(ByVal transaction As Common.DbTransaction)
+    Friend Overloads Sub Save(ByVal transaction As DbTransaction)
         ' Deletes run before the remaining items are saved, all in the same transaction. Items
         ' failing EnrolledSitesFilter are neither deleted nor saved.
         For Each deletedSettings In _deletedItems

@@ -174,6 +174,12 @@ Public Class PersonType
         DAL.PersonType.Delete(_row)
     End Sub
 
+    ''' <summary>Marks the row deleted and adds it to those the list saves.</summary>
+    Friend Overloads Sub Delete(ByVal rowsToSave As List(Of DataRow))
+        Delete()
+        If Not rowsToSave.Contains(_row) Then rowsToSave.Add(_row)
+    End Sub
+
     Public Overrides Sub RejectChanges()
         If _row.RowState <> DataRowState.Unchanged Then
             MyBase.RejectChanges()

@@ -202,7 +202,7 @@ Public Class ResponseInstruction
         Return validationErrors.Count = 0
     End Function
 
-    Friend Sub Save(ByVal transaction As Common.DbTransaction)
+    Friend Sub Save(ByVal transaction As DbTransaction)
 
         ' The history type is taken from RowState before saving, since saving can change it. A
         ' Detached row has never been added, so it counts as Created.

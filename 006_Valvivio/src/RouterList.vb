@@ -58,7 +58,7 @@ Public Class RouterList
 	''' Saves the specified transaction.
 	''' </summary>
 	''' <param name="transaction">The transaction.</param>
-	Public Sub Save(transaction As Common.DbTransaction)
+	Public Sub Save(transaction As DbTransaction)
 		' Iterates a copy because HavePermissionsToSave can remove entries from _removedItems
 		' during the loop.
 		For Each rt As Router In _removedItems.ToList

@@ -387,7 +387,7 @@ Public Class SMTP
             ' A failure is logged and recorded as a system transaction, and the caller gets False
             ' instead of an exception.
             ErrorManagement.LogError($"{ex.ToString()}{Environment.NewLine}{ex.StackTrace}{Environment.NewLine}")
-            SystemTransaction.InsertNew(SystemEventType.StandardException, ObjectType.SMTP, Nothing, Nothing, Nothing, Nothing, Nothing, ex.Message, Nothing)
+            SystemTransaction.InsertNew(SystemTransactionType.[Error], ObjectType.SMTP, Nothing, Nothing, Nothing, Nothing, Nothing, ex.Message, Nothing)
             Return False
         End Try
         Return True

@@ -150,7 +150,7 @@ Public Class SiteHoliday
     ''' </summary>
     Protected Friend Sub New(ByVal row As System.Data.DataRow, ByVal parent As Site, ByVal h As Holiday)
         MyBase.New(row, parent)
-        _parent = parent
+        Me.Parent = parent
         _holiday = h
         _holidayType = CInt(row.Item("HolidayType"))
         _holidayID = CType(row.Item("Holiday_ID"), Guid)
@@ -184,12 +184,12 @@ Public Class SiteHoliday
             _holiday.SetCanSwitchBlockDelegate(AddressOf SwitchBlockInvalid)
 
         End If
-        _row.Item("HolidayType") = HolidayTypes.Once
+        _row.Item("HolidayType") = DayType.Holiday1
         _row.Item("IncludeInEPlex") = False
         _row.Item("IncludeInBEST") = False
         _row.Item("Holiday_ID") = h.ID
         _holidayID = h.ID
-        _holidayType = HolidayTypes.Once
+        _holidayType = DayType.Holiday1
         AddHandler _holiday.HolidayRejected, AddressOf HolidayRejected
         AddHandler _holiday.PropertyChanged, AddressOf HolidayPropertyWasChanged
         AddHandler _holiday.HolidayDeleted, AddressOf HolidayDeleted
@@ -211,7 +211,7 @@ Public Class SiteHoliday
         JoinSiteHolidays.Add(_row)
     End Sub
 
-    Friend Overloads Sub Save(ByVal transaction As Common.DbTransaction)
+    Friend Overloads Sub Save(ByVal transaction As DbTransaction)
         ' Capture the transaction type before PreSave. PreSave passes the row to
         ' JoinSiteHolidays.Add, and that can move it out of Detached, so a new link would
         ' otherwise be logged as Updated.

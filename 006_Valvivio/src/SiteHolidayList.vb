@@ -358,7 +358,7 @@ Public Class SiteHolidayList
                             If _deletedSiteHolidays.FirstOrDefault(Function(x) x.IncludeInEPlexChanged OrElse x.IncludeInEPlex) IsNot Nothing OrElse
                 Me.Items.FirstOrDefault(Function(x) x.WasModified AndAlso (x.IncludeInEPlexChanged OrElse x.IncludeInEPlex)) IsNot Nothing Then
 
-                                DeviceStatus.MarkEPlexDoorsDirty(Me._parent, trans)
+                                DAL.DeviceStatus.MarkEPlexDoorsDirty(Me._parent, trans)
                             End If
 
                             ' Items are written after the deletions and packages, so a failure

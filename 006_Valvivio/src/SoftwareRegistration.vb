@@ -218,6 +218,23 @@ Public Class SoftwareRegistration
     End Property
 
     ''' <summary>
+    ''' The customer and dealer contacts sent with a registration, loaded on first use.
+    ''' </summary>
+    Public Shared ReadOnly Property CustomerContact As CustomerContact
+        Get
+            If _customerContact Is Nothing Then _customerContact = DAL.ApplicationContact.GetCustomerContact()
+            Return _customerContact
+        End Get
+    End Property
+
+    Public Shared ReadOnly Property DealerContact As DealerContact
+        Get
+            If _dealerContact Is Nothing Then _dealerContact = DAL.ApplicationContact.GetDealerContact()
+            Return _dealerContact
+        End Get
+    End Property
+
+    ''' <summary>
     ''' Unlike Licenses, an empty list is not reloaded here; callers refresh it when they need
     ''' current data.
     ''' </summary>
@@ -900,7 +917,7 @@ Public Class SoftwareRegistration
                     'rturn the response
                     retVal = Register(validationErrors, False)
 
-                    For Each err In validationErrorsTemp
+                    For Each err As ValvivioValidationError In validationErrorsTemp
                         validationErrors.Add(err)
                     Next
                 Else

@@ -105,6 +105,24 @@ Public Class TimeZone
 #End Region
 
 #Region "Public Property Accessors"
+    Public Shared ReadOnly Property NATimeZoneID As Guid
+        Get
+            Return DAL.TimeZone.NATimeZoneID
+        End Get
+    End Property
+
+    Public Shared ReadOnly Property AllDayTimeZoneID As Guid
+        Get
+            Return DAL.TimeZone.AllDayTimeZoneID
+        End Get
+    End Property
+
+    Public Shared ReadOnly Property AlwaysTimeZoneID As Guid
+        Get
+            Return DAL.TimeZone.AlwaysTimeZoneID
+        End Get
+    End Property
+
     Public Shared ReadOnly Property NotApplicable As TimeZone
         Get
             If _notApplicable Is Nothing Then
@@ -2038,7 +2056,7 @@ Public Class TimeZone
         ' Enum order, Sunday to Saturday.
         days = [Enum].GetValues(GetType(DayOfWeek))
         If Not IsNew AndAlso _row.RowState <> DataRowState.Deleted Then
-            For Each day In days
+            For Each day As DayOfWeek In days
                 Dim originalPeriods = From tp In _originalTimePeriods.Values Where tp.Day = day Select tp
                 Dim currentPeriods = From tp In TimeZoneTimePeriods Where tp.Day = day Select tp
                 details.Append(String.Format("From {0} [", day.ToString))
@@ -2065,7 +2083,7 @@ Public Class TimeZone
                 details.Append(String.Format(" ]{0}", Environment.NewLine))
             Next
             details.AppendLine("Default Off Time Changes:")
-            For Each day In days
+            For Each day As DayOfWeek In days
                 Dim originalOffTimes = From tp In _originalDefaultOffTimes Where tp.Day = day Select tp
                 Dim currentOffTimes = From tp In DefaultOffTimes Where tp.Day = day Select tp
                 details.Append(String.Format("From {0} [", day.ToString))
@@ -2094,7 +2112,7 @@ Public Class TimeZone
                 details.Append(String.Format(" ]{0}", Environment.NewLine))
             Next
         ElseIf _row.RowState <> DataRowState.Deleted Then
-            For Each day In days
+            For Each day As DayOfWeek In days
                 Dim currentPeriods = From tp In TimeZoneTimePeriods Where tp.Day = day Select tp
                 details.Append(String.Format("{0} [", day.ToString))
                 For Each period In currentPeriods
@@ -2110,7 +2128,7 @@ Public Class TimeZone
                 details.Append(String.Format(" ]{0}", Environment.NewLine))
             Next
             details.AppendLine("Default Off Times:")
-            For Each day In days
+            For Each day As DayOfWeek In days
                 Dim currentOffTimes = From tp In _defaultOffTimes Where tp.Day = day Select tp
                 details.Append(String.Format("{0} [", day.ToString))
                 For Each period In currentOffTimes

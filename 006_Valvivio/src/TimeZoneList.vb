@@ -198,7 +198,7 @@ Public Class TimeZoneList
             ' "# 2". VB Case blocks do not fall through, so DoorSchedule adds nothing.
             Dim num As Integer = Items.Count - 1
             Select Case Type
-                Case Enums.ScheduleTypes.DoorSchedule
+                Case Enums.ScheduleTypes.ValvivioSchedule
                 Case Enums.ScheduleTypes.BestSchedule
                     num += 4000
                 Case Else
@@ -220,7 +220,7 @@ Public Class TimeZoneList
         item.SetSchedules(timeZoneToClone.Schedules)
         ' GlobalMessage is copied only for door schedules. The schedule entries are copied for
         ' every type.
-        If timeZoneToClone.Type = Enums.ScheduleTypes.DoorSchedule Then
+        If timeZoneToClone.Type = Enums.ScheduleTypes.ValvivioSchedule Then
             item.GlobalMessage = timeZoneToClone.GlobalMessage
         End If
         Return item
@@ -447,7 +447,7 @@ Public Class TimeZoneList
                 MyBase.Remove(zone)
             Next
             'Rejecting Deleted
-            For Each item In _deletedRows
+            For Each item As KeyValuePair(Of TimeZone, DataRow) In _deletedRows
                 item.Value.RejectChanges()
                 ' Restored schedules are appended at the end, not at their former position.
                 MyBase.InsertItem(Items.Count, item.Key)
@@ -460,7 +460,7 @@ Public Class TimeZoneList
                 MyBase.Remove(zone)
             Next
             'Rejecting Deleted
-            For Each item In _deletedRows
+            For Each item As KeyValuePair(Of TimeZone, DataRow) In _deletedRows
                 MyBase.InsertItem(Items.Count, item.Key)
             Next
 

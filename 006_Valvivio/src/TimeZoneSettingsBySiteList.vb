@@ -474,10 +474,10 @@ Public Class TimeZoneSettingsBySiteList
                                         If (panel.PanelType = PanelType.KC2A) OrElse
                                            (panel.PanelType = PanelType.KC4A) OrElse
                                            (panel.PanelType = PanelType.KC8A) Then
-                                            For Each io In CType(panel, ACU).IOCBInputs.Where(Function(i) i.AssignedTimeZone.ID = timeZoneSetting.TimeZone.ID)
+                                            For Each io As IOCB In CType(panel, ACU).IOCBInputs.Where(Function(i) i.AssignedTimeZone.ID = timeZoneSetting.TimeZone.ID)
                                                 _CommsTZRows.Add(Comms.CreateSolusIOCBInputPackageRow(io))
                                             Next
-                                            For Each io In CType(panel, ACU).IOCBOutputs.Where(Function(i) i.AssignedTimeZone.ID = timeZoneSetting.TimeZone.ID)
+                                            For Each io As IOCB In CType(panel, ACU).IOCBOutputs.Where(Function(i) i.AssignedTimeZone.ID = timeZoneSetting.TimeZone.ID)
                                                 _CommsTZRows.Add(Comms.CreateSolusIOCBOutputPackageRow(io))
                                             Next
                                         Else

@@ -34,7 +34,7 @@ Public MustInherit Class TogglableDevice
     ''' Enums.ArmedStatus. The raw value is cached so that RefreshStatus can tell whether the
     ''' row changed since this getter last ran.
     ''' </summary>
-    Public Overridable ReadOnly Property ArmedStatus As [Enum]
+    Public Overridable ReadOnly Property ArmedStatus As Object
         Get
             ' With no status row, or a deleted one, Unknown is returned and the cache is left
             ' unchanged.

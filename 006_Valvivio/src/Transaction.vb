@@ -402,10 +402,10 @@ Public Class Transaction
          Try
             ' Response and row are saved on one connection and in one transaction, so either both
             ' changes are stored or neither is.
-            Using conn As Common.DbConnection = GetNewConnection()
+            Using conn As DbConnection = GetNewConnection()
                conn.Open()
 
-               Using trans As Common.DbTransaction = conn.BeginTransaction()
+               Using trans As DbTransaction = conn.BeginTransaction()
                   Try
                      If Me.Response IsNot Nothing Then Me.Response.Save(trans)
                      DAL.SiteTransactions.Save(Me._row, trans)

@@ -113,7 +113,7 @@ Public Class TransactionReportFilter
     ''' <summary>
     ''' Saves with the caller's transaction, so the filter commits or rolls back with the report.
     ''' </summary>
-    Friend Overloads Sub Save(ByVal transaction As Common.DbTransaction)
+    Friend Overloads Sub Save(ByVal transaction As DbTransaction)
         DAL.TransactionReportFilter.Save(_row, transaction)
     End Sub
     Friend Overloads Sub AcceptChanges()

@@ -35,7 +35,7 @@ Public Class TransactionReportFilterList
     ''' Removed filters are deleted first, in the same transaction. A filter that was never
     ''' saved has no row, so it is skipped.
     ''' </summary>
-    Friend Sub Save(transaction As Common.DbTransaction)
+    Friend Sub Save(transaction As DbTransaction)
         For Each item In removedItems
 
             'If the object is not new then delete it
@@ -191,7 +191,7 @@ Public Class TransactionReportFilterList
 
 #Region "Public Interface"
 
-    Friend Sub Delete(transaction As Common.DbTransaction)
+    Friend Sub Delete(transaction As DbTransaction)
         For Each item In Items
             item.Delete()
             item.Save(transaction)

@@ -22,45 +22,45 @@ Public Class Utils
     ''' must match resources embedded in this assembly, or the first GetString throws
     ''' MissingManifestResourceException.
     ''' </summary>
-    Private Shared _defaultResourceManager As Resources.ResourceManager
-    Private Shared _enumResourceManager As Resources.ResourceManager
-    Private Shared _dataValidationResourceManager As Resources.ResourceManager
-    Private Shared _uiResourceManager As Resources.ResourceManager
-    Private Shared _regularExpressionResourceManager As Resources.ResourceManager
+    Private Shared _defaultResourceManager As System.Resources.ResourceManager
+    Private Shared _enumResourceManager As System.Resources.ResourceManager
+    Private Shared _dataValidationResourceManager As System.Resources.ResourceManager
+    Private Shared _uiResourceManager As System.Resources.ResourceManager
+    Private Shared _regularExpressionResourceManager As System.Resources.ResourceManager
 
-    Public Shared ReadOnly Property DefaultResourceManager() As Resources.ResourceManager
+    Public Shared ReadOnly Property DefaultResourceManager() As System.Resources.ResourceManager
         Get
-            If (_defaultResourceManager Is Nothing) Then _defaultResourceManager = New Resources.ResourceManager("Valvivio.Resource", System.Reflection.Assembly.GetExecutingAssembly())
+            If (_defaultResourceManager Is Nothing) Then _defaultResourceManager = New System.Resources.ResourceManager("Valvivio.Resource", System.Reflection.Assembly.GetExecutingAssembly())
             Return _defaultResourceManager
         End Get
     End Property
 
-    Public Shared ReadOnly Property EnumResourceManager() As Resources.ResourceManager
+    Public Shared ReadOnly Property EnumResourceManager() As System.Resources.ResourceManager
         Get
-            If (_enumResourceManager Is Nothing) Then _enumResourceManager = New Resources.ResourceManager("Valvivio.EnumResource", System.Reflection.Assembly.GetExecutingAssembly())
+            If (_enumResourceManager Is Nothing) Then _enumResourceManager = New System.Resources.ResourceManager("Valvivio.EnumResource", System.Reflection.Assembly.GetExecutingAssembly())
             Return _enumResourceManager
         End Get
     End Property
 
-    Public Shared ReadOnly Property DataValidationResourceManager() As Resources.ResourceManager
+    Public Shared ReadOnly Property DataValidationResourceManager() As System.Resources.ResourceManager
         Get
-            If (_dataValidationResourceManager Is Nothing) Then _dataValidationResourceManager = New Resources.ResourceManager("Valvivio.DataValidation", System.Reflection.Assembly.GetExecutingAssembly())
+            If (_dataValidationResourceManager Is Nothing) Then _dataValidationResourceManager = New System.Resources.ResourceManager("Valvivio.DataValidation", System.Reflection.Assembly.GetExecutingAssembly())
             Return _dataValidationResourceManager
         End Get
     End Property
 
-    Public Shared ReadOnly Property UIResourceManager() As Resources.ResourceManager
+    Public Shared ReadOnly Property UIResourceManager() As System.Resources.ResourceManager
         Get
-            If (_uiResourceManager Is Nothing) Then _uiResourceManager = New Resources.ResourceManager("Valvivio.UIResource", System.Reflection.Assembly.GetExecutingAssembly())
+            If (_uiResourceManager Is Nothing) Then _uiResourceManager = New System.Resources.ResourceManager("Valvivio.UIResource", System.Reflection.Assembly.GetExecutingAssembly())
             Return _uiResourceManager
         End Get
     End Property
     ''' <summary>
     ''' Returns RegularExpressionResourceManager.
     ''' </summary>
-    Public Shared ReadOnly Property RegularExpressionResourceManager() As Resources.ResourceManager
+    Public Shared ReadOnly Property RegularExpressionResourceManager() As System.Resources.ResourceManager
         Get
-            If (_regularExpressionResourceManager Is Nothing) Then _regularExpressionResourceManager = New Resources.ResourceManager("Valvivio.RegularExpressions", System.Reflection.Assembly.GetExecutingAssembly())
+            If (_regularExpressionResourceManager Is Nothing) Then _regularExpressionResourceManager = New System.Resources.ResourceManager("Valvivio.RegularExpressions", System.Reflection.Assembly.GetExecutingAssembly())
             Return _regularExpressionResourceManager
         End Get
     End Property

@@ -160,7 +160,7 @@ Public Class ValvivioImage
     End Sub
 
     'save
-    Friend Sub Save(ByVal transaction As Common.DbTransaction)
+    Friend Sub Save(ByVal transaction As DbTransaction)
 
         ' The transaction type is taken from the row state before the data layer save. A detached
         ' row counts as created.

@@ -300,8 +300,8 @@ Public Class ValvivioImageList
 
             ' The settings count in units of 256 KB. For example, a setting of 4 gives 4 * 256
             ' * 1024 = 1,048,576 bytes. A setting of 8192 or more exceeds Integer range.
-            Dim reduceMaxSize As Integer = AppSettings.ReducePhotosOverSize * 256 * 1024
-            Dim reduceSize As Integer = AppSettings.ReducePhotosToSize * 256 * 1024
+            Dim reduceMaxSize As Integer = ApplicationSettings.AppSettings.ReducePhotosOverSize * 256 * 1024
+            Dim reduceSize As Integer = ApplicationSettings.AppSettings.ReducePhotosToSize * 256 * 1024
             ' Resizing happens only when both settings are above zero and the image is larger
             ' than the limit.
             If objectImage.Length > reduceMaxSize And reduceMaxSize > 0 And reduceSize > 0 Then

@@ -791,7 +791,7 @@ Public Class ValvivioPrincipal : Inherits UniqueBase : Implements IPrincipal
     ''' to any of the roles in the checkRoles parameter
     ''' array. False is checkRoles is empty.</returns>
     ''' <remarks></remarks>
-    Public Shared Function IsInAnyRole(checkRoles() As String) As Boolean
+    Public Shared Function IsInAnyRole(ParamArray checkRoles() As String) As Boolean
         If checkRoles Is Nothing Then
             Return False
         End If

@@ -146,7 +146,7 @@ Public Class ValvivioPrincipalList
         ' A new site has no saved assignments yet, so every initial member becomes a pending
         ' addition and Save writes a join row for each.
         If _site.IsNew Then
-            For Each principal In Me.Items
+            For Each principal As ValvivioPrincipal In Me.Items
                 _addedPrincipals.Add(principal, JoinValvivioPrincipalSites.Create(principal.ID, _site.ID))
             Next
         End If
@@ -342,14 +342,14 @@ Public Class ValvivioPrincipalList
     Protected Friend Sub RejectChanges()
         If _site Is Nothing Then Throw New InvalidOperationException("You cannot reject changes to this list of principals: the owner is a site")
 
-        For Each principal In _addedPrincipals.Keys
+        For Each principal As ValvivioPrincipal In _addedPrincipals.Keys
             If _addedPrincipals(principal) IsNot Nothing AndAlso _addedPrincipals(principal).RowState <> DataRowState.Detached Then _addedPrincipals(principal).RejectChanges()
 
             ' Items is changed directly, which bypasses the Add and Remove overloads and their
             ' permission checks.
             If Me.Contains(principal) Then Items.Remove(principal)
         Next
-        For Each principal In _removedPrincipals.Keys
+        For Each principal As ValvivioPrincipal In _removedPrincipals.Keys
             If _removedPrincipals(principal) IsNot Nothing AndAlso _removedPrincipals(principal).RowState <> DataRowState.Detached Then _removedPrincipals(principal).RejectChanges()
             If Not Me.Contains(principal) Then Items.Add(principal)
         Next
@@ -516,7 +516,7 @@ Public Class ValvivioPrincipalList
             Dim maxRowVersion As Long = DAL.ValvivioPrincipal.GetMaxRowVersion
             DAL.ValvivioPrincipal.Populate(_principal.ID, preserveChanges)
 
-            For Each principal In Me.Items
+            For Each principal As ValvivioPrincipal In Me.Items
                 principal.CheckForChanges(maxRowVersion)
             Next
 
@@ -546,7 +546,7 @@ Public Class ValvivioPrincipalList
 
                 ' Pending removals that are already gone from the database are finalised and
                 ' forgotten, so the next Save does not delete them again.
-                For Each principal In _removedPrincipals.Keys.ToList
+                For Each principal As ValvivioPrincipal In _removedPrincipals.Keys.ToList
                     If Not userIDs.Contains(principal.ID) AndAlso _
                     _removedPrincipals.ContainsKey(principal) Then
                         If _removedPrincipals(principal) IsNot Nothing AndAlso _removedPrincipals(principal).RowState <> DataRowState.Detached Then _removedPrincipals(principal).Delete()
@@ -622,7 +622,7 @@ Public Class ValvivioPrincipalList
 
                     ' Dispose all the principals except the one passed in the constructor
 
-                    For Each principal In Items
+                    For Each principal As ValvivioPrincipal In Items
                         If _principal IsNot Nothing AndAlso _
                         Not principal.Equals(_principal) Then _
                             principal.Dispose()
@@ -638,7 +638,7 @@ Public Class ValvivioPrincipalList
                     RemoveHandler JoinValvivioPrincipalSites.SiteRemovedFromUser, AddressOf SiteRemovedFromUserHandler
 
                     If _addedPrincipals IsNot Nothing Then
-                        For Each principal In _addedPrincipals.Keys
+                        For Each principal As ValvivioPrincipal In _addedPrincipals.Keys
 
                             If _addedPrincipals(principal) IsNot Nothing AndAlso _addedPrincipals(principal).RowState <> DataRowState.Detached Then _addedPrincipals(principal).RejectChanges()
                         Next
@@ -648,7 +648,7 @@ Public Class ValvivioPrincipalList
                     End If
 
                     If _removedPrincipals IsNot Nothing Then
-                        For Each principal In _removedPrincipals.Keys
+                        For Each principal As ValvivioPrincipal In _removedPrincipals.Keys
 
                             If _removedPrincipals(principal) IsNot Nothing AndAlso _removedPrincipals(principal).RowState <> DataRowState.Detached Then _removedPrincipals(principal).RejectChanges()
                         Next

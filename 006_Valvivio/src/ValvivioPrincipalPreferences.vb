@@ -481,7 +481,7 @@ Public Class ValvivioPrincipalPreferences
                     optFieldsNeedSave = True
                     _previewOptionalFields = New PreviewOptionalFieldList
 
-                    For Each item In serializedPreferences.PreviewOptionalFields
+                    For Each item As SerializedPreviewOptionalField In serializedPreferences.PreviewOptionalFields
                         Try
                             If item.PreviewOptionalFieldSiteID Is Nothing Then
                                 If ApplicationSettings.CommonOptionalFields IsNot Nothing Then
@@ -536,7 +536,7 @@ Public Class ValvivioPrincipalPreferences
                 _previewOptionalFields = New PreviewOptionalFieldList
             End If
 
-            For Each item In serializedRememberedPreferences.PreviewOptionalFields
+            For Each item As SerializedPreviewOptionalField In serializedRememberedPreferences.PreviewOptionalFields
                 Try
                     If item.PreviewOptionalFieldSiteID Is Nothing Then
                         If ApplicationSettings.CommonOptionalFields IsNot Nothing Then

@@ -208,7 +208,7 @@ Public Class ViewFilter
         ' Errors already in the list when it is passed in also make this return False.
         Return validationErrors.Count = 0
     End Function
-    Friend Sub Save(transaction As Common.DbTransaction)
+    Friend Sub Save(transaction As DbTransaction)
         ' The row state is read before DAL.ViewFilter.Save, because saving can change it.
         Dim SystemTransactionType As New Enums.SystemTransactionType
         If _row.RowState = DataRowState.Detached Then
@@ -322,7 +322,7 @@ Public Class ViewFilter
         End If
         If _users IsNot Nothing Then _users.Refresh(keepChanges, changedUsers)
     End Sub
-    Friend Sub SystemLoggingDeleteSave(transaction As Common.DbTransaction)
+    Friend Sub SystemLoggingDeleteSave(transaction As DbTransaction)
         Select Case _row.RowState
             Case DataRowState.Detached
             Case Else

@@ -115,7 +115,7 @@ Public Class ViewFilterPrincipalList
     ''' All writes go through the caller's transaction. Rows are deleted before added ones are
     ''' written.
     ''' </summary>
-    Friend Sub Save(transaction As Common.DbTransaction)
+    Friend Sub Save(transaction As DbTransaction)
         If deletedRows.Count > 0 Then 'Deleted rows...
             Dim text As New Text.StringBuilder()
             text.Append("Users Removed From View Filter: " & Environment.NewLine)

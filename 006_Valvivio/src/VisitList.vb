@@ -87,7 +87,7 @@ Public Class VisitList
 
 
 #Region "Data Accessors"
-    Friend Sub Save(transaction As Common.DbTransaction)
+    Friend Sub Save(transaction As DbTransaction)
         ' Iterates a snapshot, so a change to the collection during the save does not break the
         ' loop.
         For Each item In Items.ToList()

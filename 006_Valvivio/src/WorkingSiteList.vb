@@ -311,7 +311,7 @@ Public Class WorkingSiteList
     Friend Shared Sub InitializeWorkingSites(principalID As Guid, sessionID As Guid)
         ' If there is no preferences row, nothing is initialized. A null XML column initializes
         ' the table with an empty site list.
-        Dim row As DataRow = ValvivioPrincipalPreferences.GetPreferences(principalID)
+        Dim row As DataRow = DAL.ValvivioPrincipalPreferences.GetPreferences(principalID)
         If row IsNot Nothing Then
             Dim SiteIDs As New List(Of Guid)
             If IsDBNull(row("PreferencesXML")) = False Then

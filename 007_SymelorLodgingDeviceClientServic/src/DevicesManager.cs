@@ -53,7 +53,11 @@ namespace Symelor.Lodging.Device.ClientService
         private static DevicesManager _mInstance;
         private static SignalRClientHelper _encoderHelper;
         private static eEncoderConnectionState _lastEncoderStatus = eEncoderConnectionState.Offline;
-        private const int OperationTimeout = 60000;
+        /// <summary>
+        /// How long an encode, read, erase or card removal waits for the encoder's answer: 60000 ms,
+        /// or the appSetting "Encoder.OperationTimeout" (milliseconds) where it is set.
+        /// </summary>
+        private static readonly int OperationTimeout = int.Parse(ConfigurationManager.AppSettings["Encoder.OperationTimeout"] ?? "60000");
 
         #endregion
 
@@ -112,7 +116,7 @@ namespace Symelor.Lodging.Device.ClientService
             {
                 // GetMACAddress on the library is called again here and can itself throw from
                 // inside this catch.
-                LogError(LogExtention.AddMacAddress("USBEncoderLib/MifareCardTools Cannot be disposed",USBEncoderLib.Instance.GetMACAddress()), ex);
+                LogError(LogExtention.AddMacAddress("USBEncoderLib/MifareCardTools Cannot be disposed",USBEncoderLib.Instance.GetMACAddress(USBEncoderLib.eDeviceType.Encoder)), ex);
             }
         }
 
@@ -182,7 +186,7 @@ namespace Symelor.Lodging.Device.ClientService
             }
             catch (Exception e)
             {
-                LogError(LogExtention.AddMacAddress("EncoderOnline event failed to perform successfully", USBEncoderLib.Instance.GetMACAddress()), e);
+                LogError(LogExtention.AddMacAddress("EncoderOnline event failed to perform successfully", USBEncoderLib.Instance.GetMACAddress(USBEncoderLib.eDeviceType.Encoder)), e);
                 
             }
 
@@ -194,7 +198,7 @@ namespace Symelor.Lodging.Device.ClientService
             string result = string.Empty;
             try
             {
-                result = USBEncoderLib.Instance.GetMACAddress();
+                result = USBEncoderLib.Instance.GetMACAddress(USBEncoderLib.eDeviceType.Encoder);
 
             }
             catch (Exception e)
@@ -315,7 +319,7 @@ namespace Symelor.Lodging.Device.ClientService
                     messageData.MACAddress), messageData.TransactionID);
 
                 LogError(msg, e);
-                throw new EncoderOperationException(EncoderFailureReason.UnexpectedError, msg, e);
+                throw new EncoderOperationException(EncoderFailureReason.OtherFailures, msg, e);
             }
             finally
             {
@@ -347,7 +351,7 @@ namespace Symelor.Lodging.Device.ClientService
 
                 SymelorEncoderMessageData encoderMsgData = new SymelorEncoderMessageData
                 {
-                    EncoderOperation = SymelorEncoderMessageData.eEncoderOperations.EncodeKey,
+                    EncoderOperation = SymelorEncoderMessageData.eEncoderOperations.RequestEncodeKey,
                     MACAddress = messageData.MACAddress,
                     TransactionID = messageData.TransactionID,
                     CardUID = messageData.CardUID,
@@ -366,7 +370,7 @@ namespace Symelor.Lodging.Device.ClientService
                                                                                       $"Card UID:{new Hex(cardUID)}", messageData.MACAddress),
                         messageData.TransactionID), null);
                     // This is a deeper error that won't be recoverable so raise an exception
-                    throw new EncoderOperationException(EncoderFailureReason.UnexpectedError);
+                    throw new EncoderOperationException(EncoderFailureReason.OtherFailures);
                 }
 
                 Task<iDHSP_TransactionStatus> tTransactionStatus;
@@ -384,7 +388,7 @@ namespace Symelor.Lodging.Device.ClientService
                 // a timeout.
                 if (!tTransactionStatus.Wait(OperationTimeout))
                 {
-                    throw new EncoderOperationException(EncoderFailureReason.EncodingFailed);
+                    throw new EncoderOperationException(EncoderFailureReason.FailedToEncodeKey);
                 }
 
                 var transactionStaus = tTransactionStatus.Result;
@@ -398,7 +402,7 @@ namespace Symelor.Lodging.Device.ClientService
 
                     // The failure reason name is used as the message when the encoder reports
                     // failure, and the encoder's own error string when it reports success.
-                    var  statusErrorMsg = !transStatus ? EncoderFailureReason.EncodingFailed.ToString() : transactionStaus.ErrorString;
+                    var  statusErrorMsg = !transStatus ? EncoderFailureReason.FailedToEncodeKey.ToString() : transactionStaus.ErrorString;
 
                     result = new EncodingKeycardResult
                     {
@@ -455,7 +459,7 @@ namespace Symelor.Lodging.Device.ClientService
                     messageData.TransactionID);
 
                 LogError(msg, e);
-                throw new EncoderOperationException(EncoderFailureReason.UnexpectedError, msg, e);
+                throw new EncoderOperationException(EncoderFailureReason.OtherFailures, msg, e);
             }
             finally
             {
@@ -525,7 +529,7 @@ namespace Symelor.Lodging.Device.ClientService
                     {
                         EncoderMacAddress = messageData.MACAddress,
                         TransactionID = messageData.TransactionID,
-                        ReadStatus = eEncoderTransactionState.Cancelled
+                        ReadStatus = eEncoderTransactionState.CompletedFailedCancelled
                     };
                     switch (messageData.EncoderOperation)
                     {
@@ -550,7 +554,7 @@ namespace Symelor.Lodging.Device.ClientService
                 {
                     SymelorEncoderMessageData readMifareData = new SymelorEncoderMessageData
                     {
-                        EncoderOperation = SymelorEncoderMessageData.eEncoderOperations.Read,
+                        EncoderOperation = SymelorEncoderMessageData.eEncoderOperations.RequestReadKey,
                         MACAddress = messageData.MACAddress,
                         TransactionID = messageData.TransactionID
                     };
@@ -581,7 +585,7 @@ namespace Symelor.Lodging.Device.ClientService
                         LogError(LogExtention.AddTransactionId(
                             LogExtention.AddMacAddress("Error building Read Mifare Card message.", messageData.MACAddress),
                             messageData.TransactionID), null);
-                        throw new EncoderOperationException(EncoderFailureReason.UnexpectedError);
+                        throw new EncoderOperationException(EncoderFailureReason.OtherFailures);
                     }
 
                     Task<iDHSP_ReadMIFAREResult> tReadMifareCardResult;
@@ -609,7 +613,7 @@ namespace Symelor.Lodging.Device.ClientService
                         {
                             EncoderMacAddress = messageData.MACAddress,
                             TransactionID = messageData.TransactionID,
-                            ReadStatus = eEncoderTransactionState.Cancelled
+                            ReadStatus = eEncoderTransactionState.CompletedFailedCancelled
                         };
 
                         LogError(LogExtention.AddTransactionId(LogExtention.AddMacAddress("Process ReadKey Request failed to perform successfully . Mifaretype: " + _cardType, messageData.MACAddress), messageData.TransactionID), null);
@@ -627,7 +631,7 @@ namespace Symelor.Lodging.Device.ClientService
                     {
                         EncoderMacAddress = messageData.MACAddress,
                         TransactionID = messageData.TransactionID,
-                        ReadStatus = eEncoderTransactionState.Timeout
+                        ReadStatus = eEncoderTransactionState.CompletedFailedTimeout
                     };
                     LogError(LogExtention.AddTransactionId(LogExtention.AddMacAddress("Card is not detected. - Mifaretype: " + _cardType, messageData.MACAddress), messageData.TransactionID), null);
                 }
@@ -650,7 +654,7 @@ namespace Symelor.Lodging.Device.ClientService
                     messageData.MACAddress), messageData.TransactionID);
 
                 LogError(msg, e);
-                throw new EncoderOperationException(EncoderFailureReason.UnexpectedError, msg, e);
+                throw new EncoderOperationException(EncoderFailureReason.OtherFailures, msg, e);
             }
             finally
             {
@@ -863,7 +867,7 @@ namespace Symelor.Lodging.Device.ClientService
                 {
                     ConnectionState = eEncoderConnectionState.Online,
                     EcoderMACAddress = encoderMacAddress,
-                    SymelorEncoderMessageType = eEncoderMessageType.EncoderConnection,
+                    SymelorEncoderMessageType = eEncoderMessageType.EncoderConnectionState,
                     ClientMachineName = Environment.MachineName
                 }, "Detected a connected encoder.");
         }
@@ -880,7 +884,7 @@ namespace Symelor.Lodging.Device.ClientService
             {
                 ConnectionState = eEncoderConnectionState.Offline,
                 EcoderMACAddress = encoderMacAddress,
-                SymelorEncoderMessageType = eEncoderMessageType.EncoderConnection,
+                SymelorEncoderMessageType = eEncoderMessageType.EncoderConnectionState,
                 ClientMachineName = Environment.MachineName
             }, reason);
         }
@@ -1021,14 +1025,14 @@ namespace Symelor.Lodging.Device.ClientService
 
                 switch (msgClass)
                 {
-                    case eEncoderMessageClass.Miscellaneous_Control:
+                    case eEncoderMessageClass.MiscellaneousControl:
                         iDHSP_MiscellaneousControl misc = SymelorEncoderMessagesHelper.Instance.ReadEncoderMiscellaneousMessage(message);
                         if (misc is not null)
                         {
                             ProcessReceivedMiscMessage(misc);
                         }
                         break;
-                    case eEncoderMessageClass.ACS_Property_Code:
+                    case eEncoderMessageClass.ACSPropertyCode:
                         if (idhsp.DeSerialize(message, true))
                         {
                             iDHSP_ACSPropertyCode spmsg = (iDHSP_ACSPropertyCode)idhsp.GetMessage();
@@ -1040,11 +1044,11 @@ namespace Symelor.Lodging.Device.ClientService
 
                         break;
 
-                    case eEncoderMessageClass.EncoderIdentificationMessage:
+                    case eEncoderMessageClass.EncoderIdentify:
                         ProcessIdentifyMessage(message);
                         break;
 
-                    case eEncoderMessageClass.MIFARE_Read_Result:
+                    case eEncoderMessageClass.ReadMIFAREResult:
                         ProcessReadResultMessage(message);
                         break;
 
@@ -1052,9 +1056,7 @@ namespace Symelor.Lodging.Device.ClientService
                         ProcessTransactionStatusMessage(message);
                         break;
                     // Internal messages are recognised on purpose and ignored here.
-                    case eEncoderMessageClass.INTRENAL_GET_ENCODER_CONN_STATUS_Message:
-                    case eEncoderMessageClass.INTRENAL_IDHSP_MiscellaneousControl_MSG:
-                    case eEncoderMessageClass.INTRENAL_TIME_Message:
+                    case eEncoderMessageClass.InternalDeviceStatusMesg:
                         break;
                     default:
                         LogWarning(LogExtention.AddMacAddress($"Could not identify incoming message.message: {new Hex(message)} ", GetMACAddress()), null);
@@ -1085,7 +1087,7 @@ namespace Symelor.Lodging.Device.ClientService
 
                 SymelorEncoderMessageData encoderMsgData = new SymelorEncoderMessageData
                 {
-                    EncoderOperation = SymelorEncoderMessageData.eEncoderOperations.Identify, MACAddress = macAddress, TransactionID = "0",
+                    EncoderOperation = SymelorEncoderMessageData.eEncoderOperations.RequestIdentify, MACAddress = macAddress, TransactionID = "0",
                     ServerName = Environment.MachineName, ServerPort = 0
                 };
 
@@ -1131,7 +1133,7 @@ namespace Symelor.Lodging.Device.ClientService
             {
                 ConnectionState = onLine ? eEncoderConnectionState.Online : eEncoderConnectionState.Offline,
                 EcoderMACAddress = macAddress,
-                SymelorEncoderMessageType = eEncoderMessageType.EncoderConnection,
+                SymelorEncoderMessageType = eEncoderMessageType.EncoderConnectionState,
                 ClientMachineName = Environment.MachineName,
                 ClientMachinePort = 0
             };
@@ -1365,10 +1367,10 @@ namespace Symelor.Lodging.Device.ClientService
             {
                 ConnectionState = onLine ? eEncoderConnectionState.Online : eEncoderConnectionState.Offline,
                 EcoderMACAddress = macAddress,
-                SymelorEncoderMessageType = eEncoderMessageType.EncoderConnection,
+                SymelorEncoderMessageType = eEncoderMessageType.EncoderConnectionState,
                 ClientMachineName = clientMachineName,
                 ClientMachinePort = clientMachinePort,
-                EncoderConnectionType = eEncoderConnectionType.USB,
+                EncoderConnectionType = eEncoderConnectionType.Usb,
                 EncoderVersion = encoderVersion
             };
             var statusMessage = onLine ? "Received status data from USB encoder." : "Received status data from encoder, but it is configured to be used on TCP/IP.";
@@ -1411,7 +1413,7 @@ namespace Symelor.Lodging.Device.ClientService
                     // The read operation does not return an instance of an iDHSP_ReadMIFAREResult upon erros.
                     // When this happens, we need to create the ReadMIFAREResult object here and send it to the task.
                     var taskReadResult = this._taskSyncReadResult;
-                    var readResult = new iDHSP_ReadMIFAREResult(eEncoderMessageClass.MIFARE_Read_Result)
+                    var readResult = new iDHSP_ReadMIFAREResult(eEncoderMessageClass.ReadMIFAREResult)
                     {
                         TransactionID = transactionMessage.TransactionID,
                         EncoderUniqueID = transactionMessage.EncoderUniqueID,

@@ -6,7 +6,6 @@ using Symelor.Lodging.Common.Logging;
 using Symelor.Lodging.Common.SignalR;
 using Symelor.Lodging.Common.SignalR.Helpers;
 using Symelor.Lodging.Device.ClientService.Services;
-using Symelor.Lodging.Mifare.Common.FailureReasons;
 using Symelor.Serialization.Helper;
 using Microsoft.AspNet.SignalR.Client;
 using System;
@@ -229,6 +228,9 @@ namespace Symelor.Lodging.Device.ClientService
                             }
                         }
                     };
+
+                // Everything is wired: open the connection to the lodging server's hub.
+                await hubConnection.Start().ConfigureAwait(false);
             }
             catch (Exception ex)
             {
@@ -934,7 +936,7 @@ namespace Symelor.Lodging.Device.ClientService
 
         private string GetGroupName(string mac)
         {
-            return eEncoderConnectionType.USB.ToString() + mac;
+            return eEncoderConnectionType.Usb.ToString() + mac;
         }
 
         private void SetDeviceTime()

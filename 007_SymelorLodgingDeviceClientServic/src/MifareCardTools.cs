@@ -4,10 +4,6 @@ using System.Text;
 using Symelor.Framework.DeviceMessage.Lib.log;
 using Symelor.Lodging.Common.Encoding;
 using Symelor.Lodging.Common.Logging;
-using Symelor.Lodging.Device.DeviceInterface.WHS;
-using Symelor.Lodging.Device.Message.Bridge;
-using Symelor.Lodging.Device.Message.Bridge.Messages;
-using Symelor.Lodging.Device.Message.Payload.Miscellaneous;
 using Symelor.Lodging.Mifare.Common;
 using Symelor.Wireless.BLayer.WirelessTools;
 
@@ -58,13 +54,13 @@ namespace Symelor.Lodging.Device.ClientService
                 {
                     returnObj = new ReadMifareCardResult {
                         EncoderMacAddress = new Symelor.Framework.Toolbox.Hex(msgReadMifareResultObj.EncoderUniqueID).ToString(),
-                        ReadStatus = eEncoderTransactionState.Failed,
+                        ReadStatus = eEncoderTransactionState.CompletedFailed,
                         TransactionID = msgReadMifareResultObj.TransactionID.ToString()
                     };
 
                     if (msgReadMifareResultObj.ReadStatus.Equals(iDHSP_ReadMIFAREResult.eReadResult.OK))
                     {
-                        returnObj.ReadStatus = eEncoderTransactionState.EncodeSuccess;
+                        returnObj.ReadStatus = eEncoderTransactionState.CompletedSuccess;
                         returnObj.ErrorMessage = string.Empty;
 
                         // UID and size come from the earlier detection info, not from the read
@@ -91,7 +87,7 @@ namespace Symelor.Lodging.Device.ClientService
                     }
                     else
                     {
-                        returnObj.ReadStatus = eEncoderTransactionState.Failed;
+                        returnObj.ReadStatus = eEncoderTransactionState.CompletedFailed;
                     }
                 }
                 else
@@ -115,8 +111,8 @@ namespace Symelor.Lodging.Device.ClientService
             try
             {
                 returnObj = new MifareMediaInfo();
-                // Undefined stays in place unless the switch below sets a size.
-                returnObj.CardSize = MifareCardSize.Undefined;
+                // Unknown stays in place unless the switch below sets a size.
+                returnObj.CardSize = MifareCardSize.Unknown;
 
                 Symelor.Framework.Toolbox.Hex DeviceUniqueID = new Symelor.Framework.Toolbox.Hex(msgMiscellaneousControlObj.EncoderUniqueID);
                 returnObj.EncoderMACAddress = DeviceUniqueID.ToString();
@@ -134,14 +130,14 @@ namespace Symelor.Lodging.Device.ClientService
 
                 switch (msgMiscellaneousControlObj.CardType)
                 {
-                    case ((Byte)eMifareCardTypes.MIFARE_1K_STANDARD): returnObj.CardSize = returnObj.IsMifarePlus ? MifareCardSize.MifarePlus1K2K : MifareCardSize.Mifare1K; break;
-                    case ((Byte)eMifareCardTypes.MIFARE_4K_STANDARD): returnObj.CardSize = returnObj.IsMifarePlus ? MifareCardSize.MifarePlus4K : MifareCardSize.Mifare4K; break;
-                    case ((Byte)eMifareCardTypes.MIFARE_MINI_STANDARD): returnObj.CardSize = MifareCardSize.MifareMini; break;
-                    case ((Byte)eMifareCardTypes.MIFARE_PLUS_2K): returnObj.CardSize = returnObj.IsMifarePlus ? MifareCardSize.MifarePlus2K4K : MifareCardSize.MifarePlus2K; break;
-                    case ((Byte)eMifareCardTypes.MIFARE_1K_AS_VIRGIN): returnObj.CardSize = MifareCardSize.MifarePlus4K; returnObj.IsVirging = true; break;
-                    case ((Byte)eMifareCardTypes.MIFARE_4K_AS_VIRGIN): returnObj.CardSize = MifareCardSize.MifarePlus2K4K; returnObj.IsVirging = true; break;
+                    case ((Byte)eMifareCardTypes.MIFARE_1K_STANDARD): returnObj.CardSize = returnObj.IsMifarePlus ? MifareCardSize.Classic_2KPlus : MifareCardSize.Classic_1K; break;
+                    case ((Byte)eMifareCardTypes.MIFARE_4K_STANDARD): returnObj.CardSize = returnObj.IsMifarePlus ? MifareCardSize.Classic_4KPlus : MifareCardSize.Classic_4K; break;
+                    case ((Byte)eMifareCardTypes.MIFARE_MINI_STANDARD): returnObj.CardSize = MifareCardSize.Classic_Mini; break;
+                    case ((Byte)eMifareCardTypes.MIFARE_PLUS_2K): returnObj.CardSize = returnObj.IsMifarePlus ? MifareCardSize.Classic_4KPlus : MifareCardSize.Classic_2KPlus; break;
+                    case ((Byte)eMifareCardTypes.MIFARE_1K_AS_VIRGIN): returnObj.CardSize = MifareCardSize.Classic_4KPlus; returnObj.IsVirging = true; break;
+                    case ((Byte)eMifareCardTypes.MIFARE_4K_AS_VIRGIN): returnObj.CardSize = MifareCardSize.Classic_4KPlus; returnObj.IsVirging = true; break;
 
-                    // Ultralight types, like any unlisted type, leave CardSize as Undefined.
+                    // Ultralight types, like any unlisted type, leave CardSize as Unknown.
                     case ((Byte)eMifareCardTypes.MIFARE_ULTRALITE):
                     case ((Byte)eMifareCardTypes.MIFARE_ULTRALITE_C):
                     case ((Byte)eMifareCardTypes.MIFARE_ULTRALITE_EV1): break;

@@ -47,7 +47,7 @@ Public Class MainWindow
         FullSQLButton.IsEnabled = False
         DatabaseUserButton.IsEnabled = False
 
-        appTitle = FileAttributes.AssemblyTitle
+        appTitle = Valvivio.FileAttributes.AssemblyTitle
         Title = String.Format("{0} - Version {1}", appTitle, System.Reflection.Assembly.GetExecutingAssembly().GetName().Version)
 
         ' Subscribe to the PasswordBox paste command

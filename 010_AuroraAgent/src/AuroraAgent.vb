@@ -118,7 +118,7 @@ Class AuroraAgent
                         AuroraAgentEventLog.WriteEntry("Valvivio Aurora Agent Stopped: Agent already running", EventLogEntryType.Error)
                         Me.Stop()
                         Return
-                    Case ReturnStatus.NoSQLConnection
+                    Case ReturnStatus.NoDatabaseConnection
                         AuroraAgentEventLog.WriteEntry("Database Not Connected!")
                         System.Threading.Thread.Sleep(90000)
                 End Select

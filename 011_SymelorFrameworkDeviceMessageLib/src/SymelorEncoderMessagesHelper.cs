@@ -69,7 +69,7 @@ namespace Symelor.Framework.DeviceMessage.Lib
                 // This is the only builder that keeps its message in a shared field. Concurrent
                 // calls on the singleton can overwrite each other's message between building it
                 // and serializing it.
-                _iDHSPMetaClass = new M_iDHSP(eEncoderMessageClass.ACSCongifuration);
+                _iDHSPMetaClass = new M_iDHSP(eEncoderMessageClass.EncoderConfiguration);
                 var ec = (iDHSP_EncoderConfiguration)_iDHSPMetaClass.GetMessage();
 
                 ec.ProtocolVersion = 0;
@@ -484,22 +484,19 @@ namespace Symelor.Framework.DeviceMessage.Lib
                 MifareClassicCardBase LKey = null;
                 switch (messageData.CardSize)
                 {
-                    case MifareCardSize.Classic1K:
+                    case MifareCardSize.Classic_1K:
                         // The image is parsed according to the declared CardSize, and the length
                         // of the card UID is passed in with it. A CardSize outside the listed
                         // cases logs an error and returns null without building a message.
                         LKey = MifareClassic1K.FromBytes(messageData.KeyImage, messageData.CardUID.Length);
                         break;
-                    case MifareCardSize.ClassicMiniFixed:
-                    case MifareCardSize.ClassicMini:
-                    case MifareCardSize.Classic01KBytes:
+                    case MifareCardSize.Classic_Mini:
                         LKey = MifareClassicMini.FromBytes(messageData.KeyImage, messageData.CardUID.Length);
                         break;
-                    case MifareCardSize.Classic4K:
-                    case MifareCardSize.Classic4KAdvantis2MEncrypted:
+                    case MifareCardSize.Classic_4K:
                         LKey = MifareClassic4K.FromBytes(messageData.KeyImage, messageData.CardUID.Length);
                         break;
-                    case MifareCardSize.Classic2KPlus:
+                    case MifareCardSize.Classic_2KPlus:
                         LKey = MifareClassic2KPlus.FromBytes(messageData.KeyImage, messageData.CardUID.Length);
                         break;
                     default:
@@ -592,7 +589,7 @@ namespace Symelor.Framework.DeviceMessage.Lib
 
                 // The cancel message uses the CancelReadMIFAREStandard class, and its payload is
                 // cast to the cancel-pending-operation type.
-                M_iDHSP DHSPMetaClass = new M_iDHSP(eEncoderMessageClass.CancelReadMIFAREStandard);
+                M_iDHSP DHSPMetaClass = new M_iDHSP(eEncoderMessageClass.CancelPendingOps);
                 var DHSPMessage = (iDHSP_CancelPendingOperation)DHSPMetaClass.GetMessage();
 
                 Hex hex = new Hex(messageData.MACAddress);  // Get the MAC ID - format string to get rid of ":"
@@ -638,7 +635,7 @@ namespace Symelor.Framework.DeviceMessage.Lib
 
                 if (dhspMetaClass.DeSerialize(rawData, bNeedsTransform))
                 {
-                    if (dhspMetaClass.GetMessageClass() == eEncoderMessageClass.EncoderIdentification)
+                    if (dhspMetaClass.GetMessageClass() == eEncoderMessageClass.EncoderIdentify)
                     {
                         retVal = (iDHSP_EncoderIdentification)dhspMetaClass.GetMessage();
                         if (Logger.IsDebugEnabled)
@@ -781,7 +778,7 @@ namespace Symelor.Framework.DeviceMessage.Lib
 
                 if (iDHSP.DeSerialize(rawData, bNeedsTransform))
                 {
-                    if (iDHSP.GetMessageClass() == eEncoderMessageClass.MIFAREStandardTransactionStatus)
+                    if (iDHSP.GetMessageClass() == eEncoderMessageClass.TransactionStatus)
                     {
                         transactionStatus = (iDHSP_TransactionStatus)iDHSP.GetMessage();
                     }
@@ -815,7 +812,7 @@ namespace Symelor.Framework.DeviceMessage.Lib
         /// <returns>Message Class Type</returns>
         public eEncoderMessageClass IdentifyMessageClass(byte[] inMessage, bool bNeedsTransform = true)
         {
-            eEncoderMessageClass retVal = eEncoderMessageClass.Undefined;
+            eEncoderMessageClass retVal = eEncoderMessageClass.UNDEFINDED;
             try
             {
                 M_iDHSP DHSPObj = new M_iDHSP();
@@ -875,7 +872,7 @@ namespace Symelor.Framework.DeviceMessage.Lib
 
             switch (DHSPMsg.GetMessageClass())
             {
-                case eEncoderMessageClass.ACSCongifuration:
+                case eEncoderMessageClass.EncoderConfiguration:
                     message = (iDHSP_EncoderConfiguration)DHSPMsg.GetMessage();
                     RetVal = true;
                     break;

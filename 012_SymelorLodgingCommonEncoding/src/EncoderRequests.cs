@@ -1,4 +1,3 @@
-using Symelor.Framework.Toolbox;
 using Symelor.Lodging.Common.Encoding.Interfaces;
 using Symelor.Lodging.Mifare.Common;
 using System;
@@ -67,7 +66,7 @@ namespace Symelor.Lodging.Common.Encoding
     {
       EncoderMACAddress = string.Empty;
       TransactionID = string.Empty;
-      CardSize = MifareCardSize.size_codeOfUnknown;
+      CardSize = MifareCardSize.Unknown;
       CardUID = null;
       CardDetected = false;
       IsMifarePlus = false;
@@ -403,7 +402,12 @@ namespace Symelor.Lodging.Common.Encoding
     FailedToDetectKey,
     FailedToEncodeKey,
     FailedToReadKey,
-    OtherFailures
+    OtherFailures,
+    /// <summary>
+    /// The encoder gave no answer within the operation's wait. Added after the first six, so their
+    /// stored numbers stay as they were.
+    /// </summary>
+    Timeout
   }
 
   public static class EncoderNamingHelper

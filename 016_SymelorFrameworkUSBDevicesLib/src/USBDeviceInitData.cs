@@ -1,5 +1,4 @@
 using System.Runtime.CompilerServices;
-using Symelor.Framework.Logging;
 
 namespace Symelor.Framework.USBDevices.Lib
 {

@@ -119,6 +119,14 @@ namespace Symelor.Wireless.BLayer.WirelessTools
         FailedDeviceOffline = 25,
         [StringValue("eTransactionStatus.FailedDeviceNotInService")]			// SYMELOR_ATLAS
         FailedDeviceNotInService = 26,
+        /// <summary>
+        /// Gateway handshakes from the configuring client: a request the gateway has taken, and
+        /// one it answers at once.
+        /// </summary>
+        [StringValue("eTransactionStatus.eRequestReceived")]
+        eRequestReceived = 27,
+        [StringValue("eTransactionStatus.eImmediateResponse")]
+        eImmediateResponse = 28,
 
         // 3rd party integration
         [StringValue("eTransactionStatus.Pending2PMS")]
@@ -488,7 +496,8 @@ namespace Symelor.Wireless.BLayer.WirelessTools
         Oracode,
         Atlas,
         IPEncoder,
-        Norravio
+        Norravio,
+        Zigbee
     }
 
     /// <summary>

@@ -345,7 +345,7 @@ Class ACU
     Public Shared Sub Delete(row As DataRow)
         ' Throws InvalidCastException if the current principal is not a ValvivioPrincipal.
         theAdapter.DeleteCommand.Parameters("@principalID").Value = _
-            CType(Thread.CurrentPrincipal, ValvivioPrincipal).ID
+            CType(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID
         Common.DeleteRow(row)
     End Sub
 

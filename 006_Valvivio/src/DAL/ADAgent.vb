@@ -296,7 +296,7 @@ Namespace DAL
                     End Using
                 End If
                 ' One audit entry lists every changed field together with its old and new values.
-                SystemTransaction.InsertNew(TransactionType.Updated, ObjectType.Person, Nothing, Nothing, Nothing, Nothing, Nothing, strBuilder.ToString, $"{GivenName} {Surname}")
+                SystemTransaction.InsertNew(SystemTransactionType.Updated, ObjectType.Person, Nothing, Nothing, Nothing, Nothing, Nothing, strBuilder.ToString, $"{GivenName} {Surname}")
             End If
 
             Return Person_ID
@@ -386,7 +386,7 @@ Namespace DAL
             ' not undo the enrollment.
             If AllEnrollmentsSuccessful Then
                 For Each kvp As KeyValuePair(Of Guid, String) In sitesEnrolled
-                    SystemTransaction.InsertNew(TransactionType.Updated, ObjectType.Person, Nothing, kvp.Key, Nothing, Nothing, Nothing, kvp.Value, agent.GetPropertyInfo(ADAgentProperties.FullName, User))
+                    SystemTransaction.InsertNew(SystemTransactionType.Updated, ObjectType.Person, Nothing, kvp.Key, Nothing, Nothing, Nothing, kvp.Value, agent.GetPropertyInfo(ADAgentProperties.FullName, User))
                 Next
             End If
             Return AllEnrollmentsSuccessful
@@ -444,7 +444,7 @@ Namespace DAL
             End Using
             If AllUnenrollmentSuccessful Then
                 For Each kvp As KeyValuePair(Of Guid, String) In sitesEnrolled
-                    SystemTransaction.InsertNew(TransactionType.Updated, ObjectType.Person, Nothing, kvp.Key, Nothing, Nothing, Nothing, kvp.Value, agent.GetPropertyInfo(ADAgentProperties.FullName, User))
+                    SystemTransaction.InsertNew(SystemTransactionType.Updated, ObjectType.Person, Nothing, kvp.Key, Nothing, Nothing, Nothing, kvp.Value, agent.GetPropertyInfo(ADAgentProperties.FullName, User))
                 Next
             End If
             Return AllUnenrollmentSuccessful
@@ -743,7 +743,7 @@ Namespace DAL
             End Using
 
             For Each [group] As KeyValuePair(Of Guid, String) In CredentialsAddedToSites
-                SystemTransaction.InsertNew(TransactionType.Added, ObjectType.PersonAccess, Nothing, [group].Key, Nothing, Nothing, Nothing, [group].Value, agent.GetPropertyInfo(ADAgentProperties.FullName, User))
+                SystemTransaction.InsertNew(SystemTransactionType.Added, ObjectType.PersonAccess, Nothing, [group].Key, Nothing, Nothing, Nothing, [group].Value, agent.GetPropertyInfo(ADAgentProperties.FullName, User))
             Next
         End Sub
 
@@ -777,7 +777,7 @@ Namespace DAL
                         ' The deletion is attributed to the signed-in principal when there is one,
                         ' otherwise to the default principal. This differs from the fixed ID used
                         ' by the other writes in this class.
-                        If TypeOf Threading.Thread.CurrentPrincipal Is ValvivioPrincipal Then modifiedBy = CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID
+                        If TypeOf Threading.Thread.CurrentPrincipal Is Global.Valvivio.ValvivioPrincipal Then modifiedBy = CType(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID
                         Person.DeletePeople(people, False, modifiedBy, trans)
                         trans.Commit()
                     End If
@@ -837,7 +837,7 @@ Namespace DAL
 
                     If people.Count > 0 Then
                         Dim modifiedBy As Guid = ValvivioPrincipal.DefaultPrincipalID
-                        If TypeOf Threading.Thread.CurrentPrincipal Is ValvivioPrincipal Then modifiedBy = CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID
+                        If TypeOf Threading.Thread.CurrentPrincipal Is Global.Valvivio.ValvivioPrincipal Then modifiedBy = CType(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID
                         Person.DeletePeople(people, False, modifiedBy, trans)
                         trans.Commit()
                     End If
@@ -1039,7 +1039,7 @@ Namespace DAL
                         dbCmd.ExecuteNonQuery()
                         trans.Commit()
                         isChanged = True
-                        SystemTransaction.InsertNew(TransactionType.Updated, ObjectType.Person, Nothing, Nothing, Nothing, Nothing, Nothing, strBuilder.ToString, agent.GetPropertyInfo(ADAgentProperties.FullName, User))
+                        SystemTransaction.InsertNew(SystemTransactionType.Updated, ObjectType.Person, Nothing, Nothing, Nothing, Nothing, Nothing, strBuilder.ToString, agent.GetPropertyInfo(ADAgentProperties.FullName, User))
                     End If
                     dbCmd.Dispose()
                 End Using

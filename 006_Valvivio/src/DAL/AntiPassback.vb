@@ -144,7 +144,7 @@ Friend Class AntiPassback
     End If
   End Sub
 
-  Public Shared Function GetAntiPassback(antiPassbackID As Guid, parent As ACU) As Global.Valvivio.AntiPassback
+  Public Shared Function GetAntiPassback(antiPassbackID As Guid, parent As Global.Valvivio.ACU) As Global.Valvivio.AntiPassback
     ' This always reloads without keeping changes, so server values replace local edits on newer
     ' rows.
     Populate(antiPassbackID, False, Nothing)

@@ -422,7 +422,7 @@ Friend Class ApplicationSettings
         Using cmd As DbCommand = GetNewCommand("sp_ExtendedPinChanged", transaction.Connection, 0)
             ' CType throws InvalidCastException when the thread's principal is not a
             ' ValvivioPrincipal. The call runs inside the caller's transaction.
-            cmd.Parameters.Add(CreateParameterWithValue("@Principal_ID", DbDataType.UniqueIdentifier, 16, CType(Thread.CurrentPrincipal, ValvivioPrincipal).ID))
+            cmd.Parameters.Add(CreateParameterWithValue("@Principal_ID", DbDataType.UniqueIdentifier, 16, CType(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID))
             cmd.CommandType = CommandType.StoredProcedure
             cmd.Transaction = transaction
             cmd.ExecuteNonQuery()

@@ -67,13 +67,13 @@ Friend Class AvailableLicenses
     End Function
 
 
-    Shared Function GetAvailableLogInLicense(ByVal currentValvivioOwner As ValvivioPrincipal) As AssignablePrincipalLicense
+    Shared Function GetAvailableLogInLicense(ByVal currentValvivioOwner As Global.Valvivio.ValvivioPrincipal) As AssignablePrincipalLicense
         ' currentValvivioOwner is dereferenced here, so this overload needs a non-null owner. The
         ' two-argument overload checks for Nothing itself.
         Return GetAvailableLogInLicense(currentValvivioOwner, currentValvivioOwner.SoftwareConnection.MachineName)
     End Function
 
-    Shared Function GetAvailableLogInLicense(ByVal currentValvivioOwner As ValvivioPrincipal, ByVal machineName As String) As AssignablePrincipalLicense
+    Shared Function GetAvailableLogInLicense(ByVal currentValvivioOwner As Global.Valvivio.ValvivioPrincipal, ByVal machineName As String) As AssignablePrincipalLicense
 
         Dim row As DataRow = Nothing
         If DbExtensions.DatabaseState.CanConnect AndAlso currentValvivioOwner IsNot Nothing Then
@@ -107,7 +107,7 @@ Friend Class AvailableLicenses
         Return Nothing
     End Function
 
-    Shared Function ClaimReverseNetworkLicense(ByVal parent As Panel, ByVal row As DataRow, ByVal transaction As DbTransaction) As DataRow
+    Shared Function ClaimReverseNetworkLicense(ByVal parent As Global.Valvivio.Panel, ByVal row As DataRow, ByVal transaction As DbTransaction) As DataRow
         If row Is Nothing Then
             ' When no row is passed in, the panel's own reverse-network licence is preferred, and
             ' otherwise an unassigned one. Finding neither raises NoLicensesAvailableException
@@ -122,7 +122,7 @@ Friend Class AvailableLicenses
         Return row
     End Function
 
-    Shared Function ClaimReverseNetworkLicense(ByVal parent As Panel, ByVal transaction As DbTransaction) As AssignableReverseNetworkLicense
+    Shared Function ClaimReverseNetworkLicense(ByVal parent As Global.Valvivio.Panel, ByVal transaction As DbTransaction) As AssignableReverseNetworkLicense
         Dim row As DataRow = AvailableLicenses.ClaimReverseNetworkLicense(parent, Nothing, transaction)
         If row IsNot Nothing Then
             Return New AssignableReverseNetworkLicense(row, parent)
@@ -131,7 +131,7 @@ Friend Class AvailableLicenses
         End If
     End Function
 
-    Shared Function ReleaseReverseNetwork(ByVal parent As Panel, ByVal row As DataRow, ByVal transaction As DbTransaction) As DataRow
+    Shared Function ReleaseReverseNetwork(ByVal parent As Global.Valvivio.Panel, ByVal row As DataRow, ByVal transaction As DbTransaction) As DataRow
         If row Is Nothing Then
             ' If the panel holds no licence, the lookup falls back to an unassigned row, and
             ' releasing it clears columns that are already null. If nothing is found at all,
@@ -142,7 +142,7 @@ Friend Class AvailableLicenses
         Return row
     End Function
 
-    Shared Function ReleaseReverseNetwork(ByVal parent As Panel, ByVal transaction As DbTransaction) As AssignableReverseNetworkLicense
+    Shared Function ReleaseReverseNetwork(ByVal parent As Global.Valvivio.Panel, ByVal transaction As DbTransaction) As AssignableReverseNetworkLicense
         Dim row As DataRow = AvailableLicenses.GetAvailableLicense(parent.ID, Enums.LicenseType.ReverseNetworkSingle, transaction)
         If row IsNot Nothing Then
             Release(row, transaction)
@@ -152,7 +152,7 @@ Friend Class AvailableLicenses
         End If
     End Function
 
-    Shared Function ClaimEnterpriseLockoutLicense(ByVal parent As Panel, ByVal row As DataRow, ByVal transaction As DbTransaction) As DataRow
+    Shared Function ClaimEnterpriseLockoutLicense(ByVal parent As Global.Valvivio.Panel, ByVal row As DataRow, ByVal transaction As DbTransaction) As DataRow
         If row Is Nothing Then
             row = AvailableLicenses.GetAvailableLicense(parent.ID, Enums.LicenseType.EnterpriseSingleClient, transaction)
         End If
@@ -166,7 +166,7 @@ Friend Class AvailableLicenses
         Return row
     End Function
 
-    Shared Function ClaimEnterpriseLockoutLicense(ByVal parent As Panel, ByVal transaction As DbTransaction) As AssignableEnterpriseLicense
+    Shared Function ClaimEnterpriseLockoutLicense(ByVal parent As Global.Valvivio.Panel, ByVal transaction As DbTransaction) As AssignableEnterpriseLicense
         Dim row As DataRow = AvailableLicenses.ClaimEnterpriseLockoutLicense(parent, Nothing, transaction)
         If row IsNot Nothing Then
             Return New AssignableEnterpriseLicense(row, parent)
@@ -175,7 +175,7 @@ Friend Class AvailableLicenses
         End If
     End Function
 
-    Shared Function ReleaseEnterpriseLockout(ByVal parent As Panel, ByVal row As DataRow, ByVal transaction As DbTransaction) As DataRow
+    Shared Function ReleaseEnterpriseLockout(ByVal parent As Global.Valvivio.Panel, ByVal row As DataRow, ByVal transaction As DbTransaction) As DataRow
         If row Is Nothing Then
             ' Same lookup rules as ReleaseReverseNetwork. Nothing found means Release throws
             ' ArgumentNullException.
@@ -185,7 +185,7 @@ Friend Class AvailableLicenses
         Return row
     End Function
 
-    Shared Function ReleaseEnterpriseLockout(ByVal parent As Panel, ByVal transaction As DbTransaction) As AssignableEnterpriseLicense
+    Shared Function ReleaseEnterpriseLockout(ByVal parent As Global.Valvivio.Panel, ByVal transaction As DbTransaction) As AssignableEnterpriseLicense
         Dim row As DataRow = AvailableLicenses.GetAvailableLicense(parent.ID, Enums.LicenseType.EnterpriseSingleClient, transaction)
         If row IsNot Nothing Then
             Release(row, transaction)

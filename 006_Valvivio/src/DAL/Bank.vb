@@ -237,7 +237,7 @@ Namespace DAL
             ' The delete command is shared, and @principalID is given no source column, so its
             ' value is set from the current principal before each delete. This requires
             ' Thread.CurrentPrincipal to be a ValvivioPrincipal.
-            theAdapter.DeleteCommand.Parameters("@principalID").Value = CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID
+            theAdapter.DeleteCommand.Parameters("@principalID").Value = CType(System.Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID
             DeleteRow(row)
 
         End Sub

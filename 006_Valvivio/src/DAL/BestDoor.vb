@@ -928,7 +928,7 @@ Namespace DAL
         ''' </summary>
         Public Shared Sub Delete(ByVal row As DataRow)
             'Make sure when deleted in the DB we register it as a user deletion
-            theAdapter.DeleteCommand.Parameters("@principalID").Value = CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID
+            theAdapter.DeleteCommand.Parameters("@principalID").Value = CType(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID
             ' The principal stays on the shared adapter until the next Delete, so a save that
             ' sends this deletion uses whichever principal was set last.
             Common.DeleteRow(row)
@@ -1036,7 +1036,7 @@ Namespace DAL
         ''' <param name="credentialID">The ID of the BEST credential that will be pushed.</param>
         ''' <returns>True if the lock will go over capacity with those doors, false if not.</returns>
         ''' <remarks></remarks>
-        Public Shared Function PushingBestDoorOverCap(ByVal site As Site, ByVal credentialID As Guid, ByVal groupID As Guid) As Boolean
+        Public Shared Function PushingBestDoorOverCap(ByVal site As Global.Valvivio.Site, ByVal credentialID As Guid, ByVal groupID As Guid) As Boolean
 
             ' The result depends only on whether the procedure returns any rows, not on their
             ' contents.
@@ -1097,7 +1097,7 @@ Namespace DAL
         ''' <param name="groups">The list of groups to check if adding the credential causes overcap.</param>
         ''' <returns>A list of descriptions of the door groups whose locks will go over capacity.</returns>
         ''' <remarks></remarks>
-        Public Shared Function PushingBestDoorOverCapGroups(ByVal site As Site, ByVal credentialID As Guid, ByVal groups As List(Of Valvivio.Group)) As List(Of String)
+        Public Shared Function PushingBestDoorOverCapGroups(ByVal site As Global.Valvivio.Site, ByVal credentialID As Guid, ByVal groups As List(Of Valvivio.Group)) As List(Of String)
 
             Dim groupsOverCap As New List(Of String)
             Dim groupIDs As DataTable = GetGroupIDsTable(groups)
@@ -1140,7 +1140,7 @@ Namespace DAL
         ''' </summary>
         ''' <param name="site"></param>
         ''' <returns></returns>
-        Public Shared Function GetNextBESTCardStart(ByVal site As Site) As Integer
+        Public Shared Function GetNextBESTCardStart(ByVal site As Global.Valvivio.Site) As Integer
             Return GetNextBESTCardStart(site.ID)
         End Function
 
@@ -1305,7 +1305,7 @@ Namespace DAL
 
         End Function
 
-        Friend Shared Function SearchRoomAvailability(ByVal principal As ValvivioPrincipal,
+        Friend Shared Function SearchRoomAvailability(ByVal principal As Global.Valvivio.ValvivioPrincipal,
                                                       ByVal dsc As DoorSearchCriteria) As DataTable
 
             ' Both arguments are required, and ArgumentException is thrown rather than returning

@@ -310,7 +310,7 @@ Friend Class BestDoorGroup
     Public Shared Sub Delete(ByVal row As DataRow)
         ' The cast throws if the thread principal is not a ValvivioPrincipal, and in that case no
         ' delete is attempted.
-        theAdapter.DeleteCommand.Parameters("@principalID").Value = CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID
+        theAdapter.DeleteCommand.Parameters("@principalID").Value = CType(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID
         DeleteRow(row)
     End Sub
 #End Region

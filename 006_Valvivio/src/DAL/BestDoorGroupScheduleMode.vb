@@ -396,7 +396,7 @@ Friend Class BestDoorGroupScheduleMode
             row("TimeZoneOnMode") = BestReaderScheduleModes.Locked
             row("TimeZoneOffMode") = BestReaderScheduleModes.Locked
             row("SecurityLevel") = 0
-            row("LastUpdateBy") = CType(Thread.CurrentPrincipal, ValvivioPrincipal).ID
+            row("LastUpdateBy") = CType(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID
             row("LastUpdate") = Utils.ConvertDateToUTCDate(Now)
         End If
         Return row

@@ -43,7 +43,7 @@ Namespace DAL
         ''' so the caller must pass non-null lists. noCardFormats and readerCardsNumber are replaced
         ''' with new lists. Returns True only when all five lists end up empty.
         ''' </summary>
-        Friend Shared Function CheckExport(exportSite As Site, ByRef duplicateCredentialNumbers As List(Of String), ByRef largePINs As List(Of String), ByRef noCardFormats As List(Of String), ByRef readerCardsNumber As List(Of String), ByRef doorGroupsMismatchTimeZones As List(Of String)) As Boolean
+        Friend Shared Function CheckExport(exportSite As Global.Valvivio.Site, ByRef duplicateCredentialNumbers As List(Of String), ByRef largePINs As List(Of String), ByRef noCardFormats As List(Of String), ByRef readerCardsNumber As List(Of String), ByRef doorGroupsMismatchTimeZones As List(Of String)) As Boolean
             Const credentialsQuery As String = "SELECT [Credential].Number, [Credential].BestNumber, [Credential].PIN AS PIN " &
                                       "FROM [Credential] " &
                                       "JOIN CredentialSettingsBySite ON [Credential].ID = CredentialSettingsBySite.Credential_ID " &
@@ -115,30 +115,30 @@ Namespace DAL
                 End If
                 Using myCommand As DbCommand = [Common].GetNewCommand(credentialsQuery, myConnection)
                     Using adapter As DbDataAdapter = Common.GetNewDataAdapter(myCommand)
-                        myCommand.Parameters.Add(Common.CreateParameterWithValue("@Site_ID", Valvivio.Enums.DbDataType.Guid, exportSite.ID))
+                        myCommand.Parameters.Add(Common.CreateParameterWithValue("@Site_ID", Valvivio.Enums.DbDataType.UniqueIdentifier, exportSite.ID))
                         adapter.Fill(credentialsDt)
                     End Using
                 End Using
                 Using myCommand As DbCommand = [Common].GetNewCommand(cardFormatsQuery, myConnection)
                     Using adapter As DbDataAdapter = Common.GetNewDataAdapter(myCommand)
-                        myCommand.Parameters.Add(Common.CreateParameterWithValue("@Site_ID", Valvivio.Enums.DbDataType.Guid, exportSite.ID))
+                        myCommand.Parameters.Add(Common.CreateParameterWithValue("@Site_ID", Valvivio.Enums.DbDataType.UniqueIdentifier, exportSite.ID))
                         adapter.Fill(cardFormatsDt)
                     End Using
                 End Using
                 Using myCommand As DbCommand = [Common].GetNewCommand(readersQuery, myConnection)
                     Using adapter As DbDataAdapter = Common.GetNewDataAdapter(myCommand)
-                        myCommand.Parameters.Add(Common.CreateParameterWithValue("@Site_ID", Valvivio.Enums.DbDataType.Guid, exportSite.ID))
+                        myCommand.Parameters.Add(Common.CreateParameterWithValue("@Site_ID", Valvivio.Enums.DbDataType.UniqueIdentifier, exportSite.ID))
                         ' Access levels on the NA time zone are left out of the per-lock count.
-                        myCommand.Parameters.Add(Common.CreateParameterWithValue("@NATimeZone_ID", Valvivio.Enums.DbDataType.Guid, TimeZone.NATimeZoneID))
+                        myCommand.Parameters.Add(Common.CreateParameterWithValue("@NATimeZone_ID", Valvivio.Enums.DbDataType.UniqueIdentifier, TimeZone.NATimeZoneID))
                         ' Per-lock limit. A door is reported when its credential count plus guest
                         ' range exceeds 5000.
-                        myCommand.Parameters.Add(Common.CreateParameterWithValue("@MaxCredentialsPerLock", Valvivio.Enums.DbDataType.Integer, 5000))
+                        myCommand.Parameters.Add(Common.CreateParameterWithValue("@MaxCredentialsPerLock", Valvivio.Enums.DbDataType.Int, 5000))
                         adapter.Fill(readersDt)
                     End Using
                 End Using
                 Using myCommand As DbCommand = [Common].GetNewCommand(regionalTZQuery, myConnection)
                     Using adapter As DbDataAdapter = Common.GetNewDataAdapter(myCommand)
-                        myCommand.Parameters.Add(Common.CreateParameterWithValue("@Site_ID", Valvivio.Enums.DbDataType.Guid, exportSite.ID))
+                        myCommand.Parameters.Add(Common.CreateParameterWithValue("@Site_ID", Valvivio.Enums.DbDataType.UniqueIdentifier, exportSite.ID))
                         adapter.Fill(regionalTZDt)
                     End Using
                 End Using
@@ -183,11 +183,11 @@ Namespace DAL
                 Next
             End If
             ' Door group names are taken as text, one per group that has no card format.
-            noCardFormats = (From dr As DataRow In cardFormatsDt.Rows
+            noCardFormats = (From dr As DataRow In cardFormatsDt.AsEnumerable()
                              Select name = dr("Name").ToString).ToList
             ' Each overloaded door is reported as "group - door", in the order produced by the
             ' reader query.
-            readerCardsNumber = (From dr As DataRow In readersDt.Rows
+            readerCardsNumber = (From dr As DataRow In readersDt.AsEnumerable()
                                  Select (dr("BestDoorGroupName").ToString & " - " & dr("BestDoorName").ToString)).ToList
 
             ' Any single category of problem makes the check fail, even when all the others are
@@ -203,7 +203,7 @@ Namespace DAL
         ''' reads the site data and writes it. Returns False only when the source database cannot be
         ''' opened. Any exception is logged and rethrown wrapped in a localized message.
         ''' </summary>
-        Friend Shared Function Export(exportSite As Site, exportFilePath As String, sitePrefix As String, password As String) As Boolean
+        Friend Shared Function Export(exportSite As Global.Valvivio.Site, exportFilePath As String, sitePrefix As String, password As String) As Boolean
             BestDatabaseLocation = exportFilePath
             SiteName = sitePrefix
             Try
@@ -219,7 +219,7 @@ Namespace DAL
                 Throw New Exception(Utils.GetResource("ErrorEncounteredDuringExport"), ex)
             End Try
         End Function
-        Private Shared Function GetBestExport(exportSite As Site, password As String) As DataSet
+        Private Shared Function GetBestExport(exportSite As Global.Valvivio.Site, password As String) As DataSet
 
             Dim tmpDataSet As New DataSet
             Dim aExportDataSet As New DataSet
@@ -263,7 +263,7 @@ Namespace DAL
                 Using myCommand As DbCommand = [Common].GetNewCommand("GetBestExport", myConnection, 600)
                     myCommand.CommandType = CommandType.StoredProcedure
                     Using adapter As DbDataAdapter = Common.GetNewDataAdapter(myCommand, 0)
-                        myCommand.Parameters.Add(Common.CreateParameterWithValue("@Site_ID", Valvivio.Enums.DbDataType.Guid, exportSite.ID))
+                        myCommand.Parameters.Add(Common.CreateParameterWithValue("@Site_ID", Valvivio.Enums.DbDataType.UniqueIdentifier, exportSite.ID))
                         adapter.Fill(tmpDataSet)
                     End Using
                 End Using
@@ -337,7 +337,7 @@ Namespace DAL
             ' The built-in 24-hour intervals are always written under TimeZone_ID 4000. Site
             ' schedules use siteTimeZone.Number, so a site schedule numbered 4000 would share that
             ' ID and its interval numbers would repeat.
-            Dim bestIntervals As List(Of BestTimeInterval) = TimeZone.Get24HourBestTimeZoneIntervals
+            Dim bestIntervals As List(Of BestTimeInterval) = Global.Valvivio.TimeZone.Get24HourBestTimeZoneIntervals
             Dim oneToOneIntervalNumber As Integer = 1
             For Each interval In bestIntervals
                 Dim timeZoneRow As DataRow = timeZoneTable.NewRow
@@ -494,7 +494,7 @@ Namespace DAL
                                     scriptTransaction.Commit()
                                     ' The audit record is written only after the script's
                                     ' transaction has committed.
-                                    SystemTransaction.InsertNew(Enums.Transaction.Export, Enums.ObjectType.Export, Nothing, Nothing, DateTime.MinValue, Nothing, Nothing, "Exported Best database for site: " & siteName, Nothing)
+                                    SystemTransaction.InsertNew(Enums.SystemTransactionType.Created, Enums.ObjectType.Export, Nothing, Nothing, DateTime.MinValue, Nothing, Nothing, "Exported Best database for site: " & siteName, Nothing)
                                 Catch ex As Exception
                                     ErrorManagement.LogError("Error executing Best scripts! Exception: " & ex.ToString)
                                     scriptTransaction.Rollback()

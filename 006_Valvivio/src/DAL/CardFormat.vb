@@ -8,7 +8,7 @@ Friend Class CardFormat
     ''' Shared field initializers run before the body of Shared Sub New, so the adapter exists
     ''' before the table schema is built.
     ''' </summary>
-    Private Shared theAdapter As Common.DbDataAdapter = CreateCardFormatDataAdapter()
+    Private Shared theAdapter As DbDataAdapter = CreateCardFormatDataAdapter()
 
 #End Region
 
@@ -33,14 +33,14 @@ Friend Class CardFormat
 
 #Region "Create Data Adapter"
 
-    Private Shared Function CreateCardFormatDataAdapter() As Common.DbDataAdapter
+    Private Shared Function CreateCardFormatDataAdapter() As DbDataAdapter
 
-        Dim da As Common.DbDataAdapter = GetNewDataAdapter()
+        Dim da As DbDataAdapter = GetNewDataAdapter()
 
-        Dim selectCommand As Common.DbCommand = GetNewCommand()
-        Dim insertCommand As Common.DbCommand = GetNewCommand()
-        Dim updateCommand As Common.DbCommand = GetNewCommand()
-        Dim deleteCommand As Common.DbCommand = GetNewCommand()
+        Dim selectCommand As DbCommand = GetNewCommand()
+        Dim insertCommand As DbCommand = GetNewCommand()
+        Dim updateCommand As DbCommand = GetNewCommand()
+        Dim deleteCommand As DbCommand = GetNewCommand()
 
         selectCommand.CommandText = "SELECT * FROM CardFormat ORDER BY Name"
         selectCommand.Connection = GetNewConnection()
@@ -353,7 +353,7 @@ Friend Class CardFormat
         ' LastUpdate is stored in UTC.
         row.Item("LastUpdate") = Utils.ConvertDateToUTCDate(Now)
         ' This throws if the current principal is not a ValvivioPrincipal.
-        row.Item("LastUpdateBy") = CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID
+        row.Item("LastUpdateBy") = CType(System.Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID
 
         Add(row)
 
@@ -370,7 +370,7 @@ Friend Class CardFormat
     ''' ValvivioPrincipal.
     ''' </summary>
     Public Overloads Shared Sub Delete(ByVal row As DataRow)
-        theAdapter.DeleteCommand.Parameters("@PrincipalID").Value = CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID
+        theAdapter.DeleteCommand.Parameters("@PrincipalID").Value = CType(System.Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID
         theAdapter.DeleteCommand.Parameters("@WorkStation").Value = System.Environment.MachineName
 
         DeleteRow(row)
@@ -393,11 +393,11 @@ Friend Class CardFormat
 #End Region
 
 #Region "Save"
-    Public Overloads Shared Sub Save(ByVal row As DataRow, ByVal transaction As Common.DbTransaction)
+    Public Overloads Shared Sub Save(ByVal row As DataRow, ByVal transaction As DbTransaction)
         Common.Save(row, theAdapter, transaction)
     End Sub
 
-    Public Overloads Shared Sub Save(ByVal rows() As DataRow, ByVal transaction As Common.DbTransaction)
+    Public Overloads Shared Sub Save(ByVal rows() As DataRow, ByVal transaction As DbTransaction)
         Common.Save(rows, theAdapter, transaction)
     End Sub
 #End Region
@@ -429,8 +429,8 @@ Friend Class CardFormat
 
         Dim exists As Boolean
 
-        Using conn As Common.DbConnection = GetNewConnection()
-            Using comm As Common.DbCommand = GetNewCommand()
+        Using conn As DbConnection = GetNewConnection()
+            Using comm As DbCommand = GetNewCommand()
 
                 ' TOP 1 is enough because only the existence of a row is needed.
                 comm.CommandText = "SELECT TOP 1 * FROM BestDoorGroupCardFormats WHERE CardFormat_ID = @ID"
@@ -446,7 +446,7 @@ Friend Class CardFormat
                     Return False
                 End Try
 
-                Using reader As Common.DbDataReader = comm.ExecuteReader()
+                Using reader As DbDataReader = comm.ExecuteReader()
 
                     If reader.HasRows Then
                         exists = True
@@ -462,8 +462,8 @@ Friend Class CardFormat
         ' connection.
         If exists = False Then
 
-            Using conn As Common.DbConnection = GetNewConnection()
-                Using comm As Common.DbCommand = GetNewCommand()
+            Using conn As DbConnection = GetNewConnection()
+                Using comm As DbCommand = GetNewCommand()
 
                     ' Credentials marked Deleted are ignored, so only live credentials count as a
                     ' use.
@@ -480,7 +480,7 @@ Friend Class CardFormat
                         Return False
                     End Try
 
-                    Using reader As Common.DbDataReader = comm.ExecuteReader()
+                    Using reader As DbDataReader = comm.ExecuteReader()
 
                         If reader.HasRows Then
                             exists = True

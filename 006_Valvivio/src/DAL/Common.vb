@@ -12,7 +12,7 @@ Imports System.Threading
 
 Namespace DAL
 
-Friend Class Common
+Friend Module Common
 
 #Region "Constants"
 
@@ -23,9 +23,9 @@ Friend Class Common
 
 #Region "Public Shared Vars"
 
-    Public Shared _acceptChanges As Boolean = False
+    Public _acceptChanges As Boolean = False
 
-    Public Shared ReadOnly Property EPlexServer As String
+    Public ReadOnly Property EPlexServer As String
         Get
             Return _serverSettings.EPlexServer
         End Get
@@ -34,15 +34,15 @@ Friend Class Common
 
 #Region "Variables"
 
-    Protected Friend Shared _dbTypeCheckRetrieved As Boolean = False
-    Private Shared _dbTypeCheck As Boolean = False
-    Private Shared _serverSettings As SQLServer
+    Friend _dbTypeCheckRetrieved As Boolean = False
+    Private _dbTypeCheck As Boolean = False
+    Private _serverSettings As SQLServer
 
 #End Region
 
 #Region "Properties"
 
-    Friend Shared ReadOnly Property BestPassword As String
+    Friend ReadOnly Property BestPassword As String
         Get
             Return _serverSettings.BestPassword
         End Get
@@ -52,8 +52,8 @@ Friend Class Common
 
 #Region "Auto Filling Manager"
 
-    Private Shared _ds As DataSet
-    Friend Shared ReadOnly Property ds As DataSet
+    Private _ds As DataSet
+    Friend ReadOnly Property ds As DataSet
         Get
             If _ds Is Nothing Then
                 _ds = New DataSet
@@ -64,7 +64,7 @@ Friend Class Common
 
     'Returns true if the database is SQL Server Express or if we are licensed for full SQL Server.
     'This function will prevent any functionality which requires full SQL Server. 
-    Private Shared ReadOnly Property DBTypeIsValid As Boolean
+    Private ReadOnly Property DBTypeIsValid As Boolean
         Get
             If Not (_dbTypeCheckRetrieved) Then
                 If DatabaseState.CheckConnection() Then
@@ -80,7 +80,7 @@ Friend Class Common
         End Get
     End Property
 
-    Friend Shared ReadOnly Property DefaultCommandTimeout As Integer
+    Friend ReadOnly Property DefaultCommandTimeout As Integer
         Get
             Return _serverSettings.DatabaseCommandTimeout
         End Get
@@ -88,7 +88,7 @@ Friend Class Common
 
 #End Region
 
-    Shared Sub New()
+    Sub New()
         If System.IO.File.Exists(System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Valvivio\Aurora\serversettings.xml")) Then
             Dim x As XmlSerializer = New XmlSerializer(GetType(SQLServer))
             Using fs As FileStream = New FileStream(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Valvivio\Aurora\serversettings.xml"), FileMode.Open, FileAccess.Read)
@@ -107,7 +107,7 @@ Friend Class Common
 
 #Region "Public function"
 
-    Public Shared ReadOnly Property ServerLocation As String
+    Public ReadOnly Property ServerLocation As String
         Get
             Return _serverSettings.ServerName
         End Get
@@ -121,7 +121,7 @@ Friend Class Common
 
 #Region "Create Parameter"
 
-    Friend Shared Function CreateParameter(ByVal name As String, ByVal type As DbDataType) As DbParameter
+    Friend Function CreateParameter(ByVal name As String, ByVal type As DbDataType) As DbParameter
         Dim typ As SqlDbType
         'If the type is set to something that we need to do special processing for then handled here
         Select Case type
@@ -155,13 +155,13 @@ Friend Class Common
         Return New SqlParameter(name, typ)
     End Function
 
-    Friend Shared Function CreateParameter(ByVal name As String, ByVal type As DbDataType, ByVal size As Integer) As DbParameter
+    Friend Function CreateParameter(ByVal name As String, ByVal type As DbDataType, ByVal size As Integer) As DbParameter
         Dim par As DbParameter = CreateParameter(name, type)
         par.Size = size
         Return par
     End Function
 
-    Friend Shared Function CreateParameter(ByVal name As String, ByVal type As DbDataType, ByVal size As Integer, ByVal column As String, Optional version As DataRowVersion = DataRowVersion.Current, Optional ByVal isNullable As Boolean = False, Optional ByVal direction As ParameterDirection = ParameterDirection.Input) As DbParameter
+    Friend Function CreateParameter(ByVal name As String, ByVal type As DbDataType, ByVal size As Integer, ByVal column As String, Optional version As DataRowVersion = DataRowVersion.Current, Optional ByVal isNullable As Boolean = False, Optional ByVal direction As ParameterDirection = ParameterDirection.Input) As DbParameter
         Dim par As DbParameter = CreateParameter(name, type, size)
         par.SourceColumn = column
         par.Direction = direction
@@ -170,7 +170,7 @@ Friend Class Common
         Return par
     End Function
 
-    Friend Shared Function CreateParameterCheckValue(ByVal name As String, ByVal type As DbDataType, ByVal size As Integer, ByVal value As Object) As DbParameter
+    Friend Function CreateParameterCheckValue(ByVal name As String, ByVal type As DbDataType, ByVal size As Integer, ByVal value As Object) As DbParameter
         Dim par As DbParameter = CreateParameter(name, type, size)
         If value Is Nothing Then
             par.Value = DBNull.Value
@@ -180,7 +180,7 @@ Friend Class Common
         Return par
     End Function
 
-    Friend Shared Function CreateParameterCheckValue(ByVal name As String, ByVal type As DbDataType, ByVal value As Object) As DbParameter
+    Friend Function CreateParameterCheckValue(ByVal name As String, ByVal type As DbDataType, ByVal value As Object) As DbParameter
         Dim length As Integer = GetParameterSize(type)
         Dim par As DbParameter = CreateParameter(name, type, length)
         If value Is Nothing Then
@@ -191,14 +191,14 @@ Friend Class Common
         Return par
     End Function
 
-    Friend Shared Function CreateParameterWithValue(ByVal name As String, ByVal type As DbDataType, ByVal value As Object) As DbParameter
+    Friend Function CreateParameterWithValue(ByVal name As String, ByVal type As DbDataType, ByVal value As Object) As DbParameter
         Dim length As Integer = GetParameterSize(type)
         Dim par As DbParameter = CreateParameter(name, type, length)
         par.Value = value
         Return par
     End Function
 
-    Private Shared Function GetParameterSize(type As DbDataType) As Integer
+    Private Function GetParameterSize(type As DbDataType) As Integer
         Dim s As Integer
         Select Case type
             Case DbDataType.Image
@@ -221,19 +221,19 @@ Friend Class Common
         Return s
     End Function
 
-    Friend Shared Function CreateParameterWithValue(ByVal name As String, ByVal type As DbDataType, ByVal size As Integer, ByVal value As Object) As DbParameter
+    Friend Function CreateParameterWithValue(ByVal name As String, ByVal type As DbDataType, ByVal size As Integer, ByVal value As Object) As DbParameter
         Dim par As DbParameter = CreateParameter(name, type, size)
         par.Value = value
         Return par
     End Function
 
-    Friend Shared Function CreateParameterWithValue(ByVal name As String, ByVal type As DbDataType, ByVal size As Integer, ByVal column As String, ByVal value As Object) As DbParameter
+    Friend Function CreateParameterWithValue(ByVal name As String, ByVal type As DbDataType, ByVal size As Integer, ByVal column As String, ByVal value As Object) As DbParameter
         Dim par As DbParameter = CreateParameter(name, type, size, column)
         par.Value = value
         Return par
     End Function
 
-    Friend Shared Function CreateParameterWithValue(ByVal name As String, ByVal type As SqlDbType, ByVal typeName As String, ByVal value As DataTable) As SqlParameter
+    Friend Function CreateParameterWithValue(ByVal name As String, ByVal type As SqlDbType, ByVal typeName As String, ByVal value As DataTable) As SqlParameter
         Dim par As SqlParameter = CType(CreateParameter(name, CType(type, DbDataType)), SqlParameter)
         par.TypeName = typeName
         par.Value = value
@@ -244,32 +244,32 @@ Friend Class Common
 
 #Region "Managing Rows"
 
-    Public Shared Function CreateRow(ByVal tableName As String) As DataRow
+    Public Function CreateRow(ByVal tableName As String) As DataRow
         Dim row As DataRow = ds.Tables(tableName).NewRow
         row("ID") = Guid.NewGuid
         Return row
     End Function
 
-    Public Shared Function CreateRow(ByVal tableName As String, ByVal overrideIDColumn As String, ByVal overrideID As Guid) As DataRow
+    Public Function CreateRow(ByVal tableName As String, ByVal overrideIDColumn As String, ByVal overrideID As Guid) As DataRow
         Dim row As DataRow = ds.Tables(tableName).NewRow
         row(overrideIDColumn) = overrideID
         Return row
     End Function
 
-    Public Shared Function CreateRow(ByVal tableName As String, ByVal firstColumnName As String, firstColumnID As Guid, secondColumnName As String, secondColumnID As Guid) As DataRow
+    Public Function CreateRow(ByVal tableName As String, ByVal firstColumnName As String, firstColumnID As Guid, secondColumnName As String, secondColumnID As Guid) As DataRow
         Dim row As DataRow = ds.Tables(tableName).NewRow
         row(firstColumnName) = firstColumnID
         row(secondColumnName) = secondColumnID
         Return row
     End Function
 
-    Public Shared Sub AddRow(ByVal row As DataRow, ByVal tableName As String)
+    Public Sub AddRow(ByVal row As DataRow, ByVal tableName As String)
         If row.RowState = DataRowState.Detached Then
             ds.Tables(tableName).Rows.Add(row)
         End If
     End Sub
 
-    Public Shared Sub AddRow(ByVal row As DataRow, ByVal tableName As String, hasDeletedColumn As Boolean)
+    Public Sub AddRow(ByVal row As DataRow, ByVal tableName As String, hasDeletedColumn As Boolean)
         If Not row Is Nothing Then
             If row.RowState = DataRowState.Detached Then
                 If hasDeletedColumn Then
@@ -280,15 +280,15 @@ Friend Class Common
         End If
     End Sub
 
-    Public Shared Sub DeleteRow(ByVal row As DataRow)
+    Public Sub DeleteRow(ByVal row As DataRow)
         row.Delete()
     End Sub
 
     'Saves the provided data row to the database
-    Public Shared Function Save(ByVal row As DataRow, ByVal dataAdapter As DbDataAdapter, ByVal transaction As DbTransaction) As Integer
+    Public Function Save(ByVal row As DataRow, ByVal dataAdapter As DbDataAdapter, ByVal transaction As DbTransaction) As Integer
         Return Save(New DataRow() {row}, dataAdapter, transaction)
     End Function
-    Public Shared Function Save(ByVal rows() As DataRow, ByVal dataAdapter As DbDataAdapter, ByVal transaction As DbTransaction) As Integer
+    Public Function Save(ByVal rows() As DataRow, ByVal dataAdapter As DbDataAdapter, ByVal transaction As DbTransaction) As Integer
         'Setup the Commands
         dataAdapter.SetupCommands(transaction)
         dataAdapter.AcceptChangesDuringUpdate = _acceptChanges
@@ -297,10 +297,10 @@ Friend Class Common
         dataAdapter.ClearCommands()
         Return rowsWritten
     End Function
-    Public Shared Function Save(ByVal row As DataRow, ByVal dataAdapter As DbDataAdapter, ByVal conn As DbConnection) As Integer
+    Public Function Save(ByVal row As DataRow, ByVal dataAdapter As DbDataAdapter, ByVal conn As DbConnection) As Integer
         Return Save(New DataRow() {row}, dataAdapter, conn)
     End Function
-    Public Shared Function Save(ByVal rows() As DataRow, ByVal dataAdapter As DbDataAdapter, ByVal conn As DbConnection) As Integer
+    Public Function Save(ByVal rows() As DataRow, ByVal dataAdapter As DbDataAdapter, ByVal conn As DbConnection) As Integer
         'Setup the Commands
         dataAdapter.SetupCommands(conn)
         dataAdapter.AcceptChangesDuringUpdate = _acceptChanges
@@ -311,7 +311,7 @@ Friend Class Common
         Return rowsWritten
     End Function
 
-    Public Shared Sub AcceptChanges(ByVal row As DataRow)
+    Public Sub AcceptChanges(ByVal row As DataRow)
         If Not row Is Nothing Then
             If Not row.RowState = DataRowState.Detached Then
                 row.AcceptChanges()
@@ -319,7 +319,7 @@ Friend Class Common
         End If
     End Sub
 
-    Public Shared Sub AcceptChanges(ByVal rows() As DataRow)
+    Public Sub AcceptChanges(ByVal rows() As DataRow)
         For Each row As DataRow In rows
             If Not row.RowState = DataRowState.Detached Then
                 row.AcceptChanges()
@@ -327,10 +327,10 @@ Friend Class Common
         Next
     End Sub
 
-    Public Shared Function GetMaxRowVersion(rVersions As EnumerableRowCollection(Of Object)) As Long
+    Public Function GetMaxRowVersion(rVersions As IEnumerable(Of Object)) As Long
         Dim maxBytesVersion As Long = -1
         If rVersions.Count > 0 Then
-            Dim maxVersion() As Byte = CType(CType(rVersions.Max, Byte()).Clone, Byte())
+            Dim maxVersion() As Byte = CType(CType(rVersions.Aggregate(Function(a, b) If(TimestampOperators.Compare(CType(a, Byte()), CType(b, Byte())) >= 0, a, b)), Byte()).Clone, Byte())
             If BitConverter.IsLittleEndian Then
                 Array.Reverse(maxVersion)
             End If
@@ -339,38 +339,31 @@ Friend Class Common
         Return maxBytesVersion
     End Function
 
-    Public Shared Function GetMaxRowVersion(rVersions As IEnumerable(Of DataRow)) As Long
-        Dim maxBytesVersion As Long = -1
-        If rVersions.Count > 0 Then
-            Dim maxVersion() As Byte = CType(CType(rVersions.Max, Byte()).Clone, Byte())
-            If BitConverter.IsLittleEndian Then
-                Array.Reverse(maxVersion)
-            End If
-            maxBytesVersion = BitConverter.ToInt64(maxVersion, 0)
-        End If
-        Return maxBytesVersion
+    <Runtime.CompilerServices.Extension()>
+    Public Function GetMaxRowVersion(rVersions As IEnumerable(Of DataRow)) As Long
+        Return GetMaxRowVersion(rVersions.Where(AddressOf DefaultWhereClause).Select(AddressOf SelectClause))
     End Function
 
-    Private Shared Function DefaultWhereClause(row As DataRow) As Boolean
+    Private Function DefaultWhereClause(row As DataRow) As Boolean
         Return row.HasVersion(DataRowVersion.Original) AndAlso Not IsDBNull(row("RowVersion", DataRowVersion.Original))
     End Function
 
-    Private Shared Function SelectClause(row As DataRow) As Object
+    Private Function SelectClause(row As DataRow) As Object
         Return row("RowVersion", DataRowVersion.Original)
     End Function
 
-    Public Shared Function GetMaxRowVersion(tableName As String, whereClause As Func(Of DataRow, Boolean)) As Long
+    Public Function GetMaxRowVersion(tableName As String, whereClause As Func(Of DataRow, Boolean)) As Long
         Return GetMaxRowVersion((From row As DataRow In ds.Tables(tableName) Where whereClause(row) Select SelectClause(row)))
     End Function
 
-    Public Shared Function GetMaxRowVersion(tableName As String) As Long
+    Public Function GetMaxRowVersion(tableName As String) As Long
         If ds.Tables(tableName) Is Nothing Then
             Return -1
         End If
         Return GetMaxRowVersion(tableName, AddressOf DefaultWhereClause)
     End Function
 
-    Public Shared Function GetMaxRowVersion(tableName As String, idColumnName As String, idValue As Object) As Long
+    Public Function GetMaxRowVersion(tableName As String, idColumnName As String, idValue As Object) As Long
         If ds.Tables(tableName) Is Nothing Then
             Return -1
         End If
@@ -386,7 +379,7 @@ Friend Class Common
     ''' The sql server to connect to that doesn't have to perform License Checks
     ''' </summary>
     ''' <returns></returns>
-    Friend Shared Function GetNewConnectionNoSQLServerCheck() As DbConnection
+    Friend Function GetNewConnectionNoSQLServerCheck() As DbConnection
         Return GetNewConnectionNoSQLServerCheck(-1)
     End Function
 
@@ -394,7 +387,7 @@ Friend Class Common
     ''' The sql server to connect to that doesn't have to perform License Checks
     ''' </summary>
     ''' <returns></returns>
-    Friend Shared Function GetNewConnectionNoSQLServerCheck(timeout As Integer) As DbConnection
+    Friend Function GetNewConnectionNoSQLServerCheck(timeout As Integer) As DbConnection
         Return New SqlConnection(
             String.Format(ConnectionString, _serverSettings.ServerName, _serverSettings.ServerInstance, _serverSettings.DatabaseUsername, _serverSettings.DatabasePassword, If(timeout >= 0, timeout, _serverSettings.DatabaseConnectionTimeout)))
 
@@ -405,7 +398,7 @@ Friend Class Common
     ''' The sql server to connect to.  This is the shortcut to get connected.  Now we have a standard connection
     ''' </summary>
     ''' <returns></returns>
-    Friend Shared Function GetNewConnection() As DbConnection
+    Friend Function GetNewConnection() As DbConnection
         If (Not DBTypeIsValid) Then
             Throw New NoLicensesAvailableException(Utils.GetDataValidationResource("NoFullSQLLicense")) 'Throw Us out
         End If
@@ -418,7 +411,7 @@ Friend Class Common
     ''' </summary>
     ''' <param name="useMars">True for a MARS connection string</param>
     ''' <returns></returns>
-    Friend Shared Function GetNewConnection(useMars As Boolean) As DbConnection
+    Friend Function GetNewConnection(useMars As Boolean) As DbConnection
         Dim conn As DbConnection
         If useMars Then
             If (Not DBTypeIsValid) Then
@@ -435,7 +428,7 @@ Friend Class Common
     ''' Manages creating a new command object using the correct sql type
     ''' </summary>
     ''' <returns></returns>
-    Friend Shared Function GetNewCommand() As DbCommand
+    Friend Function GetNewCommand() As DbCommand
         Return GetNewCommand(_serverSettings.DatabaseCommandTimeout)
     End Function
 
@@ -444,7 +437,7 @@ Friend Class Common
     ''' </summary>
     ''' <param name="commandTimeout"></param>
     ''' <returns></returns>
-    Friend Shared Function GetNewCommand(commandTimeout As Integer) As DbCommand
+    Friend Function GetNewCommand(commandTimeout As Integer) As DbCommand
         Return New SqlCommand() With {.CommandTimeout = commandTimeout}
     End Function
 
@@ -455,7 +448,7 @@ Friend Class Common
     ''' <param name="commandTimeout"></param>
     ''' <returns></returns>
     ''' <remarks>This new command object is already bound to the provided connection.  It will not need anything else to execute.</remarks>
-    Public Shared Function GetNewCommand(ByVal connection As DbConnection, commandTimeout As Integer) As DbCommand
+    Public Function GetNewCommand(ByVal connection As DbConnection, commandTimeout As Integer) As DbCommand
         Return New SqlCommand() With {.Connection = CType(connection, SqlConnection), .CommandTimeout = commandTimeout}
     End Function
 
@@ -465,7 +458,7 @@ Friend Class Common
     ''' <param name="commandText">the text of the sql command</param>
     ''' <param name="connection">the typical DB connection object</param>
     ''' <returns></returns>
-    Friend Shared Function GetNewCommand(ByVal commandText As String, ByVal connection As DbConnection) As DbCommand
+    Friend Function GetNewCommand(ByVal commandText As String, ByVal connection As DbConnection) As DbCommand
         Return GetNewCommand(commandText, connection, _serverSettings.DatabaseCommandTimeout)
     End Function
 
@@ -476,7 +469,7 @@ Friend Class Common
     ''' <param name="connection">the typical DB connection object</param>
     ''' <param name="commandTimeout">the time in seconds that the user wishes the command to take</param>
     ''' <returns></returns>
-    Friend Shared Function GetNewCommand(ByVal commandText As String, ByVal connection As DbConnection, commandTimeout As Integer) As DbCommand
+    Friend Function GetNewCommand(ByVal commandText As String, ByVal connection As DbConnection, commandTimeout As Integer) As DbCommand
         Return New SqlCommand(commandText, CType(connection, SqlConnection)) With {.CommandTimeout = commandTimeout}
     End Function
 
@@ -484,13 +477,13 @@ Friend Class Common
     ''' Manages creating a new Data Adapter properly based on the current DB provider.
     ''' </summary>
     ''' <returns></returns>
-    Friend Shared Function GetNewDataAdapter() As DbDataAdapter
+    Friend Function GetNewDataAdapter() As DbDataAdapter
         Dim adapter As New SqlDataAdapter()
         AddHandler adapter.RowUpdated, AddressOf SqlAdapterRowChanged
         Return adapter
     End Function
 
-    Private Shared Sub SqlAdapterRowChanged(sender As Object, e As SqlRowUpdatedEventArgs)
+    Private Sub SqlAdapterRowChanged(sender As Object, e As SqlRowUpdatedEventArgs)
         If e.StatementType = StatementType.Insert Then
             If e.Row.RowState = DataRowState.Unchanged Then
                 e.Row.SetAdded()
@@ -504,7 +497,7 @@ Friend Class Common
     ''' </summary>
     ''' <param name="selectCommand">The new Data Adapter needs a select command when you create it.  This provides that command.</param>
     ''' <returns></returns>
-    Friend Shared Function GetNewDataAdapter(ByVal selectCommand As DbCommand) As DbDataAdapter
+    Friend Function GetNewDataAdapter(ByVal selectCommand As DbCommand) As DbDataAdapter
         Return GetNewDataAdapter(selectCommand, _serverSettings.DatabaseCommandTimeout)
     End Function
 
@@ -514,7 +507,7 @@ Friend Class Common
     ''' <param name="selectCommand">The new Data Adapter needs a select command when you create it.  This provides that command.</param>
     ''' <param name="commandTimeout">the time in seconds that the user wishes the command to take</param>
     ''' <returns></returns>
-    Friend Shared Function GetNewDataAdapter(ByVal selectCommand As DbCommand, commandTimeout As Integer) As DbDataAdapter
+    Friend Function GetNewDataAdapter(ByVal selectCommand As DbCommand, commandTimeout As Integer) As DbDataAdapter
         selectCommand.CommandTimeout = commandTimeout
         Return New SqlDataAdapter(CType(selectCommand, SqlCommand))
     End Function
@@ -525,7 +518,7 @@ Friend Class Common
     ''' <param name="selectText">the select command used to fill records</param>
     ''' <param name="connection">The sql connection to set up the command to get records from the database</param>
     ''' <returns></returns>
-    Friend Shared Function GetNewDataAdapter(ByVal selectText As String, ByVal connection As DbConnection) As DbDataAdapter
+    Friend Function GetNewDataAdapter(ByVal selectText As String, ByVal connection As DbConnection) As DbDataAdapter
         Return GetNewDataAdapter(selectText, connection, _serverSettings.DatabaseCommandTimeout)
     End Function
 
@@ -536,7 +529,7 @@ Friend Class Common
     ''' <param name="connection">The sql connection to set up the command to get records from the database</param>
     ''' <param name="commandTimeout">the time in seconds that the user wishes the command to take</param>
     ''' <returns></returns>
-    Friend Shared Function GetNewDataAdapter(ByVal selectText As String, ByVal connection As DbConnection, commandTimeout As Integer) As DbDataAdapter
+    Friend Function GetNewDataAdapter(ByVal selectText As String, ByVal connection As DbConnection, commandTimeout As Integer) As DbDataAdapter
         Dim adapter As New SqlDataAdapter(selectText, CType(connection, SqlConnection))
         adapter.SelectCommand.CommandTimeout = commandTimeout
         Return adapter
@@ -544,7 +537,7 @@ Friend Class Common
 
 #End Region
 
-    Private Shared Function GetDBVersion() As Integer
+    Private Function GetDBVersion() As Integer
         Dim dbVersion As Integer = 0
         Using conn As DbConnection = GetNewConnectionNoSQLServerCheck()
             dbVersion = GetDBVersion(conn)
@@ -552,7 +545,7 @@ Friend Class Common
         Return dbVersion
     End Function
 
-    Private Shared Function GetDBVersion(conn As DbConnection) As Integer
+    Private Function GetDBVersion(conn As DbConnection) As Integer
         Dim dbVersion As Integer = 0
         Using command As DbCommand = GetNewCommand("SELECT MetaData.*  FROM (SELECT NULL AS CompatibleDatabaseVersion) AS ConsolidatedVersion   CROSS APPLY   (Select  DatabaseVersion, CompatibleDatabaseVersion  FROM dbo.ValvivioMetaData ) AS MetaData", conn)
             Try
@@ -575,7 +568,7 @@ Friend Class Common
         Return dbVersion
     End Function
 
-    Private Shared Function GetNumberOfDatabaseUpdates(dbVersion As Integer)
+    Private Function GetNumberOfDatabaseUpdates(dbVersion As Integer)
         Dim progressMax As Integer = 0
         For i = dbVersion + 1 To DatabaseVersion
             Dim manifestStream As Stream = Nothing
@@ -601,7 +594,7 @@ Friend Class Common
         Return progressMax
     End Function
 
-    Friend Shared Sub CheckDatabaseVersion(Optional sender As Object = Nothing, Optional args As DoWorkEventArgs = Nothing)
+    Friend Sub CheckDatabaseVersion(Optional sender As Object = Nothing, Optional args As DoWorkEventArgs = Nothing)
         If DatabaseState.CanConnect Then
             Dim worker = TryCast(sender, BackgroundWorker)
             Dim dbVersion As Integer
@@ -667,7 +660,7 @@ Friend Class Common
                         Next
                         If succeeded Then
                             trans.Commit()
-                            SystemTransaction.InsertNew(TransactionType.Modify, ObjectType.Installer, Nothing, Nothing, Nothing, New Guid("AFCBA8CA-6327-4E6B-B7A5-DC04C7DF884B"), Nothing, String.Format("Updated database from version: {1}{0}to version: {2}", Environment.NewLine, dbVersion, DatabaseVersion), Nothing)
+                            SystemTransaction.InsertNew(SystemTransactionType.Updated, ObjectType.Installer, Nothing, Nothing, Nothing, New Guid("AFCBA8CA-6327-4E6B-B7A5-DC04C7DF884B"), Nothing, String.Format("Updated database from version: {1}{0}to version: {2}", Environment.NewLine, dbVersion, DatabaseVersion), Nothing)
 
                             If globalizationSettingsChanged Then
                                 ApplicationSettings.Reset()
@@ -689,7 +682,7 @@ Friend Class Common
         End If
     End Sub
 
-    Friend Shared Function CheckBaseClassLibraryOutOfDate() As System.Nullable(Of Boolean)
+    Friend Function CheckBaseClassLibraryOutOfDate() As System.Nullable(Of Boolean)
         Dim dbVersion As Integer = GetDBVersion()
         If dbVersion > 0 Then
             If dbVersion > DatabaseVersion Then
@@ -703,11 +696,11 @@ Friend Class Common
     End Function
 
 
-    Friend Shared Function CreateTableAndFillSchema(tableName As String) As DataTable
+    Friend Function CreateTableAndFillSchema(tableName As String) As DataTable
         Return CreateTableAndFillSchema(tableName, tableName)
     End Function
 
-    Friend Shared Function CreateTableAndFillSchema(inmemoryTableName As String, databaseTableName As String) As DataTable
+    Friend Function CreateTableAndFillSchema(inmemoryTableName As String, databaseTableName As String) As DataTable
         If ds.Tables.Contains(inmemoryTableName) Then
             Return ds.Tables(inmemoryTableName)
         Else
@@ -717,11 +710,11 @@ Friend Class Common
         End If
     End Function
 
-    Friend Shared Function FillSchema(table As DataTable) As Boolean
+    Friend Function FillSchema(table As DataTable) As Boolean
         Return FillSchema(table, table.TableName)
     End Function
 
-    Friend Shared Function FillSchema(table As DataTable, databaseTableName As String) As Boolean
+    Friend Function FillSchema(table As DataTable, databaseTableName As String) As Boolean
         If Not DatabaseState.CanConnect Then Return False
         Using conn As DbConnection = GetNewConnectionNoSQLServerCheck()
             Using adapter As DbDataAdapter = GetNewDataAdapter(String.Format("SELECT TOP(0) * FROM [{0}] WITH (NOLOCK) FOR BROWSE", If(databaseTableName, String.Empty).Replace("]", "]]")), conn)
@@ -742,7 +735,7 @@ Friend Class Common
         Return True
     End Function
 
-    Friend Shared Function ColumnWasChanged(row As DataRow, column As DataColumn)
+    Friend Function ColumnWasChanged(row As DataRow, column As DataColumn)
         Dim wa As Boolean = False
         If row.RowState = DataRowState.Added Then
             wa = True
@@ -758,7 +751,7 @@ Friend Class Common
         Return wa
     End Function
 
-    Friend Shared Function GetSQLServer() As Server
+    Friend Function GetSQLServer() As Server
         Dim connection As SqlClient.SqlConnection = New SqlClient.SqlConnection(
         String.Format(ConnectionString, _serverSettings.ServerName, _serverSettings.ServerInstance, _serverSettings.DatabaseUsername, _serverSettings.DatabasePassword, 0))
         Dim srvConn As ServerConnection = New ServerConnection(connection)
@@ -767,7 +760,7 @@ Friend Class Common
         Return smoServer
     End Function
 
-    Friend Shared Sub CheckPatches(dbVersion As Integer)
+    Friend Sub CheckPatches(dbVersion As Integer)
         If DatabaseState.CanConnect Then
             If dbVersion <= 25 Then
                 Using conn = GetNewConnection(True)
@@ -797,7 +790,7 @@ Friend Class Common
                                         Catch ex As Exception
                                             ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, ex.ToString(), ex.StackTrace))
 
-                                            SystemTransaction.InsertNew(Enums.TransactionType.DatabaseBackup, ObjectType.Installer, Nothing, Nothing, Nothing, Nothing, Nothing, "Manual database backup: " & ex.Message, Nothing)
+                                            SystemTransaction.InsertNew(Enums.SystemTransactionType.BackedUp, ObjectType.Installer, Nothing, Nothing, Nothing, Nothing, Nothing, "Manual database backup: " & ex.Message, Nothing)
                                         End Try
                                     End If
                                 End While
@@ -814,7 +807,7 @@ Friend Class Common
         End If
     End Sub
 
-    Friend Shared Function IsLocalServer() As Boolean
+    Friend Function IsLocalServer() As Boolean
         If System.IO.File.Exists(System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Valvivio\Aurora\serversettings.xml")) Then
             Dim x As XmlSerializer = New XmlSerializer(GetType(SQLServer))
             Using fs As FileStream = New FileStream(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Valvivio\Aurora\serversettings.xml"), FileMode.Open, FileAccess.Read)
@@ -842,7 +835,7 @@ Friend Class Common
         End If
     End Function
 
-    Friend Shared Function OpenConnection(conn As DbConnection) As Boolean
+    Friend Function OpenConnection(conn As DbConnection) As Boolean
         Try
             conn.Open()
         Catch ex As Exception
@@ -856,7 +849,7 @@ Friend Class Common
     ''' <summary>
     ''' Add hex numbers to credentials imported through BCL
     ''' </summary>
-    Private Shared Sub AddEPlexHexToAllCredentials()
+    Private Sub AddEPlexHexToAllCredentials()
         Dim credentialAdapter As DbDataAdapter
         Dim updateCommand As DbCommand
         Dim loadCommand As DbCommand
@@ -883,7 +876,7 @@ Friend Class Common
             Parallel.ForEach(credentialWithEmptyHexTable.AsEnumerable(),
                 Sub(r)
                     Dim type As CredentialType = CType(r.Item("Type"), CredentialType)
-                    Dim eplexHex As String = Credential.FormatCredentialToEplexHex(CStr(r.Item("Number")), type)
+                    Dim eplexHex As String = Global.Valvivio.Credential.FormatCredentialToEplexHex(CStr(r.Item("Number")), type)
 
                     If (Not String.IsNullOrWhiteSpace(eplexHex)) Then
                         SyncLock credentialWithEmptyHexTable
@@ -902,7 +895,7 @@ Friend Class Common
 
 #End Region
 
-End Class
+End Module
 
 
 End Namespace

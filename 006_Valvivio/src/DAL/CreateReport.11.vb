@@ -849,8 +849,8 @@ Namespace DAL
             'TFS 27328
             Dim timeFormat As Boolean = False
             ' AppSettings may be Nothing; the plain time format is then used.
-            If Not ApplicationSettings.AppSettings Is Nothing Then
-                If ApplicationSettings.AppSettings.TransactionReportTimeFormat = True Then
+            If Not Global.Valvivio.ApplicationSettings.AppSettings Is Nothing Then
+                If Global.Valvivio.ApplicationSettings.AppSettings.TransactionReportTimeFormat = True Then
                     timeFormat = True
                 End If
             End If

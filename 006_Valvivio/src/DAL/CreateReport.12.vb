@@ -6,7 +6,6 @@ Imports Valvivio.Enums
 
 Namespace DAL
 Partial Friend Class CreateReport
-    Private Const ReportTimeout As Integer = 10 * 60 ' 10 minutes
 
     ''' <summary>
     ''' Adds milliseconds after the seconds field of the long time pattern, e.g. "h:mm:ss tt"
@@ -19,10 +18,10 @@ Partial Friend Class CreateReport
         'need to set milliseconds as time is different in VInt because of client overhead
     End Function
 
-    Private Shared Function GetAllSiteNames(conn As Common.DbConnection) As DataTable
+    Private Shared Function GetAllSiteNames(conn As DbConnection) As DataTable
         Dim SiteNamesTable As New DataTable("SiteNames")
 
-        Using cmd As Common.DbCommand = GetNewCommand("SELECT ID, Name FROM Site",
+        Using cmd As DbCommand = GetNewCommand("SELECT ID, Name FROM Site",
                                                       conn)
             Using da = GetNewDataAdapter(cmd)
                 da.Fill(SiteNamesTable)
@@ -35,10 +34,10 @@ Partial Friend Class CreateReport
         Return SiteNamesTable
     End Function
 
-    Private Shared Function GetPanelNames(conn As Common.DbConnection) As DataTable
+    Private Shared Function GetPanelNames(conn As DbConnection) As DataTable
         Dim PanelNamesTable As New DataTable("PanelNames")
 
-        Using cmd As Common.DbCommand = GetNewCommand("SELECT ID, Name FROM Panel " &
+        Using cmd As DbCommand = GetNewCommand("SELECT ID, Name FROM Panel " &
                                                       "UNION " &
                                                       "SELECT ID, Name FROM DoorGroup " &
                                                       "UNION " &
@@ -55,13 +54,13 @@ Partial Friend Class CreateReport
         Return PanelNamesTable
     End Function
 
-    Private Shared Function GetAllDeviceNames(conn As Common.DbConnection) As DataTable
+    Private Shared Function GetAllDeviceNames(conn As DbConnection) As DataTable
         Dim DeviceNamesTable As New DataTable("DeviceNames")
 
         ' Direction marks where a row came from. A reader on a door gets its own Direction and the
         ' door's name. A door gets 5. A reader on no door gets 10 and is named CabB when its
         ' Number is 2, otherwise CabA. Everything else gets 0.
-        Using cmd As Common.DbCommand = GetNewCommand("SELECT ID, [Name], 0 AS Direction FROM TimeZone " &
+        Using cmd As DbCommand = GetNewCommand("SELECT ID, [Name], 0 AS Direction FROM TimeZone " &
                                                         "UNION " &
                                                         "SELECT Reader_ID, Door.[Name], Reader.Direction FROM Reader " &
                                                         "INNER JOIN DoorReaders ON DoorReaders.Reader_ID = Reader.ID " &
@@ -96,7 +95,7 @@ Partial Friend Class CreateReport
     ''' CustomTransactionName where an entry exists. Rows without a custom entry keep the enum
     ''' description and a null DeviceType.
     ''' </summary>
-    Private Shared Function GetTransactionNames(conn As Common.DbConnection) As DataTable
+    Private Shared Function GetTransactionNames(conn As DbConnection) As DataTable
         Dim TransactionsTable As New DataTable
 
         Dim et As Type = GetType(Enums.TransactionType)
@@ -107,7 +106,7 @@ Partial Friend Class CreateReport
         'Add custom names if applicable
         Dim CustomNamesTable As New DataTable
 
-        Using cmd As Common.DbCommand = GetNewCommand("SELECT TransactionType, Name, DeviceType FROM CustomTransactionName",
+        Using cmd As DbCommand = GetNewCommand("SELECT TransactionType, Name, DeviceType FROM CustomTransactionName",
                                                       conn)
             Using da = GetNewDataAdapter(cmd)
                 da.Fill(CustomNamesTable)
@@ -131,13 +130,13 @@ Partial Friend Class CreateReport
         Return TransactionsTable
     End Function
 
-    Private Shared Function GetOptionalFieldNames(conn As Common.DbConnection, commonOptionalFieldIDs As List(Of Guid), ByRef commonOptionalFields As List(Of String)) As DataTable
+    Private Shared Function GetOptionalFieldNames(conn As DbConnection, commonOptionalFieldIDs As List(Of Guid), ByRef commonOptionalFields As List(Of String)) As DataTable
         Dim ReturnTable As New DataTable("OptionalFieldNames")
 
         Dim cmdArgs = commonOptionalFieldIDs.Select(Function(s, i) "@CommonOptionalFieldID" & i.ToString).ToArray
         Dim cmdStr = $"SELECT ID, Name, '' AS OptionalFieldNumber FROM OptionalField WHERE ID IN ({String.Join(",", cmdArgs)})"
 
-        Using cmd As Common.DbCommand = GetNewCommand(cmdStr, conn)
+        Using cmd As DbCommand = GetNewCommand(cmdStr, conn)
             For counter = 0 To cmdArgs.Length - 1
                 cmd.Parameters.Add(
                         CreateParameterCheckValue(cmdArgs(counter), Enums.DbDataType.UniqueIdentifier, commonOptionalFieldIDs(counter)))
@@ -299,21 +298,21 @@ Partial Friend Class CreateReport
 
                 ' Both queries share this connection. Callers must handle the Nothing returned
                 ' when it does not open.
-                Using conn As Common.DbConnection = GetNewConnection()
+                Using conn As DbConnection = GetNewConnection()
                     If Not OpenConnection(conn) Then Return Nothing
 
-                    Using cmd As Common.DbCommand = GetNewCommand(SQLAddDeviceCommand, conn)
+                    Using cmd As DbCommand = GetNewCommand(SQLAddDeviceCommand, conn)
                         cmd.Parameters.Add(CreateParameterWithValue("@Site_ID", Enums.DbDataType.UniqueIdentifier, siteID))
                         cmd.Parameters.Add(CreateParameterWithValue("@TimeZone_ID", Enums.DbDataType.UniqueIdentifier, timeZoneID))
-                        Using cmdAdapter As Common.DbDataAdapter = GetNewDataAdapter(cmd, ReportTimeout)
+                        Using cmdAdapter As DbDataAdapter = GetNewDataAdapter(cmd, ReportTimeout)
                             cmdAdapter.Fill(ReturnDataTable)
                         End Using
                     End Using
 
-                    Using cmd As Common.DbCommand = GetNewCommand(SQLAddEventsCommand, conn)
+                    Using cmd As DbCommand = GetNewCommand(SQLAddEventsCommand, conn)
                         cmd.Parameters.Add(CreateParameterWithValue("@Site_ID", Enums.DbDataType.UniqueIdentifier, siteID))
                         cmd.Parameters.Add(CreateParameterWithValue("@TimeZone_ID", Enums.DbDataType.UniqueIdentifier, timeZoneID))
-                        Using cmdAdapter As Common.DbDataAdapter = GetNewDataAdapter(cmd, ReportTimeout)
+                        Using cmdAdapter As DbDataAdapter = GetNewDataAdapter(cmd, ReportTimeout)
                             cmdAdapter.Fill(extraRowsDT)
                         End Using
                     End Using
@@ -389,19 +388,19 @@ Partial Friend Class CreateReport
                                                         " JOIN DoorGroup ON DoorGroupSchedules.DoorGroup_ID = DoorGroup.ID" &
                                                         " WHERE TimeZone_ID = @TimeZone_ID"
 
-                Using conn As Common.DbConnection = GetNewConnection()
+                Using conn As DbConnection = GetNewConnection()
                     If Not OpenConnection(conn) Then Return Nothing
 
-                    Using cmd As Common.DbCommand = GetNewCommand(SQLAddDevicesCommand, conn)
+                    Using cmd As DbCommand = GetNewCommand(SQLAddDevicesCommand, conn)
                         cmd.Parameters.Add(CreateParameterWithValue("@TimeZone_ID", Enums.DbDataType.UniqueIdentifier, timeZoneID))
-                        Using cmdAdapter As Common.DbDataAdapter = GetNewDataAdapter(cmd, ReportTimeout)
+                        Using cmdAdapter As DbDataAdapter = GetNewDataAdapter(cmd, ReportTimeout)
                             cmdAdapter.Fill(ReturnDataTable)
                         End Using
                     End Using
 
-                    Using cmd As Common.DbCommand = GetNewCommand(SQLAddGroupsCommand, conn)
+                    Using cmd As DbCommand = GetNewCommand(SQLAddGroupsCommand, conn)
                         cmd.Parameters.Add(CreateParameterWithValue("@TimeZone_ID", Enums.DbDataType.UniqueIdentifier, timeZoneID))
-                        Using cmdAdapter As Common.DbDataAdapter = GetNewDataAdapter(cmd, ReportTimeout)
+                        Using cmdAdapter As DbDataAdapter = GetNewDataAdapter(cmd, ReportTimeout)
                             cmdAdapter.Fill(ReturnDataTable)
                         End Using
                     End Using
@@ -434,12 +433,12 @@ Partial Friend Class CreateReport
                                                         " JOIN BestDoorGroup ON BestDoorGroupScheduleMode.BestDoorGroup_ID = BestDoorGroup.ID" &
                                                         " WHERE TimeZone_ID = @TimeZone_ID "
 
-                Using conn As Common.DbConnection = GetNewConnection()
+                Using conn As DbConnection = GetNewConnection()
                     If Not OpenConnection(conn) Then Return Nothing
 
-                    Using cmd As Common.DbCommand = GetNewCommand(SQLAddDevicesCommand, conn)
+                    Using cmd As DbCommand = GetNewCommand(SQLAddDevicesCommand, conn)
                         cmd.Parameters.Add(CreateParameterWithValue("@TimeZone_ID", Enums.DbDataType.UniqueIdentifier, timeZoneID))
-                        Using cmdAdapter As Common.DbDataAdapter = GetNewDataAdapter(cmd, ReportTimeout)
+                        Using cmdAdapter As DbDataAdapter = GetNewDataAdapter(cmd, ReportTimeout)
                             cmdAdapter.Fill(ReturnDataTable)
                         End Using
                     End Using

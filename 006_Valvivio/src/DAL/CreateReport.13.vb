@@ -11,7 +11,7 @@ Namespace DAL
         Friend Shared Function TransactionsGetCredentials(ByVal siteID As Guid, ByVal principalID As Guid, ByVal sessionID As Guid,
                                                         ByVal activeOnly As Boolean, ByVal includeDeleted As Boolean,
                                                         Optional ByVal credentialFilter As String = Nothing,
-                                                        Optional ByVal groupFilter As String = Nothing) As IEnumerable(Of Credential)
+                                                        Optional ByVal groupFilter As String = Nothing) As IEnumerable(Of Global.Valvivio.Credential)
             Dim returnDataset As New DataSet
             Using sprocCmd As DbCommand = Common.GetNewCommand()
 
@@ -107,14 +107,14 @@ Namespace DAL
                     Else
                         ' A failed connection gives an empty sequence here, while the other
                         ' reports return Nothing or an empty table.
-                        Return Enumerable.Empty(Of Credential)()
+                        Return Enumerable.Empty(Of Global.Valvivio.Credential)()
                     End If
                 End Using
 
             End Using
             ' The dataset is already filled, but this query is deferred, so each enumeration
             ' builds new Credential objects.
-            Return (From row As DataRow In returnDataset.Tables(0) Select New Credential(row))
+            Return (From row As DataRow In returnDataset.Tables(0) Select New Global.Valvivio.Credential(row))
         End Function
 #End Region
 
@@ -131,7 +131,7 @@ Namespace DAL
             Dim personName As String = GetPersonName(printMiddleName)
             ' The role checks below call IsInRole on this value, so when credentials or optional
             ' fields are requested the current principal must be a ValvivioPrincipal.
-            Dim currPrincipal As ValvivioPrincipal = TryCast(Thread.CurrentPrincipal, ValvivioPrincipal)
+            Dim currPrincipal As Global.Valvivio.ValvivioPrincipal = TryCast(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal)
 
             ' Every query below starts from this same prefix and ends with DROP TABLE #PeopleIDs,
             ' because all of them run on one connection and the next CREATE TABLE would fail if

@@ -595,7 +595,7 @@ Partial Class CreateReport
     Friend Shared Function EPlexLowBatteries() As DataSet
         ' Returns Nothing before any connection is opened when the thread principal is not a
         ' ValvivioPrincipal.
-        Dim myPrincipal = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
+        Dim myPrincipal = TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal)
         If myPrincipal Is Nothing Then
             Return Nothing
         End If

@@ -137,7 +137,7 @@ Partial Friend Class CreateReport
 
         ' The EPlexDoor query below is scoped by the current principal's ID and session. Without a
         ' ValvivioPrincipal on the thread, the method returns Nothing before opening a connection.
-        Dim principal As ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
+        Dim principal As Global.Valvivio.ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal)
         If principal Is Nothing Then Return Nothing
 
         Dim ds As New DataSet

@@ -39,7 +39,7 @@ Partial Friend Class CreateReport
                                 ' Null recurrence fields are passed as -1 and null dates as
                                 ' Nothing. A returned Nothing, which for Date is Date.MinValue,
                                 ' means there is no upcoming date.
-                                Dim upcomingDate As Date = Holiday.GetUpcomingDate(CType(dr("RecurrenceMode"), HolidayRecurrenceMode), If(IsDBNull(dr("RecurrenceDay")), -1, CInt(dr("RecurrenceDay"))), If(IsDBNull(dr("RecurrenceWeek")), -1, CInt(dr("RecurrenceWeek"))), If(IsDBNull(dr("RecurrenceMonth")), -1, CInt(dr("RecurrenceMonth"))), If(IsDBNull(dr("HolidayDate")), Nothing, CDate(dr("HolidayDate"))), If(IsDBNull(dr("HolidayEndDate")), Nothing, CDate(dr("HolidayEndDate"))))
+                                Dim upcomingDate As Date = Global.Valvivio.Holiday.GetUpcomingDate(CType(dr("RecurrenceMode"), HolidayRecurrenceMode), If(IsDBNull(dr("RecurrenceDay")), -1, CInt(dr("RecurrenceDay"))), If(IsDBNull(dr("RecurrenceWeek")), -1, CInt(dr("RecurrenceWeek"))), If(IsDBNull(dr("RecurrenceMonth")), -1, CInt(dr("RecurrenceMonth"))), If(IsDBNull(dr("HolidayDate")), Nothing, CDate(dr("HolidayDate"))), If(IsDBNull(dr("HolidayEndDate")), Nothing, CDate(dr("HolidayEndDate"))))
                                 ' Holidays with no upcoming date are kept only when
                                 ' includePastHolidays is True.
                                 If upcomingDate <> Nothing OrElse includePastHolidays Then
@@ -55,17 +55,17 @@ Partial Friend Class CreateReport
                                     Dim recurrenceDay, recurrenceWeek, recurrenceMonth As Integer
                                     Select Case recurrenceMode
                                         Case HolidayRecurrenceMode.Once
-                                            row("HolidayDate") = Holiday.GetUpcomingOnceDates(upcomingDate, If(IsDBNull(dr("HolidayEndDate")), Nothing, CDate(dr("HolidayEndDate"))))
-                                            row("DayObserved") = Holiday.GetObservedOnceDates(upcomingDate, If(IsDBNull(dr("HolidayEndDate")), Nothing, CDate(dr("HolidayEndDate"))))
+                                            row("HolidayDate") = Global.Valvivio.Holiday.GetUpcomingOnceDates(upcomingDate, If(IsDBNull(dr("HolidayEndDate")), Nothing, CDate(dr("HolidayEndDate"))))
+                                            row("DayObserved") = Global.Valvivio.Holiday.GetObservedOnceDates(upcomingDate, If(IsDBNull(dr("HolidayEndDate")), Nothing, CDate(dr("HolidayEndDate"))))
                                         Case HolidayRecurrenceMode.Annually
-                                            row("HolidayDate") = Holiday.GetUpcomingAnnualDates(upcomingDate, If(IsDBNull(dr("HolidayEndDate")), Nothing, CDate(dr("HolidayEndDate"))))
-                                            row("DayObserved") = Holiday.GetObservedAnnualDates(upcomingDate, If(IsDBNull(dr("HolidayEndDate")), Nothing, CDate(dr("HolidayEndDate"))))
+                                            row("HolidayDate") = Global.Valvivio.Holiday.GetUpcomingAnnualDates(upcomingDate, If(IsDBNull(dr("HolidayEndDate")), Nothing, CDate(dr("HolidayEndDate"))))
+                                            row("DayObserved") = Global.Valvivio.Holiday.GetObservedAnnualDates(upcomingDate, If(IsDBNull(dr("HolidayEndDate")), Nothing, CDate(dr("HolidayEndDate"))))
                                         Case HolidayRecurrenceMode.AnnuallyBasedOnPattern
                                             recurrenceDay = If(IsDBNull(dr("RecurrenceDay")), -1, CInt(dr("RecurrenceDay")))
                                             recurrenceWeek = If(IsDBNull(dr("RecurrenceWeek")), -1, CInt(dr("RecurrenceWeek")))
                                             recurrenceMonth = If(IsDBNull(dr("RecurrenceMonth")), -1, CInt(dr("RecurrenceMonth")))
-                                            row("HolidayDate") = Holiday.GetUpcommingAnnualPatternDates(recurrenceDay, recurrenceWeek, recurrenceMonth)
-                                            row("DayObserved") = Holiday.GetObservedAnnualPatternDates(recurrenceDay, recurrenceWeek, recurrenceMonth)
+                                            row("HolidayDate") = Global.Valvivio.Holiday.GetUpcommingAnnualPatternDates(recurrenceDay, recurrenceWeek, recurrenceMonth)
+                                            row("DayObserved") = Global.Valvivio.Holiday.GetObservedAnnualPatternDates(recurrenceDay, recurrenceWeek, recurrenceMonth)
                                     End Select
 
                                     ' The stored type is shown one-based and the flags are
@@ -162,7 +162,7 @@ Partial Friend Class CreateReport
                                 recurrenceWeek = If(IsDBNull(dr("RecurrenceWeek")), -1, CInt(dr("RecurrenceWeek")))
                                 recurrenceMonth = If(IsDBNull(dr("RecurrenceMonth")), -1, CInt(dr("RecurrenceMonth")))
 
-                                Dim upcomingDate As Date = Holiday.GetUpcomingDate(CType(dr("RecurrenceMode"), HolidayRecurrenceMode), recurrenceDay, recurrenceWeek, recurrenceMonth, If(IsDBNull(dr("HolidayDate")), Nothing, CDate(dr("HolidayDate"))), If(IsDBNull(dr("HolidayEndDate")), Nothing, CDate(dr("HolidayEndDate"))))
+                                Dim upcomingDate As Date = Global.Valvivio.Holiday.GetUpcomingDate(CType(dr("RecurrenceMode"), HolidayRecurrenceMode), recurrenceDay, recurrenceWeek, recurrenceMonth, If(IsDBNull(dr("HolidayDate")), Nothing, CDate(dr("HolidayDate"))), If(IsDBNull(dr("HolidayEndDate")), Nothing, CDate(dr("HolidayEndDate"))))
                                 If upcomingDate <> Nothing OrElse includePastHolidays Then
                                     Dim row As DataRow = holidays.NewRow
                                     row("HolidayID") = dr("ID")
@@ -183,9 +183,9 @@ Partial Friend Class CreateReport
                                     Dim strPos As String
                                     Select Case recurrenceMode
                                         Case HolidayRecurrenceMode.Once
-                                            row("HolidayName") = String.Format("{0}  {1} - {2} {3}", Holiday.GetUpcomingOnceDates(upcomingDate, If(IsDBNull(dr("HolidayEndDate")), Date.MinValue, Date.Parse(CStr(dr("HolidayEndDate"))))), row("Name"), GetResource("Type"), row("HolidayType"))
+                                            row("HolidayName") = String.Format("{0}  {1} - {2} {3}", Global.Valvivio.Holiday.GetUpcomingOnceDates(upcomingDate, If(IsDBNull(dr("HolidayEndDate")), Date.MinValue, Date.Parse(CStr(dr("HolidayEndDate"))))), row("Name"), GetResource("Type"), row("HolidayType"))
                                         Case HolidayRecurrenceMode.Annually
-                                            row("HolidayName") = String.Format("{0}  {1} - {2} {3}", Holiday.GetUpcomingAnnualDates(upcomingDate, If(IsDBNull(dr("HolidayEndDate")), Date.MinValue, Date.Parse(CStr(dr("HolidayEndDate"))))), row("Name"), GetResource("Type"), row("HolidayType"))
+                                            row("HolidayName") = String.Format("{0}  {1} - {2} {3}", Global.Valvivio.Holiday.GetUpcomingAnnualDates(upcomingDate, If(IsDBNull(dr("HolidayEndDate")), Date.MinValue, Date.Parse(CStr(dr("HolidayEndDate"))))), row("Name"), GetResource("Type"), row("HolidayType"))
                                         Case HolidayRecurrenceMode.AnnuallyBasedOnPattern
                                             strPos = String.Empty
                                             ' Weeks 1 to 4 name the ordinal and 5 means the last
@@ -209,7 +209,7 @@ Partial Friend Class CreateReport
                                             ' 12. E.g. week 2, day 1, month 5 gives the "Second"
                                             ' text, Monday and May.
                                             result = strPos & " " & Thread.CurrentThread.CurrentCulture.DateTimeFormat.GetDayName(CType(recurrenceDay, DayOfWeek)) & " " & GetResource("In1") & " " & MonthName(recurrenceMonth)
-                                            row("HolidayName") = String.Format("{0}  {1}  ({2}) - {3} {4}", Holiday.GetUpcommingAnnualPatternDates(recurrenceDay, recurrenceWeek, recurrenceMonth), row("Name"), result, GetResource("Type"), row("HolidayType"))
+                                            row("HolidayName") = String.Format("{0}  {1}  ({2}) - {3} {4}", Global.Valvivio.Holiday.GetUpcommingAnnualPatternDates(recurrenceDay, recurrenceWeek, recurrenceMonth), row("Name"), result, GetResource("Type"), row("HolidayType"))
                                     End Select
                                     ' Each flag adds its own line under the name, so a holiday in
                                     ' both gets two extra lines.
@@ -296,7 +296,7 @@ Partial Friend Class CreateReport
                     ' NA and all-day schedules need no lookup. NA is off and all-day is on for the
                     ' whole day, each as a single row.
                     Select Case timeZoneID
-                        Case TimeZone.NotApplicable.ID ''Nothing needed to find so just create the NA schedules
+                        Case Global.Valvivio.TimeZone.NotApplicable.ID ''Nothing needed to find so just create the NA schedules
                             newRow = dt.NewRow
                             newRow(0) = "00:00  00:00 " & GetResource("Off")
                             newRow(1) = holidayID
@@ -306,7 +306,7 @@ Partial Friend Class CreateReport
                             newRow(5) = ScheduleStatus.IsOff
 
                             dt.Rows.Add(newRow)
-                        Case TimeZone.AllDay.ID
+                        Case Global.Valvivio.TimeZone.AllDay.ID
                             newRow = dt.NewRow
                             newRow(0) = "00:00  00:00 " & GetResource("On1")
                             newRow(1) = holidayID

@@ -4,15 +4,10 @@ Namespace DAL
     Friend Partial Class CreateReport
 
         ''' <summary>
-        ''' 10 * 60 = 600, passed to every data adapter as its timeout.
-        ''' </summary>
-        Private Const ReportTimeout As Integer = 10 * 60
-
-        ''' <summary>
         ''' Builds the Person table and, depending on roles and flags, the Credentials, Groups and
         ''' OptionalFields tables, all for the given IDs. Every query runs on one connection.
         ''' </summary>
-        Friend Shared Function PeopleInformation(peopleIDs As List(Of Guid), noSite As Boolean, siteID As Guid, principal As ValvivioPrincipal, includeOptionalFields As Boolean, includePictures As Boolean, printMiddleName As Boolean) As DataSet
+        Friend Shared Function PeopleInformation(peopleIDs As List(Of Guid), noSite As Boolean, siteID As Guid, principal As Global.Valvivio.ValvivioPrincipal, includeOptionalFields As Boolean, includePictures As Boolean, printMiddleName As Boolean) As DataSet
             ' One parameter name per ID, in list order. Example: three IDs give "@ID0,@ID1,@ID2"
             ' for the IN list. Duplicate IDs each get their own name.
             Dim paramNames As String() = peopleIDs.Select(Function(s, idx) "@ID" & idx.ToString()).ToArray()

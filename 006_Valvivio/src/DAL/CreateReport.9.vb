@@ -709,15 +709,15 @@ Namespace DAL
                       ' A missing HolidayEndDate becomes Nothing, and CDate(Nothing) gives
                       ' Date.MinValue, so GetObservedOnceDates receives 1/1/0001 as the end date
                       ' rather than a null.
-                      newRow.Item("DayObserved") = Holiday.GetObservedOnceDates(CDate(reader.Item("HolidayDate")), CDate(If(IsDBNull(reader.Item("HolidayEndDate")), Nothing, reader.Item("HolidayEndDate"))))
+                      newRow.Item("DayObserved") = Global.Valvivio.Holiday.GetObservedOnceDates(CDate(reader.Item("HolidayDate")), CDate(If(IsDBNull(reader.Item("HolidayEndDate")), Nothing, reader.Item("HolidayEndDate"))))
                     Case HolidayRecurrenceMode.Annually
                       ' As in the Once case, a null HolidayEndDate reaches GetObservedAnnualDates
                       ' as Date.MinValue.
-                      newRow.Item("DayObserved") = Holiday.GetObservedAnnualDates(CDate(reader.Item("HolidayDate")), CDate(If(IsDBNull(reader.Item("HolidayEndDate")), Nothing, reader.Item("HolidayEndDate"))))
+                      newRow.Item("DayObserved") = Global.Valvivio.Holiday.GetObservedAnnualDates(CDate(reader.Item("HolidayDate")), CDate(If(IsDBNull(reader.Item("HolidayEndDate")), Nothing, reader.Item("HolidayEndDate"))))
                     Case HolidayRecurrenceMode.AnnuallyBasedOnPattern
                       ' Each missing pattern part is passed as -1. For example, a holiday with no
                       ' RecurrenceWeek reaches GetObservedAnnualPatternDates as (day, -1, month).
-                      newRow.Item("DayObserved") = Holiday.GetObservedAnnualPatternDates(CInt(If(IsDBNull(reader.Item("RecurrenceDay")), -1, reader.Item("RecurrenceDay"))),
+                      newRow.Item("DayObserved") = Global.Valvivio.Holiday.GetObservedAnnualPatternDates(CInt(If(IsDBNull(reader.Item("RecurrenceDay")), -1, reader.Item("RecurrenceDay"))),
                                                                                          CInt(If(IsDBNull(reader.Item("RecurrenceWeek")), -1, reader.Item("RecurrenceWeek"))),
                                                                                          CInt(If(IsDBNull(reader.Item("RecurrenceMonth")), -1, reader.Item("RecurrenceMonth"))))
 

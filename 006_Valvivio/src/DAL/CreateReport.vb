@@ -68,7 +68,7 @@ Partial Friend Class CreateReport
         Dim currentComms As DataTable = mostUsedComms.Clone()
         ' The thread principal must be a ValvivioPrincipal, or TryCast yields Nothing and the loop
         ' throws.
-        For Each enrolledSite As Site In TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).EnrolledSites
+        For Each enrolledSite As Global.Valvivio.Site In TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).EnrolledSites
             For Each row As DataRow In mostUsedComms.Select("SiteID = '" + enrolledSite.ID.ToString + "'")
                 currentComms.ImportRow(row)
             Next
@@ -105,7 +105,7 @@ Partial Friend Class CreateReport
         Dim whereClause As String = String.Empty
 
         ' Visitor-only users get an extra join and filter, so only visitors' credentials appear.
-        If TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("ViewVisitorsOnly") Then
+        If TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).IsInRole("ViewVisitorsOnly") Then
             secondJoin = "INNER JOIN PersonType ON PersonType.ID = Person.PersonType_ID"
             whereClause = "AND PersonType.IsVisitor = 1"
         End If
@@ -181,7 +181,7 @@ Partial Friend Class CreateReport
         Dim secondJoin As String = String.Empty
         Dim whereClause As String = String.Empty
 
-        If TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("ViewVisitorsOnly") Then
+        If TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).IsInRole("ViewVisitorsOnly") Then
             secondJoin = "INNER JOIN PersonType ON PersonType.ID = Person.PersonType_ID"
             whereClause = "AND PersonType.IsVisitor = 1"
         End If

@@ -58,7 +58,7 @@ Namespace DAL
 			' Thread.CurrentPrincipal must be a ValviVioPrincipal here. The values are written
 			' onto the shared adapter's DeleteCommand, so they must be set just before DeleteRow
 			' runs.
-			theAdapter.DeleteCommand.Parameters("@principalID").Value = CType(Thread.CurrentPrincipal, ValviVioPrincipal).ID
+			theAdapter.DeleteCommand.Parameters("@principalID").Value = CType(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID
 			theAdapter.DeleteCommand.Parameters("@workStation").Value = Environment.MachineName
 			DeleteRow(row)
 		End Sub

@@ -98,7 +98,7 @@ Partial Friend Class Credential
             command.Parameters.Add(Common.CreateParameterWithValue("@DeletedType", DbDataType.Int, SystemTransactionType.Deleted))
             ' Requires Thread.CurrentPrincipal to be a ValvivioPrincipal. Any other principal
             ' throws before the batch runs, so nothing is written.
-            command.Parameters.Add(Common.CreateParameterWithValue("@PrincipalID", DbDataType.UniqueIdentifier, DirectCast(Thread.CurrentPrincipal, ValvivioPrincipal).ID))
+            command.Parameters.Add(Common.CreateParameterWithValue("@PrincipalID", DbDataType.UniqueIdentifier, DirectCast(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID))
             command.Parameters.Add(Common.CreateParameterWithValue("@Workstation", DbDataType.NVarChar, 255, Environment.MachineName))
             command.Parameters.Add(Common.CreateParameterWithValue("@TimeZone_ID", DbDataType.UniqueIdentifier, TimeZone.NATimeZoneID))
 
@@ -171,7 +171,7 @@ Partial Friend Class Credential
                 ' Matched as exact strings. Any other value adds no SQL and no audit text.
                 Select Case CredentialUpdateSetting.PropertyToUpdate
                     Case "IsActive"
-                        If ApplicationSettings.AppSettings.LoggingLevel = LoggingLevels.Full Then
+                        If Global.Valvivio.ApplicationSettings.AppSettings.LoggingLevel = LoggingLevel.Enhanced Then
                             TransactionDetails.Append($"Is Active Set To: {CredentialUpdateSetting.Value}")
                         Else
                             TransactionDetails.Append($"Is Active Set To: {CredentialUpdateSetting.Value}")
@@ -218,7 +218,7 @@ Partial Friend Class Credential
                                     ' Extra groups are skipped without an error. With 9 groups and
                                     ' 3 to add under the limit of 10, only the first is inserted,
                                     ' because the count is checked again before each insert.
-                                    updateCredentialCommand.CommandText = $"IF ((SELECT Count(*) FROM CredentialSiteGroups WHERE Credential_ID = @Credential_ID AND Site_ID = @Site_ID) < {If(SoftwareRegistration.IsLicensedFor(LicenseType.Enterprise), If(ApplicationSettings.AppSettings.SymelorIntegratedMode, 30, 40), 10)} AND NOT EXISTS (SELECT * FROM CredentialSiteGroups WHERE Credential_ID = @Credential_ID AND Site_ID = @Site_ID AND Group_ID = @Group_ID)) INSERT INTO CredentialSiteGroups (Credential_ID, Site_ID, Group_ID) VALUES (@Credential_ID, @Site_ID, @Group_ID)"
+                                    updateCredentialCommand.CommandText = $"IF ((SELECT Count(*) FROM CredentialSiteGroups WHERE Credential_ID = @Credential_ID AND Site_ID = @Site_ID) < {If(SoftwareRegistration.IsLicensedFor(LicenseType.Enterprise), If(Global.Valvivio.ApplicationSettings.AppSettings.SymelorIntegratedMode, 30, 40), 10)} AND NOT EXISTS (SELECT * FROM CredentialSiteGroups WHERE Credential_ID = @Credential_ID AND Site_ID = @Site_ID AND Group_ID = @Group_ID)) INSERT INTO CredentialSiteGroups (Credential_ID, Site_ID, Group_ID) VALUES (@Credential_ID, @Site_ID, @Group_ID)"
                                     ' Ensures a CredentialSettingsBySite row exists before any
                                     ' group is added at the site, with a number from
                                     ' NextAvailableCSBSNumber and IsTemporary 0. It runs for each
@@ -372,7 +372,7 @@ Partial Friend Class Credential
             ' Despite its name, @DeletedType records SystemTransactionType.Updated for these
             ' entries.
             updateCredentialCommand.Parameters("@DeletedType").Value = SystemTransactionType.Updated
-            updateCredentialCommand.Parameters("@PrincipalID").Value = DirectCast(Thread.CurrentPrincipal, ValvivioPrincipal).ID
+            updateCredentialCommand.Parameters("@PrincipalID").Value = DirectCast(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID
             updateCredentialCommand.Parameters("@Workstation").Value = My.Computer.Name
             updateCredentialCommand.Parameters("@DescriptionFormat").Value = TransactionDetails.ToString()
 
@@ -397,7 +397,7 @@ Partial Friend Class Credential
 
             Using tran = conn.BeginTransaction
                 Try
-                    If ApplicationSettings.AppSettings.EPlexVisible Then
+                    If Global.Valvivio.ApplicationSettings.AppSettings.EPlexVisible Then
                         ' Runs on the same transaction as the update, so a failed update also
                         ' rolls back these dirty marks.
                         DeviceStatus.MarkEPlexDoorDirty(tran, credentialIDs)

@@ -144,7 +144,7 @@ Namespace DAL
             End Using
         End Sub
 
-        Friend Shared Function GetCredentials(principal As ValvivioPrincipal, psc As PersonSearchCriteria) As DataTable
+        Friend Shared Function GetCredentials(principal As Global.Valvivio.ValvivioPrincipal, psc As PersonSearchCriteria) As DataTable
 
             'validate
             If principal Is Nothing Then Throw New ArgumentException("Please provide a principal", NameOf(principal))

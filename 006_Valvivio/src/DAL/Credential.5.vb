@@ -26,7 +26,7 @@ Namespace DAL
         ''' <param name="csc"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Friend Shared Function GetCredentials(ByVal principal As ValvivioPrincipal, ByVal csc As CredentialSearchCriteria) As DataTable
+        Friend Shared Function GetCredentials(ByVal principal As Global.Valvivio.ValvivioPrincipal, ByVal csc As CredentialSearchCriteria) As DataTable
             If principal Is Nothing Then Throw New ArgumentException("Please provide a principal", "principal")
             If csc Is Nothing Then Throw New ArgumentException("Please provide a search criteria", "csc")
             ' Returns Nothing, not an empty table, when the database is known to be unreachable,
@@ -405,7 +405,7 @@ Namespace DAL
                         ' when middle names are enabled. A NULL middle name falls back to the
                         ' two-part form.
                         Dim FinalName As String = "Person.GivenName + ' ' + Person.Surname"
-                        If ApplicationSettings.AppSettings.MiddleNameEnabled Then
+                        If Global.Valvivio.ApplicationSettings.AppSettings.MiddleNameEnabled Then
                             FinalName = "IIF(Person.MiddleName IS NULL, Person.GivenName  + ' ' + Person.Surname, Person.GivenName + ' ' + Person.MiddleName + ' ' + Person.Surname)"
                         End If
                         ' The inner joins drop credentials that have no PersonCredentialsHistory

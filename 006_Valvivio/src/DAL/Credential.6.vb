@@ -62,7 +62,7 @@ Namespace DAL
                     ' One timestamp parameter serves the credential stamp, the history Assigned
                     ' time and the person stamp, so all three match.
                     command.Parameters.Add(DAL.Common.CreateParameterWithValue("@LastUpdate", DbDataType.DateTime, 8, DateTime.UtcNow))
-                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@LastUpdateBy", DbDataType.UniqueIdentifier, 16, CType(Thread.CurrentPrincipal, ValvivioPrincipal).ID))
+                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@LastUpdateBy", DbDataType.UniqueIdentifier, 16, CType(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID))
                     command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Removed", DbDataType.DateTime, 8, DBNull.Value))
                     command.Parameters.Add(DAL.Common.CreateParameterWithValue("@RegistrationKey", DbDataType.NVarChar, 50, If(Not String.IsNullOrEmpty(registrationKey), registrationKey, DBNull.Value)))
                     command.ExecuteNonQuery()
@@ -85,7 +85,7 @@ Namespace DAL
                 Nothing, _
                 Nothing, _
                 DateTime.UtcNow, _
-                CType(Thread.CurrentPrincipal, ValvivioPrincipal).ID, _
+                CType(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID, _
                 Environment.MachineName, _
                  String.Format( _
                     "Credential {0} assigned to {1}{2}{3}", _
@@ -107,7 +107,7 @@ Namespace DAL
                 Nothing, _
                 Nothing, _
                 DateTime.UtcNow, _
-                CType(Thread.CurrentPrincipal, ValvivioPrincipal).ID, _
+                CType(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID, _
                 Environment.MachineName, _
                 String.Format("Card Number: {0}{3}{4} PIN: {1}{4} Type: {2}", credentialNumber, PIN, credentialType.ToString(), If(credentialDescription = "", "", " Description: " & credentialDescription), Environment.NewLine), _
                 credentialNumber & If(credentialDescription = "", "", " - " & credentialDescription))
@@ -177,7 +177,7 @@ Namespace DAL
                 Using command As DbCommand = DAL.Common.GetNewCommand(SQLString, conn)
                     command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, credentialID))
                     command.Parameters.Add(DAL.Common.CreateParameterWithValue("@LastUpdate", DbDataType.DateTime, 8, DateTime.UtcNow))
-                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@LastUpdateBy", DbDataType.UniqueIdentifier, 16, CType(Thread.CurrentPrincipal, ValvivioPrincipal).ID))
+                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@LastUpdateBy", DbDataType.UniqueIdentifier, 16, CType(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID))
                     command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Type", DbDataType.Int, 4, SystemTransactionType.Updated))
                     command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Workstation", DbDataType.NVarChar, 255, Environment.MachineName))
                     command.Parameters.Add(DAL.Common.CreateParameterWithValue("@ObjectType", DbDataType.NVarChar, 255, "Credential"))
@@ -209,7 +209,7 @@ Namespace DAL
                 Nothing, _
                 Nothing, _
                 DateTime.UtcNow, _
-                CType(Thread.CurrentPrincipal, ValvivioPrincipal).ID, _
+                CType(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID, _
                 Environment.MachineName, _
                 "Card Number: " & cardnum & strDescription, _
                 cardnum & If(strDetail = "", "", " - " & strDetail))
@@ -223,7 +223,7 @@ Namespace DAL
         ''' row per entry in groups and stamps the person. Unless skipPackage is set, it also runs
         ''' the site package procedure.
         ''' </summary>
-        Public Shared Sub AddCredentialGroupsBySite(ByVal credentialID As Guid, ByVal site As Site, ByVal groups As List(Of Group), ByVal skipPackage As Boolean, ByVal hasEplex As Boolean)
+        Public Shared Sub AddCredentialGroupsBySite(ByVal credentialID As Guid, ByVal site As Global.Valvivio.Site, ByVal groups As List(Of Global.Valvivio.Group), ByVal skipPackage As Boolean, ByVal hasEplex As Boolean)
             If DbExtensions.DatabaseState.CanConnect = False Then
                 Throw New Exception("Error connecting to database.")
             End If
@@ -293,7 +293,7 @@ Namespace DAL
                     command.Parameters.Add(DAL.Common.CreateParameterWithValue("@ValidFrom", DbDataType.DateTime, 8, DBNull.Value))
                     command.Parameters.Add(DAL.Common.CreateParameterWithValue("@ValidTo", DbDataType.DateTime, 8, DBNull.Value))
                     command.Parameters.Add(DAL.Common.CreateParameterWithValue("@TemporaryGroup_ID", DbDataType.UniqueIdentifier, 16, DBNull.Value))
-                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@LastUpdateBy", DbDataType.UniqueIdentifier, 16, CType(Thread.CurrentPrincipal, ValvivioPrincipal).ID))
+                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@LastUpdateBy", DbDataType.UniqueIdentifier, 16, CType(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID))
                     command.Parameters.Add(DAL.Common.CreateParameterWithValue("@TimeZone_ID", DbDataType.UniqueIdentifier, 16, TimeZone.NATimeZoneID))
                     ' This must use the same index as the SQL loop so each @Group_IDn has a
                     ' matching placeholder.
@@ -316,7 +316,7 @@ Namespace DAL
                 Nothing, _
                 site.ID, _
                 DateTime.UtcNow, _
-                CType(Thread.CurrentPrincipal, ValvivioPrincipal).ID, _
+                CType(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID, _
                 Environment.MachineName, _
                 description, _
                 cardnum & If(strDetail = "", "", " - " & strDetail))
@@ -326,7 +326,7 @@ Namespace DAL
         ''' Deletes the listed group rows for this site, drops the site settings when none remain,
         ''' stamps the person and writes the audit entries.
         ''' </summary>
-        Public Shared Sub RemoveCredentialGroupsBySite(ByVal credentialID As Guid, ByVal site As Site, ByVal groups As List(Of Group), ByVal hasEplex As Boolean)
+        Public Shared Sub RemoveCredentialGroupsBySite(ByVal credentialID As Guid, ByVal site As Global.Valvivio.Site, ByVal groups As List(Of Global.Valvivio.Group), ByVal hasEplex As Boolean)
             If DbExtensions.DatabaseState.CanConnect = False Then
                 Throw New Exception("Error connecting to database.")
             End If
@@ -378,7 +378,7 @@ Namespace DAL
 
 
                 Using command As DbCommand = DAL.Common.GetNewCommand(sqlString, conn)
-                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@LastUpdateBy", DbDataType.UniqueIdentifier, 16, CType(Thread.CurrentPrincipal, ValvivioPrincipal).ID))
+                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@LastUpdateBy", DbDataType.UniqueIdentifier, 16, CType(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID))
                     command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, credentialID))
                     command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, site.ID))
                     command.Parameters.Add(DAL.Common.CreateParameterWithValue("@TimeZone_ID", DbDataType.UniqueIdentifier, 16, TimeZone.NATimeZoneID))
@@ -400,7 +400,7 @@ Namespace DAL
                     Nothing, _
                     site.ID, _
                     DateTime.UtcNow, _
-                    CType(Thread.CurrentPrincipal, ValvivioPrincipal).ID, _
+                    CType(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID, _
                     Environment.MachineName, _
                     String.Format("Settings for Credential ({0}) removed from site({1})", cardnum, site.Name), _
                     cardnum & If(strDetail = "", "", " - " & strDetail))
@@ -412,11 +412,48 @@ Namespace DAL
                 Nothing, _
                 site.ID, _
                 DateTime.UtcNow, _
-                CType(Thread.CurrentPrincipal, ValvivioPrincipal).ID, _
+                CType(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID, _
                 Environment.MachineName, _
                 description, _
                 cardnum & If(strDetail = "", "", " - " & strDetail))
         End Sub
 
+
+        ''' <summary>
+        ''' The audit text of a credential: its number, and the name of the person who holds it
+        ''' (empty when it has none).
+        ''' </summary>
+        Private Shared Sub GetObjectString(ByVal credentialID As Guid, ByRef cardnum As String, ByRef detail As String)
+            Using conn As DbConnection = DAL.Common.GetNewConnection
+                Using command As DbCommand = DAL.Common.GetNewCommand("SELECT Credential.Number, Person.GivenName, Person.Surname FROM Credential LEFT JOIN PersonCredentials ON PersonCredentials.Credential_ID = Credential.ID LEFT JOIN Person ON Person.ID = PersonCredentials.Person_ID WHERE Credential.ID = @ID", conn)
+                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, credentialID))
+                    If Not DAL.Common.OpenConnection(conn) Then Exit Sub
+                    Using reader As DbDataReader = command.ExecuteReader
+                        If reader.Read Then
+                            cardnum = If(IsDBNull(reader("Number")), "", reader("Number").ToString)
+                            detail = Trim(If(IsDBNull(reader("GivenName")), "", reader("GivenName").ToString) & " " & If(IsDBNull(reader("Surname")), "", reader("Surname").ToString))
+                        End If
+                    End Using
+                End Using
+            End Using
+        End Sub
+
+        ''' <summary>The IDs of the groups the credential has in the site; Nothing when it has none.</summary>
+        Private Shared Function GetAssignedSiteGroups(ByVal credentialID As Guid, ByVal siteID As Guid) As List(Of Guid)
+            Dim groups As New List(Of Guid)
+            Using conn As DbConnection = DAL.Common.GetNewConnection
+                Using command As DbCommand = DAL.Common.GetNewCommand("SELECT Group_ID FROM CredentialSiteGroups WHERE Credential_ID = @Credential_ID AND Site_ID = @Site_ID", conn)
+                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, credentialID))
+                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, siteID))
+                    If Not DAL.Common.OpenConnection(conn) Then Return Nothing
+                    Using reader As DbDataReader = command.ExecuteReader
+                        While reader.Read
+                            groups.Add(reader.GetGuid(0))
+                        End While
+                    End Using
+                End Using
+            End Using
+            Return If(groups.Count = 0, Nothing, groups)
+        End Function
     End Class
 End Namespace

@@ -2,6 +2,11 @@ Imports System.Data.Common
 Imports Valvivio.Enums
 
 Namespace DAL
+Public Delegate Sub CredentialDeletedEventHandler(ByVal id As Guid)
+Public Delegate Sub CredentialAddedEventHandler(ByVal row As DataRow, ByVal personID As Guid)
+Public Delegate Sub ModifiedCredentialRemovedEventHandler(ByVal id As Guid)
+Public Delegate Sub CredentialUpdatedEventHandler(ByVal id As Guid)
+
 Partial Class Credential
 
 

@@ -453,7 +453,7 @@ Partial Class Credential
   ''' <param name="cardNumber">card number to get assigned Best doors for</param>
   ''' <param name="cardFormat">card format of card passed</param>
   ''' <param name="site">The site that doors belong too, and site to pull doors for</param>
-  Public Shared Function GetAssignedBestRooms(cardNumber As Integer, cardFormat As CardFormat, site As Valvivio.Site) As DataTable
+  Public Shared Function GetAssignedBestRooms(cardNumber As Integer, cardFormat As Global.Valvivio.CardFormat, site As Valvivio.Site) As DataTable
     Dim doorDataTable As New DataTable
     ' Without a card format there is nothing to look up. The table is returned with no columns at
     ' all, not even the two defined below.

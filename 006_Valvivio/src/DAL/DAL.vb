@@ -77,8 +77,8 @@ Namespace DAL
             Dim itemRow As DataRow
             ' A thread principal that is not a ValvivioPrincipal, including Nothing, is recorded
             ' under DefaultPrincipalID with the local machine name.
-            If TypeOf Thread.CurrentPrincipal Is ValvivioPrincipal Then
-                Dim principal As ValvivioPrincipal = Thread.CurrentPrincipal
+            If TypeOf Thread.CurrentPrincipal Is Global.Valvivio.ValvivioPrincipal Then
+                Dim principal As Global.Valvivio.ValvivioPrincipal = Thread.CurrentPrincipal
                 itemRow = Create(type, siteID, objectType, objectString, descriptionFormat, principal.ID)
                 itemRow("Workstation") = principal.SoftwareConnection.MachineName
             Else

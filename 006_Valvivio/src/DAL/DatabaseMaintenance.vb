@@ -89,7 +89,7 @@ Friend Class DatabaseMaintenance
 		'This ensures that when the new backup is formed if an old version of the database 
 		' exists in the backup file it will be replaced and that ONLY the most recent backup
 		' exists in the file not including previous backups in the same file.
-		dbBackup.Devices.AddDevice(backupFile, DeviceType.File)
+		dbBackup.Devices.AddDevice(backupFile, Microsoft.SqlServer.Management.Smo.DeviceType.File)
 		' The description holds a hash of a resource text and today's date (yyyy-MM-dd).
 		' RestoreDatabase recomputes a hash from the date part of the header's BackupStartDate, so
 		' the date taken here and the backup's start must fall on the same day.
@@ -105,15 +105,15 @@ Friend Class DatabaseMaintenance
 				Dim principalID As Guid
 				' Falls back to DefaultPrincipalID when the thread principal is not a
 				' ValvivioPrincipal.
-				If TypeOf Threading.Thread.CurrentPrincipal Is ValvivioPrincipal Then
-					principalID = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID
+				If TypeOf Threading.Thread.CurrentPrincipal Is Global.Valvivio.ValvivioPrincipal Then
+					principalID = TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID
 				Else
 					principalID = ValvivioPrincipal.DefaultPrincipalID
 				End If
-				SystemTransaction.InsertNew(TransactionSubType.DatabaseBackup, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, principalID, Nothing, "Manual database backup", Nothing)
+				SystemTransaction.InsertNew(SystemTransactionType.BackedUp, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, principalID, Nothing, "Manual database backup", Nothing)
 				UpdateLastManualDatabaseBackupTime(2)
 			Else
-				SystemTransaction.InsertNew(TransactionSubType.DatabaseBackup, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, Guid.Empty, Nothing, "Scheduled database backup", Nothing)
+				SystemTransaction.InsertNew(SystemTransactionType.BackedUp, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, Guid.Empty, Nothing, "Scheduled database backup", Nothing)
 			End If
 		Catch e As Exception
 			Throw e
@@ -165,7 +165,7 @@ Friend Class DatabaseMaintenance
 			End Using
 		End Using
 		If n <> 1 Then
-			SystemTransaction.InsertNew(TransactionSubType.Error, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, Guid.Empty, Nothing, "Error updating manual database backup time", Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.[Error], ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, Guid.Empty, Nothing, "Error updating manual database backup time", Nothing)
 		End If
 
 	End Sub
@@ -186,7 +186,7 @@ Friend Class DatabaseMaintenance
         restore.Action = RestoreActionType.Database
         restore.Database = "AURORA"
         restore.ReplaceDatabase = True
-        restore.Devices.AddDevice(restoreFile, DeviceType.File)
+        restore.Devices.AddDevice(restoreFile, Microsoft.SqlServer.Management.Smo.DeviceType.File)
 
         'Determine if backup file is a valid Aurora DB backup file.
         databaseRestored = False
@@ -293,7 +293,7 @@ Friend Class DatabaseMaintenance
 
 
 		' Logged whenever the command completes, even when no file matched.
-		SystemTransaction.InsertNew(TransactionSubType.DeleteBackupArchives, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, Guid.Empty, Nothing, String.Format("Removed database backups older than {0}", deleteDate), Nothing)
+		SystemTransaction.InsertNew(SystemTransactionType.BackupDeleted, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, Guid.Empty, Nothing, String.Format("Removed database backups older than {0}", deleteDate), Nothing)
 
 	End Sub
 
@@ -470,10 +470,10 @@ Friend Class DatabaseMaintenance
 			' 5 is the percentage of free space to leave in the files. Errors are logged and not
 			' rethrown.
 			GetSQLServer.Databases("AURORA").Shrink(5, ShrinkMethod.Default)
-			SystemTransaction.InsertNew(TransactionSubType.ShrinkDatabase, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, Guid.Empty, Nothing, Nothing, Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.Compressed, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, Guid.Empty, Nothing, Nothing, Nothing)
 
 		Catch e As Exception
-			SystemTransaction.InsertNew(TransactionSubType.ErrorShrinkingDatabase, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, Guid.Empty, Nothing, Nothing, Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.CompressFailed, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, Guid.Empty, Nothing, Nothing, Nothing)
 			ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, e.ToString, e.StackTrace))
 		End Try
 
@@ -508,11 +508,11 @@ Friend Class DatabaseMaintenance
 				End Using
 			End Using
 
-			SystemTransaction.InsertNew(TransactionSubType.ShrinkDatabase, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID, Nothing, Nothing, Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.Compressed, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID, Nothing, Nothing, Nothing)
 
 		Catch e As Exception
 			ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, e.ToString, e.StackTrace))
-			SystemTransaction.InsertNew(TransactionSubType.ErrorShrinkingDatabase, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID, Nothing, Nothing, Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.CompressFailed, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID, Nothing, Nothing, Nothing)
 			Throw New Exception(GetResource("ErrorEncounteredDuringDatabaseCompression"), e)
 		End Try
 
@@ -546,11 +546,11 @@ Friend Class DatabaseMaintenance
 				End Using
 			End Using
 
-			SystemTransaction.InsertNew(TransactionSubType.ReindexDatabase, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID, Nothing, Nothing, Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.Reindexed, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID, Nothing, Nothing, Nothing)
 
 		Catch e As Exception
 			ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, e.ToString, e.StackTrace))
-			SystemTransaction.InsertNew(TransactionSubType.ErrorReindexDatabase, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID, Nothing, Nothing, Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.ReindexFailed, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID, Nothing, Nothing, Nothing)
 		End Try
 
 	End Sub
@@ -968,7 +968,7 @@ Friend Class DatabaseMaintenance
 
 		' Requires the thread principal to be a ValvivioPrincipal. This line is outside the Try,
 		' so any other principal makes the method fail before anything is deleted.
-		Dim principalID As Guid = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID
+		Dim principalID As Guid = TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID
 
 		Dim datesPurged As String = String.Empty
 		Dim transactionTypesPurged As String = String.Empty
@@ -1051,7 +1051,7 @@ Friend Class DatabaseMaintenance
 
 			' siteID is never assigned, so Guid.Empty is passed here and to
 			' SystemTransactionItems. The individual sites are recorded as items.
-			SystemTransaction.InsertNew(TransactionSubType.PurgeTransactions, ObjectType.Transaction, siteID, Guid.Empty, Nothing, principalID, Nothing, systemLogMessage, Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.Purged, ObjectType.Transactions, siteID, Guid.Empty, Nothing, principalID, Nothing, systemLogMessage, Nothing)
 			SystemTransactionItems.InsertNew(siteID, "Site", siteIDs)
 
 			' ShrinkUsingSQL rethrows. A failed shrink therefore makes this method log
@@ -1069,7 +1069,7 @@ Friend Class DatabaseMaintenance
 
 		Catch e As Exception
 			ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, e.ToString, e.StackTrace))
-			SystemTransaction.InsertNew(TransactionSubType.ErrorPurgingTransactions, ObjectType.Transaction, Guid.Empty, Guid.Empty, Nothing, Guid.Empty, Nothing, "Purge of transactions failed", Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.[Error], ObjectType.Transactions, Guid.Empty, Guid.Empty, Nothing, Guid.Empty, Nothing, "Purge of transactions failed", Nothing)
 			Throw New Exception(GetResource("ErrorEncounteredPurgingTransactions"), e)
 		End Try
 
@@ -1101,11 +1101,11 @@ Friend Class DatabaseMaintenance
 				End Using
 			End Using
 
-			SystemTransaction.InsertNew(TransactionSubType.PurgeTransactions, ObjectType.Transaction, Guid.Empty, Guid.Empty, Nothing, Guid.Empty, Nothing, "Purge of all transactions", Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.Purged, ObjectType.Transactions, Guid.Empty, Guid.Empty, Nothing, Guid.Empty, Nothing, "Purge of all transactions", Nothing)
 
 		Catch e As Exception
 			ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, e.ToString, e.StackTrace))
-			SystemTransaction.InsertNew(TransactionSubType.ErrorPurgingTransactions, ObjectType.Transaction, Guid.Empty, Guid.Empty, Nothing, Guid.Empty, Nothing, "Purge of all transactions failed", Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.[Error], ObjectType.Transactions, Guid.Empty, Guid.Empty, Nothing, Guid.Empty, Nothing, "Purge of all transactions failed", Nothing)
 			Throw New Exception(GetResource("ErrorEncounteredPurgingAllTransactions"), e)
 		End Try
 
@@ -1153,11 +1153,11 @@ Friend Class DatabaseMaintenance
 				End Using
 			End Using
 
-			SystemTransaction.InsertNew(TransactionSubType.PurgeTransactions, ObjectType.Transaction, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID, Nothing, String.Format("{0} older than {1}", transactionTitle, purgeDate), Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.Purged, ObjectType.Transactions, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID, Nothing, String.Format("{0} older than {1}", transactionTitle, purgeDate), Nothing)
 
 		Catch e As Exception
 			ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, e.ToString, e.StackTrace))
-			SystemTransaction.InsertNew(TransactionSubType.ErrorPurgingTransactions, ObjectType.Transaction, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID, Nothing, String.Format("{0} failed", transactionTitle), Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.[Error], ObjectType.Transactions, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID, Nothing, String.Format("{0} failed", transactionTitle), Nothing)
 		End Try
 
 	End Sub
@@ -1188,11 +1188,11 @@ Friend Class DatabaseMaintenance
 				End Using
 			End Using
 
-			SystemTransaction.InsertNew(TransactionSubType.Deleted, ObjectType.SystemTransaction, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID, Nothing, "Removal of all system logs", Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.Deleted, ObjectType.SystemLog, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID, Nothing, "Removal of all system logs", Nothing)
 
 		Catch e As Exception
 			ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, e.ToString, e.StackTrace))
-			SystemTransaction.InsertNew(TransactionSubType.ErrorPurgingTransactions, ObjectType.SystemTransaction, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID, Nothing, Nothing, Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.[Error], ObjectType.SystemLog, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID, Nothing, Nothing, Nothing)
 			Throw New Exception(GetResource("ErrorEncounteredPurgingAllSystemLogs"), e)
 		End Try
 
@@ -1240,11 +1240,11 @@ Friend Class DatabaseMaintenance
 				End Using
 			End Using
 
-			SystemTransaction.InsertNew(TransactionSubType.Deleted, ObjectType.SystemTransaction, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID, Nothing, String.Format("{0} older than {1}", transactionTitle, purgeDate), Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.Deleted, ObjectType.SystemLog, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID, Nothing, String.Format("{0} older than {1}", transactionTitle, purgeDate), Nothing)
 
 		Catch e As Exception
 			ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, e.ToString, e.StackTrace))
-			SystemTransaction.InsertNew(TransactionSubType.ErrorPurgingTransactions, ObjectType.SystemTransaction, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID, Nothing, String.Format("{0} failed", transactionTitle), Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.[Error], ObjectType.SystemLog, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID, Nothing, String.Format("{0} failed", transactionTitle), Nothing)
 		End Try
 
 	End Sub
@@ -1298,11 +1298,11 @@ Friend Class DatabaseMaintenance
 				End Using
 			End Using
 
-			SystemTransaction.InsertNew(TransactionSubType.Deleted, ObjectType.SystemTransaction, Guid.Empty, Guid.Empty, Nothing, userID, Nothing, datesPurged, Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.Deleted, ObjectType.SystemLog, Guid.Empty, Guid.Empty, Nothing, userID, Nothing, datesPurged, Nothing)
 
 		Catch e As Exception
 			ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, e.ToString, e.StackTrace))
-			SystemTransaction.InsertNew(TransactionSubType.ErrorPurgingTransactions, ObjectType.SystemTransaction, Guid.Empty, Guid.Empty, Nothing, userID, Nothing, Nothing, Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.[Error], ObjectType.SystemLog, Guid.Empty, Guid.Empty, Nothing, userID, Nothing, Nothing, Nothing)
 		End Try
 
 	End Sub
@@ -1347,14 +1347,14 @@ Friend Class DatabaseMaintenance
 			systemLogMessage = String.Format("Removed people transactions with no transaction history{0}     Sites: {1}", Environment.NewLine, siteNames)
 
 			'Store the purge ID and assign it to the subsequent records
-			SystemTransaction.InsertNew(TransactionSubType.Deleted, ObjectType.Transaction, transactionID, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID, Nothing, systemLogMessage, Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.Deleted, ObjectType.Transactions, transactionID, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID, Nothing, systemLogMessage, Nothing)
 			' transactionID is still Guid.Empty, so both the log entry and the site items are
 			' written under Guid.Empty.
 			SystemTransactionItems.InsertNew(transactionID, "Site", siteIDs)
 
 		Catch e As Exception
 			ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, e.ToString, e.StackTrace))
-			SystemTransaction.InsertNew(TransactionSubType.ErrorPurgingTransactions, ObjectType.Transaction, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID, Nothing, "Removal of people transactions failed", Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.[Error], ObjectType.Transactions, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID, Nothing, "Removal of people transactions failed", Nothing)
 		End Try
 
 	End Sub
@@ -1390,11 +1390,11 @@ Friend Class DatabaseMaintenance
 				End Using
 			End Using
 
-			SystemTransaction.InsertNew(TransactionSubType.Deleted, ObjectType.Configuration, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID, Nothing, "Removal of all pending packages", Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.Deleted, ObjectType.Configuration, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID, Nothing, "Removal of all pending packages", Nothing)
 
 		Catch e As Exception
 			ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, e.ToString, e.StackTrace))
-			SystemTransaction.InsertNew(TransactionSubType.ErrorPurgingTransactions, ObjectType.Configuration, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID, Nothing, "Removal of all pending packages", Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.[Error], ObjectType.Configuration, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID, Nothing, "Removal of all pending packages", Nothing)
 			Throw New Exception(GetResource("ErrorEncounteredPurgingAllPendingPackages"), e)
 		End Try
 
@@ -1430,11 +1430,11 @@ Friend Class DatabaseMaintenance
 				End Using
 			End Using
 
-			SystemTransaction.InsertNew(TransactionSubType.Deleted, ObjectType.Configuration, Guid.Empty, Guid.Empty, Nothing, Guid.Empty, Nothing, "Purge all E-Plex operations older than 2 days", Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.Deleted, ObjectType.Configuration, Guid.Empty, Guid.Empty, Nothing, Guid.Empty, Nothing, "Purge all E-Plex operations older than 2 days", Nothing)
 
 		Catch e As Exception
 			ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, e.ToString, e.StackTrace))
-			SystemTransaction.InsertNew(TransactionSubType.ErrorPurgingTransactions, ObjectType.Configuration, Guid.Empty, Guid.Empty, Nothing, Guid.Empty, Nothing, "Purge all E-Plex operations older than 2 days", Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.[Error], ObjectType.Configuration, Guid.Empty, Guid.Empty, Nothing, Guid.Empty, Nothing, "Purge all E-Plex operations older than 2 days", Nothing)
 		End Try
 
 	End Sub
@@ -1488,11 +1488,11 @@ Friend Class DatabaseMaintenance
 				End Using
 			End Using
 
-			SystemTransaction.InsertNew(TransactionSubType.Added, ObjectType.Visit, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID, Nothing, String.Format("{0} older than {1}", transactionTitle, purgeDate), Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.Added, ObjectType.Visit, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID, Nothing, String.Format("{0} older than {1}", transactionTitle, purgeDate), Nothing)
 
 		Catch e As Exception
 			ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, e.ToString, e.StackTrace))
-			SystemTransaction.InsertNew(TransactionSubType.ErrorPurgingTransactions, ObjectType.Visit, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID, Nothing, String.Format("{0} failed", transactionTitle), Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.[Error], ObjectType.Visit, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID, Nothing, String.Format("{0} failed", transactionTitle), Nothing)
 		End Try
 
 	End Sub
@@ -1655,7 +1655,7 @@ Friend Class DatabaseMaintenance
 
 	End Function
 
-	Friend Shared Function GetAllSites(principal As ValvivioPrincipal) As DataTable
+	Friend Shared Function GetAllSites(principal As Global.Valvivio.ValvivioPrincipal) As DataTable
 
 		If Not DatabaseState.CanConnect Then
 			Return Nothing
@@ -1694,7 +1694,7 @@ Friend Class DatabaseMaintenance
 			Exit Sub
 		End If
 
-		Dim principalID As Guid = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID
+		Dim principalID As Guid = TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID
 
 		Try
 
@@ -1720,7 +1720,7 @@ Friend Class DatabaseMaintenance
 			End Using
 		Catch e As Exception
 			ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, e.ToString, e.StackTrace))
-			SystemTransaction.InsertNew(TransactionSubType.ErrorPurgingTransactions, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, principalID, Nothing, "Purge of all deleted people and devices with no event history failed", Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.[Error], ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, principalID, Nothing, "Purge of all deleted people and devices with no event history failed", Nothing)
 			Throw New Exception(GetResource("ErrorEncounteredPurgingAllDeleted"), e)
 		End Try
 
@@ -1903,7 +1903,7 @@ Friend Class DatabaseMaintenance
 			Exit Sub
 		End If
 
-		Dim principal As ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
+		Dim principal As Global.Valvivio.ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal)
 
 		Dim rowsAffected As Integer
 		' Updates every task with Type below 2, not only the manual backup task.
@@ -1930,9 +1930,9 @@ Friend Class DatabaseMaintenance
 			End Using
 
 			If rowsAffected < 1 Then
-				SystemTransaction.InsertNew(dbCon, TransactionSubType.Error, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, principal.ID, Nothing, "Error updating database backup location", Nothing)
+				SystemTransaction.InsertNew(dbCon, SystemTransactionType.[Error], ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, principal.ID, Nothing, "Error updating database backup location", Nothing)
 			Else
-				SystemTransaction.InsertNew(dbCon, TransactionSubType.Update, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, principal.ID, Nothing, "Updated database backup location", Nothing)
+				SystemTransaction.InsertNew(dbCon, SystemTransactionType.Updated, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, principal.ID, Nothing, "Updated database backup location", Nothing)
 			End If
 		End Using
 
@@ -1990,7 +1990,7 @@ Friend Class DatabaseMaintenance
 			Return False
 		End If
 
-		Dim principal As ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
+		Dim principal As Global.Valvivio.ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal)
 
 		' Runs as one batch without a transaction, so objects created before a failing statement
 		' remain. The DENY statements override the blanket SELECT grant for those tables. Tables
@@ -2030,10 +2030,10 @@ Friend Class DatabaseMaintenance
 
 				Try
 					dbCommand.ExecuteNonQuery()
-					SystemTransaction.InsertNew(dbCon, TransactionSubType.Update, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, principal.ID, Nothing, "Added read-only database user", Nothing)
+					SystemTransaction.InsertNew(dbCon, SystemTransactionType.Updated, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, principal.ID, Nothing, "Added read-only database user", Nothing)
 					Return True
 				Catch e As Exception
-					SystemTransaction.InsertNew(dbCon, TransactionSubType.Error, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, principal.ID, Nothing, "Error adding read-only database user", Nothing)
+					SystemTransaction.InsertNew(dbCon, SystemTransactionType.[Error], ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, principal.ID, Nothing, "Error adding read-only database user", Nothing)
 					Return False
 				End Try
 
@@ -2048,7 +2048,7 @@ Friend Class DatabaseMaintenance
 			Return False
 		End If
 
-		Dim principal As ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
+		Dim principal As Global.Valvivio.ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal)
 
 		' The password is embedded with its quotes doubled. The default database is set again on
 		' each change.
@@ -2068,10 +2068,10 @@ Friend Class DatabaseMaintenance
 
 				Try
 					dbCommand.ExecuteNonQuery()
-					SystemTransaction.InsertNew(dbCon, TransactionSubType.Update, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, principal.ID, Nothing, "Updated read-only database user password", Nothing)
+					SystemTransaction.InsertNew(dbCon, SystemTransactionType.Updated, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, principal.ID, Nothing, "Updated read-only database user password", Nothing)
 					Return True
 				Catch e As Exception
-					SystemTransaction.InsertNew(dbCon, TransactionSubType.Error, ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, principal.ID, Nothing, "Error updating read-only database user password", Nothing)
+					SystemTransaction.InsertNew(dbCon, SystemTransactionType.[Error], ObjectType.DatabaseMaintenance, Guid.Empty, Guid.Empty, Nothing, principal.ID, Nothing, "Error updating read-only database user password", Nothing)
 					Return False
 				End Try
 
@@ -2086,7 +2086,7 @@ Friend Class DatabaseMaintenance
 			Exit Sub
 		End If
 
-		Dim principalID As Guid = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID
+		Dim principalID As Guid = TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID
 
 		Try
 
@@ -2107,7 +2107,7 @@ Friend Class DatabaseMaintenance
 			End Using
 		Catch e As Exception
 			ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, e.ToString, e.StackTrace))
-			SystemTransaction.InsertNew(TransactionSubType.ErrorPurgingTransactions, ObjectType.ValvivioImage, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID, Nothing, "Removal of all deleted people photos", Nothing)
+			SystemTransaction.InsertNew(SystemTransactionType.[Error], ObjectType.ValvivioImage, Guid.Empty, Guid.Empty, Nothing, TryCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID, Nothing, "Removal of all deleted people photos", Nothing)
 			Throw New Exception("Error encountered during removal of all deleted people photos", e)
 		End Try
 

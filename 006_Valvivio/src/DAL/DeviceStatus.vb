@@ -2,7 +2,7 @@ Imports Valvivio.Enums
 
 Namespace DAL
     Class DeviceStatus
-        Private Shared theAdapter As Common.DbDataAdapter
+        Private Shared theAdapter As DbDataAdapter
         Private Shared tableName As String = "DeviceStatus"
         Private Shared table As DataTable
 
@@ -11,13 +11,13 @@ Namespace DAL
             table = CreateTableAndFillSchema(tableName)
         End Sub
 
-        Private Shared Function CreateDeviceStatusDataAdapter() As Common.DbDataAdapter
-            Dim da As Common.DbDataAdapter = GetNewDataAdapter()
+        Private Shared Function CreateDeviceStatusDataAdapter() As DbDataAdapter
+            Dim da As DbDataAdapter = GetNewDataAdapter()
 
-            Dim CmdSelect As Common.DbCommand = GetNewCommand()
-            Dim CmdInsert As Common.DbCommand = GetNewCommand()
-            Dim CmdUpdate As Common.DbCommand = GetNewCommand()
-            Dim CmdDelete As Common.DbCommand = GetNewCommand()
+            Dim CmdSelect As DbCommand = GetNewCommand()
+            Dim CmdInsert As DbCommand = GetNewCommand()
+            Dim CmdUpdate As DbCommand = GetNewCommand()
+            Dim CmdDelete As DbCommand = GetNewCommand()
 
             ' CmdSelect
             CmdSelect.CommandText = "SELECT * FROM DeviceStatus WHERE Device_ID = @Device_ID"
@@ -109,12 +109,12 @@ Namespace DAL
                 ' private copy outside the lock, and only the merge below holds the lock.
                 Dim tmpTable As DataTable = ds.Tables(tableName).Clone()
 
-                Using connection As Common.DbConnection = GetNewConnection()
-                    Using command As Common.DbCommand = GetNewCommand("SELECT * FROM DeviceStatus WHERE Device_ID = @Device_ID", connection)
+                Using connection As DbConnection = GetNewConnection()
+                    Using command As DbCommand = GetNewCommand("SELECT * FROM DeviceStatus WHERE Device_ID = @Device_ID", connection)
                         command.Parameters.Add(CreateParameter("@Device_ID", DbDataType.UniqueIdentifier, 16, "Device_ID", DataRowVersion.Current, False, ParameterDirection.Input))
                         command.Parameters("@Device_ID").Value = deviceID
 
-                        Using da As Common.DbDataAdapter = GetNewDataAdapter(command)
+                        Using da As DbDataAdapter = GetNewDataAdapter(command)
                             Try
                                 connection.Open()
                                 da.Fill(tmpTable)
@@ -174,7 +174,7 @@ Namespace DAL
             row.Item("LockDownStatus") = 0
             ' Network status starts as NotAvailable rather than zero, unlike the other status
             ' columns.
-            row.Item("NetworkStatus") = NetworkStatusType.NotAvailable
+            row.Item("NetworkStatus") = NetworkStatus.NotAvailable
             row.Item("Dirty") = 0
             row.Item("InService") = 0
             row.Item("MUExpectedSyncTime") = New DateTime(2000, 1, 1)
@@ -192,7 +192,7 @@ Namespace DAL
             DeleteRow(row)
         End Sub
 
-        Public Shared Sub Save(ByVal row As DataRow, ByVal transaction As Common.DbTransaction)
+        Public Shared Sub Save(ByVal row As DataRow, ByVal transaction As DbTransaction)
             Common.Save(row, theAdapter, transaction)
         End Sub
 
@@ -200,8 +200,8 @@ Namespace DAL
             Common.AcceptChanges(row)
         End Sub
 
-        Public Shared Sub MarkDoorGroupDoorsDirty(ByVal DG As DoorGroup, transaction As Common.DbTransaction)
-            Using comm As Common.DbCommand = transaction.Connection.CreateCommand
+        Public Shared Sub MarkDoorGroupDoorsDirty(ByVal DG As Global.Valvivio.DoorGroup, transaction As DbTransaction)
+            Using comm As DbCommand = transaction.Connection.CreateCommand
                 comm.Transaction = transaction
                 ' This runs on the caller's transaction, so the flags commit or roll back with the
                 ' caller's other changes. Soft-deleted doors are left alone. Doors with no
@@ -213,8 +213,8 @@ Namespace DAL
             End Using
         End Sub
 
-        Public Shared Sub MarkEPlexDoorDirty(ByVal EPD As EPlexDoor, transaction As Common.DbTransaction)
-            Using comm As Common.DbCommand = transaction.Connection.CreateCommand
+        Public Shared Sub MarkEPlexDoorDirty(ByVal EPD As Global.Valvivio.EPlexDoor, transaction As DbTransaction)
+            Using comm As DbCommand = transaction.Connection.CreateCommand
                 comm.Transaction = transaction
                 ' This sets the flag only if a status row already exists for this door. It never
                 ' inserts one.
@@ -225,8 +225,8 @@ Namespace DAL
             End Using
         End Sub
 
-        Public Shared Sub MarkEPlexDoorsDirty(ByVal site As Site, transaction As Common.DbTransaction)
-            Using comm As Common.DbCommand = transaction.Connection.CreateCommand
+        Public Shared Sub MarkEPlexDoorsDirty(ByVal site As Global.Valvivio.Site, transaction As DbTransaction)
+            Using comm As DbCommand = transaction.Connection.CreateCommand
                 comm.Transaction = transaction
                 ' The site is reached through each door's door group. Soft-deleted doors are
                 ' skipped.
@@ -237,7 +237,7 @@ Namespace DAL
             End Using
         End Sub
 
-        Public Shared Sub MarkEPlexDoorDirty(ByVal transaction As Common.DbTransaction, ByVal credentialIDs As List(Of Guid))
+        Public Shared Sub MarkEPlexDoorDirty(ByVal transaction As DbTransaction, ByVal credentialIDs As List(Of Guid))
             If credentialIDs.Count = 0 Then Exit Sub
             ' The IDs are loaded into a temp table so that any number of them can be joined
             ' without one parameter per ID. The table lives on the transaction's connection and is
@@ -270,14 +270,14 @@ Namespace DAL
 
             ' A timeout of 0 lets the batch run with no time limit, because one temp-table insert
             ' per ID can make it long.
-            Using comm As Common.DbCommand = GetNewCommand(sql, transaction.Connection, 0)
+            Using comm As DbCommand = GetNewCommand(sql, transaction.Connection, 0)
                 comm.Parameters.Add(CreateParameterWithValue("@TimeZone_ID", DbDataType.UniqueIdentifier, TimeZone.NATimeZoneID))
                 comm.Transaction = transaction
                 comm.ExecuteNonQuery()
             End Using
         End Sub
 
-        Public Shared Sub MarkEPlexDoorDirtyByPeople(ByVal transaction As Common.DbTransaction, ByVal person_IDs As List(Of Guid))
+        Public Shared Sub MarkEPlexDoorDirtyByPeople(ByVal transaction As DbTransaction, ByVal person_IDs As List(Of Guid))
             If person_IDs.Count = 0 Then Exit Sub
             Dim sql As String = "CREATE TABLE #personIDs([ID] [uniqueidentifier] NOT NULL); "
 
@@ -286,7 +286,7 @@ Namespace DAL
             Next
 
 
-            Using comm As Common.DbCommand = transaction.Connection.CreateCommand
+            Using comm As DbCommand = transaction.Connection.CreateCommand
 
                 comm.Transaction = transaction
                 ' Credential groups are joined on both credential and site, so only groups the
@@ -323,8 +323,8 @@ Namespace DAL
         ''' This overload has no empty-list exit. An empty list still creates and drops the temp
         ''' table but flags nothing.
         ''' </summary>
-        Public Shared Sub MarkEPlexDoorDirty(ByVal transaction As Common.DbTransaction, ByVal GroupIDs As List(Of Guid), ByVal site As Site)
-            Using comm As Common.DbCommand = transaction.Connection.CreateCommand()
+        Public Shared Sub MarkEPlexDoorDirty(ByVal transaction As DbTransaction, ByVal GroupIDs As List(Of Guid), ByVal site As Global.Valvivio.Site)
+            Using comm As DbCommand = transaction.Connection.CreateCommand()
 
                 comm.Transaction = transaction
                 comm.CommandTimeout = 0
@@ -356,10 +356,10 @@ Namespace DAL
             End Using
         End Sub
 
-        Public Shared Sub MarkEPlexDoorDirty(ByVal transaction As Common.DbTransaction, ByVal grps As List(Of Group), Optional ByVal site As Site = Nothing)
+        Public Shared Sub MarkEPlexDoorDirty(ByVal transaction As DbTransaction, ByVal grps As List(Of Global.Valvivio.Group), Optional ByVal site As Global.Valvivio.Site = Nothing)
             If grps.Count = 0 Then Exit Sub
 
-            Using comm As Common.DbCommand = transaction.Connection.CreateCommand()
+            Using comm As DbCommand = transaction.Connection.CreateCommand()
                 comm.Transaction = transaction
 
                 'Update only if the timezone has changed
@@ -374,7 +374,7 @@ Namespace DAL
 
                 Dim sTemp As String = String.Empty
                 Dim idx As Integer = 0
-                For Each grp As Group In grps
+                For Each grp As Global.Valvivio.Group In grps
                     idx = idx + 1
                     comm.Parameters.Add(CreateParameterWithValue(String.Format("@Group_ID{0}", idx), Enums.DbDataType.UniqueIdentifier, 16, grp.ID))
                     sTemp &= String.Format(" @Group_ID{0},", idx)
@@ -399,10 +399,10 @@ Namespace DAL
             End Using
         End Sub
 
-        Public Shared Sub MarkEPlexDoorsDirty(ByVal transaction As Common.DbTransaction, ByVal pTypes As List(Of PersonType))
+        Public Shared Sub MarkEPlexDoorsDirty(ByVal transaction As DbTransaction, ByVal pTypes As List(Of Global.Valvivio.PersonType))
             If pTypes.Count = 0 Then Exit Sub
 
-            Using comm As Common.DbCommand = transaction.Connection.CreateCommand()
+            Using comm As DbCommand = transaction.Connection.CreateCommand()
                 comm.Transaction = transaction
 
                 ' Doors are matched to person types through the view's door number and user type.
@@ -421,7 +421,7 @@ Namespace DAL
 
                 Dim sTemp As String = String.Empty
                 Dim idx As Integer = 0
-                For Each pt As PersonType In pTypes
+                For Each pt As Global.Valvivio.PersonType In pTypes
                     idx = idx + 1
                     comm.Parameters.Add(CreateParameterWithValue(String.Format("@Person_Type{0}", idx), Enums.DbDataType.UniqueIdentifier, 16, pt.ID))
                     sTemp &= String.Format(" @Person_Type{0},", idx)
@@ -436,10 +436,10 @@ Namespace DAL
             End Using
         End Sub
 
-        Public Shared Sub MarkEPlexDoorsDirty(ByVal transaction As Common.DbTransaction, ByVal MHs As List(Of MasterHoliday))
+        Public Shared Sub MarkEPlexDoorsDirty(ByVal transaction As DbTransaction, ByVal MHs As List(Of MasterHoliday))
             If MHs.Count = 0 Then Exit Sub
 
-            Using comm As Common.DbCommand = transaction.Connection.CreateCommand()
+            Using comm As DbCommand = transaction.Connection.CreateCommand()
                 comm.Transaction = transaction
 
                 ' Only holidays linked to a door's site with IncludeInEPlex = 1 flag that site's

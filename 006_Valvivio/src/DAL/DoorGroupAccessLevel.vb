@@ -267,7 +267,7 @@ Friend Class DoorGroupAccessLevel
                row("TimeZone_ID") = TryCast(panel.Parent, Valvivio.Site).DefaultTimeZoneID
                row("LastUpdate") = ConvertDateToUTCDate(Now)
                ' The current principal must be a ValvivioPrincipal, otherwise CType throws.
-               row("LastUpdateBy") = CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID
+               row("LastUpdateBy") = CType(System.Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID
                row("SecurityLevel") = 0
                table.Rows.Add(row)
             Next

@@ -240,7 +240,7 @@ Friend Class DoorGroupSchedule
 			row("PassageMode") = PassageMode.[None]
 			row("SecurityLevel") = 0
 			' The cast throws if the thread's principal is not a ValvivioPrincipal.
-			row("LastUpdateBy") = DirectCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID
+			row("LastUpdateBy") = DirectCast(System.Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID
 			row("LastUpdate") = Utils.ConvertDateToUTCDate(Now)
 		End If
 		Return row

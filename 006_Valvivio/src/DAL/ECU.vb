@@ -393,7 +393,7 @@ Friend Class ECU
 
     Public Shared Sub Delete(row As DataRow)
         ' The cast requires the thread principal to be a ValvivioPrincipal.
-        theAdapter.DeleteCommand.Parameters("@principalID").Value = CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID
+        theAdapter.DeleteCommand.Parameters("@principalID").Value = CType(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID
         DeleteRow(row)
     End Sub
 

@@ -117,7 +117,7 @@ Namespace DAL
         ''' <param name="preserveChanges">Indicates whether changes that have not yet been saved should be preserved.</param>
         ''' <param name="EPlexDoors">The list of eplex doors.  Specify nothing if it is not available.</param>
         ''' <remarks></remarks>
-        Public Shared Sub Populate(site As Site, preserveChanges As Boolean, Optional EPlexDoors As EPlexDoorList = Nothing)
+        Public Shared Sub Populate(site As Global.Valvivio.Site, preserveChanges As Boolean, Optional EPlexDoors As EPlexDoorList = Nothing)
 
             ' When a connection attempt below fails, CanConnect is set to False and later calls do
             ' nothing.
@@ -275,7 +275,7 @@ Namespace DAL
         End Sub
 
 
-        Public Shared Function GetEPlexGroupAccessLevels(site As Site) As IEnumerable(Of Valvivio.EPlexGroupAccessLevel)
+        Public Shared Function GetEPlexGroupAccessLevels(site As Global.Valvivio.Site) As IEnumerable(Of Valvivio.EPlexGroupAccessLevel)
             ' preserveChanges is False, so newer database values replace unsaved edits to the same
             ' rows.
             Populate(site, False)
@@ -436,7 +436,7 @@ Namespace DAL
         ''' <param name="Site">The site for which credentials are counted.</param>
         ''' <param name="Grps">Group List of eplex list.  </param>
         ''' <remarks></remarks>
-        Friend Shared Function CredentialsWithEPlexGroupAccess(Site As Site, Grps As List(Of Group)) As Integer
+        Friend Shared Function CredentialsWithEPlexGroupAccess(Site As Global.Valvivio.Site, Grps As List(Of Global.Valvivio.Group)) As Integer
             Dim result As Integer = 0
             ' An empty list returns 0 without a query, which also avoids an empty IN ().
             If Grps.Count > 0 Then

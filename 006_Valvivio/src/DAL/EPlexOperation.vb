@@ -101,8 +101,8 @@ Friend Class EPlexOperation
     SyncLock theAdapter.SelectCommand
 
       'fill newtable using adapter.
-      theAdapter.SelectCommand.Parameters("@ValvivioPrincipal_ID").Value = CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID
-      theAdapter.SelectCommand.Parameters("@Session_ID").Value = CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).SessionID
+      theAdapter.SelectCommand.Parameters("@ValvivioPrincipal_ID").Value = CType(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID
+      theAdapter.SelectCommand.Parameters("@Session_ID").Value = CType(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).SessionID
       ' Cutoff is five minutes before now in UTC, formatted with a 24-hour clock and no fraction.
       ' For example, at 12:07:30 UTC the value is "... 12:02:30", and only rows whose
       ' ResponseDateTime is later are loaded.

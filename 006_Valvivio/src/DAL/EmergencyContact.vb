@@ -257,7 +257,7 @@ Friend Class EmergencyContact
         Return Common.GetMaxRowVersion(tableName, "ResponseInstruction_ID", responseinstructionID)
     End Function
 
-    Public Shared Function GetDetails(ByVal principal As ValvivioPrincipal) As ObservableCollection(Of String)
+    Public Shared Function GetDetails(ByVal principal As Global.Valvivio.ValvivioPrincipal) As ObservableCollection(Of String)
         Dim returnData As New ObservableCollection(Of String)
         ' DISTINCT removes the duplicate Details values that the joins produce across contacts and
         ' working-site rows.

@@ -40,7 +40,7 @@ Public Class ExportPeople
                 Using command = Common.GetNewCommand("GetPeopleExportData", connection)
                     With command
                         .CommandType = CommandType.StoredProcedure
-                        .Parameters.Add(Common.CreateParameterWithValue("@PeopleIDs", SqlDbType.Structured, "IDsTable", dtPeopleIDs))
+                        .Parameters.Add(Common.CreateParameterWithValue("@PeopleIDs", Enums.SqlDbType.Structured, "IDsTable", dtPeopleIDs))
 
                         ' Guid.Empty is sent when no export site is set.
                         .Parameters.Add(Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, If(exportSettings.ExportSite Is Nothing, Guid.Empty, exportSettings.ExportSite.ID)))

@@ -138,7 +138,7 @@ Namespace DAL
                 ' Once the new count reaches the configured limit, the lockout time is set to now,
                 ' converted to UTC. With a limit of 3, the third failure sets it. Every later
                 ' failure sets it again, because the count keeps growing.
-                If dr("NumberOfAttempts") >= ApplicationSettings.AppSettings.AllowedLoginAttempts Then
+                If dr("NumberOfAttempts") >= Global.Valvivio.ApplicationSettings.AppSettings.AllowedLoginAttempts Then
                     dr("LastLockedOut") = Utils.ConvertDateToUTCDate(Now)
                 End If
                 scratchTable.Rows.Add(dr)

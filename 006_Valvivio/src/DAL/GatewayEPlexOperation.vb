@@ -104,8 +104,8 @@ Friend Class GatewayEPlexOperation
     SyncLock theAdapter.SelectCommand
 
       'fill newtable using adapter.
-      theAdapter.SelectCommand.Parameters("@ValvivioPrincipal_ID").Value = CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID
-      theAdapter.SelectCommand.Parameters("@Session_ID").Value = CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).SessionID
+      theAdapter.SelectCommand.Parameters("@ValvivioPrincipal_ID").Value = CType(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID
+      theAdapter.SelectCommand.Parameters("@Session_ID").Value = CType(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).SessionID
       theAdapter.SelectCommand.Parameters("@Gateway_ID").Value = Gateway_ID
       ' Cutoff is five minutes before now in UTC. For example, at 08:10:00 UTC the value is "...
       ' 08:05:00", and only responses after that are loaded.

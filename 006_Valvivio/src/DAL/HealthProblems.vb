@@ -8,7 +8,7 @@ Namespace DAL
         ''' <summary>
         ''' Gets the number of alarms for the principal
         ''' </summary>
-        Public Shared Function GetHealthProblemTransactions(principal As ValvivioPrincipal) As Integer
+        Public Shared Function GetHealthProblemTransactions(principal As Global.Valvivio.ValvivioPrincipal) As Integer
             ' -1 means the count could not be read, which keeps it distinct from a real count of
             ' zero.
             If Not DbExtensions.DatabaseState.CanConnect Then Return -1
@@ -39,7 +39,7 @@ Namespace DAL
             Return -1
         End Function
 
-        Public Shared Function GetInactivePanels(principal As ValvivioPrincipal) As Integer
+        Public Shared Function GetInactivePanels(principal As Global.Valvivio.ValvivioPrincipal) As Integer
             If Not DbExtensions.DatabaseState.CanConnect Then Return -1
             Const query = "SELECT Count(ID) FROM Panel WITH (NOLOCK) " +
                           "INNER JOIN DeviceStatus WITH (NOLOCK) ON Panel.ID = DeviceStatus.Device_ID " +
@@ -65,7 +65,7 @@ Namespace DAL
             Return -1
         End Function
 
-        Public Shared Function GetPanelConnectionCounts(principal As ValvivioPrincipal) As Integer
+        Public Shared Function GetPanelConnectionCounts(principal As Global.Valvivio.ValvivioPrincipal) As Integer
             ' Returns 0 on failure, not -1, so callers cannot tell a failure from having no
             ' panels.
             If Not DbExtensions.DatabaseState.CanConnect Then Return 0
@@ -91,7 +91,7 @@ Namespace DAL
             Return 0
         End Function
 
-        Public Shared Function GetLowBatteryLockCount(principal As ValvivioPrincipal) As Integer
+        Public Shared Function GetLowBatteryLockCount(principal As Global.Valvivio.ValvivioPrincipal) As Integer
             If Not DbExtensions.DatabaseState.CanConnect Then Return -1
             ' Locks reach a site only through their door group. A lock is counted only if it is
             ' wireless, not deleted, has a Gateway_ID and has BatteryStatus 2 or higher.

@@ -136,7 +136,7 @@ Friend Class Holiday
 
     End Function
 
-    Public Shared Sub Populate(ByVal site As Site, Optional ByVal keepChanges As Boolean = False, Optional ByVal modifiedIDs As List(Of Guid) = Nothing)
+    Public Shared Sub Populate(ByVal site As Global.Valvivio.Site, Optional ByVal keepChanges As Boolean = False, Optional ByVal modifiedIDs As List(Of Guid) = Nothing)
 
         If Not DbExtensions.DatabaseState.CanConnect Then
 
@@ -416,7 +416,7 @@ Friend Class Holiday
 
         ' The delete command is shared, so the principal must be set right before DeleteRow.
         ' Thread.CurrentPrincipal must be a ValvivioPrincipal or this line throws.
-        theAdapter.DeleteCommand.Parameters("@principalID").Value = CType(Thread.CurrentPrincipal, ValvivioPrincipal).ID
+        theAdapter.DeleteCommand.Parameters("@principalID").Value = CType(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID
 
         DeleteRow(row)
 
@@ -501,7 +501,7 @@ Friend Class Holiday
 
                 ' The IDs go in as one table-valued parameter of the server type dbo.IDsTable,
                 ' whose column here is ID.
-                command.Parameters.Add(New SqlParameter("@HolidayIDs", idsTable) With {.TypeName = "dbo.IDsTable", .SqlDbType = SqlDbType.Structured})
+                command.Parameters.Add(New SqlParameter("@HolidayIDs", idsTable) With {.TypeName = "dbo.IDsTable", .SqlDbType = System.Data.SqlDbType.Structured})
 
 
                 Using reader As DbDataReader = command.ExecuteReader

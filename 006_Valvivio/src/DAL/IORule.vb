@@ -104,8 +104,8 @@ Friend Class IORule
             theAdapter.SelectCommand.Parameters("@Panel_ID").Value = acuID
             ' DirectCast throws if the thread principal is not a ValvivioPrincipal, so Populate
             ' must run under a signed-in principal.
-            theAdapter.SelectCommand.Parameters("@ValvivioPrincipal_ID").Value = DirectCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID
-            theAdapter.SelectCommand.Parameters("@Session_ID").Value = DirectCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).SessionID
+            theAdapter.SelectCommand.Parameters("@ValvivioPrincipal_ID").Value = DirectCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID
+            theAdapter.SelectCommand.Parameters("@Session_ID").Value = DirectCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).SessionID
             Try
                 theAdapter.SelectCommand.Connection.Open()
             Catch ex As Exception

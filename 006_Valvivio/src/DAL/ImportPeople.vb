@@ -92,7 +92,7 @@ Friend Class ImportPeople
         End If
         If loggingType = LoggingLevel.Enhanced Then
             systemTransactionDescription.Append(String.Format("{0}Given Name: {1}", Environment.NewLine, importPerson.GivenName))
-            If ApplicationSettings.AppSettings.MiddleNameEnabled AndAlso Not String.IsNullOrEmpty(importPerson.MiddleName) Then
+            If Global.Valvivio.ApplicationSettings.AppSettings.MiddleNameEnabled AndAlso Not String.IsNullOrEmpty(importPerson.MiddleName) Then
                 systemTransactionDescription.Append(String.Format("{0}Middle Name: {1}", Environment.NewLine, importPerson.MiddleName))
             End If
             systemTransactionDescription.Append(String.Format("{0}Surname: {1}", Environment.NewLine, importPerson.Surname))
@@ -112,7 +112,7 @@ Friend Class ImportPeople
         ' objects.
         ImportPeople.InsertSystemTransactionItemRowToDataTable(importID, "Person", importPerson.ID, 0, systemTransactionItemsTable)
 
-        For Each site As Site In importPerson.Sites
+        For Each site As Global.Valvivio.Site In importPerson.Sites
             ImportPeople.InsertPersonSettingsBySiteRowToDataTable(importPerson.ID, site.ID, personSettingsBySiteDataTable)
 
             ' A fresh ID per site gives each site its own type 5 transaction row. Its two items
@@ -333,7 +333,7 @@ Friend Class ImportPeople
 
         ' Every site gets an identical settings row built from the credential's own values, plus
         ' one type 3 audit row naming the site.
-        For Each site As Site In importCredential.Sites
+        For Each site As Global.Valvivio.Site In importCredential.Sites
             ImportPeople.InsertCredentialSettingsBySiteRowToDataTable(importCredential.ID, site.ID, importCredential.IsTemporary, importCredential.LimitedUses, importCredential.OriginalLimitedUses, importCredential.ValidFrom, importCredential.ValidTo, importCredential.EnablePresent2DoorToggle, importCredential.DeadboltOverrideEnabled, credentialSettingsBySiteDataTable)
 
             importID = Guid.NewGuid()
@@ -358,7 +358,7 @@ Friend Class ImportPeople
             Dim sb2 As New StringBuilder()
             Dim groupCounter As Integer = 0
             ImportPeople.InsertSystemTransactionItemRowToDataTable(importID, "Credential", importCredential.ID, 0, systemTransactionItemsTable)
-            For Each group As Group In CredentialSiteGroupList.AssignedGroups
+            For Each group As Global.Valvivio.Group In CredentialSiteGroupList.AssignedGroups
                 groupCounter += 1
 
                 ImportPeople.InsertCredentialSiteGroupsRowToDataTable(importCredential.ID, CredentialSiteGroupList.Site.ID, group.ID, credentialSiteGroupsDataTable)
@@ -389,10 +389,10 @@ Friend Class ImportPeople
     ''' Adds one server package row per site in a single call, using the caller's transaction.
     ''' Duplicate sites in the list become duplicate rows.
     ''' </summary>
-    Public Shared Sub ImportUpload(importSites As List(Of Site), transaction As DbTransaction)
+    Public Shared Sub ImportUpload(importSites As List(Of Global.Valvivio.Site), transaction As DbTransaction)
         Dim serverPackageTable As DataTable = ImportPeople.CreateServerPackageDataTable()
 
-        For Each importSite As Site In importSites
+        For Each importSite As Global.Valvivio.Site In importSites
             ImportPeople.InsertServerPackageRowToDataTable(importSite.ID, serverPackageTable)
         Next
 

@@ -4,7 +4,7 @@ Imports System.Windows
 Namespace DAL
   Class IntrusionZone
 
-    Private Shared theAdapter As Common.DbDataAdapter
+    Private Shared theAdapter As DbDataAdapter
     Private Shared tableName As String
     Private Shared table As DataTable
 
@@ -22,14 +22,14 @@ Namespace DAL
       AddHandler table.RowDeleted, AddressOf OnRowChanged
     End Sub
 
-    Private Shared Function CreateIntrusionZoneDataAdapter() As Common.DbDataAdapter
+    Private Shared Function CreateIntrusionZoneDataAdapter() As DbDataAdapter
 
-      Dim theAdapter As Common.DbDataAdapter = GetNewDataAdapter()
+      Dim theAdapter As DbDataAdapter = GetNewDataAdapter()
 
-      Dim selectCmd As Common.DbCommand = GetNewCommand()
-      Dim insertCmd As Common.DbCommand = GetNewCommand()
-      Dim updateCmd As Common.DbCommand = GetNewCommand()
-      Dim deleteCmd As Common.DbCommand = GetNewCommand()
+      Dim selectCmd As DbCommand = GetNewCommand()
+      Dim insertCmd As DbCommand = GetNewCommand()
+      Dim updateCmd As DbCommand = GetNewCommand()
+      Dim deleteCmd As DbCommand = GetNewCommand()
 
       'SELECT COMMAND
       selectCmd.CommandText = "SELECT * FROM IntrusionZone WHERE Panel_ID = @Panel_ID AND Deleted = 0 ORDER BY Number"
@@ -109,13 +109,13 @@ Namespace DAL
       DAL.DeleteRow(row)
     End Sub
 
-    Public Shared Sub Save(ByVal row As DataRow, ByVal transaction As Common.DbTransaction)
+    Public Shared Sub Save(ByVal row As DataRow, ByVal transaction As DbTransaction)
 
       DAL.Save(row, theAdapter, transaction)
 
     End Sub
 
-    Public Shared Sub Save(ByVal rows() As DataRow, ByVal transaction As Common.DbTransaction)
+    Public Shared Sub Save(ByVal rows() As DataRow, ByVal transaction As DbTransaction)
 
       DAL.Save(rows, theAdapter, transaction)
 
@@ -263,9 +263,9 @@ Namespace DAL
         Return String.Empty
       End If
 
-      Using dbConnection As Common.DbConnection = GetNewConnection()
+      Using dbConnection As DbConnection = GetNewConnection()
 
-        Using dbCommand As Common.DbCommand = GetNewCommand("SELECT [Name] FROM [IntrusionZone] WHERE [ID] = @ID", dbConnection)
+        Using dbCommand As DbCommand = GetNewCommand("SELECT [Name] FROM [IntrusionZone] WHERE [ID] = @ID", dbConnection)
 
           dbCommand.Parameters.Add(CreateParameterWithValue("@ID", Enums.DbDataType.UniqueIdentifier, 16, "ID", Zone_ID))
 
@@ -283,7 +283,7 @@ Namespace DAL
           End Try
 
           ' CloseConnection closes the connection when the reader is disposed.
-          Using dbReader As Common.DbDataReader = dbCommand.ExecuteReader(CommandBehavior.SingleRow Or CommandBehavior.CloseConnection)
+          Using dbReader As DbDataReader = dbCommand.ExecuteReader(CommandBehavior.SingleRow Or CommandBehavior.CloseConnection)
 
             If dbReader.Read Then
               Return dbReader("Name")

@@ -150,7 +150,7 @@ Friend Class JoinAntiPassbackGroups
             RaiseEvent AntiPassbackGroupAdded(antiPassbackID, id)
         Next
     End Sub
-    Public Shared Function GetAntiPassbackGroups(antiPassbackID As Guid, site As Site) As IEnumerable(Of Group)
+    Public Shared Function GetAntiPassbackGroups(antiPassbackID As Guid, site As Global.Valvivio.Site) As IEnumerable(Of Global.Valvivio.Group)
         Populate(antiPassbackID)
         Dim linkRows = From row As DataRow In ds.Tables(tableName).Rows Where CType(row(antiPassbackIDColumnName, DataRowVersion.Original), Guid) = antiPassbackID
 

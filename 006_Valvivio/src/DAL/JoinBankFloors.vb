@@ -283,9 +283,9 @@ Friend Class JoinBankFloors
         Next
     End Sub
 
-    Public Shared Function GetBankFloors(bank As Bank) As IEnumerable(Of Floor)
+    Public Shared Function GetBankFloors(bank As Global.Valvivio.Bank) As IEnumerable(Of Global.Valvivio.Floor)
         'We Need to make sure Floors\BankFloors is populated With all related recodeds next.
-        Call Valvivio.Floor.Populate(bank.ID, False, Nothing)
+        Call Floor.Populate(bank.ID, False, Nothing)
         Call Populate(bank.ID, True, False)
         'Next we use a query to join both tables so we have a record set of Floor and BankFloors.
         Dim FloorTable = Common.ds.Tables("Floor").AsEnumerable()

@@ -138,7 +138,7 @@ Namespace DAL
         ''' <summary>
         ''' Refreshes from the database first. Common fields come before site fields in the result.
         ''' </summary>
-        Public Shared Function GetContactOptionalFields(ByVal site As Site, ByVal contactID As Guid) As ObservableCollection(Of OptionalField)
+        Public Shared Function GetContactOptionalFields(ByVal site As Global.Valvivio.Site, ByVal contactID As Guid) As ObservableCollection(Of OptionalField)
 
             Populate(contactID)
 

@@ -355,7 +355,7 @@ Friend Class JoinCredentialSettingsBySite
 
     'gets an IEnumerable list of SiteSettings  that relates to a Credential
     'populates  the table to make sure we have all the settings
-    Friend Shared Function GetSiteSettings(ByVal credential As Credential) As IEnumerable(Of CredentialSettingsBySite)
+    Friend Shared Function GetSiteSettings(ByVal credential As Global.Valvivio.Credential) As IEnumerable(Of CredentialSettingsBySite)
         'populates the table if need be
 
         Populate(credential.ID)
@@ -406,7 +406,7 @@ Friend Class JoinCredentialSettingsBySite
     ''' Loads the settings of every non-deleted credential at one site that the principal can work
     ''' with in its current session. This runs only when the cache already holds rows.
     ''' </summary>
-    Friend Shared Sub PopulateCredentialSettingsBySite(ByVal principal As ValvivioPrincipal, ByVal siteID As Guid)
+    Friend Shared Sub PopulateCredentialSettingsBySite(ByVal principal As Global.Valvivio.ValvivioPrincipal, ByVal siteID As Guid)
 
         'quick access to database check
         If Not DatabaseState.CanConnect Then Exit Sub
@@ -505,7 +505,7 @@ Friend Class JoinCredentialSettingsBySite
     ''' Returns Integer.MinValue, not zero, when the database is unavailable. Otherwise the stored
     ''' count is adjusted by the site's unsaved removals and additions.
     ''' </summary>
-    Friend Shared Function GetCredentialCount(ByVal site As Site) As Integer
+    Friend Shared Function GetCredentialCount(ByVal site As Global.Valvivio.Site) As Integer
 
         If Not DatabaseState.CanConnect Then Return Integer.MinValue
 
@@ -636,7 +636,7 @@ Friend Class JoinCredentialSettingsBySite
     ''' highest group Number among them is above 255. For example, 5 groups with a highest Number of
     ''' 300 is counted, but 4 groups with 300 is not.
     ''' </summary>
-    Public Shared Function CredentialsAffectedByOldFirmware(ByVal s As Site) As Integer
+    Public Shared Function CredentialsAffectedByOldFirmware(ByVal s As Global.Valvivio.Site) As Integer
         If Not DatabaseState.CanConnect Then Return 0
 
         Try
@@ -700,7 +700,7 @@ Friend Class JoinCredentialSettingsBySite
             newCommand.Parameters.Add(CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, credentialID))
 
             ' The current thread principal must be a ValvivioPrincipal, otherwise CType throws.
-            newCommand.Parameters.Add(CreateParameterWithValue("@Principal_ID", DbDataType.UniqueIdentifier, CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID))
+            newCommand.Parameters.Add(CreateParameterWithValue("@Principal_ID", DbDataType.UniqueIdentifier, CType(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID))
 
             Using someReader As DbDataReader = newCommand.ExecuteReader
 
@@ -750,7 +750,7 @@ Friend Class JoinCredentialSettingsBySite
 
             If Not OpenConnection(newConnection) Then Return String.Empty
 
-            newCommand.Parameters.Add(CreateParameterWithValue("@Principal_ID", DbDataType.UniqueIdentifier, 16, CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID))
+            newCommand.Parameters.Add(CreateParameterWithValue("@Principal_ID", DbDataType.UniqueIdentifier, 16, CType(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID))
 
             Using someReader As DbDataReader = newCommand.ExecuteReader
 

@@ -301,7 +301,7 @@ Friend Class JoinCredentialSiteGroups
             RaiseEvent CredentialSiteGroupAdded(row)
         Next
     End Sub
-    Public Shared Function GetCredentialSiteGroups(credentialID As Guid, site As Site) As IEnumerable(Of Group)
+    Public Shared Function GetCredentialSiteGroups(credentialID As Guid, site As Global.Valvivio.Site) As IEnumerable(Of Global.Valvivio.Group)
         Populate(credentialID, site.ID)
 
         Dim joinedGroups =

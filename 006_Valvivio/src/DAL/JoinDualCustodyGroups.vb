@@ -160,7 +160,7 @@ Friend Class JoinDualCustodyGroups
     ''' Reloads from the database first. Only groups present in site.Groups are returned, in that
     ''' order. Links to groups the site does not hold are dropped.
     ''' </summary>
-    Public Shared Function GetDualCustodyGroups(ByVal doorID As Guid, ByVal site As Site, ByVal type As Integer) As IEnumerable(Of Group)
+    Public Shared Function GetDualCustodyGroups(ByVal doorID As Guid, ByVal site As Global.Valvivio.Site, ByVal type As Integer) As IEnumerable(Of Global.Valvivio.Group)
         Populate(doorID, type)
         Dim atgs = From row As DataRow In Common.ds.Tables(tableName).Rows.Cast(Of Object)()
                    Where row.RowState <> DataRowState.Deleted AndAlso CType(row(doorIDColumnName), Guid) = doorID AndAlso row("Type") = type
@@ -168,7 +168,7 @@ Friend Class JoinDualCustodyGroups
         ' Copying the rows to a list stops the join from querying the live table again each time
         ' the result is enumerated.
         Dim listOfGroupsInArea As New List(Of DataRow)(atgs)
-        Return From group As Group In site.Groups
+        Return From group As Global.Valvivio.Group In site.Groups
                Join linkRow In listOfGroupsInArea On group.ID Equals linkRow(groupIDColumnName)
                Select group
     End Function

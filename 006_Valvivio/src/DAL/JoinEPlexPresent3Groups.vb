@@ -140,7 +140,7 @@ Friend Class JoinEPlexPresent3Groups
     End Sub
 
 
-    Public Shared Function GetPresent3Groups(Door_ID As Guid, site As Site) As IEnumerable(Of Valvivio.Group)
+    Public Shared Function GetPresent3Groups(Door_ID As Guid, site As Global.Valvivio.Site) As IEnumerable(Of Valvivio.Group)
         Populate(Door_ID)
         Dim doorRows = From row As DataRow In ds.Tables(tableName).Rows
                        Where CType(row(doorIDColumnName, DataRowVersion.Original), Guid) = Door_ID

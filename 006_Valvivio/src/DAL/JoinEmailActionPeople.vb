@@ -120,12 +120,12 @@ Friend Class JoinEmailActionPeople
   ''' <summary>All people who should be copied or CC'ed on a given email alert action</summary>
   ''' <param name="emailAction">The email alert action</param>
   ''' <returns>A collection of people</returns>
-  Public Shared Function GetEmailActionPeople(emailAction As EmailAction) As IEnumerable(Of Person)
+  Public Shared Function GetEmailActionPeople(emailAction As Global.Valvivio.EmailAction) As IEnumerable(Of Global.Valvivio.Person)
     'reads email action people records from the database
     Populate(emailAction.ID)
     ' This throws if the current principal is not a ValvivioPrincipal. Only people known to it can
     ' appear in the result.
-    Dim allPeople = CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).People, emailActionPeople = From row In ds.Tables(tableName)
+    Dim allPeople = CType(System.Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).People, emailActionPeople = From row In ds.Tables(tableName)
 
     'get all the people who are members of the specified email
     Dim result = From people In allPeople

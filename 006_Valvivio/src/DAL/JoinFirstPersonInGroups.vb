@@ -210,7 +210,7 @@ Friend Class JoinFirstPersonInGroups
 
 #Region "GetFirstPersonInGroups"
 	Public Shared Function GetFirstPersonInGroups(Door_ID As Guid, _
-										site As Site) As IEnumerable(Of Group)
+										site As Global.Valvivio.Site) As IEnumerable(Of Global.Valvivio.Group)
 		Populate(Door_ID)
 		Return From [group] In site.Groups _
 			   Join linkRow In (From row As DataRow In ds.Tables(tableName).Rows _

@@ -311,7 +311,7 @@ Friend Class JoinImageLookup
 	Public Shared Function GetImageLookup(ByVal imageObject As Object) As IEnumerable(Of Valvivio.ValvivioImage)
 		Dim afObjectDataSet As DataSet = Nothing
 		' if this is a detached BO then populate the data into a seperate dataset
-		If TypeOf imageObject Is Person AndAlso DirectCast(imageObject, Person).IsDetached Then
+		If TypeOf imageObject Is Global.Valvivio.Person AndAlso DirectCast(imageObject, Global.Valvivio.Person).IsDetached Then
 			If afObjectDataSet Is Nothing Then
 				afObjectDataSet = New DataSet()
 				afObjectDataSet.Tables.Add("ValvivioImage")

@@ -126,9 +126,9 @@ Namespace DAL
             SyncLock theAdapter.SelectCommand
                 ' The thread principal must be a ValvivioPrincipal; any other principal fails the
                 ' cast.
-                theAdapter.SelectCommand.Parameters("@ValvivioPrincipal_ID").Value = DirectCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID
+                theAdapter.SelectCommand.Parameters("@ValvivioPrincipal_ID").Value = DirectCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID
                 theAdapter.SelectCommand.Parameters("@Person_ID").Value = personID
-                theAdapter.SelectCommand.Parameters("@Session_ID").Value = DirectCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).SessionID
+                theAdapter.SelectCommand.Parameters("@Session_ID").Value = DirectCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).SessionID
 
                 ' When the connection can't be opened, the working table is left as it was and no
                 ' events are raised.
@@ -259,7 +259,7 @@ Namespace DAL
 
         End Sub
 
-        Friend Shared Sub Populate(principal As ValvivioPrincipal)
+        Friend Shared Sub Populate(principal As Global.Valvivio.ValvivioPrincipal)
             If DbExtensions.DatabaseState.CanConnect = False Then Exit Sub
             If table.Columns.Count = 0 Then
                 If Common.FillSchema(table) = False Then Exit Sub
@@ -286,7 +286,7 @@ Namespace DAL
         ''' </summary>
         Public Shared Event PersonSettingBySiteAdded(ByVal r As DataRow, ByVal e As EventArgs)
 
-        Friend Shared Sub PopulatePersonSettingsBySite(principal As ValvivioPrincipal, siteID As Guid)
+        Friend Shared Sub PopulatePersonSettingsBySite(principal As Global.Valvivio.ValvivioPrincipal, siteID As Guid)
             If DbExtensions.DatabaseState.CanConnect = False Then Exit Sub
             If table.Columns.Count = 0 Then
                 If Common.FillSchema(table) = False Then Exit Sub
@@ -335,7 +335,7 @@ Namespace DAL
                 End If
             End If
         End Sub
-        Public Shared Function GetSiteSettings(person As Person) As IEnumerable(Of PersonSettingsBySite)
+        Public Shared Function GetSiteSettings(person As Global.Valvivio.Person) As IEnumerable(Of PersonSettingsBySite)
             Dim siteSettings As IEnumerable(Of PersonSettingsBySite)
             If person.IsInCommonTable Then
                 ' A person in the common table loads into the shared table. Any other person loads
@@ -363,7 +363,7 @@ Namespace DAL
             Return table.Clone()
         End Function
 
-        Public Shared Function Create(person As Person, siteID As Guid, workingTable As DataTable) As DataRow
+        Public Shared Function Create(person As Global.Valvivio.Person, siteID As Guid, workingTable As DataTable) As DataRow
             Dim row As DataRow = Nothing
             If person.IsInCommonTable Then
                 Dim personID As Guid = person.ID
@@ -431,7 +431,7 @@ Namespace DAL
                     getCommand.Parameters.Add(Common.CreateParameterWithValue(
                                                   "@Principal_ID",
                                                   Enums.DbDataType.UniqueIdentifier,
-                                                  DirectCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID))
+                                                  DirectCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID))
                     Using reader As DbDataReader = getCommand.ExecuteReader()
                         ' Any returned row means at least one of the person's sites is hidden from
                         ' this principal.
@@ -471,7 +471,7 @@ Namespace DAL
                     getCommand.Parameters.Add(Common.CreateParameterWithValue(
                                                   "@Principal_ID",
                                                   Enums.DbDataType.UniqueIdentifier,
-                                                  DirectCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID))
+                                                  DirectCast(Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID))
 
                     Using reader As DbDataReader = getCommand.ExecuteReader()
                         If reader.HasRows Then

@@ -99,14 +99,14 @@ Namespace DAL
 #End Region
 
 #Region "Populate"
-        Public Shared Function GetPresent3Groups(present3 As Present3, type As Integer) As IEnumerable(Of Group)
+        Public Shared Function GetPresent3Groups(present3 As Global.Valvivio.Present3, type As Integer) As IEnumerable(Of Global.Valvivio.Group)
 
             'Populate the local table with the group assignments from the database
             Populate(present3.ID, type, False, False)
 
             ' The schema could not be loaded, so there are no columns to filter on.
             If table.Columns.Count = 0 Then
-                Return Enumerable.Empty(Of Group)()
+                Return Enumerable.Empty(Of Global.Valvivio.Group)()
             End If
 
             Dim present3GroupRows = From dr As DataRow In Common.ds.Tables(tableName) _
@@ -118,7 +118,7 @@ Namespace DAL
             ' Both queries are deferred: rows and groups are matched when the result is
             ' enumerated, not when it is returned, so later table changes show in it. The groups
             ' come from the Site three parents above the Present3.
-            Return From gr As Group In CType(present3.Parent.Parent.Parent, Site).Groups _
+            Return From gr As Global.Valvivio.Group In CType(present3.Parent.Parent.Parent, Global.Valvivio.Site).Groups _
                    Join joinRow As DataRow In present3GroupRows _
                    On gr.ID Equals joinRow("Group_ID") _
                    Select gr

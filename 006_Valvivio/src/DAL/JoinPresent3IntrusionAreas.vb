@@ -186,18 +186,18 @@ Friend Class JoinPresent3IntrusionAreas
         End If
     End Sub
 
-    Public Shared Function GetPresent3IntrusionAreas(present3 As Present3) As ObservableCollection(Of Valvivio.IntrusionArea)
+    Public Shared Function GetPresent3IntrusionAreas(present3 As Global.Valvivio.Present3) As ObservableCollection(Of Valvivio.IntrusionArea)
         Populate(present3.ID, True, present3.WasModified)
         ' This expects the Present3 to sit under a Reader, under an ACU, under a Site; any other
         ' parent chain throws on the cast. Only ICU panels supply areas.
-        Dim thePanels As IEnumerable(Of ICU) = CType(CType(CType(present3.Parent, Reader).Parent, ACU).Parent, Site).Panels.Where(Function(p) TypeOf p Is ICU).Select(Function(p) CType(p, ICU))
-        Dim theResult As New ObservableCollection(Of IntrusionArea)
+        Dim thePanels As IEnumerable(Of ICU) = CType(CType(CType(present3.Parent, Global.Valvivio.Reader).Parent, Global.Valvivio.ACU).Parent, Global.Valvivio.Site).Panels.Where(Function(p) TypeOf p Is ICU).Select(Function(p) CType(p, ICU))
+        Dim theResult As New ObservableCollection(Of Global.Valvivio.IntrusionArea)
         ' Rows for other Present3 IDs, and rows whose panel or area is not in the site, add
         ' nothing to the result.
         For Each row As DataRow In ds.Tables(tableName).Rows
             Dim theCorrectPanel As ICU = thePanels.FirstOrDefault(Function(p) Object.Equals(p.ID, CType(row(panelIDColumnName), Guid)))
             If theCorrectPanel IsNot Nothing Then
-                Dim theArea As IntrusionArea = theCorrectPanel.Areas.FirstOrDefault(Function(part) Object.Equals(part.ID, CType(row(areaIDColumnName), Guid)) AndAlso Object.Equals(present3.ID, CType(row(p3IDColumnName), Guid)))
+                Dim theArea As Global.Valvivio.IntrusionArea = theCorrectPanel.Areas.FirstOrDefault(Function(part) Object.Equals(part.ID, CType(row(areaIDColumnName), Guid)) AndAlso Object.Equals(present3.ID, CType(row(p3IDColumnName), Guid)))
                 If theArea IsNot Nothing Then theResult.Add(theArea)
             End If
         Next

@@ -163,14 +163,14 @@ Friend Class JoinPresent3IntrusionPartitions
   Friend Shared Event P3PartitionAssignmentAdded(present3ID As Guid, intrusionPartitionID As Guid, icuID As Guid)
   Friend Shared Event P3PartitionAssignmentRemoved(present3ID As Guid, intrusionPartitionID As Guid, icuID As Guid)
 
-  Public Shared Function GetPresent3IntrusionPartitions(present3 As Present3) As ObservableCollection(Of IntrusionPartition)
+  Public Shared Function GetPresent3IntrusionPartitions(present3 As Global.Valvivio.Present3) As ObservableCollection(Of Global.Valvivio.IntrusionPartition)
     Populate(present3.ID, True, present3.WasModified)
 
     ' The cast chain expects the parent order Present3, Reader, ACU, Site. Any other parent type
     ' throws InvalidCastException.
-    Dim IntrusionPanels = CType(CType(CType(present3.Parent, Reader).Parent, ACU).Parent, Site).Panels.Where(Function(p) TypeOf p Is ICU).Select(Function(p) CType(p, ICU))
+    Dim IntrusionPanels = CType(CType(CType(present3.Parent, Global.Valvivio.Reader).Parent, Global.Valvivio.ACU).Parent, Global.Valvivio.Site).Panels.Where(Function(p) TypeOf p Is ICU).Select(Function(p) CType(p, ICU))
 
-    Dim partitions As New ObservableCollection(Of IntrusionPartition)
+    Dim partitions As New ObservableCollection(Of Global.Valvivio.IntrusionPartition)
 
     For Each row As DataRow In Common.ds.Tables(tableName).Rows
       Dim panelID, partitionID, p3id As Guid
@@ -182,7 +182,7 @@ Friend Class JoinPresent3IntrusionPartitions
       If panel IsNot Nothing Then
         ' The reader check does not depend on the partition. It drops cached rows that belong to
         ' other readers, since the loop walks the whole table.
-        Dim part As IntrusionPartition = panel.Partitions.FirstOrDefault(Function(p) Equals(p.ID, partitionID) AndAlso Equals(present3.ID, p3id))
+        Dim part As Global.Valvivio.IntrusionPartition = panel.Partitions.FirstOrDefault(Function(p) Equals(p.ID, partitionID) AndAlso Equals(present3.ID, p3id))
         If part IsNot Nothing Then
           partitions.Add(part)
         End If

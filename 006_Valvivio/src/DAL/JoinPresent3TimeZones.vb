@@ -70,18 +70,18 @@ Namespace DAL
 
         End Function
 
-        Public Shared Function GetPresent3TimeZones(ByVal present3 As Present3) As IEnumerable(Of TimeZone)
+        Public Shared Function GetPresent3TimeZones(ByVal present3 As Global.Valvivio.Present3) As IEnumerable(Of Global.Valvivio.TimeZone)
 
             Populate(present3.ID, False, False)
 
             ' No columns means the schema could not be loaded, so there is nothing to join.
             If table.Columns.Count = 0 Then
-                Return Enumerable.Empty(Of TimeZone)
+                Return Enumerable.Empty(Of Global.Valvivio.TimeZone)
             Else
                 ' The query is lazy, so it reads the table as it is when enumerated, not when this
                 ' returns.
                 Return From dr In ds.Tables(tableName) _
-                Join tz In ApplicationSettings.TimeZones On dr("TimeZone_ID") Equals tz.ID _
+                Join tz In Global.Valvivio.ApplicationSettings.TimeZones On dr("TimeZone_ID") Equals tz.ID _
                 Where CType(dr("Present3_ID"), Guid) = present3.ID _
                 Select tz
             End If

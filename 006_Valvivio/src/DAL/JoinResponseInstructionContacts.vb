@@ -68,17 +68,17 @@ Partial Friend Class JoinResponseInstructionContacts
     ''' The result is deferred. Thread.CurrentPrincipal must be a ValvivioPrincipal when it is
     ''' enumerated, or DirectCast throws. A contact with no matching person gets Nothing.
     ''' </summary>
-    Public Shared Function GetResponseInstructionContacts(responseInstruction As ResponseInstruction) As IEnumerable(Of Contact)
+    Public Shared Function GetResponseInstructionContacts(responseInstruction As Global.Valvivio.ResponseInstruction) As IEnumerable(Of Global.Valvivio.Contact)
         Populate(responseInstruction.ID)
         Contact.Populate(responseInstruction.ID, False, False)
 
-        If table.Columns.Count = 0 OrElse ds.Tables("Contact").Columns.Count = 0 Then Return Enumerable.Empty(Of Contact)()
+        If table.Columns.Count = 0 OrElse ds.Tables("Contact").Columns.Count = 0 Then Return Enumerable.Empty(Of Global.Valvivio.Contact)()
 
         Return From contactRow In ds.Tables("Contact").AsEnumerable
                    Join responseInstructionContactsRow In ds.Tables(tableName).AsEnumerable
                    On contactRow("ID") Equals responseInstructionContactsRow("Contact_ID")
                    Where Nullable.Equals(responseInstructionContactsRow("ResponseInstruction_ID"), responseInstruction.ID)
-                   Select New Contact(contactRow, responseInstruction, DirectCast(Thread.CurrentPrincipal, ValvivioPrincipal).People.FirstOrDefault(Function(x) Nullable.Equals(x.ID, contactRow("Person_ID"))))
+                   Select New Global.Valvivio.Contact(contactRow, responseInstruction, DirectCast(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).People.FirstOrDefault(Function(x) Nullable.Equals(x.ID, contactRow("Person_ID"))))
     End Function
 
     Public Shared Function Create(responseInstructionID As Guid, contactID As Guid) As DataRow

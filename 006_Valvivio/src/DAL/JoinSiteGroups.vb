@@ -44,16 +44,16 @@ Partial Friend Class JoinSiteGroups
         End If
     End Sub
 
-    Public Shared Function GetSiteGroups(site As Site) As IEnumerable(Of Group)
+    Public Shared Function GetSiteGroups(site As Global.Valvivio.Site) As IEnumerable(Of Global.Valvivio.Group)
         Populate(site.ID, False)
 
-        If table.Columns.Count = 0 OrElse ds.Tables("Group").Columns.Count = 0 Then Return Enumerable.Empty(Of Group)()
+        If table.Columns.Count = 0 OrElse ds.Tables("Group").Columns.Count = 0 Then Return Enumerable.Empty(Of Global.Valvivio.Group)()
 
         Return From otherTableRow In ds.Tables("Group").AsEnumerable
                    Join joinTableRow In ds.Tables(tableName).AsEnumerable
                    On otherTableRow("ID") Equals joinTableRow("Group_ID")
                    Where Nullable.Equals(joinTableRow("Site_ID"), site.ID)
-                   Select New Group(otherTableRow, site)
+                   Select New Global.Valvivio.Group(otherTableRow, site)
     End Function
 
     Public Shared Function Create(firstColumnID As Guid, secondColumnID As Guid) As DataRow

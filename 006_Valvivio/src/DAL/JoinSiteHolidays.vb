@@ -106,7 +106,7 @@ Friend Class JoinSiteHolidays
         Return adapter
     End Function
 
-    Public Shared Sub Populate(site As Site, Optional keepChanges As Boolean = False, Optional modifiedIDs As List(Of Guid) = Nothing)
+    Public Shared Sub Populate(site As Global.Valvivio.Site, Optional keepChanges As Boolean = False, Optional modifiedIDs As List(Of Guid) = Nothing)
         If DbExtensions.DatabaseState.CanConnect Then
             ' If the schema is still empty, for example after starting offline, one more
             ' FillSchema is tried, and the load is skipped if that fails too.
@@ -245,7 +245,7 @@ Friend Class JoinSiteHolidays
     ''' Each call runs Populate, which goes to the database while online. An empty sequence is
     ''' returned when the schema was never loaded.
     ''' </summary>
-    Public Shared Function GetSiteHolidays(site As Site) As IEnumerable(Of SiteHoliday)
+    Public Shared Function GetSiteHolidays(site As Global.Valvivio.Site) As IEnumerable(Of SiteHoliday)
         Populate(site)
 
         If table.Columns.Count = 0 OrElse ds.Tables("Holiday").Columns.Count = 0 Then Return Enumerable.Empty(Of SiteHoliday)()
@@ -265,10 +265,10 @@ Friend Class JoinSiteHolidays
             ' miss forces one refresh, and a holiday still not found is left out of the result.
             If joinResultRow.otherTableRow("IsMaster") Then
                 Dim holidayID = CType(joinResultRow.otherTableRow("ID"), Guid)
-                holidayItem = ApplicationSettings.MasterHolidays.FirstOrDefault(Function(x) Equals(x.ID, holidayID))
+                holidayItem = Global.Valvivio.ApplicationSettings.MasterHolidays.FirstOrDefault(Function(x) Equals(x.ID, holidayID))
                 If holidayItem Is Nothing Then
-                    ApplicationSettings.MasterHolidays.Refresh(True)
-                    holidayItem = ApplicationSettings.MasterHolidays.FirstOrDefault(Function(x) Equals(x.ID, holidayID))
+                    Global.Valvivio.ApplicationSettings.MasterHolidays.Refresh(True)
+                    holidayItem = Global.Valvivio.ApplicationSettings.MasterHolidays.FirstOrDefault(Function(x) Equals(x.ID, holidayID))
                 End If
             Else
                 holidayItem = New Valvivio.Holiday(joinResultRow.otherTableRow)
@@ -502,7 +502,7 @@ Friend Class JoinSiteHolidays
     ''' If the connection cannot be opened, the result has no columns and no primary key. Otherwise
     ''' Holiday_ID is the key, so callers can look up an ID directly.
     ''' </summary>
-    Public Shared Function EPlexHolidayIDs(site As Site) As DataTable
+    Public Shared Function EPlexHolidayIDs(site As Global.Valvivio.Site) As DataTable
         Dim result As New DataTable
         Using connection As DbConnection = GetNewConnection()
             Using command As DbCommand = GetNewCommand()
@@ -525,7 +525,7 @@ Friend Class JoinSiteHolidays
     ''' <summary>
     ''' Same contract as EPlexHolidayIDs, for links flagged IncludeInBEST.
     ''' </summary>
-    Public Shared Function BESTHolidayIDs(site As Site) As DataTable
+    Public Shared Function BESTHolidayIDs(site As Global.Valvivio.Site) As DataTable
         Dim result As New DataTable
         Using connection As DbConnection = GetNewConnection()
             Using command As DbCommand = GetNewCommand()

@@ -151,7 +151,7 @@ Namespace DAL
             End If
         End Sub
 
-        Public Shared Function GetSiteTimeZones(site As Site) As IEnumerable(Of TimeZoneSettingsBySite)
+        Public Shared Function GetSiteTimeZones(site As Global.Valvivio.Site) As IEnumerable(Of TimeZoneSettingsBySite)
             ' Every call reloads the site from the database before reading the cache.
             Populate(site.ID)
             If table.Columns.Count = 0 Then

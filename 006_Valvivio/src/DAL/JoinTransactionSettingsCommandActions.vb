@@ -105,7 +105,7 @@ Friend Class JoinTransactionSettingsCommandActions
       Next
 
       ' Gather rows that are in db but not yet in memory
-      Dim rows As New List(Of DataRow)(From row As DataRow In tmp.Rows.Cast(Of Object)()
+      Dim rows As New List(Of DataRow)(From row As DataRow In tmp.AsEnumerable()
                                        Where rowsToMerge.FirstOrDefault(Function(x)
                                                                           ' Only CommandAction_ID is compared because
                                                                           ' rowsToMerge already holds just this setting's
@@ -187,7 +187,7 @@ Friend Class JoinTransactionSettingsCommandActions
   End Function
 
   Public Shared Function Find(transactionSettingsID As Guid) As IEnumerable(Of DataRow)
-    Return From row As DataRow In Common.ds.Tables(tableName).Rows.Cast(Of Object)()
+    Return From row As DataRow In Common.ds.Tables(tableName).AsEnumerable()
            Where CType(row("TransactionSettings_ID"), Guid) = transactionSettingsID
   End Function
 

@@ -126,7 +126,7 @@ Friend Class JoinTransactionSettingsEmailActions
 
                     ' Only EmailAction_ID is compared because every row in both sets already has
                     ' this transactionSettingsID.
-                    Dim newRows = From row As DataRow In theTable.Rows
+                    Dim newRows = From row As DataRow In theTable.AsEnumerable()
                                   Where (From x In allRows
                                          Where Object.Equals(x("EmailAction_ID"), row("EmailAction_ID"))).FirstOrDefault Is Nothing
                                   Select row
@@ -294,7 +294,7 @@ Friend Class JoinTransactionSettingsEmailActions
     ''' <remarks></remarks>
     Public Shared Function Find(transactionSettingsID As Guid) As IEnumerable(Of DataRow)
         ' This query is deferred, so it reads the table when enumerated, not when Find returns.
-        Return From row As DataRow In Common.ds.Tables(tableName).Rows Where CType(row("TransactionSettings_ID"), System.Guid) = transactionSettingsID
+        Return From row As DataRow In Common.ds.Tables(tableName).AsEnumerable() Where CType(row("TransactionSettings_ID"), System.Guid) = transactionSettingsID
     End Function
 
 #End Region

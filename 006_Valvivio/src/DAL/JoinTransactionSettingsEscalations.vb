@@ -118,7 +118,7 @@ Friend Class JoinTransactionSettingsEscalations
     ''' Both tables are reloaded first. The result is lazy, so each enumeration builds new
     ''' Escalation objects from the rows as they are at that time.
     ''' </summary>
-    Public Shared Function GetTransactionSettingsEscalations(ByVal transactionSettings As TransactionSettings) As IEnumerable(Of Escalation)
+    Public Shared Function GetTransactionSettingsEscalations(ByVal transactionSettings As Global.Valvivio.TransactionSettings) As IEnumerable(Of Global.Valvivio.Escalation)
         If DatabaseState.CanConnect Then
 
             '------------------------------------'
@@ -140,14 +140,14 @@ Friend Class JoinTransactionSettingsEscalations
                 ' Return transaction settings escalations
                 Return From al In joinedResult
                        Where Equals(al.tseRow("TransactionSettings_ID"), transactionSettings.ID)
-                       Select New Escalation(al.escalationRow, transactionSettings)
+                       Select New Global.Valvivio.Escalation(al.escalationRow, transactionSettings)
 
             End If
         End If
 
         ' Callers get an empty sequence, never Nothing, when the database is unreachable or a
         ' schema is missing.
-        Return Enumerable.Empty(Of Escalation)
+        Return Enumerable.Empty(Of Global.Valvivio.Escalation)
     End Function
 
     Public Shared Function Create(ByVal transactionSettingsID As Guid, ByVal escalationID As Guid) As DataRow

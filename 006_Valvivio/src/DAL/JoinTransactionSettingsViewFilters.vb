@@ -212,7 +212,7 @@ Friend Class JoinTransactionSettingsViewFilters
     End Sub
 
     Friend Shared Sub AcceptChanges(transactionSettingsID As Guid)
-        For Each row In Common.ds.Tables(tableName).AsEnumerable.Where(Function(row) row("TransactionSettings_ID").Equals(transactionSettingsID))
+        For Each row In Common.ds.Tables(tableName).AsEnumerable.Where(Function(r) r("TransactionSettings_ID").Equals(transactionSettingsID))
             Common.AcceptChanges(row)
         Next
     End Sub

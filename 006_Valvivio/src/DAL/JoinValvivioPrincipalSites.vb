@@ -332,12 +332,12 @@ Friend Class JoinValvivioPrincipalSites
     ''' overwritten. The query is deferred and reads the tables when enumerated. An item is Nothing
     ''' when the site is not in ApplicationSettings.Sites.
     ''' </summary>
-    Public Shared Function GetSites(ByVal principalID As Guid) As IEnumerable(Of Site)
-        Dim sites As HelperClasses.MTObservableCollection(Of Site) = ApplicationSettings.Sites
+    Public Shared Function GetSites(ByVal principalID As Guid) As IEnumerable(Of Global.Valvivio.Site)
+        Dim sites As HelperClasses.MTObservableCollection(Of Global.Valvivio.Site) = Global.Valvivio.ApplicationSettings.Sites
         Populate(principalID, False)
 
         'Check if the one of the tables required to be in memory is not in memory.
-        If sites Is Nothing OrElse Common.ds.Tables("Site").Columns.Count = 0 OrElse table.Columns.Count = 0 Then Return Enumerable.Empty(Of Site)()
+        If sites Is Nothing OrElse Common.ds.Tables("Site").Columns.Count = 0 OrElse table.Columns.Count = 0 Then Return Enumerable.Empty(Of Global.Valvivio.Site)()
 
         ' Deleted rows are excluded because reading their fields throws.
         Dim selected As New List(Of DataRow)(From r As DataRow In table.Rows _
@@ -380,7 +380,7 @@ Friend Class JoinValvivioPrincipalSites
             Common.AddRow(row, tableName, False)
         End If
 
-        Dim cup As ValvivioPrincipal = TryCast(Thread.CurrentPrincipal, ValvivioPrincipal)
+        Dim cup As Global.Valvivio.ValvivioPrincipal = TryCast(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal)
         If cup IsNot Nothing Then
             With theAdapter.UpdateCommand
                 .Parameters("@LastUpdate").Value = Utils.ConvertDateToUTCDate(Now)
@@ -405,7 +405,7 @@ Friend Class JoinValvivioPrincipalSites
             End If
         Next row
 
-        Dim cup As ValvivioPrincipal = TryCast(Thread.CurrentPrincipal, ValvivioPrincipal)
+        Dim cup As Global.Valvivio.ValvivioPrincipal = TryCast(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal)
         If cup IsNot Nothing Then
             With theAdapter.UpdateCommand
                 .Parameters("@LastUpdate").Value = Utils.ConvertDateToUTCDate(Now)
@@ -490,15 +490,15 @@ Friend Class JoinValvivioPrincipalSites
     ''' appears once, even if its ID repeats. Returns Nothing when there is no ValvivioPrincipal,
     ''' the open failed, or the site has no rows.
     ''' </summary>
-    Public Shared Function GetUsersInSite(siteID As Guid) As List(Of ValvivioPrincipal)
-        Dim cup As ValvivioPrincipal = TryCast(Thread.CurrentPrincipal, ValvivioPrincipal)
-        Dim principals As List(Of ValvivioPrincipal) = Nothing
+    Public Shared Function GetUsersInSite(siteID As Guid) As List(Of Global.Valvivio.ValvivioPrincipal)
+        Dim cup As Global.Valvivio.ValvivioPrincipal = TryCast(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal)
+        Dim principals As List(Of Global.Valvivio.ValvivioPrincipal) = Nothing
 
         If cup IsNot Nothing Then
             Dim usersIDs = GetUserIDsInSite(siteID)
 
             If usersIDs IsNot Nothing Then
-                principals = New List(Of ValvivioPrincipal)
+                principals = New List(Of Global.Valvivio.ValvivioPrincipal)
 
                 For Each userID As Guid In usersIDs
                     Dim principal = cup.Principals.FirstOrDefault(Function(p) Equals(p.ID, userID))
@@ -519,7 +519,7 @@ Friend Class JoinValvivioPrincipalSites
     ''' when there is no current ValvivioPrincipal.
     ''' </summary>
     Public Shared Sub UpdatePrincipalLastUpdateInfo(userIDs As List(Of Guid), transaction As DbTransaction)
-        Dim cup As ValvivioPrincipal = TryCast(Thread.CurrentPrincipal, ValvivioPrincipal)
+        Dim cup As Global.Valvivio.ValvivioPrincipal = TryCast(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal)
 
         If cup IsNot Nothing AndAlso userIDs IsNot Nothing AndAlso userIDs.Count > 0 Then
             'Let's create the Sql IN operator keys string.

@@ -136,16 +136,16 @@ Friend Class JoinViewFilterPrincipals
     ''' Will return an empty list if no principals were found
     ''' </summary>    
     ''' <param name="viewFilter">The Principals associated to this ViewFilter</param>
-    Shared Function GetViewFilterPrincipals(ByVal viewFilter As ViewFilter) As IEnumerable(Of ValvivioPrincipal)
-        If Not DatabaseState.CanConnect() Then Return Enumerable.Empty(Of ValvivioPrincipal)()
+    Shared Function GetViewFilterPrincipals(ByVal viewFilter As Global.Valvivio.ViewFilter) As IEnumerable(Of Global.Valvivio.ValvivioPrincipal)
+        If Not DatabaseState.CanConnect() Then Return Enumerable.Empty(Of Global.Valvivio.ValvivioPrincipal)()
 
         'First populate the recordSet
         Populate(viewFilter.ID)
 
-        If table.Columns.Count = 0 Then Return Enumerable.Empty(Of ValvivioPrincipal)()
+        If table.Columns.Count = 0 Then Return Enumerable.Empty(Of Global.Valvivio.ValvivioPrincipal)()
 
         ' The current thread principal must be a ValvivioPrincipal, otherwise the cast fails.
-        Dim principalList = CType(Thread.CurrentPrincipal, ValvivioPrincipal).Principals
+        Dim principalList = CType(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).Principals
         Dim tableRows = ds.Tables(tableName).AsEnumerable
 
         ' Lazy query, evaluated against the cache at enumeration time. It yields only the current

@@ -233,7 +233,7 @@ Friend Class LoggingSettings
 
 #Region " GetLoggingSettings "
 
-    Public Shared Function GetLoggingSettings(loggingFilter As Valvivio.LoggingFilter, loggingSettingsID As Guid) As Valvivio.LoggingSettings
+    Public Shared Function GetLoggingSettings(loggingFilter As Valvivio.LoggingFilter, Optional loggingSettingsID As Guid = Nothing) As Valvivio.LoggingSettings
 
         ' An empty ID gives a new, unsaved settings object.
         If loggingSettingsID = Guid.Empty Then Return New Valvivio.LoggingSettings(loggingFilter)

@@ -693,7 +693,7 @@ Friend Class Panel
     End Function
 
     Public Shared Sub Delete(ByVal row As DataRow)
-        Dim principal As ValvivioPrincipal = CType(Thread.CurrentPrincipal, ValvivioPrincipal)
+        Dim principal As Global.Valvivio.ValvivioPrincipal = CType(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal)
         theAdapter.DeleteCommand.Parameters("@principalID").Value = principal.ID
         DeleteRow(row)
     End Sub

@@ -619,7 +619,7 @@ Friend Class Person
 
       ' Thread.CurrentPrincipal must be a ValvivioPrincipal, otherwise the cast throws. Principals
       ' in the ViewVisitorsOnly role only see visitor types.
-      If CType(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("ViewVisitorsOnly") Then
+      If CType(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).IsInRole("ViewVisitorsOnly") Then
         qry &= "INNER JOIN PersonType ON PersonType.ID = Person.PersonType_ID " & _
           "WHERE Deleted = 1 AND PersonType.IsVisitor = 1 "
 
@@ -703,7 +703,7 @@ Friend Class Person
           comm.Parameters.Add(CreateParameterWithValue("@PersonType_ID", DbDataType.UniqueIdentifier, psc.PersonType.ID))
         End If
         'Any employees/contractors/temps only returns the People whose PersonType IsVisitor = 0,  AnyVisitorsPersonType People whose PersonType IsVisitor = 1
-        If CType(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("ViewVisitorsOnly") Then
+        If CType(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).IsInRole("ViewVisitorsOnly") Then
           joinstr &= "INNER JOIN PersonType ON PersonType.ID = Person.PersonType_ID "
           wherestr &= "AND PersonType.IsVisitor = 1 "
         End If
@@ -774,7 +774,7 @@ Friend Class Person
     Dim wherestr As String = "WHERE Deleted = 1 "
 
     ' selects visitors or selects employees only
-    If CType(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("ViewVisitorsOnly") Then
+    If CType(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).IsInRole("ViewVisitorsOnly") Then
       joinstr &= "INNER JOIN PersonType ON PersonType.ID = Person.PersonType_ID "
       wherestr &= "AND PersonType.IsVisitor = 1 "
     End If
@@ -854,7 +854,7 @@ Friend Class Person
   ''' <param name="row">Datarow to be deleted</param>
   Public Shared Sub Delete(ByVal row As DataRow)
     ' Thread.CurrentPrincipal must be a ValvivioPrincipal, otherwise this cast throws.
-    theadapter.DeleteCommand.Parameters("@principalID").Value = CType(Thread.CurrentPrincipal, ValvivioPrincipal).ID
+    theadapter.DeleteCommand.Parameters("@principalID").Value = CType(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID
     theadapter.DeleteCommand.Parameters("@workStation").Value = Environment.MachineName
     Common.DeleteRow(row)
   End Sub
@@ -925,8 +925,8 @@ Friend Class Person
 
     Using conn As DbConnection = GetNewConnection()
       Using comm As DbCommand = GetNewCommand(qry, conn)
-        comm.Parameters.Add(CreateParameterWithValue("@Principal_ID", DbDataType.UniqueIdentifier, DirectCast(Thread.CurrentPrincipal, ValvivioPrincipal).ID))
-        comm.Parameters.Add(CreateParameterWithValue("@Session_ID", DbDataType.UniqueIdentifier, DirectCast(Thread.CurrentPrincipal, ValvivioPrincipal).SessionID))
+        comm.Parameters.Add(CreateParameterWithValue("@Principal_ID", DbDataType.UniqueIdentifier, DirectCast(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID))
+        comm.Parameters.Add(CreateParameterWithValue("@Session_ID", DbDataType.UniqueIdentifier, DirectCast(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).SessionID))
         comm.Parameters.Add(CreateParameterWithValue("@Person_ID", DbDataType.UniqueIdentifier, personID))
 
         If Not OpenConnection(conn) Then Return False
@@ -953,7 +953,7 @@ Friend Class Person
   ''' <param name="psc">Search criterias.</param>
   ''' <returns>A DataTable containing the people corresponding to the search criterias.</returns>
   ''' <remarks>The task of filtering the people from the people from the database is done by the database.</remarks>
-  Friend Shared Function GetPeople(principal As ValvivioPrincipal, psc As PersonSearchCriteria) As DataTable
+  Friend Shared Function GetPeople(principal As Global.Valvivio.ValvivioPrincipal, psc As PersonSearchCriteria) As DataTable
     ' A missing principal or criteria throws. When no connection or schema is available the method
     ' returns Nothing, not an empty table, and callers have to handle both cases.
     If principal Is Nothing Then Throw New ArgumentException("Please provide a principal", "principal")
@@ -1657,7 +1657,7 @@ Friend Class Person
 
     ' This runs after the main batch on the same transaction, so it sees the removals above even
     ' before they are committed.
-    If ApplicationSettings.AppSettings.EnforcePeopleSiteEnrollment Then
+    If Global.Valvivio.ApplicationSettings.AppSettings.EnforcePeopleSiteEnrollment Then
       DeletePeopleNotInSite(transaction)
     End If
 
@@ -1737,7 +1737,7 @@ Friend Class Person
 
       comm.CommandText = sql.ToString
       comm.Parameters.Add(CreateParameterWithValue("@Type", DbDataType.Int, 4, SystemTransactionType.Updated))
-      comm.Parameters.Add(CreateParameterWithValue("@PrincipalID", DbDataType.UniqueIdentifier, 16, CType(Thread.CurrentPrincipal, ValvivioPrincipal).ID))
+      comm.Parameters.Add(CreateParameterWithValue("@PrincipalID", DbDataType.UniqueIdentifier, 16, CType(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID))
       comm.Parameters.Add(CreateParameterWithValue("@Workstation", DbDataType.NVarChar, 255, My.Computer.Name))
       comm.Parameters.Add(CreateParameterWithValue("@DescriptionFormat", DbDataType.NVarChar, 0, systemTransactionDescription.ToString))
 
@@ -1831,7 +1831,7 @@ Friend Class Person
             comm.Parameters.Add(CreateParameterWithValue("@IsActive", DbDataType.Bit, 1, activate))
             comm.Parameters.Add(CreateParameterWithValue("@Type", DbDataType.Int, 4, SystemTransactionType.Updated))
             comm.Parameters.Add(CreateParameterWithValue("@ObjectType", DbDataType.NVarChar, 255, "Person"))
-            comm.Parameters.Add(CreateParameterWithValue("@PrincipalID", DbDataType.UniqueIdentifier, 16, CType(Thread.CurrentPrincipal, ValvivioPrincipal).ID))
+            comm.Parameters.Add(CreateParameterWithValue("@PrincipalID", DbDataType.UniqueIdentifier, 16, CType(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID))
             comm.Parameters.Add(CreateParameterWithValue("@Workstation", DbDataType.NVarChar, 255, My.Computer.Name))
             comm.Parameters.Add(CreateParameterWithValue("@DescriptionFormat", DbDataType.NVarChar, 0, String.Format("Is Active Set To: {0}", activate)))
             comm.Parameters.Add(CreateParameterWithValue("@NATimeZone_ID", DbDataType.UniqueIdentifier, 16, TimeZone.NATimeZoneID))
@@ -1951,7 +1951,7 @@ Friend Class Person
     comm.Transaction = transaction
     comm.CommandType = CommandType.StoredProcedure
     comm.CommandText = "sp_deletePeopleNotInSite"
-    comm.Parameters.Add(CreateParameterWithValue("@principalID", DbDataType.UniqueIdentifier, 16, CType(Thread.CurrentPrincipal, ValvivioPrincipal).ID))
+    comm.Parameters.Add(CreateParameterWithValue("@principalID", DbDataType.UniqueIdentifier, 16, CType(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID))
     comm.Parameters.Add(CreateParameterWithValue("@Workstation", DbDataType.NVarChar, 255, My.Computer.Name))
     comm.ExecuteNonQuery()
   End Sub

@@ -254,7 +254,7 @@ Namespace DAL
 
         End Sub
 
-        Public Shared Function GetOptionalFieldValues(person As Person) As IEnumerable(Of PersonOptionalField)
+        Public Shared Function GetOptionalFieldValues(person As Global.Valvivio.Person) As IEnumerable(Of PersonOptionalField)
 
             ' Persons in the common table are cached in the shared table, which holds other
             ' people's rows too, hence the filter. Other persons are loaded into a throwaway clone
@@ -286,7 +286,7 @@ Namespace DAL
 
 #Region "Create"
 
-        Public Shared Function Create(ByVal person As Person, ByVal workingTable As DataTable) As DataRow
+        Public Shared Function Create(ByVal person As Global.Valvivio.Person, ByVal workingTable As DataTable) As DataRow
 
             If (person.IsInCommonTable) Then
                 Return CreateRow(tableName)

@@ -188,8 +188,8 @@ Friend Class PersonOptionalFieldsSite
     Public Shared Event PersonOptionalFieldAdded(ByVal row As DataRow, ByVal e As EventArgs)
     Public Shared Event ModifiedPersonOptionalFieldRemoved(ByVal row As DataRow)
 
-    Public Shared Function GetOptionalFieldValues(ByVal person As Person,
-                                                  ByVal site As Site) As IEnumerable(Of PersonOptionalField)
+    Public Shared Function GetOptionalFieldValues(ByVal person As Global.Valvivio.Person,
+                                                  ByVal site As Global.Valvivio.Site) As IEnumerable(Of PersonOptionalField)
         Dim siteID As Guid = site.ID
         Dim personID As Guid = person.ID
         ' A person in the common table is loaded into the shared table. Anyone else is loaded into
@@ -224,7 +224,7 @@ Friend Class PersonOptionalFieldsSite
         Return table.Clone
     End Function
 
-    Public Shared Function Create(ByVal person As Person, ByVal workingTable As DataTable) As DataRow
+    Public Shared Function Create(ByVal person As Global.Valvivio.Person, ByVal workingTable As DataTable) As DataRow
         Dim row As DataRow
 
         'If the person is in the commmon table and we want to access it directly

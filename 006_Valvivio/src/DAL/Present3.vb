@@ -366,7 +366,7 @@ Friend Class Present3
         row("Mode") = Valvivio.Enums.Present3Mode.NotUsed
         ' DirectCast throws InvalidCastException when the thread principal is not a
         ' ValvivioPrincipal.
-        row("LastUpdateBy") = DirectCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID
+        row("LastUpdateBy") = DirectCast(System.Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID
         row("LastUpdate") = ConvertDateToUTCDate(Now)
 
         Add(row)

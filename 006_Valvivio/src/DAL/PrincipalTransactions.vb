@@ -8,7 +8,7 @@ Namespace DAL
         ''' Tables are keyed by principal ID, while timers are keyed by the principal object itself.
         ''' </summary>
         Private Shared PrincipalTables As New Generic.Dictionary(Of Guid, DataTable)
-        Friend Shared PrincipalTimers As New Generic.Dictionary(Of ValvivioPrincipal, PrincipalTimer)
+        Friend Shared PrincipalTimers As New Generic.Dictionary(Of Global.Valvivio.ValvivioPrincipal, PrincipalTimer)
 
         Public Shared Event TransactionRemoved(ByVal row As DataRow)
         Public Shared Event TransactionAdded(ByVal row As DataRow)
@@ -70,7 +70,7 @@ Namespace DAL
         End Function
 
         ' 17/05/2012  Need to be able to force a Refresh, so split this off as an override. 
-        Friend Shared Sub Populate(ByVal principal As ValvivioPrincipal, ByVal preserveChanges As Boolean)
+        Friend Shared Sub Populate(ByVal principal As Global.Valvivio.ValvivioPrincipal, ByVal preserveChanges As Boolean)
             If DbExtensions.DatabaseState.CanConnect Then
 
                 Dim theTable As DataTable
@@ -195,7 +195,7 @@ Namespace DAL
             End If ' CanConnect
         End Sub
 
-        Friend Shared Function GetTransactions(ByVal principal As ValvivioPrincipal) As IEnumerable(Of Transaction)
+        Friend Shared Function GetTransactions(ByVal principal As Global.Valvivio.ValvivioPrincipal) As IEnumerable(Of Transaction)
             If Not PrincipalTables.ContainsKey(principal.ID) Then
                 Populate(principal, False)
                 ' The timer is created stopped. Automatic refresh begins only after ResumeRefresh.
@@ -222,20 +222,20 @@ Namespace DAL
         End Sub
 
         ' 17/05/2012  Keep the refresh process inside PrincipalTransactions. 
-        Public Shared Sub PauseRefresh(ByVal principal As ValvivioPrincipal)
+        Public Shared Sub PauseRefresh(ByVal principal As Global.Valvivio.ValvivioPrincipal)
             ' This throws KeyNotFoundException unless GetTransactions has already run for this
             ' principal.
             PrincipalTimers(principal).PauseRefresh()
         End Sub
-        Public Shared Sub ResumeRefresh(ByVal principal As ValvivioPrincipal)
+        Public Shared Sub ResumeRefresh(ByVal principal As Global.Valvivio.ValvivioPrincipal)
             PrincipalTimers(principal).ResumeRefresh()
         End Sub
 
         Friend Class PrincipalTimer
-            Protected Property Principal As ValvivioPrincipal
+            Protected Property Principal As Global.Valvivio.ValvivioPrincipal
             Protected Property Timer As System.Timers.Timer
 
-            Public Sub New(ByVal principal As ValvivioPrincipal)
+            Public Sub New(ByVal principal As Global.Valvivio.ValvivioPrincipal)
                 Me.Principal = principal
 
                 ' Use a timer instead of handle Pending so that the refresh occurs in a separate thread and not on the UserInterface thread. 

@@ -280,7 +280,7 @@ Namespace DAL
         ''' <param name="transaction">The database transaction (used to set location back if failure)</param>
         ''' <remarks>Cannot be saved with dll as to save connection when saving normal scheduled task.</remarks>
         Public Shared Sub UpdateDatabaseLocation(location As String, transaction As DbTransaction)
-            Dim myprincipal As ValvivioPrincipal = TryCast(Thread.CurrentPrincipal, ValvivioPrincipal)
+            Dim myprincipal As Global.Valvivio.ValvivioPrincipal = TryCast(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal)
             ' Runs only when the new location differs from the stored one. If no Type 0 row
             ' matches the ID, the subquery yields NULL, the comparison is not true, and nothing is
             ' updated. The UPDATE itself touches every Type 0 row.

@@ -216,12 +216,12 @@ Friend Class SiteTransactions
         Dim changedStatusRows As List(Of DataRow) = New List(Of DataRow)
         ' Status differences are gathered before the merge, while cached rows still hold their old
         ' values. After the merge they would match the server and no change would be seen.
-        For Each row As DataRow In (From row In siteTable.AsEnumerable()
+        For Each changedRow As DataRow In (From row In siteTable.AsEnumerable()
                                     Join DBTableRow In dbTable.AsEnumerable()
                                     On row("ID") Equals DBTableRow("ID")
                                     Where row("Status") <> DBTableRow("Status")
                                     Select row)
-            changedStatusRows.Add(row)
+            changedStatusRows.Add(changedRow)
         Next
 
         Dim changes As DataTable = siteTable.GetChanges()
@@ -364,7 +364,7 @@ Friend Class SiteTransactions
     ''' The table is only filled on the first call for a site. The timer is registered once but not
     ''' started here.
     ''' </summary>
-    Public Shared Function GetSiteTransactions(ByVal site As Site) As IEnumerable(Of Transaction)
+    Public Shared Function GetSiteTransactions(ByVal site As Global.Valvivio.Site) As IEnumerable(Of Transaction)
         If Not SiteTables.ContainsKey(site.ID) Then SiteTransPopulate(site.ID)
         If Not SiteTimers.ContainsKey(site.ID) Then SiteTimers.Add(site.ID, New SiteTimer(site.ID))
         ' The table has no columns when the first fill never got its schema, so an empty sequence

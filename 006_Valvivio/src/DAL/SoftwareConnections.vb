@@ -255,7 +255,7 @@ Namespace DAL
                             Catch ex As ConstraintException
                                 ' check if the row has been added by the previous instance
                                 connectionRow = Nothing
-                                connectionRow = table.Rows.Find(New Object() {pid, machineName, ApplicationSettings.ApplicationName})
+                                connectionRow = table.Rows.Find(New Object() {pid, machineName, Global.Valvivio.ApplicationSettings.ApplicationName})
                             End Try
                             i += 1
                         End If
@@ -317,8 +317,8 @@ Namespace DAL
             connectionRow("PrincipalID") = pid
             connectionRow("PrincipalName") = principalName
             connectionRow("MachineName") = machineName
-            connectionRow("SoftwareName") = ApplicationSettings.ApplicationName
-            connectionRow("SoftwareVersion") = ApplicationSettings.ApplicationVersion
+            connectionRow("SoftwareName") = Global.Valvivio.ApplicationSettings.ApplicationName
+            connectionRow("SoftwareVersion") = Global.Valvivio.ApplicationSettings.ApplicationVersion
             Return connectionRow
 
         End Function
@@ -385,7 +385,7 @@ Namespace DAL
                         cmd.CommandText = "SELECT sc.PrincipalID, sc.MachineName, sc.PrincipalName, sc.LastSeen, sc.LastLogIn, sc.SoftwareVersion, sc.SoftwareName, kp.GivenName as GivenName, kp.Surname as Surname FROM SoftwareConnections sc Join ValvivioPrincipal kp on sc.PrincipalID=kp.ID WHERE sc.[PrincipalID] = @PrincipalID AND sc.[MachineName] = @MachineName AND sc.[SoftwareName] = @SoftwareName"
                         cmd.Parameters.Add(CreateParameterWithValue("@PrincipalID", DbDataType.UniqueIdentifier, 16, "PrincipalID", pid))
                         cmd.Parameters.Add(CreateParameterWithValue("@MachineName", DbDataType.NVarChar, 50, "MachineName", machineName))
-                        cmd.Parameters.Add(CreateParameterWithValue("@SoftwareName", DbDataType.NVarChar, 50, "SoftwareName", ApplicationSettings.ApplicationName))
+                        cmd.Parameters.Add(CreateParameterWithValue("@SoftwareName", DbDataType.NVarChar, 50, "SoftwareName", Global.Valvivio.ApplicationSettings.ApplicationName))
 
                         Try
                             connection.Open()
@@ -412,7 +412,7 @@ Namespace DAL
 
                     If localTable.Rows.Count = 0 Then
                         ' the row has been removed from the database
-                        Dim concurrentRow As DataRow = table.Rows.Find(New Object() {pid, machineName, ApplicationSettings.ApplicationName})
+                        Dim concurrentRow As DataRow = table.Rows.Find(New Object() {pid, machineName, Global.Valvivio.ApplicationSettings.ApplicationName})
                         If concurrentRow IsNot Nothing Then
                             table.Rows.Remove(concurrentRow)
                         End If
@@ -427,7 +427,7 @@ Namespace DAL
                 Return Nothing
             End If
 
-            Return table.Rows.Find(New Object() {pid, machineName, ApplicationSettings.ApplicationName})
+            Return table.Rows.Find(New Object() {pid, machineName, Global.Valvivio.ApplicationSettings.ApplicationName})
 
         End Function
 

@@ -213,7 +213,7 @@ Namespace DAL
             ' Checked only after the connection and schema checks. With no connection the call
             ' returns quietly without requiring a principal. Otherwise a missing ValvivioPrincipal
             ' throws SecurityException before anything is read or written.
-            Dim currentPrincipal As ValvivioPrincipal = TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
+            Dim currentPrincipal As Global.Valvivio.ValvivioPrincipal = TryCast(System.Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal)
             If currentPrincipal Is Nothing Then
                 Throw New SecurityException
             End If
@@ -332,7 +332,7 @@ Namespace DAL
                 End If
             End If
 
-            Dim currentPrincipal As ValvivioPrincipal = TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
+            Dim currentPrincipal As Global.Valvivio.ValvivioPrincipal = TryCast(System.Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal)
             If currentPrincipal Is Nothing Then
                 Throw New SecurityException
             End If
@@ -403,7 +403,7 @@ Namespace DAL
                 End If
             End If
 
-            Dim currentPrincipal As ValvivioPrincipal = TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
+            Dim currentPrincipal As Global.Valvivio.ValvivioPrincipal = TryCast(System.Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal)
             If currentPrincipal Is Nothing Then
                 Throw New SecurityException
             End If

@@ -203,7 +203,7 @@ Friend Class Template
 		Return Common.GetMaxRowVersion(Common.ds.Tables(tableName).AsEnumerable.Where(Function(row) row.HasVersion(DataRowVersion.Original) AndAlso Not IsDBNull(row.Item("RowVersion", DataRowVersion.Original)) AndAlso Not IsDBNull(row.Item("Site_ID")) AndAlso row.Item("Site_ID").Equals(siteID)).Select(Function(row) CType(row.Item("RowVersion", DataRowVersion.Original), Object)))
 	End Function
 
-	Public Shared Function GetMaps(ByVal site As Site) As IEnumerable(Of Map)
+	Public Shared Function GetMaps(ByVal site As Global.Valvivio.Site) As IEnumerable(Of Map)
 		Populate(site.ID, GetType(Valvivio.Map))
 		Return If(table.Columns.Count = 0, Enumerable.Empty(Of Map), table.Rows.Cast(Of DataRow).Where(Function(r) r("Site_ID").Equals(site.ID)).Select(Function(r) New Map(r, site)))
 	End Function

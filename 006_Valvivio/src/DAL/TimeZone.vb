@@ -425,7 +425,7 @@ Namespace DAL
             ' CType throws InvalidCastException when the current principal is not a
             ' ValvivioPrincipal. If the current principal is Nothing, reading prin.ID throws
             ' NullReferenceException.
-            Dim prin = CType(Thread.CurrentPrincipal, ValvivioPrincipal)
+            Dim prin = CType(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal)
             theAdapter.DeleteCommand.Parameters("@principalID").Value = prin.ID
             DeleteRow(row)
         End Sub

@@ -877,7 +877,7 @@ Namespace DAL
 
             Dim nameFormat As String = "Person.GivenName + ' ' + Person.Surname"
 
-            If ApplicationSettings.AppSettings.MiddleNameEnabled Then
+            If Global.Valvivio.ApplicationSettings.AppSettings.MiddleNameEnabled Then
                 ' With middle names enabled, the middle name is included only when it is not NULL,
                 ' so the result never has a doubled space.
                 nameFormat = "IIF(Person.MiddleName IS NULL, Person.GivenName  + ' ' + Person.Surname, Person.GivenName + ' ' + Person.MiddleName + ' ' + Person.Surname)"
@@ -1108,7 +1108,7 @@ Namespace DAL
 
                 ' The EPlex table is added only when EPlex is visible, and it is added before the
                 ' common tables. Callers should find tables by name, not by position.
-                If ApplicationSettings.AppSettings.EPlexVisible Then
+                If Global.Valvivio.ApplicationSettings.AppSettings.EPlexVisible Then
                     sqlText = String.Format("SELECT EPlexDoor.ID, EPlexDoor.Name, EPlexDoor.Number, DoorGroup.Name AS ParentName, [Site].Name AS SiteName FROM EPlexDoor JOIN DoorGroup ON EPlexDoor.DoorGroup_ID = DoorGroup.ID JOIN [Site] ON DoorGroup.Site_ID = [Site].ID WHERE EPlexDoor.Deleted = 0 AND [Site].ID IN ({0}) ORDER BY [Site].Name, DoorGroup.Name, EPlexDoor.Number", paramText)
 
                     Using cmd As DbCommand = GetNewCommand(sqlText, cn)
@@ -1125,7 +1125,7 @@ Namespace DAL
 
                 ' The Best table follows the same rule: it is added only when Best is visible, and
                 ' ahead of the common tables.
-                If ApplicationSettings.AppSettings.BestVisible Then
+                If Global.Valvivio.ApplicationSettings.AppSettings.BestVisible Then
                     ' SysReaderID is aliased as Number so BestDoor rows fit the same column layout
                     ' as the other door tables.
                     sqlText = String.Format("SELECT BestDoor.ID, BestDoor.Name, BestDoor.SysReaderID AS Number, BestDoorGroup.Name AS ParentName, [Site].Name AS SiteName FROM BestDoor JOIN BestDoorGroup ON BestDoor.BestDoorGroup_ID = BestDoorGroup.ID JOIN [Site] ON BestDoorGroup.Site_ID = [Site].ID WHERE BestDoor.Deleted = 0 AND [Site].ID IN ({0}) ORDER BY [Site].Name, BestDoorGroup.Name, BestDoor.SysReaderID", paramText)

@@ -210,7 +210,7 @@ Namespace DAL
 
                 Select Case filterType
 
-                    Case Enums.ReportFilterType.Site, Enums.ReportFilterType.Person, Enums.ReportFilterType.DoorFilter, Enums.ReportFilterType.ReaderFilter, Enums.ReportFilterType.CommonOptionalField
+                    Case Enums.ReportFilterType.Site, Enums.ReportFilterType.Person, Enums.ReportFilterType.Door, Enums.ReportFilterType.Reader, Enums.ReportFilterType.CommonOptionalField
 
                         ' The returned queries are deferred and read the shared table when
                         ' enumerated, not when this method returns.

@@ -220,7 +220,7 @@ Namespace DAL
 
             ' Returns Nothing if the ID is not cached. It throws if the current principal is not a
             ' ValvivioPrincipal or does not have the row's site.
-            Return (From row In ds.Tables(tableName) Where Equals(row("ID"), id) Select New Valvivio.TransactionSettings(row, CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites.First(Function(x) Equals(x.ID, row("Site_ID"))))).ElementAtOrDefault(0)
+            Return (From row In ds.Tables(tableName) Where Equals(row("ID"), id) Select New Valvivio.TransactionSettings(row, CType(System.Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).Sites.First(Function(x) Equals(x.ID, row("Site_ID"))))).ElementAtOrDefault(0)
 
         End Function
 

@@ -26,7 +26,7 @@ Friend Class TransactionSettingsEventActions
     ''' Results come in a fixed order: command, then map, email and video actions. The list is empty
     ''' when nothing is linked.
     ''' </summary>
-    Public Shared Function GetTransactionSettingsEventActions(ByVal transactionSettings As TransactionSettings) As ObjectModel.ObservableCollection(Of EventAction)
+    Public Shared Function GetTransactionSettingsEventActions(ByVal transactionSettings As Global.Valvivio.TransactionSettings) As ObjectModel.ObservableCollection(Of EventAction)
 
         'Populate the child data
         TransactionSettingsEventActions.Populate(transactionSettings.ID)
@@ -47,7 +47,7 @@ Friend Class TransactionSettingsEventActions
                                  Join tsCommandRow In ds.Tables("TransactionSettingsCommandActions")
                                  On commandRow("ID") Equals tsCommandRow("CommandAction_ID")
                                  Where Equals(tsCommandRow("TransactionSettings_ID"), transactionSettings.ID)
-                                 Select New CommandAction(commandRow, transactionSettings)
+                                 Select New Global.Valvivio.CommandAction(commandRow, transactionSettings)
 
             ' The query is deferred, so each match becomes a new CommandAction only when
             ' enumerated here.
@@ -65,7 +65,7 @@ Friend Class TransactionSettingsEventActions
                              Join tsMapRow In ds.Tables("TransactionSettingsMapActions")
                              On mapRow("ID") Equals tsMapRow("MapAction_ID")
                              Where Equals(tsMapRow("TransactionSettings_ID"), transactionSettings.ID)
-                             Select New MapAction(mapRow, transactionSettings)
+                             Select New Global.Valvivio.MapAction(mapRow, transactionSettings)
 
             For Each action In mapActions
                 eventActions.Add(action)
@@ -81,7 +81,7 @@ Friend Class TransactionSettingsEventActions
                                Join tsEmailRow In ds.Tables("TransactionSettingsEmailActions")
                                On emailRow("ID") Equals tsEmailRow("EmailAction_ID")
                                Where Equals(tsEmailRow("TransactionSettings_ID"), transactionSettings.ID)
-                               Select New EmailAction(emailRow, transactionSettings)
+                               Select New Global.Valvivio.EmailAction(emailRow, transactionSettings)
 
             For Each action In emailActions
                 eventActions.Add(action)
@@ -96,7 +96,7 @@ Friend Class TransactionSettingsEventActions
                                Join tsVideoRow In ds.Tables("TransactionSettingsVideoActions")
                                On videoRow("ID") Equals tsVideoRow("VideoAction_ID")
                                Where Equals(tsVideoRow("TransactionSettings_ID"), transactionSettings.ID)
-                               Select New VideoAction(videoRow, transactionSettings)
+                               Select New Global.Valvivio.VideoAction(videoRow, transactionSettings)
 
             For Each action In videoActions
                 eventActions.Add(action)

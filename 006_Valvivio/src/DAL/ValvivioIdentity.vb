@@ -145,7 +145,7 @@ Friend Class ValvivioIdentity
         Dim newUser As Data.DataRow = CreateRow(tableName)
         newUser.Item("Name") = String.Empty
         newUser.Item("Password") = String.Empty
-        newUser.Item("Salt") = Valvivio.Cryptography.Crypto.GenerateSalt(64)
+        newUser.Item("Salt") = Global.Valvivio.Crypto.GenerateSalt(64)
         newUser.Item("RequiresPasswordReset") = True
         newUser.Item("PasswordLastUpdate") = Utils.ConvertDateToUTCDate(Now)
         table.Rows.Add(newUser)

@@ -405,7 +405,7 @@ Friend Class ValvivioPrincipal
 		Dim hasADPackage As Boolean = SoftwareRegistration.IsLicensedFor(LicenseType.ActiveDirectory)
 
 		Populate(principalID, False)
-		Return (From row As DataRow In ds.Tables(tableName) Where (CType(row("ID"), Guid) <> CType(Thread.CurrentPrincipal, Valvivio.ValvivioPrincipal).ID) AndAlso (hasADPackage Or (Not hasADPackage And row("Identity_Type") = PrincipalType.UserDefined))).Select(Function(row) (New Valvivio.ValvivioPrincipal(row)))
+		Return (From row As DataRow In ds.Tables(tableName) Where (CType(row("ID"), Guid) <> CType(Thread.CurrentPrincipal, Valvivio.ValvivioPrincipal).ID) AndAlso (hasADPackage Or (Not hasADPackage And row("Identity_Type") = IdentityType.Valvivio))).Select(Function(row) (New Valvivio.ValvivioPrincipal(row)))
 	End Function
 
 	Public Shared Function Create() As DataRow

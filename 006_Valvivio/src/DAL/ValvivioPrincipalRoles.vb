@@ -180,7 +180,7 @@ Friend Class ValvivioPrincipalRoles
         ' b) when user software connection to server has been lost
         ' Do not remove roles while a principal is monitored to continue monitoring of the principal status
         ' (of the principal, not of user software actually)
-        If PrincipalSoftwareConnectionsCount(principalID) <> 0 Then
+        If SoftwareConnections.PrincipalSoftwareConnectionsCount(principalID) <> 0 Then
             Exit Sub
         End If
         ' Matching rows are copied to a list first, since removing from Rows while enumerating it

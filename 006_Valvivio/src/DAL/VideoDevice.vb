@@ -276,7 +276,7 @@ Friend Class VideoDevice
   Public Shared Sub Delete(row As DataRow)
     ' The cast throws if the current principal is not a ValvivioPrincipal. The parameter sits on
     ' the shared command, so it holds the principal from the most recent Delete call.
-    theAdapter.DeleteCommand.Parameters("@principalID").Value = CType(Thread.CurrentPrincipal, ValvivioPrincipal).ID
+    theAdapter.DeleteCommand.Parameters("@principalID").Value = CType(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID
     DeleteRow(row)
   End Sub
 

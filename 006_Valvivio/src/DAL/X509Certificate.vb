@@ -35,9 +35,9 @@ Namespace DAL
 
 #Region " Select "
 
-		Private Shared Function GetSelectCommand() As Common.DbCommand
+		Private Shared Function GetSelectCommand() As DbCommand
 
-			Dim cmd As Common.DbCommand
+			Dim cmd As DbCommand
 			cmd = Common.GetNewCommand()
 
 			' Only the certificate bytes come back and there is no ORDER BY, so callers cannot
@@ -59,9 +59,9 @@ Namespace DAL
 
 #Region " Insert "
 
-		Private Shared Function GetInsertCommand() As Common.DbCommand
+		Private Shared Function GetInsertCommand() As DbCommand
 
-			Dim cmd As Common.DbCommand
+			Dim cmd As DbCommand
 			cmd = Common.GetNewCommand()
 
 			' The parameter names below must match those of the stored procedure.
@@ -82,9 +82,9 @@ Namespace DAL
 
 #Region " Update "
 
-		Private Shared Function GetUpdateCommand() As Common.DbCommand
+		Private Shared Function GetUpdateCommand() As DbCommand
 
-			Dim cmd As Common.DbCommand
+			Dim cmd As DbCommand
 			cmd = Common.GetNewCommand()
 
 			cmd.CommandText = "UpdateX509Certificate"
@@ -92,7 +92,7 @@ Namespace DAL
 
 			cmd.Parameters.Add(CreateParameter("@CommonName", Enums.DbDataType.NVarChar, 255, "CommonName", DataRowVersion.Original))
 			cmd.Parameters.Add(CreateParameter("@RowVersion", Enums.DbDataType.Image, 8, "RowVersion", DataRowVersion.Original))
-			cmd.Parameters.Add(CreateParameter("@PrivateKey", Enums.DbDataType.BigInt, CInt("PrivateKey")))
+			cmd.Parameters.Add(CreateParameter("@PrivateKey", Enums.DbDataType.Long, CInt("PrivateKey")))
 
 			Return cmd
 
@@ -102,9 +102,9 @@ Namespace DAL
 
 #Region " Delete "
 
-		Private Shared Function GetDeleteCommand() As Common.DbCommand
+		Private Shared Function GetDeleteCommand() As DbCommand
 
-			Dim cmd As Common.DbCommand
+			Dim cmd As DbCommand
 			cmd = Common.GetNewCommand()
 
 			cmd.CommandText = "DeleteX509Certificate"
@@ -134,9 +134,6 @@ Namespace DAL
 
 			Dim bytes As Byte() = Nothing
 
-			Dim conn As Common.DbConnection
-			Dim cmd As Common.DbCommand
-			Dim reader As Common.DbDataReader
 
 			Using conn = Common.GetNewConnection
 
@@ -187,8 +184,6 @@ Namespace DAL
 		Public Shared Function InsertRootCertificate(certificateBytes As Byte(), keyBytes As Byte()) As Integer
 
 			Dim rows As Integer = 0
-			Dim conn As Common.DbConnection
-			Dim cmd As Common.DbCommand
 
 			Using conn = Common.GetNewConnection
 
@@ -225,9 +220,6 @@ Namespace DAL
 
 			Dim intermediateCertificates As ICollection(Of Byte()) = New Collection(Of Byte())
 
-			Dim conn As Common.DbConnection
-			Dim cmd As Common.DbCommand
-			Dim reader As Common.DbDataReader
 
 			Using conn = Common.GetNewConnection
 
@@ -278,8 +270,6 @@ Namespace DAL
 		Public Shared Function InsertIntermediateCertificate(commonName As String, certificateBytes As Byte(), keyBytes As Byte()) As Integer
 
 			Dim rows As Integer = 0
-			Dim conn As Common.DbConnection
-			Dim cmd As Common.DbCommand
 
 			Using conn = Common.GetNewConnection
 
@@ -318,8 +308,6 @@ Namespace DAL
 		Public Shared Function InsertEndEntityCertificate(commonName As String, certificateBytes As Byte(), keyBytes As Byte()) As Integer
 
 			Dim rows As Integer = 0
-			Dim conn As Common.DbConnection
-			Dim cmd As Common.DbCommand
 
 			Using conn = Common.GetNewConnection
 
@@ -357,9 +345,6 @@ Namespace DAL
 
 			Dim bytes As Byte() = Nothing
 
-			Dim conn As Common.DbConnection
-			Dim cmd As Common.DbCommand
-			Dim reader As Common.DbDataReader
 
 			Using conn = Common.GetNewConnection
 
@@ -405,8 +390,6 @@ Namespace DAL
 		Public Shared Function DeleteEndEntityCertificate(commonName As String) As Integer
 
 			Dim rows As Integer = 0
-			Dim conn As Common.DbConnection
-			Dim cmd As Common.DbCommand
 
 			Using conn = Common.GetNewConnection
 

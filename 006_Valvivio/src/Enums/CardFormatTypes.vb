@@ -5,5 +5,6 @@ Namespace Enums
 Public Enum CardFormatTypes
     <LocalizedDescription("MagneticStripe", GetType(My.Resources.EnumResource))> MagneticStripe = 0
     <LocalizedDescription("Wiegand", GetType(My.Resources.EnumResource))> Wiegand = 1
+    <LocalizedDescription("Best", GetType(My.Resources.EnumResource))> Best = 2
 End Enum
 End Namespace

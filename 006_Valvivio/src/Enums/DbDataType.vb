@@ -16,5 +16,6 @@ Public Enum DbDataType
     Table = 99
     TinyInt = 20
     SmallInt = 26
+    VarChar = 22
 End Enum
 End Namespace

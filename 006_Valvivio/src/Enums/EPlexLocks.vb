@@ -17,5 +17,7 @@ Namespace Enums
         EPlex3600 = 7
         <LocalizedDescription("EPlex7900", GetType(My.Resources.EnumResource))>
         EPlex7900 = 24
+        <LocalizedDescription("EPlex7701", GetType(My.Resources.EnumResource))> EPlex7701 = 25
+        <LocalizedDescription("EPlex7901", GetType(My.Resources.EnumResource))> EPlex7901 = 26
     End Enum
 End Namespace

@@ -120,6 +120,13 @@ Namespace Enums
         ''' Adding a member at the end leaves every earlier number unchanged.
         ''' </summary>
         <LocalizedDescription("SoftwareRegistration", GetType(My.Resources.EnumResource))> SoftwareRegistration
+        <LocalizedDescription("All", GetType(My.Resources.EnumResource))> All
+        <LocalizedDescription("AgentAction", GetType(My.Resources.EnumResource))> AgentAction
+        <LocalizedDescription("DatabaseMaintenance", GetType(My.Resources.EnumResource))> DatabaseMaintenance
+        <LocalizedDescription("Installer", GetType(My.Resources.EnumResource))> Installer
+        <LocalizedDescription("PersonAccess", GetType(My.Resources.EnumResource))> PersonAccess
+        <LocalizedDescription("Export", GetType(My.Resources.EnumResource))> Export
+        <LocalizedDescription("Configuration", GetType(My.Resources.EnumResource))> Configuration
     End Enum
 
     ''' <summary>

@@ -24,5 +24,11 @@ Public Enum PanelType
     <LocalizedDescription("KC2A", GetType(My.Resources.EnumResource))> KC2A = 15
     <LocalizedDescription("KC4A", GetType(My.Resources.EnumResource))> KC4A = 16
     <LocalizedDescription("KC8A", GetType(My.Resources.EnumResource))> KC8A = 17
+    ''' <summary>Types that the comms package code names and this version's panels do not report.</summary>
+    <LocalizedDescription("ECU_303", GetType(My.Resources.EnumResource))> ECU_303 = 18
+    <LocalizedDescription("ECU_304", GetType(My.Resources.EnumResource))> ECU_304 = 19
+    <LocalizedDescription("KC7", GetType(My.Resources.EnumResource))> KC7 = 20
+    <LocalizedDescription("KC8", GetType(My.Resources.EnumResource))> KC8 = 21
+    <LocalizedDescription("CA4500E", GetType(My.Resources.EnumResource))> CA4500E = 22
 End Enum
 End Namespace

@@ -175,11 +175,11 @@ Public Class Endpoints
         accessDTO.identity = New List(Of IdentityDTO)()
         accessDTO.identity.Add(New IdentityDTO() With {
             .textId = person.ID.ToString().ToUpper(),
-            .type = IdentityType.Number
+            .type = Jalvaro.Enums.IdentityType.Number
         })
         If Not String.IsNullOrWhiteSpace(person.Email) Then accessDTO.identity.Add(New IdentityDTO() With {
             .textId = person.Email,
-            .type = IdentityType.Email
+            .type = Jalvaro.Enums.IdentityType.Email
         })
         ' One identity is added per active credential, per site setting for this site, per
         ' assigned group that has a template. A credential reached through two such groups is
@@ -244,7 +244,7 @@ Public Class Endpoints
             client.BaseAddress = New Uri(settings.APIUrl)
             ' The identity type segment is the EnumMember value of IdentityType.Number, the same
             ' text used when that type is serialised in the body.
-            Dim response As HttpResponseMessage = client.GetAsync(String.Format("/access/{0}/textId/{1}/", GetEnumMemberAttrValue(GetType(IdentityType), IdentityType.Number), personID.ToString().ToUpper())).Result
+            Dim response As HttpResponseMessage = client.GetAsync(String.Format("/access/{0}/textId/{1}/", GetEnumMemberAttrValue(GetType(Jalvaro.Enums.IdentityType), Jalvaro.Enums.IdentityType.Number), personID.ToString().ToUpper())).Result
             If response.IsSuccessStatusCode Then
                 Dim task As Task(Of String) = response.Content.ReadAsStringAsync()
                 task.Wait()
@@ -265,7 +265,7 @@ Public Class Endpoints
         handler.ServerCertificateCustomValidationCallback = AddressOf ServerCertificateCustomValidation
         Using client As HttpClient = New HttpClient(handler)
             client.BaseAddress = New Uri(settings.APIUrl)
-            Dim response As HttpResponseMessage = client.DeleteAsync(String.Format("/access/{0}/textId/{1}/", GetEnumMemberAttrValue(GetType(IdentityType), IdentityType.Number), personID.ToString().ToUpper())).Result
+            Dim response As HttpResponseMessage = client.DeleteAsync(String.Format("/access/{0}/textId/{1}/", GetEnumMemberAttrValue(GetType(Jalvaro.Enums.IdentityType), Jalvaro.Enums.IdentityType.Number), personID.ToString().ToUpper())).Result
             ' NotFound counts as success and is not logged, so deleting a person the vendor never
             ' had is treated as done.
             If Not response.IsSuccessStatusCode AndAlso Not response.StatusCode = Net.HttpStatusCode.NotFound Then Call ErrorManagement.LogError(String.Format("{0}", response.Content.ReadAsStringAsync().Result))
@@ -279,9 +279,9 @@ Public Class Endpoints
         For Each row In DAL.Person.JalvaroPeopleInSite(settings.Parent).Rows
             ' Each person gets a separate connection and transaction, so one person's database
             ' work does not share a transaction with another's.
-            Using connection As Common.DbConnection = DAL.Common.GetNewConnection()
+            Using connection As DbConnection = DAL.Common.GetNewConnection()
                 connection.Open()
-                Using transaction As Common.DbTransaction = connection.BeginTransaction()
+                Using transaction As DbTransaction = connection.BeginTransaction()
                     CreateUpdateAccessByPersonRow(settings, row, transaction)
                 End Using
             End Using
@@ -292,7 +292,7 @@ Public Class Endpoints
 
 #Region " Access template table changes "
 
-    Friend Shared Sub UpdateOnGroupAccessTemplateChange(settings As JalvaroSettingsBySite, groups As List(Of Group), transaction As Common.DbTransaction)
+    Friend Shared Sub UpdateOnGroupAccessTemplateChange(settings As JalvaroSettingsBySite, groups As List(Of Group), transaction As DbTransaction)
         ' This is the same guard as SendAllPeople, plus a check for a site with no vendor settings
         ' at all.
         If settings Is Nothing OrElse String.IsNullOrWhiteSpace(settings.APIUrl) OrElse settings.Certificate Is Nothing Then Return
@@ -301,7 +301,7 @@ Public Class Endpoints
         Next
     End Sub
 
-    Friend Shared Sub CreateUpdateAccessByPersonRow(settings As JalvaroSettingsBySite, personRow As DataRow, transaction As Common.DbTransaction)
+    Friend Shared Sub CreateUpdateAccessByPersonRow(settings As JalvaroSettingsBySite, personRow As DataRow, transaction As DbTransaction)
         ' This mirrors CreateUpdateAccess for callers that have only a database row. The
         ' credential and template filtering is done by the DAL queries instead of LINQ.
         If Not personRow("IsActive") Then
@@ -316,13 +316,13 @@ Public Class Endpoints
         accessDTO.identity = New List(Of IdentityDTO)()
         accessDTO.identity.Add(New IdentityDTO() With {
             .textId = personRow("ID").ToString().ToUpper(),
-            .type = IdentityType.Number
+            .type = Jalvaro.Enums.IdentityType.Number
         })
         ' DBNull is tested first, because passing DBNull to IsNullOrWhiteSpace fails the
         ' conversion to String.
         If Not IsDBNull(personRow("Email")) AndAlso Not String.IsNullOrWhiteSpace(personRow("Email")) Then accessDTO.identity.Add(New IdentityDTO() With {
             .textId = personRow("Email").ToString(),
-            .type = IdentityType.Email
+            .type = Jalvaro.Enums.IdentityType.Email
         })
         Dim credentials As DataTable = DAL.Credential.JalvaroPersonCredentialsInSite(personRow("ID"), CType(settings.Parent, Site).ID, transaction)
         For Each credential In credentials.Rows

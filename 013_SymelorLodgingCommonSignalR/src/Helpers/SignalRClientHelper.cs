@@ -140,7 +140,7 @@ namespace Symelor.Lodging.Common.SignalR.Helpers
 
                 // Both values are escaped so characters such as '&' or '=' in a secret cannot
                 // split the form body into extra fields.
-                var content = new StringContent("grant_type=client_credentials&client_Id=" + Uri.EscapeDataString(clientId) + "&client_secret=" + Uri.EscapeDataString(clientSecret), Encoding.UTF8, "application/x-www-form-urlencoded");
+                var content = new StringContent("grant_type=client_credentials&client_Id=" + Uri.EscapeDataString(clientId) + "&client_secret=" + Uri.EscapeDataString(clientSecret), System.Text.Encoding.UTF8, "application/x-www-form-urlencoded");
                 // "token" is relative, so it posts to the base URL plus "token".
                 var response = await _httpTokenClient.PostAsync("token", content);
                 
@@ -196,7 +196,7 @@ namespace Symelor.Lodging.Common.SignalR.Helpers
 
                 var contents = JsonConvert.SerializeObject(request, settings);
 
-                var response = await _httpClient.PostAsync(apiUrl, new StringContent(contents, Encoding.UTF8, "application/json")).ConfigureAwait(false);
+                var response = await _httpClient.PostAsync(apiUrl, new StringContent(contents, System.Text.Encoding.UTF8, "application/json")).ConfigureAwait(false);
 
                 if (!response.IsSuccessStatusCode)
                 {
@@ -391,7 +391,7 @@ namespace Symelor.Lodging.Common.SignalR.Helpers
                 HelperJson.ToJsonString(request);
                 var contents = JsonConvert.SerializeObject(request, settings);
 
-                var response = await _httpClient.PutAsync(apiUrl, new StringContent(contents, Encoding.UTF8, "application/json")).ConfigureAwait(false);
+                var response = await _httpClient.PutAsync(apiUrl, new StringContent(contents, System.Text.Encoding.UTF8, "application/json")).ConfigureAwait(false);
 
                 if (!response.IsSuccessStatusCode)
                 {

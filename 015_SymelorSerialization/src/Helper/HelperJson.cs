@@ -7,7 +7,7 @@ namespace Symelor.Serialization.Helper
     /// <summary>
     /// Json来回转换，需要引用Newtonsoft.Json
     /// </summary>
-    public class HelperJson
+    public static class HelperJson
     {
         #region 默认设置
 
@@ -51,7 +51,7 @@ namespace Symelor.Serialization.Helper
         /// <summary>
         /// Json转对象
         /// </summary>
-        public static T ToObject<T>(string jsonString)
+        public static T ToObject<T>(this string jsonString)
         {
             var jsonSetting = new JsonSerializerSettings()
             {

@@ -178,4 +178,63 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             return true;
         }
     }
+
+    /// <summary>
+    /// Legacy status request: asks the gateway for the parameters selected by a bit mask.
+    /// </summary>
+    [Serializable]
+    public class XDHSP_StatusRequest : XDHSP
+    {
+        [Flags]
+        public enum eStatusRequestAttributes : uint
+        {
+            R_PARAM_NONE = 0,
+            R_PARAM_ZIGBEE_CHANNEL = 0x00000001,
+            R_PARAM_EXTENDED_PAN_ID = 0x00000002,
+            R_PARAM_STS_REPORT_INTERVAL = 0x00000004
+        }
+
+        public enum eStatusRequestMessageAttributes
+        {
+            ESGIP_STATUS_REQUEST_SELECTION = 0x0300
+        }
+
+        public eStatusRequestAttributes SelectedRequest { get; set; }
+
+        public XDHSP_StatusRequest(eMessageClass eMessageID)
+            : base(eMessageID)
+        {
+            Init();
+        }
+
+        protected override Array ClassAttributeEnumType()
+        {
+            return Enum.GetValues(typeof(eStatusRequestMessageAttributes));
+        }
+
+        protected override int GetMessageItemCT()
+        {
+            return 1;
+        }
+
+        protected override bool MapFromAttributs(ushort ID, object oData, ushort iIndex)
+        {
+            if (ID != (ushort)eStatusRequestMessageAttributes.ESGIP_STATUS_REQUEST_SELECTION)
+                return ID == (ushort)eGlobalAttributes.ESGIP_TRANS_ID || ID == (ushort)eGlobalAttributes.ESGIP_MSG_EOS;
+            byte[] b = (byte[])oData;
+            object o = 0u;
+            DeSerialize(ref b, Marshal.SizeOf(typeof(uint)), typeof(uint), ref o);
+            SelectedRequest = (eStatusRequestAttributes)(uint)o;
+            return true;
+        }
+
+        protected override bool MapToAttributs(ushort ID, ref object oData, ref eAttributeTypes AType, ushort iIndex)
+        {
+            if (ID != (ushort)eStatusRequestMessageAttributes.ESGIP_STATUS_REQUEST_SELECTION)
+                return false;
+            AType = eAttributeTypes.ZCL_BITMAP32_ATTRIBUTE_TYPE;
+            oData = (uint)SelectedRequest;
+            return true;
+        }
+    }
 }

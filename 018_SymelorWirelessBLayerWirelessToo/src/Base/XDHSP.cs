@@ -25,6 +25,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
         private static readonly Dictionary<eMessageClass, Type> MessageTypes = new Dictionary<eMessageClass, Type>
         {
             { eMessageClass.GatewayConfiguration, typeof(XDHSP_GatewayConfiguration) },
+            { eMessageClass.StatusRequest, typeof(XDHSP_StatusRequest) },
             { eMessageClass.ZigBeeNetworkControl, typeof(XDHSP_ZigBeeNetworkControl) },
             { eMessageClass.ZigbeeFirmwareMiscControl, typeof(XDHSP_FirmwareUpgrade) },
             { eMessageClass.LockConfig, typeof(XDHSP_LockConfig) },

@@ -1,0 +1,92 @@
+Imports System.Globalization
+Imports System.Resources
+Imports System.Threading
+Imports System.Windows.Markup
+
+Namespace ResourceTools
+
+    ''' <summary>
+    ''' Looks up localized text by key, in code (GetResource, GetEnumResource) and in XAML as a markup
+    ''' extension: {RT:Localization Key}. resourceFile names a resource set ("BubbleBarResources",
+    ''' "BaseDataValidation"); Nothing looks in the client's AuroraResources, then in the library's
+    ''' resources.
+    ''' </summary>
+    <MarkupExtensionReturnType(GetType(Object))>
+    Public Class LocalizationExtension
+        Inherits MarkupExtension
+
+        Private Shared _currentCulture As CultureInfo
+
+        ''' <summary>Raised when CurrentCulture is set to another culture.</summary>
+        Public Shared Event CurrentCultureChanged()
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(ByVal key As String)
+            Me.Key = key
+        End Sub
+
+        <ConstructorArgument("key")>
+        Public Property Key As String
+
+        Public Property ResourceFile As String
+
+        ''' <summary>The culture the lookups use; the thread's UI culture until it is set.</summary>
+        Public Shared Property CurrentCulture As CultureInfo
+            Get
+                If _currentCulture Is Nothing Then Return Thread.CurrentThread.CurrentUICulture
+                Return _currentCulture
+            End Get
+            Set(value As CultureInfo)
+                Dim changed As Boolean = _currentCulture Is Nothing OrElse Not _currentCulture.Equals(value)
+                _currentCulture = value
+                If changed Then RaiseEvent CurrentCultureChanged()
+            End Set
+        End Property
+
+        Public Overrides Function ProvideValue(serviceProvider As IServiceProvider) As Object
+            Dim value As Object = GetResource(Key, ResourceFile)
+            If IsNothingOrEmpty(value) Then Return Key
+            Return value
+        End Function
+
+        ''' <summary>
+        ''' The resource under key: a string, or for an image key the image. An unknown key gives
+        ''' Nothing.
+        ''' </summary>
+        Public Shared Function GetResource(ByVal key As String, Optional ByVal resourceFile As String = Nothing) As Object
+            If String.IsNullOrEmpty(key) Then Return Nothing
+            Dim culture As CultureInfo = CurrentCulture
+            Dim value As Object = Nothing
+            Select Case resourceFile
+                Case "BubbleBarResources"
+                    value = My.Resources.BubbleBarResources.ResourceManager.GetObject(key, culture)
+                Case "RadImageEditor"
+                    value = My.Resources.RadImageEditor.ResourceManager.GetObject(key, culture)
+                Case "BaseDataValidation"
+                    value = Utils.DataValidationResourceManager.GetString(key, culture)
+                Case "EnumResource"
+                    value = Utils.GetEnumResource(key, culture)
+            End Select
+            If IsNothingOrEmpty(value) Then value = My.Resources.AuroraResources.ResourceManager.GetObject(key, culture)
+            If IsNothingOrEmpty(value) Then value = Utils.GetResource(key, culture)
+            Return value
+        End Function
+
+        Private Shared Function IsNothingOrEmpty(ByVal value As Object) As Boolean
+            Return value Is Nothing OrElse (TypeOf value Is String AndAlso CStr(value).Length = 0)
+        End Function
+
+        ''' <summary>The text of an enumeration value, or of its name.</summary>
+        Public Shared Function GetEnumResource(ByVal value As Object, Optional ByVal resourceFile As String = Nothing) As String
+            If value Is Nothing Then Return Nothing
+            If TypeOf value Is [Enum] Then Return Utils.GetEnumResource(DirectCast(value, [Enum]))
+            Dim text As String = Utils.GetEnumResource(CStr(value), CurrentCulture)
+            If String.IsNullOrEmpty(text) Then text = CStr(GetResource(CStr(value), resourceFile))
+            Return text
+        End Function
+
+    End Class
+
+End Namespace

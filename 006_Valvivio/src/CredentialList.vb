@@ -1,0 +1,177 @@
+Imports System.Collections.Specialized
+Imports System.ComponentModel
+
+''' <summary>
+''' The credentials of a person, joined to the person through JoinPersonCredentials. New
+''' credentials are added at the end; removed ones are deleted with the person's next save.
+''' </summary>
+Public Class CredentialList
+    Inherits HelperClasses.MTObservableCollection(Of Credential)
+
+    Friend Event CredentialAddedToSiteEvent(ByVal credential As Credential, ByVal site As Site)
+    Friend Event ChildPropertyChanged(ByVal sender As Object, ByVal e As PropertyChangedEventArgs)
+    Friend Event ChildCollectionChanged(ByVal sender As Object, ByVal e As NotifyCollectionChangedEventArgs)
+
+    Private ReadOnly _parent As Person
+    Private ReadOnly addedRows As New Dictionary(Of Credential, DataRow)
+    Private ReadOnly deletedRows As New Dictionary(Of Credential, DataRow)
+
+    Protected Friend Sub New(ByVal person As Person)
+        MyBase.New(If(person.IsNew, Enumerable.Empty(Of Credential)(), DAL.JoinPersonCredentials.GetCredentials(person)))
+        _parent = person
+        For Each c In Items
+            Hook(c)
+        Next
+    End Sub
+
+    Private Sub Hook(c As Credential)
+        AddHandler c.PropertyChanged, AddressOf CredentialPropertyChanged
+        AddHandler c.AddedToSite, AddressOf CredentialAddedToSite
+        AddHandler c.SettingsBySite.ChildPropertyChanged, AddressOf CredentialPropertyChanged
+        AddHandler c.SettingsBySite.ChildCollectionChanged, AddressOf SettingsCollectionChanged
+        AddHandler c.SettingsBySite.CollectionChanged, AddressOf SettingsCollectionChanged
+    End Sub
+
+    ''' <summary>
+    ''' Adds a new credential of the given type, enrolled in each site of the person.
+    ''' </summary>
+    Public Function Create(ByVal type As Enums.CredentialType, Optional ByVal cardFormat As CardFormat = Nothing) As Credential
+        Dim credential As New Credential(_parent, type, cardFormat)
+        For Each enrollment In _parent.LoadedEnrolledSites.ToList
+            If enrollment.Site IsNot Nothing Then credential.SettingsBySite.Create(enrollment.Site)
+        Next
+        Add(credential)
+        Return credential
+    End Function
+
+    Public Shadows Sub Add(ByVal item As Credential)
+        If item Is Nothing Then Throw New ArgumentNullException(Nothing, "Please provide a credential")
+        If Contains(item) Then Return
+        If deletedRows.ContainsKey(item) Then
+            If deletedRows(item) IsNot Nothing Then deletedRows(item).RejectChanges()
+            deletedRows.Remove(item)
+            item.MarkedForDeletion = False
+        Else
+            addedRows.Add(item, DAL.JoinPersonCredentials.Create(_parent.ID, item.ID))
+        End If
+        Hook(item)
+        MyBase.Add(item)
+    End Sub
+
+    Public Shadows Function Remove(ByVal item As Credential) As Boolean
+        If item Is Nothing OrElse Not Contains(item) Then Return False
+        If addedRows.ContainsKey(item) Then
+            addedRows.Remove(item)
+        Else
+            Dim joinRow = DAL.JoinPersonCredentials.Find(_parent.ID, item.ID)
+            If joinRow IsNot Nothing Then DAL.JoinPersonCredentials.Delete(joinRow)
+            item.MarkedForDeletion = True
+            deletedRows.Add(item, joinRow)
+        End If
+        Return MyBase.Remove(item)
+    End Function
+
+    ''' <summary>
+    ''' Removes every credential, as when the person is deleted.
+    ''' </summary>
+    Friend Sub RemoveAll()
+        For Each c In Items.ToList
+            Remove(c)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Tells the credentials' site settings that the person's sites changed.
+    ''' </summary>
+    Friend Sub RefreshSites()
+        OnPropertyChanged(New PropertyChangedEventArgs("Sites"))
+    End Sub
+
+    Public Function Validate(Optional ByVal validationErrors As List(Of ValvivioValidationError) = Nothing) As Boolean
+        If validationErrors Is Nothing Then validationErrors = New List(Of ValvivioValidationError)
+        For Each c In Items
+            c.Validate(validationErrors)
+        Next
+        Return validationErrors.Count = 0
+    End Function
+
+    ''' <summary>
+    ''' Writes the credentials and their links to the person. With updateCredentials False only the
+    ''' deletes and new links are written.
+    ''' </summary>
+    Friend Sub Save(ByVal transaction As DbTransaction, ByVal updateCredentials As Boolean)
+        For Each pair In deletedRows
+            If pair.Value IsNot Nothing Then DAL.JoinPersonCredentials.Save(pair.Value, transaction)
+            pair.Key.Delete()
+            pair.Key.Save(transaction)
+        Next
+        For Each c In Items
+            If updateCredentials OrElse addedRows.ContainsKey(c) Then c.Save(transaction)
+        Next
+        For Each row In addedRows.Values
+            DAL.JoinPersonCredentials.Save(row, transaction)
+        Next
+    End Sub
+
+    Friend Sub AcceptChanges()
+        DAL.JoinPersonCredentials.AcceptChanges(addedRows.Values.Concat(deletedRows.Values.Where(Function(r) r IsNot Nothing)).ToArray)
+        For Each c In deletedRows.Keys
+            c.AcceptChanges()
+        Next
+        For Each c In Items
+            c.AcceptChanges()
+        Next
+        addedRows.Clear()
+        deletedRows.Clear()
+    End Sub
+
+    Public Sub RejectChanges()
+        For Each pair In addedRows
+            pair.Value.RejectChanges()
+            MyBase.Remove(pair.Key)
+        Next
+        addedRows.Clear()
+        For Each pair In deletedRows
+            If pair.Value IsNot Nothing Then pair.Value.RejectChanges()
+            MyBase.Add(pair.Key)
+        Next
+        deletedRows.Clear()
+        For Each c In Items
+            c.RejectChanges()
+        Next
+    End Sub
+
+    Friend Sub Refresh(ByVal keepChanges As Boolean)
+        If _parent.IsNew Then Return
+        Dim modifiedIDs = If(keepChanges, Items.Where(Function(c) c.WasModified).Select(Function(c) c.ID).ToList, New List(Of Guid))
+        Dim maxRowVersion = DAL.Credential.GetMaxRowVersion(_parent.ID)
+        DAL.Credential.Populate(_parent.ID, keepChanges, modifiedIDs)
+        Dim current = DAL.JoinPersonCredentials.GetCredentials(_parent).ToList
+        For Each c In Items.ToList
+            If Not addedRows.ContainsKey(c) AndAlso Not current.Contains(c) Then MyBase.Remove(c)
+        Next
+        For Each c In current
+            If Not Items.Contains(c) AndAlso Not deletedRows.ContainsKey(c) Then
+                Hook(c)
+                MyBase.Add(c)
+            End If
+        Next
+        For Each c In Items
+            c.Refresh(keepChanges)
+            c.CheckForChanges(maxRowVersion)
+        Next
+    End Sub
+
+    Private Sub CredentialPropertyChanged(sender As Object, e As PropertyChangedEventArgs)
+        RaiseEvent ChildPropertyChanged(sender, e)
+    End Sub
+
+    Private Sub SettingsCollectionChanged(sender As Object, e As NotifyCollectionChangedEventArgs)
+        RaiseEvent ChildCollectionChanged(sender, e)
+    End Sub
+
+    Private Sub CredentialAddedToSite(credential As Credential, site As Site)
+        RaiseEvent CredentialAddedToSiteEvent(credential, site)
+    End Sub
+
+End Class

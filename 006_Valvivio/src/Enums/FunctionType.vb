@@ -1,0 +1,9 @@
+Namespace Enums
+Public Enum FunctionType
+    EntryLock
+    DeadlatchLock
+    PrivacyLock
+    ResidenceLock
+    SwingboltLock
+End Enum
+End Namespace

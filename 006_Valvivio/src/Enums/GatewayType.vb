@@ -1,0 +1,5 @@
+Namespace Enums
+Public Enum GatewayType
+    Ethernet = 0
+End Enum
+End Namespace

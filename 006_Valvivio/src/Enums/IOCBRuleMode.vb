@@ -1,0 +1,5 @@
+Namespace Enums
+Public Enum IOCBRuleMode
+    NotUsed = 0
+End Enum
+End Namespace

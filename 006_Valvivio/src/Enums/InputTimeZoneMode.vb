@@ -1,0 +1,6 @@
+Namespace Enums
+Public Enum InputTimeZoneMode
+    TimeZoneToInput = 0
+    InputToTimeZone = 1
+End Enum
+End Namespace

@@ -1,0 +1,6 @@
+Namespace Enums
+''' <summary>Transaction codes of an intrusion panel (CustomTransactionName.TransactionType).</summary>
+Public Enum IntrusionPanelTransactions
+    AcFailure
+End Enum
+End Namespace

@@ -1,0 +1,6 @@
+Namespace Enums
+Public Enum LoggingLevel
+    Standard = 0
+    Enhanced = 1
+End Enum
+End Namespace

@@ -1,0 +1,6 @@
+Namespace Enums
+Public Enum NetworkStatus
+    Unknown = 0
+    NotAvailable = 1
+End Enum
+End Namespace

@@ -1,0 +1,30 @@
+using System;
+
+namespace Symelor.Lodging.Common.Logging
+{
+    /// <summary>
+    /// The logger the Symelor lodging parts write through (013, 016, 011, 007). Only the members
+    /// those parts call are declared; the writing is handed on to log4net.
+    /// </summary>
+    public interface ILogger
+    {
+        bool IsDebugEnabled { get; }
+        bool IsInfoEnabled { get; }
+
+        void Debug(object message);
+        void Debug(object message, Exception exception);
+        void DebugFormat(string format, params object[] args);
+
+        void Info(object message);
+        void Info(object message, Exception exception);
+
+        void Warn(object message);
+        void Warn(object message, Exception exception);
+
+        void Error(object message);
+        void Error(object message, Exception exception);
+
+        void Fatal(object message);
+        void Fatal(object message, Exception exception);
+    }
+}

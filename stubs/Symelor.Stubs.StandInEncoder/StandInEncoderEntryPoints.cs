@@ -1,0 +1,60 @@
+using System;
+using System.Collections.Generic;
+using System.Configuration;
+using Symelor.Stubs.Hid;
+
+namespace Symelor.Stubs.StandInEncoder
+{
+    /// <summary>
+    /// The HID entry-point replacement with a stand-in encoder plugged in. A program is pointed
+    /// at it by one appSetting, without a change to its code:
+    ///   &lt;add key="usblib.HID.EntryPoints" value="Symelor.Stubs.StandInEncoder.StandInEncoderEntryPoints, Symelor.Stubs.StandInEncoder" /&gt;
+    /// The encoder is set up from the appSettings StandInEncoder.Serial (its USB serial number,
+    /// which the service uses as MAC address), StandInEncoder.Card, .Uid, .Type, .Plus, .Answer,
+    /// .Delay, .Removal and StandInEncoder.ControlFile (see StandInDhspEncoder); the environment
+    /// variable SYMELOR_STANDIN_ENCODER_CONTROL names the control file too.
+    /// </summary>
+    public class StandInEncoderEntryPoints : StandInHidEntryPoints
+    {
+        private static readonly object PlugLock = new object();
+
+        public StandInEncoderEntryPoints()
+        {
+            lock (PlugLock)
+            {
+                if (Encoder == null)
+                {
+                    Encoder = CreateFromSettings();
+                    StandInHidBus.Attach(Encoder);
+                }
+            }
+        }
+
+        /// <summary>The encoder this replacement plugged in (one per process).</summary>
+        public static StandInDhspEncoder Encoder { get; private set; }
+
+        private static StandInDhspEncoder CreateFromSettings()
+        {
+            var app = ConfigurationManager.AppSettings;
+            var encoder = new StandInDhspEncoder(app["StandInEncoder.Serial"] ?? "0A1B2C3D4E5F")
+            {
+                Log = Console.Out,
+                ControlFile = Environment.GetEnvironmentVariable("SYMELOR_STANDIN_ENCODER_CONTROL") ?? app["StandInEncoder.ControlFile"]
+            };
+
+            var settings = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+            foreach (var key in new[] { "Card", "Uid", "Type", "Plus", "Answer", "Delay", "Removal" })
+            {
+                var value = app["StandInEncoder." + key];
+                if (!string.IsNullOrEmpty(value))
+                {
+                    settings[key.ToLowerInvariant()] = value;
+                }
+            }
+
+            encoder.Apply(settings);
+            encoder.ApplyControlFile();
+            return encoder;
+        }
+    }
+}

@@ -1,0 +1,128 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Reflection
+Imports System.Runtime.Serialization
+
+Public Class FrameLayerTests
+
+    <Fact>
+    Public Sub UnlockUnitSendsTheFramedPasswordAndTakesTheAck()
+        Using panel As New LoopbackPanel(LoopbackPanel.AckReply("Y"c))
+            Dim service As New ValvivioBrivoNo()
+            panel.Attach(GetType(ValvivioBrivoNo))
+            Dim succ As Integer
+            service.UnlockUnit("ABC1234", "PASS", succ)
+
+            Assert.Equal(-1, succ)
+            ' CancelPackage's three 16, 24 pairs come first, then the GO_ONLINE (115) frame with the
+            ' password, a CR and NUL padding to 7, and the trailer after 16, 3.
+            Dim sent = panel.SentText()
+            Assert.StartsWith(ChrW(16) & ChrW(24) & ChrW(16) & ChrW(24) & ChrW(16) & ChrW(24) & ChrW(16) & ChrW(2) & "ABC1234" & ChrW(115) & "PASS" & vbCr & ChrW(0) & ChrW(0) & ChrW(16) & ChrW(3), sent)
+            Assert.Equal(6 + 23, sent.Length)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UnlockUnitRetriesUnknownAnswersThreeTimesAndPassesANakBack()
+        Dim service As New ValvivioBrivoNo()
+        Dim succ As Integer
+        Using panel As New LoopbackPanel(LoopbackPanel.AckReply("X"c), LoopbackPanel.AckReply("X"c), LoopbackPanel.AckReply("X"c), LoopbackPanel.AckReply("X"c))
+            panel.Attach(GetType(ValvivioBrivoNo))
+            service.UnlockUnit("ABC1234", "PASS", succ)
+            Assert.Equal(0, succ)
+            panel.SentText()
+            Assert.Equal(3, panel.FramesReceived)
+        End Using
+        Using panel As New LoopbackPanel(LoopbackPanel.AckReply("N"c))
+            panel.Attach(GetType(ValvivioBrivoNo))
+            service.UnlockUnit("ABC1234", "PASS", succ)
+            Assert.Equal(78, succ)
+            panel.SentText()
+            Assert.Equal(1, panel.FramesReceived)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AReceivedFrameIsCheckedAndUnwrapped()
+        Dim service As New ValvivioBrivoNo()
+        Dim frame = service.GsAssembleDataPackage(149, "ABC1234")
+        Dim badChecksum = Left(frame, Len(frame) - 1) & ChrW(AscW(Right(frame, 1)) Xor 1)
+        Dim data As String = Nothing, chk As Integer, err As Integer
+
+        ' A good frame: length and checksum match, the leading opcode byte is checked and removed.
+        Using panel As New LoopbackPanel()
+            panel.Attach(GetType(ValvivioBrivoNo))
+            panel.Send(LoopbackPanel.Bytes(frame))
+            service.ReceiveDataPkg(data, chk, err)
+            service.VerifyData(data, chk, AscW("A"c), err)
+            Assert.Equal(0, err)
+            Assert.Equal("BC1234" & ChrW(149), data)
+
+            ' The same frame with another opcode expected sets bit 2.
+            panel.Send(LoopbackPanel.Bytes(frame))
+            service.ReceiveDataPkg(data, chk, err)
+            service.VerifyData(data, chk, AscW("B"c), err)
+            Assert.Equal(2, err)
+            Assert.Null(data)
+
+            ' A bad checksum is refused.
+            panel.Send(LoopbackPanel.Bytes(badChecksum))
+            service.ReceiveDataPkg(data, chk, err)
+            service.VerifyData(data, chk, AscW("A"c), err)
+            Assert.Equal(-1, err)
+            Assert.Null(data)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AssembleTransNewTakesTheRecordsOneTransactionLengthAtATime()
+        ' Without a database each record fails its lookups, is logged and is passed back whole.
+        Dim service As New ValvivioBrivoNo()
+        Dim panel As New ACUListType With {.TransactionLength = 33, .Name = "Panel 1"}
+        Dim record1 = ChrW(1) & ChrW(2) & ChrW(3) & New String("A"c, 30)
+        Dim record2 = ChrW(4) & ChrW(5) & ChrW(6) & New String("B"c, 30)
+        Dim data = record1 & record2
+        service.AssembleTransNew(data, Guid.NewGuid(), panel, False)
+        Assert.Equal(record1 & record2, data)
+    End Sub
+
+    <Fact>
+    Public Sub OutputModuleWritesTheTransactionToItsFileAndUdpPort()
+        Dim file = Path.GetTempFileName()
+        Using receiver As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+            Dim output = Configure(file, CType(receiver.Client.LocalEndPoint, IPEndPoint).Port, "127.0.0.1")
+            Send(output)
+            Dim from As IPEndPoint = Nothing
+            receiver.Client.ReceiveTimeout = 2000
+            Assert.Equal("5,Front Door,1234", Text.Encoding.ASCII.GetString(receiver.Receive(from)))
+            Assert.Equal({"5,Front Door,1234"}, IO.File.ReadAllLines(file))
+
+            ' A bad local address fails the UDP send only; the file still gets the line.
+            Send(Configure(file, CType(receiver.Client.LocalEndPoint, IPEndPoint).Port, "not-an-address"))
+            Assert.Equal(2, IO.File.ReadAllLines(file).Length)
+        End Using
+        IO.File.Delete(file)
+    End Sub
+
+    ' The settings GetSettings reads from CommunicationServers, set on an instance whose
+    ' constructor (a database read) is skipped.
+    Private Shared Function Configure(file As String, remotePort As Integer, localAddress As String) As OutputModule
+        Dim output = CType(FormatterServices.GetUninitializedObject(GetType(OutputModule)), OutputModule)
+        Dim columns As New List(Of OutputModuleColumn) From {
+            New OutputModuleColumn With {.OutputModuleType = OutputModuleTypes.CredentialNumber, .Position = 3, .Used = True},
+            New OutputModuleColumn With {.OutputModuleType = OutputModuleTypes.TransactionType, .Position = 1, .Used = True},
+            New OutputModuleColumn With {.OutputModuleType = OutputModuleTypes.DeviceName, .Position = 2, .Used = True}}
+        For Each setting In {Tuple.Create(Of String, Object)("_columns", columns), Tuple.Create(Of String, Object)("_outputFilePath", file),
+                             Tuple.Create(Of String, Object)("_udpRemoteHost", "127.0.0.1"), Tuple.Create(Of String, Object)("_udpRemotePort", remotePort),
+                             Tuple.Create(Of String, Object)("_udpLocalIPAddress", localAddress), Tuple.Create(Of String, Object)("_udpLocalPort", 0)}
+            GetType(OutputModule).GetField(setting.Item1, BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(output, setting.Item2)
+        Next
+        Return output
+    End Function
+
+    Private Shared Sub Send(output As OutputModule)
+        output.Send(5, Date.Now, 1, "Front Door", Guid.Empty, Guid.Empty, "Panel", Guid.Empty, "", "Site", Guid.Empty, "1234", Guid.Empty, "", "Ann", "Lee", "")
+    End Sub
+
+End Class

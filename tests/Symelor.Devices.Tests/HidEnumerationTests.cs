@@ -1,0 +1,154 @@
+using System;
+using System.IO;
+using System.Linq;
+using Symelor.Stubs.Hid;
+using usblib.HID;
+using Xunit;
+
+namespace Symelor.Devices.Tests
+{
+    /// <summary>017: HIDManager's enumeration and connection, through the stand-in entry points.</summary>
+    public class HidEnumerationTests : IDisposable
+    {
+        private sealed class EchoDevice : StandInHidDevice
+        {
+            public EchoDevice(ushort vid, ushort pid, string serial, string product) : base(vid, pid, serial, product)
+            {
+            }
+
+            protected override void OnReport(byte[] payload)
+            {
+                var answer = new byte[payload.Length];
+                for (var i = 0; i < payload.Length; i++)
+                {
+                    answer[i] = (byte)(payload[i] + 1);
+                }
+
+                SendReport(answer);
+            }
+        }
+
+        private readonly IHidEntryPoints _previous;
+
+        public HidEnumerationTests()
+        {
+            _previous = NativeMethods.EntryPoints;
+            NativeMethods.EntryPoints = new StandInHidEntryPoints();
+        }
+
+        public void Dispose()
+        {
+            foreach (var device in StandInHidBus.Snapshot())
+            {
+                StandInHidBus.Detach(device);
+            }
+
+            NativeMethods.EntryPoints = _previous;
+        }
+
+        [Fact]
+        public void ListsThePluggedDevicesWithTheirIdentity()
+        {
+            using (var encoder = new EchoDevice(7446, 49153, "00112233AABB", "Stand-in encoder"))
+            using (var other = new EchoDevice(0x046d, 0xc077, "", "Some mouse"))
+            {
+                StandInHidBus.Attach(encoder);
+                StandInHidBus.Attach(other);
+
+                var all = HIDManager.GetInfoSets();
+                Assert.Equal(2, all.Count);
+
+                var found = HIDManager.GetInfoSets(7446, 49153).Single();
+                Assert.Equal(encoder.DevicePath, found.DevicePath);
+                Assert.Equal((ushort)7446, found.VenderID);
+                Assert.Equal((ushort)49153, found.ProductID);
+                Assert.Equal("00112233AABB", found.SerialNumber);
+                Assert.Equal("Stand-in encoder", found.ProductString);
+                Assert.Equal((ushort)33, found.InputReportByteLength);
+                Assert.Equal((ushort)33, found.OutputReportByteLength);
+
+                // A device without a serial number gives an empty string, not an error.
+                Assert.Equal(string.Empty, HIDManager.GetInfoSets(0x046d).Single().SerialNumber);
+            }
+        }
+
+        [Fact]
+        public void FiltersOutOtherDevicesAndUnpluggedOnes()
+        {
+            using (var encoder = new EchoDevice(7446, 49153, "00112233AABB", "Stand-in encoder"))
+            {
+                StandInHidBus.Attach(encoder);
+                Assert.Empty(HIDManager.GetInfoSets(7446, 49154));
+                Assert.Empty(HIDManager.GetInfoSets(1, 0));
+
+                StandInHidBus.Detach(encoder);
+                Assert.Empty(HIDManager.GetInfoSets(7446, 49153));
+            }
+        }
+
+        [Fact]
+        public void ConnectGivesAStreamThatCarriesReportsBothWays()
+        {
+            using (var device = new EchoDevice(7446, 49153, "00112233AABB", "Stand-in encoder"))
+            {
+                StandInHidBus.Attach(device);
+                var info = HIDManager.GetInfoSets(7446, 49153).Single();
+
+                using (var stream = HIDManager.Connect(info.DevicePath, 256, true))
+                {
+                    var report = new byte[33];
+                    report[1] = 0x05;
+                    report[32] = 0x41;
+                    stream.Write(report, 0, report.Length);
+                    stream.Flush();
+
+                    var answer = new byte[33];
+                    var read = 0;
+                    while (read < answer.Length)
+                    {
+                        var n = stream.Read(answer, read, answer.Length - read);
+                        Assert.True(n > 0);
+                        read += n;
+                    }
+
+                    Assert.Equal(0, answer[0]);
+                    Assert.Equal(0x06, answer[1]);
+                    Assert.Equal(0x42, answer[32]);
+                }
+            }
+        }
+
+        [Fact]
+        public void ClosingOrUnpluggingEndsTheLink()
+        {
+            using (var device = new EchoDevice(7446, 49153, "00112233AABB", "Stand-in encoder"))
+            {
+                StandInHidBus.Attach(device);
+                var stream = HIDManager.Connect(HIDManager.GetInfoSets(7446, 49153).Single().DevicePath);
+                Assert.True(device.IsConnected);
+
+                // Unplugged: a pending read fails with an I/O error, as USBEncoderLib expects.
+                StandInHidBus.Detach(device);
+                Assert.Throws<IOException>(() => stream.Read(new byte[33], 0, 33));
+                stream.Dispose();
+            }
+        }
+
+        [Fact]
+        public void ConnectToAnUnknownPathThrows()
+        {
+            Assert.ThrowsAny<Exception>(() => HIDManager.Connect(@"\\?\hid#vid_0000&pid_0000#none"));
+        }
+
+        [Fact]
+        public void WithoutTheWindowsDllsTheListIsEmpty()
+        {
+            // The Windows entry points are not on this machine: GetInfoSets swallows the failure
+            // and lists nothing, which USBEncoderLib reads as "no encoder".
+            NativeMethods.EntryPoints = new NativeMethods.Win32();
+            var list = HIDManager.GetInfoSets(7446, 49153);
+            Assert.NotNull(list);
+            Assert.Empty(list);
+        }
+    }
+}
