@@ -9,14 +9,12 @@ namespace Symelor.Lodging.Common.Logging
     public interface ILogger
     {
         bool IsDebugEnabled { get; }
-        bool IsInfoEnabled { get; }
 
         void Debug(object message);
         void Debug(object message, Exception exception);
         void DebugFormat(string format, params object[] args);
 
         void Info(object message);
-        void Info(object message, Exception exception);
 
         void Warn(object message);
         void Warn(object message, Exception exception);
@@ -24,7 +22,6 @@ namespace Symelor.Lodging.Common.Logging
         void Error(object message);
         void Error(object message, Exception exception);
 
-        void Fatal(object message);
         void Fatal(object message, Exception exception);
     }
 }

@@ -16,14 +16,12 @@ namespace Symelor.Lodging.Common.Logging
         }
 
         public bool IsDebugEnabled => _log.IsDebugEnabled;
-        public bool IsInfoEnabled => _log.IsInfoEnabled;
 
         public void Debug(object message) => _log.Debug(message);
         public void Debug(object message, Exception exception) => _log.Debug(message, exception);
         public void DebugFormat(string format, params object[] args) => _log.DebugFormat(format, args);
 
         public void Info(object message) => _log.Info(message);
-        public void Info(object message, Exception exception) => _log.Info(message, exception);
 
         public void Warn(object message) => _log.Warn(message);
         public void Warn(object message, Exception exception) => _log.Warn(message, exception);
@@ -31,7 +29,6 @@ namespace Symelor.Lodging.Common.Logging
         public void Error(object message) => _log.Error(message);
         public void Error(object message, Exception exception) => _log.Error(message, exception);
 
-        public void Fatal(object message) => _log.Fatal(message);
         public void Fatal(object message, Exception exception) => _log.Fatal(message, exception);
     }
 }

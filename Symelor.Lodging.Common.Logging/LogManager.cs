@@ -20,17 +20,6 @@ namespace Symelor.Lodging.Common.Logging
             return GetLoggerType(typeof(T));
         }
 
-        public static ILogger GetLogger(Type type)
-        {
-            return GetLoggerType(type);
-        }
-
-        public static ILogger GetLogger(string name)
-        {
-            EnsureConfigured();
-            return new Log4NetLogger(log4net.LogManager.GetLogger(typeof(LogManager).Assembly, name ?? string.Empty));
-        }
-
         public static ILogger GetLoggerType(Type type)
         {
             if (type == null)

@@ -53,11 +53,7 @@ namespace Symelor.Lodging.Device.ClientService
         private static DevicesManager _mInstance;
         private static SignalRClientHelper _encoderHelper;
         private static eEncoderConnectionState _lastEncoderStatus = eEncoderConnectionState.Offline;
-        /// <summary>
-        /// How long an encode, read, erase or card removal waits for the encoder's answer: 60000 ms,
-        /// or the appSetting "Encoder.OperationTimeout" (milliseconds) where it is set.
-        /// </summary>
-        private static readonly int OperationTimeout = int.Parse(ConfigurationManager.AppSettings["Encoder.OperationTimeout"] ?? "60000");
+        private const int OperationTimeout = 60000;
 
         #endregion
 

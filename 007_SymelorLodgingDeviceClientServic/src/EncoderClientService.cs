@@ -211,7 +211,17 @@ namespace Symelor.Lodging.Device.ClientService
                 hubConnection.Closed += () =>
                 {
                     Logger.Info("hubConnection closed attempt to start again");
-                    Task.Delay(5000).ContinueWith(async t => { });
+                    Task.Delay(5000).ContinueWith(async t =>
+                    {
+                        try
+                        {
+                            await hubConnection.Start().ConfigureAwait(false);
+                        }
+                        catch (Exception ex)
+                        {
+                            Logger.Warn("hubConnection.Start", ex);
+                        }
+                    });
                 };
 
                 DevicesManager.Instance.EncoderOnline += async mac =>

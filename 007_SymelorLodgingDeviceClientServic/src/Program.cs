@@ -14,7 +14,7 @@ namespace Symelor.Lodging.Device.ClientService
     /// </summary>
     public static class Program
     {
-        private static readonly ILogger Logger = LogManager.GetLogger(typeof(Program));
+        private static readonly ILogger Logger = LogManager.GetLoggerType(typeof(Program));
 
         public static int Main(string[] args)
         {

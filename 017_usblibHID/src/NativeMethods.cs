@@ -88,10 +88,7 @@ namespace usblib.HID
         [Flags]
         public enum eDevice : int
         {
-            DigcfDefault = 0x01,
             DigcfPresent = 0x02,
-            DigcfAllClasses = 0x04,
-            DigcfProfile = 0x08,
             DigcfDeviceInterface = 0x10,
         }
 
@@ -126,7 +123,6 @@ namespace usblib.HID
         public static class HidP
         {
             public const int HIDP_STATUS_SUCCESS = 0x00110000;
-            public const int HIDP_STATUS_INVALID_PREPARSED_DATA = unchecked((int)0xC0110001);
         }
 
         /// <summary>SP_DEVICE_INTERFACE_DATA</summary>

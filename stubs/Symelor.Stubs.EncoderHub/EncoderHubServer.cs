@@ -1,3 +1,4 @@
+// Stand-in (stubs/Symelor.Stubs.EncoderHub): a plain stand-in for the lodging server's SignalR 2 hub "EncoderHub".
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
@@ -247,6 +248,9 @@ namespace Symelor.Stubs.EncoderHub
                             Json(context, new JObject());
                         });
                         break;
+                    case "token":
+                        Token(context);
+                        break;
                     case "ping":
                         Json(context, new JObject { ["Response"] = "pong" });
                         break;
@@ -268,6 +272,39 @@ namespace Symelor.Stubs.EncoderHub
                 {
                 }
             }
+        }
+
+        /// <summary>
+        /// The lodging server's token endpoint ({WebAPIUrl}token), as a plain stand-in for its
+        /// sign-in: every client-credentials request gets a bearer token valid for an hour.
+        /// </summary>
+        private void Token(HttpListenerContext context)
+        {
+            string body;
+            using (var reader = new StreamReader(context.Request.InputStream, Encoding.UTF8))
+            {
+                body = reader.ReadToEnd();
+            }
+
+            var form = HttpUtility.ParseQueryString(body);
+            if (context.Request.HttpMethod != "POST" || form["grant_type"] != "client_credentials" || string.IsNullOrEmpty(form["client_Id"]))
+            {
+                context.Response.StatusCode = 400;
+                context.Response.Close();
+                return;
+            }
+
+            var issued = DateTime.UtcNow;
+            var token = "standin-" + Guid.NewGuid().ToString("N");
+            Write("token issued to " + form["client_Id"]);
+            Json(context, new JObject
+            {
+                ["access_token"] = token,
+                ["token_type"] = "bearer",
+                ["expires_in"] = 3600,
+                [".issued"] = issued.ToString("o"),
+                [".expires"] = issued.AddHours(1).ToString("o")
+            });
         }
 
         private void Negotiate(HttpListenerContext context)

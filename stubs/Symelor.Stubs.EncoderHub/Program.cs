@@ -1,3 +1,4 @@
+// Stand-in (stubs/Symelor.Stubs.EncoderHub): console that runs the stand-in hub and sends its orders.
 using System;
 using System.Globalization;
 using System.Linq;

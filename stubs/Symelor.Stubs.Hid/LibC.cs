@@ -1,3 +1,4 @@
+// Stand-in (stubs/Symelor.Stubs.Hid): libc calls for the pseudo-terminal link of the stand-in USB HID devices.
 using System;
 using System.Runtime.InteropServices;
 

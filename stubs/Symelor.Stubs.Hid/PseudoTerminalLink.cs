@@ -1,3 +1,4 @@
+// Stand-in (stubs/Symelor.Stubs.Hid): the link that carries HID reports between the program and a stand-in device.
 using Microsoft.Win32.SafeHandles;
 using System;
 using System.IO;

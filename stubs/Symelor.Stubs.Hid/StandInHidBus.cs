@@ -1,3 +1,4 @@
+// Stand-in (stubs/Symelor.Stubs.Hid): the devices plugged into the stand-in USB bus.
 using System.Collections.Generic;
 using System.Linq;
 

@@ -1,3 +1,4 @@
+// Stand-in (stubs/Symelor.Stubs.Hid): a plain stand-in USB HID device.
 using Microsoft.Win32.SafeHandles;
 using System;
 using System.IO;

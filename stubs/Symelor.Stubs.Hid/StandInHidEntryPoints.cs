@@ -1,3 +1,4 @@
+// Stand-in (stubs/Symelor.Stubs.Hid): replacement for the hid.dll, setupapi.dll and kernel32 entry points of 017's NativeMethods.
 using Microsoft.Win32.SafeHandles;
 using System;
 using System.Collections.Generic;
@@ -20,7 +21,7 @@ namespace Symelor.Stubs.Hid
         public static readonly Guid HidClassGuid = new Guid("4d1e55b2-f16f-11cf-88cb-001111000030");
 
         private const int StatusSuccess = NativeMethods.HidP.HIDP_STATUS_SUCCESS;
-        private const int StatusInvalidPreparsedData = NativeMethods.HidP.HIDP_STATUS_INVALID_PREPARSED_DATA;
+        private const int StatusInvalidPreparsedData = unchecked((int)0xC0110001); // HIDP_STATUS_INVALID_PREPARSED_DATA
 
         private readonly object _lock = new object();
         private readonly Dictionary<IntPtr, IList<StandInHidDevice>> _infoSets = new Dictionary<IntPtr, IList<StandInHidDevice>>();

@@ -1,3 +1,4 @@
+// Stand-in (stubs/Symelor.Stubs.Hid): the USB handshake side of a stand-in card encoder.
 using System;
 using System.Collections.Concurrent;
 using System.IO;
@@ -22,7 +23,6 @@ namespace Symelor.Stubs.Hid
     {
         public const ushort EncoderVendorId = 7446;
         public const ushort EncoderProductId = 49153;
-        public const ushort HubProductId = 49154;
 
         public const byte Enq = 0x05;
         public const byte Ack = 0x06;

@@ -1,3 +1,4 @@
+// Stand-in (stubs/Symelor.Stubs.StandInEncoder): the encoder's side of the miscellaneous control message.
 using Symelor.Wireless.BLayer.WirelessTools;
 
 namespace Symelor.Stubs.StandInEncoder

@@ -1,3 +1,4 @@
+// Stand-in (stubs/Symelor.Stubs.StandInEncoder): a plain stand-in for the USB card encoder, answering DHSP through 018.
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
@@ -33,7 +34,6 @@ namespace Symelor.Stubs.StandInEncoder
     {
         /// <summary>Card types as the encoder reports them (the read result's eMFCardType numbers).</summary>
         public const byte CardType1K = 0x08;
-        public const byte CardTypeUltralight = 0x00;
         public const byte CardTypeMini = 0x09;
         public const byte CardType4K = 0x18;
         public const byte CardType2KPlus = 0xFD;
@@ -101,16 +101,6 @@ namespace Symelor.Stubs.StandInEncoder
                     _cardImage = (byte[])(value ?? new byte[1024]).Clone();
                 }
             }
-        }
-
-        /// <summary>
-        /// Sends an encoder-initiated DHSP message (e.g. a time request) to the program.
-        /// </summary>
-        public void SendDhsp(iDHSP message)
-        {
-            var meta = new M_iDHSP(message.MessageClass);
-            meta.SetMessage(message);
-            SendMessage(meta.Serialize(true));
         }
 
         protected override void OnMessage(byte[] message)

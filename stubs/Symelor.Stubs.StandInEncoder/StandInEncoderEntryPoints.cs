@@ -1,3 +1,4 @@
+// Stand-in (stubs/Symelor.Stubs.StandInEncoder): the HID entry-point replacement with the stand-in encoder plugged in.
 using System;
 using System.Collections.Generic;
 using System.Configuration;

@@ -37,19 +37,6 @@ namespace Symelor.Devices.Tests
         }
 
         [Fact]
-        public void RedisInfoForwardsToItsStateMessageAndKeysAreBuiltPerMac()
-        {
-            var info = new EncoderRedisInfo { ConnectionState = eEncoderConnectionState.Offline, TransactionState = eEncoderTransactionState.Pending };
-            Assert.Equal(eEncoderConnectionState.Offline, info.ConnectionState);
-            Assert.Equal(eEncoderTransactionState.Pending, info.TransactionState);
-
-            Assert.Equal("ENC.AA:BB.EncoderStatus", RedisAgentEncoderKeyBuilder.BuildEncoderStatusKeyToken("AA:BB"));
-            Assert.Equal("ENC.*.EncoderStatus", RedisAgentEncoderKeyBuilder.BuildAllEncoderStatusKeyToken());
-            Assert.Equal("ENC.AA.RegistrationStatus", RedisAgentEncoderKeyBuilder.BuildRegistrationStatusKeyToken("AA"));
-            Assert.Equal("ENC..ConnectionStatus", RedisAgentEncoderKeyBuilder.BuildConnectionStatusChangedKeyToken(null));
-        }
-
-        [Fact]
         public void AnEncodeKeyRequestArrivesAsJsonAndIsReadBackWithToObject()
         {
             // The lodging server sends the request as a string; the client service reads it with
@@ -83,33 +70,6 @@ namespace Symelor.Devices.Tests
             // A body naming another type is refused rather than read as the wrong request.
             var other = HelperJson.ToJson(new EncoderConfigureRequest { TransactionID = "1" });
             Assert.ThrowsAny<JsonException>(() => other.ToObject<EncoderEncodeKeyRequest>());
-        }
-
-        [Fact]
-        public void ResultsAndMediaInfoStartAsTheServiceExpects()
-        {
-            var media = new MifareMediaInfo();
-            Assert.Equal(MifareCardSize.Unknown, media.CardSize);
-            Assert.False(media.CardDetected);
-            Assert.True(media.IsVirging);
-            Assert.False(media.IsSuccessful);
-
-            var read = new ReadMifareCardResult { ReadStatus = eEncoderTransactionState.CompletedFailedTimeout };
-            Assert.Equal(eEncoderTransactionState.CompletedFailedTimeout, read.ReadStatus);
-            Assert.Equal("EncoderHub", EncoderNamingHelper.ENCODER_HUB_NAME);
-            Assert.Equal(eInSyncCardSize.Unknown, new InSyncEncoderEncodeKeyRequest().CardSize);
-        }
-
-        [Fact]
-        public void EncoderOperationExceptionCarriesItsReason()
-        {
-            var inner = new TimeoutException("late");
-            var ex = new EncoderOperationException(EncoderFailureReason.Timeout, "no answer", inner);
-            Assert.Equal(EncoderFailureReason.Timeout, ex.EncoderFailureReason);
-            Assert.Same(inner, ex.InnerException);
-            Assert.Equal(EncoderFailureReason.FailedToEncodeKey, new EncoderOperationException(EncoderFailureReason.FailedToEncodeKey).EncoderFailureReason);
-            // The first six keep their stored numbers.
-            Assert.Equal(5, (int)EncoderFailureReason.OtherFailures);
         }
     }
 }

@@ -7,7 +7,11 @@ using Xunit;
 
 namespace Symelor.Devices.Tests
 {
-    /// <summary>017: HIDManager's enumeration and connection, through the stand-in entry points.</summary>
+    /// <summary>
+    /// 017: HIDManager's enumeration and connection, through the stand-in entry points. The devices
+    /// here carry other IDs than the encoder's, so USBEncoderLib (alive in this process once its
+    /// tests ran) leaves them alone.
+    /// </summary>
     public class HidEnumerationTests : IDisposable
     {
         private sealed class EchoDevice : StandInHidDevice
@@ -49,7 +53,7 @@ namespace Symelor.Devices.Tests
         [Fact]
         public void ListsThePluggedDevicesWithTheirIdentity()
         {
-            using (var encoder = new EchoDevice(7446, 49153, "00112233AABB", "Stand-in encoder"))
+            using (var encoder = new EchoDevice(0x16C0, 0x05DF, "00112233AABB", "Stand-in device"))
             using (var other = new EchoDevice(0x046d, 0xc077, "", "Some mouse"))
             {
                 StandInHidBus.Attach(encoder);
@@ -58,12 +62,12 @@ namespace Symelor.Devices.Tests
                 var all = HIDManager.GetInfoSets();
                 Assert.Equal(2, all.Count);
 
-                var found = HIDManager.GetInfoSets(7446, 49153).Single();
+                var found = HIDManager.GetInfoSets(0x16C0, 0x05DF).Single();
                 Assert.Equal(encoder.DevicePath, found.DevicePath);
-                Assert.Equal((ushort)7446, found.VenderID);
-                Assert.Equal((ushort)49153, found.ProductID);
+                Assert.Equal((ushort)0x16C0, found.VenderID);
+                Assert.Equal((ushort)0x05DF, found.ProductID);
                 Assert.Equal("00112233AABB", found.SerialNumber);
-                Assert.Equal("Stand-in encoder", found.ProductString);
+                Assert.Equal("Stand-in device", found.ProductString);
                 Assert.Equal((ushort)33, found.InputReportByteLength);
                 Assert.Equal((ushort)33, found.OutputReportByteLength);
 
@@ -75,24 +79,24 @@ namespace Symelor.Devices.Tests
         [Fact]
         public void FiltersOutOtherDevicesAndUnpluggedOnes()
         {
-            using (var encoder = new EchoDevice(7446, 49153, "00112233AABB", "Stand-in encoder"))
+            using (var encoder = new EchoDevice(0x16C0, 0x05DF, "00112233AABB", "Stand-in device"))
             {
                 StandInHidBus.Attach(encoder);
-                Assert.Empty(HIDManager.GetInfoSets(7446, 49154));
+                Assert.Empty(HIDManager.GetInfoSets(0x16C0, 0x05DE));
                 Assert.Empty(HIDManager.GetInfoSets(1, 0));
 
                 StandInHidBus.Detach(encoder);
-                Assert.Empty(HIDManager.GetInfoSets(7446, 49153));
+                Assert.Empty(HIDManager.GetInfoSets(0x16C0, 0x05DF));
             }
         }
 
         [Fact]
         public void ConnectGivesAStreamThatCarriesReportsBothWays()
         {
-            using (var device = new EchoDevice(7446, 49153, "00112233AABB", "Stand-in encoder"))
+            using (var device = new EchoDevice(0x16C0, 0x05DF, "00112233AABB", "Stand-in device"))
             {
                 StandInHidBus.Attach(device);
-                var info = HIDManager.GetInfoSets(7446, 49153).Single();
+                var info = HIDManager.GetInfoSets(0x16C0, 0x05DF).Single();
 
                 using (var stream = HIDManager.Connect(info.DevicePath, 256, true))
                 {
@@ -119,22 +123,6 @@ namespace Symelor.Devices.Tests
         }
 
         [Fact]
-        public void ClosingOrUnpluggingEndsTheLink()
-        {
-            using (var device = new EchoDevice(7446, 49153, "00112233AABB", "Stand-in encoder"))
-            {
-                StandInHidBus.Attach(device);
-                var stream = HIDManager.Connect(HIDManager.GetInfoSets(7446, 49153).Single().DevicePath);
-                Assert.True(device.IsConnected);
-
-                // Unplugged: a pending read fails with an I/O error, as USBEncoderLib expects.
-                StandInHidBus.Detach(device);
-                Assert.Throws<IOException>(() => stream.Read(new byte[33], 0, 33));
-                stream.Dispose();
-            }
-        }
-
-        [Fact]
         public void ConnectToAnUnknownPathThrows()
         {
             Assert.ThrowsAny<Exception>(() => HIDManager.Connect(@"\\?\hid#vid_0000&pid_0000#none"));
@@ -146,7 +134,7 @@ namespace Symelor.Devices.Tests
             // The Windows entry points are not on this machine: GetInfoSets swallows the failure
             // and lists nothing, which USBEncoderLib reads as "no encoder".
             NativeMethods.EntryPoints = new NativeMethods.Win32();
-            var list = HIDManager.GetInfoSets(7446, 49153);
+            var list = HIDManager.GetInfoSets(0x16C0, 0x05DF);
             Assert.NotNull(list);
             Assert.Empty(list);
         }

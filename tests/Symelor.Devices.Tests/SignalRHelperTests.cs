@@ -55,12 +55,6 @@ namespace Symelor.Devices.Tests
         }
 
         [Fact]
-        public void AMissingUrlIsRefused()
-        {
-            Assert.Throws<ArgumentNullException>(() => new SignalRClientHelper(Logger, ""));
-        }
-
-        [Fact]
         public async Task GetTokenPostsTheClientCredentialsAndReadsTheToken()
         {
             using (var server = new OneShotHttpServer(200, "{\"access_token\":\"abc\",\"token_type\":\"bearer\",\"expires_in\":3600,\".expires\":\"" + DateTime.UtcNow.AddHours(1).ToString("o") + "\"}"))

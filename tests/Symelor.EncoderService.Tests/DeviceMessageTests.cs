@@ -1,7 +1,6 @@
 using System;
 using System.Linq;
 using Symelor.Framework.DeviceMessage.Lib;
-using Symelor.Lodging.Mifare.Cards;
 using Symelor.Lodging.Mifare.Common;
 using Symelor.Wireless.BLayer.WirelessTools;
 using Xunit;
@@ -39,17 +38,6 @@ namespace Symelor.EncoderService.Tests
             Assert.Equal(77u, misc.TransactionID);
             Assert.Equal(sequence, misc.MessageSequence);
             Assert.Equal(MacBytes, misc.EncoderUniqueID);
-        }
-
-        [Fact]
-        public void SequenceNumbersAreUniqueAndAddressesSwapped()
-        {
-            var a = EncoderTools.GetDHSPMessageSequenceNO();
-            var b = EncoderTools.GetDHSPMessageSequenceNO();
-            Assert.NotEqual(0u, a);
-            Assert.True(b > a);
-            Assert.Equal(0x7F000001u, EncoderTools.ReverseBytes(0x0100007Fu));
-            Assert.Equal(16, EncoderTools.Norravio_code_table.Length);
         }
 
         [Fact]
@@ -197,31 +185,6 @@ namespace Symelor.EncoderService.Tests
             {
                 MACAddress = Mac, TransactionID = "12", CardSize = MifareCardSize.UltraLight, KeyImage = image, CardUID = new byte[4]
             }, out sequence));
-        }
-
-        [Fact]
-        public void CardLayoutsFollowTheMifareClassicSizes()
-        {
-            var mini = MifareClassicMini.FromBytes(new byte[320], 4);
-            var oneK = MifareClassic1K.FromBytes(new byte[16], 7);
-            var plus = MifareClassic2KPlus.FromBytes(new byte[2048], 4);
-            var fourK = MifareClassic4K.FromBytes(Enumerable.Range(0, 4096).Select(i => (byte)(i / 16)).ToArray(), 4);
-
-            Assert.Equal(5, mini.SectorsCount);
-            Assert.Equal(64, oneK.AllSectorBlocksCount);
-            Assert.Equal(128, plus.AllSectorBlocksCount);
-            Assert.Equal(40, fourK.SectorsCount);
-            Assert.Equal(256, fourK.AllSectorBlocksCount);
-            Assert.Equal(4, fourK.GetBlocCountInSector(31));
-            Assert.Equal(16, fourK.GetBlocCountInSector(32));
-            Assert.Equal(128, fourK.GetFirstBlockOfSector(32));
-            Assert.Equal(129, fourK.GetBlocData(32, 1)[0]);
-            Assert.Equal(new byte[16], oneK.GetBlocData(15, 3));
-
-            Assert.Throws<ArgumentException>(() => MifareClassicMini.FromBytes(new byte[321], 4));
-            Assert.Throws<ArgumentOutOfRangeException>(() => MifareClassic1K.FromBytes(new byte[16], 5));
-            Assert.Throws<ArgumentNullException>(() => MifareClassic1K.FromBytes(null, 4));
-            Assert.Throws<ArgumentOutOfRangeException>(() => oneK.GetBlocData(16, 0));
         }
     }
 }

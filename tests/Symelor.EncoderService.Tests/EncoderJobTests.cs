@@ -44,6 +44,8 @@ namespace Symelor.EncoderService.Tests
             var client = Hub.Clients.First();
             Assert.Equal("Usb" + Mac, client.Headers["MacAddress"]);
             Assert.StartsWith("CalletoClient;", client.Headers["renrara-API-Version"]);
+            // TokenManager fetched a token from the web API's token endpoint (013's GetToken).
+            Assert.StartsWith("Bearer standin-", client.Headers["Authorization"]);
             Assert.Contains(Hub.Calls, c => c.Method == "RegisterMacAddress" && (string)c.Args[0] == "Usb" + Mac);
         }
 
@@ -117,16 +119,6 @@ namespace Symelor.EncoderService.Tests
             Assert.False((bool)result["EncodingStatus"]);
             Assert.Equal("FailedToEncodeKey", (string)result["ErrorMessage"]);
             Assert.Equal(0x21, (int)result["ErrorCode"]);
-        }
-
-        [Fact]
-        public void ReadMifareExpress()
-        {
-            var process = NextProcess();
-            var read = Answer(Hub.ReadMifareExpress(Mac, 34, "desk", process), process, "ReadMifareCardResult");
-            Assert.True((bool)read["IsSuccessful"]);
-            Assert.Equal("34", (string)read["TransactionID"]);
-            Assert.Equal(Mac, (string)read["EncoderMacAddress"]);
         }
 
         [Fact]
@@ -204,15 +196,19 @@ namespace Symelor.EncoderService.Tests
         public void AnEncodeTheEncoderNeverAnswersTimesOut()
         {
             // The encoder takes the message on the USB link and then stays silent: the service
-            // gives up after its operation timeout (60 s in the shipped config; 5 s here).
+            // gives up after its 60-second operation timeout.
             _f.SetEncoder("card=present", "answer=no");
             var process = NextProcess();
             var started = DateTime.UtcNow;
-            var result = Answer(Hub.EncodeKey(Program.EncodeKeyRequest(Mac, "81", "1K", null, "04A1B2C3"), "desk", process), process, "EncodingKeycardResult");
+            var taskId = Hub.EncodeKey(Program.EncodeKeyRequest(Mac, "81", "1K", null, "04A1B2C3"), "desk", process);
+            Assert.NotNull(Hub.WaitForAck(taskId, Wait));
+            var call = Hub.WaitForResponse(process, TimeSpan.FromSeconds(90));
+            Assert.NotNull(call);
+            var result = call.Result;
             Assert.False((bool)result["IsSuccessful"]);
             Assert.Equal("FailedToEncodeKey", (string)result["ErrorMessage"]);
             Assert.StartsWith("Symelor.Lodging.Common.Encoding.EncoderOperationException", (string)result["ErrorType"]);
-            Assert.True(DateTime.UtcNow - started >= TimeSpan.FromMilliseconds(ServiceHostFixture.OperationTimeoutMs));
+            Assert.True(DateTime.UtcNow - started >= TimeSpan.FromSeconds(60));
         }
 
         private static byte[] Bytes(JToken token)

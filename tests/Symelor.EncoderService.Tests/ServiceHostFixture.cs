@@ -18,7 +18,6 @@ namespace Symelor.EncoderService.Tests
     public sealed class ServiceHostFixture : IDisposable
     {
         public const string Mac = "0A1B2C3D4E5F";
-        public const int OperationTimeoutMs = 5000;
 
         private readonly Process _host;
         private readonly string _folder;
@@ -44,7 +43,6 @@ namespace Symelor.EncoderService.Tests
             var settings = config.Root.Element("appSettings");
             Set(settings, "SignalrUrl", Hub.BaseUrl);
             Set(settings, "WebAPIUrl", Hub.BaseUrl + "api/");
-            Set(settings, "Encoder.OperationTimeout", OperationTimeoutMs.ToString());
             Set(settings, "StandInEncoder.Serial", Mac);
             Set(settings, "StandInEncoder.ControlFile", ControlFile);
             config.Save(configPath);

@@ -69,17 +69,17 @@ namespace Symelor.Lodging.Device.ClientService.Services
             TokenLock.Wait();
             try
             {
-                if (_tokenResponse != null)
+                if (_tokenResponse == null || !_tokenResponse.IsTokenValid)
                 {
-                    var tokenStatus = _tokenResponse.IsTokenValid;
+                    _tokenResponse = await _helper.GetToken(_clientId, _clientSecret).ConfigureAwait(false);
                 }
+
+                return _tokenResponse.AccessToken;
             }
             finally
             {
                 TokenLock.Release();
             }
-
-            return "";
         }
         public async Task SetAuthorizationHeaderAsync(HubConnection hubConnection)
         {

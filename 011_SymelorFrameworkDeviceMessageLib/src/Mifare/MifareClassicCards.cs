@@ -73,13 +73,6 @@ namespace Symelor.Lodging.Mifare.Cards
             return next - _firstBlockOfSector[sector];
         }
 
-        /// <summary>The absolute number of the sector's first block.</summary>
-        public int GetFirstBlockOfSector(int sector)
-        {
-            CheckSector(sector);
-            return _firstBlockOfSector[sector];
-        }
-
         /// <summary>A copy of the 16 bytes of a block, numbered within its sector.</summary>
         public byte[] GetBlocData(int sector, int block)
         {
@@ -90,18 +83,6 @@ namespace Symelor.Lodging.Mifare.Cards
             }
 
             return (byte[])_blocks[_firstBlockOfSector[sector] + block].Clone();
-        }
-
-        /// <summary>The whole card as a key image.</summary>
-        public byte[] ToBytes()
-        {
-            var image = new byte[AllSectorBlocksCount * BlockSize];
-            for (var i = 0; i < AllSectorBlocksCount; i++)
-            {
-                Array.Copy(_blocks[i], 0, image, i * BlockSize, BlockSize);
-            }
-
-            return image;
         }
 
         private void CheckSector(int sector)
