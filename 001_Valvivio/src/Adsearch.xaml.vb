@@ -25,15 +25,15 @@ Public Class ADSearch
             ' Cleared first so results from an earlier search never remain after a failed or
             ' capped one.
             ADUserList.Items.Clear()
-            ' ValvivioPrincipal mode searches the domain; any other mode searches local machine
+            ' ADDS mode searches the domain; any other mode searches local machine
             ' accounts.
-            Using pc As New PrincipalContext(If(SearchMode = Enums.IdentityType.ValvivioPrincipal, ContextType.Domain, ContextType.Machine))
+            Using pc As New PrincipalContext(If(SearchMode = Enums.IdentityType.ADDS, ContextType.Domain, ContextType.Machine))
                 Dim up As UserPrincipal = New UserPrincipal(pc)
                 Dim ps As New PrincipalSearcher(up)
 
 
                 ' Blank fields are skipped so they do not narrow the query-by-example filter.
-                If SearchMode = Enums.IdentityType.ValvivioPrincipal Then
+                If SearchMode = Enums.IdentityType.ADDS Then
                     ' Populate the user principal object with the data entered in form
                     If Not String.IsNullOrWhiteSpace(GivenNametxt.Text) Then
                         up.GivenName = GivenNametxt.Text

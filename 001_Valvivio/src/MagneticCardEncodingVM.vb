@@ -290,7 +290,7 @@ Friend Class MagneticCardEncodingVM
             ' field changes, so a failed assignment leaves the previous credential in place.
             If value Is Nothing Then Throw New ArgumentException("Please provide a credential settings by site to encode")
 
-            If value.Credential.CardFormat Is Nothing OrElse value.Credential.CardFormat.FormatType <> CardFormatType.MagneticStripe Then Throw New ArgumentException("You cannot encode this card: format not supported")
+            If value.Credential.CardFormat Is Nothing OrElse value.Credential.CardFormat.FormatType <> CardFormatTypes.MagneticStripe Then Throw New ArgumentException("You cannot encode this card: format not supported")
 
             ' The fields are set before the notifications below, because every raised property
             ' reads them.

@@ -22,6 +22,7 @@ Public Class Comms
     Public ReadOnly Property In17ByteMode As Boolean
     Public ReadOnly Property IsCYVORIA As Boolean
     Friend ReadOnly Property KONEConnection As KONEConnection
+    Public ReadOnly Property OutputModuleSettings As OutputModule
 
     ''' <summary>
     ''' Throws when the database cannot be reached; StartComms retries.
@@ -40,6 +41,7 @@ Public Class Comms
                 _IsCYVORIA = cmd.ExecuteScalar() IsNot Nothing
             End Using
         End Using
+        _OutputModuleSettings = New OutputModule(ID)
         If type = CommsType.VirtualElevator Then
             _KONEConnection = New KONEConnection(Me, True)
             _sendTimer = New Timers.Timer(1000) With {.AutoReset = False}

@@ -16,7 +16,7 @@ Partial Class PackageProcessing
     ''' </summary>
     ''' <returns>Return Package Type</returns>
     ''' <remarks></remarks>
-    Private Shared Function GetPackageType(ByVal RequestedAction As Long, ByVal MemoryLocation As String) As Object
+    Friend Shared Function GetPackageType(ByVal RequestedAction As Long, ByVal MemoryLocation As String) As Object
         ' MemoryLocation is a String, but most inner cases compare it with numbers, so VB converts
         ' it to a number first; a non-numeric value would throw there instead of falling through.
         Select Case RequestedAction
@@ -215,7 +215,7 @@ Partial Class PackageProcessing
         ' digits, e.g. 999 gives "999", so the result is never Nothing.
         Return RequestedAction.ToString
     End Function
-    Private Shared Sub UpdateServerPackageStatus(ByVal Package_ID As Guid, ByVal Status As Integer)
+    Friend Shared Sub UpdateServerPackageStatus(ByVal Package_ID As Guid, ByVal Status As Integer)
         Using clsConnection As DbConnection = Common.GetNewConnection,
             cmdStatusUpdate As DbCommand = Common.GetNewCommand("[sp_UpdateServerPackageStatus]", clsConnection)
 
@@ -239,7 +239,7 @@ Partial Class PackageProcessing
         End Using
     End Sub
 
-    Private Shared Function GetAdjustmentDate(transitionTime As TimeZoneInfo.TransitionTime, year As Integer) As DateTime
+    Friend Shared Function GetAdjustmentDate(transitionTime As TimeZoneInfo.TransitionTime, year As Integer) As DateTime
 
         If (transitionTime.IsFixedDateRule) Then
             ' A fixed-date rule returns the date at midnight.

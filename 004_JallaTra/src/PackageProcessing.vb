@@ -1676,7 +1676,7 @@ Partial Friend Class PackageProcessing
                                 UpdateServerPackageStatus(PackageID, 30)
 
                                 ' Set Disaster Recovery Sync values
-                                DisasterRecovery.SetPanelDRSyncValuesOnNetwork(objPanel.Serial, CObj(objPanel.ID), CObj(objPanel.Type), CStr(lngMemoryAmount), CObj(objPanel.Site_ID))
+                                DisasterRecovery.DR(objPanel.Serial, CObj(objPanel.ID), CObj(objPanel.Type), CStr(lngMemoryAmount), CObj(objPanel.Site_ID))
 
                                 TmpByte = True
                             ElseIf lngActionID <> 64 Then

@@ -8,8 +8,8 @@ Friend Class SoftwareConnections
     Private Const SystemPrincipal As String = "afcba8ca-6327-4e6b-b7a5-dc04c7df884b"
 
     ''' <summary>
-    ''' Logging in refreshes LastSeen (and on start LastLogIn and the version), adding the row when
-    ''' it is missing; logging out removes the row.
+    ''' Logging in refreshes LastSeen (and on start LastLogIn and the version); logging out removes
+    ''' the row.
     ''' </summary>
     Friend Shared Sub UpdateConnectionStatus(ByVal loggingIn As Boolean, ByVal onStart As Boolean)
         Dim name = Reflection.Assembly.GetExecutingAssembly().GetName()
@@ -18,8 +18,7 @@ Friend Class SoftwareConnections
         If Not loggingIn Then
             sql = "DELETE FROM SoftwareConnections" & where
         Else
-            sql = $"UPDATE SoftwareConnections SET LastSeen = @Now{If(onStart, ", LastLogIn = @Now, SoftwareVersion = @Version", "")}{where}; " &
-                  $"IF @@ROWCOUNT = 0 INSERT INTO SoftwareConnections (PrincipalID, MachineName, SoftwareName, PrincipalName, LastSeen, LastLogIn, SoftwareVersion) VALUES (@PrincipalID, @MachineName, @SoftwareName, 'Valvivio System', @Now, @Now, @Version)"
+            sql = $"UPDATE SoftwareConnections SET LastSeen = @Now{If(onStart, ", LastLogIn = @Now, SoftwareVersion = @Version", "")}{where}"
         End If
         Using conn As DbConnection = GetNewConnection(), cmd As DbCommand = GetNewCommand(sql, conn)
             cmd.Parameters.Add(CreateParameterWithValue("@PrincipalID", DbDataType.UniqueIdentifier, 16, New Guid(SystemPrincipal)))

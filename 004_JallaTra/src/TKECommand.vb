@@ -449,7 +449,7 @@ Class TKECardSwipeCommand : Inherits TKECommandBase
         mLandingMatrix = Enumerable.Repeat(Of Byte)(255, mLandingMatrix.Length).ToArray
 
         Dim dt As New DataTable
-        Using cmd As DbCommand = JallaTra.DAL.Common.GetNewCommand("sp_GetKONEAccess")
+        Using cmd As DbCommand = DAL.Common.GetNewCommand("sp_GetKONEAccess")
             cmd.CommandType = CommandType.StoredProcedure
             cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, p.Site_ID))
             cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Cred_ID", DbDataType.UniqueIdentifier, 16, Cred_ID))

@@ -3,7 +3,7 @@ Imports System.Threading
 Imports Valvivio.Enums
 
 ''' <summary>
-''' The scheduled work of the Aurora Agent service, run from its timers, and the calls the clients
+''' The scheduled work of the agent service, run from its timers, and the calls the clients
 ''' make to it (IsAgentRunning, SetManualBackupToRun, ManualBackupStatus). The agent registers
 ''' itself in SoftwareConnections under AgentSoftwareName; only one agent may run at a time.
 ''' </summary>
@@ -136,37 +136,49 @@ Public NotInheritable Class Agent
     End Sub
 
     ''' <summary>
-    ''' Sends each escalation's e-mail once, when a transaction of its settings has stayed New for
-    ''' EmailTime minutes.
+    ''' Carries out the escalations of transactions that have stayed New: once EmailTime minutes
+    ''' have passed its e-mail is sent, once AuxiliaryOutputTime minutes have passed its outputs
+    ''' are switched on; each once, and only while its time zone is (or, without DuringTimeZone,
+    ''' is not) on.
     ''' </summary>
     Public Shared Sub HasNewEscalations()
-        Dim due As New List(Of String())
+        Dim due As New List(Of Object())
         Using conn As DbConnection = GetNewConnection()
             If Not OpenConnection(conn) Then Return
-            Using cmd As DbCommand = GetNewCommand("SELECT DISTINCT Alarm.ID, Alarm.TransNumber, Alarm.[DateTime], Alarm.Location, Escalation.ID AS Escalation_ID, Escalation.Email, TransactionSettings.Name " &
+            Using cmd As DbCommand = GetNewCommand("SELECT DISTINCT Alarm.ID, Alarm.Site_ID, Alarm.TransNumber, Alarm.[DateTime], Alarm.Location, Escalation.ID AS Escalation_ID, TransactionSettings.Name " &
                                                    "FROM Alarm WITH (NOLOCK) " &
                                                    "INNER JOIN TransactionSettings ON TransactionSettings.Site_ID = Alarm.Site_ID AND TransactionSettings.Active = 1 " &
                                                    "INNER JOIN DeviceTransaction ON DeviceTransaction.TransactionSettings_ID = TransactionSettings.ID AND DeviceTransaction.TransactionType = Alarm.TransType " &
                                                    "AND DeviceTransaction.DeviceType = Alarm.DeviceType AND (DeviceTransaction.Parent_ID = Alarm.Panel_ID OR DeviceTransaction.Device_ID = Alarm.Panel_ID) " &
                                                    "INNER JOIN TransactionSettingsEscalations ON TransactionSettingsEscalations.TransactionSettings_ID = TransactionSettings.ID " &
                                                    "INNER JOIN Escalation ON Escalation.ID = TransactionSettingsEscalations.Escalation_ID " &
-                                                   "WHERE Alarm.Status = 'N' AND Escalation.Email IS NOT NULL AND Escalation.EmailTime IS NOT NULL " &
-                                                   "AND Alarm.[DateTime] > @Since AND DATEADD(minute, Escalation.EmailTime, Alarm.[DateTime]) <= @Now", conn)
+                                                   "WHERE Alarm.Status = 'N' AND Alarm.[DateTime] > @Since " &
+                                                   "AND (DATEADD(minute, Escalation.EmailTime, Alarm.[DateTime]) <= @Now OR DATEADD(minute, Escalation.AuxiliaryOutputTime, Alarm.[DateTime]) <= @Now)", conn)
                 cmd.Parameters.Add(CreateParameterWithValue("@Since", DbDataType.DateTime, 8, Date.UtcNow.AddDays(-1)))
                 cmd.Parameters.Add(CreateParameterWithValue("@Now", DbDataType.DateTime, 8, Date.UtcNow))
                 Using reader As DbDataReader = cmd.ExecuteReader()
                     While reader.Read()
-                        Dim key As String = reader("ID").ToString & reader("Escalation_ID").ToString
-                        If Not _escalated.Contains(key) Then
-                            _escalated.Add(key)
-                            due.Add({CStr(reader("Email")), String.Format("{0}: {1} {2} {3}", reader("Name"), reader("TransNumber"), ConvertDateFromUTCDate(CDate(reader("DateTime"))), reader("Location")), CStr(reader("Name"))})
-                        End If
+                        due.Add({reader("ID"), reader("Site_ID"), reader("Escalation_ID"), CDate(reader("DateTime")),
+                                 String.Format("{0}: {1} {2} {3}", reader("Name"), reader("TransNumber"), ConvertDateFromUTCDate(CDate(reader("DateTime"))), reader("Location")), CStr(reader("Name"))})
                     End While
                 End Using
             End Using
         End Using
-        For Each mail In due
-            ApplicationSettings.SMTP.SendEmail(mail(0).Split({";"c, ","c}, StringSplitOptions.RemoveEmptyEntries), mail(2), mail(1))
+        If due.Count = 0 Then Return
+        RunAsSystem()
+        For Each alarm In due
+            Dim site = ApplicationSettings.Sites.FirstOrDefault(Function(s) Object.Equals(s.ID, alarm(1)))
+            Dim escalation As Escalation = If(site Is Nothing, Nothing, site.TransactionSettings.SelectMany(Function(t) t.Escalations).FirstOrDefault(Function(x) Object.Equals(x.ID, alarm(2))))
+            If escalation Is Nothing OrElse escalation.TimeZone Is Nothing OrElse escalation.TimeZone.ShouldBeOnInRegularHours() <> escalation.DuringTimeZone Then Continue For
+            Dim key As String = alarm(0).ToString & alarm(2).ToString
+            If escalation.EmailTime.HasValue AndAlso Not String.IsNullOrWhiteSpace(escalation.Email) AndAlso CDate(alarm(3)).AddMinutes(escalation.EmailTime.Value) <= Date.UtcNow AndAlso _escalated.Add(key & "E") Then
+                ApplicationSettings.SMTP.SendEmail(escalation.Email.Split({";"c, ","c}, StringSplitOptions.RemoveEmptyEntries), CStr(alarm(5)), CStr(alarm(4)))
+            End If
+            If escalation.AuxiliaryOutputTime.HasValue AndAlso CDate(alarm(3)).AddMinutes(escalation.AuxiliaryOutputTime.Value) <= Date.UtcNow AndAlso _escalated.Add(key & "O") Then
+                For Each output In escalation.AuxiliaryOutputs.Where(Function(o) CType(o.ArmedStatus, ArmedStatus) <> ArmedStatus.Armed)
+                    output.FlipRelay()
+                Next
+            End If
         Next
     End Sub
 
@@ -186,7 +198,9 @@ Public NotInheritable Class Agent
             Dim expired As New DataTable
             Using cmd As DbCommand = GetNewCommand("SELECT PersonCredentials.Person_ID, CredentialSettingsBySite.Credential_ID, CredentialSettingsBySite.Site_ID FROM CredentialSettingsBySite " &
                                                    "INNER JOIN PersonCredentials ON PersonCredentials.Credential_ID = CredentialSettingsBySite.Credential_ID " &
-                                                   "WHERE CredentialSettingsBySite.IsTemporary = 1 AND CredentialSettingsBySite.ValidTo < @Now", conn)
+                                                   "INNER JOIN [Credential] ON [Credential].ID = CredentialSettingsBySite.Credential_ID " &
+                                                   "INNER JOIN Person ON Person.ID = PersonCredentials.Person_ID " &
+                                                   "WHERE CredentialSettingsBySite.IsTemporary = 1 AND CredentialSettingsBySite.ValidTo < @Now AND [Credential].Deleted = 0 AND Person.Deleted = 0", conn)
                 cmd.Parameters.Add(CreateParameterWithValue("@Now", DbDataType.DateTime, 8, Now))
                 Using adapter As DbDataAdapter = GetNewDataAdapter()
                     adapter.SelectCommand = cmd
@@ -411,7 +425,7 @@ Public NotInheritable Class Agent
     Private Shared Sub EmailReport(report As Telerik.Reporting.Report, email As String, name As String)
         Dim result = New Telerik.Reporting.Processing.ReportProcessor().RenderReport("PDF", New Telerik.Reporting.InstanceReportSource() With {.ReportDocument = report}, Nothing)
         Using stream As New IO.MemoryStream(result.DocumentBytes)
-            ApplicationSettings.SMTP.SendEmail(email.Split({";"c, ","c}, StringSplitOptions.RemoveEmptyEntries), GetResource(name), GetResource(name), New Net.Mail.Attachment(stream, name & ".pdf"))
+            ApplicationSettings.SMTP.SendEmail(email.Split({";"c, ","c}, StringSplitOptions.RemoveEmptyEntries), If(GetResource(name), name), If(GetResource(name), name), New Net.Mail.Attachment(stream, name & ".pdf"))
         End Using
     End Sub
 

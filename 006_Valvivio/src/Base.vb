@@ -293,6 +293,11 @@ Public MustInherit Class Base : Implements IEquatable(Of Base), IEquatable(Of Gu
 
 #Region " Methods "
 
+    ''' <summary>Throws when the object's row has been deleted.</summary>
+    Protected Sub MustNotBeDeleted()
+        If _row IsNot Nothing AndAlso _row.RowState = DataRowState.Deleted Then Throw New DeletedRowInaccessibleException()
+    End Sub
+
     Public Overridable Function Validate(ByVal validationErrors As List(Of ValvivioValidationError)) As Boolean
         ' Create an seperate list for validation errors if one is not
         ' provided by the caller

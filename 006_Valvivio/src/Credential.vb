@@ -278,7 +278,7 @@ Imports System.Threading
     ''' formats; empty otherwise.
     ''' </summary>
     Public Shared Function FormatCredentialToBestNumber(ByVal number As String, ByVal type As Enums.CredentialType, ByVal cardFormat As CardFormat) As String
-        Dim isBest = type = Enums.CredentialType.BEST OrElse (cardFormat IsNot Nothing AndAlso cardFormat.FormatType = CardFormat.CredentialDataType.Best)
+        Dim isBest = type = Enums.CredentialType.BEST OrElse (cardFormat IsNot Nothing AndAlso cardFormat.FormatType = CardFormatTypes.Best)
         If Not isBest Then Return String.Empty
         Dim card = SplitNumber(number)(1)
         Dim value As Decimal

@@ -356,7 +356,7 @@ Public Class CredentialSettingsBySite
 
         ' Only Best formats can be encoded. An increment is refused for formats whose
         ' IssueCodeOrder is below 1.
-        If _cardFormat Is Nothing OrElse _cardFormat.FormatType <> CardFormat.CredentialDataType.Best Then
+        If _cardFormat Is Nothing OrElse _cardFormat.FormatType <> CardFormatTypes.Best Then
             Throw New InvalidOperationException("You cannot encode this card type")
         End If
 
@@ -441,7 +441,7 @@ Public Class CredentialSettingsBySite
             Throw New SecurityException
         End If
 
-        If _cardFormat Is Nothing OrElse _cardFormat.FormatType <> CardFormat.CredentialDataType.Best Then
+        If _cardFormat Is Nothing OrElse _cardFormat.FormatType <> CardFormatTypes.Best Then
             Throw New InvalidOperationException("You cannot encode this card type")
         End If
 
@@ -537,7 +537,7 @@ Public Class CredentialSettingsBySite
     Public Function GetCardEncodingData(incrementIssueCode As Boolean) As String
         Dim parentCredential As Credential = DirectCast(Parent, Credential)
         ' Checks the parent's current CardFormat, not the one cached in _cardFormat.
-        If parentCredential.CardFormat Is Nothing OrElse parentCredential.CardFormat.FormatType <> CardFormat.CredentialDataType.Best Then
+        If parentCredential.CardFormat Is Nothing OrElse parentCredential.CardFormat.FormatType <> CardFormatTypes.Best Then
             Throw New InvalidOperationException("You cannot encode this type of card")
         End If
         Return parentCredential.CardFormat.GetACTrackData(parentCredential, Me, incrementIssueCode)

@@ -463,7 +463,7 @@ Public Class DoorGroup
         Next
 
         ' Audit.
-        Dim uploadTransaction As New SystemTransaction(SystemTransactionType.Attempt, Utils.GetEnumResource(If(UnlockAll, PackageType.DisarmAll, PackageType.ArmAll)), New System.Collections.Generic.List(Of Object) From {Me}, Parent, "", Nothing)
+        Dim uploadTransaction As New SystemTransaction(SystemTransactionType.Attempt, Utils.GetEnumResource(If(UnlockAll, PackageType.DoorUnlockAll, PackageType.DoorLockAll)), New System.Collections.Generic.List(Of Object) From {Me}, Parent, "", Nothing)
         uploadTransaction.Save()
     End Sub
 
@@ -500,7 +500,7 @@ Public Class DoorGroup
         End If
 
         ' CUShort throws OverflowException for a timeout outside 0 to 65535, for example 70000.
-        EPlexIntegration.SendMultiSyncCommand(Thread.CurrentPrincipal, Doors, SyncType = EPlexSyncTypes.FullSync, CUShort(Timeout))
+        EPlexIntegration.SendMultiSyncCommand(Thread.CurrentPrincipal, Doors, SyncType = EPlexSyncTypes.Full, CUShort(Timeout))
 
         ' One audit entry per door, filed under the door's Parent.Parent rather than this group.
         For Each door As EPlexDoor In Doors

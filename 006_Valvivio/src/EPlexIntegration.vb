@@ -968,7 +968,7 @@ Partial Public NotInheritable Class EPlexIntegration
             bSettingsBufferPartOne(14) = 0
             bSettingsBufferPartOne(15) = 0
 
-            If door.Present3Mode <> EPlexPresent3Modes.None Then
+            If door.Present3Mode <> EPlexPresent3Modes.NotUsed Then
                 bSettingsBufferPartOne(14) = (bSettingsBufferPartOne(14) Or 1) ' Turn On Bit 0
                 bSettingsBufferPartOne(15) = CType(door.UnlockTime, Byte)
             End If

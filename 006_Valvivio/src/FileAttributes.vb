@@ -49,6 +49,21 @@ Public Class FileAttributes
         End Get
     End Property
 
+    Private Shared _assemblyProduct As String
+    ''' <summary>
+    ''' Returns the product name of the assembly, or its title where it names none.
+    ''' </summary>
+    Public Shared ReadOnly Property AssemblyProduct() As String
+        Get
+            If _assemblyProduct Is Nothing Then
+                Dim attributes() = Reflection.Assembly.GetExecutingAssembly().GetCustomAttributes(GetType(AssemblyProductAttribute), False)
+                If attributes.Length > 0 Then _assemblyProduct = DirectCast(attributes(0), AssemblyProductAttribute).Product
+                If String.IsNullOrEmpty(_assemblyProduct) Then _assemblyProduct = AssemblyTitle
+            End If
+            Return _assemblyProduct
+        End Get
+    End Property
+
 #End Region
 
 End Class

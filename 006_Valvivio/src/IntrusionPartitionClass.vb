@@ -167,9 +167,9 @@ Public Class IntrusionPartition
         'Returns the guid from the package sent.
         Dim packageGuid As Guid = Guid.Empty
 
-        ' When the panel is unreachable, Guid.Empty is returned without a permission check or a
+        ' When the database is unreachable, Guid.Empty is returned without a permission check or a
         ' log entry.
-        If Not CanConnect Then
+        If Not DAL.DatabaseState.CanConnect Then
             Return packageGuid
         End If
 
@@ -187,8 +187,8 @@ Public Class IntrusionPartition
         'Returns the guid from the package sent.
         Dim packageGuid As Guid = Guid.Empty
 
-        ' Same as Arm: Guid.Empty with no permission check or log when the panel is unreachable.
-        If Not CanConnect Then
+        ' Same as Arm: Guid.Empty with no permission check or log when the database is unreachable.
+        If Not DAL.DatabaseState.CanConnect Then
             Return packageGuid
         End If
 

@@ -18,6 +18,8 @@ Public Class LicenseList
         For Each l As License In Items
             AddHandler l.PropertyChanged, AddressOf ChildPropertyChangedHandler
         Next
+        AddHandler DAL.License.LicenseAdded, AddressOf LicenseAdded
+        AddHandler DAL.License.LicenseRemoved, AddressOf LicenseRemoved
     End Sub
 
     Private Sub ChildPropertyChangedHandler(sender As Object, e As PropertyChangedEventArgs)
@@ -35,24 +37,60 @@ Public Class LicenseList
     End Function
 
     ''' <summary>
-    ''' Reloads the rows; licenses added since are appended and those whose row is gone are removed.
+    ''' Reloads the rows (keeping pending edits when asked); licenses the reload adds or removes
+    ''' reach the list through DAL.License's LicenseAdded and LicenseRemoved events.
     ''' </summary>
     Public Sub Refresh(Optional keepChanges As Boolean = False)
-        DAL.License.Populate(keepChanges)
-        Dim current As List(Of License) = If(_additional, DAL.License.GetAdditionalLicenses(), DAL.License.GetLicenses()).ToList()
-        For Each l As License In Items.ToList()
-            If Not current.Any(Function(c) c.ID = l.ID) Then
-                RemoveHandler l.PropertyChanged, AddressOf ChildPropertyChangedHandler
-                Remove(l)
+        If DbExtensions.DatabaseState.CanConnect Then
+            Dim modifiedItems As New List(Of Guid)
+            If keepChanges Then
+                For Each l As License In Items
+                    If l.WasModified Then modifiedItems.Add(l.ID)
+                Next
             End If
-        Next
-        For Each l As License In current
-            If Not Items.Any(Function(i) i.ID = l.ID) Then
-                AddHandler l.PropertyChanged, AddressOf ChildPropertyChangedHandler
-                Add(l)
-            End If
-        Next
+
+            Dim maxRowVersion As Long = DAL.License.GetMaxRowVersion()
+            DAL.License.Populate(keepChanges, modifiedItems)
+
+            For Each l As License In Items
+                l.CheckForChanges(maxRowVersion)
+            Next
+        End If
     End Sub
+
+    Private Sub LicenseAdded(row As DataRow)
+        If BelongsHere(CType(row("LicenseType"), LicenseType)) AndAlso Not Items.Any(Function(l) l.ID = CType(row("ID"), Guid)) Then
+            Dim added As New License(row)
+            AddHandler added.PropertyChanged, AddressOf ChildPropertyChangedHandler
+            Add(added)
+        End If
+    End Sub
+
+    Private Sub LicenseRemoved(id As Guid)
+        Dim removed As License = Items.FirstOrDefault(Function(l) l.ID = id)
+        If removed IsNot Nothing Then
+            RemoveHandler removed.PropertyChanged, AddressOf ChildPropertyChangedHandler
+            Remove(removed)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Whether a license of this type is one of this list's: the types DAL.License.GetLicenses or
+    ''' GetAdditionalLicenses select.
+    ''' </summary>
+    Private Function BelongsHere(type As LicenseType) As Boolean
+        Select Case type
+            Case LicenseType.AdditionalSingleClient, LicenseType.AdditionalFivePackClient, LicenseType.AdditionalTenPackClient,
+                 LicenseType.EnterpriseSingleClient, LicenseType.EnterpriseFivePackClient, LicenseType.EnterpriseTenPackClient,
+                 LicenseType.ReverseNetworkSingle, LicenseType.ReverseNetworkFivePack, LicenseType.ReverseNetworkTenPack
+                Return _additional
+            Case LicenseType.Basic, LicenseType.Enterprise, LicenseType.Web, LicenseType.Video, LicenseType.SDK, LicenseType.ActiveDirectory,
+                 LicenseType.Intrusion, LicenseType.CardScanning, LicenseType.FullSQL, LicenseType.EnhancedLockdown, LicenseType.VirtualElevator
+                Return Not _additional
+            Case Else
+                Return False
+        End Select
+    End Function
 
     Friend Sub Save(transaction As DbTransaction)
         For Each l As License In Items

@@ -54,7 +54,14 @@ Public Class PersonOptionalFieldList
     ''' <summary>
     ''' Adds an empty value of the given field.
     ''' </summary>
-    Friend Function Create(ByVal field As OptionalField) As PersonOptionalField
+    ''' <summary>
+    ''' The value of the given field, or Nothing when the person has none.
+    ''' </summary>
+    Public Function GetPersonOptionalField(ByVal field As OptionalField) As PersonOptionalField
+        Return Items.FirstOrDefault(Function(x) Object.Equals(x.OptionalField, field))
+    End Function
+
+    Public Function Create(ByVal field As OptionalField) As PersonOptionalField
         Dim item = If(_site Is Nothing, New PersonOptionalField(_person, field, _workingTable), New PersonOptionalField(_person, field, _site, _workingTable))
         AddHandler item.PropertyChanged, AddressOf ItemPropertyChanged
         Items.Add(item)

@@ -337,4 +337,12 @@ Public Class Utils
         Return String.Format("{0} {1}", DateTimeFormatInfo.CurrentInfo.ShortDatePattern, Regex.Replace(DateTimeFormatInfo.CurrentInfo.LongTimePattern, "(:ss|:s)", "$1.fff"))
     End Function
 
+    ''' <summary>
+    ''' Adds a parameter of the given type (and size, when one is given) holding the value to a
+    ''' command's parameters.
+    ''' </summary>
+    Friend Shared Sub AddWithValue(parameters As DbParameterCollection, name As String, value As Object, type As DbDataType, Optional size As Integer = 0)
+        parameters.Add(If(size > 0, DAL.Common.CreateParameterWithValue(name, type, size, value), DAL.Common.CreateParameterWithValue(name, type, value)))
+    End Sub
+
 End Class

@@ -765,7 +765,7 @@ Public Class ValvivioPrincipal : Inherits UniqueBase : Implements IPrincipal
     ''' to one of the roles in the checkRoles parameter
     ''' array.</returns>
     ''' <remarks></remarks>
-    Public Shared Function IsInAllRoles(checkRoles() As String) As Boolean
+    Public Shared Function IsInAllRoles(ParamArray checkRoles() As String) As Boolean
         If checkRoles Is Nothing Then
             Return False
         End If

@@ -1,6 +1,6 @@
 // Stand-in for SolusCommunicationLibrary: the KC panel commands that 006's Comms builds and
 // serializes into server packages. The panels' own wire format is not known here; a command
-// serializes plainly as its command type (2 bytes, little-endian) followed by its fields in
+// serializes plainly as its command type (2 bytes, little-endian), the panel's MAC address (text), then its fields in
 // declaration order (numbers little-endian, text as a length byte and ASCII).
 using System;
 using System.IO;
@@ -22,12 +22,16 @@ namespace SolusCommunicationLibrary.Commands
         /// <summary>The package type the command travels under.</summary>
         public int CommandType { get; }
 
+        /// <summary>The MAC address of the panel the command is for.</summary>
+        public string DeviceMacAddress { get; set; }
+
         public byte[] Serialize()
         {
             using (var ms = new MemoryStream())
             using (var w = new BinaryWriter(ms, Encoding.ASCII))
             {
                 w.Write((ushort)CommandType);
+                WriteText(w, DeviceMacAddress);
                 WriteFields(w);
                 w.Flush();
                 return ms.ToArray();

@@ -16,7 +16,8 @@ Public Class PanelProtocolTests
     End Function
 
     Private Sub SetPanel(type As Integer, account As String)
-        Dim icu = Activator.CreateInstance(ServiceType.GetNestedType("ICUListType"))
+        ' Held as ValueType, so the fields are set on this one box and not on copies of it.
+        Dim icu As ValueType = CType(Activator.CreateInstance(ServiceType.GetNestedType("ICUListType")), ValueType)
         icu.GetType().GetField("Type").SetValue(icu, type)
         icu.GetType().GetField("AccountNumber").SetValue(icu, account)
         Dim list = Array.CreateInstance(icu.GetType(), 1)
@@ -115,7 +116,7 @@ Public Class PanelProtocolTests
         listener.Start()
         Try
             SetPanel(11, "  123")
-            Dim icu = CType(Field("ICUL").GetValue(Nothing), Array).GetValue(0)
+            Dim icu As ValueType = CType(CType(Field("ICUL").GetValue(Nothing), Array).GetValue(0), ValueType)
             icu.GetType().GetField("IP").SetValue(icu, "127.0.0.1")
             icu.GetType().GetField("Port").SetValue(icu, CType(listener.LocalEndpoint, IPEndPoint).Port)
             Field("Socket").SetValue(Nothing, New Chilkat.Socket())

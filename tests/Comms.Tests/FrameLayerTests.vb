@@ -76,6 +76,25 @@ Public Class FrameLayerTests
     End Sub
 
     <Fact>
+    Public Sub GetTransFetchesWaitingTransactionsAndAcknowledgesThem()
+        ' The panel reports a waiting transaction, sends it on request, takes the ack (no answer)
+        ' and then reports nothing waiting.
+        Dim record = ChrW(1) & ChrW(2) & ChrW(3) & New String("A"c, 30)
+        Using panel As New LoopbackPanel(LoopbackPanel.Frame(ChrW(144) & "FT"), LoopbackPanel.Frame(ChrW(8) & record), {}, LoopbackPanel.Frame(ChrW(144) & "FF"))
+            Dim service As New ValvivioBrivoNo()
+            panel.Attach(GetType(ValvivioBrivoNo))
+            Dim acuList() As ACUListType = {New ACUListType With {.ID = Guid.NewGuid(), .Serial = "ABC1234", .ACUConnectionType = 1, .ACUIP = "127.0.0.1", .ACUPort = panel.Port, .ACUStatus = 3, .TransactionLength = 33}}
+            service.GetTrans(Guid.NewGuid(), acuList)
+
+            Assert.Equal(4, panel.FramesReceived)
+            Dim sent = panel.SentText()
+            ' CHECK_STATUS (144), TRANS_REQ (8), TRANS_ACK (149), CHECK_STATUS, each after the serial.
+            Assert.Equal({144, 8, 149, 144}, sent.Split({ChrW(16) & ChrW(2) & "ABC1234"}, StringSplitOptions.None).Skip(1).Select(Function(f) AscW(f(0))).ToArray())
+            Assert.False(acuList(0).HasTransactions)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AssembleTransNewTakesTheRecordsOneTransactionLengthAtATime()
         ' Without a database each record fails its lookups, is logged and is passed back whole.
         Dim service As New ValvivioBrivoNo()

@@ -22,9 +22,15 @@ Friend Class LoopbackPanel
     End Sub
 
     ' Connects the service's thread-static link (as OpenNICPort leaves it) to this panel.
+    ReadOnly Property Port As Integer
+        Get
+            Return CType(_listener.LocalEndpoint, IPEndPoint).Port
+        End Get
+    End Property
+
     Sub Attach(serviceType As Type)
         Dim sock As New Chilkat.Socket With {.MaxReadIdleMs = 150, .MaxSendIdleMs = 1000}
-        sock.Connect("127.0.0.1", CType(_listener.LocalEndpoint, IPEndPoint).Port, False, 2000)
+        sock.Connect("127.0.0.1", Port, False, 2000)
         _client = _listener.AcceptTcpClient()
         SetShared(serviceType, "Socket", sock)
         SetShared(serviceType, "usingnic", True)
@@ -46,7 +52,7 @@ Friend Class LoopbackPanel
                             FramesReceived += 1
                             If _replies.Count > 0 Then
                                 Dim r = _replies.Dequeue()
-                                _client.GetStream().Write(r, 0, r.Length)
+                                If r.Length > 0 Then _client.GetStream().Write(r, 0, r.Length)
                             End If
                         End If
                     Next
@@ -76,6 +82,16 @@ Friend Class LoopbackPanel
     ' The panel's answer to a command: 149, 16, 2, then the result code, padded to 10 bytes.
     Shared Function AckReply(code As Char) As Byte()
         Return {149, 16, 2, CByte(AscW(code)), 0, 0, 0, 16, 3, 0}
+    End Function
+
+    ' A reply frame as a panel sends it: 16, 2, the data, 16, 3, the length through 16, 3 and the
+    ' byte sum through the length, both low byte first.
+    Shared Function Frame(data As String) As Byte()
+        Dim body = Bytes(ChrW(16) & ChrW(2) & data & ChrW(16) & ChrW(3)).ToList()
+        body.AddRange({CByte(body.Count Mod 256), CByte(body.Count \ 256)})
+        Dim sum = body.Sum(Function(b) CInt(b))
+        body.AddRange({CByte(sum Mod 256), CByte(sum \ 256)})
+        Return body.ToArray()
     End Function
 
     Shared Function Bytes(s As String) As Byte()

@@ -2,9 +2,9 @@ Imports System.Reflection
 Imports VistaDB.Provider
 
 ''' <summary>
-''' The lock export file: BestExport creates it, runs its schema script, writes the tables and
-''' reads it back. The database query (GetBestExport) needs SQL Server, so the test hands
-''' ExportBest the data set that query would build.
+''' The lock export file: BestExport creates it, writes the tables and reads it back. The
+''' database query (GetBestExport) and the export's audit record need SQL Server, so the test runs
+''' the embedded schema script itself and hands ExportBest the data set that query would build.
 ''' </summary>
 Public Class BestExportTests
 
@@ -17,7 +17,14 @@ Public Class BestExportTests
         export.GetField("BestDatabaseLocation", Flags).SetValue(Nothing, path)
         export.GetField("SiteName", Flags).SetValue(Nothing, "NORTH")
         export.GetMethod("CreateBestDatabase", Flags).Invoke(Nothing, Nothing)
-        export.GetMethod("ExecuteBestScript", Flags).Invoke(Nothing, {"North"})
+        Dim password = Crypto.HashPassword(DAL.Common.BestPassword, "NORTH")
+        Using script As New IO.StreamReader(export.Assembly.GetManifestResourceStream("Valvivio.BestScriptFile.vsql5")),
+              connection As New VistaDBConnection($"Data Source={path};Password={password};")
+            connection.Open()
+            Using command As New VistaDBCommand(script.ReadToEnd(), connection)
+                command.ExecuteNonQuery()
+            End Using
+        End Using
 
         Dim siteID = Guid.NewGuid()
         Dim ds As New DataSet()
@@ -40,7 +47,7 @@ Public Class BestExportTests
         Assert.True(CBool(export.GetMethod("ExportBest", Flags).Invoke(Nothing, {ds})))
 
         Assert.False(DAL.BestExport.HasHistory(path, "NORTH"))
-        Using connection As New VistaDBConnection($"Data Source={path};Password={Crypto.HashPassword(DAL.Common.BestPassword, "NORTH")};")
+        Using connection As New VistaDBConnection($"Data Source={path};Password={password};")
             connection.Open()
             Using command As New VistaDBCommand("SELECT COUNT(*) FROM [TimeZone] WHERE TimeZone_ID = 4000", connection)
                 Assert.Equal(2L, CLng(command.ExecuteScalar()))

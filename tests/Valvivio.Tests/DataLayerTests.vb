@@ -78,6 +78,20 @@ Public Class DataLayerTests
         Assert.Equal(0, TimestampOperators.Compare(New Byte() {0, 0, 0, 0, 0, 0, 0, 255}, 255L))
     End Sub
 
+    <Fact>
+    Public Sub DatabaseStateChangesAreRaisedOncePerChange()
+        Using tracker As New DatabaseStateTracker
+            Dim states As New List(Of DatabaseStateChangedEventArgs.DatabaseState)
+            AddHandler tracker.DatabaseStateChanged, Sub(sender, e) states.Add(e.CurrentState)
+
+            tracker.CanConnect = False
+            tracker.CanConnect = False
+            tracker.CanConnect = True
+
+            Assert.Equal("Unavailable Available", String.Join(" ", states))
+        End Using
+    End Sub
+
 End Class
 
 ''' <summary>Enum members read their display text from EnumResource through their LocalizedDescription key.</summary>

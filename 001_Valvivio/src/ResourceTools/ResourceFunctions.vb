@@ -10,12 +10,12 @@ Namespace ResourceTools
     ''' </summary>
     Public Module ResourceFunctions
 
-        Public Function GetResource(ByVal key As String) As String
-            Return CStr(LocalizationExtension.GetResource(key, Nothing))
+        Public Function GetResource(ByVal key As String, Optional ByVal resourceFile As String = Nothing) As String
+            Return CStr(LocalizationExtension.GetResource(key, resourceFile))
         End Function
 
-        Public Function GetEnumResource(ByVal key As String) As String
-            Return LocalizationExtension.GetEnumResource(key, Nothing)
+        Public Function GetEnumResource(ByVal key As String, Optional ByVal resourceFile As String = Nothing) As String
+            Return LocalizationExtension.GetEnumResource(key, resourceFile)
         End Function
 
     End Module

@@ -122,7 +122,7 @@ Friend Module Common
 #Region "Create Parameter"
 
     Friend Function CreateParameter(ByVal name As String, ByVal type As DbDataType) As DbParameter
-        Dim typ As SqlDbType
+        Dim typ As System.Data.SqlDbType
         'If the type is set to something that we need to do special processing for then handled here
         Select Case type
             Case DbDataType.Bit
@@ -474,6 +474,28 @@ Friend Module Common
     End Function
 
     ''' <summary>
+    ''' A command with its text and no connection yet; FillDataTable gives it one.
+    ''' </summary>
+    Friend Function GetNewCommand(ByVal commandText As String) As DbCommand
+        Return New SqlCommand(commandText) With {.CommandTimeout = _serverSettings.DatabaseCommandTimeout}
+    End Function
+
+    ''' <summary>
+    ''' Fills table with what command selects, on its own connection or, when it has none, on a new
+    ''' one that is closed again afterwards.
+    ''' </summary>
+    Friend Sub FillDataTable(ByVal command As DbCommand, ByVal table As DataTable)
+        If command.Connection Is Nothing Then
+            Using conn As DbConnection = GetNewConnection()
+                command.Connection = conn
+                GetNewDataAdapter(command).Fill(table)
+            End Using
+        Else
+            GetNewDataAdapter(command).Fill(table)
+        End If
+    End Sub
+
+    ''' <summary>
     ''' Manages creating a new Data Adapter properly based on the current DB provider.
     ''' </summary>
     ''' <returns></returns>
@@ -752,9 +774,9 @@ Friend Module Common
     End Function
 
     Friend Function GetSQLServer() As Server
-        Dim connection As SqlClient.SqlConnection = New SqlClient.SqlConnection(
-        String.Format(ConnectionString, _serverSettings.ServerName, _serverSettings.ServerInstance, _serverSettings.DatabaseUsername, _serverSettings.DatabasePassword, 0))
-        Dim srvConn As ServerConnection = New ServerConnection(connection)
+        ' SMO connects through its own SQL client, so it takes the server, login and database rather than a
+        ' System.Data connection.
+        Dim srvConn As ServerConnection = New ServerConnection(String.Format("{0}\{1}", _serverSettings.ServerName, _serverSettings.ServerInstance), _serverSettings.DatabaseUsername, _serverSettings.DatabasePassword) With {.DatabaseName = "Aurora", .EncryptConnection = False}
         Dim smoServer As Microsoft.SqlServer.Management.Smo.Server = New Microsoft.SqlServer.Management.Smo.Server(srvConn)
         smoServer.ConnectionContext.StatementTimeout = 0
         Return smoServer

@@ -78,7 +78,7 @@ Namespace DAL
                     ' When AppSettings.EPlexVisible is set, a last-seen Reader_ID may be an
                     ' EPlexDoor ID rather than a Reader ID. The door name is taken from whichever
                     ' table holds that ID.
-                    If AppSettings.EPlexVisible Then
+                    If Global.Valvivio.ApplicationSettings.AppSettings.EPlexVisible Then
                         commandText &= "(    CASE WHEN EXISTS (       SELECT * FROM Reader WHERE ID = PersonLastSeen.Reader_ID)    THEN        (SELECT Door.Name FROM Door INNER JOIN DoorReaders ON DoorReaders.Door_ID = Door.ID         INNER JOIN Reader ON Reader.ID = DoorReaders.Reader_ID         WHERE Reader.ID = PersonLastSeen.Reader_ID)" &
                              "    ELSE (SELECT Name FROM EPlexDoor WHERE ID = PersonLastSeen.Reader_ID)  END) AS DoorName, "
 
@@ -152,7 +152,7 @@ Namespace DAL
 
                     Dim commandText As String = "SELECT DISTINCT Person.ID, Person.Surname, Person.MiddleName, Person.GivenName, Person.IsActive, PersonLastSeen.LastSeen, "
 
-                    If AppSettings.EPlexVisible Then
+                    If Global.Valvivio.ApplicationSettings.AppSettings.EPlexVisible Then
                         commandText = commandText & "(   CASE WHEN EXISTS (       SELECT * FROM Reader WHERE ID = PersonLastSeen.Reader_ID)    THEN        (SELECT Door.Name FROM Door INNER JOIN DoorReaders ON DoorReaders.Door_ID = Door.ID         INNER JOIN Reader ON Reader.ID = DoorReaders.Reader_ID         WHERE Reader.ID = PersonLastSeen.Reader_ID)    ELSE (SELECT Name FROM EPlexDoor WHERE ID = PersonLastSeen.Reader_ID)  END) AS ReaderName, "
                     Else
                         commandText = commandText & "(SELECT Door.Name FROM Door INNER JOIN DoorReaders ON DoorReaders.Door_ID = Door.ID     INNER JOIN Reader ON Reader.ID = DoorReaders.Reader_ID     WHERE Reader.ID = PersonLastSeen.Reader_ID) AS ReaderName, "

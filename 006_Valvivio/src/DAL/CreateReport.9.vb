@@ -405,7 +405,7 @@ Namespace DAL
           ' EPlexVisible is set. This block sits inside the doors check, so GALEPlex is filled
           ' only when doors or door schedules are also selected. With doorGALsSelected alone, the
           ' output gets GALGroups and GALReaders but not GALEPlex.
-          If AppSettings.EPlexVisible Then
+          If Global.Valvivio.ApplicationSettings.AppSettings.EPlexVisible Then
             If doorsSelected Then
               Using cmd As DbCommand = Common.GetNewCommand(EPLEXDOOR_SQL, cn)
                 cmd.Parameters.Add(Common.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, siteID))
@@ -444,7 +444,7 @@ Namespace DAL
 
           ' Best data follows the same gating. BestDoors, BestDoorGroupSchedules and GALBest need
           ' BestVisible, and GALBest also needs doors or door schedules to be selected.
-          If AppSettings.BestVisible Then
+          If Global.Valvivio.ApplicationSettings.AppSettings.BestVisible Then
             If doorsSelected Then
               Using cmd As DbCommand = Common.GetNewCommand(BESTDOORS_SQL, cn)
                 cmd.Parameters.Add(Common.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, siteID))

@@ -1779,7 +1779,7 @@ Friend Class DatabaseMaintenance
 						Using dbDataReader As DbDataReader = dbCommand.ExecuteReader
 							If dbDataReader.HasRows AndAlso dbDataReader.Read Then
 								imageBytes = CType(dbDataReader.Item("Contents"), Byte())
-								imageFormat = ValvivioImage.GetImageFormat(CType(dbDataReader.Item("Extension"), Enums.ImageExtension))
+								imageFormat = Global.Valvivio.ValvivioImage.GetImageFormat(CType(dbDataReader.Item("Extension"), Enums.ImageExtension))
 								If imageFormat Is Nothing Then
 									imageFormat = Imaging.ImageFormat.Png
 								End If
@@ -1789,7 +1789,7 @@ Friend Class DatabaseMaintenance
 
 					' resize the image
 					Try
-						Dim resizedImage As Byte() = ValvivioImage.ResizeImage(imageBytes, targetImageSize, imageFormat)
+						Dim resizedImage As Byte() = Global.Valvivio.ValvivioImage.ResizeImage(imageBytes, targetImageSize, imageFormat)
 						If Not resizedImage Is Nothing Then
 
 							' update the database to resized image

@@ -1,8 +1,11 @@
 Namespace Enums
 	''' <summary>
-	''' Values start at 1. Zero matches no member, yet it is what an unset field holds.
+	''' Scheduled tasks are numbered from 1; 0 is the manual backup and restore task.
 	''' </summary>
 	Public Enum ScheduleType
+		''' <summary>The manual backup and restore task (ScheduledTask Type 0, DatabaseMaintenance.ManualBackupID).</summary>
+		<LocalizedDescription("RestoreDatabase", GetType(My.Resources.EnumResource))>
+		RestoreDatabase = 0
 
 		<LocalizedDescription("DatabaseBackup", GetType(My.Resources.EnumResource))>
 		DatabaseBackup = 1

@@ -1,8 +1,11 @@
 Namespace Enums
+''' <summary>
+''' Stored in Holiday.RecurrenceMode: 0 falls on its date once, 1 on the same month and day every
+''' year, 2 on a pattern (no date), as the comms services read them.
+''' </summary>
 Public Enum HolidayRecurrenceMode
-    ''' <summary>A stored 0 is read as Annually, as SiteHoliday does.</summary>
-    Annually = 0
-    Once = 1
+    Once = 0
+    Annually = 1
     AnnuallyBasedOnPattern = 2
     ByDate = 3
     OnlyOnce = Once

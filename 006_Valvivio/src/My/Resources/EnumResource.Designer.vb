@@ -25,7 +25,7 @@ Namespace My.Resources
         Public Shared ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
             Get
                 If Object.ReferenceEquals(resourceMan, Nothing) Then
-                    Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager("Valvivio.EnumResource", GetType(EnumResource).Assembly)
+                    Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager("Valvivio.EnumResource", GetType(EnumResource).Assembly) With {.IgnoreCase = True}
                     resourceMan = temp
                 End If
                 Return resourceMan

@@ -11,14 +11,14 @@ Imports System.Data.Common
 Imports GalriVex.DAL
 Imports GalriVex.DAL.Common
 
-Partial Class Service1
-    Inherits System.ServiceProcess.ServiceBase
+Partial Friend Class Credential
 
     ''' <summary>
     ''' Builds one card record for the panel, where each character holds one byte value from 0 to
     ''' 255.
     ''' </summary>
-    Public Function Create17ByteCardFormatString(ByVal r As DataRow, ByVal Site_ID As Guid, ByVal SerialNumber As String, ByVal Deleteing As Boolean, ByVal CardCountDownEnabled As Boolean, ByVal Panel_TimeZone As String) As String
+    Friend Shared Function Create17ByteCardFormatString(ByVal r As DataRow, ByVal Site_ID As Guid, ByVal SerialNumber As String, ByVal Deleteing As Boolean, ByVal CardCountDownEnabled As Boolean, ByVal Panel_TimeZone As String) As String
+        Dim command As DbCommand, adapter As DbDataAdapter = GetNewDataAdapter()
         Dim CreatedString As String = Nothing
         Dim i As Integer
         Dim AccessLevel1 As Byte = 0

@@ -1,6 +1,6 @@
-Imports Comms.Enums
+Imports Valvivio.Enums
 
-Class OutputModuleColumn
+Public Class OutputModuleColumn
 
     Public Property OutputModuleType As OutputModuleTypes
     ''' <summary>

@@ -1,4 +1,4 @@
-Imports Comms.Enums
+Imports Valvivio.Enums
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.IO
@@ -7,7 +7,7 @@ Imports System.IO
 ''' Builds one comma-separated line per access event from the configured columns, and sends it over
 ''' UDP, appends it to a file, or both.
 ''' </summary>
-Class OutputModule
+Public Class OutputModule
 
     Private _columns As List(Of OutputModuleColumn)
     Private _outputFilePath As String
@@ -45,6 +45,28 @@ Class OutputModule
                 Not String.IsNullOrWhiteSpace(UDPLocalIPAddress) AndAlso
                 UDPLocalPort <> -1
             )
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The panel events (comms error 99, connection lost 98, restored 97) go out whenever an
+    ''' output is configured, as every other event does.
+    ''' </summary>
+    ReadOnly Property PanelCommError As Boolean
+        Get
+            Return UDPOutput OrElse Not String.IsNullOrWhiteSpace(OutputFilePath)
+        End Get
+    End Property
+
+    ReadOnly Property PanelConnectionLost As Boolean
+        Get
+            Return PanelCommError
+        End Get
+    End Property
+
+    ReadOnly Property PanelConnectionRestored As Boolean
+        Get
+            Return PanelCommError
         End Get
     End Property
 
