@@ -11,8 +11,8 @@ Namespace Aurora_Update_Process
 
         ''' <summary>Resource name and the file it is written to.</summary>
         Friend Shared ReadOnly ProgramFiles As String(,) = {
-            {"AuroraBaseClassLibrary", "Valvivio.dll"},
-            {"AuroraClientEXE", "Valvivio.exe"},
+            {"AuroraBaseClassLibrary", "BaseClassLibrary.dll"},
+            {"AuroraClientEXE", "Aurora.exe"},
             {"AuroraStandardComms", "Comms.exe"},
             {"AuroraReverseComms", "GalriVex.exe"},
             {"JallaTra", "JallaTra.dll"},
