@@ -1,7 +1,7 @@
 Namespace Enums
 
     ''' <summary>
-    ''' The kind of communication server a Comms object runs as. JallaTra runs as VirtualElevator;
+    ''' The kind of communication server a Comms object runs as. This library runs as VirtualElevator;
     ''' Reverse and Default are the reverse-networking and normal K32/K8 paths.
     ''' </summary>
     Public Enum CommsType

@@ -66,6 +66,13 @@ Public Class FrameLayerTests
             Assert.Equal(2, err)
             Assert.Null(data)
 
+            ' The door bulk lock/unlock frame doubles a data byte of 16 and still checks out.
+            panel.Send(LoopbackPanel.Bytes(service.gsAssembleDataPackageDoorBulkLockUnlock("ABC1234", 16, 1)))
+            service.ReceiveDataPkg(data, chk, err)
+            service.VerifyData(data, chk, AscW("A"c), err)
+            Assert.Equal(0, err)
+            Assert.Equal("BC1234" & ChrW(157) & ChrW(16) & ChrW(1), data)
+
             ' A bad checksum is refused.
             panel.Send(LoopbackPanel.Bytes(badChecksum))
             service.ReceiveDataPkg(data, chk, err)
