@@ -1,6 +1,5 @@
 Imports System.Data.SqlClient
 Imports System.ComponentModel
-Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Data
 Imports System.Windows.Input
@@ -218,17 +217,17 @@ Public Class GuestRoomSearch
 
     ' The previous override cursor is kept, so an outer wait cursor is restored rather than
     ' cleared.
-    Dim showWaitCursor As Cursor = Input.Mouse.OverrideCursor
+    Dim showWaitCursor As Cursor = Mouse.OverrideCursor
 
     '  Inform the user that the request is being processed
-    Input.Mouse.OverrideCursor = Cursors.Wait
+    Mouse.OverrideCursor = Cursors.Wait
 
     If Not view Is Nothing Then
       view.Refresh()
     End If
 
     '  Restore the mouse setting
-    Input.Mouse.OverrideCursor = showWaitCursor
+    Mouse.OverrideCursor = showWaitCursor
 
   End Sub
 

@@ -157,18 +157,18 @@ Partial Friend Class ValvivioBrivoNo
                 "END " &
                 "CLOSE PanelCursor " &
                 "DEALLOCATE PanelCursor"
-            Using connection As System.Data.Common.DbConnection = DAL.Common.GetNewConnection()
-                Using command As System.Data.Common.DbCommand = DAL.Common.GetNewCommand(sql, connection)
-                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, CommsID))
+            Using connection As System.Data.Common.DbConnection = Common.GetNewConnection()
+                Using command As System.Data.Common.DbCommand = Common.GetNewCommand(sql, connection)
+                    command.Parameters.Add(Common.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, CommsID))
                     connection.Open()
                     command.ExecuteNonQuery()
                     connection.Close()
                 End Using
             End Using
-            Using connection As System.Data.Common.DbConnection = DAL.Common.GetNewConnection()
+            Using connection As System.Data.Common.DbConnection = Common.GetNewConnection()
                 ' History older than 24 hours is removed, measured against the database server's
                 ' UTC clock.
-                Using command As System.Data.Common.DbCommand = DAL.Common.GetNewCommand("DELETE FROM ServerPackageHistory WHERE DateCreated < DATEADD(Hour, -24, GETUTCDATE());", connection)
+                Using command As System.Data.Common.DbCommand = Common.GetNewCommand("DELETE FROM ServerPackageHistory WHERE DateCreated < DATEADD(Hour, -24, GETUTCDATE());", connection)
                     connection.Open()
                     command.ExecuteNonQuery()
                     connection.Close()
