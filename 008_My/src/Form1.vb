@@ -12,15 +12,22 @@ Namespace Aurora_Update_Process
         ''' <summary>Resource name and the file it is written to.</summary>
         Friend Shared ReadOnly ProgramFiles As String(,) = {
             {"AuroraBaseClassLibrary", "BaseClassLibrary.dll"},
-            {"AuroraClientEXE", "Aurora.exe"},
-            {"AuroraStandardComms", "Comms.exe"},
-            {"AuroraReverseComms", "GalriVex.exe"},
             {"JallaTra", "JallaTra.dll"},
+            {"Aurora_Virtual_Elevator_Communications", "ElevatorCommsService.exe"},
             {"AuroraDSCComms", "AuroraIntrusionComms.exe"},
             {"AuroraDBMaintenance", "AuroraDatabaseMaintenance.exe"},
             {"AuroraAgent", "AuroraAgent.exe"},
+            {"Valvivio_Cryptography", "Valvivio.Cryptography.dll"},
+            {"Device_ClientService", "Symelor.Lodging.Device.ClientService.exe"},
+            {"Symelor_DeviceMessage_Lib", "Symelor.Framework.DeviceMessage.Lib.dll"},
+            {"Symelor_Lodging_Common_Encoding", "Symelor.Lodging.Common.Encoding.dll"},
+            {"Symelor_Lodging_Common_SignalR", "Symelor.Lodging.Common.SignalR.dll"},
+            {"Symelor_Lodging_Common_Logging", "Symelor.Lodging.Common.Logging.dll"},
+            {"Symelor_Lodging_Mifare_Common", "Symelor.Lodging.Mifare.Common.dll"},
             {"Symelor_Serialization_Helper", "Symelor.Serialization.dll"},
-            {"Symelor_Lodging_Mifare_Common", "Symelor.Lodging.Mifare.Common.dll"}}
+            {"Symelor_USBDevices_Lib", "Symelor.Framework.USBDevices.Lib.dll"},
+            {"usbLib", "usblib.HID.dll"},
+            {"WirelessTools", "Symelor.Wireless.BLayer.WirelessTools.dll"}}
 
         Private ReadOnly StatusList As New ListBox With {.Dock = DockStyle.Fill}
 
