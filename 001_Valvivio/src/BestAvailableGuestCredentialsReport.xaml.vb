@@ -24,7 +24,7 @@ Public Class BestAvailableGuestCredentialsReport
         RunReportButton.Focus()
     End Sub
 
-    Private Sub SiteComboBox_SelectionChanged(sender As Object, e As Controls.SelectionChangedEventArgs) _
+    Private Sub SiteComboBox_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) _
         Handles SiteComboBox.SelectionChanged
         GetBestDoors()
     End Sub

@@ -20,7 +20,7 @@ Public Class BestAvailableGuestRangesReport
         RunReportButton.Focus()
     End Sub
 
-    Private Sub SiteComboBox_SelectionChanged(sender As Object, e As Controls.SelectionChangedEventArgs) _
+    Private Sub SiteComboBox_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) _
         Handles SiteComboBox.SelectionChanged
         GetBestAvailableGuestRanges()
     End Sub

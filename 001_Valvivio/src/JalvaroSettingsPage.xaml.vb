@@ -35,7 +35,7 @@ Public Class JalvaroSettingsPage
     ''' </summary>
     ''' <value>The page manager that is shared amongst all instances of <see cref="AuroraSetupControl"/> objects.</value>
     ''' <returns>An <see cref="AuroraSetupPageManager"/> object.</returns>
-    Public ReadOnly Property PageManager() As AuroraSetupPageManager
+    Public ReadOnly Property PageManager() As AuroraSetupPageManager Implements IAuroraSetupControl.PageManager
         Get
             Return _pageManager
         End Get
@@ -110,7 +110,7 @@ Public Class JalvaroSettingsPage
     ''' <summary>
     ''' Saves the Jalvaro settings of the selected site.
     ''' </summary>
-    Public Function Save() As Boolean
+    Public Function Save() As Boolean Implements IAuroraSetupControl.Save
         ' Having nothing to save is reported as False, the same as a failed save.
         If ButtonGrid.DataContext Is Nothing Then Return False
         Dim siteData As JalvaroSettingsBySite = TryCast(ButtonGrid.DataContext, JalvaroSettingsBySite)
@@ -191,7 +191,7 @@ Public Class JalvaroSettingsPage
     ''' <summary>
     ''' Refreshes the model item with the changes from the database.
     ''' </summary>
-    Public Sub Refresh()
+    Public Sub Refresh() Implements IAuroraSetupControl.Refresh
         Dim siteData As JalvaroSettingsBySite = TryCast(ButtonGrid.DataContext, JalvaroSettingsBySite)
         If siteData IsNot Nothing Then siteData.Refresh(True)
     End Sub
@@ -200,7 +200,7 @@ Public Class JalvaroSettingsPage
     ''' Asks for confirmation before exiting.
     ''' </summary>
     ''' <returns><c>true</c> if okay to exit or no changes were made; <c>false</c> otherwise.</returns>
-    Public Function ConfirmExit() As Boolean
+    Public Function ConfirmExit() As Boolean Implements IAuroraSetupControl.ConfirmExit
         Dim result As Boolean = True
         ' With no site data there is nothing to lose, so leaving is allowed.
         If ButtonGrid.DataContext Is Nothing Then Return result

@@ -18,7 +18,6 @@ Partial Public Class TransactionReportPage
 
 #End Region
 
-    Protected Overridable Property WaitTimer As System.Timers.Timer
 
 #Region "Controls"
 #End Region

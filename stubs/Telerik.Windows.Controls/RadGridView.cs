@@ -1,4 +1,6 @@
 // Stand-in for Telerik UI for WPF: RadGridView on WPF's DataGrid, with the members 001 calls.
+using System;
+using System.Collections;
 using System.Windows;
 using System.Windows.Controls;
 
@@ -12,6 +14,19 @@ namespace Telerik.Windows.Controls
         None
     }
 
+    public class SelectionChangeEventArgs : EventArgs
+    {
+        public SelectionChangeEventArgs(IList addedItems, IList removedItems)
+        {
+            AddedItems = addedItems;
+            RemovedItems = removedItems;
+        }
+
+        public IList AddedItems { get; private set; }
+
+        public IList RemovedItems { get; private set; }
+    }
+
     public class RadGridView : DataGrid
     {
         public static readonly DependencyProperty ValidatesOnDataErrorsProperty =
@@ -22,6 +37,35 @@ namespace Telerik.Windows.Controls
         {
             get { return (GridViewValidationMode)GetValue(ValidatesOnDataErrorsProperty); }
             set { SetValue(ValidatesOnDataErrorsProperty, value); }
+        }
+
+        public bool ShowGroupPanel { get; set; } = true;
+
+        public bool ShowInsertRow { get; set; }
+
+        public bool ShowSearchPanel { get; set; }
+
+        public bool CanUserInsertRows
+        {
+            get { return CanUserAddRows; }
+            set { CanUserAddRows = value; }
+        }
+        /// <summary>Raised after the grid's selection changes, with the added and removed items.</summary>
+        public new event EventHandler<SelectionChangeEventArgs> SelectionChanged;
+
+        /// <summary>Raised once the grid has taken a new ItemsSource.</summary>
+        public event EventHandler<EventArgs> DataLoaded;
+
+        protected override void OnSelectionChanged(SelectionChangedEventArgs e)
+        {
+            base.OnSelectionChanged(e);
+            if (e.OriginalSource == this && SelectionChanged != null) SelectionChanged(this, new SelectionChangeEventArgs(e.AddedItems, e.RemovedItems));
+        }
+
+        protected override void OnItemsSourceChanged(IEnumerable oldValue, IEnumerable newValue)
+        {
+            base.OnItemsSourceChanged(oldValue, newValue);
+            if (DataLoaded != null) DataLoaded(this, EventArgs.Empty);
         }
     }
 }
