@@ -12,6 +12,8 @@ Namespace Aurora_Update_Process
         ''' <summary>Resource name and the file it is written to.</summary>
         Friend Shared ReadOnly ProgramFiles As String(,) = {
             {"AuroraBaseClassLibrary", "BaseClassLibrary.dll"},
+            {"AuroraStandardComms", "Comms.exe"},
+            {"AuroraReverseComms", "GalriVex.exe"},
             {"JallaTra", "JallaTra.dll"},
             {"Aurora_Virtual_Elevator_Communications", "ElevatorCommsService.exe"},
             {"AuroraDSCComms", "AuroraIntrusionComms.exe"},
