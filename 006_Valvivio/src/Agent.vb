@@ -18,6 +18,7 @@ Public NotInheritable Class Agent
 
     Private Shared ReadOnly _escalated As New HashSet(Of String)
     Private Shared ReadOnly _alarmWatchRun As New Dictionary(Of Guid, Date)
+    Private Shared _alarmWatchSeeding As Boolean
 
     Private Sub New()
     End Sub
@@ -311,7 +312,7 @@ Public NotInheritable Class Agent
                     While reader.Read()
                         Dim siteID = CType(reader("Site_ID"), Guid), latest = CDate(reader("Latest"))
                         If Not _alarmWatchRun.ContainsKey(siteID) OrElse _alarmWatchRun(siteID) < latest Then
-                            If _alarmWatchRun.ContainsKey(siteID) Then due.Add(siteID)
+                            If Not _alarmWatchSeeding Then due.Add(siteID)
                             _alarmWatchRun(siteID) = latest
                         End If
                     End While
@@ -329,7 +330,12 @@ Public NotInheritable Class Agent
     ''' <summary>Forgets the transactions seen so far, so alarm-watch reports start from now.</summary>
     Public Shared Sub RemoveAllPendingAlarmWatch()
         _alarmWatchRun.Clear()
-        HasAlarmWatchReportToRun()
+        _alarmWatchSeeding = True
+        Try
+            HasAlarmWatchReportToRun()
+        Finally
+            _alarmWatchSeeding = False
+        End Try
     End Sub
 
 #End Region
