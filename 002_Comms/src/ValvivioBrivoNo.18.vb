@@ -88,7 +88,7 @@ Partial Class ValvivioBrivoNo
 
             Case "2"
                 ' Schedules and Holidays
-                DRSchedules(Site_ID, SerialNumber)
+                JallaTra.DisasterRecovery.DRSchedules(Site_ID, SerialNumber, AddressOf PollEpromStatus)
                 DRHolidays(Site_ID, SerialNumber)
 
             Case "4"
@@ -97,7 +97,7 @@ Partial Class ValvivioBrivoNo
 
             Case "6"
                 ' Holidays, schedules, and credentials
-                DRSchedules(Site_ID, SerialNumber)
+                JallaTra.DisasterRecovery.DRSchedules(Site_ID, SerialNumber, AddressOf PollEpromStatus)
                 DRHolidays(Site_ID, SerialNumber)
                 DRCredentials(Panel_ID, Site_ID, SerialNumber)
 

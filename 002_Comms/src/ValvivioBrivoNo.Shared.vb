@@ -613,46 +613,4 @@ Partial Friend Class ValvivioBrivoNo
         Return Chr(&H10) & Chr(2) & psSNum & ChrW(DoorBulkLockUnlock) & Body & Chr(&H10) & Chr(3) & Trailer
     End Function
 
-    ' Disaster recovery of the site's time-zone schedules: reads the panel's time-zone records (42
-    ' bytes each, as the time-zone upload writes them from 8192 in bank 2, skipping 18944 to 19456)
-    ' and writes each record's times into the Schedule of the site zone with that number.
-    Public Sub DRSchedules(ByVal Site_ID As Guid, ByVal SerialNumber As String)
-        Dim Days() As String = {"Monday", "Tuesday", "Wednesday", "Thursday", "Friday", "Saturday", "Sunday", "Holiday1", "Holiday2", "Holiday3"}
-        Dim Location As Long = gcCOM_DATAPENDING
-        Dim Block As String = Nothing
-        ' Zone numbers are one byte, so 16 blocks of 16 records hold them all.
-        For BlockIndex As Integer = 1 To 16
-            If Not PollEpromStatus(SerialNumber, Nothing, Location, 672, 2, 0, Block) OrElse Len(Block) < 672 Then Exit Sub
-            For r As Integer = 0 To 15
-                Dim Record As String = Mid(Block, r * 42 + 1, 42)
-                Dim ZoneNumber As Integer = AscB(Mid(Record, 41, 1))
-                If ZoneNumber = 0 Then Exit Sub
-                Dim Sql As String = "UPDATE Schedule SET "
-                For d As Integer = 0 To 9
-                    Sql &= If(d > 0, ", ", "") & Days(d) & "Start = @" & Days(d) & "Start, " & Days(d) & "Stop = @" & Days(d) & "Stop"
-                Next
-                Sql &= " WHERE TimeZone_ID IN (SELECT TimeZone_ID FROM SiteTimeZones WHERE Site_ID = @Site_ID AND TimeZoneNumber = @TimeZoneNumber)"
-                Using cn As System.Data.Common.DbConnection = DAL.Common.GetNewConnection(),
-                      cmd As System.Data.Common.DbCommand = DAL.Common.GetNewCommand(Sql, cn)
-                    For t As Integer = 0 To 19
-                        ' Hours and minutes are two-digit-per-byte values: &H17, &H45 is 17:45. Two
-                        ' zero bytes mean no time.
-                        Dim Hours As Integer = CInt(Val(Hex(AscB(Mid(Record, t * 2 + 1, 1)))))
-                        Dim Minutes As Integer = CInt(Val(Hex(AscB(Mid(Record, t * 2 + 2, 1)))))
-                        Dim Value As Object = DBNull.Value
-                        If Hours <> 0 OrElse Minutes <> 0 Then Value = New DateTime(1900, 1, 1, Hours, Minutes, 0)
-                        cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@" & Days(t \ 2) & If(t Mod 2 = 0, "Start", "Stop"), DbDataType.DateTime, 8, Value))
-                    Next
-                    cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
-                    cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@TimeZoneNumber", DbDataType.Int, 4, ZoneNumber))
-                    cn.Open()
-                    cmd.ExecuteNonQuery()
-                    cn.Close()
-                End Using
-            Next
-            Location += 672
-            If Location = 18944 Then Location += 512
-        Next
-    End Sub
-
 End Class

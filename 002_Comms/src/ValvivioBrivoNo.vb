@@ -246,7 +246,7 @@ Partial Friend Class ValvivioBrivoNo
                     End Using
                 End Using
 
-                DeleteFailedServerPackages()
+                JallaTra.Comms.DeleteFailedServerPackages()
 
                 ' New panels and new addresses are picked up within about 5 seconds of the
                 ' previous pass.

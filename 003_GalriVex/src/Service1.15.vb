@@ -511,7 +511,7 @@ err_GsGetReverseACUSerialNumber:
                 Next
 
                 PanelStatusNotCommunicating()
-                DeleteFailedServerPackages()
+                JallaTra.Comms.DeleteFailedServerPackages()
             End If
         Catch ex As Exception
         Finally

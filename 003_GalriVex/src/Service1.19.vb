@@ -84,7 +84,7 @@ Partial Friend Class Service1
         Select Case Options
             Case "2"
                 'Download Schedules
-                DRSchedules(Site_ID, SerialNumber)
+                JallaTra.DisasterRecovery.DRSchedules(Site_ID, SerialNumber, AddressOf PollEpromStatus)
 
                 'Download Holidays
                 DRHolidays(Site_ID, SerialNumber)
@@ -97,7 +97,7 @@ Partial Friend Class Service1
             Case "6"
 
                 'Download Schedules
-                DRSchedules(Site_ID, SerialNumber)
+                JallaTra.DisasterRecovery.DRSchedules(Site_ID, SerialNumber, AddressOf PollEpromStatus)
 
                 'Download Holidays
                 DRHolidays(Site_ID, SerialNumber)
@@ -1648,11 +1648,11 @@ Partial Friend Class Service1
             ' IOCB schedules use the same door-count and type conditions as the IOCB blocks.
             If NumOfDoors > 2 Then
                 If (Panel_Type <> 10 AndAlso Panel_Type <> 12) Then
-                    DRScheduleAssignmentIOCBs(Panel_ID, Site_ID, SerialNumber, DefaultTimeZone)
+                    JallaTra.DisasterRecovery.DRScheduleAssignmentIOCBs(Panel_ID, Site_ID, SerialNumber, DefaultTimeZone, AddressOf PollEpromStatus)
                 End If
             End If
 
-            DRDoorGroupAccess(Panel_ID, Site_ID, SerialNumber, NumOfReaders, DefaultTimeZone)
+            JallaTra.DisasterRecovery.DRDoorGroupAccess(Panel_ID, Site_ID, SerialNumber, NumOfReaders, DefaultTimeZone, AddressOf PollEpromStatus)
 
         Else ' Elevator
 
@@ -1692,11 +1692,11 @@ Partial Friend Class Service1
             End Using
 
             ' NumOfIOCBs is SETPANEL_TZ for the lift model and 16 for the elevator HID model.
-            DRScheduleAssignmentFloors(Panel_ID, Site_ID, SerialNumber, NumOfIOCBs, DefaultTimeZone)
+            JallaTra.DisasterRecovery.DRScheduleAssignmentFloors(Panel_ID, Site_ID, SerialNumber, NumOfIOCBs, DefaultTimeZone, AddressOf PollEpromStatus)
 
             DRScheduleAssignmentReaders(Panel_ID, Site_ID, SerialNumber, NumOfReaders, DefaultTimeZone)
 
-            DRElevatorGroupAccess(Panel_ID, Site_ID, SerialNumber, NumOfIOCBs, DefaultTimeZone)
+            JallaTra.DisasterRecovery.DRElevatorGroupAccess(Panel_ID, Site_ID, SerialNumber, NumOfIOCBs, DefaultTimeZone, AddressOf PollEpromStatus)
 
             'Dip switch
             'Aurora Custom

@@ -103,7 +103,23 @@ Partial Class ValvivioBrivoNo
         SQL = Nothing
         SerialNumber = Nothing
 
+        ' Only the panel filter differs: 003's master panel and the panels it masters, or 002's
+        ' panels (see below). With neither, SQL stays Nothing.
+        Dim PanelFilter As String = Nothing
         If (Not Master_ID.Equals(Guid.Empty) And Not Site_ID.Equals(Guid.Empty)) Then
+            PanelFilter = "AND Panel.Site_ID = @Site_ID " &
+                  "AND Panel.CommsLocation = @ID " &
+                  "AND (Panel.ID = @Master_ID OR Panel.CommsMasterPanel_ID = @Master_ID) " &
+                  "AND Panel.CommsType = 2  "
+        ElseIf Master_ID.Equals(Guid.Empty) Then
+            ' 002 passes no master panel: its panels at the IP address the thread serves
+            ' (CommsType 1) or, with no address, on the serial port (CommsType 0), of the site
+            ' given or, with no site, of every site.
+            PanelFilter = If(Site_ID.Equals(Guid.Empty), "", "AND Panel.Site_ID = @Site_ID ") &
+                  "AND Panel.CommsLocation = @ID " &
+                  If(IP Is Nothing, "AND Panel.CommsType = 0 ", "AND Panel.CommsType = 1 AND Panel.CommsIPAddress = @IP ")
+        End If
+        If PanelFilter IsNot Nothing Then
             ' READPAST skips rows locked by another session, so parallel workers do not wait
             ' on each other. Rows come in priority order, then by age. Panels whose
             ' DeviceStatus is 3 are served only for action 62, the disaster recovery path.
@@ -115,28 +131,7 @@ Partial Class ValvivioBrivoNo
                   "WHERE Site.PollingSuspended = 0 " &
                   "AND Panel.Deleted = 0 " &
                   "AND (ServerPackage.Status = 1 OR ServerPackage.Status = 30) " &
-                  "AND Panel.Site_ID = @Site_ID " &
-                  "AND Panel.CommsLocation = @ID " &
-                  "AND (Panel.ID = @Master_ID OR Panel.CommsMasterPanel_ID = @Master_ID) " &
-                  "AND Panel.CommsType = 2  " &
-                  "AND (Panel.Type BETWEEN 0 AND 5 OR Panel.Type = 10 OR Panel.Type = 12) " &
-                  "AND (DeviceStatus.Status = 0 OR (DeviceStatus.Status = 3 AND ServerPackage.RequestedAction = 62)) " &
-                  "ORDER BY ServerPackage.[Priority], ServerPackage.DateCreated "
-        ElseIf Master_ID.Equals(Guid.Empty) Then
-            ' 002 passes no master panel: its panels at the IP address the thread serves
-            ' (CommsType 1) or, with no address, on the serial port (CommsType 0), of the site
-            ' given or, with no site, of every site.
-            SQL = "SELECT Top 5 ServerPackage.* " &
-                  "FROM ServerPackage WITH (READPAST) " &
-                  "INNER JOIN Panel WITH (NOLOCK) ON Panel.ID = ServerPackage.Panel_ID " &
-                  "INNER JOIN DeviceStatus WITH (NOLOCK) ON Device_ID = Panel.ID " &
-                  "INNER JOIN Site WITH (NOLOCK) ON Site.ID = Panel.Site_ID " &
-                  "WHERE Site.PollingSuspended = 0 " &
-                  "AND Panel.Deleted = 0 " &
-                  "AND (ServerPackage.Status = 1 OR ServerPackage.Status = 30) " &
-                  If(Site_ID.Equals(Guid.Empty), "", "AND Panel.Site_ID = @Site_ID ") &
-                  "AND Panel.CommsLocation = @ID " &
-                  If(IP Is Nothing, "AND Panel.CommsType = 0 ", "AND Panel.CommsType = 1 AND Panel.CommsIPAddress = @IP ") &
+                  PanelFilter &
                   "AND (Panel.Type BETWEEN 0 AND 5 OR Panel.Type = 10 OR Panel.Type = 12) " &
                   "AND (DeviceStatus.Status = 0 OR (DeviceStatus.Status = 3 AND ServerPackage.RequestedAction = 62)) " &
                   "ORDER BY ServerPackage.[Priority], ServerPackage.DateCreated "
@@ -343,13 +338,13 @@ Partial Class ValvivioBrivoNo
                                             DLLResponse = 0
 
                                             If (Del = True) Then
-                                                CreateDelCardPackage(CardIndex, Package, ByteOffset, BankOffset, PacketExpected)
+                                                JallaTra.Credential.CreateDelCardPackage(UpldCardArray, CardIndex, Package, ByteOffset, BankOffset, PacketExpected)
                                             Else
-                                                CreateUpdateCardPackage(CardIndex, Package, ByteOffset, BankOffset, PacketExpected, PollInputStatusEx, False)
+                                                JallaTra.Credential.CreateUpdateCardPackage(UpldCardArray, CardIndex, Package, ByteOffset, BankOffset, PacketExpected, False, In17ByteMode)
                                             End If
 
                                             If Len(Package) > 0 Then
-                                                MakeCardPackage(Del, Package, ByteOffset, BankOffset, PacketExpected, SerialNumber, False)
+                                                JallaTra.Credential.MakeCardPackage(Del, Package, ByteOffset, BankOffset, PacketExpected, SerialNumber, False)
                                                 Call SendPackage(ComPort, DLLResponse, Package)
 
                                                 If DLLResponse <> -1 Then
@@ -453,14 +448,14 @@ Partial Class ValvivioBrivoNo
                                     PacketExpected = Nothing
 
                                     If (FirstScan) Then
-                                        CreateUpdateCardPackage(CardIndex, Package, ByteOffset, BankOffset, PacketExpected, PollInputStatusEx, True)
+                                        JallaTra.Credential.CreateUpdateCardPackage(UpldCardArray, CardIndex, Package, ByteOffset, BankOffset, PacketExpected, True, In17ByteMode)
                                     Else
-                                        CreateUpdateCardPackage(-1, Package, ByteOffset, BankOffset, PacketExpected, PollInputStatusEx, True)
+                                        JallaTra.Credential.CreateUpdateCardPackage(UpldCardArray, -1, Package, ByteOffset, BankOffset, PacketExpected, True, In17ByteMode)
                                         FirstScan = True
                                     End If
 
                                     If Len(Package) > 0 Then
-                                        MakeCardPackage(0, Package, ByteOffset, BankOffset, PacketExpected, SerialNumber, True)
+                                        JallaTra.Credential.MakeCardPackage(0, Package, ByteOffset, BankOffset, PacketExpected, SerialNumber, True)
                                         Call SendPackage(ComPort, DLLResponse, Package)
 
                                         If DLLResponse <> -1 Then
@@ -505,13 +500,13 @@ Partial Class ValvivioBrivoNo
                                     PacketExpected = Nothing
 
                                     If i = 1 Then
-                                        CreateDeleteAllCardPackage(-1, Package, ByteOffset, BankOffset, PacketExpected)
+                                        JallaTra.Credential.CreateDeleteAllCardPackage(-1, Package, ByteOffset, BankOffset, PacketExpected)
                                     Else
-                                        CreateDeleteAllCardPackage(CardIndex, Package, ByteOffset, BankOffset, PacketExpected)
+                                        JallaTra.Credential.CreateDeleteAllCardPackage(CardIndex, Package, ByteOffset, BankOffset, PacketExpected)
                                     End If
 
                                     If Len(Package) > 0 Then
-                                        MakeCardPackage(0, Package, ByteOffset, BankOffset, PacketExpected, SerialNumber, True)
+                                        JallaTra.Credential.MakeCardPackage(0, Package, ByteOffset, BankOffset, PacketExpected, SerialNumber, True)
                                         Call SendPackage(ComPort, DLLResponse, Package)
 
                                         If DLLResponse <> -1 Then
@@ -561,7 +556,7 @@ Partial Class ValvivioBrivoNo
                             If (PollInputStatusEx = -1) Then
                                 LoadElevGroups = True
 
-                                If Not (LoadGroup(PanelID, LoadElevGroups)) Then
+                                If Not (JallaTra.Commands.LoadGroup(PanelID, LoadElevGroups, UpldGroupArray)) Then
                                     ReDim UpldGroupArray(0)
                                     Exit Sub
                                 End If
@@ -588,7 +583,7 @@ Partial Class ValvivioBrivoNo
                                     ByteOffset = Nothing
                                     BankOffset = Nothing
 
-                                    Call CreateElevGroupPackage(Package, ByteOffset, BankOffset, GroupIndex, ArraySizeFloor)
+                                    Call JallaTra.Commands.CreateElevGroupPackage(UpldGroupArray, Package, ByteOffset, BankOffset, GroupIndex, ArraySizeFloor)
                                     Call MakeGroupPackage(SerialNumber, Package, ByteOffset, BankOffset, CLng(Location))
                                     Attempts = 0
                                     DLLResponse = 0
@@ -617,7 +612,7 @@ Partial Class ValvivioBrivoNo
                             Else
                                 LoadElevGroups = False
 
-                                If (Not LoadGroup(PanelID, LoadElevGroups)) Then
+                                If (Not JallaTra.Commands.LoadGroup(PanelID, LoadElevGroups, UpldGroupArray)) Then
                                     ReDim UpldGroupArray(0)
                                 End If
 
@@ -635,7 +630,7 @@ Partial Class ValvivioBrivoNo
                                     End If
                                     SendFailed = False
 
-                                    Call CreateGroupPackage(Package, ByteOffset, BankOffset, k)
+                                    Call JallaTra.Commands.CreateGroupPackage(UpldGroupArray, Package, ByteOffset, BankOffset, k)
                                     Call MakeGroupPackage(SerialNumber, Package, ByteOffset, BankOffset, gcCOM_DATAPENDING + k * 512)
 
                                     Attempts = 0
@@ -1934,7 +1929,7 @@ Partial Class ValvivioBrivoNo
                                 DLLResponse = CInt(PollEpromStatus(SerialNumber, Package, CLng(Location), TotalNumber, CInt(Bank), ComPort, Answer))
                                 If DLLResponse = -1 Then
                                     Dim CardHex As String = Nothing
-                                    Dim JumperSettings As String = CStr(GetReaderJumperSettings(PanelID))
+                                    Dim JumperSettings As String = CStr(JallaTra.Commands.GetReaderJumperSettings(PanelID, AddressOf PollPanelTypeStatus))
                                     ' With jumpers 000000 or 000001, bytes 7 and 8 form the
                                     ' card number. For example, &H30 and &H39 give "3039".
                                     ' Byte 5 is the reader number.
@@ -2481,26 +2476,6 @@ L18:
                 Call UpdateServerPackageStatus(ID, PackageStatus.Failed)
             End If
         End If
-    End Sub
-
-    Private Sub DeleteFailedServerPackages()
-        Try
-            Using DBCon As DbConnection = DAL.Common.GetNewConnection,
-                        DBCmd As DbCommand = DAL.Common.GetNewCommand("DELETE FROM ServerPackage " &
-                                                               "WHERE Status = 20 " &
-                                                               "AND (DateCompleted < @DateTime OR DateCompleted IS NULL) ", DBCon)
-                ' The cutoff is five minutes back in UTC. At 12:00 UTC, status 20 packages
-                ' completed before 11:55 are deleted, along with those that have no completion
-                ' date.
-                DBCmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DbDataType.DateTime, 8, Date.UtcNow.AddMinutes(-5)))
-                DBCon.Open()
-                DBCmd.ExecuteNonQuery()
-                DBCon.Close()
-            End Using
-        Catch ex As Exception
-            ' A failure goes only to the console.
-            Console.WriteLine("Failed to Delete FailedServerPackages")
-        End Try
     End Sub
 
 End Class

@@ -46,7 +46,7 @@ Partial Friend Class Service1
 
         ' This six-character jumper pattern selects how the card bytes below become a credential
         ' number and type.
-        MemorySortOrderLock = GetReaderJumperSettings(Panel_ID)
+        MemorySortOrderLock = GetReaderJumperSettings(Panel_ID, AddressOf PollPanelTypeStatus)
 
 
         Dim LocBlock As Integer = 4

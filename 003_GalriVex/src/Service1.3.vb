@@ -1050,7 +1050,7 @@ skipdeviceNum:
                                                     While reader.Read()
 
                                                         If Not IsDBNull(reader("LimitedUses")) Then
-                                                            If CheckIfCardCountDownEnabled(Panel.Serial, Panel.ACUType) Then
+                                                            If CheckIfCardCountDownEnabled(Panel.Serial, Panel.ACUType, AddressOf PollPanelTypeStatus) Then
                                                                 LimitedUses = CInt(reader("LimitedUses"))
 
                                                                 ' Worked cases: 3 stored is written back as 2 with

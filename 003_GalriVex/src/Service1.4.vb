@@ -268,7 +268,7 @@ Partial Class Service1
         CardFormatString = Nothing
         Dim CardCountDownEnabled As Boolean = False
         ' Checked once per call rather than once per card.
-        CardCountDownEnabled = CheckIfCardCountDownEnabled(SerialNumber, ACUType)
+        CardCountDownEnabled = CheckIfCardCountDownEnabled(SerialNumber, ACUType, AddressOf PollPanelTypeStatus)
         CreateUpdateCardArray = False
         Dim Credential_id As Guid = Guid.Empty
 

@@ -107,16 +107,24 @@ Public Class Comms
         If _tkeSocket IsNot Nothing Then _tkeSocket.Close()
     End Sub
 
-    ''' <summary>
-    ''' Removes failed packages (status 20) completed more than five minutes ago, or never.
-    ''' </summary>
-    Public Sub DeleteFailedServerPackages()
-        Using conn As DbConnection = GetNewConnection(),
-              cmd As DbCommand = GetNewCommand("DELETE FROM ServerPackage WHERE Status = 20 AND (DateCompleted < @DateTime OR DateCompleted IS NULL) ", conn)
-            cmd.Parameters.Add(CreateParameterWithValue("@DateTime", DbDataType.DateTime, 8, Date.UtcNow.AddMinutes(-5)))
-            conn.Open()
-            cmd.ExecuteNonQuery()
-        End Using
+    Public Shared Sub DeleteFailedServerPackages()
+        Try
+            Using DBCon As DbConnection = DAL.Common.GetNewConnection,
+                        DBCmd As DbCommand = DAL.Common.GetNewCommand("DELETE FROM ServerPackage " &
+                                                               "WHERE Status = 20 " &
+                                                               "AND (DateCompleted < @DateTime OR DateCompleted IS NULL) ", DBCon)
+                ' The cutoff is five minutes back in UTC. At 12:00 UTC, status 20 packages
+                ' completed before 11:55 are deleted, along with those that have no completion
+                ' date.
+                DBCmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DbDataType.DateTime, 8, Date.UtcNow.AddMinutes(-5)))
+                DBCon.Open()
+                DBCmd.ExecuteNonQuery()
+                DBCon.Close()
+            End Using
+        Catch ex As Exception
+            ' A failure goes only to the console.
+            Console.WriteLine("Failed to Delete FailedServerPackages")
+        End Try
     End Sub
 
 End Class

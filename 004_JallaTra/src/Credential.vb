@@ -1,13 +1,10 @@
 Imports System.Data.Common
 
 ''' <summary>
-''' The credential uploads of the older panels: the card records of a site (CreateUpdateCardArray)
-''' and the packages that carry them. Records are 84 bytes (8 for a void); DLE (16) is doubled in a
-''' package; PackageLength counts records, DataLength bytes.
+''' The card records of a site for the older panels (CreateUpdateCardArray) on this library's
+''' port; the packages that carry them are built in Credential.4.
 ''' </summary>
 Partial Friend Class Credential
-
-    Private Const RecordLength As Integer = 84
 
     ' Byte positions of the 17-byte card record, named as the other communication services name them.
     Private Const SETPANEL_MASTERPIN As Integer = 11, SETPANEL_AUXINPUTNAMES As Integer = 13, SETPANEL_READERNAMES As Integer = 15,
@@ -21,7 +18,7 @@ Partial Friend Class Credential
     ''' (only their 8-byte numbers) when VoidCards is set; only the credential Credential_ID when it
     ''' is given. Every 10000 records the panel is polled so it keeps the session open.
     ''' </summary>
-    Friend Shared Function CreateUpdateCardArray(ByVal p As Panel, ByVal VoidCards As Boolean, ByVal CommsObj As Comms, ByVal Credential_ID As String) As List(Of String)
+    Friend Shared Function CreateUpdateCardArray(ByVal p As Panel, ByVal VoidCards As Boolean, ByVal CommsObj As Comms, ByVal Credential_ID As String) As String()
         Dim cards As New List(Of String)
         Dim countDown As Boolean = CheckIfCardCountDownEnabled(p.Serial, p.Type)
         Dim credID As Guid = Guid.Empty
@@ -65,129 +62,7 @@ Partial Friend Class Credential
                 WriteSystemLog(p.Site_ID.ToString, 7, "Error gathering Credential Info " & Environment.NewLine & ex.ToString & Environment.NewLine & ex.Message)
             End Try
         Next
-        Return cards
+        Return cards.ToArray()
     End Function
-
-    ''' <summary>
-    ''' Whether the panel counts down limited-use cards: a flag bit in its configuration, read at
-    ''' 32848 (types 3, 10, 12 to 14, and boards older than version 6), or at &amp;HF6.
-    ''' </summary>
-    Private Shared Function CheckIfCardCountDownEnabled(ByVal SerialNumber As String, ByVal ACUType As Integer) As Boolean
-        Dim data As String = Nothing
-        Select Case ACUType
-            Case 3, 10, 12 To 14
-                Return Status.PollPanelTypeStatus(SerialNumber, Nothing, 32848, 1, 0, data) AndAlso FlagBit(data, 2)
-            Case Else
-                If Status.PollPanelTypeStatus(SerialNumber, Nothing, &H80F0, 6, 0, data) AndAlso
-                   Val(Mid(String.Concat(Enumerable.Range(1, 6).Select(Function(i) Utils.calcden2hex(AscB(Mid(data, i, 1))))), 3, 2)) >= 6 Then
-                    Return Status.PollPanelTypeStatus(SerialNumber, Nothing, &HF6, 1, 0, data) AndAlso FlagBit(data, 2)
-                End If
-                ' The older boards report this flag in the opposite bit order.
-                Return Status.PollPanelTypeStatus(SerialNumber, Nothing, 32848, 1, 0, data) AndAlso FlagBit(data, 7, True)
-        End Select
-    End Function
-
-    Private Shared Function FlagBit(ByVal data As String, ByVal position As Integer, Optional reversed As Boolean = False) As Boolean
-        Dim bits As String = Utils.LongToBinary(AscB(Mid(data, 1, 1)), True)
-        If Len(bits) < 8 Then Return False
-        bits = Right(bits, 8)
-        If reversed Then bits = StrReverse(bits)
-        Return Mid(bits, position, 1) = "1"
-    End Function
-
-#Region "Packages"
-
-    ''' <summary>
-    ''' Records from Index on until about 1260 bytes; Index -1 gives the empty record that starts a
-    ''' full upload, and a full upload ends with the blank terminating record.
-    ''' </summary>
-    Friend Shared Sub CreateUpdateCardPackage(ByVal cards As List(Of String), ByRef Index As Integer, ByRef Package As String, ByRef PackageLength As Long, ByRef Checksum As Long, ByRef DataLength As Integer, ByVal UpdateAllCards As Boolean, ByVal In17ByteMode As Boolean)
-        Package = Nothing : PackageLength = 0 : Checksum = 0
-        If Index = -1 Then
-            For i = 1 To RecordLength
-                Commands.AddByte(If(i = 16 OrElse i = 18, 16, 0), Package, Checksum, DataLength)
-            Next
-            PackageLength += 1
-            Return
-        End If
-        Dim src As Integer = Index
-        While src < cards.Count
-            For i = 1 To RecordLength
-                Commands.AddByte(AscB(Mid(cards(src), i, 1)), Package, Checksum, DataLength)
-            Next
-            PackageLength += 1
-            If DataLength + RecordLength > 1260 Then Exit While
-            src += 1
-        End While
-        If UpdateAllCards AndAlso src >= cards.Count - 1 Then
-            For i = 1 To RecordLength
-                Commands.AddByte(If(i = 16 OrElse i = 18, 32, If(In17ByteMode AndAlso i >= 22 AndAlso i <= 24, 255, 0)), Package, Checksum, DataLength)
-            Next
-            PackageLength += 1
-        End If
-        Index = src + 1
-    End Sub
-
-    ''' <summary>
-    ''' The 8-byte numbers of the cards to void, from Index on, until about 61 bytes.
-    ''' </summary>
-    Friend Shared Sub CreateDelCardPackage(ByVal cards As List(Of String), ByRef Index As Integer, ByRef Package As String, ByRef PackageLength As Long, ByRef Checksum As Long, ByRef DataLength As Integer, ByVal CommsObj As Comms)
-        Package = Nothing : PackageLength = 0 : Checksum = 0
-        Dim src As Integer = Index
-        While src < cards.Count
-            For i = 1 To 8
-                Commands.AddByte(AscB(Mid(cards(src), i, 1)), Package, Checksum, DataLength)
-            Next
-            PackageLength += 1
-            If DataLength + 3 >= 61 Then Exit While
-            src += 1
-        End While
-        Index = src + 1
-    End Sub
-
-    ''' <summary>
-    ''' A blank record: Index -1 marks the start of the full upload (DLE in bytes 16 and 18), any
-    ''' other its end (spaces there).
-    ''' </summary>
-    Friend Shared Sub CreateDeleteAllCardPackage(ByVal Index As Integer, ByRef Package As String, ByRef PackageLength As Long, ByRef Checksum As Long, ByRef DataLength As Integer)
-        Package = Nothing : PackageLength = 0 : Checksum = 0
-        For i = 1 To RecordLength
-            Commands.AddByte(If(i = 16 OrElse i = 18, If(Index = -1, 16, 32), 0), Package, Checksum, DataLength)
-        Next
-        PackageLength += 1
-    End Sub
-
-    ''' <summary>
-    ''' Frames the records: DLE STX, serial, opcode (71 full upload, 37 void, 56 update), 255 and
-    ''' the record count; DLE ETX, the length and the checksum, low byte first, DLE doubled.
-    ''' </summary>
-    Friend Shared Sub MakeCardPackage(ByVal VoidCard As Integer, ByRef Package As String, ByRef PackageLength As Long, ByRef Checksum As Long, ByRef DataLength As Integer, ByVal Serial As String, ByVal UpdateAllCards As Boolean)
-        Dim opCode As Integer = If(UpdateAllCards, 71, If(VoidCard <> 0, 37, 56))
-        Dim head As String = Chr(16) & Chr(2) & Serial & ChrW(opCode) & ChrW(255) & ChrW(CInt(PackageLength))
-        Checksum += 16 + 2 + opCode + 255 + PackageLength
-        DataLength += 5
-        If PackageLength = 16 Then
-            head &= Chr(16)
-            Checksum += 16
-            DataLength += 1
-        End If
-        For i = 1 To 7
-            Checksum += AscB(Mid(Serial, i, 1))
-        Next
-        DataLength += 9
-        Checksum += 16 + 3
-        Dim tail As String = Chr(16) & Chr(3)
-        Dim lenLow As Integer = DataLength Mod 256, lenHigh As Integer = (DataLength \ 256) Mod 256
-        Checksum += lenLow + lenHigh
-        For Each b In {lenLow, lenHigh}
-            tail &= ChrW(b) & If(b = 16, Chr(16), "")
-        Next
-        For Each b In {CInt(Checksum Mod 256), CInt((Checksum \ 256) Mod 256)}
-            tail &= ChrW(b) & If(b = 16, Chr(16), "")
-        Next
-        Package = head & Package & tail
-    End Sub
-
-#End Region
 
 End Class

@@ -153,7 +153,7 @@ Public Class MainLoop
                 ' At this point we have a list of the IP's that we want to connect to 
                 ' The threads should be removing themselves when disconnected from comms
 
-                CommsObj.DeleteFailedServerPackages()
+                Comms.DeleteFailedServerPackages()
 
                 Sleep(5000)
             Catch ex As Exception

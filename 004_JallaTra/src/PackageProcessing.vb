@@ -211,7 +211,7 @@ Partial Friend Class PackageProcessing
                                         intOriginalBuryAmount = 0
                                         TmpByte = False
                                         If CreateDelCard Then
-                                            Credential.CreateDelCardPackage(arrCards, k, strPackage, lngMemoryBury, lngMemoryAmount, intOriginalBuryAmount, CommsObj)
+                                            Credential.CreateDelCardPackage(arrCards, k, strPackage, lngMemoryBury, lngMemoryAmount, intOriginalBuryAmount)
                                         Else
                                             Credential.CreateUpdateCardPackage(arrCards, k, strPackage, lngMemoryBury, lngMemoryAmount, intOriginalBuryAmount, False, CommsObj.In17ByteMode)
                                         End If
@@ -329,7 +329,7 @@ Partial Friend Class PackageProcessing
 #Region "Timezone Group"
                         Case 39
                             Dim blnGroupDownloadFailed As Boolean
-                            Dim groupData As List(Of String)
+                            Dim groupData() As String
                             blnGroupDownloadFailed = False
                             UpdateServerPackageStatus(PackageID, 30)
                             Dim blnElev As Boolean = False
@@ -344,7 +344,7 @@ Partial Friend Class PackageProcessing
                             End Select
                             Dim blnTagKey = False
                             If blnElev Then
-                                groupData = Commands.LoadGroup(objPanel.ID, blnElev)
+                                If Not Commands.LoadGroup(objPanel.ID, blnElev, groupData) Then groupData = {}
                                 ' An empty group list sends nothing and leaves TmpByte as it
                                 ' stood.
                                 If groupData.Count > 0 Then
@@ -382,7 +382,7 @@ Partial Friend Class PackageProcessing
                                     Next
                                 End If
                             Else
-                                groupData = Commands.LoadGroup(objPanel.ID, blnElev)
+                                If Not Commands.LoadGroup(objPanel.ID, blnElev, groupData) Then groupData = {}
                                 If groupData.Count > 0 Then
                                     blnTagKey = False
                                     For j = 0 To 7

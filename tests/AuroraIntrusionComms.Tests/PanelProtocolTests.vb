@@ -111,6 +111,28 @@ Public Class PanelProtocolTests
     End Sub
 
     <Fact>
+    Public Sub DscArmCommandIsSentWithItsChecksumAndLineEnd()
+        ' ProcessPackageDSC's arm (action 200) is "030" and the partition, as CommPrint sends it:
+        ' the sum of the characters mod 256 as two hex digits, then CR LF. "0303": 198 = C6.
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        Try
+            Dim sock As New Chilkat.Socket()
+            Assert.True(sock.Connect("127.0.0.1", CType(listener.LocalEndpoint, IPEndPoint).Port, False, 2000))
+            Field("Socket").SetValue(Nothing, sock)
+            Using panel = listener.AcceptTcpClient()
+                Run("CommPrint", Field("DSCPoll030").GetValue(Nothing) & "3")
+                Dim buf(15) As Byte
+                panel.GetStream().ReadTimeout = 3000
+                Dim n = panel.GetStream().Read(buf, 0, buf.Length)
+                Assert.Equal("0303C6" & vbCrLf, Text.Encoding.ASCII.GetString(buf, 0, n))
+            End Using
+        Finally
+            listener.Stop()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub PanelPortStaysClosedWhileTheSocketComponentIsLocked()
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()

@@ -102,15 +102,19 @@ Public Class FrameLayerTests
     End Sub
 
     <Fact>
-    Public Sub AssembleTransNewTakesTheRecordsOneTransactionLengthAtATime()
-        ' Without a database each record fails its lookups, is logged and is passed back whole.
+    Public Sub AssembleTransNewParsesEachRecordAndPassesItBackWithItsTimeStamp()
+        ' Device type 0, transaction 9 (no card), device 1, 8 card bytes, BCD 13:45:30 15/12/26,
+        ' then the 16-byte credential. Such a record needs no lookup before its time stamp is
+        ' appended; the database steps after that fail here, are logged and end the record.
         Dim service As New ValvivioBrivoNo()
         Dim panel As New ACUListType With {.TransactionLength = 33, .Name = "Panel 1"}
-        Dim record1 = ChrW(1) & ChrW(2) & ChrW(3) & New String("A"c, 30)
-        Dim record2 = ChrW(4) & ChrW(5) & ChrW(6) & New String("B"c, 30)
+        Dim stamp = Function(h As Integer, m As Integer, sec As Integer) ChrW(h) & ChrW(m) & ChrW(sec) & ChrW(&H15) & ChrW(&H12) & ChrW(&H26)
+        Dim record1 = ChrW(0) & ChrW(9) & ChrW(1) & New String(ChrW(0), 8) & stamp(&H13, &H45, &H30) & New String(ChrW(0), 16)
+        Dim record2 = ChrW(0) & ChrW(9) & ChrW(2) & New String(ChrW(0), 8) & stamp(&H8, &H5, &H0) & New String(ChrW(0), 16)
         Dim data = record1 & record2
         service.AssembleTransNew(data, Guid.NewGuid(), panel, False)
-        Assert.Equal(record1 & record2, data)
+        Dim day = CStr(New Date(2026, 12, 15))
+        Assert.Equal(record1 & day & " 13:45:30" & record2 & day & " 08:05:00", data)
     End Sub
 
     <Fact>

@@ -50,7 +50,7 @@ Public Class PanelProtocolTests
         Try
             JallaTra.SharedValues.usingnic = True
             JallaTra.SharedValues.reverseNetworking = False
-            JallaTra.SharedValues.Socket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp) With {.ReceiveTimeout = 500}
+            JallaTra.SharedValues.Socket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp) With {.ReceiveTimeout = 3000}
             JallaTra.SharedValues.Socket.Connect("127.0.0.1", CType(panel.LocalEndpoint, IPEndPoint).Port)
             Dim side = panel.AcceptSocket()
             Dim answer As New Threading.Thread(

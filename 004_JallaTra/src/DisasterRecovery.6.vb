@@ -5,17 +5,27 @@ Imports System.Data.SqlClient
 Imports System.Data.Common
 Imports GalriVex.FileOperations
 Imports System.Drawing.Printing
-Imports A = GalriVex.Service1
 
 Imports System.Data.OleDb
 Imports GalriVex.CommsFactory
 Imports GalriVex.Util
-Partial Class Service1
-
-
-    Inherits System.ServiceProcess.ServiceBase
+Partial Friend Class DisasterRecovery
 
 #Region "BankBoard WorkStation Commands"
+    ' The protocol numbers these methods use, as the communication services name them.
+    Private Const SETPANEL_MASTERPIN As Integer = 11, SETPANEL_DOORNAMES As Integer = 12, SETPANEL_DOORTIMER2 As Integer = 20,
+                  SETPANEL_TZ As Integer = 40, READERDIAG_ENTRY As Integer = 64
+
+    ''' <summary>
+    ''' A read of panel memory on the caller's link: the communication services pass their own
+    ''' PollEpromStatus or PollPanelTypeStatus; this library's callers pass none and read over its
+    ''' port (PollEprom, Commands.PollPanelType).
+    ''' </summary>
+    Friend Delegate Function PanelPoll(ByVal SerialNumber As String, ByVal Package As String, ByVal Location As Long, ByVal Amount As Long, ByVal Bank As Integer, ByVal Connection As Integer, ByRef Answer As String) As Boolean
+
+    Private Shared Function PollEprom(ByVal SerialNumber As String, ByVal Package As String, ByVal Location As Long, ByVal Amount As Long, ByVal Bank As Integer, ByVal Connection As Integer, ByRef Answer As String) As Boolean
+        Return Status.PollEpromStatus(SerialNumber, Package, Location, Amount, Bank, Answer)
+    End Function
 #End Region
 
 #Region "Disaster Recovery Methods"
@@ -25,7 +35,8 @@ Partial Class Service1
     ''' outputs (Type = 0) from 9728. Each half logs on its own, so a failed input read does not
     ''' stop the output read.
     ''' </summary>
-    Public Sub DRScheduleAssignmentIOCBs(ByVal Panel_ID As Guid, ByVal Site_ID As Guid, ByVal SerialNumber As String, ByVal Default_TimeZone_ID As Guid)
+    Friend Shared Sub DRScheduleAssignmentIOCBs(ByVal Panel_ID As Guid, ByVal Site_ID As Guid, ByVal SerialNumber As String, ByVal Default_TimeZone_ID As Guid, Optional ByVal PollEpromStatus As PanelPoll = Nothing)
+      If PollEpromStatus Is Nothing Then PollEpromStatus = AddressOf PollEprom
 
       Dim IOCBValues As String = Nothing
       Dim CleanValue As String = Nothing
@@ -71,7 +82,8 @@ Partial Class Service1
     ''' Reads one 40-byte block from 924 and maps byte i to floor number i for 1 to Floors. Only 40
     ''' bytes are read, so floors past 40 have no byte of their own.
     ''' </summary>
-    Public Sub DRScheduleAssignmentFloors(ByVal Panel_ID As Guid, ByVal Site_ID As Guid, ByVal SerialNumber As String, ByVal Floors As Integer, ByVal Default_TimeZone_ID As Guid)
+    Friend Shared Sub DRScheduleAssignmentFloors(ByVal Panel_ID As Guid, ByVal Site_ID As Guid, ByVal SerialNumber As String, ByVal Floors As Integer, ByVal Default_TimeZone_ID As Guid, Optional ByVal PollEpromStatus As PanelPoll = Nothing)
+      If PollEpromStatus Is Nothing Then PollEpromStatus = AddressOf PollEprom
 
       Dim FloorValues As String = Nothing
       Dim CleanValue As String = Nothing
@@ -98,7 +110,8 @@ Partial Class Service1
     ''' Restores per-reader time zones for groups 1 to 511. Each group owns 8 bytes from &amp;H2000,
     ''' one per reader. For example, group 3 reads &amp;H2000 + 16 = &amp;H2010.
     ''' </summary>
-    Public Sub DRDoorGroupAccess(ByVal Panel_ID As Guid, ByVal Site_ID As Guid, ByVal SerialNumber As String, ByVal Readers As Integer, ByVal Default_TimeZone_ID As Guid)
+    Friend Shared Sub DRDoorGroupAccess(ByVal Panel_ID As Guid, ByVal Site_ID As Guid, ByVal SerialNumber As String, ByVal Readers As Integer, ByVal Default_TimeZone_ID As Guid, Optional ByVal PollEpromStatus As PanelPoll = Nothing)
+      If PollEpromStatus Is Nothing Then PollEpromStatus = AddressOf PollEprom
       Dim cn2 As DbConnection = DAL.Common.GetNewConnection()
 
       Dim AccessLevelBytes As String
@@ -137,7 +150,8 @@ Partial Class Service1
     ''' Same layout as the door version, but each group owns 40 bytes, one per floor. For example,
     ''' group 3 reads &amp;H2000 + 80 = &amp;H2050.
     ''' </summary>
-    Public Sub DRElevatorGroupAccess(ByVal Panel_ID As Guid, ByVal Site_ID As Guid, ByVal SerialNumber As String, ByVal Floors As Integer, ByVal Default_TimeZone_ID As Guid)
+    Friend Shared Sub DRElevatorGroupAccess(ByVal Panel_ID As Guid, ByVal Site_ID As Guid, ByVal SerialNumber As String, ByVal Floors As Integer, ByVal Default_TimeZone_ID As Guid, Optional ByVal PollEpromStatus As PanelPoll = Nothing)
+      If PollEpromStatus Is Nothing Then PollEpromStatus = AddressOf PollEprom
       Dim cn2 As DbConnection = DAL.Common.GetNewConnection()
 
       Dim AccessLevelBytes As String
