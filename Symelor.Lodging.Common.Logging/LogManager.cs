@@ -1,14 +1,13 @@
 using System;
 using System.Configuration;
-using System.IO;
 using log4net.Config;
 
 namespace Symelor.Lodging.Common.Logging
 {
     /// <summary>
     /// Hands out loggers named after a type. On first use the log4net repository is configured
-    /// from the program's config file (a &lt;log4net&gt; section, or a file named by the appSetting
-    /// "log4net.Config"); with neither, log4net stays unconfigured and writes nothing.
+    /// from the &lt;log4net&gt; section of the program's config file; without one, log4net stays
+    /// unconfigured and writes nothing.
     /// </summary>
     public static class LogManager
     {
@@ -53,17 +52,7 @@ namespace Symelor.Lodging.Common.Logging
                         return;
                     }
 
-                    var file = ConfigurationManager.AppSettings["log4net.Config"];
-                    if (!string.IsNullOrEmpty(file))
-                    {
-                        if (!Path.IsPathRooted(file))
-                        {
-                            file = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, file);
-                        }
-
-                        XmlConfigurator.Configure(log4net.LogManager.GetRepository(typeof(LogManager).Assembly), new FileInfo(file));
-                    }
-                    else if (ConfigurationManager.GetSection("log4net") != null)
+                    if (ConfigurationManager.GetSection("log4net") != null)
                     {
                         XmlConfigurator.Configure(log4net.LogManager.GetRepository(typeof(LogManager).Assembly));
                     }

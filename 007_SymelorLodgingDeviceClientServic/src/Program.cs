@@ -18,7 +18,7 @@ namespace Symelor.Lodging.Device.ClientService
 
         public static int Main(string[] args)
         {
-            if (IsService(args))
+            if (IsService())
             {
                 ServiceBase.Run(new EncoderClientWindowsService());
                 return 0;
@@ -82,16 +82,8 @@ namespace Symelor.Lodging.Device.ClientService
             }
         }
 
-        private static bool IsService(string[] args)
+        private static bool IsService()
         {
-            foreach (var arg in args)
-            {
-                if (string.Equals(arg, "--service", StringComparison.OrdinalIgnoreCase))
-                {
-                    return true;
-                }
-            }
-
             // mono-service loads the program into its own process.
             var entry = System.Reflection.Assembly.GetEntryAssembly();
             return entry != null && entry.GetName().Name.Equals("mono-service", StringComparison.OrdinalIgnoreCase);

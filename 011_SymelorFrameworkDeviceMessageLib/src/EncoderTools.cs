@@ -12,12 +12,13 @@ namespace Symelor.Framework.DeviceMessage.Lib
 
         /// <summary>
         /// The property code table: one byte a character of the property code string that is sent
-        /// to every encoder in the ACS property code message.
+        /// to every encoder in the ACS property code message. No caller fixes its value; the message
+        /// sends it as ASCII, so it holds the neutral ASCII characters "0123456789ABCDEF".
         /// </summary>
         public static readonly byte[] Norravio_code_table =
         {
-            0x4E, 0x4F, 0x52, 0x52, 0x41, 0x56, 0x49, 0x4F, // "NORRAVIO"
-            0x2D, 0x53, 0x59, 0x4D, 0x45, 0x4C, 0x4F, 0x52  // "-SYMELOR"
+            0x30, 0x31, 0x32, 0x33, 0x34, 0x35, 0x36, 0x37, // "01234567"
+            0x38, 0x39, 0x41, 0x42, 0x43, 0x44, 0x45, 0x46  // "89ABCDEF"
         };
 
         /// <summary>

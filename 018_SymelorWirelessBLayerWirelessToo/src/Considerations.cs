@@ -378,21 +378,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
         /// 0xFFFF marks a class that was not recognized; the name is spelled UNDEFINDED in both
         /// message class enums, and code that uses it must keep that spelling.
         /// </summary>
-        UNDEFINDED = 0xFFFF,
-
-        // The names the encoder client and the device message library use.
-        ACSCongifuration = EncoderConfiguration,
-        EncoderIdentification = EncoderIdentify,
-        EncoderIdentificationMessage = EncoderIdentify,
-        ACS_Property_Code = ACSPropertyCode,
-        Miscellaneous_Control = MiscellaneousControl,
-        MIFARE_Read_Result = ReadMIFAREResult,
-        MIFAREStandardTransactionStatus = TransactionStatus,
-        CancelReadMIFAREStandard = CancelPendingOps,
-        INTRENAL_GET_ENCODER_CONN_STATUS_Message = InternalDeviceStatusMesg,
-        INTRENAL_IDHSP_MiscellaneousControl_MSG = 0xFEF4,
-        INTRENAL_TIME_Message = 0xFEF5,
-        Undefined = UNDEFINDED
+        UNDEFINDED = 0xFFFF
     }
 
     [Serializable]

@@ -1,12 +1,10 @@
 // Stand-in for GenuineChannels (Belikov.GenuineChannels): the "gtcp" .NET Remoting client channel,
 // its transport context, key store and parameters. The lock server it would reach is a server
-// that commands other machines and is not here: a call through a gtcp proxy first checks that
-// something listens at the URL's host and port, then fails with a RemotingException, as an
-// unreachable server does.
+// that commands other machines and is not here: a call through a gtcp proxy fails with a
+// RemotingException, as an unreachable server does.
 using System;
 using System.Collections;
 using System.Collections.Generic;
-using System.Net.Sockets;
 using System.Runtime.Remoting;
 using System.Runtime.Remoting.Channels;
 using System.Runtime.Remoting.Messaging;
@@ -114,28 +112,12 @@ namespace Belikov.GenuineChannels.GenuineTcp
             public IMessageSink NextSink => null;
 
             public IMessage SyncProcessMessage(IMessage msg) =>
-                new ReturnMessage(new RemotingException(Describe()), (IMethodCallMessage)msg);
+                new ReturnMessage(new RemotingException("No server answers at " + channelUri + " (stand-in channel)."), (IMethodCallMessage)msg);
 
             public IMessageCtrl AsyncProcessMessage(IMessage msg, IMessageSink replySink)
             {
                 replySink?.SyncProcessMessage(SyncProcessMessage(msg));
                 return null;
-            }
-
-            string Describe()
-            {
-                var hostPort = channelUri.Substring("gtcp://".Length).Split(':');
-                int port = hostPort.Length > 1 && int.TryParse(hostPort[1], out var p) ? p : 8740;
-                try
-                {
-                    using (var client = new TcpClient())
-                    {
-                        if (client.ConnectAsync(hostPort[0], port).Wait(2000))
-                            return "The server at " + channelUri + " does not speak this channel's protocol (stand-in channel).";
-                    }
-                }
-                catch (Exception) { }
-                return "No server answers at " + channelUri + ".";
             }
         }
     }

@@ -72,7 +72,7 @@ namespace Symelor.Stubs.StandInEncoder
 
         /// <summary>
         /// A file of key=value lines (card=present|absent, uid=hex, type=1K|4K|Mini|2KPlus|number,
-        /// plus=yes|no, answer=yes|no, delay=ms, removal=ms), read again before each message when
+        /// answer=yes|no, removal=ms), read again before each message when
         /// it has changed, so the encoder can be steered while it runs.
         /// </summary>
         public string ControlFile { get; set; }
@@ -369,22 +369,12 @@ namespace Symelor.Stubs.StandInEncoder
                 CardType = ParseCardType(value);
             }
 
-            if (settings.TryGetValue("plus", out value) && value.Length > 0)
-            {
-                CardIsPlus = !IsNo(value);
-            }
-
             if (settings.TryGetValue("answer", out value) && value.Length > 0)
             {
                 Answering = !IsNo(value);
             }
 
             int number;
-            if (settings.TryGetValue("delay", out value) && int.TryParse(value, NumberStyles.Integer, CultureInfo.InvariantCulture, out number))
-            {
-                AnswerDelayMs = number;
-            }
-
             if (settings.TryGetValue("removal", out value) && int.TryParse(value, NumberStyles.Integer, CultureInfo.InvariantCulture, out number))
             {
                 CardRemovalDelayMs = number;

@@ -11,9 +11,8 @@ namespace Symelor.Stubs.StandInEncoder
     /// at it by one appSetting, without a change to its code:
     ///   &lt;add key="usblib.HID.EntryPoints" value="Symelor.Stubs.StandInEncoder.StandInEncoderEntryPoints, Symelor.Stubs.StandInEncoder" /&gt;
     /// The encoder is set up from the appSettings StandInEncoder.Serial (its USB serial number,
-    /// which the service uses as MAC address), StandInEncoder.Card, .Uid, .Type, .Plus, .Answer,
-    /// .Delay, .Removal and StandInEncoder.ControlFile (see StandInDhspEncoder); the environment
-    /// variable SYMELOR_STANDIN_ENCODER_CONTROL names the control file too.
+    /// which the service uses as MAC address), StandInEncoder.Card, .Uid, .Type, .Answer,
+    /// .Removal and StandInEncoder.ControlFile (see StandInDhspEncoder).
     /// </summary>
     public class StandInEncoderEntryPoints : StandInHidEntryPoints
     {
@@ -40,11 +39,11 @@ namespace Symelor.Stubs.StandInEncoder
             var encoder = new StandInDhspEncoder(app["StandInEncoder.Serial"] ?? "0A1B2C3D4E5F")
             {
                 Log = Console.Out,
-                ControlFile = Environment.GetEnvironmentVariable("SYMELOR_STANDIN_ENCODER_CONTROL") ?? app["StandInEncoder.ControlFile"]
+                ControlFile = app["StandInEncoder.ControlFile"]
             };
 
             var settings = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
-            foreach (var key in new[] { "Card", "Uid", "Type", "Plus", "Answer", "Delay", "Removal" })
+            foreach (var key in new[] { "Card", "Uid", "Type", "Answer", "Removal" })
             {
                 var value = app["StandInEncoder." + key];
                 if (!string.IsNullOrEmpty(value))

@@ -10,7 +10,7 @@ namespace Telerik.Windows.Controls
 {
     public enum SortingState { None, Ascending, Descending }
 
-    public class GridViewColumn : DataGridTemplateColumn
+    public partial class GridViewColumn : DataGridTemplateColumn
     {
         public Style HeaderCellStyle
         {

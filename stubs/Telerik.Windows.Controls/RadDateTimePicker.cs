@@ -66,6 +66,29 @@ namespace Telerik.Windows.Controls
 
         public CultureInfo Culture { get; set; }
 
+        /// <summary>The text of the value as shown (set from SelectedValue; callers parse it back).</summary>
+        public static readonly DependencyProperty DateTimeTextProperty =
+            DependencyProperty.Register("DateTimeText", typeof(string), typeof(RadDateTimePicker));
+
+        public string DateTimeText
+        {
+            get { return (string)GetValue(DateTimeTextProperty); }
+            set { SetValue(DateTimeTextProperty, value); }
+        }
+
+        /// <summary>The first and last dates that can be picked.</summary>
+        public DateTime? DisplayDateStart
+        {
+            get { return datePart.DisplayDateStart; }
+            set { datePart.DisplayDateStart = value; }
+        }
+
+        public DateTime? DisplayDateEnd
+        {
+            get { return datePart.DisplayDateEnd; }
+            set { datePart.DisplayDateEnd = value; }
+        }
+
         public event SelectionChangedEventHandler SelectionChanged
         {
             add { AddHandler(SelectionChangedEvent, value); }
@@ -87,6 +110,7 @@ namespace Telerik.Windows.Controls
             timePart.Visibility = InputMode == InputMode.DatePicker ? Visibility.Collapsed : Visibility.Visible;
             datePart.SelectedDate = SelectedDate;
             timePart.Text = SelectedValue.HasValue ? SelectedValue.Value.ToString(Culture != null ? Culture.DateTimeFormat.ShortTimePattern : "t", Culture) : "";
+            DateTimeText = SelectedValue.HasValue ? SelectedValue.Value.ToString(Culture) : "";
             updating = false;
         }
 

@@ -11,7 +11,8 @@ namespace Telerik.Windows.Controls
         Default,
         InEditMode,
         InViewMode,
-        None
+        None,
+        OnValueChanged
     }
 
     public class SelectionChangeEventArgs : EventArgs
@@ -27,7 +28,7 @@ namespace Telerik.Windows.Controls
         public IList RemovedItems { get; private set; }
     }
 
-    public class RadGridView : DataGrid
+    public partial class RadGridView : DataGrid
     {
         public static readonly DependencyProperty ValidatesOnDataErrorsProperty =
             DependencyProperty.Register("ValidatesOnDataErrors", typeof(GridViewValidationMode), typeof(RadGridView),
@@ -49,6 +50,13 @@ namespace Telerik.Windows.Controls
         {
             get { return CanUserAddRows; }
             set { CanUserAddRows = value; }
+        }
+
+        /// <summary>Whether rows can be selected by the user (the selection is kept, clicks no longer change it).</summary>
+        public bool CanUserSelect
+        {
+            get { return IsHitTestVisible; }
+            set { IsHitTestVisible = value; }
         }
         /// <summary>Raised after the grid's selection changes, with the added and removed items.</summary>
         public new event EventHandler<SelectionChangeEventArgs> SelectionChanged;

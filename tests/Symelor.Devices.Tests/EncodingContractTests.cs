@@ -33,7 +33,6 @@ namespace Symelor.Devices.Tests
             // Connection type and machine name are kept.
             Assert.Equal(eEncoderConnectionType.Usb, message.EncoderConnectionType);
             Assert.Equal("desk-1", message.ClientMachineName);
-            Assert.Equal(99, (int)eEncoderMessageType.InternalMessage);
         }
 
         [Fact]

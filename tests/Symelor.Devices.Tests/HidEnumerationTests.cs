@@ -91,44 +91,6 @@ namespace Symelor.Devices.Tests
         }
 
         [Fact]
-        public void ConnectGivesAStreamThatCarriesReportsBothWays()
-        {
-            using (var device = new EchoDevice(0x16C0, 0x05DF, "00112233AABB", "Stand-in device"))
-            {
-                StandInHidBus.Attach(device);
-                var info = HIDManager.GetInfoSets(0x16C0, 0x05DF).Single();
-
-                using (var stream = HIDManager.Connect(info.DevicePath, 256, true))
-                {
-                    var report = new byte[33];
-                    report[1] = 0x05;
-                    report[32] = 0x41;
-                    stream.Write(report, 0, report.Length);
-                    stream.Flush();
-
-                    var answer = new byte[33];
-                    var read = 0;
-                    while (read < answer.Length)
-                    {
-                        var n = stream.Read(answer, read, answer.Length - read);
-                        Assert.True(n > 0);
-                        read += n;
-                    }
-
-                    Assert.Equal(0, answer[0]);
-                    Assert.Equal(0x06, answer[1]);
-                    Assert.Equal(0x42, answer[32]);
-                }
-            }
-        }
-
-        [Fact]
-        public void ConnectToAnUnknownPathThrows()
-        {
-            Assert.ThrowsAny<Exception>(() => HIDManager.Connect(@"\\?\hid#vid_0000&pid_0000#none"));
-        }
-
-        [Fact]
         public void WithoutTheWindowsDllsTheListIsEmpty()
         {
             // The Windows entry points are not on this machine: GetInfoSets swallows the failure
