@@ -75,8 +75,9 @@ namespace Symelor.Devices.Tests
 
         public void Dispose()
         {
-            // The listener stays up with the singleton; the encoder is unplugged.
+            // The encoder is unplugged and the singleton's listener stopped, so the runner can exit.
             StandInHidBus.Detach(Port);
+            USBEncoderLib.Instance.Dispose();
         }
     }
 
