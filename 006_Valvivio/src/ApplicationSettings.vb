@@ -189,6 +189,12 @@ Public Class ApplicationSettings
         End Get
     End Property
 
+    ''' <summary>
+    ''' What the current principal may do, for bindings (OptionalFieldSetup's add buttons and delete
+    ''' columns).
+    ''' </summary>
+    Public Shared ReadOnly Property Permissions As New PrincipalPermissions()
+
 
     Public Shared ReadOnly Property LoggingReasons() As LoggingReasonList
         Get

@@ -657,6 +657,11 @@ Imports System.Runtime.Serialization
 
         _wasModified = False
     End Sub
+    ''' <summary>A shallow copy of the bank (same row and ID), as the bank choices of a dialog list it.</summary>
+    Public Function Clone() As Bank
+        Return DirectCast(MemberwiseClone(), Bank)
+    End Function
+
     Public Shared Sub MoveECUToNewBank(ByVal ecuToMove As ECU, ByVal newBank As Bank)
 
 

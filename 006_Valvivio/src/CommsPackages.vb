@@ -603,6 +603,27 @@ Partial Public Class Comms
         Return QueueRows(a.IOCBInputs.Select(Function(i) CreateSolusIOCBInputPackageRow(i)).Concat(a.IOCBOutputs.Select(Function(i) CreateSolusIOCBOutputPackageRow(i))).ToList)
     End Function
 
+    ' One device's configuration package each (the hardware page's quick tests send them).
+    Public Shared Function CreateSolusDoorPackage(ByVal d As Door) As Guid
+        Return QueueRows(New List(Of DataRow) From {CreateSolusDoorPackageRow(d)})
+    End Function
+
+    Public Shared Function CreateSolusInputPackage(ByVal i As Input) As Guid
+        Return QueueRows(New List(Of DataRow) From {CreateSolusInputPackageRow(i)})
+    End Function
+
+    Public Shared Function CreateSolusOutputPackage(ByVal o As AuxiliaryOutput) As Guid
+        Return QueueRows(New List(Of DataRow) From {CreateSolusOutputPackageRow(o)})
+    End Function
+
+    Public Shared Function CreateSolusIOCBInputPackage(ByVal i As IOCB) As Guid
+        Return QueueRows(New List(Of DataRow) From {CreateSolusIOCBInputPackageRow(i)})
+    End Function
+
+    Public Shared Function CreateSolusIOCBOutputPackage(ByVal i As IOCB) As Guid
+        Return QueueRows(New List(Of DataRow) From {CreateSolusIOCBOutputPackageRow(i)})
+    End Function
+
     Public Shared Function CreateSolusTimeZonePackage(ByVal a As ACU) As Guid
         Return QueueRows(CreateSolusTimeZonePackageRows(CType(a.Parent, Site), Nothing, True))
     End Function

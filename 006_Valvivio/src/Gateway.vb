@@ -208,4 +208,182 @@ Public Class Gateway
         _deletedSystemTransaction = Nothing
     End Sub
 
+    ''' <summary>
+    ''' The wireless doors that use this gateway: the unassigned ones and those of the door groups of
+    ''' the operator's sites.
+    ''' </summary>
+    Public ReadOnly Property AssignedDoors As List(Of EPlexDoor)
+        Get
+            Dim doors As IEnumerable(Of EPlexDoor) = ApplicationSettings.UnassignedEPlexDoors
+            Dim principal As ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
+            If principal IsNot Nothing Then
+                doors = doors.Concat(From s In principal.Sites From g In s.DoorGroups From d In g.AssignedDoors.OfType(Of EPlexDoor)() Select d)
+            End If
+            Return doors.Where(Function(d) d.Gateway IsNot Nothing AndAlso Object.Equals(d.Gateway.ID, ID)).Distinct().ToList()
+        End Get
+    End Property
+
+    ''' <summary>True while a door or router still uses the gateway, so it may not be deleted.</summary>
+    Public Function IsAssigned() As Boolean
+        Return DAL.Gateway.IsAssigned(ID)
+    End Function
+
+    ''' <summary>Sends the gateway its settings (EPlexIntegration.ConfigureGateway); True on success.</summary>
+    Public Function Configure() As Boolean
+        Return EPlexIntegration.ConfigureGateway(Threading.Thread.CurrentPrincipal, Me)
+    End Function
+
+    ''' <summary>
+    ''' The radio channels 11 to 25 the gateway may use, each a bit of Channels (bit N for channel N).
+    ''' </summary>
+    Private Function ChannelSelected(ByVal channel As Integer) As Boolean
+        Return (Channels And (1 << channel)) <> 0
+    End Function
+
+    Private Sub SelectChannel(ByVal channel As Integer, ByVal selected As Boolean)
+        Channels = If(selected, Channels Or (1 << channel), Channels And Not (1 << channel))
+        OnPropertyChanged(New PropertyChangedEventArgs("Channel" & channel))
+    End Sub
+
+    Public Sub ChangeAllChannelSelection(ByVal selected As Boolean)
+        For channel As Integer = 11 To 25
+            SelectChannel(channel, selected)
+        Next
+    End Sub
+
+    Public Property Channel11 As Boolean
+        Get
+            Return ChannelSelected(11)
+        End Get
+        Set(value As Boolean)
+            SelectChannel(11, value)
+        End Set
+    End Property
+
+    Public Property Channel12 As Boolean
+        Get
+            Return ChannelSelected(12)
+        End Get
+        Set(value As Boolean)
+            SelectChannel(12, value)
+        End Set
+    End Property
+
+    Public Property Channel13 As Boolean
+        Get
+            Return ChannelSelected(13)
+        End Get
+        Set(value As Boolean)
+            SelectChannel(13, value)
+        End Set
+    End Property
+
+    Public Property Channel14 As Boolean
+        Get
+            Return ChannelSelected(14)
+        End Get
+        Set(value As Boolean)
+            SelectChannel(14, value)
+        End Set
+    End Property
+
+    Public Property Channel15 As Boolean
+        Get
+            Return ChannelSelected(15)
+        End Get
+        Set(value As Boolean)
+            SelectChannel(15, value)
+        End Set
+    End Property
+
+    Public Property Channel16 As Boolean
+        Get
+            Return ChannelSelected(16)
+        End Get
+        Set(value As Boolean)
+            SelectChannel(16, value)
+        End Set
+    End Property
+
+    Public Property Channel17 As Boolean
+        Get
+            Return ChannelSelected(17)
+        End Get
+        Set(value As Boolean)
+            SelectChannel(17, value)
+        End Set
+    End Property
+
+    Public Property Channel18 As Boolean
+        Get
+            Return ChannelSelected(18)
+        End Get
+        Set(value As Boolean)
+            SelectChannel(18, value)
+        End Set
+    End Property
+
+    Public Property Channel19 As Boolean
+        Get
+            Return ChannelSelected(19)
+        End Get
+        Set(value As Boolean)
+            SelectChannel(19, value)
+        End Set
+    End Property
+
+    Public Property Channel20 As Boolean
+        Get
+            Return ChannelSelected(20)
+        End Get
+        Set(value As Boolean)
+            SelectChannel(20, value)
+        End Set
+    End Property
+
+    Public Property Channel21 As Boolean
+        Get
+            Return ChannelSelected(21)
+        End Get
+        Set(value As Boolean)
+            SelectChannel(21, value)
+        End Set
+    End Property
+
+    Public Property Channel22 As Boolean
+        Get
+            Return ChannelSelected(22)
+        End Get
+        Set(value As Boolean)
+            SelectChannel(22, value)
+        End Set
+    End Property
+
+    Public Property Channel23 As Boolean
+        Get
+            Return ChannelSelected(23)
+        End Get
+        Set(value As Boolean)
+            SelectChannel(23, value)
+        End Set
+    End Property
+
+    Public Property Channel24 As Boolean
+        Get
+            Return ChannelSelected(24)
+        End Get
+        Set(value As Boolean)
+            SelectChannel(24, value)
+        End Set
+    End Property
+
+    Public Property Channel25 As Boolean
+        Get
+            Return ChannelSelected(25)
+        End Get
+        Set(value As Boolean)
+            SelectChannel(25, value)
+        End Set
+    End Property
+
 End Class

@@ -113,4 +113,43 @@ Public Class PersonOptionalFieldList
         Next
     End Sub
 
+    ''' <summary>
+    ''' Writes (or clears) the chosen common and site optional fields of many people in one
+    ''' transaction, as PersonList.BulkUpdate does for person properties. A failure is logged and
+    ''' gives False; on success the principal's people are refreshed.
+    ''' </summary>
+    Public Shared Function BulkUpdate(settings As OptionalFieldsBulkUpdateSettings) As Boolean
+        If Not TypeOf Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse
+            Not Threading.Thread.CurrentPrincipal.IsInRole("Edit-OptionalFieldValues") Then
+            Throw New Security.SecurityException
+        End If
+
+        If settings Is Nothing Then
+            Throw New ArgumentNullException(NameOf(settings))
+        End If
+
+        Dim result As Boolean = False
+
+        Using conn As Data.Common.DbConnection = DAL.Common.GetNewConnection()
+            conn.Open()
+
+            Using trans As Data.Common.DbTransaction = conn.BeginTransaction
+                Try
+                    DAL.PersonOptionalFields.BulkUpdate(settings, CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).ID, trans)
+                    trans.Commit()
+                    result = True
+                Catch ex As Exception
+                    trans.Rollback()
+                    ErrorManagement.LogError($"{ex.ToString}{Environment.NewLine}{ex.StackTrace}{Environment.NewLine}")
+                End Try
+            End Using
+        End Using
+
+        If result Then
+            CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).People.Refresh()
+        End If
+
+        Return result
+    End Function
+
 End Class

@@ -36,6 +36,7 @@ Imports System.Threading
     Private _doorGroupAccessLevels As DoorGroupAccessLevelList
     Private _ePlexGroupAccessLevels As EPlexGroupAccessLevelList
     Private _bestGroupAccessLevels As BestGroupAccessLevelList
+    Private _assignedUsers As ValvivioPrincipalList
     Private _elevatorGroupAccessLevels As ElevatorGroupAccessLevelList
     Private _jalvaroAccessTemplates As HelperClasses.MTObservableCollection(Of JalvaroAccessTemplate)
     Private _jalvaroSettings As JalvaroSettingsBySite
@@ -267,6 +268,54 @@ Imports System.Threading
 #End Region
 
 #Region " Lists "
+    Private _alarmWatch As AlarmWatch
+    ''' <summary>
+    ''' The site's alarm watch (AlarmWatchSetup, AlarmWatchReadersViewModel): the stored one, else a
+    ''' new one that is written on its first Save.
+    ''' </summary>
+    Public ReadOnly Property AlarmWatch As AlarmWatch
+        Get
+            If _alarmWatch Is Nothing Then _alarmWatch = If(DAL.AlarmWatch.GetAlarmWatch(Me), New AlarmWatch(Me))
+            Return _alarmWatch
+        End Get
+    End Property
+
+    Private _totalPeopleByHourReport As TotalPeopleByHourReport
+    ''' <summary>
+    ''' The site's total people by hour report (TotalPeopleByHourReportPage): the stored one, else a
+    ''' new one that is written on its first Save.
+    ''' </summary>
+    Public ReadOnly Property TotalPeopleByHourReport As TotalPeopleByHourReport
+        Get
+            If _totalPeopleByHourReport Is Nothing Then _totalPeopleByHourReport = If(DAL.TotalPeopleByHourReport.GetTotalPeopleByHourReport(Me), New TotalPeopleByHourReport(Me))
+            Return _totalPeopleByHourReport
+        End Get
+    End Property
+
+    ''' <summary>Credentials of the site that are active (as stored), for the panel card count widget.</summary>
+    Public ReadOnly Property NumberOfActiveCredentials As Integer
+        Get
+            Return DAL.Site.GetActiveCredentialCount(ID)
+        End Get
+    End Property
+
+    ''' <summary>Credentials of the site that are inactive (as stored).</summary>
+    Public ReadOnly Property NumberOfInactiveCredentials As Integer
+        Get
+            Return DAL.Site.GetInactiveCredentialCount(ID)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Queues an anti-passback reset for the panels of the site where the given anti-passback
+    ''' alarms were raised, or for every panel of the site when none are given.
+    ''' </summary>
+    Public Sub ResetAntipassback(Optional ByVal alarms As List(Of Transaction) = Nothing)
+        For Each p As Panel In Panels
+            If alarms Is Nothing OrElse alarms.Count = 0 OrElse alarms.Any(Function(t) Object.Equals(t.Panel_ID, p.ID)) Then Comms.CreateResetAntiPassbackTimePackage(p)
+        Next
+    End Sub
+
     Public ReadOnly Property Panels As PanelList
         Get
             If _panels Is Nothing Then _panels = New PanelList(Me)
@@ -278,6 +327,17 @@ Imports System.Threading
         Get
             If _groups Is Nothing Then _groups = New GroupList(Me)
             Return _groups
+        End Get
+    End Property
+
+    ''' <summary>The users assigned to the site; adds and removes are saved with the site.</summary>
+    Public ReadOnly Property AssignedUsers As ValvivioPrincipalList
+        Get
+            If _assignedUsers Is Nothing Then
+                _assignedUsers = New ValvivioPrincipalList(New List(Of ValvivioPrincipal), Me)
+                If Not IsNew Then _assignedUsers.Refresh(False)
+            End If
+            Return _assignedUsers
         End Get
     End Property
 
@@ -517,6 +577,34 @@ Imports System.Threading
         If _bestGroupAccessLevels IsNot Nothing Then _bestGroupAccessLevels.Refresh(doorGroup, keepChanges)
     End Sub
 
+    Public Sub RefreshEPlexGroupAccessLevels(Optional keepChanges As Boolean = False)
+        If _ePlexGroupAccessLevels IsNot Nothing Then _ePlexGroupAccessLevels.Refresh(keepChanges)
+    End Sub
+
+    Public Sub RefreshBestGroupAccessLevels(Optional keepChanges As Boolean = False)
+        If _bestGroupAccessLevels IsNot Nothing Then _bestGroupAccessLevels.Refresh(keepChanges)
+    End Sub
+
+    ''' <summary>Saves the site's door, elevator, E-Plex and BEST group access levels that are loaded.</summary>
+    Public Sub SaveGroupAccessLevels()
+        If _doorGroupAccessLevels IsNot Nothing Then _doorGroupAccessLevels.Save()
+        If _elevatorGroupAccessLevels IsNot Nothing Then _elevatorGroupAccessLevels.Save()
+        If _ePlexGroupAccessLevels IsNot Nothing Then _ePlexGroupAccessLevels.Save()
+        If _bestGroupAccessLevels IsNot Nothing Then _bestGroupAccessLevels.Save()
+    End Sub
+
+    ''' <summary>Gives each target site's groups the names of the source site's groups of the same number, and saves them.</summary>
+    Public Shared Sub CopyGroupNamesToSites(source As Site, targets As List(Of Site))
+        For Each target As Site In targets
+            If target Is Nothing OrElse target Is source Then Continue For
+            For Each sourceGroup As Group In source.Groups
+                Dim targetGroup As Group = target.Groups.FirstOrDefault(Function(g) g.Number = sourceGroup.Number)
+                If targetGroup IsNot Nothing AndAlso targetGroup.Name <> sourceGroup.Name Then targetGroup.Name = sourceGroup.Name
+            Next
+            target.Groups.Save()
+        Next
+    End Sub
+
     Public Sub RefreshElevatorGroupAccessLevels(Optional keepChanges As Boolean = True)
         If _elevatorGroupAccessLevels IsNot Nothing Then _elevatorGroupAccessLevels.Refresh(keepChanges)
     End Sub
@@ -620,7 +708,7 @@ Imports System.Threading
     ''' user's assignment to it is saved with it.
     ''' </summary>
     Public Sub Save()
-        If Not _wasModified AndAlso Not IsNew Then Return
+        If Not _wasModified AndAlso Not IsNew AndAlso Not (_assignedUsers IsNot Nothing AndAlso _assignedUsers.WasModified) Then Return
         If Not Thread.CurrentPrincipal.IsInRole("Master") AndAlso Not Thread.CurrentPrincipal.IsInRole("Administrator") Then
             Throw New Security.SecurityException(Utils.DataValidationResourceManager.GetString("NoFeaturePermission"))
         End If
@@ -637,6 +725,7 @@ Imports System.Threading
                 Try
                     DAL.Site.Save(_row, trn)
                     If isNewSite Then RaiseEvent NewSiteSaving(Me, trn)
+                    If _assignedUsers IsNot Nothing Then _assignedUsers.Save(trn)
                     _savedSystemTransaction.Save(trn)
                     trn.Commit()
                 Catch ex As DBConcurrencyException
@@ -655,6 +744,7 @@ Imports System.Threading
 
     Friend Overridable Sub AcceptChanges()
         DAL.Site.AcceptChanges(_row)
+        If _assignedUsers IsNot Nothing Then _assignedUsers.AcceptChanges()
         If _savedSystemTransaction IsNot Nothing Then _savedSystemTransaction.AcceptChanges()
         If _deletedSystemTransaction IsNot Nothing Then _deletedSystemTransaction.AcceptChanges()
         _savedSystemTransaction = Nothing
@@ -666,6 +756,7 @@ Imports System.Threading
     Public Overrides Sub RejectChanges()
         Dim wasNew = IsNew
         MyBase.RejectChanges()
+        If _assignedUsers IsNot Nothing Then _assignedUsers.RejectChanges()
         _propertyHistory.Clear()
         _wasModified = False
         If wasNew Then RaiseEvent NewSiteWasRejected(Me)

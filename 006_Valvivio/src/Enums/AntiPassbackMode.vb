@@ -9,5 +9,7 @@ Public Enum AntiPassbackMode
     <LocalizedDescription("HardWithSoftInCommsFail", GetType(My.Resources.EnumResource))> HardWithSoftInCommsFail = 1
     <LocalizedDescription("Soft", GetType(My.Resources.EnumResource))> Soft = 2
     <LocalizedDescription("Timed", GetType(My.Resources.EnumResource))> Timed = 3
+    SimpleApb = 4
+    ExecutiveAllGroups = 5
 End Enum
 End Namespace

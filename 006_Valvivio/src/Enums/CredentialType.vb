@@ -23,5 +23,7 @@ Public Enum CredentialType
     ''' </summary>
     <LocalizedDescription("BEST", GetType(My.Resources.EnumResource))> BEST = 14
     <LocalizedDescription("ValvivioSmartMobile", GetType(My.Resources.EnumResource))> ValvivioSmartMobile = 15
+    <LocalizedDescription("HIDGlobalCredentials", GetType(My.Resources.EnumResource))> HIDGlobalCredentials = 16
+    <LocalizedDescription("HIDGlobalMobileCredentials", GetType(My.Resources.EnumResource))> HIDGlobalMobileCredentials = 17
 End Enum
 End Namespace

@@ -31,5 +31,9 @@ Public Enum DeviceType
     ''' BestDoor is 20 here, unrelated to the DoorGroupType numbers 300 and 310.
     ''' </summary>
     <LocalizedDescription("BestDoor", GetType(My.Resources.EnumResource))> BestDoor = 20
+    None = -1
+    OccupancySensor = 21
+    OutputModule = 22
+    CountSensor = 23
 End Enum
 End Namespace

@@ -13,5 +13,7 @@ Public Enum DoorOperationMode
     <LocalizedDescription("UnlocksDoorAndShuntsDoorContactNoRTE", GetType(My.Resources.EnumResource))> UnlocksDoorAndShuntsDoorContactNoRTE = 3
     <LocalizedDescription("ShuntsDoorContactOnlyNoRTE", GetType(My.Resources.EnumResource))> ShuntsDoorContactOnlyNoRTE = 4
     <LocalizedDescription("UnlocksDoorAndShuntsDoorContactNoRelock", GetType(My.Resources.EnumResource))> UnlocksDoorAndShuntsDoorContactNoRelock = 5
+    Egress = 6
+    Output = 7
 End Enum
 End Namespace

@@ -9,5 +9,6 @@ Namespace Enums
         DOP = 1
         <LocalizedDescription("KONECOP", GetType(My.Resources.EnumResource))>
         COP = 2
+        Disabled = 3
     End Enum
 End Namespace

@@ -13,5 +13,9 @@ Namespace Enums
         ENCn_MagLock
         ENCn_All
         ENCn_E7900 = 105
+        Plexor = 106
+        Eplex = 107
+        SECard = 108
+        Rosslare = 109
     End Enum
 End Namespace

@@ -26,5 +26,14 @@ Namespace Enums
         LockFirmware7900 = 104
         <LocalizedDescription("LockBootFirmware7900", GetType(My.Resources.EnumResource))>
         LockBootFirmware7900 = 105
+        <LocalizedDescription("SN3000_MainNios", GetType(My.Resources.EnumResource))> SN3000_MainNios = 106
+        <LocalizedDescription("Plexor", GetType(My.Resources.EnumResource))> Plexor = 107
+        <LocalizedDescription("EPlexMainNios", GetType(My.Resources.EnumResource))> EPlexMainNios = 108
+        <LocalizedDescription("EPlexSerialNios", GetType(My.Resources.EnumResource))> EPlexSerialNios = 109
+        <LocalizedDescription("EPlexPhotoNios", GetType(My.Resources.EnumResource))> EPlexPhotoNios = 110
+        <LocalizedDescription("SECard", GetType(My.Resources.EnumResource))> SECard = 111
+        <LocalizedDescription("NFUpdate", GetType(My.Resources.EnumResource))> NFUpdate = 112
+        <LocalizedDescription("Rosslare", GetType(My.Resources.EnumResource))> Rosslare = 113
+        <LocalizedDescription("RosslareWithBootloader", GetType(My.Resources.EnumResource))> RosslareWithBootloader = 114
     End Enum
 End Namespace

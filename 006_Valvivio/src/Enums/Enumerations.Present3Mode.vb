@@ -23,6 +23,14 @@ Namespace Enums
 		<LocalizedDescription("TimeZoneWithCardLockoutAndExitAndEntryDelay", GetType(My.Resources.EnumResource))>
 		TimeZoneWithCardLockoutAndExitAndEntryDelay
 
+		Arm
+		ReportOnly
+		ReportOnlyForced
+
+		''' <summary>Modes the 001 Present3 converters (ViewModels.vb) test.</summary>
+		Disabled
+		CardholderLoggedOut
+		CardholderLoggedIn
 	End Enum
 
 End Namespace

@@ -37,6 +37,9 @@ Namespace Enums
 		<LocalizedDescription("PersonType", GetType(My.Resources.EnumResource))>
 		PersonType
 
+		<LocalizedDescription("Direction", GetType(My.Resources.EnumResource))>
+		Direction
+
 	End Enum
 
 End Namespace

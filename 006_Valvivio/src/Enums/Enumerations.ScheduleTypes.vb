@@ -12,6 +12,20 @@ Namespace Enums
 		<LocalizedDescription("BestSchedule", GetType(My.Resources.EnumResource))>
 		BestSchedule
 
+		<LocalizedDescription("OpeningHours", GetType(My.Resources.EnumResource))>
+		OpeningHours
+
+		Basic
+		Unlock
+		Secure
+		TimeArea
+		EPlex
+		EPlexSchedules1
+		EPlex2Schedules
+		TimeZone
+		Holidays
+		AllDay
+		BestSuits
 	End Enum
 
 End Namespace

@@ -127,6 +127,7 @@ Namespace Enums
         <LocalizedDescription("PersonAccess", GetType(My.Resources.EnumResource))> PersonAccess
         <LocalizedDescription("Export", GetType(My.Resources.EnumResource))> Export
         <LocalizedDescription("Configuration", GetType(My.Resources.EnumResource))> Configuration
+        <LocalizedDescription("AutoExportSchedule", GetType(My.Resources.EnumResource))> AutoExportSchedule
     End Enum
 
     ''' <summary>

@@ -10,5 +10,9 @@ Public Enum HolidayRecurrenceMode
     ByDate = 3
     OnlyOnce = Once
     AnnuallyOnPattern = AnnuallyBasedOnPattern
+    SingleDate = Once
+    YearDay = Annually
+    Advanced = AnnuallyBasedOnPattern
+    DateRange = ByDate
 End Enum
 End Namespace

@@ -13,5 +13,6 @@ Public Enum PanelACUType
     <LocalizedDescription("KC2A", GetType(My.Resources.EnumResource))> KC2A = 15
     <LocalizedDescription("KC4A", GetType(My.Resources.EnumResource))> KC4A = 16
     <LocalizedDescription("KC8A", GetType(My.Resources.EnumResource))> KC8A = 17
+    ACU = 100
 End Enum
 End Namespace

@@ -42,5 +42,12 @@ Public Enum VideoDeviceManufacturerEnum
     <LocalizedDescription("Nuuo", GetType(My.Resources.EnumResource))> Nuuo
     <LocalizedDescription("Paragon", GetType(My.Resources.EnumResource))> Paragon
     <LocalizedDescription("OpenEyeCompatible", GetType(My.Resources.EnumResource))> OpenEyeCompatible
+    DVTel
+    Honeywell
+    LiLIN
+    Nice_Digital
+    Panasonic
+    Pelco
+    Verint
 End Enum
 End Namespace
