@@ -247,7 +247,7 @@ Public Class ActiveMapTemplateEditor : Inherits Page
     ''' <summary>
     ''' Returns False after logging and showing the error, rather than throwing.
     ''' </summary>
-    Public Function Save() As Boolean
+    Public Function Save() As Boolean Implements IAuroraSetupControl.Save
         Dim success As Boolean = False
 
         Try
@@ -264,7 +264,7 @@ Public Class ActiveMapTemplateEditor : Inherits Page
         Return success
     End Function
 
-    Public Sub Refresh()
+    Public Sub Refresh() Implements IAuroraSetupControl.Refresh
         If DataContext IsNot Nothing Then
             If TypeOf DataContext Is SiteViewModel Then
                 Dim evm = CType(FindResource("editorVM"), TemplateEditorViewModel)
@@ -274,7 +274,7 @@ Public Class ActiveMapTemplateEditor : Inherits Page
         End If
     End Sub
 
-    Public Function ConfirmExit() As Boolean
+    Public Function ConfirmExit() As Boolean Implements IAuroraSetupControl.ConfirmExit
         Dim result As Boolean = theMap.ConfirmExit
         ' Unloads the current map only when the user agreed to leave.
         If result Then theMap.Load(Nothing)

@@ -341,7 +341,7 @@ Partial Public Class ApplicationUtilities : Inherits Page
       Select Case CType(TryCast(e.Item, [Enum]), Enums.CredentialType)
          ' Symelor credentials are offered only in integrated mode. Both HID Global types are
          ' always hidden, and every other type is shown.
-         Case Enums.CredentialType.SymelorCredential
+         Case Enums.CredentialType.SymelorIntegratedCredential17Byte
             e.Accepted = ApplicationSettings.AppSettings.SymelorIntegratedMode
          Case Enums.CredentialType.HIDGlobalCredentials, Enums.CredentialType.HIDGlobalMobileCredentials
             e.Accepted = False

@@ -7,7 +7,7 @@ Imports System.Windows.Markup
 
 Partial Public Class ApplicationUtilities
   Inherits Page
-  Implements IStyleConnector, IComponentConnector, INotifyPropertyChanged
+  Implements IComponentConnector, INotifyPropertyChanged
 
   Public Sub Refresh()
     If (ApplicationSettings.PersonTypes IsNot Nothing) Then ApplicationSettings.PersonTypes.Refresh(True)

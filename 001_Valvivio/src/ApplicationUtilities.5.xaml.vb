@@ -4,6 +4,6 @@ Imports System.Windows.Markup
 
 Partial Public Class ApplicationUtilities
     Inherits Page
-    Implements INotifyPropertyChanged, IComponentConnector, IStyleConnector
+    Implements INotifyPropertyChanged, IComponentConnector
 
 End Class

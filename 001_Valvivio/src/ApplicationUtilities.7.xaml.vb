@@ -41,7 +41,7 @@ Partial Public Class ApplicationUtilities
             End Set
         End Property
 
-        Public ReadOnly Property Options As ComponentModel.ICollectionView
+        Public ReadOnly Property Options As ICollectionView
             Get
                 ' A new array is built on each read, so each read gets a view over a different
                 ' source object.
@@ -88,8 +88,8 @@ Public Class AnonymousConverter
     Public Function Convert(ByVal value As Object, ByVal targetType As System.Type, ByVal parameter As Object, ByVal culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.Convert
         If value IsNot Nothing Then
             Dim smtpSettings As SMTP = CType(value, SMTP)
-            ' Any authentication type other than None counts as authenticated.
-            If smtpSettings.AuthenticationType = Enums.SMTPAuthenticationType.None Then
+            ' Any authentication type other than Anonymous counts as authenticated.
+            If smtpSettings.AuthenticationType = Enums.SMTPAuthenticationType.Anonymous Then
                 Return False
             Else
                 Return True

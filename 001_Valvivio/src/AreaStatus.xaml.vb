@@ -20,7 +20,7 @@ Public Class AreaStatus
 
         ' At least one default image of type Area_Zone_Partition must exist; First throws
         ' otherwise.
-        AddHandler ApplicationSettings.DefaultDeviceImages.Where(Function(x) x.Type = Enums.DeviceType.Area_Zone_Partition).First.PropertyChanged, AddressOf DefaultImageHasChanged
+        AddHandler ApplicationSettings.DefaultDeviceImages.Where(Function(x) x.Type = Enums.DeviceType.IntrusionArea).First.PropertyChanged, AddressOf DefaultImageHasChanged
 
     End Sub
 
@@ -46,7 +46,7 @@ Public Class AreaStatus
                 If (Not Object.Equals(CType(Me.DataContext, IntrusionArea).Status, oldStatus)) Then
                     ' Object.Equals on boxed enums also compares the enum type, so only a Status
                     ' of type Enums.DeviceStatus can match Alarmed.
-                    If (Object.Equals(CType(Me.DataContext, IntrusionArea).Status, Enums.DeviceStatus.Alarmed)) Then
+                    If (Object.Equals(CType(Me.DataContext, IntrusionArea).Status, Enums.DeviceStatus.Alarm)) Then
                         My.Computer.Audio.Play(My.Resources.AuroraResources.alarm, AudioPlayMode.Background)
                     End If
                     ' Updated on every change, so leaving Alarmed and returning sounds the alarm

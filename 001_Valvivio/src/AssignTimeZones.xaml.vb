@@ -496,7 +496,7 @@ Public Class AssignTimeZones
 
     End Sub
 
-    Public Function Save() As Boolean
+    Public Function Save() As Boolean Implements IAuroraSetupControl.Save
 
         Dim successful = False
 
@@ -628,7 +628,7 @@ Public Class AssignTimeZones
 
     End Function
 
-    Public Sub Refresh()
+    Public Sub Refresh() Implements IAuroraSetupControl.Refresh
         ' Refreshes the assignment view model with True, the same argument the concurrency retry
         ' path uses.
         Dim assignmentVM = CType(FindResource("CurrentTimeZoneAssignmentVM"), TimeZoneAssignmentVM)
@@ -667,7 +667,7 @@ Public Class AssignTimeZones
 
     End Sub
 
-    Public Function ConfirmExit() As Boolean
+    Public Function ConfirmExit() As Boolean Implements IAuroraSetupControl.ConfirmExit
 
         Dim successful As Boolean = True
 

@@ -9,10 +9,10 @@ Imports System.Windows.Media.Imaging
 Imports System.Windows.Threading
 
 Public MustInherit Class AuroraDeviceStatus
-    Inherits Controls.UserControl
+    Inherits System.Windows.Controls.UserControl
 
     Private _rootElement As FrameworkElement
-    Private _deviceImage As Controls.Image
+    Private _deviceImage As System.Windows.Controls.Image
     Private _angle As Double
     Private _refreshTimer As DispatcherTimer
     Protected WithEvents clickTimer As Timers.Timer
@@ -91,7 +91,7 @@ Public MustInherit Class AuroraDeviceStatus
         End If
     End Sub
 
-    Public Sub Initialize(rootElement As FrameworkElement, image As Controls.Image)
+    Public Sub Initialize(rootElement As FrameworkElement, image As System.Windows.Controls.Image)
         _rootElement = rootElement
         _deviceImage = image
         ChangeRotation(_angle)

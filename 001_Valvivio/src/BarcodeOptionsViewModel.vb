@@ -32,7 +32,7 @@ Friend Class BarcodeOptionsViewModel
     Private _showChecksum As Boolean
     Private _height As Double
     Private _width As Double
-    Private _unit As Enums.MeasurementUnit = Enums.MeasurementUnit.Inch
+    Private _unit As Enums.MeasurementUnit = Enums.MeasurementUnit.Inches
     Private _hideBarCodeText As Boolean
     ''' <summary>
     ''' WPF device-independent units are 1/96 inch, so 2 inches is 192 WPF units.
@@ -389,15 +389,15 @@ Friend Class BarcodeOptionsViewModel
 
     Private ReadOnly Property unitModifier As Double
         Get
-            ' Inch uses 1, LB uses 0.03937, and MM uses 0.3937. Any other enum value falls through
+            ' Inches uses 1, Millimeters 0.03937 and Centimeters 0.3937. Any other enum value falls through
             ' with 0.03937.
             Dim modifier As Double = 0.03937
             Select Case Unit
-                Case Enums.MeasurementUnit.Inch
+                Case Enums.MeasurementUnit.Inches
                     modifier = 1
-                Case Enums.MeasurementUnit.LB
+                Case Enums.MeasurementUnit.Millimeters
                     modifier = modifier
-                Case Enums.MeasurementUnit.MM
+                Case Enums.MeasurementUnit.Centimeters
                     modifier *= 10
             End Select
             Return modifier

@@ -132,8 +132,8 @@ Public Class BulkUpdateCredentialsPage
         Dim f = TryCast(FindResource("SearchCriteria"), CredentialSearchCriteria)
         If f Is Nothing Then Exit Sub
 
-        f.ReturnType = CredentialSearchCriteria.CredentialReturnType.JoinedData
-        f.DeleteState = DeleteState.ActiveInactive
+        f.ReturnType = CredentialSearchCriteria.CredentialReturnType.CredentialAndOwnerInfo
+        f.DeleteState = DeleteState.NotDeleted
         ' Index 0 and 1 search across all sites, and index 1 also asks for credentials with no
         ' site. From index 2 up, the SiteIDs already on the criteria are kept.
         If SiteFilterComboBox.SelectedIndex <= 1 Then
@@ -221,11 +221,11 @@ Public Class BulkUpdateCredentialsPage
         UpdateButton.Visibility = Visibility.Visible
 
         Select Case DirectCast(ActionComboBox.SelectedItem, BulkUpdateCredentialsAction)
-            Case BulkUpdateCredentialsAction.AddGroup, BulkUpdateCredentialsAction.DeleteGroup
+            Case BulkUpdateCredentialsAction.AddGroupAccess, BulkUpdateCredentialsAction.RemoveGroupAccess
                 GroupAccessPanel.Visibility = Visibility.Visible
                 ClearButton.Visibility = Visibility.Visible
 
-            Case BulkUpdateCredentialsAction.EditTemporaryCredentials
+            Case BulkUpdateCredentialsAction.EditTemporaryOptions
                 EditTemporaryOptionsGrid.Visibility = Visibility.Visible
                 ClearButton.Visibility = Visibility.Visible
 
@@ -269,10 +269,10 @@ Public Class BulkUpdateCredentialsPage
         Try
             Using New WaitCursor
                 Select Case Action
-                    Case BulkUpdateCredentialsAction.SetToActive
+                    Case BulkUpdateCredentialsAction.Activate
                         Success = SetIsActive(True, SelectedCredentials, credentialsFullUpload)
 
-                    Case BulkUpdateCredentialsAction.SetToInactive
+                    Case BulkUpdateCredentialsAction.Deactivate
                         Success = SetIsActive(False, SelectedCredentials, credentialsFullUpload)
 
                     ' Deletion is all or nothing. If any selected credential belongs to a site
@@ -303,7 +303,7 @@ Public Class BulkUpdateCredentialsPage
                             Exit Sub
                         End If
 
-                    Case BulkUpdateCredentialsAction.AddGroup
+                    Case BulkUpdateCredentialsAction.AddGroupAccess
                         Dim Site = TryCast(SitesComboBox.SelectedItem, Site)
                         If Site Is Nothing Then
                             Success = False
@@ -362,16 +362,16 @@ Public Class BulkUpdateCredentialsPage
 
                         Success = UpdateGroups(True, SelectedCredentials, credentialsFullUpload)
 
-                    Case BulkUpdateCredentialsAction.DeleteGroup
+                    Case BulkUpdateCredentialsAction.RemoveGroupAccess
                         Success = UpdateGroups(False, SelectedCredentials, credentialsFullUpload)
 
-                    Case BulkUpdateCredentialsAction.EditTemporaryCredentials
+                    Case BulkUpdateCredentialsAction.EditTemporaryOptions
                         Success = EditTemporaryOptions(SelectedCredentials, credentialsFullUpload)
                     Case BulkUpdateCredentialsAction.ClearTemporaryOptions
                         Success = ClearTemporaryOptions(SelectedCredentials, credentialsFullUpload)
-                    Case BulkUpdateCredentialsAction.AllowLockdown
+                    Case BulkUpdateCredentialsAction.AddLockdownAccess
                         Success = SetLockdownAccess(True, SelectedCredentials, credentialsFullUpload)
-                    Case BulkUpdateCredentialsAction.PreventLockdown
+                    Case BulkUpdateCredentialsAction.RemoveLockdownAccess
                         Success = SetLockdownAccess(False, SelectedCredentials, credentialsFullUpload)
                 End Select
 
@@ -412,7 +412,7 @@ Public Class BulkUpdateCredentialsPage
                 Return True
             End If
             Select Case action
-                Case BulkUpdateCredentialsAction.AddGroup, BulkUpdateCredentialsAction.DeleteGroup
+                Case BulkUpdateCredentialsAction.AddGroupAccess, BulkUpdateCredentialsAction.RemoveGroupAccess
                     'groups will be updated
                     Dim Site = TryCast(SitesComboBox.SelectedItem, Site)
                     If Site Is Nothing Then
@@ -424,7 +424,7 @@ Public Class BulkUpdateCredentialsPage
                         DisplayErrorMessage(GetResource("PleaseSelectGroup"), Me.Title)
                         Return True
                     End If
-                Case BulkUpdateCredentialsAction.EditTemporaryCredentials
+                Case BulkUpdateCredentialsAction.EditTemporaryOptions
                     If EditTemporaryOptionsSiteGridView.SelectedItems.Count = 0 Then
                         MessageBox.Show(Utils.GetResource("PleaseSelectSite"), Me.Title, MessageBoxButton.OK,
                                         MessageBoxImage.Error)
@@ -510,9 +510,9 @@ Public Class BulkUpdateCredentialsPage
     Private Sub ClearButton_Click(sender As Object, e As RoutedEventArgs) Handles ClearButton.Click
         Dim action As BulkUpdateCredentialsAction = DirectCast(ActionComboBox.SelectedItem, BulkUpdatePeopleAction)
         Select Case action
-            Case BulkUpdateCredentialsAction.AddGroup, BulkUpdateCredentialsAction.DeleteGroup
+            Case BulkUpdateCredentialsAction.AddGroupAccess, BulkUpdateCredentialsAction.RemoveGroupAccess
                 ClearGroups()
-            Case BulkUpdateCredentialsAction.EditTemporaryCredentials
+            Case BulkUpdateCredentialsAction.EditTemporaryOptions
                 EditTemporaryOptionsSiteGridView.UnselectAll()
                 UpdateValidFrom.SelectedValue = Nothing
                 UpdateValidTo.SelectedValue = Nothing
@@ -646,8 +646,8 @@ Public Class BulkUpdateCredentialsPage
     ''' </summary>
     Private Sub ActionValuesCVS_Filter(sender As Object, e As FilterEventArgs)
         Dim value = e.Item
-        If (value = BulkUpdateCredentialsAction.AllowLockdown _
-            OrElse value = BulkUpdateCredentialsAction.PreventLockdown) Then
+        If (value = BulkUpdateCredentialsAction.AddLockdownAccess _
+            OrElse value = BulkUpdateCredentialsAction.RemoveLockdownAccess) Then
             If SoftwareRegistration.IsLicensedFor(LicenseType.Keycards) Then
                 e.Accepted = True
             Else

@@ -3,7 +3,6 @@ Imports System.ComponentModel
 Imports System.IO
 Imports System.Text
 Imports System.Timers
-Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Data
 Imports Telerik.Windows.Controls
@@ -319,21 +318,21 @@ Public Class BulkUpdatePage
 
                 ' The full-upload option is offered only for actions that change credentials on
                 ' doors.
-                Case BulkUpdatePeopleAction.SetIsActive,
-                     BulkUpdatePeopleAction.UnSetIsActive,
+                Case BulkUpdatePeopleAction.Activate,
+                     BulkUpdatePeopleAction.Deactivate,
                      BulkUpdatePeopleAction.Delete
                     FullUploadStackPanel.Visibility = Visibility.Visible
 
-                Case BulkUpdatePeopleAction.SetOptionalFields,
-                     BulkUpdatePeopleAction.UnSetOptionalFields
+                Case BulkUpdatePeopleAction.EditOptionalFields,
+                     BulkUpdatePeopleAction.ClearOptionalFields
                     SitesStackPanel.Visibility = Visibility.Visible
                     OptionalFieldsPanel.Visibility = Visibility.Visible
                     ClearButton.Visibility = Visibility.Visible
 
-                Case BulkUpdatePeopleAction.AddToSite
+                Case BulkUpdatePeopleAction.AddPeopleToSite
                     SitesStackPanel.Visibility = Visibility.Visible
 
-                Case BulkUpdatePeopleAction.RemoveFromSite
+                Case BulkUpdatePeopleAction.RemovePeopleFromSite
                     SitesStackPanel.Visibility = Visibility.Visible
                     FullUploadStackPanel.Visibility = Visibility.Visible
 
@@ -371,7 +370,7 @@ Public Class BulkUpdatePage
 
         ' When site enrollment is enforced, removing people from a site gets a longer confirmation
         ' with an error icon. Both dialogs default to No.
-        If ApplicationSettings.AppSettings.EnforcePeopleSiteEnrollment AndAlso action = BulkUpdatePeopleAction.RemoveFromSite Then
+        If ApplicationSettings.AppSettings.EnforcePeopleSiteEnrollment AndAlso action = BulkUpdatePeopleAction.RemovePeopleFromSite Then
             dr = MessageBox.Show($"{LocalizationExtension.GetResource("BulkRemoveFromSiteDeletePeopleConfirm")}{Environment.NewLine}{Environment.NewLine}{LocalizationExtension.GetResource("BulkUpdateQuestion")}",
                 Title, MessageBoxButton.YesNo,
                 MessageBoxImage.Error, MessageBoxResult.No)
@@ -399,9 +398,9 @@ Public Class BulkUpdatePage
 
             Using New WaitCursor
                 Select Case action
-                    Case BulkUpdatePeopleAction.SetIsActive
+                    Case BulkUpdatePeopleAction.Activate
                         result = SetIsActive(True, selectedPeople, credentialFullUpload)
-                    Case BulkUpdatePeopleAction.UnSetIsActive
+                    Case BulkUpdatePeopleAction.Deactivate
                         result = SetIsActive(False, selectedPeople, credentialFullUpload)
                     Case BulkUpdatePeopleAction.Delete
                         ' Delete goes ahead only if InSiteNotSeenByUser returns blank text.
@@ -437,14 +436,14 @@ Public Class BulkUpdatePage
                             ' Leaving here skips the result message and ClearOptionalFields.
                             Exit Sub
                         End If
-                    Case BulkUpdatePeopleAction.SetOptionalFields,
-                         BulkUpdatePeopleAction.UnSetOptionalFields
+                    Case BulkUpdatePeopleAction.EditOptionalFields,
+                         BulkUpdatePeopleAction.ClearOptionalFields
                         Dim peopleIDs = New List(Of Guid)(From p In selectedPeople Select p.ID)
                         Dim bulkUpdateSettings As OptionalFieldsBulkUpdateSettings = New OptionalFieldsBulkUpdateSettings(peopleIDs, CommonOptionalFieldSettings, SiteOptionalFieldSettings)
                         result = PersonOptionalFieldList.BulkUpdate(bulkUpdateSettings)
-                    Case BulkUpdatePeopleAction.AddToSite
+                    Case BulkUpdatePeopleAction.AddPeopleToSite
                         result = AddPeopleToSite(selectedPeople)
-                    Case BulkUpdatePeopleAction.RemoveFromSite
+                    Case BulkUpdatePeopleAction.RemovePeopleFromSite
                         Dim peopleIDs = New List(Of Guid)(From p In selectedPeople Select p.ID)
                         result = RemovePeopleFromSite(peopleIDs, credentialFullUpload)
                 End Select
@@ -485,9 +484,9 @@ Public Class BulkUpdatePage
                 Return True
             End If
             Select Case action
-                Case BulkUpdatePeopleAction.SetOptionalFields, BulkUpdatePeopleAction.UnSetOptionalFields
+                Case BulkUpdatePeopleAction.EditOptionalFields, BulkUpdatePeopleAction.ClearOptionalFields
                     Dim setFlag As Boolean = False
-                    If action = BulkUpdatePeopleAction.SetOptionalFields Then setFlag = True
+                    If action = BulkUpdatePeopleAction.EditOptionalFields Then setFlag = True
                     ' The settings lists are rebuilt on every check, so fields ticked by an
                     ' earlier run are not kept.
                     CommonOptionalFieldSettings.Clear()
@@ -527,7 +526,7 @@ Public Class BulkUpdatePage
                     End If
                 ' Site actions need a Site selected. AddPeopleToSite and RemovePeopleFromSite rely
                 ' on this and return False without one.
-                Case BulkUpdatePeopleAction.AddToSite, BulkUpdatePeopleAction.RemoveFromSite
+                Case BulkUpdatePeopleAction.AddPeopleToSite, BulkUpdatePeopleAction.RemovePeopleFromSite
                     Dim site As Site = TryCast(SitesComboBox.SelectedItem, Site)
                     If site Is Nothing Then
                         HelperFunctions.DisplayErrorMessage(LocalizationExtension.GetResource("PleaseSelectSite"), Title)
@@ -543,8 +542,8 @@ Public Class BulkUpdatePage
     Private Sub ClearButton_Click(sender As Object, e As RoutedEventArgs) Handles ClearButton.Click
 
         ' Clears only for the optional-field actions, the only ones that show this button.
-        If DirectCast(ActionComboBox.SelectedItem, BulkUpdatePeopleAction) = BulkUpdatePeopleAction.SetOptionalFields OrElse
-            DirectCast(ActionComboBox.SelectedItem, BulkUpdatePeopleAction) = BulkUpdatePeopleAction.UnSetOptionalFields Then
+        If DirectCast(ActionComboBox.SelectedItem, BulkUpdatePeopleAction) = BulkUpdatePeopleAction.EditOptionalFields OrElse
+            DirectCast(ActionComboBox.SelectedItem, BulkUpdatePeopleAction) = BulkUpdatePeopleAction.ClearOptionalFields Then
             ClearOptionalFields()
         End If
 

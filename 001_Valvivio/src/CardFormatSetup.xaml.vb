@@ -290,11 +290,12 @@ Partial Public Class CardFormatSetup
         End If
         Dim formatType As Enums.CardFormatTypes
         ' Item returns Object, so Object.Equals compares the boxed Guid. An empty ID selects the
-        ' Old type, any other ID the Valvivio type; the ID is passed on to Create either way.
+        ' MagneticStripe type, any other ID (a default Wiegand format) the Wiegand type; the ID is
+        ' passed on to Create either way.
         If Object.Equals(dr.Item("ID"), Guid.Empty) Then
-            formatType = Enums.CardFormatTypes.Old
+            formatType = Enums.CardFormatTypes.MagneticStripe
         Else
-            formatType = Enums.CardFormatTypes.Valvivio
+            formatType = Enums.CardFormatTypes.Wiegand
         End If
         Dim cf As CardFormat = ApplicationSettings.CardFormats.Create(formatType, dr.Item("ID"))
         ' Selecting the new item also moves CardFormatDetails onto it through its ElementName

@@ -96,7 +96,7 @@ Partial Public Class DatabaseMaintenanceSetup
 
         ' TwoYears is offered only for a multi-site licence on a server that is not SQL Server
         ' Express. Every other range is always accepted.
-        If item = Enums.DateRange.TwoYears Then
+        If item = Enums.DateRange.Days730 Then
             If SoftwareRegistration.IsLicensedFor(Enums.LicenseType.MultiSite) AndAlso Not DatabaseMaintenance.IsSQLServerExpress Then
                 e.Accepted = True
             Else
@@ -254,13 +254,13 @@ Partial Public Class DatabaseMaintenanceSetup
             Return
         Else
             Try
-                ' Only NoData and Disconnected stop the backup. Any other status goes on to
+                ' Only AgentNotRunning and NoDatabaseConnection stop the backup. Any other status goes on to
                 ' the question.
                 Select Case Agent.IsAgentRunning()
-                    Case Enums.ReturnStatus.NoData
+                    Case Enums.ReturnStatus.AgentNotRunning
                         HelperFunctions.DisplayErrorMessage(CStr(LocalizationExtension.GetResource("AgentNotRunningMessage", Nothing)), Me.Title)
                         Return
-                    Case Enums.ReturnStatus.Disconnected
+                    Case Enums.ReturnStatus.NoDatabaseConnection
                         HelperFunctions.DisplayErrorMessage(CStr(LocalizationExtension.GetResource("DatabaseDisconnected", Nothing)), Me.Title)
                         Return
                 End Select

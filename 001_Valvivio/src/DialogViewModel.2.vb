@@ -85,7 +85,7 @@ Class ChangeBankSelectionViewModel
         BankOptions = New List(Of ListItem)
 
         'Add other existing banks
-        For Each ba In ecuBeingSwitched.Site.Banks.Where(Function(x)
+        For Each ba In DirectCast(ecuBeingSwitched.Parent, Site).Banks.Where(Function(x)
                                                              ' Same rule as for a new controller: the bank is
                                                              ' empty or already holds an ECU of the matching
                                                              ' kind.

@@ -14,9 +14,9 @@ Partial Public Class DoorAccessSummaryReport
         InitializeComponent()
         ' Each time picker gets its own writable copy of the current culture, so the 12-hour
         ' pattern with seconds applies only to that picker.
-        CType(FromTime, RadDateTimePicker).Culture = New Globalization.CultureInfo(Threading.Thread.CurrentThread.CurrentCulture.ToString())
+        CType(FromTime, RadDateTimePicker).Culture = New Globalization.CultureInfo(System.Threading.Thread.CurrentThread.CurrentCulture.ToString())
         CType(FromTime, RadDateTimePicker).Culture.DateTimeFormat.ShortTimePattern = "hh:mm:ss tt"
-        CType(ToTime, RadDateTimePicker).Culture = New Globalization.CultureInfo(Threading.Thread.CurrentThread.CurrentCulture.ToString())
+        CType(ToTime, RadDateTimePicker).Culture = New Globalization.CultureInfo(System.Threading.Thread.CurrentThread.CurrentCulture.ToString())
         CType(ToTime, RadDateTimePicker).Culture.DateTimeFormat.ShortTimePattern = "hh:mm:ss tt"
         'Add any initialization code after the InitializeComponent() call.
 
@@ -113,7 +113,7 @@ Partial Public Class DoorAccessSummaryReport
             Exit Sub
         End If
 
-        If Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("CanRunReports") Then
+        If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("CanRunReports") Then
             HelperFunctions.DisplayErrorMessage(String.Format(LocalizationExtension.GetResource("NoPermissionToRunReport"), Me.Title), Me.Title)
             Exit Sub
         End If

@@ -31,12 +31,12 @@ Public Class DoorStatusContent
     End Property
     ''' <summary>
     ''' Each tick refreshes every door of the selected panel. It does nothing while there is no view
-    ''' model or no selected panel.
+    ''' model or the selected panel is not an ACU (only ACUs hold doors).
     ''' </summary>
     Private Sub RefreshDeviceStatus(sender As Object, e As EventArgs)
         Dim vm As DoorStatusViewModel = TryCast(DataContext, DoorStatusViewModel)
-        If vm IsNot Nothing AndAlso vm.SelectedPanel IsNot Nothing Then
-            For Each d As Door In vm.SelectedPanel.Doors
+        If vm IsNot Nothing AndAlso TypeOf vm.SelectedPanel Is ACU Then
+            For Each d As Door In CType(vm.SelectedPanel, ACU).Doors
                 d.RefreshStatus()
             Next
         End If
@@ -117,7 +117,7 @@ Public Class DoorStatusContent
     Private Sub CommandBinding_CanExecute(sender As Object, e As System.Windows.Input.CanExecuteRoutedEventArgs)
         ' Each CanExecute handler needs two things: a role on the current thread principal, and a
         ' door whose ArmedStatus is not None. Only the role name differs between commands.
-        If Threading.Thread.CurrentPrincipal.IsInRole("CanTimed") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.None) Then
+        If System.Threading.Thread.CurrentPrincipal.IsInRole("CanTimed") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Unknown) Then
             e.CanExecute = True
         Else
             e.CanExecute = False
@@ -133,7 +133,7 @@ Public Class DoorStatusContent
     End Sub
 
     Private Sub ArmCommand_CanExecute(sender As Object, e As System.Windows.Input.CanExecuteRoutedEventArgs)
-        If Threading.Thread.CurrentPrincipal.IsInRole("CanArm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.None) Then
+        If System.Threading.Thread.CurrentPrincipal.IsInRole("CanArm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Unknown) Then
             e.CanExecute = True
         Else
             e.CanExecute = False
@@ -146,7 +146,7 @@ Public Class DoorStatusContent
     End Sub
 
     Private Sub DisarmCommand_CanExecute(sender As Object, e As System.Windows.Input.CanExecuteRoutedEventArgs)
-        If Threading.Thread.CurrentPrincipal.IsInRole("CanDisarm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.None) Then
+        If System.Threading.Thread.CurrentPrincipal.IsInRole("CanDisarm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Unknown) Then
             e.CanExecute = True
         Else
             e.CanExecute = False
@@ -159,7 +159,7 @@ Public Class DoorStatusContent
     End Sub
 
     Private Sub PulseCommand_CanExecute(sender As Object, e As System.Windows.Input.CanExecuteRoutedEventArgs)
-        If Threading.Thread.CurrentPrincipal.IsInRole("CanPulse") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.None) Then
+        If System.Threading.Thread.CurrentPrincipal.IsInRole("CanPulse") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Unknown) Then
             e.CanExecute = True
         Else
             e.CanExecute = False
@@ -174,7 +174,7 @@ Public Class DoorStatusContent
     End Sub
 
     Private Sub RevertCommand_CanExecute(sender As Object, e As System.Windows.Input.CanExecuteRoutedEventArgs)
-        If Threading.Thread.CurrentPrincipal.IsInRole("CanRevertToSchedule") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.None) Then
+        If System.Threading.Thread.CurrentPrincipal.IsInRole("CanRevertToSchedule") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Unknown) Then
             e.CanExecute = True
         Else
             e.CanExecute = False

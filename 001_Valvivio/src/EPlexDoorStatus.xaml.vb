@@ -74,7 +74,7 @@ Partial Public Class EPlexDoorStatus
                 If Not Equals((CType(DataContext, EPlexDoor)).Status, oldStatus) Then
                     ' Only a change into Alarmed plays a sound. Leaving Alarmed only updates the
                     ' baseline.
-                    If Equals((CType(DataContext, EPlexDoor)).Status, DeviceStatus.Alarmed) Then
+                    If Equals((CType(DataContext, EPlexDoor)).Status, DeviceStatus.Alarm) Then
                         My.Computer.Audio.Play(My.Resources.AuroraResources.alarm, AudioPlayMode.Background)
                     End If
                     oldStatus = (CType(DataContext, EPlexDoor)).Status
@@ -151,7 +151,7 @@ Partial Public Class EPlexDoorStatus
     Private Sub RevertCommand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
         Dim device As TogglableDevice = TryCast(sender.DataContext, TogglableDevice)
         ' Revert additionally requires the CanRevertToSchedule role.
-        If device IsNot Nothing AndAlso Not Equals(device.ArmedStatus, ArmedStatus.Unknown) AndAlso Threading.Thread.CurrentPrincipal.IsInRole("CanRevertToSchedule") Then
+        If device IsNot Nothing AndAlso Not Equals(device.ArmedStatus, ArmedStatus.Unknown) AndAlso System.Threading.Thread.CurrentPrincipal.IsInRole("CanRevertToSchedule") Then
             e.CanExecute = True
         Else
             e.CanExecute = False
@@ -231,7 +231,7 @@ Partial Public Class EPlexDoorStatus
         Dim device As TogglableDevice = TryCast(sender.DataContext, TogglableDevice)
         ' Sync, full programming and audit all need both a known ArmedStatus and the Master or
         ' Administrator role.
-        If device IsNot Nothing AndAlso Not Equals(device.ArmedStatus, ArmedStatus.Unknown) AndAlso (Threading.Thread.CurrentPrincipal.IsInRole("Master") OrElse Threading.Thread.CurrentPrincipal.IsInRole("Administrator")) Then
+        If device IsNot Nothing AndAlso Not Equals(device.ArmedStatus, ArmedStatus.Unknown) AndAlso (System.Threading.Thread.CurrentPrincipal.IsInRole("Master") OrElse System.Threading.Thread.CurrentPrincipal.IsInRole("Administrator")) Then
             e.CanExecute = True
         Else
             e.CanExecute = False
@@ -251,7 +251,7 @@ Partial Public Class EPlexDoorStatus
 
     Private Sub FullProgrammingCommand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
         Dim device As TogglableDevice = TryCast(sender.DataContext, TogglableDevice)
-        If device IsNot Nothing AndAlso Not Equals(device.ArmedStatus, ArmedStatus.Unknown) AndAlso (Threading.Thread.CurrentPrincipal.IsInRole("Master") OrElse Threading.Thread.CurrentPrincipal.IsInRole("Administrator")) Then
+        If device IsNot Nothing AndAlso Not Equals(device.ArmedStatus, ArmedStatus.Unknown) AndAlso (System.Threading.Thread.CurrentPrincipal.IsInRole("Master") OrElse System.Threading.Thread.CurrentPrincipal.IsInRole("Administrator")) Then
             e.CanExecute = True
         Else
             e.CanExecute = False
@@ -300,7 +300,7 @@ Partial Public Class EPlexDoorStatus
     Private Sub PutOutOfServiceCommand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
         ' Unlike the other door commands, this one does not depend on ArmedStatus. It is enabled
         ' whenever the user is Master or Administrator.
-        If Threading.Thread.CurrentPrincipal.IsInRole("Master") OrElse Threading.Thread.CurrentPrincipal.IsInRole("Administrator") Then
+        If System.Threading.Thread.CurrentPrincipal.IsInRole("Master") OrElse System.Threading.Thread.CurrentPrincipal.IsInRole("Administrator") Then
             e.CanExecute = True
         Else
             e.CanExecute = False
@@ -346,7 +346,7 @@ Partial Public Class EPlexDoorStatus
 
     Private Sub AuditCommand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
         Dim device As TogglableDevice = TryCast(sender.DataContext, TogglableDevice)
-        If device IsNot Nothing AndAlso Not Equals(device.ArmedStatus, ArmedStatus.Unknown) AndAlso (Threading.Thread.CurrentPrincipal.IsInRole("Master") OrElse Threading.Thread.CurrentPrincipal.IsInRole("Administrator")) Then
+        If device IsNot Nothing AndAlso Not Equals(device.ArmedStatus, ArmedStatus.Unknown) AndAlso (System.Threading.Thread.CurrentPrincipal.IsInRole("Master") OrElse System.Threading.Thread.CurrentPrincipal.IsInRole("Administrator")) Then
             e.CanExecute = True
         Else
             e.CanExecute = False

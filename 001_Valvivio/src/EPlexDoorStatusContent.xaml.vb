@@ -32,11 +32,6 @@ Public Class EPlexDoorStatusContent
     Private unlockUntilValue As DateTime
     Private numberOfAudits As Int32
 
-    Friend WithEvents View As DockPanel
-    Friend WithEvents MultiSync As Button
-    Friend WithEvents UnlockAll As Button
-    Friend WithEvents LockAll As Button
-
     Private _refreshTimer As DispatcherTimer
     ''' <summary>
     ''' Created lazily and started on first read, so even the first Stop call creates and starts the

@@ -24,12 +24,12 @@ Public Class FirstUsageReport
         InitializeComponent()
 
         ' Add any initialization after the InitializeComponent() call.
-        FromTime.Culture = New CultureInfo(Threading.Thread.CurrentThread.CurrentCulture.ToString)
+        FromTime.Culture = New CultureInfo(System.Threading.Thread.CurrentThread.CurrentCulture.ToString)
         ' A CultureInfo built from a name is writable, so its time pattern can be changed. Each
         ' picker gets its own copy, so the thread's culture is left alone. "hh ... tt" gives a
         ' 12-hour clock with an AM/PM marker.
         FromTime.Culture.DateTimeFormat.ShortTimePattern = "hh:mm:ss tt" 'set a 12 hour format
-        ToTime.Culture = New CultureInfo(Threading.Thread.CurrentThread.CurrentCulture.ToString)
+        ToTime.Culture = New CultureInfo(System.Threading.Thread.CurrentThread.CurrentCulture.ToString)
         ToTime.Culture.DateTimeFormat.ShortTimePattern = "hh:mm:ss tt" 'set a 12 hour format
 
     End Sub

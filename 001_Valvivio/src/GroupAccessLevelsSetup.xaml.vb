@@ -647,7 +647,7 @@ Partial Public Class GroupAccessLevelsSetup
             ' rows show Group and TimeZone values.
             If vm.Site.TimeZones IsNot Nothing Then vm.Site.TimeZones.Refresh(True)
             If vm.Site.Groups IsNot Nothing Then vm.Site.Groups.Refresh(True)
-            vm.Site.RefreshDoorGroupAccessLevels(True)
+            vm.Site.RefreshDoorGroupAccessLevels(keepChanges:=True)
             vm.Site.RefreshElevatorGroupAccessLevels(True)
             If vm.Site.DoorGroups IsNot Nothing Then vm.Site.DoorGroups.Refresh(True) 'refresh the entire E-Plex Door Groups collection
             vm.Site.RefreshEPlexGroupAccessLevels(True)

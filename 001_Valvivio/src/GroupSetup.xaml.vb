@@ -59,7 +59,7 @@ Partial Public Class GroupSetup
     End Sub
 
 #Region " IAuroraSubControl "
-    Public Function ConfirmExit() As Boolean
+    Public Function ConfirmExit() As Boolean Implements IAuroraSetupControl.ConfirmExit
         ' Starts as True, so exit is allowed when there is no view model, no groups or no unsaved
         ' change.
         ConfirmExit = True
@@ -87,7 +87,7 @@ Partial Public Class GroupSetup
         Return ConfirmExit
     End Function
 
-    Public Function Save() As Boolean
+    Public Function Save() As Boolean Implements IAuroraSetupControl.Save
         Using New WaitCursor
             Dim success As Boolean = False
 
@@ -145,7 +145,7 @@ Partial Public Class GroupSetup
         End Using
     End Function
 
-    Public Sub Refresh()
+    Public Sub Refresh() Implements IAuroraSetupControl.Refresh
         Dim viewModel = TryCast(Me.DataContext, SiteViewModel)
         If viewModel IsNot Nothing AndAlso viewModel.Site.Groups IsNot Nothing Then
             ' Nothing is reloaded when there is no view model or no groups.

@@ -22,7 +22,7 @@ Public Class GroupStatusReportPage
 
         ' Either role is enough; the user is refused only when holding neither. The current
         ' principal must be a ValvivioPrincipal, or TryCast yields Nothing and IsInRole throws.
-        If Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("CanRunReports") AndAlso Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-Groups") Then
+        If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("CanRunReports") AndAlso Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-Groups") Then
             MessageBox.Show(String.Format(ResourceTools.LocalizationExtension.GetResource("NoPermissionToRunReport", Nothing), Title), Title, MessageBoxButton.OK, MessageBoxImage.Error)
             Exit Sub
         End If

@@ -10,27 +10,6 @@ Partial Public Class HardwareSetup
     Public Event SearchDisplayed As SearchDisplayedEventHandler
     Public Event DetailsDisplayed As DetailsDisplayedEventHandler
 
-    Friend WithEvents DoorGroupTabs As System.Windows.Controls.TabControl
-    Friend WithEvents EPlexDoorGroupTab As System.Windows.Controls.TabItem
-    Friend WithEvents DoorGroupListing As System.Windows.Controls.ComboBox
-    Friend WithEvents DoorGroup_Details As System.Windows.Controls.Grid
-    Friend WithEvents DoorGroupSetup As Valvivio.DoorGroupSetup
-    Friend WithEvents BestDoorGroupTab As System.Windows.Controls.TabItem
-    Friend WithEvents BestDoorGroupListing As System.Windows.Controls.ComboBox
-    Friend WithEvents BestDoorGroup_Details As System.Windows.Controls.Grid
-    Friend WithEvents BestDoorGroupSetup As Valvivio.BestDoorGroupSetup
-    Friend WithEvents ElevatorsTab As System.Windows.Controls.TabItem
-    Friend WithEvents AddBankButton As System.Windows.Controls.Button
-    Friend WithEvents ElevatorBankListing As System.Windows.Controls.ComboBox
-    Friend WithEvents bankSetup As Valvivio.ElevatorBankSetup
-    Friend WithEvents VideoDeviceTab As System.Windows.Controls.TabItem
-    Friend WithEvents VideoDeviceListing As System.Windows.Controls.ComboBox
-    Friend WithEvents VideoDeviceDetailsContent As System.Windows.Controls.Grid
-    Friend WithEvents IntrusionTab As System.Windows.Controls.TabItem
-    Friend WithEvents IntrusionListing As System.Windows.Controls.ComboBox
-    Friend WithEvents IntrusionSetup As System.Windows.Controls.Grid
-    Friend WithEvents IntrusionSetupControl As Valvivio.IntrusionSetup
-
 
     ''' <summary>
     ''' Permission bindings are refreshed before the page reports which view it shows. Tab index 0

@@ -3,7 +3,6 @@ Imports System.Windows.Controls
 Imports System.Windows
 Imports System.Windows.Markup
 
-<Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class HardwareSetup
 	Inherits Page
 	Implements IAuroraSetupControl, IComponentConnector
@@ -52,16 +51,6 @@ Partial Public Class HardwareSetup
 #End Region
 
 #Region "Controls "
-
-	Friend WithEvents Elevators_Details As System.Windows.Controls.Grid
-
-	Friend WithEvents VideoDeviceDetails As System.Windows.Controls.GroupBox
-
-	Friend WithEvents VideoDeviceSetupControl As Valvivio.VideoDeviceSetup
-
-	Friend WithEvents Intrusion_Details As System.Windows.Controls.GroupBox
-
-	Private _contentLoaded As Boolean
 
 #End Region
 

@@ -17,11 +17,11 @@ Class HolidayRecurrenceViewModel
 
         ' GetValues returns values in numeric order, so the list starts with Sunday (0) and
         ' ends with Saturday (6).
-        For Each val In System.Enum.GetValues(GetType(DayOfWeek))
+        For Each val As Object In System.Enum.GetValues(GetType(DayOfWeek))
             DayOfWeekValues.Add(New EnumListItem(val, "", ""))
         Next
 
-        For Each val In System.Enum.GetValues(GetType(Valvivio.Enums.HolidayRecurrenceMode))
+        For Each val As Object In System.Enum.GetValues(GetType(Valvivio.Enums.HolidayRecurrenceMode))
             HolidayRecurrenceModes.Add(New EnumListItem(val, "", ""))
         Next
 

@@ -107,7 +107,7 @@ Partial Public Class IOCBInputStatusContent
 
         Dim td As TogglableDevice = e.OriginalSource.DataContext
         ' Inputs whose status is NA can be neither armed nor disarmed.
-        If Not object.Equals(td.ArmedStatus, Enums.ArmedStatus.NA) Then
+        If Not object.Equals(td.ArmedStatus, Enums.ArmedStatus.Unknown) Then
             e.CanExecute = True
         Else
             e.CanExecute = False
@@ -123,7 +123,7 @@ Partial Public Class IOCBInputStatusContent
         End If
 
         Dim td As TogglableDevice = e.OriginalSource.DataContext
-        If Not object.Equals(td.ArmedStatus, Enums.ArmedStatus.NA) Then
+        If Not object.Equals(td.ArmedStatus, Enums.ArmedStatus.Unknown) Then
             e.CanExecute = True
         Else
             e.CanExecute = False

@@ -196,7 +196,7 @@ Public Class IOCBOutputStatusContent
    Private Sub ArmCommand_CanExecute(ByVal sender As System.Object, ByVal e As System.Windows.Input.CanExecuteRoutedEventArgs)
       ' Arm is allowed only for principals in the "CanArm" role. It is also disabled while the
       ' output's armed status is Undefined.
-      If Thread.CurrentPrincipal.IsInRole("CanArm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Undefined) Then
+      If Thread.CurrentPrincipal.IsInRole("CanArm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Unknown) Then
          e.CanExecute = True
       Else
          e.CanExecute = False
@@ -208,7 +208,7 @@ Public Class IOCBOutputStatusContent
    End Sub
 
    Private Sub DisarmCommand_CanExecute(ByVal sender As System.Object, ByVal e As System.Windows.Input.CanExecuteRoutedEventArgs)
-      If Thread.CurrentPrincipal.IsInRole("CanDisarm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Undefined) Then
+      If Thread.CurrentPrincipal.IsInRole("CanDisarm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Unknown) Then
          e.CanExecute = True
       Else
          e.CanExecute = False
@@ -222,7 +222,7 @@ Public Class IOCBOutputStatusContent
    Private Sub PulseCommand_CanExecute(ByVal sender As System.Object, ByVal e As System.Windows.Input.CanExecuteRoutedEventArgs)
       ' Pulse checks for a null DataContext and for CanManuallyPulse before reading ArmedStatus.
       ' The other CanExecute handlers do not make these checks.
-      If Thread.CurrentPrincipal.IsInRole("CanPulse") AndAlso e.OriginalSource.DataContext IsNot Nothing AndAlso CBool(e.OriginalSource.DataContext.CanManuallyPulse) AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Undefined) Then
+      If Thread.CurrentPrincipal.IsInRole("CanPulse") AndAlso e.OriginalSource.DataContext IsNot Nothing AndAlso CBool(e.OriginalSource.DataContext.CanManuallyPulse) AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Unknown) Then
          e.CanExecute = True
       Else
          e.CanExecute = False
@@ -234,7 +234,7 @@ Public Class IOCBOutputStatusContent
    End Sub
 
    Private Sub RevertCommand_CanExecute(ByVal sender As System.Object, ByVal e As System.Windows.Input.CanExecuteRoutedEventArgs)
-      If Thread.CurrentPrincipal.IsInRole("CanRevertToSchedule") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Undefined) Then
+      If Thread.CurrentPrincipal.IsInRole("CanRevertToSchedule") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Unknown) Then
          e.CanExecute = True
       Else
          e.CanExecute = False

@@ -368,8 +368,8 @@ Partial Public Class ImageEditorUI
 		' GetTempFileName creates an empty file that the JPEG snapshot overwrites. Its path is
 		' kept in SavedImageName so the save handler can delete it.
 		Dim imageLocation As String = Path.GetTempFileName
-		Using bitmap As New Drawing.Bitmap(panelVideoPreview.Width, panelVideoPreview.Height)
-			Using g As Drawing.Graphics = Drawing.Graphics.FromImage(bitmap)
+		Using bitmap As New System.Drawing.Bitmap(panelVideoPreview.Width, panelVideoPreview.Height)
+			Using g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(bitmap)
 				' The snapshot copies the screen pixels under the preview panel, not a frame
 				' from the encoder. The popup must be open and nothing may cover the panel, or
 				' the covering window ends up in the photo.

@@ -72,7 +72,7 @@ Public NotInheritable Class LocalizationFunctions
     Public Shared Function ConvertDateFromUTC(field As Object) As String
         Dim result As String = String.Empty
         If field IsNot Nothing Then
-            field = TimeZoneInfo.ConvertTimeFromUtc(CType(field, Date), TimeZoneInfo.FindSystemTimeZoneById(TimeZone.CurrentTimeZone.StandardName))
+            field = TimeZoneInfo.ConvertTimeFromUtc(CType(field, Date), TimeZoneInfo.FindSystemTimeZoneById(System.TimeZone.CurrentTimeZone.StandardName))
             result = Format(field, "dd-MM-yyyy HH:mm:ss")
         End If
         Return result

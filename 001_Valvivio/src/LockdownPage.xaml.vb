@@ -283,6 +283,17 @@ Public Class LockdownPage
         Return True
     End Function
 
+    ''' <summary>
+    ''' The page only sends lockdown commands, so there is nothing to save.
+    ''' </summary>
+    Public Function Save() As Boolean Implements IAuroraSetupControl.Save
+        Return True
+    End Function
+
+    Public Sub Refresh() Implements IAuroraSetupControl.Refresh
+        RefreshDevices(Me, EventArgs.Empty)
+    End Sub
+
     Public Sub Initialize(site As Site) Implements IAuroraSetupControl.Initialize
         ' DataContext is set before the selection, so the view model is in place when
         ' SelectionChanged fills the grids.

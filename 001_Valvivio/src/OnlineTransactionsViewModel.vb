@@ -82,7 +82,7 @@ Friend Class OnlineTransactionsViewModel : Implements INotifyPropertyChanged, ID
             Else
                 ' Requires Thread.CurrentPrincipal to be a ValvivioPrincipal; CType throws
                 ' otherwise.
-                _transactions = New TransactionList(CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal))
+                _transactions = New TransactionList(CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal))
             End If
             ' The panel list is rebuilt before SelectedPanel is cleared, so AvailablePanels(0)
             ' is the "All panels" item. At this point Transactions is still Nothing, so the
@@ -150,7 +150,7 @@ Friend Class OnlineTransactionsViewModel : Implements INotifyPropertyChanged, ID
                 ' ToList takes a sorted snapshot once. The collection is cached, so sites
                 ' added to the principal later do not appear in this list.
                 _availableSitesCompositeCollection.Add(New CollectionContainer() With {
-                    .Collection = CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites.OrderBy(Function(s) s.DisplayName).ToList
+                    .Collection = CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites.OrderBy(Function(s) s.DisplayName).ToList
                 })
             End If
 
@@ -229,7 +229,7 @@ Friend Class OnlineTransactionsViewModel : Implements INotifyPropertyChanged, ID
 
         ' The principal's site list can outlive this view model, so this handler is removed
         ' again in Dispose.
-        AddHandler CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites.CollectionChanged, AddressOf WorkingSitesHasChanged
+        AddHandler CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites.CollectionChanged, AddressOf WorkingSitesHasChanged
     End Sub
 
 #End Region
@@ -242,9 +242,9 @@ Friend Class OnlineTransactionsViewModel : Implements INotifyPropertyChanged, ID
                 Dim newTrans As Transaction = TryCast(obj, Transaction)
                 If newTrans IsNot Nothing Then
                     'If the transaction has a priority then it should be processed by the reminder timer
-                    If newTrans.Priority IsNot Nothing AndAlso newTrans.Status = Enums.TransactionStatus.Acknowledged Then Continue For
+                    If newTrans.Priority IsNot Nothing AndAlso newTrans.Status = Enums.TransactionStatus.RecordOnly Then Continue For
                     'Acknowledged transactions are exempt from sound and popups
-                    If newTrans.Status = Enums.TransactionStatus.Acknowledged Then Continue For
+                    If newTrans.Status = Enums.TransactionStatus.RecordOnly Then Continue For
 
                     'If the transaction has a sound, then play it.
                     If newTrans.Sound IsNot Nothing Then
@@ -301,10 +301,10 @@ Friend Class OnlineTransactionsViewModel : Implements INotifyPropertyChanged, ID
                                 Case Enums.VideoDeviceManufacturerEnum.Milestone
                                     DisplayDVRHelper.ShowMilestone(va.VideoDevice, va.Camera.Number, Nothing)
                                 ' These manufacturers all share the OpenEye viewer.
-                                Case Enums.VideoDeviceManufacturerEnum.Pivot,
-                                     Enums.VideoDeviceManufacturerEnum.XProtect,
-                                     Enums.VideoDeviceManufacturerEnum.UTC,
-                                     Enums.VideoDeviceManufacturerEnum.Strata
+                                Case Enums.VideoDeviceManufacturerEnum.Nuuo,
+                                     Enums.VideoDeviceManufacturerEnum.OpenEye,
+                                     Enums.VideoDeviceManufacturerEnum.Paragon,
+                                     Enums.VideoDeviceManufacturerEnum.OpenEyeCompatible
                                     DisplayDVRHelper.ShowOpenEye(va.VideoDevice, va.Camera.Number, Nothing)
                                 Case Enums.VideoDeviceManufacturerEnum.OpenEyeOWS
                                     DisplayDVRHelper.ShowOpenEyeOwsDVR(va.VideoDevice, va.Camera.Number)
@@ -312,7 +312,7 @@ Friend Class OnlineTransactionsViewModel : Implements INotifyPropertyChanged, ID
                                     DisplayDVRHelper.Showi3InternationalDVR(va.VideoDevice, va.Camera.Number)
                                 Case Enums.VideoDeviceManufacturerEnum.ONSSI
                                     DisplayDVRHelper.ShowONSSIDVR(va.VideoDevice, va.Camera.Number)
-                                Case Enums.VideoDeviceManufacturerEnum.Valvivio
+                                Case Enums.VideoDeviceManufacturerEnum.ValvivioSpec
                                     DisplayDVRHelper.ShowValvivioSpecDVR(va.VideoDevice, va.Camera.Number)
                                 Case Enums.VideoDeviceManufacturerEnum.Salient
                                     DisplayDVRHelper.ShowSalientDVR(va.VideoDevice, va.Camera.Number)
@@ -320,7 +320,7 @@ Friend Class OnlineTransactionsViewModel : Implements INotifyPropertyChanged, ID
                                     DisplayDVRHelper.ShowHikvisionDVR(va.VideoDevice, va.Camera.Number)
                                 Case Enums.VideoDeviceManufacturerEnum.Wavestore
                                     DisplayDVRHelper.ShowWavestoreDVR(va.VideoDevice, va.Camera.Number)
-                                Case Enums.VideoDeviceManufacturerEnum.MarchNetwork
+                                Case Enums.VideoDeviceManufacturerEnum.MarchNetworks
                                     DisplayDVRHelper.ShowMarchNetworksDVR(va.VideoDevice, va.Camera.Number)
                                 Case Enums.VideoDeviceManufacturerEnum.Vivotek
                                     DisplayDVRHelper.ShowVivotekDVR(va.VideoDevice, va.Camera.Number)
@@ -426,10 +426,10 @@ Friend Class OnlineTransactionsViewModel : Implements INotifyPropertyChanged, ID
             End If
         Else
             'check that the transactions site is contained in the working sites list
-            If TypeOf Threading.Thread.CurrentPrincipal Is ValvivioPrincipal Then
+            If TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal Then
                 ' For "All sites", a transaction is shown only while its site is in the
                 ' principal's working sites, so changes to that list need a view refresh.
-                include = CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites.WorkingSiteIDs.Contains(trans.Site_ID)
+                include = CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites.WorkingSiteIDs.Contains(trans.Site_ID)
             Else
                 include = False
             End If
@@ -467,7 +467,7 @@ Friend Class OnlineTransactionsViewModel : Implements INotifyPropertyChanged, ID
         ' Only unacknowledged transactions with PriorityNumber below 1000 take part. For
         ' example, with numbers 5, 20 and 1500, the 1500 is dropped and 5 wins. OrderBy is
         ' stable, so on a tie the earliest transaction in the list wins.
-        Dim filteredList As IEnumerable(Of Transaction) = tmpTransList.Where(Function(x) x.PriorityNumber < 1000 AndAlso x.Status <> Enums.TransactionStatus.Acknowledged)
+        Dim filteredList As IEnumerable(Of Transaction) = tmpTransList.Where(Function(x) x.PriorityNumber < 1000 AndAlso x.Status <> Enums.TransactionStatus.RecordOnly)
         'order the list by priority number
         Dim topTrans = filteredList.OrderBy(Function(x) x.PriorityNumber).FirstOrDefault
         'grab the first item from the list, (lowest priority number = highest priority) if the item has a priorityval and it has a sound associated with it then play that sound
@@ -543,7 +543,7 @@ Friend Class OnlineTransactionsViewModel : Implements INotifyPropertyChanged, ID
 
                 ' Removing the handler stops the principal's site list from keeping this
                 ' instance alive.
-                If TypeOf Threading.Thread.CurrentPrincipal Is ValvivioPrincipal Then RemoveHandler CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites.CollectionChanged, AddressOf WorkingSitesHasChanged
+                If TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal Then RemoveHandler CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites.CollectionChanged, AddressOf WorkingSitesHasChanged
 
                 ' A tick already in progress can still run after Stop; it finds _transactions
                 ' set to Nothing and exits.

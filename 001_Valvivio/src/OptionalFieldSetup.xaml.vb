@@ -313,7 +313,7 @@ Partial Public Class OptionalFieldSetup
 		Dim bSuccess As Boolean = False
 		' Saving needs both the "Master" and the "Edit-OptionalFields" roles. If either is
 		' missing, nothing is validated or written.
-		If Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") OrElse Not TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Edit-OptionalFields") Then
+		If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") OrElse Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Edit-OptionalFields") Then
 			MessageBox.Show(String.Format(GetResource("NoPermissionToEdit"), GetResource("OptionalField")), GetResource("OptionalField"), MessageBoxButton.OK, MessageBoxImage.Error)
 			Return bSuccess
 		End If

@@ -8,7 +8,7 @@ Partial Public Class PanelStatus : Inherits AuroraDeviceStatus
         ' First throws if DefaultDeviceImages has no Controller entry, so that entry must exist
         ' before a panel tile is built; its later PropertyChanged events reach
         ' DefaultImageHasChanged.
-        AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.Controller).PropertyChanged, AddressOf DefaultImageHasChanged
+        AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.Panel).PropertyChanged, AddressOf DefaultImageHasChanged
 
     End Sub
 #End Region

@@ -84,7 +84,7 @@ Public Class PanelStatusContent
     End Sub
 
 	Private Sub IsMasterAdminCommand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
-		If Threading.Thread.CurrentPrincipal.IsInRole("Master") OrElse Threading.Thread.CurrentPrincipal.IsInRole("Administrator") Then
+		If System.Threading.Thread.CurrentPrincipal.IsInRole("Master") OrElse System.Threading.Thread.CurrentPrincipal.IsInRole("Administrator") Then
 			e.CanExecute = True
 		Else
 			e.CanExecute = False
@@ -92,7 +92,7 @@ Public Class PanelStatusContent
 	End Sub
 
 	Private Sub IsMasterCommand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
-		If Threading.Thread.CurrentPrincipal.IsInRole("Master") Then
+		If System.Threading.Thread.CurrentPrincipal.IsInRole("Master") Then
 			e.CanExecute = True
 		Else
 			e.CanExecute = False
@@ -222,7 +222,7 @@ Public Class PanelStatusContent
 							Case ReturnStatus.AgentNotRunning
 								HelperFunctions.DisplayErrorMessage(GetResource("AgentNotRunningMessage"), C)
 								Return
-							Case ReturnStatus.DatabaseDisconnected
+							Case ReturnStatus.NoDatabaseConnection
 								HelperFunctions.DisplayErrorMessage(GetResource("DatabaseDisconnected"), C)
 								Return
 						End Select
@@ -400,7 +400,7 @@ Public Class PanelStatusContent
 	End Sub
 
 	Private Sub IsEditHardwareCommand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
-		If Threading.Thread.CurrentPrincipal.IsInRole("Edit-Hardware") Then
+		If System.Threading.Thread.CurrentPrincipal.IsInRole("Edit-Hardware") Then
 			e.CanExecute = True
 		Else
 			e.CanExecute = False

@@ -32,8 +32,8 @@ Partial Public Class PartitionStatusContent
         Dim vm As PartitionStatusViewModel = TryCast(Me.DataContext, PartitionStatusViewModel)
         If vm IsNot Nothing Then
             If vm.SelectedPanel IsNot Nothing Then
-                For Each Partition In CType(vm.SelectedPanel, ICU).Partitions
-                    Partition.RefreshStatus()
+                For Each icuPartition In CType(vm.SelectedPanel, ICU).Partitions
+                    icuPartition.RefreshStatus()
                 Next
             End If
         End If

@@ -13,7 +13,7 @@ Friend Class PeopleLastSeenStatusWidget
         ' template can still show it.
         Me._vm = New PeopleLastSeenStatusViewModel With {.Title = Me.Title}
         Me.Title = Me._vm
-        SetContent(GetType(PeopleLastSeenStatusContent))
+        SetContent(GetType(PeopleLastSeenContent))
         CType(MyBase.Content, UserControl).DataContext = Me._vm
     End Sub
     Public Sub New(title As Object)
@@ -23,7 +23,7 @@ Friend Class PeopleLastSeenStatusWidget
         Me.TitleTemplate = TryCast(FindResource("PeopleLastSeenStatusWidgetTitleTemplate"), DataTemplate)
         Me._vm = New PeopleLastSeenStatusViewModel With {.Title = Me.Title}
         Me.Title = Me._vm
-        SetContent(GetType(PeopleLastSeenStatusContent))
+        SetContent(GetType(PeopleLastSeenContent))
         CType(MyBase.Content, UserControl).DataContext = Me._vm
     End Sub
     Dim _vm As PeopleLastSeenStatusViewModel

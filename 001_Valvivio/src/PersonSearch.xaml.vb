@@ -2,7 +2,6 @@ Imports System.ComponentModel
 Imports System.Data.Linq
 Imports System.Security
 Imports System.Timers
-Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Input
 Imports Valvivio.DAL

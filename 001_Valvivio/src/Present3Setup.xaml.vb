@@ -272,7 +272,11 @@ Public Class Present3Setup
     ''' ArmAreas. ChildrenOfType reaches only boxes that exist in the visual tree. Expanders without
     ''' a Reader get all their boxes cleared.
     ''' </summary>
-    Public Sub Refresh(Optional keepChanges = True) Implements IAuroraSetupControl.Refresh
+    Private Sub RefreshPage() Implements IAuroraSetupControl.Refresh
+        Refresh()
+    End Sub
+
+    Public Sub Refresh(Optional keepChanges = True)
         Dim readerList As ListBox = DirectCast(Me.FindName("Readers"), ListBox)
         If readerList IsNot Nothing AndAlso readerList.DataContext IsNot Nothing Then
             DirectCast(readerList.DataContext, ACU).Refresh(keepChanges)
@@ -387,7 +391,7 @@ Public Class Present3Setup
         End Try
         Return workerSaveResult
     End Function
-    Public Function Save() As Boolean
+    Public Function Save() As Boolean Implements IAuroraSetupControl.Save
         Dim saveResult = False
         If DbExtensions.DatabaseState.CanConnect Then
             Dim errorList As List(Of String) = New List(Of String)()
@@ -425,7 +429,7 @@ Public Class Present3Setup
     ''' Returns True when the user may leave: nothing was modified, the changes were discarded, or
     ''' the save succeeded. Cancel, closing the box, or a failed save keeps the user on the page.
     ''' </summary>
-    Public Function ConfirmExit() As Boolean
+    Public Function ConfirmExit() As Boolean Implements IAuroraSetupControl.ConfirmExit
         Dim exitResult As Boolean = True
         If Present3Setup.DataContext IsNot Nothing Then
             If _currentAcu IsNot Nothing Then

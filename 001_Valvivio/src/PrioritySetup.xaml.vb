@@ -1,4 +1,3 @@
-Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Navigation
 Imports Telerik.Windows.Controls.GridView
@@ -9,7 +8,7 @@ Imports Valvivio.ResourceTools.LocalizationExtension
 Public Class PrioritySetup
     Implements ComponentModel.INotifyPropertyChanged, IAuroraSetupControl
 
-    Public ReadOnly Property PageManager As New AuroraSetupPageManager With {.Owner = Me}
+    Public ReadOnly Property PageManager As New AuroraSetupPageManager With {.Owner = Me} Implements IAuroraSetupControl.PageManager
     Public Event PropertyChanged As ComponentModel.PropertyChangedEventHandler Implements ComponentModel.INotifyPropertyChanged.PropertyChanged
     Private Sub PrioritySetup_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         UpdatePermissionBindings()
@@ -196,7 +195,7 @@ Public Class PrioritySetup
 
                 'Show single message box
                 Dim msg = New Text.StringBuilder
-                For Each err In errMsgsToDisplay
+                For Each err As String In errMsgsToDisplay
                     msg.AppendLine(err)
                 Next
                 ' All errors go into one box, one per line.

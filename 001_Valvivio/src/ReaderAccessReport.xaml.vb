@@ -54,15 +54,15 @@ Public Class ReaderAccessReport
             ' (optional) then reader become the grouping levels and group is a column.
             If GroupByGroup.IsChecked Then
                 groupingColumns.Add(Enums.ReportColumns.GroupName)
-                displayedColumns.Add(Enums.ReportColumns.ReaderName)
-                If ShowACU.IsChecked Then displayedColumns.Add(Enums.ReportColumns.ACUName)
+                displayedColumns.Add(Enums.ReportColumns.Reader)
+                If ShowACU.IsChecked Then displayedColumns.Add(Enums.ReportColumns.Panel)
             Else
-                If ShowACU.IsChecked Then groupingColumns.Add(Enums.ReportColumns.ACUName)
-                groupingColumns.Add(Enums.ReportColumns.ReaderName)
+                If ShowACU.IsChecked Then groupingColumns.Add(Enums.ReportColumns.Panel)
+                groupingColumns.Add(Enums.ReportColumns.Reader)
                 displayedColumns.Add(Enums.ReportColumns.GroupName)
             End If
             ' The schedule column is always displayed last, whatever grouping is chosen.
-            displayedColumns.Add(Enums.ReportColumns.ScheduleName)
+            displayedColumns.Add(Enums.ReportColumns.TimeZone)
             Dim newDialogWindow As New ValvivioDialogWindow
             newDialogWindow.Title = ResourceTools.LocalizationExtension.GetResource("ValvivioAuroraReportViewer", Nothing)
             newDialogWindow.Content = New ReportViewerPage(ReportSite.ID, ReportSite.Name, _
@@ -92,14 +92,14 @@ Public Class ReaderAccessReport
         Dim displayedColumns As New List(Of Enums.ReportColumns)
         If GroupByGroup.IsChecked Then
             groupingColumns.Add(Enums.ReportColumns.GroupName)
-            displayedColumns.Add(Enums.ReportColumns.ReaderName)
-            If ShowACU.IsChecked Then displayedColumns.Add(Enums.ReportColumns.ACUName)
+            displayedColumns.Add(Enums.ReportColumns.Reader)
+            If ShowACU.IsChecked Then displayedColumns.Add(Enums.ReportColumns.Panel)
         Else
-            If ShowACU.IsChecked Then groupingColumns.Add(Enums.ReportColumns.ACUName)
-            groupingColumns.Add(Enums.ReportColumns.ReaderName)
+            If ShowACU.IsChecked Then groupingColumns.Add(Enums.ReportColumns.Panel)
+            groupingColumns.Add(Enums.ReportColumns.Reader)
             displayedColumns.Add(Enums.ReportColumns.GroupName)
         End If
-        displayedColumns.Add(Enums.ReportColumns.ScheduleName)
+        displayedColumns.Add(Enums.ReportColumns.TimeZone)
         Try
             Dim reportDataSet As DataSet = CreateReport.ReaderAccess(ReportSite.ID, ReportSite.Name, ReaderIDs, IncludeAllReaders, _
             False, IncludeGroups.IsChecked, IncludePeople.IsChecked, IncludePersonType.IsChecked, SortBySurname.IsChecked, True)

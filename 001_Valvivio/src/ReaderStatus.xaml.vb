@@ -17,12 +17,12 @@ Partial Public Class ReaderStatus
     End Sub
 
     Private Sub ModeCardOrKeypad(sender As Object, e As RoutedEventArgs)
-        ' DataContext must be a Reader; card-or-keypad is sent as TimeZoneMode.None.
-        DirectCast(Me.DataContext, Reader).ChangeMode(TimeZoneMode.None)
+        ' DataContext must be a Reader.
+        DirectCast(Me.DataContext, Reader).ChangeMode(TimeZoneMode.CardOrKeypad)
     End Sub
 
     Private Sub CardOnly(sender As Object, e As RoutedEventArgs)
-        DirectCast(Me.DataContext, Reader).ChangeMode(TimeZoneMode.Card)
+        DirectCast(Me.DataContext, Reader).ChangeMode(TimeZoneMode.CardOnly)
     End Sub
 
     Private Sub ModeCardAndKeypad(sender As Object, e As RoutedEventArgs)

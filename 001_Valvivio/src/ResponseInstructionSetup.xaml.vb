@@ -48,11 +48,11 @@ Partial Public Class ResponseInstructionSetup
     End Sub
     Private Sub UpdatePermissionBindings()
         ' Permission bindings are re-read on load because they do not update by themselves.
-        InstructionsDockPanel.GetBindingExpression(Controls.DockPanel.IsEnabledProperty).UpdateTarget()
-        LocationDockPanel.GetBindingExpression(Controls.DockPanel.IsEnabledProperty).UpdateTarget()
-        AddContactButton.GetBindingExpression(Controls.Button.IsEnabledProperty).UpdateTarget()
+        InstructionsDockPanel.GetBindingExpression(System.Windows.Controls.DockPanel.IsEnabledProperty).UpdateTarget()
+        LocationDockPanel.GetBindingExpression(System.Windows.Controls.DockPanel.IsEnabledProperty).UpdateTarget()
+        AddContactButton.GetBindingExpression(System.Windows.Controls.Button.IsEnabledProperty).UpdateTarget()
         ContactsItemsControl.GetBindingExpression(ItemsControl.IsEnabledProperty).UpdateTarget()
-        AddEmergencyContactButton.GetBindingExpression(Controls.Button.IsEnabledProperty).UpdateTarget()
+        AddEmergencyContactButton.GetBindingExpression(System.Windows.Controls.Button.IsEnabledProperty).UpdateTarget()
         Dim items As IEnumerable = TryCast(EmergencyContactsGridView.ItemsSource, IEnumerable)
         If items IsNot Nothing Then
             For Each contact As Object In items
@@ -85,7 +85,7 @@ Partial Public Class ResponseInstructionSetup
 
         ' Candidates are employees of this site only. The current principal must be a
         ' ValvivioPrincipal.
-        Dim resultsList As IEnumerable(Of Person) = DirectCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).People.GetPeople(New PersonSearchCriteria(True) With {.SiteIDs = ids, .AnyEmployeePersonType = True})
+        Dim resultsList As IEnumerable(Of Person) = DirectCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).People.GetPeople(New PersonSearchCriteria(True) With {.SiteIDs = ids, .AnyEmployeePersonType = True})
         PeopleGrid.ItemsSource = resultsList
 
         If resultsList.Count = 0 Then

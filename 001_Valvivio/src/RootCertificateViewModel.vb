@@ -32,17 +32,17 @@ Friend Class RootCertificateViewModel
                     store.Open(OpenFlags.OpenExistingOnly)
                     Dim collection = store.Certificates.Find(X509FindType.FindByThumbprint, Certificate.Thumbprint, True)
                     If collection.Count >= 1 Then
-                        Return CertificateState.Installed
+                        Return CertificateState.Valid
                     End If
                 End Using
 
                 ' Runs only after the valid-only search finds nothing, so a certificate that is
-                ' present but fails validation reports Unknown rather than Installed.
+                ' present but fails validation reports Invalid rather than Valid.
                 Using store As New System.Security.Cryptography.X509Certificates.X509Store(StoreName.Root, StoreLocation.LocalMachine)
                     store.Open(OpenFlags.OpenExistingOnly)
                     Dim collection = store.Certificates.Find(X509FindType.FindByThumbprint, Certificate.Thumbprint, False)
                     If collection.Count >= 1 Then
-                        Return CertificateState.Unknown
+                        Return CertificateState.Invalid
                     End If
                 End Using
             Catch ex As Exception
@@ -52,7 +52,7 @@ Friend Class RootCertificateViewModel
 
         ' Also reached when no certificate is configured or the store cannot be opened or
         ' searched.
-        Return CertificateState.NotInstalled
+        Return CertificateState.NotFound
     End Function
 
     Public Sub Refresh()

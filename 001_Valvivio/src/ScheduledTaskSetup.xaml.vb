@@ -165,7 +165,7 @@ Partial Public Class ScheduledTaskSetup
             ' Report-only controls are shown only for report tasks.
             If Me.CurrentTask IsNot Nothing Then
                 Select Case Me.CurrentTask.Type
-                    Case ScheduleType.Reports
+                    Case ScheduleType.TransactionReport, ScheduleType.PeopleInformationReport
                         Me.ReportComboBox.Visibility = Windows.Visibility.Visible
                         Me.ReportLabel.Visibility = Windows.Visibility.Visible
                         Me.PDFRadioButton.Visibility = Windows.Visibility.Visible
@@ -213,23 +213,22 @@ Partial Public Class ScheduledTaskSetup
 
             If Me.AddTaskComboBox.SelectedIndex > 0 Then
 
-                ' Combo item index plus one is cast to ScheduleType, so "Report" at index 1
-                ' becomes value 2 and "Backup" at index 2 becomes 3; the item order must follow
-                ' the enum order.
-                Dim NewScheduledTaskType As ScheduleType = CType(Me.AddTaskComboBox.SelectedIndex + 1, ScheduleType)
+                ' "Report" (index 1) adds a transaction report task, "Backup" (index 2) a
+                ' database backup task.
+                Dim NewScheduledTaskType As ScheduleType = If(Me.AddTaskComboBox.SelectedIndex = 1, ScheduleType.TransactionReport, ScheduleType.DatabaseBackup)
 
-                If NewScheduledTaskType >= ScheduleType.Reports Then
+                If NewScheduledTaskType >= ScheduleType.DatabaseBackup Then
 
                     Dim NewScheduledTask As ScheduledTask = Nothing
 
                     Select Case NewScheduledTaskType
-                        Case ScheduleType.Reports
-                            NewScheduledTask = ApplicationSettings.ScheduledTasks.Create(ScheduleType.Reports)
+                        Case ScheduleType.TransactionReport
+                            NewScheduledTask = ApplicationSettings.ScheduledTasks.Create(ScheduleType.TransactionReport)
                             Me.ReportComboBox.Visibility = Windows.Visibility.Visible
                             Me.ReportLabel.Visibility = Windows.Visibility.Visible
                             Me.PDFRadioButton.Visibility = Windows.Visibility.Visible
-                        Case ScheduleType.Backups
-                            NewScheduledTask = ApplicationSettings.ScheduledTasks.Create(ScheduleType.Backups)
+                        Case ScheduleType.DatabaseBackup
+                            NewScheduledTask = ApplicationSettings.ScheduledTasks.Create(ScheduleType.DatabaseBackup)
                             ' Backups have no visible format choice, so the format is set here.
                             NewScheduledTask.ReportFormat = ReportFormat.PDF
                             Me.ReportComboBox.Visibility = Windows.Visibility.Collapsed

@@ -309,7 +309,7 @@ Public Class SiteHolidaySetup
   ''' Saves the site's holidays to the database.
   ''' </summary>
   ''' <returns>True if the save was successful.</returns>
-  Public Function Save() As Boolean
+  Public Function Save() As Boolean Implements IAuroraSetupControl.Save
 
     ' Make sure that the database is still connected
     If Not DatabaseState.CanConnect Then
@@ -354,7 +354,7 @@ Public Class SiteHolidaySetup
 
         ' Track all the errors found so far.
         Dim uniqueSummaries As New List(Of String)
-        For Each err In invalidPropertyErrors
+        For Each err As ValvivioValidationError In invalidPropertyErrors
           Dim source As String
           ' The instance's Name is used when it has a non-blank one. Otherwise the localized
           ' type name is used, falling back to the raw type name when no resource exists.
@@ -441,7 +441,7 @@ Public Class SiteHolidaySetup
 
   End Function
 
-  Public Sub Refresh()
+  Public Sub Refresh() Implements IAuroraSetupControl.Refresh
     Dim viewMdl As SiteViewModel = TryCast(DataContext, SiteViewModel)
     If (viewMdl.Site.Holidays IsNot Nothing) Then
       viewMdl.Site.Holidays.Refresh(True)
@@ -449,7 +449,7 @@ Public Class SiteHolidaySetup
     CType(FindResource("MasterHolidayOptionsCVS"), CollectionViewSource).View.Refresh()
   End Sub
 
-  Public Function ConfirmExit() As Boolean
+  Public Function ConfirmExit() As Boolean Implements IAuroraSetupControl.ConfirmExit
 
     ' Make sure that the user wants to exit
     Dim canExit As Boolean = True

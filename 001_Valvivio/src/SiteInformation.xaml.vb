@@ -14,7 +14,7 @@ Partial Public Class SiteInformation
 #End Region
 
 #Region "Public Members"
-    Public ReadOnly Property [PageManager] As AuroraSetupPageManager
+    Public ReadOnly Property [PageManager] As AuroraSetupPageManager Implements IAuroraSetupControl.PageManager
         Get
             Return _pageManager
         End Get

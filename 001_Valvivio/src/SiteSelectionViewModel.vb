@@ -115,7 +115,7 @@ Friend Class SiteSelectionViewModel
     Public ReadOnly Property BESTCopyBehaviourOptions As List(Of Enums.CopyBehaviourOptions)
         Get
             If _bestCopyBehaviourOptions Is Nothing Then
-                _bestCopyBehaviourOptions = New List(Of Enums.CopyBehaviourOptions) From {Enums.CopyBehaviourOptions.Overwrite, Enums.CopyBehaviourOptions.ExcludeGroup}
+                _bestCopyBehaviourOptions = New List(Of Enums.CopyBehaviourOptions) From {Enums.CopyBehaviourOptions.Overwrite, Enums.CopyBehaviourOptions.DoNothing}
             End If
             Return _bestCopyBehaviourOptions
         End Get
@@ -134,7 +134,7 @@ Friend Class SiteSelectionViewModel
         _selectedSites = New MTObservableCollection(Of Site)
 
         'fill list of available sites
-        Dim cp As ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
+        Dim cp As ValvivioPrincipal = TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
         If cp IsNot Nothing Then
             For Each site In cp.Sites
                 Dim li As New ListItem(site)
@@ -170,7 +170,7 @@ Friend Class SiteSelectionViewModel
         If _selectedSites IsNot Nothing Then _selectedSites.Clear()
         ClearSiteOptions()
 
-        Dim cp As ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
+        Dim cp As ValvivioPrincipal = TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
         If cp IsNot Nothing Then
             For Each site In cp.Sites
                 Dim li As New ListItem(site)
@@ -202,7 +202,7 @@ Friend Class SiteSelectionViewModel
 
         ' The prompt appears only when groups are excluded, temporary options are not, and the
         ' settings hold a temporary group. Only Yes goes on; No and Cancel keep the dialog open.
-        If GroupCopyBehaviour = Enums.CopyBehaviourOptions.ExcludeGroup AndAlso TempOptionsBehaviour <> Enums.CopyBehaviourOptions.ExcludeGroup Then
+        If GroupCopyBehaviour = Enums.CopyBehaviourOptions.DoNothing AndAlso TempOptionsBehaviour <> Enums.CopyBehaviourOptions.DoNothing Then
             ' CredSettingsBySite must be set before closing with this combination, or this line
             ' throws.
             If _credSettingsBySite.TemporaryGroup IsNot Nothing Then

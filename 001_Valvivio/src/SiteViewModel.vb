@@ -2,7 +2,6 @@ Imports System.Collections.ObjectModel
 Imports System.ComponentModel
 Imports System.Security
 Imports System.Text
-Imports System.Windows
 Imports Valvivio.Commands
 Imports Valvivio.DAL
 Imports Valvivio.Enums
@@ -832,16 +831,16 @@ Class SiteViewModel
 					_newHardwareType.DataContext = VideoDeviceManufacturerEnum.Milestone Or
 					_newHardwareType.DataContext = VideoDeviceManufacturerEnum.Honeywell Or
 					_newHardwareType.DataContext = VideoDeviceManufacturerEnum.Panasonic Or
-					_newHardwareType.DataContext = VideoDeviceManufacturerEnum.Open_Eye_OWS Or
+					_newHardwareType.DataContext = VideoDeviceManufacturerEnum.OpenEyeOWS Or
 					_newHardwareType.DataContext = VideoDeviceManufacturerEnum.Toshiba Or
-					_newHardwareType.DataContext = VideoDeviceManufacturerEnum.Toshiba_E_Series Or
+					_newHardwareType.DataContext = VideoDeviceManufacturerEnum.ToshibaESeries Or
 					_newHardwareType.DataContext = VideoDeviceManufacturerEnum.Nice_Digital Or
 					_newHardwareType.DataContext = VideoDeviceManufacturerEnum.LiLIN Or
-					_newHardwareType.DataContext = VideoDeviceManufacturerEnum.Valvivio_Spec Or
+					_newHardwareType.DataContext = VideoDeviceManufacturerEnum.ValvivioSpec Or
 					_newHardwareType.DataContext = VideoDeviceManufacturerEnum.DVTel Or
 					_newHardwareType.DataContext = VideoDeviceManufacturerEnum.Verint Or
 					_newHardwareType.DataContext = VideoDeviceManufacturerEnum.Wavestore Or
-					_newHardwareType.DataContext = VideoDeviceManufacturerEnum.March_Networks Or
+					_newHardwareType.DataContext = VideoDeviceManufacturerEnum.MarchNetworks Or
 					_newHardwareType.DataContext = VideoDeviceManufacturerEnum.Vivotek Or
 					_newHardwareType.DataContext = DoorGroupType.AperioEPlex Or
 					_newHardwareType.DataContext = DoorGroupType.EPLEXInternal Or
@@ -882,18 +881,18 @@ Class SiteViewModel
 							Case VideoDeviceManufacturerEnum.Pelco,
 								VideoDeviceManufacturerEnum.Exacq,
 								VideoDeviceManufacturerEnum.Nice_Digital,
-								VideoDeviceManufacturerEnum.Valvivio_Spec,
+								VideoDeviceManufacturerEnum.ValvivioSpec,
 								VideoDeviceManufacturerEnum.Milestone,
 								VideoDeviceManufacturerEnum.LiLIN,
 								VideoDeviceManufacturerEnum.Honeywell,
 								VideoDeviceManufacturerEnum.Panasonic,
 								VideoDeviceManufacturerEnum.Toshiba,
-								VideoDeviceManufacturerEnum.Toshiba_E_Series,
+								VideoDeviceManufacturerEnum.ToshibaESeries,
 								VideoDeviceManufacturerEnum.DVTel,
 								VideoDeviceManufacturerEnum.Verint,
 								VideoDeviceManufacturerEnum.Wavestore,
-								VideoDeviceManufacturerEnum.Open_Eye_OWS,
-								VideoDeviceManufacturerEnum.March_Networks,
+								VideoDeviceManufacturerEnum.OpenEyeOWS,
+								VideoDeviceManufacturerEnum.MarchNetworks,
 								VideoDeviceManufacturerEnum.Vivotek
 								If Not SoftwareRegistration.IsLicensedFor(LicenseType.VideoLicense) Then
 									If DbExtensions.DatabaseState.CanConnect Then
@@ -1087,12 +1086,12 @@ Class SiteViewModel
 									End If
 								Case VideoDeviceManufacturerEnum.Exacq,
 							VideoDeviceManufacturerEnum.Verint,
-							VideoDeviceManufacturerEnum.Valvivio_Spec,
-							VideoDeviceManufacturerEnum.Open_Eye_OWS,
+							VideoDeviceManufacturerEnum.ValvivioSpec,
+							VideoDeviceManufacturerEnum.OpenEyeOWS,
 							VideoDeviceManufacturerEnum.Wavestore,
-							VideoDeviceManufacturerEnum.March_Networks,
+							VideoDeviceManufacturerEnum.MarchNetworks,
 							VideoDeviceManufacturerEnum.Toshiba,
-							VideoDeviceManufacturerEnum.Toshiba_E_Series,
+							VideoDeviceManufacturerEnum.ToshibaESeries,
 							VideoDeviceManufacturerEnum.Vivotek,
 							VideoDeviceManufacturerEnum.Pelco,
 							VideoDeviceManufacturerEnum.Nice_Digital,
@@ -1104,17 +1103,17 @@ Class SiteViewModel
 									Select Case _newHardwareType.DataContext
 										Case VideoDeviceManufacturerEnum.Exacq
 											text += LocalizationExtension.GetResource("SupportedExaqVersions", Nothing)
-										Case VideoDeviceManufacturerEnum.Valvivio_Spec
+										Case VideoDeviceManufacturerEnum.ValvivioSpec
 											text += LocalizationExtension.GetResource("SupportedValvivioSpecVersions", Nothing)
-										Case VideoDeviceManufacturerEnum.March_Networks
+										Case VideoDeviceManufacturerEnum.MarchNetworks
 											text += LocalizationExtension.GetResource("SupportedMarchNetworksVersions", Nothing)
 										Case VideoDeviceManufacturerEnum.Milestone
 											text += LocalizationExtension.GetResource("SupportedMilestoneVersions", Nothing)
-										Case VideoDeviceManufacturerEnum.Open_Eye_OWS
+										Case VideoDeviceManufacturerEnum.OpenEyeOWS
 											text += LocalizationExtension.GetResource("SupportedOpenEyeOWSVersions", Nothing)
 										Case VideoDeviceManufacturerEnum.Toshiba
 											text += LocalizationExtension.GetResource("SupportedToshibaVersions", Nothing)
-										Case VideoDeviceManufacturerEnum.Toshiba_E_Series
+										Case VideoDeviceManufacturerEnum.ToshibaESeries
 											text += LocalizationExtension.GetResource("SupportedToshibaESeriesVersions", Nothing)
 										Case VideoDeviceManufacturerEnum.Vivotek
 											text += LocalizationExtension.GetResource("SupportedVivotekVersions", Nothing)
@@ -1258,12 +1257,12 @@ Class SiteViewModel
 					ElseIf TypeOf (p) Is ICU Then
 						_icus.Add(CType(p, ICU))
 						If _partitions IsNot Nothing Then
-							For Each item In CType(p, ICU).Partitions
+							For Each item As IntrusionPartition In CType(p, ICU).Partitions
 								_partitions.Add(item)
 							Next
 						End If
 						If _areas IsNot Nothing Then
-							For Each item In CType(p, ICU).Areas
+							For Each item As IntrusionArea In CType(p, ICU).Areas
 								_areas.Add(item)
 							Next
 						End If

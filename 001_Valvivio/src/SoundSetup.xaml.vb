@@ -1,5 +1,4 @@
 Imports System.ComponentModel
-Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Navigation
 Imports Telerik.Windows.Controls
@@ -142,7 +141,7 @@ Public Class SoundSetup
     ''' Returns True only when Sounds.Save completed, directly or through the concurrency retry.
     ''' Every other path shows a message, or returns early, with False.
     ''' </summary>
-    Public Function Save() As Boolean
+    Public Function Save() As Boolean Implements IAuroraSetupControl.Save
         'Check Database Server Status
         If Not DbExtensions.DatabaseState.CanConnect Then
             MessageBox.Show(GetResource("DatabaseConnectionSaveFail"), GetResource("DatabaseConnectionLost"), MessageBoxButton.OK, MessageBoxImage.Error)
@@ -230,7 +229,7 @@ Public Class SoundSetup
         Return wasSaved
     End Function
 
-    Public Sub Refresh()
+    Public Sub Refresh() Implements IAuroraSetupControl.Refresh
         Dim site As Site = TryCast(DataContext, SiteViewModel).Site
         If site Is Nothing Then Return
         If site.Sounds Is Nothing Then Return

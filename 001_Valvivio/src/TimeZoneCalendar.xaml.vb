@@ -293,7 +293,7 @@ Partial Public Class TimeZoneCalendar
         ' we can perform pasting of items via the keystrokes
 
         ' In the case where they hit Ctrl+C, flag the current selected appointments to copy
-        If e.KeyboardDevice.Modifiers = ModifierKeys.Control And e.Key = Key.C Then
+        If e.KeyboardDevice.Modifiers = ModifierKeys.Control And e.Key = System.Windows.Input.Key.C Then
 
             ' First, we can leverage the Rad selection to flag appointments to copy/paste
             If Me.schv.SelectedAppointments.Count = 0 Then
@@ -304,19 +304,19 @@ Partial Public Class TimeZoneCalendar
             e.Handled = True
 
             ' For pasting, they simply must have something selected
-        ElseIf e.KeyboardDevice.Modifiers = ModifierKeys.Control And e.Key = Key.V Then
+        ElseIf e.KeyboardDevice.Modifiers = ModifierKeys.Control And e.Key = System.Windows.Input.Key.V Then
 
             PasteAppointments(Me.schv)
             e.Handled = True
 
             ' For inserting, they simply must have something selected
             ' Then, we can insert a new time period
-        ElseIf e.KeyboardDevice.Modifiers = ModifierKeys.Control And e.Key = Key.N Then
+        ElseIf e.KeyboardDevice.Modifiers = ModifierKeys.Control And e.Key = System.Windows.Input.Key.N Then
 
             InsertNewTimePeriod(Me.schv)
             e.Handled = True
 
-        ElseIf e.Key = Key.Delete Then
+        ElseIf e.Key = System.Windows.Input.Key.Delete Then
             Me.SelectAppointments(Me.schv)
 
             ' ToList iterates a copy, so the loop does not depend on SelectedAppointments staying
@@ -595,7 +595,7 @@ Partial Public Class TimeZoneCalendar
         Dim scheduleView As ScheduleViewBase = TryCast(sender, ScheduleViewBase)
         If Not scheduleView Is Nothing Then
 
-            If e.KeyboardDevice.Modifiers = System.Windows.Input.ModifierKeys.Control And e.Key = Key.C Then
+            If e.KeyboardDevice.Modifiers = System.Windows.Input.ModifierKeys.Control And e.Key = System.Windows.Input.Key.C Then
 
                 ' First, we can leverage the Rad selection to flag appointments to copy/paste
                 If scheduleView.SelectedAppointments.Count = 0 Then
@@ -604,12 +604,12 @@ Partial Public Class TimeZoneCalendar
 
                 CopyAppointments(scheduleView)
 
-            ElseIf e.KeyboardDevice.Modifiers = System.Windows.Input.ModifierKeys.Control And e.Key = Key.V Then
+            ElseIf e.KeyboardDevice.Modifiers = System.Windows.Input.ModifierKeys.Control And e.Key = System.Windows.Input.Key.V Then
 
                 PasteAppointments(scheduleView, True)
 
 
-            ElseIf e.KeyboardDevice.Modifiers = System.Windows.Input.ModifierKeys.Control And e.Key = Key.N Then
+            ElseIf e.KeyboardDevice.Modifiers = System.Windows.Input.ModifierKeys.Control And e.Key = System.Windows.Input.Key.N Then
 
                 InsertNewTimePeriod(scheduleView, True)
 

@@ -657,7 +657,7 @@ Public Class TimeZoneSetup
     ''' The page manager is given this page as its owner.
     ''' </summary>
     Private _pageManager As New AuroraSetupPageManager With {.Owner = Me}
-    Public ReadOnly Property PageManager As AuroraSetupPageManager
+    Public ReadOnly Property PageManager As AuroraSetupPageManager Implements IAuroraSetupControl.PageManager
         Get
             Return _pageManager
         End Get

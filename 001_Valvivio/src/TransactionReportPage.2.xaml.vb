@@ -167,7 +167,7 @@ Partial Public Class TransactionReportPage
                     ' If Create rejects the field, the row is deselected so the grid keeps
                     ' matching the report. That removal raises this event again, but no filter is
                     ' found for it, so nothing changes.
-                    CurrentReport.IncludedCommonOptionalFields.Create([Option].ID, Enums.ReportFilterType.OptionalField)
+                    CurrentReport.IncludedCommonOptionalFields.Create([Option].ID, Enums.ReportFilterType.CommonOptionalField)
                 Catch ex As ArgumentException
                     HelperFunctions.DisplayErrorMessage(ex.Message, Title)
                     CommonOptionalFieldsGridView.SelectedItems.Remove([Option])
@@ -227,7 +227,7 @@ Partial Public Class TransactionReportPage
         Using New WaitCursor
             Dim selectedDevices As New List(Of Guid)
             ' The list holds the site IDs taken from the site filters.
-            For Each filter In CurrentReport.SiteFilters
+            For Each filter As TransactionReportFilter In CurrentReport.SiteFilters
                 selectedDevices.Add(filter.Filter_ID)
             Next
 

@@ -171,7 +171,7 @@ Partial Public Class TransactionReportPage
             Dim Grabbed = TryCast(Item, Person)
 
             If Grabbed IsNot Nothing Then
-                Dim FilterCheck As TransactionReportFilter = CurrentReport.PeopleFilters.ToList.Find(Function(f) f.ObjectID = Grabbed.ID)
+                Dim FilterCheck As TransactionReportFilter = CurrentReport.PeopleFilters.ToList.Find(Function(f) f.Filter_ID = Grabbed.ID)
 
                 If FilterCheck IsNot Nothing Then CurrentReport.PeopleFilters.Remove(FilterCheck)
             End If
@@ -186,7 +186,7 @@ Partial Public Class TransactionReportPage
             If Grabbed IsNot Nothing Then
                 ' Filters are unique per ObjectID. A person already in the report is skipped
                 ' rather than added twice.
-                Dim FilterIndex As Integer = CurrentReport.PeopleFilters.ToList.FindIndex(Function(f) f.ObjectID = Grabbed.ID)
+                Dim FilterIndex As Integer = CurrentReport.PeopleFilters.ToList.FindIndex(Function(f) f.Filter_ID = Grabbed.ID)
 
                 If FilterIndex = -1 Then CurrentReport.PeopleFilters.Create(Grabbed.ID, ReportFilterType.Person)
             End If
@@ -199,7 +199,7 @@ Partial Public Class TransactionReportPage
             Dim Grabbed = TryCast(PeopleGrid.SelectedItem, Person)
 
             If Grabbed IsNot Nothing Then
-                Dim FilterIndex As Integer = CurrentReport.PeopleFilters.ToList.FindIndex(Function(f) f.ObjectID = Grabbed.ID)
+                Dim FilterIndex As Integer = CurrentReport.PeopleFilters.ToList.FindIndex(Function(f) f.Filter_ID = Grabbed.ID)
 
                 If FilterIndex = -1 Then CurrentReport.PeopleFilters.Create(Grabbed.ID, ReportFilterType.Person)
             End If
@@ -272,7 +272,7 @@ Partial Public Class TransactionReportPage
             ' ObjectID.
             Dim ToRemove = CType(ToCheck("ID"), Guid)
 
-            FilterCheck = CurrentReport.CredentialFilters.ToList.Find(Function(f) f.ObjectID = ToRemove)
+            FilterCheck = CurrentReport.CredentialFilters.ToList.Find(Function(f) f.Filter_ID = ToRemove)
 
             If FilterCheck IsNot Nothing Then CurrentReport.CredentialFilters.Remove(FilterCheck)
         Next
@@ -281,7 +281,7 @@ Partial Public Class TransactionReportPage
         For Each ToCheck In e.AddedItems
 
             Dim ToAdd = CType(ToCheck("ID"), Guid)
-            Dim FilterIndex = CurrentReport.CredentialFilters.ToList.FindIndex(Function(f) f.ObjectID = ToAdd)
+            Dim FilterIndex = CurrentReport.CredentialFilters.ToList.FindIndex(Function(f) f.Filter_ID = ToAdd)
 
             If FilterIndex = -1 Then
                 CurrentReport.CredentialFilters.Create(ToAdd, ReportFilterType.Credential)
@@ -294,7 +294,7 @@ Partial Public Class TransactionReportPage
 
         If CurrentReport.CredentialFilters.Count > 0 Then MakeSortable = False
 
-        For Each col In CredentialGridView.Columns
+        For Each col As Telerik.Windows.Controls.GridViewColumn In CredentialGridView.Columns
             col.IsSortable = MakeSortable
             col.IsFilterable = MakeSortable
         Next
@@ -336,15 +336,15 @@ Partial Public Class TransactionReportPage
 
         ' Only the returned table is kept, and it outlives the disposed criteria object.
         Using Criteria = New CredentialSearchCriteria
-            Criteria.ReturnType = CredentialSearchCriteria.CredentialReturnType.Standard
+            Criteria.ReturnType = CredentialSearchCriteria.CredentialReturnType.CredentialInfo
             If ActiveCredentialsOnlyCheckBox.IsChecked Then
-                Criteria.AnyActiveType = ActiveType.Active
+                Criteria.AnyActiveType = ActiveType.ActiveOnly
             Else
-                Criteria.AnyActiveType = ActiveType.Any
+                Criteria.AnyActiveType = ActiveType.All
             End If
 
             If IncludeDeletedCredentialsCheckBox.IsChecked Then
-                Criteria.DeleteState = DeleteState.Any
+                Criteria.DeleteState = DeleteState.All
             Else
                 Criteria.DeleteState = DeleteState.NotDeleted
             End If
@@ -402,14 +402,14 @@ Partial Public Class TransactionReportPage
         For Each ToCheck In e.RemovedItems
             Dim ToRemove = CType(ToCheck("ID"), Guid)
 
-            FilterCheck = CurrentReport.DeviceFilters.ToList.Find(Function(f) f.ObjectID = ToRemove)
+            FilterCheck = CurrentReport.DeviceFilters.ToList.Find(Function(f) f.Filter_ID = ToRemove)
 
             If FilterCheck IsNot Nothing Then CurrentReport.DeviceFilters.Remove(FilterCheck)
         Next
 
         For Each ToCheck In e.AddedItems
             Dim ToAdd = CType(ToCheck("ID"), Guid)
-            Dim FilterIndex As Integer = CurrentReport.DeviceFilters.ToList.FindIndex(Function(f) f.ObjectID = ToAdd)
+            Dim FilterIndex As Integer = CurrentReport.DeviceFilters.ToList.FindIndex(Function(f) f.Filter_ID = ToAdd)
 
             If FilterIndex = -1 Then CurrentReport.DeviceFilters.Create(ToAdd, ReportFilterType.Panel)
         Next
@@ -431,7 +431,7 @@ Partial Public Class TransactionReportPage
                 For Each record As DataRow In PanelGridView.Items
 
                     Dim RecordID = CType(record("ID"), Guid)
-                    Dim FilterIndex As Integer = CurrentReport.DeviceFilters.ToList.FindIndex(Function(f) f.ObjectID = RecordID)
+                    Dim FilterIndex As Integer = CurrentReport.DeviceFilters.ToList.FindIndex(Function(f) f.Filter_ID = RecordID)
 
                     If FilterIndex >= 0 Then PanelGridView.SelectedItems.Add(record)
                 Next
@@ -463,7 +463,7 @@ Partial Public Class TransactionReportPage
         ' that door's Door_ID.
         For Each ToCheck In e.RemovedItems
             Dim ToRemove = CType(ToCheck("ID"), Guid)
-            FilterCheck = CurrentReport.DeviceFilters.ToList.Find(Function(f) f.ObjectID = ToRemove)
+            FilterCheck = CurrentReport.DeviceFilters.ToList.Find(Function(f) f.Filter_ID = ToRemove)
 
             If FilterCheck IsNot Nothing Then
                 CurrentReport.DeviceFilters.Remove(FilterCheck)
@@ -472,7 +472,7 @@ Partial Public Class TransactionReportPage
                 For Each ReaderRow As DataRow In DoorReaders.Rows
                     If CType(ReaderRow("Door_ID"), Guid) = ToRemove Then
                         Dim ReaderID = CType(ReaderRow("Reader_ID"), Guid)
-                        FilterCheck1 = CurrentReport.DeviceFilters.ToList.Find(Function(f) f.ObjectID = ReaderID)
+                        FilterCheck1 = CurrentReport.DeviceFilters.ToList.Find(Function(f) f.Filter_ID = ReaderID)
                         If FilterCheck1 IsNot Nothing Then
                             CurrentReport.DeviceFilters.Remove(FilterCheck1)
                         End If
@@ -483,7 +483,7 @@ Partial Public Class TransactionReportPage
 
         For Each ToCheck In e.AddedItems
             Dim ToAdd = CType(ToCheck("ID"), Guid)
-            Dim FilterIndex As Integer = CurrentReport.DeviceFilters.ToList.FindIndex(Function(f) f.ObjectID = ToAdd)
+            Dim FilterIndex As Integer = CurrentReport.DeviceFilters.ToList.FindIndex(Function(f) f.Filter_ID = ToAdd)
 
             ' Readers are added only when the door filter is newly created. A door already in the
             ' filters does not get its readers re-added here.
@@ -495,7 +495,7 @@ Partial Public Class TransactionReportPage
                     If CType(ReaderRow("Door_ID"), Guid) = ToAdd Then
 
                         Dim ReaderID = CType(ReaderRow("Reader_ID"), Guid)
-                        Dim FilterIndex1 As Integer = CurrentReport.DeviceFilters.ToList.FindIndex(Function(f) f.ObjectID = ReaderID)
+                        Dim FilterIndex1 As Integer = CurrentReport.DeviceFilters.ToList.FindIndex(Function(f) f.Filter_ID = ReaderID)
                         If FilterIndex1 = -1 Then CurrentReport.DeviceFilters.Create(ReaderID, ReportFilterType.Reader)
                     End If
                 Next
@@ -520,7 +520,7 @@ Partial Public Class TransactionReportPage
 
                 For Each record As DataRow In DoorGridView.Items
                     Dim RecordID = CType(record("ID"), Guid)
-                    Dim FilterIndex As Integer = CurrentReport.DeviceFilters.ToList.FindIndex(Function(f) f.ObjectID = RecordID)
+                    Dim FilterIndex As Integer = CurrentReport.DeviceFilters.ToList.FindIndex(Function(f) f.Filter_ID = RecordID)
 
                     If FilterIndex >= 0 Then
                         DoorGridView.SelectedItems.Add(record)
@@ -560,7 +560,7 @@ Partial Public Class TransactionReportPage
 
         For Each ToCheck In e.RemovedItems
             Dim ToRemove = CType(ToCheck("ID"), Guid)
-            FilterCheck = CurrentReport.DeviceFilters.ToList.Find(Function(f) f.ObjectID = ToRemove)
+            FilterCheck = CurrentReport.DeviceFilters.ToList.Find(Function(f) f.Filter_ID = ToRemove)
 
             If FilterCheck IsNot Nothing Then
                 CurrentReport.DeviceFilters.Remove(FilterCheck)
@@ -569,7 +569,7 @@ Partial Public Class TransactionReportPage
 
         For Each ToCheck In e.AddedItems
             Dim ToAdd = CType(ToCheck("ID"), Guid)
-            Dim FilterIndex As Integer = CurrentReport.DeviceFilters.ToList.FindIndex(Function(f) f.ObjectID = ToAdd)
+            Dim FilterIndex As Integer = CurrentReport.DeviceFilters.ToList.FindIndex(Function(f) f.Filter_ID = ToAdd)
 
             If FilterIndex = -1 Then
                 CurrentReport.DeviceFilters.Create(ToAdd, ReportFilterType.EplexDoor)

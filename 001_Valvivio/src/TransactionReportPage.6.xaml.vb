@@ -33,7 +33,7 @@ Partial Public Class TransactionReportPage
 
                 ' Only Value is compared, not the filter type, so any filter with this ID selects
                 ' the row whatever list created it.
-                Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Value = ID)
+                Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = ID)
                 If index >= 0 Then             'If filter exists
                     EPlexDoorGridView.SelectedItems.Add(ePlexDoor)
                 End If
@@ -71,7 +71,7 @@ Partial Public Class TransactionReportPage
             Dim id = CType(bestDoor.Item("ID"), Guid)
             ' Find returns the first match only. If two filters share this Value, one is still
             ' left after the removal.
-            Dim filter = CurrentReport.DeviceFilters.ToList.Find(Function(x) x.Value = id)
+            Dim filter = CurrentReport.DeviceFilters.ToList.Find(Function(x) x.Filter_ID = id)
 
             If filter IsNot Nothing Then
                 CurrentReport.DeviceFilters.Remove(filter)
@@ -82,7 +82,7 @@ Partial Public Class TransactionReportPage
             Dim id = CType(bestDoor.Item("ID"), Guid)
             ' The check stops a second filter being made for an ID that already has one, for
             ' example when a row is selected again.
-            Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Value = id)
+            Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = id)
 
             If index = -1 Then             'If filter doesn't exist add it in
                 ' The filter type is the only thing that differs between the lists' handlers.
@@ -101,7 +101,7 @@ Partial Public Class TransactionReportPage
             For Each bestDoor As DataRow In BestDoorGridView.Items
                 Dim ID = CType(bestDoor.Item("ID"), Guid)
 
-                Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Value = ID)
+                Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = ID)
                 If index >= 0 Then             'If filter exists
                     BestDoorGridView.SelectedItems.Add(bestDoor)
                 End If
@@ -123,7 +123,7 @@ Partial Public Class TransactionReportPage
 
         For Each inputs As DataRow In e.RemovedItems
             Dim id = CType(inputs.Item("ID"), Guid)
-            Dim filter = CurrentReport.DeviceFilters.ToList.Find(Function(x) x.Value = id)
+            Dim filter = CurrentReport.DeviceFilters.ToList.Find(Function(x) x.Filter_ID = id)
 
             If filter IsNot Nothing Then
                 CurrentReport.DeviceFilters.Remove(filter)
@@ -132,7 +132,7 @@ Partial Public Class TransactionReportPage
 
         For Each inputs As DataRow In e.AddedItems
             Dim id = CType(inputs.Item("ID"), Guid)
-            Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Value = id)
+            Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = id)
 
             If index = -1 Then
                 CurrentReport.DeviceFilters.Create(id, ReportFilterType.AuxiliaryOutput)
@@ -154,7 +154,7 @@ Partial Public Class TransactionReportPage
             For Each auxiliaryOutput As DataRow In AuxiliaryOutputGridView.Items
                 Dim ID = CType(auxiliaryOutput.Item("ID"), Guid)
 
-                Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Value = ID)
+                Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = ID)
                 If index >= 0 Then             'If filter exists
                     AuxiliaryOutputGridView.SelectedItems.Add(auxiliaryOutput)
                 End If
@@ -176,7 +176,7 @@ Partial Public Class TransactionReportPage
 
         For Each inputs As DataRow In e.RemovedItems
             Dim id = CType(inputs.Item("ID"), Guid)
-            Dim filter = CurrentReport.DeviceFilters.ToList.Find(Function(x) x.Value = id)
+            Dim filter = CurrentReport.DeviceFilters.ToList.Find(Function(x) x.Filter_ID = id)
 
             If filter IsNot Nothing Then
                 CurrentReport.DeviceFilters.Remove(filter)
@@ -185,7 +185,7 @@ Partial Public Class TransactionReportPage
 
         For Each inputs As DataRow In e.AddedItems
             Dim id = CType(inputs.Item("ID"), Guid)
-            Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Value = id)
+            Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = id)
 
             If index = -1 Then
                 CurrentReport.DeviceFilters.Create(id, ReportFilterType.Input)
@@ -205,7 +205,7 @@ Partial Public Class TransactionReportPage
             For Each inputs As DataRow In InputGridView.Items
                 Dim ID = CType(inputs.Item("ID"), Guid)
 
-                Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Value = ID)
+                Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = ID)
                 If index >= 0 Then             'If filter exists
                     InputGridView.SelectedItems.Add(inputs)
                 End If
@@ -227,7 +227,7 @@ Partial Public Class TransactionReportPage
 
         For Each IOCB As DataRow In e.RemovedItems
             Dim id = CType(IOCB.Item("ID"), Guid)
-            Dim filter = CurrentReport.DeviceFilters.ToList.Find(Function(x) x.Value = id)
+            Dim filter = CurrentReport.DeviceFilters.ToList.Find(Function(x) x.Filter_ID = id)
 
             If filter IsNot Nothing Then
                 CurrentReport.DeviceFilters.Remove(filter)
@@ -236,7 +236,7 @@ Partial Public Class TransactionReportPage
 
         For Each IOCB As DataRow In e.AddedItems
             Dim id = CType(IOCB.Item("ID"), Guid)
-            Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Value = id)
+            Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = id)
 
             If index = -1 Then
                 CurrentReport.DeviceFilters.Create(id, ReportFilterType.IOCB)
@@ -254,7 +254,7 @@ Partial Public Class TransactionReportPage
             For Each IOCB As DataRow In IOCBGridView.Items
                 Dim ID = CType(IOCB.Item("ID"), Guid)
 
-                Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Value = ID)
+                Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = ID)
                 If index >= 0 Then             'If filter exists
                     IOCBGridView.SelectedItems.Add(IOCB)
                 End If
@@ -277,7 +277,7 @@ Partial Public Class TransactionReportPage
 
         For Each Floor As DataRow In e.RemovedItems
             Dim id = CType(Floor.Item("ID"), Guid)
-            Dim filter = CurrentReport.DeviceFilters.ToList.Find(Function(x) x.Value = id)
+            Dim filter = CurrentReport.DeviceFilters.ToList.Find(Function(x) x.Filter_ID = id)
 
             If filter IsNot Nothing Then
                 CurrentReport.DeviceFilters.Remove(filter)
@@ -286,7 +286,7 @@ Partial Public Class TransactionReportPage
 
         For Each Floor As DataRow In e.AddedItems
             Dim id = CType(Floor.Item("ID"), Guid)
-            Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Value = id)
+            Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = id)
 
             If index = -1 Then
                 CurrentReport.DeviceFilters.Create(id, ReportFilterType.Floor)
@@ -304,7 +304,7 @@ Partial Public Class TransactionReportPage
             For Each Floor As DataRow In FloorGridView.Items
                 Dim ID = CType(Floor.Item("ID"), Guid)
 
-                Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Value = ID)
+                Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = ID)
                 If index >= 0 Then             'If filter exists
                     FloorGridView.SelectedItems.Add(Floor)
                 End If
@@ -326,7 +326,7 @@ Partial Public Class TransactionReportPage
 
         For Each ElevatorCabs As DataRow In e.RemovedItems
             Dim id = CType(ElevatorCabs.Item("ID"), Guid)
-            Dim filter = CurrentReport.DeviceFilters.ToList.Find(Function(x) x.Value = id)
+            Dim filter = CurrentReport.DeviceFilters.ToList.Find(Function(x) x.Filter_ID = id)
 
             If filter IsNot Nothing Then
                 CurrentReport.DeviceFilters.Remove(filter)
@@ -335,10 +335,10 @@ Partial Public Class TransactionReportPage
 
         For Each ElevatorCabs As DataRow In e.AddedItems
             Dim id = CType(ElevatorCabs.Item("ID"), Guid)
-            Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Value = id)
+            Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = id)
 
             If index = -1 Then
-                CurrentReport.DeviceFilters.Create(id, ReportFilterType.ElevatorCab)
+                CurrentReport.DeviceFilters.Create(id, ReportFilterType.Panel)
             End If
         Next
     End Sub
@@ -353,7 +353,7 @@ Partial Public Class TransactionReportPage
             For Each ElevatorCabs As DataRow In ElevatorCabsGridView.Items
                 Dim ID = CType(ElevatorCabs.Item("ID"), Guid)
 
-                Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Value = ID)
+                Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = ID)
                 If index >= 0 Then             'If filter exists
                     ElevatorCabsGridView.SelectedItems.Add(ElevatorCabs)
                 End If
@@ -378,7 +378,7 @@ Partial Public Class TransactionReportPage
 
         For Each Partition As DataRow In e.RemovedItems
             Dim id = CType(Partition.Item("ID"), Guid)
-            Dim filter = CurrentReport.DeviceFilters.ToList.Find(Function(x) x.Value = id)
+            Dim filter = CurrentReport.DeviceFilters.ToList.Find(Function(x) x.Filter_ID = id)
 
             If filter IsNot Nothing Then
                 CurrentReport.DeviceFilters.Remove(filter)
@@ -387,7 +387,7 @@ Partial Public Class TransactionReportPage
 
         For Each Partition As DataRow In e.AddedItems
             Dim id = CType(Partition.Item("ID"), Guid)
-            Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Value = id)
+            Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = id)
 
             If index = -1 Then
                 CurrentReport.DeviceFilters.Create(id, ReportFilterType.Partition)

@@ -46,7 +46,7 @@ Partial Public Class TransactionReportPage
 
                 Dim id As Guid = CType(item("ID"), Guid)
 
-                Dim index As Integer = CurrentReport.DeviceFilters.ToList().FindIndex(Function(f) f.DeviceId = id)
+                Dim index As Integer = CurrentReport.DeviceFilters.ToList().FindIndex(Function(f) f.Filter_ID = id)
 
                 If index >= 0 Then
 
@@ -91,7 +91,7 @@ Partial Public Class TransactionReportPage
             Dim id As Guid = CType(removedItem("ID"), Guid)
 
             ' Searches a list copy and removes the match from the report's own collection.
-            Dim filter As TransactionReportFilter = CurrentReport.DeviceFilters.ToList().Find(Function(f) f.DeviceId = id)
+            Dim filter As TransactionReportFilter = CurrentReport.DeviceFilters.ToList().Find(Function(f) f.Filter_ID = id)
 
             If filter IsNot Nothing Then
 
@@ -105,7 +105,7 @@ Partial Public Class TransactionReportPage
 
             Dim id As Guid = CType(addedItem("ID"), Guid)
 
-            Dim index As Integer = CurrentReport.DeviceFilters.ToList().FindIndex(Function(f) f.DeviceId = id)
+            Dim index As Integer = CurrentReport.DeviceFilters.ToList().FindIndex(Function(f) f.Filter_ID = id)
 
             ' Filters are keyed by DeviceId, so an ID that already has a filter is not added
             ' again.
@@ -134,7 +134,7 @@ Partial Public Class TransactionReportPage
 
                 Dim id As Guid = CType(item("ID"), Guid)
 
-                Dim index As Integer = CurrentReport.DeviceFilters.ToList().FindIndex(Function(f) f.DeviceId = id)
+                Dim index As Integer = CurrentReport.DeviceFilters.ToList().FindIndex(Function(f) f.Filter_ID = id)
 
                 If index > -1 Then
 
@@ -172,7 +172,7 @@ Partial Public Class TransactionReportPage
 
             Dim id As Guid = CType(removedItem("ID"), Guid)
 
-            Dim filter As TransactionReportFilter = CurrentReport.DeviceFilters.ToList().Find(Function(f) f.DeviceId = id)
+            Dim filter As TransactionReportFilter = CurrentReport.DeviceFilters.ToList().Find(Function(f) f.Filter_ID = id)
 
             If filter IsNot Nothing Then
 
@@ -186,7 +186,7 @@ Partial Public Class TransactionReportPage
 
             Dim id As Guid = CType(addedItem("ID"), Guid)
 
-            Dim index As Integer = CurrentReport.DeviceFilters.ToList().FindIndex(Function(f) f.DeviceId = id)
+            Dim index As Integer = CurrentReport.DeviceFilters.ToList().FindIndex(Function(f) f.Filter_ID = id)
 
             If index = -1 Then
 
@@ -211,7 +211,7 @@ Partial Public Class TransactionReportPage
 
                 Dim id As Guid = CType(item("ID"), Guid)
 
-                Dim index As Integer = CurrentReport.DeviceFilters.ToList().FindIndex(Function(f) f.DeviceId = id)
+                Dim index As Integer = CurrentReport.DeviceFilters.ToList().FindIndex(Function(f) f.Filter_ID = id)
 
                 If index >= 0 Then
 
@@ -248,7 +248,7 @@ Partial Public Class TransactionReportPage
 
             Dim id As Guid = CType(removedItem("ID"), Guid)
 
-            Dim filter As TransactionReportFilter = CurrentReport.ScheduleFilters.ToList().Find(Function(f) f.DeviceId = id)
+            Dim filter As TransactionReportFilter = CurrentReport.ScheduleFilters.ToList().Find(Function(f) f.Filter_ID = id)
 
             If filter IsNot Nothing Then
 
@@ -262,11 +262,11 @@ Partial Public Class TransactionReportPage
 
             Dim id As Guid = CType(addedItem("ID"), Guid)
 
-            Dim filter As TransactionReportFilter = CurrentReport.ScheduleFilters.ToList().Find(Function(f) f.DeviceId = id)
+            Dim filter As TransactionReportFilter = CurrentReport.ScheduleFilters.ToList().Find(Function(f) f.Filter_ID = id)
 
             If filter Is Nothing Then
 
-                CurrentReport.ScheduleFilters.Create(id, ReportFilterType.Schedule)
+                CurrentReport.ScheduleFilters.Create(id, ReportFilterType.TimeZone)
 
             End If
 
@@ -287,7 +287,7 @@ Partial Public Class TransactionReportPage
 
                 Dim id As Guid = CType(item("ID"), Guid)
 
-                Dim index As Integer = CurrentReport.ScheduleFilters.ToList().FindIndex(Function(f) f.DeviceId = id)
+                Dim index As Integer = CurrentReport.ScheduleFilters.ToList().FindIndex(Function(f) f.Filter_ID = id)
 
                 If index >= 0 Then
 

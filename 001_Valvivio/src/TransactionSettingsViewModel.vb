@@ -64,15 +64,15 @@ Friend Class TransactionSettingsViewModel
                 ' Inserting or moving an entry shifts every later mapping, and index 10 must stay
                 ' IntrusionPartition.
                 _transactionTypes = New List(Of DeviceTransactionEnumListItem)
-                _transactionTypes.Add(New DeviceTransactionEnumListItem(Enums.DeviceType.ACU, (Enums.PanelTransactions.PowerFailed)))
-                _transactionTypes.Add(New DeviceTransactionEnumListItem(Enums.DeviceType.Door, (Enums.DoorTransactions.ValidUnlock)))
-                _transactionTypes.Add(New DeviceTransactionEnumListItem(Enums.DeviceType.Reader, (Enums.ReaderAndKeypadTransactions.ValidCardEntry)))
-                _transactionTypes.Add(New DeviceTransactionEnumListItem(Enums.DeviceType.AuxiliaryOutput, (Enums.OutputTransactions.Pulse)))
+                _transactionTypes.Add(New DeviceTransactionEnumListItem(Enums.DeviceType.ACU, (Enums.PanelTransactions.PowerFail)))
+                _transactionTypes.Add(New DeviceTransactionEnumListItem(Enums.DeviceType.Door, (Enums.DoorTransactions.AccessGranted)))
+                _transactionTypes.Add(New DeviceTransactionEnumListItem(Enums.DeviceType.Reader, (CType(0, Enums.ReaderAndKeypadTransactions))))
+                _transactionTypes.Add(New DeviceTransactionEnumListItem(Enums.DeviceType.AuxiliaryOutput, (CType(0, Enums.OutputTransactions))))
                 _transactionTypes.Add(New DeviceTransactionEnumListItem(Enums.DeviceType.Input, (Enums.InputTransactions.Shunted)))
                 _transactionTypes.Add(New DeviceTransactionEnumListItem(Enums.DeviceType.IOCBInput, (Enums.IOCBInputTransactions.Short)))
                 _transactionTypes.Add(New DeviceTransactionEnumListItem(Enums.DeviceType.IOCBOutput, (Enums.IOCBOutputTransactions.Pulse)))
                 ' ECU is built from the same PanelTransactions value as ACU.
-                _transactionTypes.Add(New DeviceTransactionEnumListItem(Enums.DeviceType.ECU, (Enums.PanelTransactions.PowerFailed)))
+                _transactionTypes.Add(New DeviceTransactionEnumListItem(Enums.DeviceType.ECU, (Enums.PanelTransactions.PowerFail)))
                 _transactionTypes.Add(New DeviceTransactionEnumListItem(Enums.DeviceType.Floor, (Enums.FloorTransactions.ValidRelease)))
                 _transactionTypes.Add(New DeviceTransactionEnumListItem(Enums.DeviceType.ICU, (Enums.IntrusionPanelTransactions.AcFailure)))
                 _transactionTypes.Add(New DeviceTransactionEnumListItem(Enums.DeviceType.IntrusionPartition, (Enums.IntrusionPartitionTransactions.Armed)))

@@ -296,7 +296,7 @@ Partial Public Class UserPage
 
             Dim inputValid As Boolean = ValidationHelper.IsValid(Me, badInputs)
 
-            If SetPasswordControls.Visibility = Visibility.Visible AndAlso Me.IdentityType.SelectedItem = Enums.IdentityType.ValvivioPrincipal Then
+            If SetPasswordControls.Visibility = Visibility.Visible AndAlso Me.IdentityType.SelectedItem = Enums.IdentityType.Valvivio Then
                 If pwValid AndAlso inputValid Then
                     Try
                         Dim id As ValvivioIdentity = TryCast(_principal.Identity, ValvivioIdentity)
@@ -498,13 +498,13 @@ Partial Public Class UserPage
         ChangingIdentityType(addedType)
 
         Select Case addedType
-            Case Enums.IdentityType.ActiveDirectoryUser, Enums.IdentityType.SolusUser
+            Case Enums.IdentityType.ADDS, Enums.IdentityType.MSAM
                 If Not SoftwareRegistration.IsLicensedFor(LicenseType.ActiveDirectory) Then
                     Return
                 End If
 
                 If e.RemovedItems.Count > 0 Then
-                    If DirectCast(e.RemovedItems(0), Enums.IdentityType) = Enums.IdentityType.ValvivioPrincipal Then
+                    If DirectCast(e.RemovedItems(0), Enums.IdentityType) = Enums.IdentityType.Valvivio Then
                         lowLayer = AdornerLayer.GetAdornerLayer(password)
                         If lowLayer IsNot Nothing Then
                             Dim ar() As Adorner = lowLayer.GetAdorners(password)
@@ -728,7 +728,7 @@ Partial Public Class UserPage
                 End If
             End If
 
-            Dim itemsHostPanel As Panel = DirectCast(VisualTreeHelper.GetChild(itemsPresenter, 0), Panel)
+            Dim itemsHostPanel As System.Windows.Controls.Panel = DirectCast(VisualTreeHelper.GetChild(itemsPresenter, 0), System.Windows.Controls.Panel)
             Dim itemsCollection As UIElementCollection
             itemsCollection = itemsHostPanel.Children
 
@@ -1255,7 +1255,7 @@ Partial Public Class UserPage
                         .AddRole("EditVisitorsOnly")
                     End If
 
-                    If _principal.IdentityType = Enums.IdentityType.ValvivioPrincipal Then
+                    If _principal.IdentityType = Enums.IdentityType.Valvivio Then
                         .AddRole("IsWebEnabled")
                     End If
 
@@ -1552,7 +1552,7 @@ Partial Public Class UserPage
                     Dim hCheckbox As CheckBox = TryCast(VisualTreeHelper.GetChild(isWebEnabledtreeViewCheckboxHead, 0), CheckBox)
                     If hCheckbox IsNot Nothing Then
                         Select Case Type
-                            Case Enums.IdentityType.ActiveDirectoryUser, Enums.IdentityType.SolusUser
+                            Case Enums.IdentityType.ADDS, Enums.IdentityType.MSAM
                                 If _principal.IsInRole("IsWebEnabled") Then
                                     _principal.RemoveRole("IsWebEnabled")
                                 End If

@@ -338,7 +338,7 @@ Public Class DeviceBitmapConverter
                     ' Case Else and gets no image.
                     Select Case device.GetType
                         Case GetType(AuxiliaryOutput)
-                            output = GetDefaultDevicePhoto(DeviceType.Output, "/Aurora;component/Resources/Images/DefaultOutputImage.png")
+                            output = GetDefaultDevicePhoto(DeviceType.AuxiliaryOutput, "/Aurora;component/Resources/Images/DefaultOutputImage.png")
                         Case GetType(Door)
                             output = GetDefaultDevicePhoto(DeviceType.Door, "/Aurora;component/Resources/Images/DefaultDoorImage.png")
                         Case GetType(EPlexDoor)

@@ -123,13 +123,13 @@ Class EPlexSyncViewModel
             ' Sync type is not held in this object. It lives in the current thread principal's
             ' preferences, which must be a ValvivioPrincipal, so the choice carries over to
             ' the next dialog.
-            Return CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Preferences.MultiSyncType
+            Return CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Preferences.MultiSyncType
         End Get
         Set(value As Enums.EPlexSyncTypes)
             ' Preferences are saved only when the value really differs, but PropertyChanged is
             ' raised either way.
-            If CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Preferences.MultiSyncType <> value Then
-                With CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Preferences
+            If CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Preferences.MultiSyncType <> value Then
+                With CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Preferences
                     .MultiSyncType = value
                     .SavePreferences()
                 End With
@@ -141,12 +141,12 @@ Class EPlexSyncViewModel
     Public Property Timeout As Integer
         Get
             ' Timeout is read from and written to the same principal preferences as SyncType.
-            Return CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Preferences.MultiSyncTimeout
+            Return CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Preferences.MultiSyncTimeout
         End Get
         Set(value As Integer)
             ' Saved only on an actual change, as with SyncType.
-            If CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Preferences.MultiSyncTimeout <> value Then
-                With CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Preferences
+            If CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Preferences.MultiSyncTimeout <> value Then
+                With CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Preferences
                     .MultiSyncTimeout = value
                     .SavePreferences()
                 End With
@@ -209,9 +209,9 @@ Class Present3ModeNotUsedVisibilityConverter
     Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As Globalization.CultureInfo) As Object Implements IValueConverter.Convert
         Dim mode As Enums.Present3Mode = CType(value, Enums.Present3Mode)
 
-        ' Every mode except Normal shows the element.
+        ' Every mode except NotUsed shows the element.
         Select Case mode
-            Case Enums.Present3Mode.Normal
+            Case Enums.Present3Mode.NotUsed
                 Return Visibility.Collapsed
             Case Else
                 Return Visibility.Visible
@@ -230,8 +230,8 @@ Class Present3TimeZoneAssignmentVisibilityConverter
         Dim mode As Enums.Present3Mode = CType(value, Enums.Present3Mode)
 
         Select Case mode
-            ' Hidden for Normal and Disabled, shown for every other mode.
-            Case Enums.Present3Mode.Normal, Enums.Present3Mode.Disabled
+            ' Hidden for NotUsed and Disabled, shown for every other mode.
+            Case Enums.Present3Mode.NotUsed, Enums.Present3Mode.Disabled
                 Return Visibility.Collapsed
             Case Else
                 Return Visibility.Visible
@@ -270,8 +270,8 @@ Class Present3AssignmentVisibilityConverter
         Dim mode As Enums.Present3Mode = CType(value, Enums.Present3Mode)
 
         Select Case mode
-            ' Shown only for Normal, the opposite of Present3ModeNotUsedVisibilityConverter.
-            Case Enums.Present3Mode.Normal
+            ' Shown only for NotUsed, the opposite of Present3ModeNotUsedVisibilityConverter.
+            Case Enums.Present3Mode.NotUsed
                 Return Visibility.Visible
             Case Else
                 Return Visibility.Collapsed

@@ -60,7 +60,7 @@ Public Class VisitStatusContent
         If currentVisit IsNot Nothing And splitOptionsList IsNot Nothing Then
             splitOptionsList.Items.Clear()
             Select Case currentVisit.Status
-                Case VisitStatus.Scheduled
+                Case VisitStatus.Expected
                     splitOptionsList.Items.Add(VisitStatus.Cancelled)
                     splitOptionsList.Items.Add(VisitStatus.Confirmed)
                 Case VisitStatus.Confirmed
@@ -98,7 +98,7 @@ Public Class VisitStatusContent
             Select Case action
                 Case VisitStatus.Arrived
                     visit.Arrival = DateTime.Now
-                Case VisitStatus.Complete
+                Case VisitStatus.Departed
                     visit.Departure = DateTime.Now
             End Select
             visit.Save(CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal))
@@ -119,7 +119,7 @@ Public Class VisitStatusContent
     Private Sub RefreshStatus(ByVal sender As Object, ByVal e As EventArgs)
         If _stillRefreshing = False Then
             _stillRefreshing = True
-            DirectCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Visits.Refresh(True)
+            DirectCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Visits.Refresh(True)
 
             Dim vm As VisitStatusViewModel = DataContext
             vm.VisitsCVS.Refresh()
@@ -184,7 +184,7 @@ Public Class VisitStatusContent
     ''' </summary>
     Private Sub PrintVisitorBadge_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
 
-        If Threading.Thread.CurrentPrincipal.IsInRole("CanPrint") Then
+        If System.Threading.Thread.CurrentPrincipal.IsInRole("CanPrint") Then
             e.CanExecute = True
         Else
             e.CanExecute = False

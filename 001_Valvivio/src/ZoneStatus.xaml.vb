@@ -50,7 +50,7 @@ Public Class ZoneStatus : Inherits AuroraTogglableDeviceStatus
         ' Add any initialization after the InitializeComponent() call.
         Initialize(RootElement, DeviceImage)
         ' First throws if no default image has the alarm type.
-        AddHandler (From Img In ApplicationSettings.DefaultDeviceImages Where Img.Type = Valvivio.Enums.DeviceType.alarm Select Img).First.PropertyChanged, AddressOf DefaultImageHasChanged
+        AddHandler (From Img In ApplicationSettings.DefaultDeviceImages Where Img.Type = Valvivio.Enums.DeviceType.IntrusionZone Select Img).First.PropertyChanged, AddressOf DefaultImageHasChanged
 
     End Sub
 

@@ -10,61 +10,6 @@ Partial Public Class HardwareSetup
     Inherits System.Windows.Controls.Page
     Implements IAuroraSetupControl
 
-    Friend WithEvents HardwareSetup As Global.Valvivio.HardwareSetup
-    Friend WithEvents Root As Global.System.Windows.Controls.Grid
-    Friend WithEvents WindowContent As Global.System.Windows.Controls.Grid
-    Friend WithEvents SiteInfoSection As Global.System.Windows.Controls.Grid
-    Friend WithEvents AddHardware As Global.Telerik.Windows.Controls.RadSplitButton
-    Friend WithEvents SiteSelectionSection As Global.System.Windows.Controls.StackPanel
-    Friend WithEvents SitesListing As Global.System.Windows.Controls.ComboBox
-    Friend WithEvents PanelTabs As Global.System.Windows.Controls.TabControl
-    Friend WithEvents AllHardwareTab As Global.System.Windows.Controls.TabItem
-    Friend WithEvents AllDevicesContainer As Global.System.Windows.Controls.Grid
-    Friend WithEvents AllPanelsSection As Global.System.Windows.Controls.GroupBox
-    Friend WithEvents AllPanelsGrid As Global.Telerik.Windows.Controls.RadGridView
-    Friend WithEvents DeletePanelColumn As Global.Telerik.Windows.Controls.GridViewColumn
-    Friend WithEvents VideoDevicesSection As Global.System.Windows.Controls.GroupBox
-    Friend WithEvents AllVideoDevicesGrid As Global.Telerik.Windows.Controls.RadGridView
-    Friend WithEvents DeleteVideoDeviceColumn As Global.Telerik.Windows.Controls.GridViewColumn
-    Friend WithEvents BanksSection As Global.System.Windows.Controls.GroupBox
-    Friend WithEvents Banks As Global.Telerik.Windows.Controls.RadGridView
-    Friend WithEvents DeleteBankColumn As Global.Telerik.Windows.Controls.GridViewColumn
-    Friend WithEvents DoorGroupSection As Global.System.Windows.Controls.GroupBox
-    Friend WithEvents AllDoorGroupsGrid As Global.Telerik.Windows.Controls.RadGridView
-    Friend WithEvents DeleteDoorGroupColumn As Global.Telerik.Windows.Controls.GridViewColumn
-    Friend WithEvents BestDoorGroupSection As Global.System.Windows.Controls.GroupBox
-    Friend WithEvents BestDoorGroupsGrid As Global.Telerik.Windows.Controls.RadGridView
-    Friend WithEvents DeleteBestDoorGroupColumn As Global.Telerik.Windows.Controls.GridViewColumn
-    Friend WithEvents ACUsTab As Global.System.Windows.Controls.TabItem
-    Friend WithEvents ACUs_Details As Global.System.Windows.Controls.GroupBox
-    Friend WithEvents PanelListing As Global.System.Windows.Controls.ComboBox
-    Friend WithEvents UnitDetailsContent As Global.System.Windows.Controls.Grid
-    Friend WithEvents ACUSetupTab As Global.System.Windows.Controls.TabControl
-    Friend WithEvents ACUPanelSetupTab As Global.System.Windows.Controls.TabItem
-    Friend WithEvents AcuPanelSetup As Global.Valvivio.PanelSetup
-    Friend WithEvents DoorsSetupTab As Global.System.Windows.Controls.TabItem
-    Friend WithEvents doorsSetup As Global.Valvivio.DoorsSetup
-    Friend WithEvents AuxOutputsSetupTab As Global.System.Windows.Controls.TabItem
-    Friend WithEvents auxiliaryOutputsSetup As Global.Valvivio.AuxiliaryOutputsSetup
-    Friend WithEvents InputsSetupTab As Global.System.Windows.Controls.TabItem
-    Friend WithEvents inputsSetup As Global.Valvivio.InputsSetup
-    Friend WithEvents IOCBsSetupTab As Global.System.Windows.Controls.TabItem
-    Friend WithEvents iocbsSetup As Global.Valvivio.IOCBsSetup
-    Friend WithEvents GlobalIOSetupTab As Global.System.Windows.Controls.TabItem
-    Friend WithEvents globalIORuleSetup As Global.Valvivio.GlobalIORuleSetup
-    Friend WithEvents AdditionalSettingsTab As Global.System.Windows.Controls.TabItem
-    Friend WithEvents ACUInformationSetup As Global.Valvivio.ACUInformationSetup
-    Friend WithEvents JumperSetup As Global.Valvivio.JumperSetup
-    Friend WithEvents KCQuickTests As Global.System.Windows.Controls.TabItem
-    Friend WithEvents SyncClockBtn As Global.System.Windows.Controls.Button
-    Friend WithEvents PanelSettingsBtn As Global.System.Windows.Controls.Button
-    Friend WithEvents DoorSettingsBtn As Global.System.Windows.Controls.Button
-    Friend WithEvents InputSettingsBtn As Global.System.Windows.Controls.Button
-    Friend WithEvents OutputSettingsBtn As Global.System.Windows.Controls.Button
-    Friend WithEvents IOCBInputSettingsBtn As Global.System.Windows.Controls.Button
-    Friend WithEvents IOCBOutputSettingsBtn As Global.System.Windows.Controls.Button
-    Friend WithEvents AllDoorGroupsTab As Global.System.Windows.Controls.TabItem
-
     ''' <summary>
     ''' Syncs the clock of the selected panel. The panel's DataContext must be an ACUViewModel.
     ''' </summary>

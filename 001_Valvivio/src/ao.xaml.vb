@@ -92,7 +92,7 @@ Partial Public Class HardwareSetup
 
                                     Dim stringBuilder As New System.Text.StringBuilder
 
-                                    For Each err In errors
+                                    For Each err As String In errors
                                         Dim errMsg As String = err
                                         If (CurrentACU.PanelType = PanelType.EdgeFlex) Or (CurrentACU.PanelType = PanelType.eFlex) Or
                                             (CurrentACU.PanelType = PanelType.uPass) Then
@@ -212,7 +212,7 @@ Partial Public Class HardwareSetup
 
                             Dim stringBuilder As New System.Text.StringBuilder
 
-                            For Each err In errors
+                            For Each err As String In errors
                                 stringBuilder.AppendLine(err)
                             Next
 
@@ -270,7 +270,7 @@ Partial Public Class HardwareSetup
                             Next
                             Dim stringBuilder As New System.Text.StringBuilder
 
-                            For Each err In errors
+                            For Each err As String In errors
                                 stringBuilder.AppendLine(err)
                             Next
 
@@ -326,7 +326,7 @@ Partial Public Class HardwareSetup
                             Next
                             Dim stringBuilder As New System.Text.StringBuilder
 
-                            For Each err In errors
+                            For Each err As String In errors
                                 stringBuilder.AppendLine(err)
                             Next
 
@@ -432,7 +432,7 @@ Partial Public Class HardwareSetup
 
                             Dim stringBuilder As New System.Text.StringBuilder
 
-                            For Each err In errors
+                            For Each err As String In errors
                                 stringBuilder.AppendLine(err)
                             Next
 
@@ -486,7 +486,7 @@ Partial Public Class HardwareSetup
 
                             Dim stringBuilder As New System.Text.StringBuilder
 
-                            For Each err In errors
+                            For Each err As String In errors
                                 stringBuilder.AppendLine(err)
                             Next
 

@@ -383,6 +383,26 @@ namespace Telerik.Windows.Data
         object GetKey(object item);
     }
 
+    /// <summary>Sorts by Member, a property path of the row item (TransactionResponsePage: "Date").</summary>
+    public class SortDescriptor : ISortDescriptor
+    {
+        public string Member { get; set; }
+
+        public ListSortDirection SortDirection { get; set; }
+
+        public object GetKey(object item)
+        {
+            object value = item;
+            foreach (var name in (Member ?? string.Empty).Split('.'))
+            {
+                if (value == null || name.Length == 0) break;
+                var property = System.ComponentModel.TypeDescriptor.GetProperties(value).Find(name, false);
+                value = property == null ? null : property.GetValue(value);
+            }
+            return value;
+        }
+    }
+
     /// <summary>Sorts by the key that SortingExpression gives for each item.</summary>
     public class SortDescriptor<TElement, TKey> : ISortDescriptor
     {

@@ -32,6 +32,9 @@ Namespace ResourceTools
 
         Public Property ResourceFile As String
 
+        ''' <summary>The text shown when the key has no resource (else the key itself).</summary>
+        Public Property DefaultText As String
+
         ''' <summary>The culture the lookups use; the thread's UI culture until it is set.</summary>
         Public Shared Property CurrentCulture As CultureInfo
             Get
@@ -47,7 +50,7 @@ Namespace ResourceTools
 
         Public Overrides Function ProvideValue(serviceProvider As IServiceProvider) As Object
             Dim value As Object = GetResource(Key, ResourceFile)
-            If IsNothingOrEmpty(value) Then Return Key
+            If IsNothingOrEmpty(value) Then Return If(DefaultText, Key)
             Return value
         End Function
 
@@ -86,6 +89,20 @@ Namespace ResourceTools
             If String.IsNullOrEmpty(text) Then text = CStr(GetResource(CStr(value), resourceFile))
             Return text
         End Function
+
+        ''' <summary>Text by key for XAML bindings: Path='[Key]' on this source.</summary>
+        Public Shared ReadOnly Property LocalizationManager As New LocalizationIndexer()
+
+    End Class
+
+    ''' <summary>Looks a key up as LocalizationExtension.GetResource does, through an indexer.</summary>
+    Public Class LocalizationIndexer
+
+        Default Public ReadOnly Property Item(ByVal key As String) As Object
+            Get
+                Return LocalizationExtension.GetResource(key, Nothing)
+            End Get
+        End Property
 
     End Class
 

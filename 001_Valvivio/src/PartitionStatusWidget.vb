@@ -1,0 +1,29 @@
+Imports System.Windows
+
+''' <summary>
+''' Intrusion partition status pane. TextMode only pass through to the view model. Its title is the view model (PartitionStatusViewModel), which
+''' the title template shows and the layout serializer reads and sets.
+''' </summary>
+Friend Class PartitionStatusWidget
+    Inherits Widget
+
+    Sub New()
+        Me.TitleTemplate = TryCast(FindResource("PartitionStatusWidgetTitleTemplate"), DataTemplate)
+        Me._vm = New PartitionStatusViewModel With {.Title = Me.Title}
+        Me.Title = Me._vm
+        SetContent(GetType(PartitionStatusContent))
+        CType(MyBase.Content, PartitionStatusContent).DataContext = Me._vm
+    End Sub
+
+    Private _vm As PartitionStatusViewModel
+
+    Public Property TextMode As Boolean
+        Get
+            Return Me._vm.TextMode
+        End Get
+        Set(value As Boolean)
+            Me._vm.TextMode = value
+        End Set
+    End Property
+
+End Class

@@ -1,0 +1,29 @@
+Imports System.Windows
+
+''' <summary>
+''' Intrusion zone status pane. TextMode only pass through to the view model. Its title is the view model (ZoneStatusViewModel), which
+''' the title template shows and the layout serializer reads and sets.
+''' </summary>
+Friend Class ZoneStatusWidget
+    Inherits Widget
+
+    Sub New()
+        Me.TitleTemplate = TryCast(FindResource("ZoneStatusWidgetTitleTemplate"), DataTemplate)
+        Me._vm = New ZoneStatusViewModel With {.Title = Me.Title}
+        Me.Title = Me._vm
+        SetContent(GetType(ZoneStatusContent))
+        CType(MyBase.Content, ZoneStatusContent).DataContext = Me._vm
+    End Sub
+
+    Private _vm As ZoneStatusViewModel
+
+    Public Property TextMode As Boolean
+        Get
+            Return Me._vm.TextMode
+        End Get
+        Set(value As Boolean)
+            Me._vm.TextMode = value
+        End Set
+    End Property
+
+End Class
