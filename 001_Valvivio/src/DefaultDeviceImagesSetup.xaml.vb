@@ -154,31 +154,31 @@ Public Class DeviceImageBitmapConverter
                     Case DeviceType.Reader
                         resourceImage = Valvivio.ResourceTools.LocalizationExtension.GetResource("DefaultReaderImage")
                         Exit Select
-                    Case DeviceType.Output
+                    Case DeviceType.AuxiliaryOutput
                         resourceImage = Valvivio.ResourceTools.LocalizationExtension.GetResource("DefaultOutputImage")
                         Exit Select
                     Case DeviceType.Input
                         resourceImage = Valvivio.ResourceTools.LocalizationExtension.GetResource("DefaultInputImage")
                         Exit Select
-                    Case DeviceType.IOInputCircuitBoard
+                    Case DeviceType.IOCBInput
                         resourceImage = Valvivio.ResourceTools.LocalizationExtension.GetResource("DefaultIOCBInputImage")
                         Exit Select
-                    Case DeviceType.IOOutputCircuitBoard
+                    Case DeviceType.IOCBOutput
                         resourceImage = Valvivio.ResourceTools.LocalizationExtension.GetResource("DefaultIOCBOutputImage")
                         Exit Select
                     Case DeviceType.Floor
                         resourceImage = Valvivio.ResourceTools.LocalizationExtension.GetResource("DefaultFloorImage")
                         Exit Select
-                    Case DeviceType.Partition
+                    Case DeviceType.IntrusionPartition
                         resourceImage = Valvivio.ResourceTools.LocalizationExtension.GetResource("DefaultPartitionImage")
                         Exit Select
-                    Case DeviceType.Zone
+                    Case DeviceType.IntrusionZone
                         resourceImage = Valvivio.ResourceTools.LocalizationExtension.GetResource("DefaultZoneImage")
                         Exit Select
                     Case DeviceType.Camera
                         resourceImage = Valvivio.ResourceTools.LocalizationExtension.GetResource("DefaultCameraImage")
                         Exit Select
-                    Case DeviceType.Area
+                    Case DeviceType.IntrusionArea
                         resourceImage = Valvivio.ResourceTools.LocalizationExtension.GetResource("DefaultAreaImage")
                         Exit Select
                     Case DeviceType.Gateway

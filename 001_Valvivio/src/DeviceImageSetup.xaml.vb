@@ -1,4 +1,3 @@
-Imports System.Windows
 Imports System.Windows.Controls.Primitives
 Imports System.Windows.Resources
 Imports Telerik.Windows.Controls
@@ -142,7 +141,7 @@ Public Class DeviceImageSetup : Implements IAuroraSetupControl
 			Exit Sub
 		End If
 		Try
-			Dim device = CType(DirectCast(sender, Controls.Button).DataContext, Device)
+			Dim device = CType(DirectCast(sender, System.Windows.Controls.Button).DataContext, Device)
 			' Removal only happens when a photo exists and the user confirms; clearing Photo is
 			' the whole delete.
 			If device.Photo IsNot Nothing Then
@@ -167,6 +166,15 @@ Public Class DeviceImageSetup : Implements IAuroraSetupControl
 	''' This always allows leaving the page without a prompt.
 	''' </summary>
 	Public Function ConfirmExit() As Boolean Implements IAuroraSetupControl.ConfirmExit
+
+		Return True
+
+	End Function
+
+	''' <summary>
+	''' Images are saved as they are added or deleted, so nothing is left to save here.
+	''' </summary>
+	Public Function Save() As Boolean Implements IAuroraSetupControl.Save
 
 		Return True
 

@@ -1,4 +1,3 @@
-Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Threading
 ''' <summary>
@@ -117,7 +116,7 @@ Public Class DoorStatusContent
     Private Sub CommandBinding_CanExecute(sender As Object, e As System.Windows.Input.CanExecuteRoutedEventArgs)
         ' Each CanExecute handler needs two things: a role on the current thread principal, and a
         ' door whose ArmedStatus is not None. Only the role name differs between commands.
-        If System.Threading.Thread.CurrentPrincipal.IsInRole("CanTimed") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Unknown) Then
+        If Threading.Thread.CurrentPrincipal.IsInRole("CanTimed") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Unknown) Then
             e.CanExecute = True
         Else
             e.CanExecute = False
@@ -133,7 +132,7 @@ Public Class DoorStatusContent
     End Sub
 
     Private Sub ArmCommand_CanExecute(sender As Object, e As System.Windows.Input.CanExecuteRoutedEventArgs)
-        If System.Threading.Thread.CurrentPrincipal.IsInRole("CanArm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Unknown) Then
+        If Threading.Thread.CurrentPrincipal.IsInRole("CanArm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Unknown) Then
             e.CanExecute = True
         Else
             e.CanExecute = False
@@ -146,7 +145,7 @@ Public Class DoorStatusContent
     End Sub
 
     Private Sub DisarmCommand_CanExecute(sender As Object, e As System.Windows.Input.CanExecuteRoutedEventArgs)
-        If System.Threading.Thread.CurrentPrincipal.IsInRole("CanDisarm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Unknown) Then
+        If Threading.Thread.CurrentPrincipal.IsInRole("CanDisarm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Unknown) Then
             e.CanExecute = True
         Else
             e.CanExecute = False
@@ -159,7 +158,7 @@ Public Class DoorStatusContent
     End Sub
 
     Private Sub PulseCommand_CanExecute(sender As Object, e As System.Windows.Input.CanExecuteRoutedEventArgs)
-        If System.Threading.Thread.CurrentPrincipal.IsInRole("CanPulse") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Unknown) Then
+        If Threading.Thread.CurrentPrincipal.IsInRole("CanPulse") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Unknown) Then
             e.CanExecute = True
         Else
             e.CanExecute = False
@@ -174,7 +173,7 @@ Public Class DoorStatusContent
     End Sub
 
     Private Sub RevertCommand_CanExecute(sender As Object, e As System.Windows.Input.CanExecuteRoutedEventArgs)
-        If System.Threading.Thread.CurrentPrincipal.IsInRole("CanRevertToSchedule") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Unknown) Then
+        If Threading.Thread.CurrentPrincipal.IsInRole("CanRevertToSchedule") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Unknown) Then
             e.CanExecute = True
         Else
             e.CanExecute = False

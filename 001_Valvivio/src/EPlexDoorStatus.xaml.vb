@@ -1,4 +1,3 @@
-Imports System.Windows
 Imports System.Windows.Input
 Imports Valvivio.Enums
 
@@ -151,7 +150,7 @@ Partial Public Class EPlexDoorStatus
     Private Sub RevertCommand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
         Dim device As TogglableDevice = TryCast(sender.DataContext, TogglableDevice)
         ' Revert additionally requires the CanRevertToSchedule role.
-        If device IsNot Nothing AndAlso Not Equals(device.ArmedStatus, ArmedStatus.Unknown) AndAlso System.Threading.Thread.CurrentPrincipal.IsInRole("CanRevertToSchedule") Then
+        If device IsNot Nothing AndAlso Not Equals(device.ArmedStatus, ArmedStatus.Unknown) AndAlso Threading.Thread.CurrentPrincipal.IsInRole("CanRevertToSchedule") Then
             e.CanExecute = True
         Else
             e.CanExecute = False
@@ -231,7 +230,7 @@ Partial Public Class EPlexDoorStatus
         Dim device As TogglableDevice = TryCast(sender.DataContext, TogglableDevice)
         ' Sync, full programming and audit all need both a known ArmedStatus and the Master or
         ' Administrator role.
-        If device IsNot Nothing AndAlso Not Equals(device.ArmedStatus, ArmedStatus.Unknown) AndAlso (System.Threading.Thread.CurrentPrincipal.IsInRole("Master") OrElse System.Threading.Thread.CurrentPrincipal.IsInRole("Administrator")) Then
+        If device IsNot Nothing AndAlso Not Equals(device.ArmedStatus, ArmedStatus.Unknown) AndAlso (Threading.Thread.CurrentPrincipal.IsInRole("Master") OrElse Threading.Thread.CurrentPrincipal.IsInRole("Administrator")) Then
             e.CanExecute = True
         Else
             e.CanExecute = False
@@ -251,7 +250,7 @@ Partial Public Class EPlexDoorStatus
 
     Private Sub FullProgrammingCommand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
         Dim device As TogglableDevice = TryCast(sender.DataContext, TogglableDevice)
-        If device IsNot Nothing AndAlso Not Equals(device.ArmedStatus, ArmedStatus.Unknown) AndAlso (System.Threading.Thread.CurrentPrincipal.IsInRole("Master") OrElse System.Threading.Thread.CurrentPrincipal.IsInRole("Administrator")) Then
+        If device IsNot Nothing AndAlso Not Equals(device.ArmedStatus, ArmedStatus.Unknown) AndAlso (Threading.Thread.CurrentPrincipal.IsInRole("Master") OrElse Threading.Thread.CurrentPrincipal.IsInRole("Administrator")) Then
             e.CanExecute = True
         Else
             e.CanExecute = False
@@ -300,7 +299,7 @@ Partial Public Class EPlexDoorStatus
     Private Sub PutOutOfServiceCommand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
         ' Unlike the other door commands, this one does not depend on ArmedStatus. It is enabled
         ' whenever the user is Master or Administrator.
-        If System.Threading.Thread.CurrentPrincipal.IsInRole("Master") OrElse System.Threading.Thread.CurrentPrincipal.IsInRole("Administrator") Then
+        If Threading.Thread.CurrentPrincipal.IsInRole("Master") OrElse Threading.Thread.CurrentPrincipal.IsInRole("Administrator") Then
             e.CanExecute = True
         Else
             e.CanExecute = False
@@ -346,7 +345,7 @@ Partial Public Class EPlexDoorStatus
 
     Private Sub AuditCommand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
         Dim device As TogglableDevice = TryCast(sender.DataContext, TogglableDevice)
-        If device IsNot Nothing AndAlso Not Equals(device.ArmedStatus, ArmedStatus.Unknown) AndAlso (System.Threading.Thread.CurrentPrincipal.IsInRole("Master") OrElse System.Threading.Thread.CurrentPrincipal.IsInRole("Administrator")) Then
+        If device IsNot Nothing AndAlso Not Equals(device.ArmedStatus, ArmedStatus.Unknown) AndAlso (Threading.Thread.CurrentPrincipal.IsInRole("Master") OrElse Threading.Thread.CurrentPrincipal.IsInRole("Administrator")) Then
             e.CanExecute = True
         Else
             e.CanExecute = False

@@ -1,4 +1,3 @@
-Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Input
 Imports Valvivio.Enums
@@ -149,7 +148,7 @@ Partial Public Class FloorStatusContent
 
         ' Requires the CanTimed role and a known armed status. The context is cast to
         ' TogglableDevice here, but the Executed handler casts it to Floor.
-        If System.Threading.Thread.CurrentPrincipal.IsInRole("CanTimed") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, ArmedStatus.Unknown) Then
+        If Threading.Thread.CurrentPrincipal.IsInRole("CanTimed") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, ArmedStatus.Unknown) Then
             e.CanExecute = True
         Else
             e.CanExecute = False
@@ -170,7 +169,7 @@ Partial Public Class FloorStatusContent
     ''' </summary>
     Private Sub ArmCommand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
 
-        If System.Threading.Thread.CurrentPrincipal.IsInRole("CanArm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, ArmedStatus.Unknown) Then
+        If Threading.Thread.CurrentPrincipal.IsInRole("CanArm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, ArmedStatus.Unknown) Then
             e.CanExecute = True
         Else
             e.CanExecute = False
@@ -186,7 +185,7 @@ Partial Public Class FloorStatusContent
 
     Private Sub DisarmCommand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
 
-        If System.Threading.Thread.CurrentPrincipal.IsInRole("CanDisarm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, ArmedStatus.Unknown) Then
+        If Threading.Thread.CurrentPrincipal.IsInRole("CanDisarm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, ArmedStatus.Unknown) Then
             e.CanExecute = True
         Else
             e.CanExecute = False
@@ -202,7 +201,7 @@ Partial Public Class FloorStatusContent
 
     Private Sub RevertCommand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
 
-        If System.Threading.Thread.CurrentPrincipal.IsInRole("CanRevertToSchedule") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, ArmedStatus.Unknown) Then
+        If Threading.Thread.CurrentPrincipal.IsInRole("CanRevertToSchedule") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, ArmedStatus.Unknown) Then
             e.CanExecute = True
         Else
             e.CanExecute = False

@@ -1,7 +1,6 @@
 Imports System.ComponentModel
 Imports Valvivio.ResourceTools
 Imports Valvivio.ResourceTools.LocalizationExtension
-Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Input
 Imports Valvivio.DAL

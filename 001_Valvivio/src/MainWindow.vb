@@ -286,7 +286,7 @@ Partial Public Class MainWindow
 
         ' States other than these two leave the visibility unchanged.
         Select Case e.CurrentState
-            Case DAL.DatabaseStateChangedEventArgs.DatabaseState.NotAvailable
+            Case DAL.DatabaseStateChangedEventArgs.DatabaseState.Unavailable
                 DatabaseConnection.Visibility = Visibility.Collapsed
             Case DAL.DatabaseStateChangedEventArgs.DatabaseState.Available
                 DatabaseConnection.Visibility = Visibility.Visible

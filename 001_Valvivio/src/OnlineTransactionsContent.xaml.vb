@@ -1,4 +1,3 @@
-Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Data
 Imports System.Windows.Input
@@ -24,9 +23,9 @@ Public Class OnlineTransactionsContent
     End Sub
 
     Private Sub OnlineTransactionsContent_Initialized(sender As Object, e As EventArgs) Handles Me.Initialized
-        If CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).People Is Nothing Then
-            If CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).People IsNot Nothing Then
-                CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).People.Refresh(False)
+        If CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).People Is Nothing Then
+            If CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).People IsNot Nothing Then
+                CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).People.Refresh(False)
             End If
         End If
     End Sub

@@ -2,7 +2,6 @@ Imports System.Collections.ObjectModel
 Imports System.Collections.Specialized
 Imports System.ComponentModel
 Imports System.Timers
-Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Data
 Imports Telerik.Windows.Controls
@@ -82,7 +81,7 @@ Friend Class OnlineTransactionsViewModel : Implements INotifyPropertyChanged, ID
             Else
                 ' Requires Thread.CurrentPrincipal to be a ValvivioPrincipal; CType throws
                 ' otherwise.
-                _transactions = New TransactionList(CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal))
+                _transactions = New TransactionList(CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal))
             End If
             ' The panel list is rebuilt before SelectedPanel is cleared, so AvailablePanels(0)
             ' is the "All panels" item. At this point Transactions is still Nothing, so the
@@ -150,7 +149,7 @@ Friend Class OnlineTransactionsViewModel : Implements INotifyPropertyChanged, ID
                 ' ToList takes a sorted snapshot once. The collection is cached, so sites
                 ' added to the principal later do not appear in this list.
                 _availableSitesCompositeCollection.Add(New CollectionContainer() With {
-                    .Collection = CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites.OrderBy(Function(s) s.DisplayName).ToList
+                    .Collection = CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites.OrderBy(Function(s) s.DisplayName).ToList
                 })
             End If
 
@@ -229,7 +228,7 @@ Friend Class OnlineTransactionsViewModel : Implements INotifyPropertyChanged, ID
 
         ' The principal's site list can outlive this view model, so this handler is removed
         ' again in Dispose.
-        AddHandler CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites.CollectionChanged, AddressOf WorkingSitesHasChanged
+        AddHandler CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites.CollectionChanged, AddressOf WorkingSitesHasChanged
     End Sub
 
 #End Region
@@ -426,10 +425,10 @@ Friend Class OnlineTransactionsViewModel : Implements INotifyPropertyChanged, ID
             End If
         Else
             'check that the transactions site is contained in the working sites list
-            If TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal Then
+            If TypeOf Threading.Thread.CurrentPrincipal Is ValvivioPrincipal Then
                 ' For "All sites", a transaction is shown only while its site is in the
                 ' principal's working sites, so changes to that list need a view refresh.
-                include = CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites.WorkingSiteIDs.Contains(trans.Site_ID)
+                include = CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites.WorkingSiteIDs.Contains(trans.Site_ID)
             Else
                 include = False
             End If
@@ -543,7 +542,7 @@ Friend Class OnlineTransactionsViewModel : Implements INotifyPropertyChanged, ID
 
                 ' Removing the handler stops the principal's site list from keeping this
                 ' instance alive.
-                If TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal Then RemoveHandler CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites.CollectionChanged, AddressOf WorkingSitesHasChanged
+                If TypeOf Threading.Thread.CurrentPrincipal Is ValvivioPrincipal Then RemoveHandler CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites.CollectionChanged, AddressOf WorkingSitesHasChanged
 
                 ' A tick already in progress can still run after Stop; it finds _transactions
                 ' set to Nothing and exits.

@@ -1,4 +1,3 @@
-Imports System.Windows
 Imports System.Windows.Input
 Imports System.Windows.Media
 Imports System.Windows.Threading
@@ -84,7 +83,7 @@ Public Class PanelStatusContent
     End Sub
 
 	Private Sub IsMasterAdminCommand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
-		If System.Threading.Thread.CurrentPrincipal.IsInRole("Master") OrElse System.Threading.Thread.CurrentPrincipal.IsInRole("Administrator") Then
+		If Threading.Thread.CurrentPrincipal.IsInRole("Master") OrElse Threading.Thread.CurrentPrincipal.IsInRole("Administrator") Then
 			e.CanExecute = True
 		Else
 			e.CanExecute = False
@@ -92,7 +91,7 @@ Public Class PanelStatusContent
 	End Sub
 
 	Private Sub IsMasterCommand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
-		If System.Threading.Thread.CurrentPrincipal.IsInRole("Master") Then
+		If Threading.Thread.CurrentPrincipal.IsInRole("Master") Then
 			e.CanExecute = True
 		Else
 			e.CanExecute = False
@@ -400,7 +399,7 @@ Public Class PanelStatusContent
 	End Sub
 
 	Private Sub IsEditHardwareCommand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
-		If System.Threading.Thread.CurrentPrincipal.IsInRole("Edit-Hardware") Then
+		If Threading.Thread.CurrentPrincipal.IsInRole("Edit-Hardware") Then
 			e.CanExecute = True
 		Else
 			e.CanExecute = False

@@ -118,7 +118,7 @@ Public Class ResponseInstructionWindow
         ' types not listed below open nothing.
         For Each CurrentAction In CurrentTransaction.VideoAction
             Select Case CurrentAction.VideoDevice.Type
-                Case Valvivio.Enums.VideoDeviceManufacturerEnum.ExacqVision
+                Case Valvivio.Enums.VideoDeviceManufacturerEnum.Exacq
                     DisplayDVRHelper.ShowExacqDVR(CurrentAction.VideoDevice, CurrentAction.Camera.Number, CurrentTransaction.Date)
                 Case Valvivio.Enums.VideoDeviceManufacturerEnum.Avigilon
                     DisplayDVRHelper.ShowAvigilonDVR(CurrentAction.VideoDevice, CurrentAction.Camera.Number, CurrentTransaction.Date)
@@ -132,17 +132,17 @@ Public Class ResponseInstructionWindow
                     DisplayDVRHelper.ShowOpenEyeOwsDVR(CurrentAction.VideoDevice, CurrentAction.Camera.Number, CurrentTransaction.Date)
                 Case Valvivio.Enums.VideoDeviceManufacturerEnum.i3International
                     DisplayDVRHelper.Showi3InternationalDVR(CurrentAction.VideoDevice, CurrentAction.Camera.Number, CurrentTransaction.Date)
-                Case Valvivio.Enums.VideoDeviceManufacturerEnum.OnSSiDVR
+                Case Valvivio.Enums.VideoDeviceManufacturerEnum.ONSSI
                     DisplayDVRHelper.ShowONSSIDVR(CurrentAction.VideoDevice, CurrentAction.Camera.Number, CurrentTransaction.Date)
-                Case Valvivio.Enums.VideoDeviceManufacturerEnum.ValvivioSpecDVR
+                Case Valvivio.Enums.VideoDeviceManufacturerEnum.ValvivioSpec
                     DisplayDVRHelper.ShowValvivioSpecDVR(CurrentAction.VideoDevice, CurrentAction.Camera.Number, CurrentTransaction.Date)
-                Case Valvivio.Enums.VideoDeviceManufacturerEnum.SalientDVR
+                Case Valvivio.Enums.VideoDeviceManufacturerEnum.Salient
                     DisplayDVRHelper.ShowSalientDVR(CurrentAction.VideoDevice, CurrentAction.Camera.Number, CurrentTransaction.Date)
                 Case Valvivio.Enums.VideoDeviceManufacturerEnum.Hikvision
                     DisplayDVRHelper.ShowHikvisionDVR(CurrentAction.VideoDevice, CurrentAction.Camera.Number, CurrentTransaction.Date)
                 Case Valvivio.Enums.VideoDeviceManufacturerEnum.Wavestore
                     DisplayDVRHelper.ShowWavestoreDVR(CurrentAction.VideoDevice, CurrentAction.Camera.Number, CurrentTransaction.Date)
-                Case Valvivio.Enums.VideoDeviceManufacturerEnum.March
+                Case Valvivio.Enums.VideoDeviceManufacturerEnum.MarchNetworks
                     DisplayDVRHelper.ShowMarchNetworksDVR(CurrentAction.VideoDevice, CurrentAction.Camera.Number, CurrentTransaction.Date)
                 Case Valvivio.Enums.VideoDeviceManufacturerEnum.Vivotek
                     DisplayDVRHelper.ShowVivotekDVR(CurrentAction.VideoDevice, CurrentAction.Camera.Number, CurrentTransaction.Date)

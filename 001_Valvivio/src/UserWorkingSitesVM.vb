@@ -40,7 +40,7 @@ Class UserWorkingSitesVM
 	Public Sub BeginEdit()
 		' Forced mode has no edit lists. If the main page can be left, the working sites are reset
 		' to an empty list and the operator is sent home.
-		If (AppSettings IsNot Nothing AndAlso AppSettings.CMACFeaturesEnabled AndAlso AppSettings.ForcedWorkingSites) Then
+		If (ApplicationSettings.AppSettings IsNot Nothing AndAlso ApplicationSettings.AppSettings.CMACFeaturesEnabled AndAlso ApplicationSettings.AppSettings.ForcedWorkingSites) Then
 			If _mainWindowReference.CanExitToMainPage Then
 				SetWorkingSites(New List(Of Site), True)
 			End If
@@ -104,7 +104,7 @@ Class UserWorkingSitesVM
 	Private Sub WorkingSitesSwitchNavigateHome()
 		If _mainWindowReference IsNot Nothing Then
 			Dim isForced As Boolean
-			isForced = (AppSettings IsNot Nothing AndAlso AppSettings.CMACFeaturesEnabled AndAlso AppSettings.ForcedWorkingSites)
+			isForced = (ApplicationSettings.AppSettings IsNot Nothing AndAlso ApplicationSettings.AppSettings.CMACFeaturesEnabled AndAlso ApplicationSettings.AppSettings.ForcedWorkingSites)
 
 			For Each win In System.Windows.Application.Current.Windows
 				If TypeOf win Is ValvivioDialogWindow Then
@@ -262,13 +262,13 @@ Class UserWorkingSitesVM
 				' Before re-sorting, sites are moved between the two lists to match the pending
 				' selection. ToList takes a snapshot because the loop changes the collection it
 				' reads.
-				For Each item In WorkingSitesSelected.ToList
+				For Each item As Site In WorkingSitesSelected.ToList
 					If Not TempWorkingSitesSelected.Contains(item) Then
 						WorkingSitesSelected.Remove(item)
 						WorkingSiteOptions.Add(item)
 					End If
 				Next
-				For Each item In TempWorkingSitesSelected.ToList
+				For Each item As Site In TempWorkingSitesSelected.ToList
 					If Not WorkingSitesSelected.Contains(item) Then
 						WorkingSitesSelected.Add(item)
 						WorkingSiteOptions.Remove(item)
@@ -308,13 +308,13 @@ Class UserWorkingSitesVM
 
 				_siteFilterText = value
 
-				For Each item In WorkingSitesSelected.ToList
+				For Each item As Site In WorkingSitesSelected.ToList
 					If Not TempWorkingSitesSelected.Contains(item) Then
 						WorkingSitesSelected.Remove(item)
 						WorkingSiteOptions.Add(item)
 					End If
 				Next
-				For Each item In TempWorkingSitesSelected.ToList
+				For Each item As Site In TempWorkingSitesSelected.ToList
 					If Not WorkingSitesSelected.Contains(item) Then
 						WorkingSitesSelected.Add(item)
 						WorkingSiteOptions.Remove(item)
@@ -630,7 +630,7 @@ Class UserWorkingSitesVM
 				If _forcedWorkingSitesView Is Nothing Then
 					_forcedWorkingSitesView = System.Windows.Data.CollectionViewSource.GetDefaultView(_workingSitesCollection)
 					_sortIsAsc = True
-					If AppSettings IsNot Nothing AndAlso AppSettings.CustomSiteIdentifier.IsEnabled Then
+					If ApplicationSettings.AppSettings IsNot Nothing AndAlso ApplicationSettings.AppSettings.CustomSiteIdentifier.IsEnabled Then
 						_forcedWorkingSitesView.SortDescriptions.Add(New System.ComponentModel.SortDescription("CustomUniqueIdentifier", System.ComponentModel.ListSortDirection.Ascending))
 						_sortOn = "CustomUniqueIdentifier"
 					Else
@@ -752,7 +752,7 @@ Class UserWorkingSitesVM
 	End Function
 	Public ReadOnly Property CustomSiteIDVisibility As System.Windows.Visibility
 		Get
-			If AppSettings IsNot Nothing AndAlso AppSettings.CustomSiteIdentifier.IsEnabled Then
+			If ApplicationSettings.AppSettings IsNot Nothing AndAlso ApplicationSettings.AppSettings.CustomSiteIdentifier.IsEnabled Then
 				Return Visibility.Visible
 			End If
 			Return Visibility.Collapsed
@@ -762,7 +762,7 @@ Class UserWorkingSitesVM
 		Get
 			' 150 when the custom identifier is shown and 0 otherwise, so the width collapses
 			' along with the visibility.
-			If AppSettings IsNot Nothing AndAlso AppSettings.CustomSiteIdentifier.IsEnabled Then
+			If ApplicationSettings.AppSettings IsNot Nothing AndAlso ApplicationSettings.AppSettings.CustomSiteIdentifier.IsEnabled Then
 				Return 150
 			End If
 			Return 0
@@ -772,7 +772,7 @@ Class UserWorkingSitesVM
 	Public Property SortOn As String
 		Get
 			' Without custom site identifiers the sort key is always Name, whatever was stored.
-			If AppSettings Is Nothing OrElse AppSettings.CustomSiteIdentifier.IsEnabled = False Then
+			If ApplicationSettings.AppSettings Is Nothing OrElse ApplicationSettings.AppSettings.CustomSiteIdentifier.IsEnabled = False Then
 				Return "Name"
 			Else
 				Return Me._sortOn

@@ -1,6 +1,5 @@
 Imports System.Collections.ObjectModel
 Imports System.ComponentModel
-Imports System.Windows
 Imports System.Windows.Data
 Imports Valvivio.Commands
 Imports Valvivio.ResourceTools
@@ -123,13 +122,13 @@ Class EPlexSyncViewModel
             ' Sync type is not held in this object. It lives in the current thread principal's
             ' preferences, which must be a ValvivioPrincipal, so the choice carries over to
             ' the next dialog.
-            Return CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Preferences.MultiSyncType
+            Return CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Preferences.MultiSyncType
         End Get
         Set(value As Enums.EPlexSyncTypes)
             ' Preferences are saved only when the value really differs, but PropertyChanged is
             ' raised either way.
-            If CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Preferences.MultiSyncType <> value Then
-                With CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Preferences
+            If CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Preferences.MultiSyncType <> value Then
+                With CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Preferences
                     .MultiSyncType = value
                     .SavePreferences()
                 End With
@@ -141,12 +140,12 @@ Class EPlexSyncViewModel
     Public Property Timeout As Integer
         Get
             ' Timeout is read from and written to the same principal preferences as SyncType.
-            Return CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Preferences.MultiSyncTimeout
+            Return CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Preferences.MultiSyncTimeout
         End Get
         Set(value As Integer)
             ' Saved only on an actual change, as with SyncType.
-            If CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Preferences.MultiSyncTimeout <> value Then
-                With CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Preferences
+            If CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Preferences.MultiSyncTimeout <> value Then
+                With CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Preferences
                     .MultiSyncTimeout = value
                     .SavePreferences()
                 End With

@@ -1,4 +1,3 @@
-Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Controls.Primitives
 Imports System.Windows.Input
@@ -119,7 +118,7 @@ Public Class VisitStatusContent
     Private Sub RefreshStatus(ByVal sender As Object, ByVal e As EventArgs)
         If _stillRefreshing = False Then
             _stillRefreshing = True
-            DirectCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Visits.Refresh(True)
+            DirectCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Visits.Refresh(True)
 
             Dim vm As VisitStatusViewModel = DataContext
             vm.VisitsCVS.Refresh()
@@ -184,7 +183,7 @@ Public Class VisitStatusContent
     ''' </summary>
     Private Sub PrintVisitorBadge_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
 
-        If System.Threading.Thread.CurrentPrincipal.IsInRole("CanPrint") Then
+        If Threading.Thread.CurrentPrincipal.IsInRole("CanPrint") Then
             e.CanExecute = True
         Else
             e.CanExecute = False

@@ -49,6 +49,21 @@ Public Class CommunicationServer
         End Set
     End Property
 
+    ''' <summary>
+    ''' Fills EncryptionKey with a new random key of EncryptionLength bits, in hex (a 256-bit key has
+    ''' 64 digits; the column holds 64). The comms server reads both columns.
+    ''' </summary>
+    Public Sub GenerateEncryptionKey()
+        Dim length As Integer = If(IsDBNull(_row("EncryptionLength")), 256, CInt(_row("EncryptionLength")))
+        Dim bytes(Math.Max(1, Math.Min(length, 256) \ 8) - 1) As Byte
+        Using generator As New Security.Cryptography.RNGCryptoServiceProvider
+            generator.GetBytes(bytes)
+        End Using
+        _propertyHistory.Add("EncryptionKey", If(IsDBNull(_row("EncryptionKey")), String.Empty, CStr(_row("EncryptionKey"))), Me)
+        _row("EncryptionKey") = String.Concat(bytes.Select(Function(b) b.ToString("X2")))
+        OnPropertyChanged(New PropertyChangedEventArgs("EncryptionKey"))
+    End Sub
+
     Public Overrides ReadOnly Property WasModified As Boolean
         Get
             Return _row.RowState <> DataRowState.Unchanged

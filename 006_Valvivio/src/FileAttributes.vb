@@ -64,6 +64,20 @@ Public Class FileAttributes
         End Get
     End Property
 
+    Private Shared _assemblyCopyright As String
+    ''' <summary>
+    ''' Returns the copyright notice of the assembly, or an empty string where it names none.
+    ''' </summary>
+    Public Shared ReadOnly Property AssemblyCopyright() As String
+        Get
+            If _assemblyCopyright Is Nothing Then
+                Dim attributes() = Reflection.Assembly.GetExecutingAssembly().GetCustomAttributes(GetType(AssemblyCopyrightAttribute), False)
+                _assemblyCopyright = If(attributes.Length > 0, DirectCast(attributes(0), AssemblyCopyrightAttribute).Copyright, String.Empty)
+            End If
+            Return _assemblyCopyright
+        End Get
+    End Property
+
 #End Region
 
 End Class

@@ -40,6 +40,7 @@ Imports System.Threading
     Private _elevatorGroupAccessLevels As ElevatorGroupAccessLevelList
     Private _jalvaroAccessTemplates As HelperClasses.MTObservableCollection(Of JalvaroAccessTemplate)
     Private _jalvaroSettings As JalvaroSettingsBySite
+    Private _photos As ValvivioImageList
 
     ''' <summary>Credentials given or taken settings for this site since the last accept.</summary>
     Private ReadOnly _addedCredentialIDs As New List(Of Guid)
@@ -136,6 +137,18 @@ Imports System.Threading
             SetValue("CustomID", If(String.IsNullOrEmpty(value), CObj(DBNull.Value), value))
         End Set
     End Property
+
+    ''' <summary>The custom site identifier (CustomID) under the name the client sorts and filters by.</summary>
+    Public ReadOnly Property CustomUniqueIdentifier As String
+        Get
+            Return CustomID
+        End Get
+    End Property
+
+    ''' <summary>How many of the site's credentials the old panel firmware can't serve (DAL.JoinCredentialSettingsBySite).</summary>
+    Public Function CredentialsAffectedByOldFirmware() As Integer
+        Return DAL.JoinCredentialSettingsBySite.CredentialsAffectedByOldFirmware(Me)
+    End Function
 
     Public Property PollingSuspended As Boolean
         Get
@@ -463,6 +476,26 @@ Imports System.Threading
         End Get
     End Property
 
+    ''' <summary>
+    ''' The site's picture: the first image of its image list, Nothing when it has none. Setting it
+    ''' replaces that image (the list checks Edit-SiteInformation); it is written with the site.
+    ''' </summary>
+    Public Property Photo As ValvivioImage
+        Get
+            If _photos Is Nothing Then _photos = New ValvivioImageList(Me)
+            If _photos.Count <> 0 Then Return _photos(0)
+            Return Nothing
+        End Get
+        Set(value As ValvivioImage)
+            If _photos Is Nothing Then _photos = New ValvivioImageList(Me)
+            If _photos.Count > 0 Then _photos.Remove(_photos(0))
+            If value IsNot Nothing Then _photos.Add(value)
+            _propertyHistory.Add("Photo", DBNull.Value, Me, False, String.Empty, False, Nothing)
+            _wasModified = True
+            OnPropertyChanged(New PropertyChangedEventArgs("Photo"))
+        End Set
+    End Property
+
     Public ReadOnly Property DoorGroupAccessLevelsAreLoaded As Boolean
         Get
             Return _doorGroupAccessLevels IsNot Nothing
@@ -726,6 +759,7 @@ Imports System.Threading
                     DAL.Site.Save(_row, trn)
                     If isNewSite Then RaiseEvent NewSiteSaving(Me, trn)
                     If _assignedUsers IsNot Nothing Then _assignedUsers.Save(trn)
+                    If _photos IsNot Nothing Then _photos.Save(trn)
                     _savedSystemTransaction.Save(trn)
                     trn.Commit()
                 Catch ex As DBConcurrencyException
@@ -745,6 +779,7 @@ Imports System.Threading
     Friend Overridable Sub AcceptChanges()
         DAL.Site.AcceptChanges(_row)
         If _assignedUsers IsNot Nothing Then _assignedUsers.AcceptChanges()
+        If _photos IsNot Nothing Then _photos.AcceptChanges()
         If _savedSystemTransaction IsNot Nothing Then _savedSystemTransaction.AcceptChanges()
         If _deletedSystemTransaction IsNot Nothing Then _deletedSystemTransaction.AcceptChanges()
         _savedSystemTransaction = Nothing
@@ -757,6 +792,7 @@ Imports System.Threading
         Dim wasNew = IsNew
         MyBase.RejectChanges()
         If _assignedUsers IsNot Nothing Then _assignedUsers.RejectChanges()
+        If _photos IsNot Nothing Then _photos.RejectChanges()
         _propertyHistory.Clear()
         _wasModified = False
         If wasNew Then RaiseEvent NewSiteWasRejected(Me)

@@ -93,6 +93,44 @@ Namespace ResourceTools
         ''' <summary>Text by key for XAML bindings: Path='[Key]' on this source.</summary>
         Public Shared ReadOnly Property LocalizationManager As New LocalizationIndexer()
 
+        ''' <summary>
+        ''' Attached (inherited): the resource namespace a page's texts come from, e.g.
+        ''' BaseNameSpace="Valvivio.Resources".
+        ''' </summary>
+        Public Shared ReadOnly BaseNameSpaceProperty As DependencyProperty = DependencyProperty.RegisterAttached("BaseNameSpace", GetType(String), GetType(LocalizationExtension), New FrameworkPropertyMetadata(Nothing, FrameworkPropertyMetadataOptions.Inherits))
+
+        Public Shared Function GetBaseNameSpace(ByVal element As DependencyObject) As String
+            Return CStr(element.GetValue(BaseNameSpaceProperty))
+        End Function
+
+        Public Shared Sub SetBaseNameSpace(ByVal element As DependencyObject, ByVal value As String)
+            element.SetValue(BaseNameSpaceProperty, value)
+        End Sub
+
+        ''' <summary>
+        ''' Attached: True keeps the element's Language on CurrentCulture, now and whenever it changes.
+        ''' </summary>
+        Public Shared ReadOnly BindLanguageProperty As DependencyProperty = DependencyProperty.RegisterAttached("BindLanguage", GetType(Boolean), GetType(LocalizationExtension), New PropertyMetadata(False, AddressOf OnBindLanguageChanged))
+
+        Public Shared Function GetBindLanguage(ByVal element As DependencyObject) As Boolean
+            Return CBool(element.GetValue(BindLanguageProperty))
+        End Function
+
+        Public Shared Sub SetBindLanguage(ByVal element As DependencyObject, ByVal value As Boolean)
+            element.SetValue(BindLanguageProperty, value)
+        End Sub
+
+        Private Shared Sub OnBindLanguageChanged(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
+            Dim element As FrameworkElement = TryCast(d, FrameworkElement)
+            If element Is Nothing OrElse Not CBool(e.NewValue) Then Return
+            Dim apply As CurrentCultureChangedEventHandler =
+                Sub()
+                    If GetBindLanguage(element) Then element.Language = XmlLanguage.GetLanguage(CurrentCulture.IetfLanguageTag)
+                End Sub
+            apply()
+            AddHandler CurrentCultureChanged, apply
+        End Sub
+
     End Class
 
     ''' <summary>Looks a key up as LocalizationExtension.GetResource does, through an indexer.</summary>

@@ -76,6 +76,10 @@ Public Enum PanelType
     uPass = 94
     eFlex = 95
     EdgeFlex = 96
+    Unknown = 97
+    Microglobal = 98
+    Infiniti1 = 99
+    Infiniti1Qty12 = 100
     ''' <summary>Panel families that 001's status screens test PanelType against.</summary>
     ACU = 94
     ECU = 95

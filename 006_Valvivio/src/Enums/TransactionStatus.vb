@@ -7,5 +7,8 @@ Public Enum TransactionStatus
     RecordOnly = 3
     OnHold = Hold
     Complete = Completed
+    Closed = Completed
+    ''' <summary>Not a stored status: the response window hides it from the status choices.</summary>
+    Disabled = 4
 End Enum
 End Namespace

@@ -49,5 +49,8 @@ Public Enum VideoDeviceManufacturerEnum
     Panasonic
     Pelco
     Verint
+    AmericanDynamics
+    OpenEyeBRS
+    VSR2
 End Enum
 End Namespace

@@ -2700,5 +2700,53 @@ Namespace My.Resources
                 Return ResourceManager.GetString("ZoneUnbypass", resourceCulture)
             End Get
         End Property
+        '''<summary>
+        '''  Looks up a localized string.
+        '''</summary>
+        Public Shared ReadOnly Property Avigilon() As String
+            Get
+                Return ResourceManager.GetString("Avigilon", resourceCulture)
+            End Get
+        End Property
+        '''<summary>
+        '''  Looks up a localized string.
+        '''</summary>
+        Public Shared ReadOnly Property Hikvision() As String
+            Get
+                Return ResourceManager.GetString("Hikvision", resourceCulture)
+            End Get
+        End Property
+        '''<summary>
+        '''  Looks up a localized string.
+        '''</summary>
+        Public Shared ReadOnly Property MarchNetworks() As String
+            Get
+                Return ResourceManager.GetString("MarchNetworks", resourceCulture)
+            End Get
+        End Property
+        '''<summary>
+        '''  Looks up a localized string.
+        '''</summary>
+        Public Shared ReadOnly Property ONSSI() As String
+            Get
+                Return ResourceManager.GetString("ONSSI", resourceCulture)
+            End Get
+        End Property
+        '''<summary>
+        '''  Looks up a localized string.
+        '''</summary>
+        Public Shared ReadOnly Property Salient() As String
+            Get
+                Return ResourceManager.GetString("Salient", resourceCulture)
+            End Get
+        End Property
+        '''<summary>
+        '''  Looks up a localized string.
+        '''</summary>
+        Public Shared ReadOnly Property Vivotek() As String
+            Get
+                Return ResourceManager.GetString("Vivotek", resourceCulture)
+            End Get
+        End Property
     End Class
 End Namespace

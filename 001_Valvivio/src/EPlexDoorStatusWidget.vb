@@ -1,0 +1,29 @@
+Imports System.Windows
+
+''' <summary>
+''' Wireless door status pane. TextMode only pass through to the view model. Its title is the view model (EPlexDoorStatusViewModel), which
+''' the title template shows and the layout serializer reads and sets.
+''' </summary>
+Friend Class EPlexDoorStatusWidget
+    Inherits Widget
+
+    Sub New()
+        Me.TitleTemplate = TryCast(FindResource("EPlexDoorStatusWidgetTitleTemplate"), DataTemplate)
+        Me._vm = New EPlexDoorStatusViewModel With {.Title = Me.Title}
+        Me.Title = Me._vm
+        SetContent(GetType(EPlexDoorStatusContent))
+        CType(MyBase.Content, EPlexDoorStatusContent).DataContext = Me._vm
+    End Sub
+
+    Private _vm As EPlexDoorStatusViewModel
+
+    Public Property TextMode As Boolean
+        Get
+            Return Me._vm.TextMode
+        End Get
+        Set(value As Boolean)
+            Me._vm.TextMode = value
+        End Set
+    End Property
+
+End Class
