@@ -377,7 +377,7 @@ Partial Public Class AuroraCardTemplate
                         Case "Description"
 
                             If Not personCredential Is Nothing Then
-                                child.Content = personCredential.Description
+                                child.Content = personCredential.Name
                             Else
                                 child.Content = ""
                             End If
@@ -855,7 +855,7 @@ Partial Public Class AuroraCardTemplate
                             MapControl.RenderTransformOrigin = New Point(0.5, 0.5)
                             MapControl.RenderTransform = New RotateTransform(item.Rotation)
 
-                            MapControl.SetValue(Panel.ZIndexProperty, item.ZIndex)
+                            MapControl.SetValue(System.Windows.Controls.Panel.ZIndexProperty, item.ZIndex)
                             TextLayer.Children.Add(MapControl)
 
 
@@ -895,7 +895,7 @@ Partial Public Class AuroraCardTemplate
                             contentControl.RenderTransformOrigin = New Point(0.5, 0.5)
                             contentControl.RenderTransform = New RotateTransform(item.Rotation)
 
-                            contentControl.SetValue(Panel.ZIndexProperty, item.ZIndex)
+                            contentControl.SetValue(System.Windows.Controls.Panel.ZIndexProperty, item.ZIndex)
                             TextLayer.Children.Add(contentControl)
 
                             'Is CredentialInfo, PersonAttribute
@@ -939,7 +939,7 @@ Partial Public Class AuroraCardTemplate
                             contentControl.RenderTransformOrigin = New Point(0.5, 0.5)
                             contentControl.RenderTransform = New RotateTransform(item.Rotation)
 
-                            contentControl.SetValue(Panel.ZIndexProperty, item.ZIndex)
+                            contentControl.SetValue(System.Windows.Controls.Panel.ZIndexProperty, item.ZIndex)
                             contentControl.UpdateLayout()
                             TextLayer.Children.Add(contentControl)
 

@@ -159,15 +159,15 @@ Public Class AuroraCardViewModel
             ' Sizes are matched by exact equality against the stored inch values. Any other size
             ' reports None.
             If Template.CardWidth = 3.375 And Template.CardHeight = 2.125 Then
-                Return CardTemplateOrientation.Horizontal
+                Return CardTemplateOrientation.CR80Landscape
             ElseIf Template.CardHeight = 3.375 And Template.CardWidth = 2.125 Then
-                Return CardTemplateOrientation.Vertical
+                Return CardTemplateOrientation.CR80Portrait
             ElseIf Template.CardHeight = 3.303 And Template.CardWidth = 2.051 Then
-                Return CardTemplateOrientation.OldVertical
+                Return CardTemplateOrientation.CR79Portrait
             ElseIf Template.CardHeight = 2.051 And Template.CardWidth = 3.303 Then
-                Return CardTemplateOrientation.OldHorizontal
+                Return CardTemplateOrientation.CR79Landscape
             Else
-                Return CardTemplateOrientation.None
+                Return CardTemplateOrientation.Custom
             End If
         End Get
         Set(value As CardTemplateOrientation)
@@ -175,16 +175,16 @@ Public Class AuroraCardViewModel
             ' setters multiply by it again. The inch value is what gets stored. None changes no
             ' size, but the orientation event is still raised.
             Select Case value
-                Case CardTemplateOrientation.Horizontal
+                Case CardTemplateOrientation.CR80Landscape
                     CardWidth = 3.375 / unitModifier
                     CardHeight = 2.125 / unitModifier
-                Case CardTemplateOrientation.Vertical
+                Case CardTemplateOrientation.CR80Portrait
                     CardWidth = 2.125 / unitModifier
                     CardHeight = 3.375 / unitModifier
-                Case CardTemplateOrientation.OldHorizontal
+                Case CardTemplateOrientation.CR79Landscape
                     CardWidth = 3.303 / unitModifier
                     CardHeight = 2.051 / unitModifier
-                Case CardTemplateOrientation.OldVertical
+                Case CardTemplateOrientation.CR79Portrait
                     CardWidth = 2.051 / unitModifier
                     CardHeight = 3.303 / unitModifier
             End Select

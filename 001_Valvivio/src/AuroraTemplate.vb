@@ -77,9 +77,9 @@ Public MustInherit Class AuroraTemplate
         For Each pMapItem As PlaceableMapItem In _mainpulatorsContainer.Children
 
             If Not pMapItem.SelectedItem Is Nothing Then
-                If pMapItem.SelectedItem.GetType Is GetType(Controls.ContentControl) OrElse pMapItem.SelectedItem.GetType Is GetType(MapLabel) Then
+                If pMapItem.SelectedItem.GetType Is GetType(System.Windows.Controls.ContentControl) OrElse pMapItem.SelectedItem.GetType Is GetType(MapLabel) Then
 
-                    CType(pMapItem.SelectedItem, Controls.ContentControl).HorizontalContentAlignment = halign
+                    CType(pMapItem.SelectedItem, System.Windows.Controls.ContentControl).HorizontalContentAlignment = halign
 
                 End If
 
@@ -116,9 +116,9 @@ Public MustInherit Class AuroraTemplate
 
             If Not pMapItem.SelectedItem Is Nothing Then
 
-                If pMapItem.SelectedItem.GetType Is GetType(Controls.ContentControl) OrElse pMapItem.SelectedItem.GetType Is GetType(MapLabel) Then
+                If pMapItem.SelectedItem.GetType Is GetType(System.Windows.Controls.ContentControl) OrElse pMapItem.SelectedItem.GetType Is GetType(MapLabel) Then
 
-                    CType(pMapItem.SelectedItem, Controls.ContentControl).VerticalContentAlignment = valign
+                    CType(pMapItem.SelectedItem, System.Windows.Controls.ContentControl).VerticalContentAlignment = valign
 
                 End If
 

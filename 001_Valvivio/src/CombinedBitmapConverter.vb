@@ -73,11 +73,11 @@ Public Class CombinedBitmapConverter
                         genericImage = ResourceTools.LocalizationExtension.GetResource("DoorArmedImage", Nothing)
                     Case Enums.DeviceStatusImages.DoorDisarmed
                         genericImage = ResourceTools.LocalizationExtension.GetResource("DoorDisarmedImage", Nothing)
-                    Case Enums.DeviceStatusImages.ReaderInputMode1
+                    Case Enums.DeviceStatusImages.CardOrKeypad
                         genericImage = ResourceTools.LocalizationExtension.GetResource("CardOrKeypadImage", Nothing)
-                    Case Enums.DeviceStatusImages.ReaderInputMode2
+                    Case Enums.DeviceStatusImages.CardOnly
                         genericImage = ResourceTools.LocalizationExtension.GetResource("CardOnlyImage", Nothing)
-                    Case Enums.DeviceStatusImages.ReaderInputMode3
+                    Case Enums.DeviceStatusImages.CardAndKeypad
                         genericImage = ResourceTools.LocalizationExtension.GetResource("CardAndKeypadImage", Nothing)
                     Case Enums.DeviceStatusImages.SignalVeryGood
                         genericImage = ResourceTools.LocalizationExtension.GetResource("SignalVeryGoodImage", Nothing)

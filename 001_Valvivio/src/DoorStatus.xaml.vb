@@ -16,6 +16,7 @@ Imports Valvivio.ResourceTools
 ''' Interaction logic for DoorStatus.xaml
 ''' </summary>
 Public Class DoorStatus
+    Inherits AuroraTogglableDeviceStatus
 
     Public Shared TimedUnlockCommand As New System.Windows.Input.RoutedCommand
     ''' <summary>

@@ -285,20 +285,20 @@ Public Class PlaceableMapItem
         If Not TypeOf SelectedItem Is Stroke Then
             ' ZIndex comes back boxed and is changed by late binding. The default of 0 becomes 1
             ' here.
-            Dim zIndex As Object = SelectedItem.GetValue(Panel.ZIndexProperty)
+            Dim zIndex As Object = SelectedItem.GetValue(System.Windows.Controls.Panel.ZIndexProperty)
             zIndex += 1
-            SelectedItem.SetValue(Panel.ZIndexProperty, zIndex)
+            SelectedItem.SetValue(System.Windows.Controls.Panel.ZIndexProperty, zIndex)
         End If
     End Sub
 
     Private Sub moveBack_Click(sender As Object, e As System.Windows.RoutedEventArgs)
         If Not TypeOf SelectedItem Is Stroke Then
 
-            Dim zIndex As Object = SelectedItem.GetValue(Panel.ZIndexProperty)
+            Dim zIndex As Object = SelectedItem.GetValue(System.Windows.Controls.Panel.ZIndexProperty)
 
             ' There is no lower bound, so 0 becomes -1.
             zIndex -= 1
-            SelectedItem.SetValue(Panel.ZIndexProperty, zIndex)
+            SelectedItem.SetValue(System.Windows.Controls.Panel.ZIndexProperty, zIndex)
         End If
     End Sub
 

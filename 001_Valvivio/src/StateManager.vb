@@ -63,7 +63,7 @@ Public Class StateManager
         End If
     End Sub
 
-    Public Sub Add(states As PropertyStateMomento())
+    Public Sub Add(ParamArray states As PropertyStateMomento())
         Dim couldUndo As Boolean = _undoHistory.Count > 0
         Dim couldRedo As Boolean = _redoHistory.Count > 0
         _redoHistory.Clear()

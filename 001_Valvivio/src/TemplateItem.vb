@@ -222,7 +222,7 @@ Public Class TemplateItem
     Me.Height = initialData.ActualHeight
     Me.Width = initialData.ActualWidth
 
-    Me.ZIndex = CType(initialData.GetValue(Panel.ZIndexProperty), Integer)
+    Me.ZIndex = CType(initialData.GetValue(System.Windows.Controls.Panel.ZIndexProperty), Integer)
 
     ' Checked first, so any element whose DataContext is a Device is stored as a device, even if
     ' it is also a label or ContentControl.

@@ -25,5 +25,8 @@ Public Enum CredentialType
     <LocalizedDescription("ValvivioSmartMobile", GetType(My.Resources.EnumResource))> ValvivioSmartMobile = 15
     <LocalizedDescription("HIDGlobalCredentials", GetType(My.Resources.EnumResource))> HIDGlobalCredentials = 16
     <LocalizedDescription("HIDGlobalMobileCredentials", GetType(My.Resources.EnumResource))> HIDGlobalMobileCredentials = 17
+    <LocalizedDescription("Card", GetType(My.Resources.EnumResource))> Card = 18
+    <LocalizedDescription("Vehicle", GetType(My.Resources.EnumResource))> Vehicle = 19
+    <LocalizedDescription("ExtendedCard", GetType(My.Resources.EnumResource))> ExtendedCard = 20
 End Enum
 End Namespace
