@@ -15,6 +15,17 @@ Partial Public Class MainWindow
     ''' </summary>
     Public Shared PanelStatusCommand As RoutedCommand = New RoutedCommand
 
+    ''' <summary>
+    ''' The signed-in operator's sites, the list the report pages' site pickers read
+    ''' ({x:Static local:MainWindow.DataSource}); Nothing before sign-in.
+    ''' </summary>
+    Public Shared ReadOnly Property DataSource As IEnumerable(Of Site)
+        Get
+            Dim principal As ValvivioPrincipal = TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
+            Return If(principal Is Nothing, Nothing, principal.Sites)
+        End Get
+    End Property
+
 #End Region
 
 #End Region

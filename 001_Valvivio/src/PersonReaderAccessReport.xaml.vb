@@ -8,9 +8,6 @@ Imports System.Timers
 Imports System.Windows
 Imports System.Windows.Controls
 
-Public Class AllComboBoxItem
-  Public Property Name As String
-End Class
 Partial Public Class PersonReaderAccessReport
   Inherits Page
   Implements INotifyPropertyChanged

@@ -26,7 +26,7 @@ Partial Public Class TransactionResponsePage
 
         ' Keeps the count label in step with removals made after the instruction dialog
         ' closes.
-        AddHandler TransactionGridView.Items.CollectionChanged, AddressOf TransactionGridViewItems_CollectionChanged
+        AddHandler CType(TransactionGridView.Items, Specialized.INotifyCollectionChanged).CollectionChanged, AddressOf TransactionGridViewItems_CollectionChanged
 
         SetDefaultDates()
 

@@ -1,0 +1,3 @@
+Public Class AllComboBoxItem
+  Public Property Name As String
+End Class
