@@ -1,4 +1,3 @@
-Imports System.Windows
 Imports System.Windows.Navigation
 Imports Valvivio.DAL
 Imports Valvivio.ResourceTools

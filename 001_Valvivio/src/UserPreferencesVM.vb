@@ -368,7 +368,7 @@ Friend Class UserPreferencesVM
         Set(value As CultureInfo)
             ' CultureInfo equality is by culture, so a new CultureInfo("fr") matches the listed
             ' French item. A value not in the list, including Nothing, goes to the fallback below.
-            If SupportedCultures.Count(Function(x) Object.Equals(x.Culture, value)) > 0 Then
+            If SupportedCultures.Any(Function(x) Object.Equals(x.Culture, value)) Then
                 If AssociatedUser IsNot Nothing Then
                     AssociatedUser.Preferences.PreferredCulture = value
                 End If
