@@ -9,7 +9,6 @@ Imports Valvivio.Jalvaro.Enums
 Imports Valvivio.Jalvaro.DTO
 Imports Valvivio.ResourceTools
 Imports System.IO
-Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Data
 Imports System.Windows.Navigation
@@ -134,7 +133,7 @@ Public Class JalvaroSettingsPage
             ' The model errors are pushed back onto the bindings before being merged into the
             ' message, so the fields are marked as well as listed.
             ValidationHelper.RevalidateBindings(Me, validationErrors)
-            For Each err In validationErrors
+            For Each err As ValvivioValidationError In validationErrors
                 Dim errMsg = String.Format("{0}: {1}", err.Instance.GetType().Name, err.ErrorMessage)
                 ' A model error that matches a binding error, as "Type: message", is listed
                 ' only once.

@@ -113,4 +113,84 @@ Public Class JalvaroSettingsBySite
         End If
     End Sub
 
+    ''' <summary>
+    ''' Saves the settings in a transaction of their own; a row changed by someone else since it was
+    ''' read raises ValvivioConcurrencyException.
+    ''' </summary>
+    Public Sub Save()
+        Dim validationErrors As New List(Of ValvivioValidationError)
+        If Not Validate(validationErrors) Then Throw New ValvivioValidationException(validationErrors)
+        If Not DAL.DatabaseState.CanConnect Then Throw New ValvivioDatabaseConnectionLostException()
+        Using connection As DbConnection = DAL.Common.GetNewConnection()
+            connection.Open()
+            Using transaction As DbTransaction = connection.BeginTransaction()
+                Try
+                    Save(transaction)
+                    transaction.Commit()
+                Catch dbx As DBConcurrencyException
+                    transaction.Rollback()
+                    Throw New ValvivioConcurrencyException()
+                End Try
+            End Using
+        End Using
+        AcceptChanges()
+    End Sub
+
+    ''' <summary>Reloads the settings of the site; keepChanges keeps the unsaved edits.</summary>
+    Public Sub Refresh(Optional ByVal keepChanges As Boolean = False)
+        Dim previousVersion As Long = OriginalRowVersion
+        DAL.JalvaroSettingsBySite.Populate(Parent.ID, keepChanges)
+        CheckForChanges(previousVersion)
+    End Sub
+
+    ''' <summary>True when the API answers that it is available; a failed request throws.</summary>
+    Public Function CheckAvailability() As Boolean
+        Return Jalvaro.Endpoints.Availability(Me).availability
+    End Function
+
+    ''' <summary>
+    ''' Adds the access templates of the API that the site does not hold yet (matched by name) to the
+    ''' site's JalvaroAccessTemplates and saves them.
+    ''' </summary>
+    Public Sub GetJalvaroAccessTemplates()
+        Dim site = CType(Parent, Site)
+        Dim known = site.JalvaroAccessTemplates.Select(Function(t) t.Name).ToList()
+        Dim added As New List(Of JalvaroAccessTemplate)
+        Dim rows As New List(Of DataRow)
+        For Each dto In Jalvaro.Endpoints.AccessTemplate(Me)
+            If String.IsNullOrEmpty(dto.name) OrElse known.Contains(dto.name) Then Continue For
+            Dim row As DataRow = DAL.JalvaroAccessTemplate.Create()
+            row("Site_ID") = site.ID
+            row("Name") = dto.name
+            DAL.JalvaroAccessTemplate.Add(row)
+            Dim template As New JalvaroAccessTemplate(row, site)
+            template.PreSave()
+            added.Add(template)
+            rows.Add(row)
+            known.Add(dto.name)
+        Next
+        If added.Count = 0 Then Return
+        Using connection As DbConnection = DAL.Common.GetNewConnection()
+            connection.Open()
+            Using transaction As DbTransaction = connection.BeginTransaction()
+                DAL.JalvaroAccessTemplate.Save(rows.ToArray(), transaction)
+                transaction.Commit()
+            End Using
+        End Using
+        DAL.JalvaroAccessTemplate.AcceptChanges(rows.ToArray())
+        For Each template In added
+            site.JalvaroAccessTemplates.Add(template)
+        Next
+    End Sub
+
+    ''' <summary>The IDs of the access objects (lifts, floors, zones) the API lists.</summary>
+    Public Function GetJalvaroAccessObjects() As List(Of String)
+        Return Jalvaro.Endpoints.AccessObject(Me).Select(Function(o) o.id).ToList()
+    End Function
+
+    ''' <summary>Sends every person of the site to the API.</summary>
+    Public Sub SendAllPeople()
+        Jalvaro.Endpoints.SendAllPeople(Me)
+    End Sub
+
 End Class

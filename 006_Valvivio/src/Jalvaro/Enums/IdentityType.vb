@@ -66,5 +66,9 @@ Namespace Jalvaro.Enums
         ''' integer values.
         ''' </summary>
         <EnumMember(Value:="custom"), LocalizedDescription("Custom", GetType(My.Resources.EnumResource))> Custom
+        <EnumMember(Value:="pin")> Pin
+        <EnumMember(Value:="fingerprint")> Fingerprint
+        <EnumMember(Value:="card")> Card
+        <EnumMember(Value:="mog")> MOG
     End Enum
 End Namespace
