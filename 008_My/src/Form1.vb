@@ -12,6 +12,7 @@ Namespace Aurora_Update_Process
         ''' <summary>Resource name and the file it is written to.</summary>
         Friend Shared ReadOnly ProgramFiles As String(,) = {
             {"AuroraBaseClassLibrary", "BaseClassLibrary.dll"},
+            {"AuroraClientEXE", "Aurora.exe"},
             {"AuroraStandardComms", "Comms.exe"},
             {"AuroraReverseComms", "GalriVex.exe"},
             {"JallaTra", "JallaTra.dll"},
