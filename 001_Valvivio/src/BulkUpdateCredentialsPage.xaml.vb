@@ -239,7 +239,7 @@ Public Class BulkUpdateCredentialsPage
         Dim SelectedCredentials As New List(Of Guid)
         Using New WaitCursor
             ' SelectedItems is copied to a list before iterating.
-            For Each f As CredentialVM In CredentialsGridView.SelectedItems.ToList
+            For Each f As CredentialVM In CredentialsGridView.SelectedItems.Cast(Of Object).ToList
                 SelectedCredentials.Add(f.CredentialID)
             Next
         End Using
@@ -317,7 +317,7 @@ Public Class BulkUpdateCredentialsPage
                             If EPlexPeopleNoPin.Count > 0 Then
                                 Dim EPlexPeople As String = String.Empty
                                 For Each person As Guid In EPlexPeopleNoPin
-                                    For Each p As CredentialVM In CredentialsGridView.SelectedItems.ToList
+                                    For Each p As CredentialVM In CredentialsGridView.SelectedItems.Cast(Of Object).ToList
                                         If Equals(p.OwnerID, person) Then
                                             EPlexPeople &= String.Format("{0}:  {1}{2}", p.OwnerName, p.CardNumber, Environment.NewLine)
                                         End If
@@ -348,7 +348,7 @@ Public Class BulkUpdateCredentialsPage
                         ' disallows them.
                         If Not ApplicationSettings.AppSettings.DuplicatePINSEnabled Then
                             Dim DupPins As String = String.Empty
-                            For Each person As CredentialVM In CredentialsGridView.SelectedItems.ToList
+                            For Each person As CredentialVM In CredentialsGridView.SelectedItems.Cast(Of Object).ToList
                                 If Credential.PINExists(person.CredentialID, Site.ID) Then
                                     DupPins &= String.Format("{0}:  {1}{2}", person.OwnerName, person.CardNumber, Environment.NewLine)
                                 End If
@@ -678,7 +678,7 @@ Public Class BulkUpdateCredentialsPage
         ' so a hidden format stays unselected.
         Dim selectedType As CredentialType = CInt(CredentialTypeComboBox.SelectedItem)
         Select Case selectedType
-            Case CredentialType.Keycard
+            Case CredentialType.Card
                 CardFormatLabel.Visibility = Windows.Visibility.Visible
                 CardFormatComboBox.Visibility = Windows.Visibility.Visible
             Case Else

@@ -328,6 +328,11 @@ Imports System.Threading
 #End Region
 
 #Region " Sites "
+    ''' <summary>True when the credential's PIN is already used by another credential in the site.</summary>
+    Public Shared Function PINExists(ByVal credentialID As Guid, ByVal siteID As Guid) As Boolean
+        Return DAL.Credential.PINExists(credentialID, New List(Of Guid)({siteID}))
+    End Function
+
     Public Function HasSettingsForSite(ByVal site As Site) As Boolean
         Return GetSettingsForSite(site) IsNot Nothing
     End Function

@@ -174,4 +174,68 @@ Public Class CredentialList
         RaiseEvent CredentialAddedToSiteEvent(credential, site)
     End Sub
 
+    ''' <summary>
+    ''' Deletes the given credentials in one transaction (role Delete-Credentials); a failure is logged
+    ''' and gives False. On success the principal's people are refreshed.
+    ''' </summary>
+    Public Shared Function BulkDelete(ByVal credentialIDs As List(Of Guid), ByVal fullUpload As Boolean) As Boolean
+        Return RunBulk("Delete-Credentials", Sub(trans) DAL.Credential.BulkDelete(credentialIDs, trans, fullUpload))
+    End Function
+
+    ''' <summary>
+    ''' Applies the settings to their credentials in one transaction (role Edit-Credentials), as
+    ''' PersonList.BulkUpdate does for people.
+    ''' </summary>
+    Public Shared Function BulkUpdate(ByVal settings As CredentialBulkUpdateSettings) As Boolean
+        If settings Is Nothing Then Throw New ArgumentNullException(NameOf(settings))
+        Return RunBulk("Edit-Credentials", Sub(trans) DAL.Credential.BulkUpdate(settings, trans))
+    End Function
+
+    ''' <summary>
+    ''' Sets (setOptions True) or clears the temporary options of the credentials in the given sites
+    ''' (role Edit-Credentials).
+    ''' </summary>
+    Public Shared Function BulkUpdateTemporaryOptions(ByVal siteIDs As List(Of Guid), ByVal credentialIDs As List(Of Guid), ByVal setOptions As Boolean, ByVal fullUpload As Boolean, ByVal validFrom As Date?, ByVal validTo As Date?, ByVal limitedUses As Integer?) As Boolean
+        If Not TypeOf Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse
+            Not Threading.Thread.CurrentPrincipal.IsInRole("Edit-Credentials") Then
+            Throw New Security.SecurityException
+        End If
+        Dim result = DAL.Credential.BulkUpdateTemporaryOptions(siteIDs, credentialIDs, setOptions, fullUpload, validFrom, validTo, limitedUses)
+        If result Then CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).People.Refresh()
+        Return result
+    End Function
+
+    ''' <summary>The credentials that are also in sites the current user does not see (empty when none).</summary>
+    Public Shared Function InSiteNotSeenByUser(ByVal credentialIDs As List(Of Guid)) As String
+        Return DAL.JoinCredentialSettingsBySite.InSiteNotSeenByUser(credentialIDs)
+    End Function
+
+    ''' <summary>Of the given credentials, those of E-Plex people that have no PIN.</summary>
+    Public Shared Function EPlexPeopleCredentialsNoPINs(ByVal credentialIDs As List(Of Guid)) As List(Of Guid)
+        Return DAL.Credential.EPlexPeopleCredentialsNoPINs(credentialIDs)
+    End Function
+
+    Private Shared Function RunBulk(ByVal role As String, ByVal work As Action(Of Data.Common.DbTransaction)) As Boolean
+        If Not TypeOf Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse
+            Not Threading.Thread.CurrentPrincipal.IsInRole(role) Then
+            Throw New Security.SecurityException
+        End If
+        Dim result As Boolean = False
+        Using conn As Data.Common.DbConnection = DAL.Common.GetNewConnection()
+            conn.Open()
+            Using trans As Data.Common.DbTransaction = conn.BeginTransaction
+                Try
+                    work(trans)
+                    trans.Commit()
+                    result = True
+                Catch ex As Exception
+                    trans.Rollback()
+                    ErrorManagement.LogError($"{ex.ToString}{Environment.NewLine}{ex.StackTrace}{Environment.NewLine}")
+                End Try
+            End Using
+        End Using
+        If result Then CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).People.Refresh()
+        Return result
+    End Function
+
 End Class

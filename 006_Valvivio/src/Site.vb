@@ -626,6 +626,24 @@ Imports System.Threading
         If _bestGroupAccessLevels IsNot Nothing Then _bestGroupAccessLevels.Save()
     End Sub
 
+    ''' <summary>
+    ''' Checks the site for an offline BEST export (DAL.BestExport.CheckExport); True when nothing
+    ''' blocks it, else the lists hold what does.
+    ''' </summary>
+    Public Function CheckBestExport(ByRef duplicateCredentialNumbers As List(Of String), ByRef largePINs As List(Of String), ByRef noCardFormats As List(Of String), ByRef readerCardsNumber As List(Of String), ByRef doorGroupsMismatchTimeZones As List(Of String)) As Boolean
+        Return DAL.BestExport.CheckExport(Me, duplicateCredentialNumbers, largePINs, noCardFormats, readerCardsNumber, doorGroupsMismatchTimeZones)
+    End Function
+
+    ''' <summary>Writes the site's offline BEST file (DAL.BestExport.Export).</summary>
+    Public Function BestExport(exportFilePath As String, sitePrefix As String, password As String) As Boolean
+        Return DAL.BestExport.Export(Me, exportFilePath, sitePrefix, password)
+    End Function
+
+    ''' <summary>True when the offline BEST file already holds history (DAL.BestExport.HasHistory).</summary>
+    Public Function BestHasHistory(exportFilePath As String, sitePrefix As String) As Boolean
+        Return DAL.BestExport.HasHistory(exportFilePath, sitePrefix)
+    End Function
+
     ''' <summary>Gives each target site's groups the names of the source site's groups of the same number, and saves them.</summary>
     Public Shared Sub CopyGroupNamesToSites(source As Site, targets As List(Of Site))
         For Each target As Site In targets

@@ -6,5 +6,6 @@ Public Enum CardFormatTypes
     <LocalizedDescription("MagneticStripe", GetType(My.Resources.EnumResource))> MagneticStripe = 0
     <LocalizedDescription("Wiegand", GetType(My.Resources.EnumResource))> Wiegand = 1
     <LocalizedDescription("Best", GetType(My.Resources.EnumResource))> Best = 2
+    None = -1
 End Enum
 End Namespace

@@ -28,5 +28,7 @@ Public Enum CredentialType
     <LocalizedDescription("Card", GetType(My.Resources.EnumResource))> Card = 18
     <LocalizedDescription("Vehicle", GetType(My.Resources.EnumResource))> Vehicle = 19
     <LocalizedDescription("ExtendedCard", GetType(My.Resources.EnumResource))> ExtendedCard = 20
+    None = -1
+    PINChangeCount = 21
 End Enum
 End Namespace
