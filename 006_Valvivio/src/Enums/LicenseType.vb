@@ -1,49 +1,50 @@
 Namespace Enums
+' The numbers 0, 1 and 9-17 are the ones AvailableLicenses' SQL stores; the others are numbered after them.
 Public Enum LicenseType
-    Basic
-    Enterprise
-    EnterpriseSingleClient
-    EnterpriseFivePackClient
-    EnterpriseTenPackClient
-    FullSQL
-    Activation
-    ActivationPlus
-    ReverseNetwork
-    ReverseNetworkSingle
-    ReverseNetworkFivePack
-    ReverseNetworkTenPack
-    ReverseNetworkSingleClient
-    ReverseNetworkFivePackClient
-    ReverseNetworkTenPackClient
-    Video
-    VideoModule
-    VideoLicense
-    Web
-    ValvivioWebsiteModule
-    SDK
-    AdditionalSingleClient
-    AdditionalFivePackClient
-    AdditionalTenPackClient
-    VirtualElevator
-    PeopleEnterpriseLockout
-    PeopleEnterpriseLockoutFive
-    PeopleEnterpriseLockoutTen
-    ActiveDirectory
-    EnableADIntergration
-    CardScanning
-    BusinessCardReader
-    Intrusion
-    Lockdown
-    EnhancedLockdown
-    MultiSite
-    SQLDailyMaintenance
-    Keycards
-    CustomLogo
-    BrandingSoftware
-    BioscryptBiometricDevice
-    ElitePromenade
-    KEDC
-    Jalvaro
-    Aurora
+    Basic = 0
+    Enterprise = 1
+    EnterpriseSingleClient = 12
+    EnterpriseFivePackClient = 13
+    EnterpriseTenPackClient = 14
+    FullSQL = 18
+    Activation = 19
+    ActivationPlus = 20
+    ReverseNetwork = 21
+    ReverseNetworkSingle = 15
+    ReverseNetworkFivePack = 16
+    ReverseNetworkTenPack = 17
+    ReverseNetworkSingleClient = 22
+    ReverseNetworkFivePackClient = 23
+    ReverseNetworkTenPackClient = 24
+    Video = 25
+    VideoModule = 26
+    VideoLicense = 27
+    Web = 28
+    ValvivioWebsiteModule = 29
+    SDK = 30
+    AdditionalSingleClient = 9
+    AdditionalFivePackClient = 10
+    AdditionalTenPackClient = 11
+    VirtualElevator = 31
+    PeopleEnterpriseLockout = 32
+    PeopleEnterpriseLockoutFive = 33
+    PeopleEnterpriseLockoutTen = 34
+    ActiveDirectory = 35
+    EnableADIntergration = 36
+    CardScanning = 37
+    BusinessCardReader = 38
+    Intrusion = 39
+    Lockdown = 40
+    EnhancedLockdown = 41
+    MultiSite = 42
+    SQLDailyMaintenance = 43
+    Keycards = 44
+    CustomLogo = 45
+    BrandingSoftware = 46
+    BioscryptBiometricDevice = 47
+    ElitePromenade = 48
+    KEDC = 49
+    Jalvaro = 50
+    Aurora = 51
 End Enum
 End Namespace
