@@ -117,9 +117,9 @@ Partial Public Class Comms
         Return QueueRows(MemoryRow(d.Parent, ChrW(minutes And &HFF) & ChrW((minutes >> 8) And &HFF), PackageType.DoorUnlock, 1776 + 2 * (d.Number - 1), 0, d.ID))
     End Function
 
-    ''' <summary>Returns a door to its time zone: its operation mode byte at &amp;H410 + door.</summary>
+    ''' <summary>Returns a door to its time zone: its operation mode byte at &amp;H410 + door (modes 2 to 5 as 128, 2, 3, 4, as Comms writes them).</summary>
     Public Shared Function CreateDoorNormalPackage(ByVal d As Door) As Guid
-        Return QueueRows(MemoryRow(d.Parent, ChrW(CInt(d.OperationMode)), PackageType.DoorMode, &H410 + d.Number, 0, d.ID))
+        Return QueueRows(MemoryRow(d.Parent, ChrW(If(d.OperationMode <= DoorOperationMode.UnlocksDoorAndShuntsDoorContactNoRelock, {0, 1, 128, 2, 3, 4}(CInt(d.OperationMode)), CInt(d.OperationMode))), PackageType.DoorMode, &H410 + d.Number, 0, d.ID))
     End Function
 
     ''' <summary>Forced-entry outputs (8 bytes) then held-open outputs (8 bytes) at &amp;H470.</summary>
@@ -130,7 +130,7 @@ Partial Public Class Comms
         Return QueueRows(MemoryRow(a, data, PackageType.DoorAlarms, &H470))
     End Function
 
-    ''' <summary>Each door's first-person-in group range (begin, end) at &amp;H500, bank 2.</summary>
+    ''' <summary>Each door's first-person-in group range at &amp;H500, bank 2: begin at byte door, end at byte door + 8.</summary>
     Public Shared Function CreateFPIGroupRangePackage(ByVal a As ACU) As Guid
         If IsSolus(a) Then Return Guid.Empty
         Dim data As New String(ChrW(0), 16)
@@ -138,7 +138,8 @@ Partial Public Class Comms
             If d.Number < 1 OrElse d.Number > 8 OrElse d.FPIGroupRange Is Nothing Then Continue For
             Dim range = d.FPIGroupRange
             If range.BeginningGroup IsNot Nothing AndAlso range.EndingGroup IsNot Nothing Then
-                Mid(data, 2 * d.Number - 1, 2) = ChrW(range.BeginningGroup.Number) & ChrW(range.EndingGroup.Number)
+                Mid(data, d.Number, 1) = ChrW(range.BeginningGroup.Number)
+                Mid(data, d.Number + 8, 1) = ChrW(range.EndingGroup.Number)
             End If
         Next
         Return QueueRows(MemoryRow(a, data, PackageType.FPIGroupRange, &H500, 2))
@@ -216,14 +217,14 @@ Partial Public Class Comms
     End Function
 
     ''' <summary>
-    ''' The anti-passback mode (2 bytes at &amp;H190), timer (1 byte at &amp;H16E) and executive group
+    ''' The anti-passback mode (2 bytes at &amp;H190; Hard 0, mode 1 32, Soft 128, Timed 64), timer (1 byte at &amp;H16E) and executive group
     ''' range (2 bytes at &amp;H90B).
     ''' </summary>
     Public Shared Function CreateAntiPassbackPackageRows(ByVal a As ACU) As List(Of DataRow)
         Dim rows As New List(Of DataRow)
         Dim apb = a.AntiPassbackSettings
         If apb Is Nothing OrElse IsSolus(a) Then Return rows
-        rows.Add(MemoryRow(a, ChrW(CInt(apb.Mode)) & ChrW(0), PackageType.AntiPassback, &H190))
+        rows.Add(MemoryRow(a, ChrW(If(apb.Mode <= AntiPassbackMode.Timed, {0, 32, 128, 64}(CInt(apb.Mode)), CInt(apb.Mode))) & ChrW(0), PackageType.AntiPassback, &H190))
         rows.Add(MemoryRow(a, ChrW(If(apb.TimedMinutes, 0)), PackageType.AntiPassback, &H16E))
         Dim groups = apb.ExecutiveGroups
         Dim first = If(groups Is Nothing OrElse groups.BeginningGroup Is Nothing, 0, groups.BeginningGroup.Number)
@@ -329,14 +330,14 @@ Partial Public Class Comms
         Return QueueRows(CreateIOCBTimerPackageRow(a))
     End Function
 
-    ''' <summary>The IOCB timers, 128 bytes at &amp;H1B00: two bytes per IOCB (low byte first).</summary>
+    ''' <summary>The IOCB timers, 128 bytes at &amp;H1B00: one byte per IOCB, outputs n at byte n, inputs at byte 64 + n.</summary>
     Public Shared Function CreateIOCBTimerPackageRow(ByVal a As ACU) As List(Of DataRow)
         Dim rows As New List(Of DataRow)
-        If a.IOCBOutputs Is Nothing OrElse IsSolus(a) Then Return rows
+        If a.IOCBOutputs Is Nothing OrElse a.IOCBInputs Is Nothing OrElse IsSolus(a) Then Return rows
         Dim data As New String(ChrW(0), 128)
-        For Each i As IOCB In a.IOCBOutputs
+        For Each i As IOCB In a.IOCBOutputs.Cast(Of IOCB).Concat(a.IOCBInputs.Cast(Of IOCB))
             If i.Number < 1 OrElse i.Number > 64 Then Continue For
-            Mid(data, 2 * i.Number - 1, 2) = ChrW(i.Timer And &HFF) & ChrW((i.Timer >> 8) And &HFF)
+            Mid(data, If(i.Type = IOCBType.Input, 64, 0) + i.Number, 1) = ChrW(i.Timer And &HFF)
         Next
         rows.Add(MemoryRow(a, data, PackageType.IOCBTimer, &H1B00))
         Return rows
@@ -363,7 +364,8 @@ Partial Public Class Comms
 
     ''' <summary>
     ''' The IOCB rules: output and secondary input (128 bytes at &amp;H2450) and mode and operator
-    ''' (128 bytes at &amp;H2100), two bytes for each rule's primary input.
+    ''' (128 bytes at &amp;H2100): for primary input n, the output and mode at byte n, the secondary input
+    ''' and the operator less one at byte 64 + n. Modes 8, 9 and 10 are stored as 129, 130 and 131, 11 as 8.
     ''' </summary>
     Public Shared Function CreateIOCBRulePackageRows(ByVal a As ACU) As List(Of DataRow)
         Dim rows As New List(Of DataRow)
@@ -374,8 +376,11 @@ Partial Public Class Comms
             If rule.PrimaryInput Is Nothing Then Continue For
             Dim n = rule.PrimaryInput.Number
             If n < 1 OrElse n > 64 Then Continue For
-            Mid(outputs, 2 * n - 1, 2) = ChrW(If(rule.Output Is Nothing, 0, rule.Output.Number)) & ChrW(If(rule.SecondaryInput Is Nothing, 0, rule.SecondaryInput.Number))
-            Mid(modes, 2 * n - 1, 2) = ChrW(CInt(rule.Mode)) & ChrW(CInt(rule.InputOperator))
+            Mid(outputs, n, 1) = ChrW(If(rule.Output Is Nothing, 0, rule.Output.Number))
+            Mid(outputs, 64 + n, 1) = ChrW(If(rule.SecondaryInput Is Nothing, 0, rule.SecondaryInput.Number))
+            Dim m = CInt(rule.Mode)
+            Mid(modes, n, 1) = ChrW(If(m >= 8 AndAlso m <= 10, m + 121, If(m = 11, 8, m)))
+            Mid(modes, 64 + n, 1) = ChrW(Math.Max(0, CInt(rule.InputOperator) - 1))
         Next
         rows.Add(MemoryRow(a, outputs, PackageType.IOCBRule, &H2450))
         rows.Add(MemoryRow(a, modes, PackageType.IOCBRule, &H2100))
@@ -390,15 +395,22 @@ Partial Public Class Comms
         Return QueueRows(CreateIORulePackageRows(a))
     End Function
 
-    ''' <summary>The global I/O rules, 80 bytes at &amp;H2B00: for each rule its input and output.</summary>
+    ''' <summary>
+    ''' The global I/O rules, 80 bytes at &amp;H2B00: 16 records of 5 bytes, the input (door n as n, input
+    ''' n as n + 8, IOCB input n as n + 24), the output (IOCB output n as n + 8, auxiliary output n as
+    ''' n - 8), then the output panel's serial number: its fifth-last character and the last four as
+    ''' two hex bytes.
+    ''' </summary>
     Public Shared Function CreateIORulePackageRows(ByVal a As ACU) As DataRow
         If a.IORules Is Nothing OrElse IsSolus(a) Then Return Nothing
         Dim data As New String(ChrW(0), 80)
         Dim position = 1
         For Each rule As IORule In a.IORules
-            If position > 79 Then Exit For
-            Mid(data, position, 2) = ChrW(If(rule.Input Is Nothing, 0, rule.Input.Number)) & ChrW(If(rule.Output Is Nothing, 0, rule.Output.Number))
-            position += 2
+            If position > 76 Then Exit For
+            Dim i = rule.Input, o = rule.Output, sn = Right(If(rule.OutputPanel, a).SerialNumber, 5)
+            Mid(data, position, 5) = ChrW(If(i Is Nothing, 0, i.Number + If(TypeOf i Is IOCB, 24, If(TypeOf i Is Input, 8, 0)))) & ChrW(If(o Is Nothing, 0, o.Number + If(TypeOf o Is IOCB, 8, -8))) &
+                Left(sn, 1) & ChrW(CInt(HexToDecimal(Mid(sn, 2, 2)))) & ChrW(CInt(HexToDecimal(Mid(sn, 4, 2))))
+            position += 5
         Next
         Return MemoryRow(a, data, PackageType.IORule, &H2B00)
     End Function
