@@ -22,7 +22,7 @@ Class IsGSeries : Implements IValueConverter
 
         ' The result type follows the binding target: Visibility for Visibility targets, otherwise
         ' a Boolean.
-        If GroupType.HasValue AndAlso GroupType.Value = DoorGroupType.G_Series Then
+        If GroupType.HasValue AndAlso GroupType.Value = DoorGroupType.BestDoorGroupGSeries Then
             If targetType = GetType(Visibility) Then
                 Return Visibility.Visible
             Else

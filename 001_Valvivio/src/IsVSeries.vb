@@ -23,7 +23,7 @@ Class IsVSeries : Implements IValueConverter
 
         ' The result type follows the binding target: Visibility for Visibility targets, otherwise
         ' a Boolean.
-        If GroupType.HasValue AndAlso GroupType.Value = DoorGroupType.V_Series Then
+        If GroupType.HasValue AndAlso GroupType.Value = DoorGroupType.BestDoorGroupVSeries Then
             If targetType = GetType(Visibility) Then
                 Return Visibility.Visible
             Else

@@ -13,7 +13,7 @@ Friend Class EPlex7900VisibilityConverter
 
     Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
         Select Case value
-            Case EPlexLocks.Hybrid_7900
+            Case EPlexLocks.EPlex7900
                 ' Boolean and Visibility targets get their own type. Any other target gets a
                 ' Boolean.
                 Select Case targetType

@@ -13,7 +13,7 @@ Friend Class InvertedWeigandCardFormatVisibilityConverter
 
     Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
         Select Case value
-            Case CardFormatTypes.Weigand
+            Case CardFormatTypes.Wiegand
                 ' Boolean and Visibility targets get their own type. Any other target gets a
                 ' Boolean.
                 Select Case targetType

@@ -8,7 +8,7 @@ Namespace Converters
 
             ' TryCast turns a value of the wrong type, such as UnsetValue while bindings load,
             ' into Nothing, so the print info can receive Nothing for the person or the visit.
-            Dim info As New Valvivio.AttendeeVisitPrintInfo(TryCast(values(0), Visitor.Person), TryCast(values(1), BOOKING.Visit))
+            Dim info As New Valvivio.AttendeeVisitPrintInfo(TryCast(values(0), Person), TryCast(values(1), Visit))
             Return info
         End Function
 

@@ -12,7 +12,7 @@ Namespace Converters
         Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As Globalization.CultureInfo) As Object Implements IValueConverter.Convert
             ' Partitions numbered 1 to 8 may be toggled, so 8 gives True and 9 gives False.
             ' Anything that is not a partition, including Nothing, gives True.
-            Dim lPartition As Intrusion.IntrusionPartition = TryCast(value, Intrusion.IntrusionPartition)
+            Dim lPartition As IntrusionPartition = TryCast(value, IntrusionPartition)
             If Not lPartition Is Nothing Then
                 If lPartition.Number > 8 Then
                     Return False

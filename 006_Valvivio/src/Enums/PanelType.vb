@@ -88,5 +88,9 @@ Public Enum PanelType
     Aurora16 = 98
     BACnet = 99
     DMP = 100
+    i1
+    i3
+    ZKAXPanel
+    ZKAXII
 End Enum
 End Namespace

@@ -11,5 +11,6 @@ Public Enum VisitStatus
     <LocalizedDescription("Cancelled", GetType(My.Resources.EnumResource))> Cancelled
     ''' <summary>An expected visit the visitor has confirmed (001 VisitStatusContent).</summary>
     <LocalizedDescription("Confirmed", GetType(My.Resources.EnumResource))> Confirmed
+    Completed
 End Enum
 End Namespace
