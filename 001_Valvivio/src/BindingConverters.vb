@@ -485,7 +485,7 @@ Public Class CredentialFormatConverter : Implements IMultiValueConverter
                 ' values(0) must be the CredentialType and values(1) the credential number as
                 ' a hex string. Prefixing "&H" makes VB read it as hex: "0A1234" becomes
                 ' 660020. A string that is not valid hex makes the conversion throw.
-                Dim credentialData As ULong = ULng($"&H{values(1)}")
+                Dim credentialData As ULong = CULng($"&H{values(1)}")
 
                 Select Case CType(values(0), Valvivio.Enums.CredentialType)
                     Case Valvivio.Enums.CredentialType.Format0, Valvivio.Enums.CredentialType.Format4, Valvivio.Enums.CredentialType.Format15
@@ -585,10 +585,10 @@ Public Class MobileBLEPickerVisibilityConverter : Implements IValueConverter
             ' Collapsed, and Hidden or Collapsed flips to Visible.
             Dim UnspecifiedVisibility = If(CByte(OriginalVisibility) = 0, Visibility.Collapsed, Visibility.Visible)
 
-            ' Only a new BluetoothElite credential with no card number yet gets the
+            ' Only a new MobileBLE credential with no card number yet gets the
             ' parameter's visibility; every other non-Mobile credential gets the opposite
             ' state.
-            If (String.IsNullOrWhiteSpace(tmpCredential.CardNumber) AndAlso tmpCredential.Type = Enums.CredentialType.BluetoothElite AndAlso tmpCredential.IsNew) Then
+            If (String.IsNullOrWhiteSpace(tmpCredential.CardNumber) AndAlso tmpCredential.Type = Enums.CredentialType.MobileBLE AndAlso tmpCredential.IsNew) Then
                 Return OriginalVisibility
             Else
                 Return UnspecifiedVisibility

@@ -10,7 +10,7 @@ Public Class SiteSearchDataTemplateSelector
     Inherits DataTemplateSelector
     ''' <summary>
     ''' The hardware layout is used only when the parent page's setup control is a
-    ''' HardwareSetup_ACU; any other setup control gets the basic layout.
+    ''' HardwareSetup; any other setup control gets the basic layout.
     ''' </summary>
     Public Overrides Function SelectTemplate(ByVal item As Object, ByVal container As DependencyObject) As DataTemplate
         Dim FrameworkElement = TryCast(container, FrameworkElement)
@@ -18,9 +18,9 @@ Public Class SiteSearchDataTemplateSelector
             Dim SiteSearch As SiteSearchPage = FrameworkElement.ParentOfType(Of SiteSearchPage)
             Dim SetupControl As IAuroraSetupControl = SiteSearch.SetupControl
             Dim SetupControlType As Type = SetupControl.GetType
-            ' This is an exact type match, so a subclass of HardwareSetup_ACU gets the basic
+            ' This is an exact type match, so a subclass of HardwareSetup gets the basic
             ' template.
-            If SetupControlType Is GetType(HardwareSetup_ACU) Then
+            If SetupControlType Is GetType(HardwareSetup) Then
                 Return FrameworkElement.FindResource("HardwareSiteSearchTemplate")
             End If
             Return FrameworkElement.FindResource("BasicSiteSearchTemplate")

@@ -320,6 +320,19 @@ Imports System.Threading
     End Function
 
     ''' <summary>
+    ''' The number as entered, built from a facility code and a card number padded to the card
+    ''' format's widths: facility 12 (length 3) with card 45 (length 5) gives ".012-00045", and a
+    ''' format with no facility code gives ".00045". Without a card format the card number is
+    ''' returned as given.
+    ''' </summary>
+    Public Shared Function ConstructCardNumber(ByVal type As Enums.CredentialType, ByVal cardFormat As CardFormat, ByVal facilityCode As String, ByVal cardNumber As String) As String
+        If cardFormat Is Nothing Then Return cardNumber
+        Dim constructed As String = cardNumber
+        DAL.CreateReport.ConstructCardNumber(constructed, facilityCode, cardNumber, cardFormat.FacilityCodeLength, cardFormat.CardNumberLength)
+        Return constructed
+    End Function
+
+    ''' <summary>
     ''' True when a credential of the given type with this number is stored.
     ''' </summary>
     Public Shared Function Exists(ByVal type As Enums.CredentialType, ByVal number As String) As Boolean

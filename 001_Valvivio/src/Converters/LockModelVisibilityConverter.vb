@@ -14,8 +14,8 @@ Friend Class LockModelVisibilityConverter
     Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
         Select Case value
             ' Adding a model here widens what is shown. EPlex7900VisibilityConverter checks
-            ' Hybrid_7900 alone.
-            Case EPlexLocks.DutyOut_OneClick, EPlexLocks.DutyOut_TwoClick, EPlexLocks.Cylindrical, EPlexLocks.Hybrid_7900
+            ' EPlex7900 alone.
+            Case EPlexLocks.DutyOut_OneClick, EPlexLocks.DutyOut_TwoClick, EPlexLocks.Cylindrical, EPlexLocks.EPlex7900
                 ' Boolean and Visibility targets get their own type. Any other target gets a
                 ' Boolean.
                 Select Case targetType

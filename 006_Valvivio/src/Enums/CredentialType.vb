@@ -30,5 +30,25 @@ Public Enum CredentialType
     <LocalizedDescription("ExtendedCard", GetType(My.Resources.EnumResource))> ExtendedCard = 20
     None = -1
     PINChangeCount = 21
+    Format0
+    Format1
+    Format2
+    Format4
+    Format6
+    Format7
+    Format9
+    Format15
+    Kiss
+    Mobile
+    Edi
+    Tandel
+    Prox
+    Wiegand
+    XceedID
+    Parallel
+    EA200
+    iBUTTON
+    IndalaProx
+    Cip
 End Enum
 End Namespace

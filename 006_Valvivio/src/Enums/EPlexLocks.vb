@@ -19,5 +19,8 @@ Namespace Enums
         EPlex7900 = 24
         <LocalizedDescription("EPlex7701", GetType(My.Resources.EnumResource))> EPlex7701 = 25
         <LocalizedDescription("EPlex7901", GetType(My.Resources.EnumResource))> EPlex7901 = 26
+        DutyOut_OneClick
+        DutyOut_TwoClick
+        Cylindrical
     End Enum
 End Namespace

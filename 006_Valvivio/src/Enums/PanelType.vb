@@ -92,5 +92,8 @@ Public Enum PanelType
     i3
     ZKAXPanel
     ZKAXII
+    KC
+    ARC
+    Generic_Ethernet
 End Enum
 End Namespace
