@@ -356,6 +356,29 @@ Imports System.Threading
     Public Sub RemoveFromSite(ByVal site As Site)
         If HasSettingsForSite(site) Then SettingsBySite.Remove(site)
     End Sub
+
+    ''' <summary>
+    ''' Gives a credential to another person: its holder loses it (written at once) and the new
+    ''' holder gets a credential of the same type and number in the given card format, enrolled in
+    ''' the same sites. The new credential is written with the new holder's next save.
+    ''' </summary>
+    Public Shared Function ReassignCredential(ByVal credential As Credential, ByVal cardFormat As CardFormat, ByVal newHolder As Person) As Credential
+        ' Read before the holder's save, which ends the old credential's row.
+        Dim type As Enums.CredentialType = credential.Type
+        Dim number As String = credential.Number
+        Dim sites = credential.SettingsBySite.Where(Function(s) s.Site IsNot Nothing).Select(Function(s) s.Site).ToList
+        Dim holder As Person = credential.Person
+        If holder IsNot Nothing Then
+            holder.Credentials.Remove(credential)
+            holder.SaveCredentials()
+        End If
+        Dim reassigned As Credential = newHolder.Credentials.Create(type, cardFormat)
+        reassigned.Number = number
+        For Each site In sites
+            reassigned.AddToSite(site)
+        Next
+        Return reassigned
+    End Function
 #End Region
 
 #Region " Save "

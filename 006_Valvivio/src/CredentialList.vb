@@ -44,6 +44,27 @@ Public Class CredentialList
         Return credential
     End Function
 
+    ''' <summary>
+    ''' Adds a BEST guest credential for a room, from one row of the GetBESTGuestRooms search: the
+    ''' room's guest card number (BESTCardNumber) in the room's card format (CardFormatID), enrolled
+    ''' in the given site.
+    ''' </summary>
+    Public Function CreateBESTGuest(ByVal guestDoorEntry As DataRow, ByVal site As Site) As Credential
+        Dim cardFormat As CardFormat = Nothing
+        If Not IsDBNull(guestDoorEntry("CardFormatID")) Then
+            cardFormat = ApplicationSettings.CardFormats.FirstOrDefault(Function(f) f.ID = CType(guestDoorEntry("CardFormatID"), Guid))
+        End If
+        Dim bestNumber As String = CStr(guestDoorEntry("BESTCardNumber"))
+        Dim number As String = bestNumber
+        If cardFormat IsNot Nothing Then
+            DAL.CreateReport.ConstructCardNumber(number, CStr(cardFormat.FacilityCode), bestNumber, cardFormat.FacilityCodeLength, cardFormat.CardNumberLength)
+        End If
+        Dim credential As Credential = Create(Enums.CredentialType.BEST, cardFormat)
+        credential.Number = number
+        credential.AddToSite(site)
+        Return credential
+    End Function
+
     Public Shadows Sub Add(ByVal item As Credential)
         If item Is Nothing Then Throw New ArgumentNullException(Nothing, "Please provide a credential")
         If Contains(item) Then Return

@@ -420,7 +420,7 @@ Partial Class CreateReport
 	''' &amp; "0002D", returned as "0000000000C0002D". The hex parts are padded to the decimal field
 	''' widths, and PadLeft never shortens a longer value.
 	''' </summary>
-	Private Shared Function ConstructCardNumber(ByRef constructedCredential As String,
+	Friend Shared Function ConstructCardNumber(ByRef constructedCredential As String,
 												ByVal facilityCode As String,
 												ByVal cardNumber As String,
 												ByVal facilityCodeLength As Integer,
