@@ -30,6 +30,7 @@ Public Enum CredentialType
     <LocalizedDescription("ExtendedCard", GetType(My.Resources.EnumResource))> ExtendedCard = 20
     None = -1
     PINChangeCount = 21
+    RFID = 22
     Format0
     Format1
     Format2
