@@ -122,8 +122,10 @@ Class BubbleBarMenuManager
                         For Each device As VideoDevice In s.VideoDevices
                             If Not deviceManufacturers.ContainsKey(device.Type) Then
                                 ' The group caption is the localized enum resource. The
-                                ' incremental handler later looks groups up by DetailsKey.
+                                ' incremental handler later looks groups up by DetailsKey, the
+                                ' enum name of the device type.
                                 Dim mForDevice As New BubbleBarMenuItem(Utils.GetEnumResource(device.Type.ToString), False)
+                                mForDevice.DetailsKey = device.Type.ToString
                                 videoSubMenu.Add(mForDevice)
                                 deviceManufacturers.Add(device.Type, mForDevice)
                             End If

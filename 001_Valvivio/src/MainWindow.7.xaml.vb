@@ -318,6 +318,9 @@ Partial Public Class MainWindow
 
     Private Sub Window_Closing(sender As Object, e As CancelEventArgs)
         DisplayDVRHelper.CleanUpXMLFiles()
+        ' Quit and the idle logout both close the window: disposing the signed-in principal logs
+        ' it out, writing the logout record and releasing its connection and licence.
+        If TypeOf Thread.CurrentPrincipal Is ValvivioPrincipal Then CType(Thread.CurrentPrincipal, ValvivioPrincipal).Dispose()
     End Sub
 
 End Class

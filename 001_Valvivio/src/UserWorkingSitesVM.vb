@@ -511,9 +511,9 @@ Class UserWorkingSitesVM
 			RaisePropertyChangedEvent(Me, New System.ComponentModel.PropertyChangedEventArgs("UserLoggedInVisibility"))
 			RaisePropertyChangedEvent(Me, New System.ComponentModel.PropertyChangedEventArgs("InvertedUserLoggedInVisibility"))
 			RaisePropertyChangedEvent(Me, New System.ComponentModel.PropertyChangedEventArgs("EnrollNewPeopleInAllSites"))
-			' Site additions and removals on the principal's working sites are mirrored into the
+			' Site additions and removals on the principal's enrolled sites are mirrored into the
 			' lists.
-			AddHandler _associatedUser.Sites.CollectionChanged, AddressOf EnrolledSitesCollectionChanged
+			AddHandler _associatedUser.EnrolledSites.CollectionChanged, AddressOf EnrolledSitesCollectionChanged
 		End If
 	End Sub
 	Public Sub CheckWorkingSites()
