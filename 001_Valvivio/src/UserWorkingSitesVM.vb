@@ -630,6 +630,7 @@ Class UserWorkingSitesVM
 				If _forcedWorkingSitesView Is Nothing Then
 					_forcedWorkingSitesView = System.Windows.Data.CollectionViewSource.GetDefaultView(_workingSitesCollection)
 					_sortIsAsc = True
+					_sortDirection = "ASC"
 					If ApplicationSettings.AppSettings IsNot Nothing AndAlso ApplicationSettings.AppSettings.CustomSiteIdentifier.IsEnabled Then
 						_forcedWorkingSitesView.SortDescriptions.Add(New System.ComponentModel.SortDescription("CustomUniqueIdentifier", System.ComponentModel.ListSortDirection.Ascending))
 						_sortOn = "CustomUniqueIdentifier"
