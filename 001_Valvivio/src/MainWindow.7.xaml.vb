@@ -123,6 +123,10 @@ Partial Public Class MainWindow
             CurrentWorkingSitesManager.CheckWorkingSites()
         End If
 
+        ' The window's own captions, the login labels and the registration notice text, in the
+        ' current language.
+        ChangeCultureForMainWindowItems()
+
         ' The registration notice stays hidden until the database has been reached at least once,
         ' whatever the registration state.
         If Not DatabaseState.HasEverConnected Then
