@@ -86,7 +86,9 @@ Partial Public Class MainWindow
 
                         If vm IsNot Nothing Then
                             ' The handler is attached before CurrentCulture is assigned, so it
-                            ' sees this first change.
+                            ' sees this first change. Window_Loaded may already have attached it;
+                            ' it is attached once, so one change starts one language switch.
+                            RemoveHandler vm.PropertyChanged, AddressOf CurrentCultureChanged
                             AddHandler vm.PropertyChanged, AddressOf CurrentCultureChanged
                             vm.CurrentCulture = DirectCast(Thread.CurrentPrincipal, ValvivioPrincipal).Preferences.PreferredCulture
                         End If
