@@ -86,7 +86,9 @@ Partial Public Class MainWindow
 
                         If vm IsNot Nothing Then
                             ' The handler is attached before CurrentCulture is assigned, so it
-                            ' sees this first change.
+                            ' sees this first change. Window_Loaded may already have attached it;
+                            ' it is attached once, so one change starts one language switch.
+                            RemoveHandler vm.PropertyChanged, AddressOf CurrentCultureChanged
                             AddHandler vm.PropertyChanged, AddressOf CurrentCultureChanged
                             vm.CurrentCulture = DirectCast(Thread.CurrentPrincipal, ValvivioPrincipal).Preferences.PreferredCulture
                         End If
@@ -122,6 +124,10 @@ Partial Public Class MainWindow
         Else
             CurrentWorkingSitesManager.CheckWorkingSites()
         End If
+
+        ' The window's own captions, the login labels and the registration notice text, in the
+        ' current language.
+        ChangeCultureForMainWindowItems()
 
         ' The registration notice stays hidden until the database has been reached at least once,
         ' whatever the registration state.
@@ -318,6 +324,9 @@ Partial Public Class MainWindow
 
     Private Sub Window_Closing(sender As Object, e As CancelEventArgs)
         DisplayDVRHelper.CleanUpXMLFiles()
+        ' Quit and the idle logout both close the window: disposing the signed-in principal logs
+        ' it out, writing the logout record and releasing its connection and licence.
+        If TypeOf Thread.CurrentPrincipal Is ValvivioPrincipal Then CType(Thread.CurrentPrincipal, ValvivioPrincipal).Dispose()
     End Sub
 
 End Class

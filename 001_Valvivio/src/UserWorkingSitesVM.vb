@@ -511,9 +511,9 @@ Class UserWorkingSitesVM
 			RaisePropertyChangedEvent(Me, New System.ComponentModel.PropertyChangedEventArgs("UserLoggedInVisibility"))
 			RaisePropertyChangedEvent(Me, New System.ComponentModel.PropertyChangedEventArgs("InvertedUserLoggedInVisibility"))
 			RaisePropertyChangedEvent(Me, New System.ComponentModel.PropertyChangedEventArgs("EnrollNewPeopleInAllSites"))
-			' Site additions and removals on the principal's working sites are mirrored into the
+			' Site additions and removals on the principal's enrolled sites are mirrored into the
 			' lists.
-			AddHandler _associatedUser.Sites.CollectionChanged, AddressOf EnrolledSitesCollectionChanged
+			AddHandler _associatedUser.EnrolledSites.CollectionChanged, AddressOf EnrolledSitesCollectionChanged
 		End If
 	End Sub
 	Public Sub CheckWorkingSites()
@@ -630,6 +630,7 @@ Class UserWorkingSitesVM
 				If _forcedWorkingSitesView Is Nothing Then
 					_forcedWorkingSitesView = System.Windows.Data.CollectionViewSource.GetDefaultView(_workingSitesCollection)
 					_sortIsAsc = True
+					_sortDirection = "ASC"
 					If ApplicationSettings.AppSettings IsNot Nothing AndAlso ApplicationSettings.AppSettings.CustomSiteIdentifier.IsEnabled Then
 						_forcedWorkingSitesView.SortDescriptions.Add(New System.ComponentModel.SortDescription("CustomUniqueIdentifier", System.ComponentModel.ListSortDirection.Ascending))
 						_sortOn = "CustomUniqueIdentifier"
