@@ -111,10 +111,23 @@ Public Class CredentialSiteViewModel
     End Property
 
 
-    Friend ReadOnly Property CredentialSettingsBySite As CredentialSettingsBySite
+    Friend Property CredentialSettingsBySite As CredentialSettingsBySite
         Get
             Return _credentialSiteSettings
         End Get
+        Set(value As CredentialSettingsBySite)
+            ' Set when settings were copied to this site (PersonPage's copy to sites): the view
+            ' model follows the given settings and re-announces everything read from them.
+            If _credentialSiteSettings IsNot Nothing Then
+                RemoveHandler _credentialSiteSettings.PropertyChanged, AddressOf Me.CredentialSettingsBySite_PropertyChangedHandler
+            End If
+            _credentialSiteSettings = value
+            If _credentialSiteSettings IsNot Nothing Then
+                AddHandler _credentialSiteSettings.PropertyChanged, AddressOf Me.CredentialSettingsBySite_PropertyChangedHandler
+            End If
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(String.Empty))
+            RefreshEncodingDetails()
+        End Set
     End Property
 
     Private Sub Credential_PropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)

@@ -19,16 +19,16 @@ Partial Public Class PersonPage
     Inherits Page
 
 #Region " Private "
-    Shared SiteChangeCommand As New RoutedCommand
-    Shared AddPersonCommand As New RoutedCommand
-    Shared RemovePersonCommand As New RoutedCommand
-    Shared PreviousPersonCommand As New RoutedCommand
-    Shared NextPersonCommand As New RoutedCommand
-    Shared AddCredentialFromTransactionCommand As New RoutedCommand
-    Shared PrintVisitorCardCommand As New RoutedCommand
-    Shared ScanCommand As New RoutedCommand
+    Public Shared SiteChangeCommand As New RoutedCommand
+    Public Shared AddPersonCommand As New RoutedCommand
+    Public Shared RemovePersonCommand As New RoutedCommand
+    Public Shared PreviousPersonCommand As New RoutedCommand
+    Public Shared NextPersonCommand As New RoutedCommand
+    Public Shared AddCredentialFromTransactionCommand As New RoutedCommand
+    Public Shared PrintVisitorCardCommand As New RoutedCommand
+    Public Shared ScanCommand As New RoutedCommand
     Public Shared OpenMobileBLECredentialsFileCommand As New RoutedCommand
-    Shared SendToPhoneCommand As New RoutedCommand
+    Public Shared SendToPhoneCommand As New RoutedCommand
 
 #End Region
 

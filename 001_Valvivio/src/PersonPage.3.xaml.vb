@@ -245,7 +245,7 @@ Partial Public Class PersonPage
                     If _person.Credentials Is Nothing = False Then
                         ' Non-BEST types are created through the collection. BEST cards come from
                         ' their own dialog and are added here.
-                        If type <> CredentialType.BESTCard Then
+                        If type <> CredentialType.BEST Then
                             credential = _person.Credentials.Create(type)
                         Else
                             credential = CreateBESTCard()
@@ -325,7 +325,7 @@ Partial Public Class PersonPage
             Try
                 ' A description adds a suffix. For example, number 1234 with description "Lobby"
                 ' shows "1234 - Lobby", and with no description just "1234".
-                Dim p1 As String = String.Format(If(SelectedCredential.Description Is Nothing, "{0}", "{0} - {1}"), SelectedCredential.CardNumber, SelectedCredential.Description)
+                Dim p1 As String = String.Format(If(SelectedCredential.Name Is Nothing, "{0}", "{0} - {1}"), SelectedCredential.CardNumber, SelectedCredential.Name)
 
                 If HelperFunctions.ConfirmDelete(Utils.GetResource("Credential"), p1, Nothing, True) Then
 
@@ -427,7 +427,7 @@ Partial Public Class PersonPage
                 Dim _format As CardFormat = Nothing
                 ' A BEST clone needs a card format from the dialog. If the dialog is cancelled, no
                 ' clone is made.
-                If _type = CredentialType.BESTCard Then
+                If _type = CredentialType.BEST Then
                     _format = GetSelectedCardFormat(False)
                     If _format IsNot Nothing Then
                         _person.Credentials.AddClone(sender.DataContext, _type, _format)

@@ -258,13 +258,13 @@ Partial Public Class PersonPage
         Dim splitButton = DirectCast(e.OriginalSource, RadSplitButton)
         Dim statusList = TryCast(splitButton.DropDownContent, ListBox)
         Dim selectedVisit = TryCast(splitButton.DataContext, Visit)
-        ' Options depend on the current status. Approved offers Cancelled or Denied, Denied
+        ' Options depend on the current status. Confirmed offers Cancelled or Denied, Denied
         ' offers Cancelled, and any other status leaves the list empty.
         If selectedVisit IsNot Nothing And statusList IsNot Nothing Then
             ' Clearing first stops options from piling up each time the dropdown opens.
             statusList.Items.Clear()
             Select Case selectedVisit.Status
-                Case VisitStatus.Approved
+                Case VisitStatus.Confirmed
                     statusList.Items.Add(VisitStatus.Cancelled)
                     statusList.Items.Add(VisitStatus.Denied)
                 Case VisitStatus.Denied
@@ -304,9 +304,9 @@ Partial Public Class PersonPage
         currentVisit.Status = action
         currentVisit.SendNotificationEmail()
         Select Case action
-            Case VisitStatus.CheckedIn
+            Case VisitStatus.Arrived
                 currentVisit.Arrival = DateTime.Now
-            Case VisitStatus.CheckedOut
+            Case VisitStatus.Departed
                 currentVisit.Departure = DateTime.Now
         End Select
     End Sub

@@ -247,6 +247,16 @@ Partial Public Class PersonPage
     End Sub
 
     ''' <summary>
+    ''' The credential site view models by their site's ID, read from the shared list, so the
+    ''' settings copied to a site reach that site's view model.
+    ''' </summary>
+    Private ReadOnly Property _personSiteVMsByID As Dictionary(Of Guid, CredentialSiteViewModel)
+        Get
+            Return _credentialsiteVMs.ToDictionary(Function(vm) vm.Site.ID)
+        End Get
+    End Property
+
+    ''' <summary>
     ''' Runs on the thread that called RunWorkerAsync. It detaches the handlers, restores the
     ''' listeners removed in DoWork, applies the new settings to each site's view model, and closes
     ''' the progress window.
@@ -280,12 +290,12 @@ Partial Public Class PersonPage
                 If newSettings IsNot Nothing AndAlso TypeOf newSettings Is List(Of CredentialSettingsBySite) Then
                     For Each setting In newSettings
                         ' Every returned site must have an entry in _personSiteVMsByID, keyed by
-                        ' CInt(SiteID), or the indexer throws.
-                        Dispatcher.Invoke(Sub() _personSiteVMsByID(CInt(setting.Site.SiteID)).CredentialSettingsBySite = setting)
+                        ' the site ID, or the indexer throws.
+                        Dispatcher.Invoke(Sub() _personSiteVMsByID(setting.Site.ID).CredentialSettingsBySite = setting)
                     Next
                 Else
                     For Each setting In credSiteSettings.Credential.SettingsBySite
-                        Dispatcher.Invoke(Sub() _personSiteVMsByID(CInt(setting.Site.SiteID)).CredentialSettingsBySite = setting)
+                        Dispatcher.Invoke(Sub() _personSiteVMsByID(setting.Site.ID).CredentialSettingsBySite = setting)
                     Next
 
                 End If

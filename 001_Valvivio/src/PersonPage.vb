@@ -36,18 +36,9 @@ Partial Public Class PersonPage
 
 #Region "Controls"
 
-    Friend WithEvents GivenName As System.Windows.Controls.TextBox
     Friend WithEvents Surname As System.Windows.Controls.TextBox
-    Friend WithEvents EmailAddress As System.Windows.Controls.TextBox
     Friend WithEvents [Type] As System.Windows.Controls.ComboBox
-    Friend WithEvents CredentialInfo As System.Windows.Controls.DockPanel
-    Friend WithEvents CardNumberDetails As System.Windows.Controls.Grid
-    Friend WithEvents CardNumber As System.Windows.Controls.TextBox
-    Friend WithEvents MobileBLEPanel As System.Windows.Controls.DockPanel
     Friend WithEvents GeneratePIN As System.Windows.Controls.MenuItem
-    Friend WithEvents SiteEnrolmentGridView As Telerik.Windows.Controls.RadGridView
-    Friend WithEvents EnrollInAllSitesCheckBox As System.Windows.Controls.CheckBox
-    Friend WithEvents Attendees As System.Windows.Controls.ItemsControl
 
 #End Region
 
@@ -293,7 +284,7 @@ Partial Public Class PersonPage
 
     Private Sub CredentialTypeViewSource_Filter(sender As Object, e As FilterEventArgs)
         Select Case CType(TryCast(e.Item, [Enum]), CredentialType)
-            Case CredentialType.SymelorMifare
+            Case CredentialType.SymelorIntegratedCredential17Byte
                 ' Symelor Mifare is offered only in integrated mode, MobileBLE only when the RSA
                 ' key exists, and CYVORIA only under a CYVORIA licence.
                 e.Accepted = ApplicationSettings.AppSettings.SymelorIntegratedMode
@@ -308,7 +299,7 @@ Partial Public Class PersonPage
 
     Private Sub TransCredentialTypeViewSource_Filter(sender As Object, e As FilterEventArgs)
         Select Case CType(TryCast(e.Item, [Enum]), CredentialType)
-            Case CredentialType.SymelorMifare
+            Case CredentialType.SymelorIntegratedCredential17Byte
                 e.Accepted = ApplicationSettings.AppSettings.SymelorIntegratedMode
             ' The transfer type list never offers MobileBLE or CYVORIA.
             Case CredentialType.MobileBLE, CredentialType.CYVORIA
@@ -449,10 +440,10 @@ Partial Public Class PersonPage
 
                             Try
                                 Try
-                                    ' CardNumber is set before RegistrationKey. If the first
+                                    ' Number is set before RegistrationKey. If the first
                                     ' setter throws, the key is left unchanged and only the
                                     ' message is shown.
-                                    Credential.CardNumber = SelectionVM.SelectedCredential.OemInfo
+                                    Credential.Number = SelectionVM.SelectedCredential.OemInfo
                                     Credential.RegistrationKey = SelectionVM.SelectedCredential.RegistrationKey
                                 Catch ex As Exception
                                     MessageBox.Show(ex.Message, AssemblyProduct, MessageBoxButton.OK, MessageBoxImage.Exclamation)
@@ -571,7 +562,7 @@ Partial Public Class PersonPage
         Dim Format = CVM.Credential.CardFormat
         ' Only magnetic-stripe formats can be encoded. A credential with no format is refused
         ' the same way.
-        If Format Is Nothing OrElse Format.FormatType <> CardFormat.Formats.MagneticStrip Then
+        If Format Is Nothing OrElse Format.FormatType <> CardFormatTypes.MagneticStripe Then
             MessageBox.Show(GetResource("EncodeUnsupportedFormat", Nothing), GetResource("EncodeCard", Nothing))
         ElseIf Credential.WasModified Then
             MessageBox.Show(GetResource("EncodeCardSaveRequired", Nothing), GetResource("EncodeCard", Nothing))

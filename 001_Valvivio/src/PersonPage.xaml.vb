@@ -6,7 +6,6 @@ Imports System.Windows.Controls.Primitives
 Imports System.Windows.Data
 Imports System.Windows.Input
 
-<Microsoft.VisualBasic.CompilerServices.DesignerGenerated>
 Partial Public Class PersonPage
     Inherits Page
     Implements INotifyPropertyChanged
@@ -58,91 +57,32 @@ Partial Public Class PersonPage
     ''' reassignment applies to each of them.
     ''' </summary>
     Friend WithEvents PersonContent As DockPanel
-    Friend WithEvents PersonInfoDockPanel As Grid
     Friend WithEvents PersonInfo As Grid
     Friend WithEvents PhotoSection As Grid
     Friend WithEvents PhotoControls As Grid
-    Friend WithEvents AddPhoto As Button
-    Friend WithEvents EditPhoto As Button
-    Friend WithEvents DeletePhoto As Button
-    Friend WithEvents DisplayPhoto As Image
-    Friend WithEvents FullSizeImagePopup As Popup
-    Friend WithEvents FullSizeImage As Image
-    Friend WithEvents PhotoSelector As ListBox
-    Friend WithEvents ScanningControls As StackPanel
-    Friend WithEvents ScanTypeButton As Telerik.Windows.Controls.RadSplitButton
-    Friend WithEvents PersonInfoStackPanel As StackPanel
     Friend WithEvents MiddleName As TextBox
-    Friend WithEvents CustomPersonIDFields As StackPanel
-    Friend WithEvents CustomPersonIDLabel As Label
     Friend WithEvents CustomPersonID As TextBox
     Friend WithEvents SecurityLevel As ComboBox
     Friend WithEvents PersonActiveCheckBox As CheckBox
-    Friend WithEvents LastUpdateButton As Button
     Friend WithEvents PersonPager As Grid
-    Friend WithEvents PersonTabs As TabControl
-    Friend WithEvents CredentialsTab As TabItem
-    Friend WithEvents CredentialInfoSection As GroupBox
-    Friend WithEvents AddCredential As Telerik.Windows.Controls.RadSplitButton
-    Friend WithEvents OtherCredentialTypes As ListBox
-    Friend WithEvents PrintCredential As Button
-    Friend WithEvents DeleteCredential As Button
     ''' <summary>
     ''' A BindingGroup validates and commits the bindings that belong to it together. The
     ''' card-number fields are therefore accepted or rejected as one unit.
     ''' </summary>
     Friend WithEvents CredentialNumberBindingGroup As BindingGroup
-    Friend WithEvents BatchDockPanel As DockPanel
-    Friend WithEvents CardBatch As TextBox
-    Friend WithEvents CardNumberDockPanel As DockPanel
     Friend WithEvents OpenMobileBLEFileButton As Button
-    Friend WithEvents PINDockPanel As DockPanel
-    Friend WithEvents CardPin As TextBox
     ''' <summary>
     ''' PasswordBox.Password is not a dependency property and cannot be the target of a data
     ''' binding. The masked PIN in this box has to be read and set through this field.
     ''' </summary>
-    Friend WithEvents MaskedPINNumber As PasswordBox
-    Friend WithEvents CredentialDescriptionDockPanel As DockPanel
-    Friend WithEvents CredentialDescription As TextBox
-    Friend WithEvents CloneCredential As Telerik.Windows.Controls.RadSplitButton
     Friend WithEvents CloneAs As ListBox
     Friend WithEvents CredentialPagerStackPanel As DockPanel
-    Friend WithEvents PreviousCredential As Button
-    Friend WithEvents NextCredential As Button
-    Friend WithEvents CredentialPageSelector As ComboBox
-    Friend WithEvents ActiveCheckBox As CheckBox
-    Friend WithEvents CredentialAssignment As GroupBox
     Friend WithEvents CredentialAssignmentContent As ContentControl
-    Friend WithEvents CredentialSettingsBySiteItemsControl As ListBox
-    Friend WithEvents OptionalFieldsTab As TabItem
-    Friend WithEvents CommonOptionalFieldsItemsControl As ItemsControl
-    Friend WithEvents OptionalFields As ListBox
-    Friend WithEvents GeneralInfoTab As TabItem
-    Friend WithEvents CommentDockPanel As DockPanel
-    Friend WithEvents CommentTextBox As TextBox
-    Friend WithEvents SiteEnrolmentTab As TabItem
     Friend WithEvents SiteChangeCommandBinding As CommandBinding
-    Friend WithEvents IntrusionUserComboBoxColumn As Telerik.Windows.Controls.GridViewBoundColumnBase
-    Friend WithEvents TransactionsTab As TabItem
     Friend WithEvents TransactionInfo As Grid
-    Friend WithEvents IsLiveCheckBox As CheckBox
-    Friend WithEvents IncludeNotFound As CheckBox
     Friend WithEvents TransactionRefreshDisplay As TextBlock
-    Friend WithEvents TransRefresh As Button
-    Friend WithEvents TransactionsGrid As DataGrid
-    Friend WithEvents Visits As TabItem
-    Friend WithEvents ScheduleVisit As Button
-    Friend WithEvents ScheduledVisitsGridView As Telerik.Windows.Controls.RadGridView
     Friend WithEvents VisitDetailsGroupbox As GroupBox
     Friend WithEvents VisitEditPanel As Grid
-    Friend WithEvents AttendeesGroupBox As GroupBox
-    Friend WithEvents ShowAddAttendeePopUp As Button
-    Friend WithEvents AddAttendeePopup As Popup
     Friend WithEvents VisitorPersonNameCriteria As TextBox
-    Friend WithEvents VisitCommentDockPanel As DockPanel
-    Friend WithEvents Comment As TextBox
-    Friend WithEvents PreviewOptionalFieldsGroupBox As GroupBox
-    Friend WithEvents PreviewOptionalFieldsItemsControl As ItemsControl
 
 End Class

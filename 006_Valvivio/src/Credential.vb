@@ -322,6 +322,52 @@ Imports System.Threading
     ''' <summary>
     ''' True when a credential of the given type with this number is stored.
     ''' </summary>
+    ''' <summary>
+    ''' Checks a number as entered, with its batch (facility code) apart: a number is required,
+    ''' must read as a number of the type and card format, and a batch needs a format that has a
+    ''' facility code. err gets the resource name of the fault and formattedNumber the number with
+    ''' its batch (".012-00045"). The list is empty when the number is valid.
+    ''' </summary>
+    Public Shared Function ValidateCardNumber(ByVal type As Enums.CredentialType, ByVal cardFormat As CardFormat, ByVal batch As String, ByVal number As String, ByRef err As String, ByRef formattedNumber As String) As List(Of ValidationException)
+        Dim errors As New List(Of ValidationException)
+        formattedNumber = If(String.IsNullOrWhiteSpace(batch), If(number, String.Empty).Trim, $".{batch.Trim}-{If(number, String.Empty).Trim}")
+        If String.IsNullOrWhiteSpace(number) Then
+            err = "RequiredNumber"
+        ElseIf Not String.IsNullOrWhiteSpace(batch) AndAlso cardFormat IsNot Nothing AndAlso cardFormat.FacilityCodeLength = 0 Then
+            err = "FormatDoesNotSupportBatchNumbers"
+        ElseIf type <> Enums.CredentialType.MobileBLE AndAlso type <> Enums.CredentialType.PINOnly AndAlso String.IsNullOrEmpty(FormatCredentialToRawHex(formattedNumber, type, cardFormat)) Then
+            err = "RequiredNumber"
+        Else
+            Return errors
+        End If
+        errors.Add(New ValidationException(Utils.GetDataValidationResource(err)))
+        Return errors
+    End Function
+
+    ''' <summary>
+    ''' Checks this credential's number with the given card format, as the shared
+    ''' ValidateCardNumber does.
+    ''' </summary>
+    Public Function ValidateCardNumber(ByRef err As String, ByVal cardFormat As CardFormat) As List(Of ValidationException)
+        Return ValidateCardNumber(Type, cardFormat, String.Empty, Number, err, Nothing)
+    End Function
+
+    ''' <summary>
+    ''' Gives the credential a new random PIN that is not zero and that no other credential in its
+    ''' sites uses (role Edit-Credentials).
+    ''' </summary>
+    Public Sub GeneratePIN()
+        If Not Thread.CurrentPrincipal.IsInRole("Edit-Credentials") Then
+            Throw New Security.SecurityException(Utils.DataValidationResourceManager.GetString("NoFeaturePermission"))
+        End If
+        Dim siteIDs = SettingsBySite.Where(Function(s) s.Site IsNot Nothing).Select(Function(s) s.Site.ID).ToList
+        Dim newPIN As Integer
+        Do
+            newPIN = Crypto.GeneratePIN()
+        Loop While newPIN = 0 OrElse DAL.Credential.PINExists(newPIN, ID, siteIDs)
+        PIN = newPIN
+    End Sub
+
     Public Shared Function Exists(ByVal type As Enums.CredentialType, ByVal number As String) As Boolean
         Return DAL.Credential.CredentialExists(Guid.Empty, FormatCredentialToRawHex(number, type))
     End Function
@@ -356,6 +402,15 @@ Imports System.Threading
     Public Sub RemoveFromSite(ByVal site As Site)
         If HasSettingsForSite(site) Then SettingsBySite.Remove(site)
     End Sub
+
+    ''' <summary>
+    ''' Copies the given site settings to each of the sites (groups, temporary and BEST options as
+    ''' the paste behaviours say), reporting progress through the worker; returns the settings
+    ''' created or updated.
+    ''' </summary>
+    Public Function CloneSettingsToSites(ByVal sites As List(Of Site), ByVal settingsToClone As CredentialSettingsBySite, ByVal groupPasteBehaviour As Enums.CopyBehaviourOptions, ByVal tempOptsPasteBehaviour As Enums.CopyBehaviourOptions, ByVal bestOptsPasteBehaviour As Enums.CopyBehaviourOptions, ByVal bgworker As BackgroundWorker) As List(Of CredentialSettingsBySite)
+        Return SettingsBySite.Create(sites, settingsToClone, groupPasteBehaviour, tempOptsPasteBehaviour, bestOptsPasteBehaviour, bgworker)
+    End Function
 #End Region
 
 #Region " Save "

@@ -44,6 +44,34 @@ Public Class CredentialList
         Return credential
     End Function
 
+    ''' <summary>
+    ''' Adds a new credential of the given type with its number (as read from a transaction's card),
+    ''' enrolled in the given sites, or in each site of the person when sites is Nothing.
+    ''' </summary>
+    Public Function Create(ByVal type As Enums.CredentialType, ByVal number As String, ByVal cardFormat As CardFormat, ByVal sites As IEnumerable(Of Site)) As Credential
+        Dim credential As New Credential(_parent, type, cardFormat)
+        credential.Number = number
+        For Each site In If(sites, _parent.LoadedEnrolledSites.Select(Function(enrollment) enrollment.Site)).ToList
+            If site IsNot Nothing Then credential.SettingsBySite.Create(site)
+        Next
+        Add(credential)
+        Return credential
+    End Function
+
+    ''' <summary>
+    ''' Adds a new credential of the given type and card format with a copy of the source
+    ''' credential's settings for each of its sites; the number is left for the user to enter.
+    ''' </summary>
+    Public Function AddClone(ByVal source As Credential, ByVal type As Enums.CredentialType, ByVal cardFormat As CardFormat) As Credential
+        If source Is Nothing Then Throw New ArgumentNullException(NameOf(source))
+        Dim credential As New Credential(_parent, type, cardFormat)
+        For Each settings In source.SettingsBySite.Where(Function(s) Not s.MarkedForDeletion AndAlso s.Site IsNot Nothing).ToList
+            credential.SettingsBySite.Create(credential, settings)
+        Next
+        Add(credential)
+        Return credential
+    End Function
+
     Public Shadows Sub Add(ByVal item As Credential)
         If item Is Nothing Then Throw New ArgumentNullException(Nothing, "Please provide a credential")
         If Contains(item) Then Return

@@ -93,6 +93,8 @@ namespace Telerik.Windows.Media.Imaging.FormatProviders
         RadBitmap Import(Stream stream);
 
         byte[] Export(RadBitmap image);
+
+        RadBitmap Import(byte[] data);
     }
 
     public static class ImageFormatProviderManager
@@ -109,6 +111,11 @@ namespace Telerik.Windows.Media.Imaging.FormatProviders
                 BitmapSource frame = decoder.Frames[0];
                 frame.Freeze();
                 return new RadBitmap(frame);
+            }
+
+            public RadBitmap Import(byte[] data)
+            {
+                using (var stream = new MemoryStream(data)) return Import(stream);
             }
 
             public byte[] Export(RadBitmap image)

@@ -12,5 +12,6 @@ Public Enum VisitStatus
     ''' <summary>An expected visit the visitor has confirmed (001 VisitStatusContent).</summary>
     <LocalizedDescription("Confirmed", GetType(My.Resources.EnumResource))> Confirmed
     Completed
+    Denied
 End Enum
 End Namespace
