@@ -27,7 +27,7 @@ Friend Class SelectCardFormatViewModel
     End Sub
 
     ''' <summary>The card formats the dialog lists, read from the application's card formats.</summary>
-    Public ReadOnly Property CardFormatOptions As List(Of CardFormat)
+    Public ReadOnly Property CardFormats As List(Of CardFormat)
         Get
             If ApplicationSettings.CardFormats Is Nothing Then Return New List(Of CardFormat)
             Return ApplicationSettings.CardFormats.Where(Function(f) _filter = CardFormatTypeOptionsFilter.All OrElse f.FormatType = Enums.CardFormatTypes.Wiegand).ToList

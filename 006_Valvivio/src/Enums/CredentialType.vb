@@ -30,7 +30,7 @@ Public Enum CredentialType
     <LocalizedDescription("ExtendedCard", GetType(My.Resources.EnumResource))> ExtendedCard = 20
     None = -1
     PINChangeCount = 21
-    CYVORIA = 22
-    SmartId = 23
+    CYVORIA = 23
+    SmartId = 24
 End Enum
 End Namespace
