@@ -323,7 +323,7 @@ Partial Public Class PersonPage
     End Sub
 
 
-    Private Sub Scan_Executed()
+    Private Sub Scan_Executed(Optional sender As Object = Nothing, Optional e As ExecutedRoutedEventArgs = Nothing)
         ' The scan runs later at Loaded priority, after pending layout work. An exception thrown
         ' here surfaces in the dispatcher, not in the caller.
         Dispatcher.BeginInvoke(New Action(Sub()
