@@ -71,10 +71,6 @@ Partial Public Class PersonPage
     ''' </summary>
     Friend WithEvents CredentialNumberBindingGroup As BindingGroup
     Friend WithEvents OpenMobileBLEFileButton As Button
-    ''' <summary>
-    ''' PasswordBox.Password is not a dependency property and cannot be the target of a data
-    ''' binding. The masked PIN in this box has to be read and set through this field.
-    ''' </summary>
     Friend WithEvents CloneAs As ListBox
     Friend WithEvents CredentialPagerStackPanel As DockPanel
     Friend WithEvents CredentialAssignmentContent As ContentControl
