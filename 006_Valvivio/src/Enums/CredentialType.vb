@@ -31,6 +31,8 @@ Public Enum CredentialType
     None = -1
     PINChangeCount = 21
     RFID = 22
+    CYVORIA = 23
+    SmartId = 24
     Format0
     Format1
     Format2
