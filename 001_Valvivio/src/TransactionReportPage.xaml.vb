@@ -49,47 +49,4 @@ Partial Public Class TransactionReportPage
 
 #End Region
 
-    ''' <summary>
-    ''' WithEvents lets handlers in this class attach through Handles clauses. Setting one of these
-    ''' fields to a different control rewires those handlers to it, and setting it to Nothing
-    ''' detaches them.
-    ''' </summary>
-    Friend WithEvents MainGroupBox As System.Windows.Controls.GroupBox
-    Friend WithEvents AddButton As System.Windows.Controls.Button
-    Friend WithEvents DeleteButton As System.Windows.Controls.Button
-    Friend WithEvents ReportComboBox As System.Windows.Controls.ComboBox
-    Friend WithEvents MainGrid As System.Windows.Controls.Grid
-    Friend WithEvents IncludeGraphCheckBox As System.Windows.Controls.CheckBox
-    Friend WithEvents IncludeReportSettingsCheckBox As System.Windows.Controls.CheckBox
-    Friend WithEvents ExportReportButton As System.Windows.Controls.Button
-    Friend WithEvents RunReportButton As System.Windows.Controls.Button
-    Friend WithEvents SiteGridView As RadGridView
-    Friend WithEvents DateRangeRadioButton As System.Windows.Controls.RadioButton
-    Friend WithEvents LastDaysRadioButton As System.Windows.Controls.RadioButton
-    Friend WithEvents OneDayRadioButton As System.Windows.Controls.RadioButton
-    Friend WithEvents DayPicker As System.Windows.Controls.TextBox
-    Friend WithEvents FromDateTime As RadDateTimePicker
-    Friend WithEvents ToDateTime As RadDateTimePicker
-    Friend WithEvents FromTime As RadTimePicker
-    Friend WithEvents ToTime As RadTimePicker
-    Friend WithEvents SelectedTimeOnlyCheckBox As System.Windows.Controls.CheckBox
-    Friend WithEvents GeoZoneComboBox As System.Windows.Controls.ComboBox
-    Friend WithEvents SiteCheckBox As System.Windows.Controls.CheckBox
-    Friend WithEvents PanelCheckBox As System.Windows.Controls.CheckBox
-    Friend WithEvents DeviceCheckBox As System.Windows.Controls.CheckBox
-    Friend WithEvents TransactionCheckBox As System.Windows.Controls.CheckBox
-    Friend WithEvents PersonCheckBox As System.Windows.Controls.CheckBox
-    Friend WithEvents CredentialCheckBox As System.Windows.Controls.CheckBox
-    Friend WithEvents DateCheckBox As System.Windows.Controls.CheckBox
-    Friend WithEvents PersonTypeCheckBox As System.Windows.Controls.CheckBox
-    Friend WithEvents CommonOptionalFieldsGridView As RadGridView
-    Friend WithEvents IOCBGridView As RadGridView
-    Friend WithEvents FloorGridView As RadGridView
-    Friend WithEvents ElevatorCabsGridView As RadGridView
-    Friend WithEvents PartitionGridView As RadGridView
-    Friend WithEvents ZoneGridView As RadGridView
-    Friend WithEvents AreaGridView As RadGridView
-    Friend WithEvents AllSchedulesCheckBox As System.Windows.Controls.CheckBox
-    Friend WithEvents ScheduleGridView As RadGridView
-
 End Class

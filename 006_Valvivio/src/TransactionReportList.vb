@@ -70,6 +70,15 @@ Public Class TransactionReportList
 
 #Region "Public Interface"
 
+    ''' <summary>
+    ''' Adds a new, unsaved report to the list. Its Save writes it to the database.
+    ''' </summary>
+    Public Function Create() As TransactionReport
+        Dim report As New TransactionReport(DAL.TransactionReport.Create())
+        MyBase.Add(report)
+        Return report
+    End Function
+
     Public Sub Delete(item As TransactionReport)
         If item Is Nothing Then
             Throw New ArgumentNullException(Nothing, "Please provide a transaction report")

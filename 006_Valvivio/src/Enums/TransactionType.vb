@@ -719,9 +719,113 @@ Public Enum TransactionType
     <LocalizedDescription(NameOf(My.Resources.EnumResource.Unknown), GetType(My.Resources.EnumResource))>
     Unknown = 529
     ''' <summary>
-    ''' 530 to 549 have no member. 550 is the largest value in the type.
+    ''' 530 to 549 have no member.
     ''' </summary>
     <LocalizedDescription(NameOf(My.Resources.EnumResource.HTTPSettingsChanged), GetType(My.Resources.EnumResource))>
     HTTPSettingsChanged = 550
+    ''' <summary>
+    ''' 551 on: the kinds the transaction report's quick actions select (granted, denied, alarm,
+    ''' administrative, CCTV and door groups).
+    ''' </summary>
+    ReaderDisabledAfterFailedAttempts = 551
+    InvalidTimeOfDay = 552
+    InvalidLevel = 553
+    AccessDeniedContingencyLockdown = 554
+    AccessDeniedLockdown = 555
+    AccessDeniedAreaAlreadyEntered = 556
+    InvalidHolidayGroup = 557
+    AccessDeniedReaderInterlockActive = 558
+    UnknownOrExpiredCard = 559
+    ReaderDisabledViaHost = 560
+    UnknownCard = 561
+    AccessDeniedUserCodeAndCredential = 562
+    AccessAreaIsLocked = 563
+    LogonInvalidOperatorCode = 564
+    LogonFailureDurressPinEntered = 565
+    AccessDeniedEscortRequired = 566
+    AntiPassBackViolation = 567
+    AccessDeniedAfterRequestToExitHasPreviouslyBeenImplemented = 568
+    AccessDeniedDoorInterlockActive = 569
+    InvalidReaderMode = 570
+    AccessDeniedAreaNotPreviouslyEntered = 571
+    AccessDeniedScheduledAreaIsLocked = 572
+    InvalidPriviledgeGroup = 573
+    AccessDeniedReaderInDirectionLockoutState = 574
+    AccessDeniedAreaCapacityAtMaximum = 575
+    RequestToExitWithAccessAllowed = 576
+    RequestToExitWithAccessDenied = 577
+    Logon = 578
+    DoorOpensAfterValidAccess = 579
+    DoorModeChangedSecure = 580
+    DoorModeChangedUnsecure = 581
+    ArmedWithViolations = 582
+    ArmedWithoutViolations = 583
+    Disarmed = 584
+    ResetViolations = 585
+    Cleared = 586
+    OperatorLoggedIn = 587
+    OperatorLoggedOut = 588
+    CardAdded = 589
+    CardDeleted = 590
+    CardChanged = 591
+    CardsDownloaded = 592
+    AccessLevelAdded = 593
+    AccessLevelDeleted = 594
+    HolidayAdded = 595
+    HolidayDeleted = 596
+    ScheduleAdded = 597
+    ScheduleChanged = 598
+    ScheduleDeleted = 599
+    DoorAdded = 600
+    DoorDeleted = 601
+    DoorChanged = 602
+    DoorCommanded = 603
+    InputAdded = 604
+    InputDeleted = 605
+    OutputAdded = 606
+    OutputDeleted = 607
+    AreaAdded = 608
+    AreaDeleted = 609
+    GroupAdded = 610
+    GroupDeleted = 611
+    GroupChanged = 612
+    AccessLevelChanged = 613
+    OperatorAdded = 614
+    OperatorChanged = 615
+    OperatorDeleted = 616
+    PasswordChanged = 617
+    PointCommanded = 618
+    AreaCommanded = 619
+    PointSchedule = 620
+    AreaSchedule = 621
+    ACUOutputCommand = 622
+    ACUDownloaded = 623
+    DatabaseBackup = 624
+    DatabaseRestore = 625
+    ReportGenerated = 626
+    ReportPrinted = 627
+    SystemSettingsChanged = 628
+    SiteSettingsChanged = 629
+    TimeSynchronized = 630
+    AlarmAcknowledged = 631
+    ACUAdded = 632
+    ACUDeleted = 633
+    ACUChanged = 634
+    AlarmReset = 635
+    ElevatorAdded = 636
+    ElevatorDeleted = 637
+    SiteAdded = 638
+    SiteDeleted = 639
+    CardPrinted = 640
+    FirmwareUpdated = 641
+    CCTVConnect = 642
+    CCTVDisconnect = 643
+    DoorForced = 644
+    DoorHeldViolation = 645
+    DoorUnlocked = 646
+    DoorLocked = 647
+    DoorHeldRestored = 648
+    InfoBits = 649
+    ExitGranted = 650
 End Enum
 End Namespace
