@@ -391,4 +391,57 @@ Public Class TransactionReport
     End Function
 #End Region
 
+#Region " Report "
+    ''' <summary>
+    ''' Builds the report of the transactions from startDate to endDate (in RegionalTimeZone, or the
+    ''' local zone when none is set) that pass this report's filters. An "All" setting drops its
+    ''' filter.
+    ''' </summary>
+    Public Function MakeReport(startDate As Date, endDate As Date) As TransactionReportGenerator
+        If Not Threading.Thread.CurrentPrincipal.IsInRole("CanRunReports") Then Throw New Security.SecurityException
+
+        Dim siteIDs = FilterIDs(SiteFilters)
+        If siteIDs.Count = 0 Then Throw New ArgumentNullException(Nothing, Utils.GetResource("PleaseSelectSite"))
+        If startDate > endDate Then Throw New ArgumentException(Utils.GetResource("FromDateGreaterThanToDate"))
+
+        Dim none As New List(Of TransactionReportFilter)
+        Dim devices = If(AllDevices, none, DeviceFilters.ToList)
+        Dim transactionTypes = If(AllTransactions, none, TransactionFilters.ToList).Select(Function(f) f.TransactionType).ToList
+        Dim zone = If(String.IsNullOrEmpty(RegionalTimeZone), TimeZoneInfo.Local, TimeZoneInfo.FindSystemTimeZoneById(RegionalTimeZone))
+        Dim settings As String = String.Empty
+
+        Dim data As DataSet = DAL.CreateReport.Transactions(Enums.ReportFormat.pdf, siteIDs, startDate, endDate, transactionTypes,
+            FilterIDs(If(AllSchedules, none, ScheduleFilters.ToList)), FilterIDs(If(AllPeople, none, PeopleFilters.ToList)),
+            FilterIDs(If(AllCredentials, none, CredentialFilters.ToList)),
+            FilterIDs(devices, Enums.ReportFilterType.Door, Enums.ReportFilterType.EPlexDoor, Enums.ReportFilterType.BestDoor, Enums.ReportFilterType.Reader,
+                      Enums.ReportFilterType.AuxiliaryOutput, Enums.ReportFilterType.Input, Enums.ReportFilterType.IOCB, Enums.ReportFilterType.Floor,
+                      Enums.ReportFilterType.Partition, Enums.ReportFilterType.Zone, Enums.ReportFilterType.Area),
+            FilterIDs(devices, Enums.ReportFilterType.Panel), FilterIDs(devices, Enums.ReportFilterType.Door),
+            FilterIDs(devices, Enums.ReportFilterType.EPlexDoor), FilterIDs(devices, Enums.ReportFilterType.BestDoor),
+            FilterIDs(devices, Enums.ReportFilterType.AuxiliaryOutput), FilterIDs(devices, Enums.ReportFilterType.Input),
+            FilterIDs(devices, Enums.ReportFilterType.IOCB), FilterIDs(devices, Enums.ReportFilterType.Floor),
+            FilterIDs(devices, Enums.ReportFilterType.Reader), FilterIDs(devices, Enums.ReportFilterType.Partition),
+            FilterIDs(devices, Enums.ReportFilterType.Zone), FilterIDs(devices, Enums.ReportFilterType.Area),
+            FilterIDs(IncludedCommonOptionalFields),
+            IncludeGraph, IncludeReportSettings, ApplicationSettings.AppSettings.MiddleNameEnabled, settings,
+            False, SelectedTimeOnly, IncludePersonType, zone)
+        If data Is Nothing Then Throw New ValvivioDatabaseConnectionLostException
+
+        Dim report As New TransactionReportGenerator
+        report.DataSource = data.Tables("Transactions")
+        ' The graph counts come only when a graph was asked for and transactions were found.
+        report.Graph1.Visible = data.Tables.Contains("TransactionCounter")
+        If report.Graph1.Visible Then report.Graph1.DataSource = data.Tables("TransactionCounter")
+        report.ReportSettingsHeader.Visible = IncludeReportSettings
+        report.ReportSettings.Visible = IncludeReportSettings
+        report.ReportSettings.Value = settings
+        Return report
+    End Function
+
+    ''' <summary>The objects the filters name, only those of the given kinds when kinds are given.</summary>
+    Private Shared Function FilterIDs(filters As IEnumerable(Of TransactionReportFilter), ParamArray types() As Enums.ReportFilterType) As List(Of Guid)
+        Return filters.Where(Function(f) f.Filter_ID.HasValue AndAlso (types.Length = 0 OrElse types.Contains(f.FilterType))).Select(Function(f) f.Filter_ID.Value).ToList
+    End Function
+#End Region
+
 End Class
