@@ -398,6 +398,30 @@ Public Class TransactionReport
     ''' filter.
     ''' </summary>
     Public Function MakeReport(startDate As Date, endDate As Date) As TransactionReportGenerator
+        Dim settings As String = String.Empty
+        Dim data As DataSet = ReportData(Enums.ReportFormat.pdf, startDate, endDate, settings)
+
+        Dim report As New TransactionReportGenerator
+        report.DataSource = data.Tables("Transactions")
+        ' The graph counts come only when a graph was asked for and transactions were found.
+        report.Graph1.Visible = data.Tables.Contains("TransactionCounter")
+        If report.Graph1.Visible Then report.Graph1.DataSource = data.Tables("TransactionCounter")
+        report.ReportSettingsHeader.Visible = IncludeReportSettings
+        report.ReportSettings.Visible = IncludeReportSettings
+        report.ReportSettings.Value = settings
+        Return report
+    End Function
+
+    ''' <summary>
+    ''' The same transactions as MakeReport, in the form the CSV export writes (bare optional field
+    ''' values).
+    ''' </summary>
+    Public Function MakeExport(startDate As Date, endDate As Date) As DataTable
+        Dim settings As String = String.Empty
+        Return ReportData(Enums.ReportFormat.csv, startDate, endDate, settings).Tables("Transactions")
+    End Function
+
+    Private Function ReportData(format As Enums.ReportFormat, startDate As Date, endDate As Date, ByRef settings As String) As DataSet
         If Not Threading.Thread.CurrentPrincipal.IsInRole("CanRunReports") Then Throw New Security.SecurityException
 
         Dim siteIDs = FilterIDs(SiteFilters)
@@ -408,9 +432,8 @@ Public Class TransactionReport
         Dim devices = If(AllDevices, none, DeviceFilters.ToList)
         Dim transactionTypes = If(AllTransactions, none, TransactionFilters.ToList).Select(Function(f) f.TransactionType).ToList
         Dim zone = If(String.IsNullOrEmpty(RegionalTimeZone), TimeZoneInfo.Local, TimeZoneInfo.FindSystemTimeZoneById(RegionalTimeZone))
-        Dim settings As String = String.Empty
 
-        Dim data As DataSet = DAL.CreateReport.Transactions(Enums.ReportFormat.pdf, siteIDs, startDate, endDate, transactionTypes,
+        Dim data As DataSet = DAL.CreateReport.Transactions(format, siteIDs, startDate, endDate, transactionTypes,
             FilterIDs(If(AllSchedules, none, ScheduleFilters.ToList)), FilterIDs(If(AllPeople, none, PeopleFilters.ToList)),
             FilterIDs(If(AllCredentials, none, CredentialFilters.ToList)),
             FilterIDs(devices, Enums.ReportFilterType.Door, Enums.ReportFilterType.EPlexDoor, Enums.ReportFilterType.BestDoor, Enums.ReportFilterType.Reader,
@@ -426,16 +449,7 @@ Public Class TransactionReport
             IncludeGraph, IncludeReportSettings, ApplicationSettings.AppSettings.MiddleNameEnabled, settings,
             False, SelectedTimeOnly, IncludePersonType, zone)
         If data Is Nothing Then Throw New ValvivioDatabaseConnectionLostException
-
-        Dim report As New TransactionReportGenerator
-        report.DataSource = data.Tables("Transactions")
-        ' The graph counts come only when a graph was asked for and transactions were found.
-        report.Graph1.Visible = data.Tables.Contains("TransactionCounter")
-        If report.Graph1.Visible Then report.Graph1.DataSource = data.Tables("TransactionCounter")
-        report.ReportSettingsHeader.Visible = IncludeReportSettings
-        report.ReportSettings.Visible = IncludeReportSettings
-        report.ReportSettings.Value = settings
-        Return report
+        Return data
     End Function
 
     ''' <summary>The objects the filters name, only those of the given kinds when kinds are given.</summary>
