@@ -548,7 +548,7 @@ Partial Public Class SiteInformation
         'UI does not allow selecting certain credential types that are not implemented.
 
         Select Case CType(TryCast(e.Item, System.Enum), Enums.CredentialType)
-            Case Enums.CredentialType.PIV
+            Case Enums.CredentialType.SymelorIntegratedCredential17Byte
                 e.Accepted = ApplicationSettings.AppSettings.SymelorIntegratedMode
 
             Case Enums.CredentialType.EPlex
@@ -568,11 +568,11 @@ Partial Public Class SiteInformation
         'UI does not allow selecting certain credential types that are not implemented.
 
         Select Case CType(TryCast(e.Item, System.Enum), Enums.CredentialType)
-            Case Enums.CredentialType.PIV
+            Case Enums.CredentialType.SymelorIntegratedCredential17Byte
                 e.Accepted = ApplicationSettings.AppSettings.SymelorIntegratedMode
 
             Case Enums.CredentialType.EPlex,
-                 Enums.CredentialType.EPlexPIN
+                 Enums.CredentialType.PINOnly
                 'Do not show e-Plex credential options here, they use a different widget to enter its credential number
                 e.Accepted = False
 

@@ -219,6 +219,29 @@ Imports System.Threading
         End Set
     End Property
 
+    ''' <summary>
+    ''' Makes number (as entered: "batch-card" or "card") of the given type the site's E-Plex master
+    ''' credential: CardNumber and its EPlexHexNumber. Returns the problems found; the site changes
+    ''' only when there is none.
+    ''' </summary>
+    Public Function SetEPlexMasterCredentialNumber(number As String, type As Enums.CredentialType) As List(Of Exception)
+        Dim problems As New List(Of Exception)
+        Dim ePlexHex As String = Credential.FormatCredentialToEplexHex(number, type)
+        If String.IsNullOrWhiteSpace(ePlexHex) Then
+            problems.Add(New ArgumentException(Utils.GetDataValidationResource("MasterCredentialRequired")))
+            Return problems
+        End If
+        CardNumber = number
+        EPlexHexNumber = ePlexHex
+        Return problems
+    End Function
+
+    ''' <summary>Clears the site's E-Plex master credential (CardNumber and EPlexHexNumber).</summary>
+    Public Sub RemoveEPlexMasterCredentialNumber()
+        CardNumber = String.Empty
+        EPlexHexNumber = String.Empty
+    End Sub
+
     Public Property DefaultCredentialType As Enums.CredentialType
         Get
             Return CType(GetValue(Of Integer)("DefaultCredentialType"), Enums.CredentialType)
@@ -643,6 +666,26 @@ Imports System.Threading
     Public Function BestHasHistory(exportFilePath As String, sitePrefix As String) As Boolean
         Return DAL.BestExport.HasHistory(exportFilePath, sitePrefix)
     End Function
+
+    ''' <summary>
+    ''' Checks an offline BEST file before its import (DAL.BestExport.CheckImport): it must be this
+    ''' site's export, opened with the password given at export. The problems are added to
+    ''' validationErrors and thrown as a ValvivioValidationException.
+    ''' </summary>
+    Public Function CheckBestImport(importFilePath As String, sitePrefix As String, password As String, validationErrors As List(Of ValvivioValidationError)) As Boolean
+        If Not DAL.BestExport.CheckImport(Me, importFilePath, sitePrefix, password, validationErrors) Then Throw New ValvivioValidationException(validationErrors)
+        Return True
+    End Function
+
+    ''' <summary>Takes in the history of the file CheckBestImport accepted (DAL.BestExport.Import).</summary>
+    Public Function BestImport() As Boolean
+        Return DAL.BestExport.Import(Me)
+    End Function
+
+    ''' <summary>Empties the history of the file CheckBestImport accepted (DAL.BestExport.DeleteHistory).</summary>
+    Public Sub DeleteBestHistory()
+        DAL.BestExport.DeleteHistory()
+    End Sub
 
     ''' <summary>Gives each target site's groups the names of the source site's groups of the same number, and saves them.</summary>
     Public Shared Sub CopyGroupNamesToSites(source As Site, targets As List(Of Site))

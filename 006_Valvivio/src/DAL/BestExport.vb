@@ -772,6 +772,72 @@ Namespace DAL
             Return historyFound
         End Function
 
+        ''' <summary>
+        ''' Points the shared location and prefix at the file to import and checks that it is
+        ''' importSite's export: Aurora_Data must hold the site's ID, this class's database version and
+        ''' the hash of password with the stored salt. Each problem is added to validationErrors;
+        ''' True when there is none. Opening fails if the file was created with a different prefix.
+        ''' </summary>
+        Friend Shared Function CheckImport(importSite As Global.Valvivio.Site, importFilePath As String, sitePrefix As String, password As String, validationErrors As List(Of ValvivioValidationError)) As Boolean
+            BestDatabaseLocation = importFilePath
+            SiteName = sitePrefix
+            Dim auroraData As New DataTable("Aurora_Data")
+            Using myConnection As VistaDBConnection = GetBestConnection()
+                myConnection.Open()
+                Using myCommand As New VistaDBCommand("SELECT * FROM Aurora_Data", myConnection)
+                    Using myDataAdapter As New VistaDBDataAdapter(myCommand)
+                        myDataAdapter.Fill(auroraData)
+                    End Using
+                End Using
+            End Using
+            Dim errorCount As Integer = validationErrors.Count
+            If auroraData.Rows.Count = 0 Then
+                validationErrors.Add(New ValvivioValidationError(importSite, {"Aurora_Data"}, Utils.GetResource("UnsupportedFileFormat")))
+            Else
+                Dim versionRow As DataRow = auroraData.Rows(0)
+                If Not importSite.ID.Equals(versionRow("Site_ID")) Then
+                    validationErrors.Add(New ValvivioValidationError(importSite, {"Site_ID"}, Utils.GetResource("BestImportOtherSite")))
+                End If
+                If Not CInt(versionRow("Database_Version")) = BestDatabaseVersion Then
+                    validationErrors.Add(New ValvivioValidationError(importSite, {"Database_Version"}, Utils.GetResource("DatabaseVersionIncorrect")))
+                End If
+                If Not String.Equals(Convert.ToString(versionRow("Password")), Crypto.HashPassword(password, Convert.ToString(versionRow("Salt")))) Then
+                    validationErrors.Add(New ValvivioValidationError(importSite, {"Password"}, Utils.GetResource("BestImportPasswordIncorrect")))
+                End If
+            End If
+            Return validationErrors.Count = errorCount
+        End Function
+
+        ''' <summary>
+        ''' Takes in the history of the file CheckImport pointed at: the file's History rows are
+        ''' counted and the import is recorded in the system log for importSite, as Export records
+        ''' its file. The lock history has no table of its own in the database.
+        ''' </summary>
+        Friend Shared Function Import(importSite As Global.Valvivio.Site) As Boolean
+            Dim historyCount As Integer = 0
+            Using myConnection As VistaDBConnection = GetBestConnection()
+                myConnection.Open()
+                Using myCmd As New VistaDBCommand("SELECT COUNT(*) FROM History", myConnection)
+                    historyCount = Convert.ToInt32(myCmd.ExecuteScalar())
+                End Using
+            End Using
+            SystemTransaction.InsertNew(Enums.SystemTransactionType.Updated, Enums.ObjectType.Export, Nothing, importSite.ID, DateTime.MinValue, Nothing, Nothing, $"Imported Best database for site: {importSite.Name} ({historyCount} history records)", Nothing)
+            Return True
+        End Function
+
+        ''' <summary>
+        ''' Empties the History table of the file CheckImport pointed at, so the file no longer
+        ''' blocks a new export to it (HasHistory).
+        ''' </summary>
+        Friend Shared Sub DeleteHistory()
+            Using myConnection As VistaDBConnection = GetBestConnection()
+                myConnection.Open()
+                Using myCmd As New VistaDBCommand("DELETE FROM History", myConnection)
+                    myCmd.ExecuteNonQuery()
+                End Using
+            End Using
+        End Sub
+
     End Class
 
 End Namespace
