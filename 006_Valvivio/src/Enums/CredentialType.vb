@@ -30,6 +30,6 @@ Public Enum CredentialType
     <LocalizedDescription("ExtendedCard", GetType(My.Resources.EnumResource))> ExtendedCard = 20
     None = -1
     PINChangeCount = 21
-    EPlex = 22
+    EPlex = 42
 End Enum
 End Namespace
