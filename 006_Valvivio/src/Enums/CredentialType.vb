@@ -33,6 +33,7 @@ Public Enum CredentialType
     RFID = 22
     CYVORIA = 23
     SmartId = 24
+    EPlex = 25
     Format0
     Format1
     Format2
