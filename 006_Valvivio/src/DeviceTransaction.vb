@@ -62,10 +62,32 @@ Public Class DeviceTransaction
         Next
     End Function
 
-    ''' <summary>The transaction type, as its number.</summary>
-    Public ReadOnly Property TransactionType As Integer
+    ''' <summary>
+    ''' The transaction type, as a member of the transaction enum of the row's device type (ACU and
+    ''' ECU both use PanelTransactions), so it compares equal to the enum value it was created from.
+    ''' A device type without a transaction enum gives Nothing.
+    ''' </summary>
+    Public ReadOnly Property TransactionType As [Enum]
         Get
-            Return CInt(If(Value("TransactionType"), 0))
+            Dim enumType As Type = Nothing
+            Select Case CType(CInt(If(Value("DeviceType"), -1)), Enums.DeviceType)
+                Case Enums.DeviceType.ACU, Enums.DeviceType.ECU : enumType = GetType(Enums.PanelTransactions)
+                Case Enums.DeviceType.Door : enumType = GetType(Enums.DoorTransactions)
+                Case Enums.DeviceType.Reader : enumType = GetType(Enums.ReaderAndKeypadTransactions)
+                Case Enums.DeviceType.AuxiliaryOutput : enumType = GetType(Enums.OutputTransactions)
+                Case Enums.DeviceType.Input : enumType = GetType(Enums.InputTransactions)
+                Case Enums.DeviceType.IOCBInput : enumType = GetType(Enums.IOCBInputTransactions)
+                Case Enums.DeviceType.IOCBOutput : enumType = GetType(Enums.IOCBOutputTransactions)
+                Case Enums.DeviceType.Floor : enumType = GetType(Enums.FloorTransactions)
+                Case Enums.DeviceType.ICU : enumType = GetType(Enums.IntrusionPanelTransactions)
+                Case Enums.DeviceType.IntrusionPartition : enumType = GetType(Enums.IntrusionPartitionTransactions)
+                Case Enums.DeviceType.IntrusionZone : enumType = GetType(Enums.IntrusionZoneTransactions)
+                Case Enums.DeviceType.IntrusionArea : enumType = GetType(Enums.IntrusionAreaTransactions)
+                Case Enums.DeviceType.EPlexDoor : enumType = GetType(Enums.EPlexTransactions)
+                Case Enums.DeviceType.BestDoor : enumType = GetType(Enums.BestTransactions)
+            End Select
+            If enumType Is Nothing Then Return Nothing
+            Return CType([Enum].ToObject(enumType, CInt(If(Value("TransactionType"), 0))), [Enum])
         End Get
     End Property
 
