@@ -9,6 +9,18 @@ Friend Class ExportPrivateCertificateViewModel
 
     Public Property Password As SecureString
 
+    ''' <summary>
+    ''' OK of the dialog: takes the password from the PasswordBox handed as the parameter (its
+    ''' password cannot be bound), then closes as Close does.
+    ''' </summary>
+    Public Property Accept As Commands.RelayCommand = New Commands.RelayCommand(Sub(passwordInput) AcceptPassword(passwordInput))
+
+    Private Sub AcceptPassword(passwordInput As Object)
+        Dim box As System.Windows.Controls.PasswordBox = TryCast(passwordInput, System.Windows.Controls.PasswordBox)
+        If box IsNot Nothing Then Password = box.SecurePassword
+        CloseChoice()
+    End Sub
+
     Protected Overrides ReadOnly Property FileFilter As String
         Get
             Return "PKCS #12 (*.pfx)|*.pfx|*.*|*.*"
