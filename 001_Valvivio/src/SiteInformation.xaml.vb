@@ -1106,6 +1106,7 @@ Partial Public Class SiteInformation
 
                     MessageBox.Show(CType(ResourceTools.LocalizationExtension.GetResource("SiteDeletedMessage", Nothing), String), FileAttributes.AssemblyTitle, MessageBoxButton.OK, MessageBoxImage.Information)
                     isDeleted = True
+                    CType(Application.Current.MainWindow, MainWindow).RefreshActiveMapWindow(CType(Me.DataContext, SiteViewModel).Site)
 
                     ' The data context is cleared before GoBack so that ConfirmExit returns
                     ' True at once with no prompt. The Navigating handler then lets the
