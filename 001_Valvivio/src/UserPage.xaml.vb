@@ -203,6 +203,13 @@ Partial Public Class UserPage
         window.ShowDialog()
     End Sub
 
+    Private Sub DomainUserSearch_Click(sender As Object, e As RoutedEventArgs) Handles DomainUserSearch.Click
+        Dim search As New ADSearch(_principal.IdentityType)
+        search.DataContext = _principal
+        Dim window As New ValvivioDialogWindow With {.Content = search}
+        window.ShowDialog()
+    End Sub
+
     Private Sub DeletePhotoButton_Click(sender As Object, e As RoutedEventArgs) Handles DeletePhotoButton.Click
         If _principal.Photo IsNot Nothing Then
             Try
