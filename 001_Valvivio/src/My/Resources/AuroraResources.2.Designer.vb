@@ -159,9 +159,9 @@ Namespace My.Resources
             End Get
         End Property
 
-        Public Shared ReadOnly Property credentialsL() As String
+        Public Shared ReadOnly Property CredentialsL() As String
             Get
-                Return ResourceManager.GetString("credentialsL", resourceCulture)
+                Return ResourceManager.GetString("CredentialsL", resourceCulture)
             End Get
         End Property
 
