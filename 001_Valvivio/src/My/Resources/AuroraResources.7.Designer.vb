@@ -369,7 +369,7 @@ Namespace My.Resources
         End Property
 
         '''<summary>
-        '''  Looks up a localized string similar to Showing Transactions.
+        '''  Looks up a localized string similar to Showing {0} Transactions.
         '''</summary>
         Public Shared ReadOnly Property ShowingTransactions() As String
             Get
@@ -751,7 +751,7 @@ Namespace My.Resources
         End Property
 
         '''<summary>
-        '''  Looks up a localized string similar to Site Search.
+        '''  Looks up a localized string similar to Site Search: {0}.
         '''</summary>
         Public Shared ReadOnly Property SiteSearch() As String
             Get
