@@ -19,7 +19,7 @@ Partial Public Class TransactionReportPage
     Private Sub SelectAllAccessDeniedTransactions()
         'For Access Denied Transaction types
         TransactionGridView.SelectedItems.Add(TransactionTypes.Find(Function(x) x.EnumValue = Enums.TransactionType.ReaderDisabledAfterFailedAttempts))
-        TransactionGridView.SelectedItems.Add(TransactionTypes.Find(Function(x) x.EnumValue = Enums.TransactionType.InvalidTimeOfDay))
+        TransactionGridView.SelectedItems.Add(TransactionTypes.Find(Function(x) x.EnumValue = Enums.TransactionType.AccessDeniedTimeZoneViolation))
         TransactionGridView.SelectedItems.Add(TransactionTypes.Find(Function(x) x.EnumValue = Enums.TransactionType.InvalidLevel))
         TransactionGridView.SelectedItems.Add(TransactionTypes.Find(Function(x) x.EnumValue = Enums.TransactionType.AccessDeniedContingencyLockdown))
         TransactionGridView.SelectedItems.Add(TransactionTypes.Find(Function(x) x.EnumValue = Enums.TransactionType.AccessDeniedLockdown))
@@ -34,7 +34,7 @@ Partial Public Class TransactionReportPage
         TransactionGridView.SelectedItems.Add(TransactionTypes.Find(Function(x) x.EnumValue = Enums.TransactionType.LogonInvalidOperatorCode))
         TransactionGridView.SelectedItems.Add(TransactionTypes.Find(Function(x) x.EnumValue = Enums.TransactionType.LogonFailureDurressPinEntered))
         TransactionGridView.SelectedItems.Add(TransactionTypes.Find(Function(x) x.EnumValue = Enums.TransactionType.AccessDeniedEscortRequired))
-        TransactionGridView.SelectedItems.Add(TransactionTypes.Find(Function(x) x.EnumValue = Enums.TransactionType.AntiPassBackViolation))
+        TransactionGridView.SelectedItems.Add(TransactionTypes.Find(Function(x) x.EnumValue = Enums.TransactionType.AccessDeniedAntipassback))
         TransactionGridView.SelectedItems.Add(TransactionTypes.Find(Function(x) x.EnumValue = Enums.TransactionType.AccessDeniedAfterRequestToExitHasPreviouslyBeenImplemented))
         TransactionGridView.SelectedItems.Add(TransactionTypes.Find(Function(x) x.EnumValue = Enums.TransactionType.AccessDeniedDoorInterlockActive))
         TransactionGridView.SelectedItems.Add(TransactionTypes.Find(Function(x) x.EnumValue = Enums.TransactionType.InvalidReaderMode))

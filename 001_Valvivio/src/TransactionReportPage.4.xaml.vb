@@ -109,7 +109,7 @@ Partial Public Class TransactionReportPage
                 ' door traffic as well as violations.
                 Case Enums.TransactionReportQuickAction.SelectAllDoorViolations
                     TransactionGridView.SelectedItems.Add(TransactionTypes.Find(Function(x) x.EnumValue = Valvivio.Enums.TransactionType.DoorForced))
-                    TransactionGridView.SelectedItems.Add(TransactionTypes.Find(Function(x) x.EnumValue = Valvivio.Enums.TransactionType.DoorHeldViolation))
+                    TransactionGridView.SelectedItems.Add(TransactionTypes.Find(Function(x) x.EnumValue = Valvivio.Enums.TransactionType.DoorHeldOpen))
                     TransactionGridView.SelectedItems.Add(TransactionTypes.Find(Function(x) x.EnumValue = Valvivio.Enums.TransactionType.DoorUnlocked))
                     TransactionGridView.SelectedItems.Add(TransactionTypes.Find(Function(x) x.EnumValue = Valvivio.Enums.TransactionType.DoorLocked))
                     TransactionGridView.SelectedItems.Add(TransactionTypes.Find(Function(x) x.EnumValue = Valvivio.Enums.TransactionType.DoorHeldRestored))

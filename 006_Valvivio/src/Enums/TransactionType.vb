@@ -728,7 +728,6 @@ Public Enum TransactionType
     ''' administrative, CCTV and door groups).
     ''' </summary>
     ReaderDisabledAfterFailedAttempts = 551
-    InvalidTimeOfDay = 552
     InvalidLevel = 553
     AccessDeniedContingencyLockdown = 554
     AccessDeniedLockdown = 555
@@ -743,7 +742,6 @@ Public Enum TransactionType
     LogonInvalidOperatorCode = 564
     LogonFailureDurressPinEntered = 565
     AccessDeniedEscortRequired = 566
-    AntiPassBackViolation = 567
     AccessDeniedAfterRequestToExitHasPreviouslyBeenImplemented = 568
     AccessDeniedDoorInterlockActive = 569
     InvalidReaderMode = 570
@@ -821,7 +819,6 @@ Public Enum TransactionType
     CCTVConnect = 642
     CCTVDisconnect = 643
     DoorForced = 644
-    DoorHeldViolation = 645
     DoorUnlocked = 646
     DoorLocked = 647
     DoorHeldRestored = 648
