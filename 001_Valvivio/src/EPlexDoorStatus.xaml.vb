@@ -91,8 +91,8 @@ Partial Public Class EPlexDoorStatus
             ToggleDeviceMenuItem.Visibility = Windows.Visibility.Collapsed
         End If
 
-        'Update Pulse since it uses a datatrigger
-        PulseMenuItem.GetBindingExpression(VisibilityProperty).UpdateTarget()
+        'Pulse's visibility comes from its style's DataTrigger on ArmedStatus, which holds no binding expression
+        If PulseMenuItem.GetBindingExpression(VisibilityProperty) IsNot Nothing Then PulseMenuItem.GetBindingExpression(VisibilityProperty).UpdateTarget()
     End Sub
 
 #End Region
