@@ -333,9 +333,6 @@ Imports System.Threading
     End Function
 
     ''' <summary>
-    ''' True when a credential of the given type with this number is stored.
-    ''' </summary>
-    ''' <summary>
     ''' Checks a number as entered, with its batch (facility code) apart: a number is required,
     ''' must read as a number of the type and card format, and a batch needs a format that has a
     ''' facility code. err gets the resource name of the fault and formattedNumber the number with
@@ -381,6 +378,9 @@ Imports System.Threading
         PIN = newPIN
     End Sub
 
+    ''' <summary>
+    ''' True when a credential of the given type with this number is stored.
+    ''' </summary>
     Public Shared Function Exists(ByVal type As Enums.CredentialType, ByVal number As String) As Boolean
         Return DAL.Credential.CredentialExists(Guid.Empty, FormatCredentialToRawHex(number, type))
     End Function
