@@ -1065,7 +1065,7 @@ Partial Public Class HardwareSetup
                             .Add(reverse)
                             Dim clearMaster As Button = ecuSetup.FindName("ClearMasterPanel")
                             .Add(clearMaster)
-                            Dim target As TextBox = ecuSetup.FindName("TargetCommsIPAddress")
+                            Dim target As TextBox = ecuSetup.FindName("TargetIPTextBox")
                             .Add(target)
                             Dim failureIP As TextBox = ecuSetup.FindName("FailureComsIPTextBox")
                             .Add(failureIP)

@@ -67,7 +67,7 @@ namespace Telerik.Windows.Controls
         }
     }
 
-    /// <summary>A combo box per row: ItemsSource, DisplayMemberPath and SelectedValueMemberPath, the value bound to DataMemberBinding.</summary>
+    /// <summary>A combo box per row: ItemsSource (or ItemsSourceBinding), DisplayMemberPath and SelectedValueMemberPath, the value bound to DataMemberBinding.</summary>
     public class GridViewComboBoxColumn : GridViewBoundColumnBase
     {
         public IEnumerable ItemsSource { get; set; }
@@ -80,9 +80,13 @@ namespace Telerik.Windows.Controls
         {
             if (CellTemplate != null || DataMemberBinding == null) return base.GenerateElement(cell, dataItem);
             var box = new RadComboBox { ItemsSource = ItemsSource, DisplayMemberPath = DisplayMemberPath, SelectedValuePath = SelectedValueMemberPath, IsEnabled = !IsReadOnly };
+            if (ItemsSourceBinding != null) BindingOperations.SetBinding(box, ItemsControl.ItemsSourceProperty, ItemsSourceBinding);
             BindingOperations.SetBinding(box, string.IsNullOrEmpty(SelectedValueMemberPath) ? Selector.SelectedItemProperty : Selector.SelectedValueProperty, DataMemberBinding);
             return box;
         }
+
+        /// <summary>The items of each row's combo box, bound against the row's item.</summary>
+        public BindingBase ItemsSourceBinding { get; set; }
     }
 
     public class RadComboBox : ComboBox { }
