@@ -281,6 +281,13 @@ Public Class ECU
             Return Me._masks
         End Get
     End Property
+
+    Protected Shared ReadOnly HasMaskEventArgs As New System.ComponentModel.PropertyChangedEventArgs("HasMask")
+    Public ReadOnly Property HasMask As Boolean
+        Get
+            Return Masks IsNot Nothing AndAlso Masks.Count > 0
+        End Get
+    End Property
 #End Region
 
 #Region " Constructors "
@@ -883,6 +890,7 @@ Public Class ECU
     End Sub
 
     Private Sub MaskCollectionHasChanged(ByVal sender As Object, ByVal e As Collections.Specialized.NotifyCollectionChangedEventArgs)
+        OnPropertyChanged(HasMaskEventArgs)
         If Not Me.IsRefreshing Then
             Me._wasModified = True
             RaiseEvent ItemChanged(Me)
