@@ -302,6 +302,16 @@ Public Class AppSettings
         End Set
     End Property
 
+    ''' <summary>
+    ''' The values AutoClearDays accepts, each as Value and the text shown for it (Display): 0 is
+    ''' off, shown as the Disabled text; 2 to 7 are days.
+    ''' </summary>
+    Public ReadOnly Property AutoClearDaysList As IEnumerable
+        Get
+            Return {0, 2, 3, 4, 5, 6, 7}.Select(Function(days) New With {Key .Value = days, Key .Display = If(days = 0, Utils.GetEnumResource(DateRange.Disabled), days.ToString())}).ToList()
+        End Get
+    End Property
+
     Public Property AutoClearAll() As Boolean
         Get
             Return _row("AutoClearAll")
