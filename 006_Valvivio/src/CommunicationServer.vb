@@ -50,6 +50,34 @@ Public Class CommunicationServer
     End Property
 
     ''' <summary>
+    ''' The key length in bits, chosen as the encryption type; the key has a quarter as many hex digits.
+    ''' </summary>
+    Public Property EncryptionLength As Integer?
+        Get
+            Return If(IsDBNull(_row("EncryptionLength")), CType(Nothing, Integer?), CInt(_row("EncryptionLength")))
+        End Get
+        Set(value As Integer?)
+            _propertyHistory.Add("EncryptionLength", EncryptionLength, Me)
+            _row("EncryptionLength") = If(value.HasValue, CObj(value.Value), DBNull.Value)
+            OnPropertyChanged(New PropertyChangedEventArgs("EncryptionLength"))
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The key in hex digits, typed or made by GenerateEncryptionKey.
+    ''' </summary>
+    Public Property EncryptionKey As String
+        Get
+            Return If(IsDBNull(_row("EncryptionKey")), String.Empty, CStr(_row("EncryptionKey")))
+        End Get
+        Set(value As String)
+            _propertyHistory.Add("EncryptionKey", EncryptionKey, Me)
+            _row("EncryptionKey") = value
+            OnPropertyChanged(New PropertyChangedEventArgs("EncryptionKey"))
+        End Set
+    End Property
+
+    ''' <summary>
     ''' Fills EncryptionKey with a new random key of EncryptionLength bits, in hex (a 256-bit key has
     ''' 64 digits; the column holds 64). The comms server reads both columns.
     ''' </summary>
