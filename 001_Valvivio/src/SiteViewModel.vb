@@ -199,6 +199,34 @@ Class SiteViewModel
 		End Get
 	End Property
 
+	''' <summary>
+	''' The master holidays a site holiday can be added from, and the holiday roles the holiday
+	''' page re-reads (SiteHolidayList checks the same roles).
+	''' </summary>
+	Public ReadOnly Property MasterHolidays As MasterHolidayList
+		Get
+			Return ApplicationSettings.MasterHolidays
+		End Get
+	End Property
+
+	Public ReadOnly Property CanAddHolidays As Boolean
+		Get
+			Return Threading.Thread.CurrentPrincipal.IsInRole("Add-Holidays")
+		End Get
+	End Property
+
+	Public ReadOnly Property CanEditHolidays As Boolean
+		Get
+			Return Threading.Thread.CurrentPrincipal.IsInRole("Edit-Holidays")
+		End Get
+	End Property
+
+	Public ReadOnly Property CanDeleteHolidays As Boolean
+		Get
+			Return Threading.Thread.CurrentPrincipal.IsInRole("Delete-Holidays")
+		End Get
+	End Property
+
 	Public ReadOnly Property SiteUsers As MTObservableCollection(Of ValvivioPrincipal)
 		Get
 			loadSiteUsers()
