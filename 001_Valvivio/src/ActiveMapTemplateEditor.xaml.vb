@@ -360,8 +360,8 @@ Public Class ActiveMapTemplateEditor : Inherits Page
     End Sub
 
     ''' <summary>
-    ''' Used by both the Outputs and IOCB Outputs lists. It accepts only ACUs with at least one IOCB
-    ''' output and rejects any other item.
+    ''' Used by the IOCB Outputs list (Outputs uses FilteredACUsWithOutputsCVS_Filter). It accepts
+    ''' only ACUs with at least one IOCB output and rejects any other item.
     ''' </summary>
     Private Sub FilteredACUsWithIOCBOutputsCVS_Filter(sender As Object, e As FilterEventArgs)
         Dim acuItem = TryCast(e.Item, ACU)
