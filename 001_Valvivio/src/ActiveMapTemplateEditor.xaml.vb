@@ -350,7 +350,7 @@ Public Class ActiveMapTemplateEditor : Inherits Page
     End Sub
 
     Private Sub EPlexWirelessCVS_Filter(sender As Object, e As FilterEventArgs)
-        Dim door = TryCast(sender, EPlexDoor)
+        Dim door = TryCast(e.Item, EPlexDoor)
 
         If door IsNot Nothing AndAlso door.IsWireless Then
             e.Accepted = True

@@ -187,6 +187,15 @@ Class SiteViewModel
 		End Get
 	End Property
 
+	''' <summary>
+	''' Gets the EPlex doors assigned to the site's door groups.
+	''' </summary>
+	Public ReadOnly Property EPlexDoors As IEnumerable(Of EPlexDoor)
+		Get
+			Return If((_site IsNot Nothing), _site.DoorGroups.Where(Function(dg) dg.AssignedDoors IsNot Nothing).SelectMany(Function(dg) dg.AssignedDoors).ToList, Nothing)
+		End Get
+	End Property
+
 	Public ReadOnly Property VideoDevices As VideoDeviceList
 		Get
 			Return If((_site IsNot Nothing), Me.Site.VideoDevices, Nothing)
