@@ -188,6 +188,15 @@ Class SiteViewModel
 	End Property
 
 	''' <summary>
+	''' Gets the site ECU collection.
+	''' </summary>
+	Public ReadOnly Property ECUs As IEnumerable(Of ECU)
+		Get
+			Return If((_site IsNot Nothing), _site.Panels.OfType(Of ECU)().ToList, Nothing)
+		End Get
+	End Property
+
+	''' <summary>
 	''' Gets the EPlex doors assigned to the site's door groups.
 	''' </summary>
 	Public ReadOnly Property EPlexDoors As IEnumerable(Of EPlexDoor)
