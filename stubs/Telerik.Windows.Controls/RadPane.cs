@@ -4,6 +4,7 @@
 // holds it.
 using System.Windows;
 using System.Windows.Controls;
+using System.Windows.Data;
 
 namespace Telerik.Windows.Controls
 {
@@ -92,6 +93,35 @@ namespace Telerik.Windows.Controls
             if (panel != null) { panel.Children.Remove(this); return; }
             var content = Parent as ContentControl;
             if (content != null && content.Content == this) content.Content = null;
+        }
+
+        private static ControlTemplate captionTemplate;
+
+        /// <summary>The caption: with a TitleTemplate the pane shows its Title through it; without one, its Header.</summary>
+        public RadPane()
+        {
+            if (captionTemplate == null) captionTemplate = CreateCaptionTemplate();
+            Template = captionTemplate;
+        }
+
+        private static ControlTemplate CreateCaptionTemplate()
+        {
+            var panel = new FrameworkElementFactory(typeof(StackPanel));
+            var header = new FrameworkElementFactory(typeof(ContentPresenter), "PART_Header");
+            header.SetValue(ContentPresenter.ContentSourceProperty, "Header");
+            header.SetValue(VisibilityProperty, Visibility.Collapsed);
+            var title = new FrameworkElementFactory(typeof(ContentPresenter), "PART_Title");
+            title.SetBinding(ContentPresenter.ContentProperty, new Binding("Title") { RelativeSource = RelativeSource.TemplatedParent });
+            title.SetBinding(ContentPresenter.ContentTemplateProperty, new Binding("TitleTemplate") { RelativeSource = RelativeSource.TemplatedParent });
+            panel.AppendChild(header);
+            panel.AppendChild(title);
+            panel.AppendChild(new FrameworkElementFactory(typeof(ContentPresenter)));
+            var template = new ControlTemplate(typeof(RadPane)) { VisualTree = panel };
+            var noTitleTemplate = new Trigger { Property = TitleTemplateProperty, Value = null };
+            noTitleTemplate.Setters.Add(new Setter(VisibilityProperty, Visibility.Visible, "PART_Header"));
+            noTitleTemplate.Setters.Add(new Setter(VisibilityProperty, Visibility.Collapsed, "PART_Title"));
+            template.Triggers.Add(noTitleTemplate);
+            return template;
         }
     }
 }
