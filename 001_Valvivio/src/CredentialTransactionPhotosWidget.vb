@@ -15,6 +15,15 @@ Friend Class CredentialTransactionPhotosWidget
         CType(MyBase.Content, CredentialTransactionPhotosContent).DataContext = Me._vm
     End Sub
 
+    ''' <summary>
+    ''' WidgetDescriptor.GetWidget builds every pane with its description as the title.
+    ''' </summary>
+    Public Sub New(title As Object)
+        Me.New()
+        Me.Header = title
+        Me.Title.Title = title
+    End Sub
+
     Private _vm As CredentialTransactionPhotosViewModel
 
 End Class

@@ -15,6 +15,15 @@ Friend Class EPlexOperationWidget
         CType(MyBase.Content, EPlexOperationContent).DataContext = Me._vm
     End Sub
 
+    ''' <summary>
+    ''' WidgetDescriptor.GetWidget builds every pane with its description as the title.
+    ''' </summary>
+    Public Sub New(title As Object)
+        Me.New()
+        Me.Header = title
+        Me.Title.Title = title
+    End Sub
+
     Private _vm As EPlexOperationViewModel
 
 End Class

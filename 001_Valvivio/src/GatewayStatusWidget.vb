@@ -16,6 +16,15 @@ Friend Class GatewayStatusWidget
         Next
     End Sub
 
+    ''' <summary>
+    ''' WidgetDescriptor.GetWidget builds every pane with its description as the title.
+    ''' </summary>
+    Public Sub New(title As Object)
+        Me.New()
+        Me.Header = title
+        Me.Title.Title = title
+    End Sub
+
 End Class
 
 ''' <summary>
