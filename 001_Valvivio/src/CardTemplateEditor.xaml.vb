@@ -8,7 +8,14 @@ Public Class CardTemplateEditor
     Private ReadOnly _editedTemplates As New ObjectModel.ObservableCollection(Of CardTemplate)
 
     Private Sub CardTemplateEditor_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        ' The tool buttons reach the designer through this shared view model.
+        CType(FindResource("editorVM"), TemplateEditorViewModel).Template = Designer
         Refresh()
+    End Sub
+
+    ' The designer shows the selected template; Load asks about the previous one's unsaved changes.
+    Private Sub Templates_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles Templates.SelectionChanged
+        Designer.Load(TryCast(Templates.SelectedItem, CardTemplate))
     End Sub
 
     Public Sub Refresh()
@@ -22,6 +29,7 @@ Public Class CardTemplateEditor
     End Sub
 
     Public Function Save() As Boolean
+        If Designer.ChangesWereMade AndAlso Not Designer.Save() Then Return False
         Try
             For Each item In _editedTemplates.Where(Function(t) t.WasModified).ToList()
                 item.Save()
@@ -37,11 +45,12 @@ Public Class CardTemplateEditor
 
     Public Function ConfirmExit() As Boolean
         Dim modified As List(Of CardTemplate) = _editedTemplates.Where(Function(t) t.WasModified).ToList()
-        If modified.Count = 0 Then Return True
+        If modified.Count = 0 AndAlso Not Designer.ChangesWereMade Then Return True
         Select Case MessageBox.Show(ResourceTools.GetResource("SaveChangesQuestion"), ResourceTools.GetResource("ConfirmExit"), MessageBoxButton.YesNoCancel, MessageBoxImage.Exclamation)
             Case MessageBoxResult.Yes
                 Return Save()
             Case MessageBoxResult.No
+                If Designer.ChangesWereMade Then Designer.RejectChanges()
                 For Each item In modified
                     item.RejectChanges()
                 Next
