@@ -18,6 +18,12 @@ Public Class CardTemplateEditor
         Designer.Load(TryCast(Templates.SelectedItem, CardTemplate))
     End Sub
 
+    ' The designer's own Delete unloads the template it deleted (CardTemplate Nothing while a row is
+    ' still selected); the list drops that row, as DeleteButton_Click does.
+    Private Sub Designer_PropertyChanged(sender As Object, e As ComponentModel.PropertyChangedEventArgs) Handles Designer.PropertyChanged
+        If e.PropertyName = "CardTemplateVisibility" AndAlso Designer.CardTemplate Is Nothing AndAlso Templates.SelectedItem IsNot Nothing Then _editedTemplates.Remove(CType(Templates.SelectedItem, CardTemplate))
+    End Sub
+
     Public Sub Refresh()
         ApplicationSettings.GlobalCardTemplates.Refresh(True)
         Dim unsaved As List(Of CardTemplate) = _editedTemplates.Where(Function(t) t.IsNew).ToList()
