@@ -8,7 +8,20 @@ Public Class CardTemplateEditor
     Private ReadOnly _editedTemplates As New ObjectModel.ObservableCollection(Of CardTemplate)
 
     Private Sub CardTemplateEditor_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        ' The tool buttons reach the designer through this shared view model.
+        CType(FindResource("editorVM"), TemplateEditorViewModel).Template = Designer
         Refresh()
+    End Sub
+
+    ' The designer shows the selected template; Load asks about the previous one's unsaved changes.
+    Private Sub Templates_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles Templates.SelectionChanged
+        Designer.Load(TryCast(Templates.SelectedItem, CardTemplate))
+    End Sub
+
+    ' The designer's own Delete unloads the template it deleted (CardTemplate Nothing while a row is
+    ' still selected); the list drops that row, as DeleteButton_Click does.
+    Private Sub Designer_PropertyChanged(sender As Object, e As ComponentModel.PropertyChangedEventArgs) Handles Designer.PropertyChanged
+        If e.PropertyName = "CardTemplateVisibility" AndAlso Designer.CardTemplate Is Nothing AndAlso Templates.SelectedItem IsNot Nothing Then _editedTemplates.Remove(CType(Templates.SelectedItem, CardTemplate))
     End Sub
 
     Public Sub Refresh()
@@ -22,6 +35,7 @@ Public Class CardTemplateEditor
     End Sub
 
     Public Function Save() As Boolean
+        If Designer.ChangesWereMade AndAlso Not Designer.Save() Then Return False
         Try
             For Each item In _editedTemplates.Where(Function(t) t.WasModified).ToList()
                 item.Save()
@@ -37,11 +51,12 @@ Public Class CardTemplateEditor
 
     Public Function ConfirmExit() As Boolean
         Dim modified As List(Of CardTemplate) = _editedTemplates.Where(Function(t) t.WasModified).ToList()
-        If modified.Count = 0 Then Return True
+        If modified.Count = 0 AndAlso Not Designer.ChangesWereMade Then Return True
         Select Case MessageBox.Show(ResourceTools.GetResource("SaveChangesQuestion"), ResourceTools.GetResource("ConfirmExit"), MessageBoxButton.YesNoCancel, MessageBoxImage.Exclamation)
             Case MessageBoxResult.Yes
                 Return Save()
             Case MessageBoxResult.No
+                If Designer.ChangesWereMade Then Designer.RejectChanges()
                 For Each item In modified
                     item.RejectChanges()
                 Next
