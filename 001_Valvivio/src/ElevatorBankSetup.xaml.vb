@@ -60,6 +60,15 @@ Public Class ElevatorBankSetup
 
     End Sub
 
+    ''' <summary>
+    ''' Shows the details of the ECU chosen in the list. No selection leaves the previous details shown.
+    ''' </summary>
+    Private Sub ElevatorPanelsListing_SelectionChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs) Handles ElevatorPanelsListing.SelectionChanged
+        If SelectedECU IsNot Nothing Then
+            Me.UnitDetails.DataContext = SelectedECU
+        End If
+    End Sub
+
 
     Private Sub ElevatorBankSetup_DataContextChanged(ByVal sender As Object, ByVal e As System.Windows.DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
         Dim currentBank As Bank = TryCast(Me.DataContext, Bank)
