@@ -69,7 +69,7 @@ Partial Public Class BestDoorAccessReport
                     ' When every row is selected, the ID list is left empty rather than filled.
                     ' Example: 5 rows, 5 selected, so the list has 0 IDs.
                     If BestDoorGridView.SelectedItems.Count <> ReportBestDoorNumber Then
-                        For Each SelectedItem As DataRow In BestDoorGridView.SelectedItems
+                        For Each SelectedItem As DataRowView In BestDoorGridView.SelectedItems
                             SelectedDoorIDs.Add(CType(SelectedItem("ID"), Guid))
                         Next
                     End If

@@ -130,8 +130,8 @@ Public Class BestGuestDoorAccessReport
             ' Create Selected Data Table.
             Dim ReportDataTable As DataTable = BestDoorDataTable.Clone
 
-            For Each SelectedBestDoorRow As DataRow In BestDoorGridView.SelectedItems
-                ReportDataTable.ImportRow(SelectedBestDoorRow)
+            For Each SelectedBestDoorRow As DataRowView In BestDoorGridView.SelectedItems
+                ReportDataTable.ImportRow(SelectedBestDoorRow.Row)
             Next
 
             ' Create Report ViewerWindow.

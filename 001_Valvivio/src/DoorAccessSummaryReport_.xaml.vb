@@ -196,7 +196,7 @@ Partial Public Class DoorAccessSummaryReport
             Next
 
             Dim readers As New List(Of Guid)
-            For Each row As DataRow In ReaderGridView.SelectedItems
+            For Each row As DataRowView In ReaderGridView.SelectedItems
                 readers.Add(row("ID"))
             Next
 

@@ -47,8 +47,8 @@ Public Class EPlexBatteryLevelReport
             If EPlexGridView.SelectedItems.Count = EPlexGridView.Items.Count Then
                 allDoorsChecked = True
             Else
-                ' Grid rows are DataRows whose "ID" column must hold a Guid, or the cast throws.
-                For Each selectedDoor As DataRow In EPlexGridView.SelectedItems
+                ' Grid rows are DataRowViews whose "ID" column must hold a Guid, or the cast throws.
+                For Each selectedDoor As DataRowView In EPlexGridView.SelectedItems
                     DoorIDList.Add(CType(selectedDoor("ID"), Guid))
                 Next
             End If

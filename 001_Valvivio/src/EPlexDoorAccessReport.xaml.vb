@@ -58,7 +58,7 @@ Public Class EPlexDoorAccessReport
                 SelectAll = True
             Else
                 'select guids
-                For Each Item As DataRow In EPlexGridView.SelectedItems
+                For Each Item As DataRowView In EPlexGridView.SelectedItems
                     ' Each selected row contributes its ID column as a Guid.
                     SelectedEntities.Add(Item("ID"))
                 Next

@@ -264,7 +264,7 @@ Partial Public Class TransactionReportPage
         If CurrentReport.CredentialFilters Is Nothing Then Exit Sub
         If UpdatingCredentials = True Then Exit Sub
 
-        Dim ToCheck As DataRow
+        Dim ToCheck As DataRowView
         Dim FilterCheck As TransactionReportFilter
 
         For Each ToCheck In e.RemovedItems
@@ -396,7 +396,7 @@ Partial Public Class TransactionReportPage
         If CurrentReport.DeviceFilters Is Nothing Then Exit Sub
         If UpdatingPanels = True Then Exit Sub
 
-        Dim ToCheck As DataRow
+        Dim ToCheck As DataRowView
         Dim FilterCheck As TransactionReportFilter
 
         For Each ToCheck In e.RemovedItems
@@ -428,7 +428,7 @@ Partial Public Class TransactionReportPage
         If CurrentReport.DeviceFilters.Count > 0 Then
 
             If PanelGridView.Items.Count > 0 Then
-                For Each record As DataRow In PanelGridView.Items
+                For Each record As DataRowView In PanelGridView.Items
 
                     Dim RecordID = CType(record("ID"), Guid)
                     Dim FilterIndex As Integer = CurrentReport.DeviceFilters.ToList.FindIndex(Function(f) f.Filter_ID = RecordID)
@@ -456,7 +456,7 @@ Partial Public Class TransactionReportPage
         If CurrentReport.DeviceFilters Is Nothing Then Exit Sub
         If UpdatingDoors = True Then Exit Sub
 
-        Dim ToCheck As DataRow
+        Dim ToCheck As DataRowView
         Dim FilterCheck, FilterCheck1 As TransactionReportFilter
 
         ' Removing a door also removes the filters of every reader that DoorReaders lists under
@@ -518,7 +518,7 @@ Partial Public Class TransactionReportPage
 
             If DoorGridView.Items.Count > 0 Then
 
-                For Each record As DataRow In DoorGridView.Items
+                For Each record As DataRowView In DoorGridView.Items
                     Dim RecordID = CType(record("ID"), Guid)
                     Dim FilterIndex As Integer = CurrentReport.DeviceFilters.ToList.FindIndex(Function(f) f.Filter_ID = RecordID)
 
@@ -555,7 +555,7 @@ Partial Public Class TransactionReportPage
         If CurrentReport.DeviceFilters Is Nothing Then Exit Sub
         If UpdatingEPlexDoors = True Then Exit Sub
 
-        Dim ToCheck As DataRow
+        Dim ToCheck As DataRowView
         Dim FilterCheck As TransactionReportFilter
 
         For Each ToCheck In e.RemovedItems

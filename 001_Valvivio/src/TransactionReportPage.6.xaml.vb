@@ -27,7 +27,7 @@ Partial Public Class TransactionReportPage
         EPlexDoorGridView.UnselectAll()
         ' With no filters, or no rows, the list is just left with nothing selected.
         If CurrentReport.DeviceFilters.Count > 0 AndAlso EPlexDoorGridView.Items.Count > 0 Then
-            For Each ePlexDoor As DataRow In EPlexDoorGridView.Items
+            For Each ePlexDoor As DataRowView In EPlexDoorGridView.Items
                 ' The ID column must hold a Guid. DBNull or any other type makes this cast throw.
                 Dim ID = CType(ePlexDoor.Item("ID"), Guid)
 
@@ -67,7 +67,7 @@ Partial Public Class TransactionReportPage
         If UpdatingBestDoors Then Exit Sub
 
         ' Removals run before additions. An ID found in both ends up with a filter.
-        For Each bestDoor As DataRow In e.RemovedItems
+        For Each bestDoor As DataRowView In e.RemovedItems
             Dim id = CType(bestDoor.Item("ID"), Guid)
             ' Find returns the first match only. If two filters share this Value, one is still
             ' left after the removal.
@@ -78,7 +78,7 @@ Partial Public Class TransactionReportPage
             End If
         Next
 
-        For Each bestDoor As DataRow In e.AddedItems
+        For Each bestDoor As DataRowView In e.AddedItems
             Dim id = CType(bestDoor.Item("ID"), Guid)
             ' The check stops a second filter being made for an ID that already has one, for
             ' example when a row is selected again.
@@ -98,7 +98,7 @@ Partial Public Class TransactionReportPage
 
         BestDoorGridView.UnselectAll()
         If CurrentReport.DeviceFilters.Count > 0 AndAlso BestDoorGridView.Items.Count > 0 Then
-            For Each bestDoor As DataRow In BestDoorGridView.Items
+            For Each bestDoor As DataRowView In BestDoorGridView.Items
                 Dim ID = CType(bestDoor.Item("ID"), Guid)
 
                 Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = ID)
@@ -121,7 +121,7 @@ Partial Public Class TransactionReportPage
         If CurrentReport.DeviceFilters Is Nothing Then Exit Sub
         If UpdatingAuxiliaryOutputs Then Exit Sub
 
-        For Each inputs As DataRow In e.RemovedItems
+        For Each inputs As DataRowView In e.RemovedItems
             Dim id = CType(inputs.Item("ID"), Guid)
             Dim filter = CurrentReport.DeviceFilters.ToList.Find(Function(x) x.Filter_ID = id)
 
@@ -130,7 +130,7 @@ Partial Public Class TransactionReportPage
             End If
         Next
 
-        For Each inputs As DataRow In e.AddedItems
+        For Each inputs As DataRowView In e.AddedItems
             Dim id = CType(inputs.Item("ID"), Guid)
             Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = id)
 
@@ -151,7 +151,7 @@ Partial Public Class TransactionReportPage
 
         AuxiliaryOutputGridView.UnselectAll()
         If CurrentReport.DeviceFilters.Count > 0 AndAlso AuxiliaryOutputGridView.Items.Count > 0 Then
-            For Each auxiliaryOutput As DataRow In AuxiliaryOutputGridView.Items
+            For Each auxiliaryOutput As DataRowView In AuxiliaryOutputGridView.Items
                 Dim ID = CType(auxiliaryOutput.Item("ID"), Guid)
 
                 Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = ID)
@@ -174,7 +174,7 @@ Partial Public Class TransactionReportPage
         If CurrentReport.DeviceFilters Is Nothing Then Exit Sub
         If UpdatingInputs Then Exit Sub
 
-        For Each inputs As DataRow In e.RemovedItems
+        For Each inputs As DataRowView In e.RemovedItems
             Dim id = CType(inputs.Item("ID"), Guid)
             Dim filter = CurrentReport.DeviceFilters.ToList.Find(Function(x) x.Filter_ID = id)
 
@@ -183,7 +183,7 @@ Partial Public Class TransactionReportPage
             End If
         Next
 
-        For Each inputs As DataRow In e.AddedItems
+        For Each inputs As DataRowView In e.AddedItems
             Dim id = CType(inputs.Item("ID"), Guid)
             Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = id)
 
@@ -202,7 +202,7 @@ Partial Public Class TransactionReportPage
         ' As with the other lists, a filter created from any list can select an input row if its
         ' Value equals the row's ID.
         If CurrentReport.DeviceFilters.Count > 0 AndAlso InputGridView.Items.Count > 0 Then
-            For Each inputs As DataRow In InputGridView.Items
+            For Each inputs As DataRowView In InputGridView.Items
                 Dim ID = CType(inputs.Item("ID"), Guid)
 
                 Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = ID)
@@ -225,7 +225,7 @@ Partial Public Class TransactionReportPage
         If CurrentReport.DeviceFilters Is Nothing Then Exit Sub
         If UpdatingIOCBs Then Exit Sub
 
-        For Each IOCB As DataRow In e.RemovedItems
+        For Each IOCB As DataRowView In e.RemovedItems
             Dim id = CType(IOCB.Item("ID"), Guid)
             Dim filter = CurrentReport.DeviceFilters.ToList.Find(Function(x) x.Filter_ID = id)
 
@@ -234,7 +234,7 @@ Partial Public Class TransactionReportPage
             End If
         Next
 
-        For Each IOCB As DataRow In e.AddedItems
+        For Each IOCB As DataRowView In e.AddedItems
             Dim id = CType(IOCB.Item("ID"), Guid)
             Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = id)
 
@@ -251,7 +251,7 @@ Partial Public Class TransactionReportPage
 
         IOCBGridView.UnselectAll()
         If CurrentReport.DeviceFilters.Count > 0 AndAlso IOCBGridView.Items.Count > 0 Then
-            For Each IOCB As DataRow In IOCBGridView.Items
+            For Each IOCB As DataRowView In IOCBGridView.Items
                 Dim ID = CType(IOCB.Item("ID"), Guid)
 
                 Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = ID)
@@ -275,7 +275,7 @@ Partial Public Class TransactionReportPage
         If CurrentReport.DeviceFilters Is Nothing Then Exit Sub
         If UpdatingFloors Then Exit Sub
 
-        For Each Floor As DataRow In e.RemovedItems
+        For Each Floor As DataRowView In e.RemovedItems
             Dim id = CType(Floor.Item("ID"), Guid)
             Dim filter = CurrentReport.DeviceFilters.ToList.Find(Function(x) x.Filter_ID = id)
 
@@ -284,7 +284,7 @@ Partial Public Class TransactionReportPage
             End If
         Next
 
-        For Each Floor As DataRow In e.AddedItems
+        For Each Floor As DataRowView In e.AddedItems
             Dim id = CType(Floor.Item("ID"), Guid)
             Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = id)
 
@@ -301,7 +301,7 @@ Partial Public Class TransactionReportPage
 
         FloorGridView.UnselectAll()
         If CurrentReport.DeviceFilters.Count > 0 AndAlso FloorGridView.Items.Count > 0 Then
-            For Each Floor As DataRow In FloorGridView.Items
+            For Each Floor As DataRowView In FloorGridView.Items
                 Dim ID = CType(Floor.Item("ID"), Guid)
 
                 Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = ID)
@@ -324,7 +324,7 @@ Partial Public Class TransactionReportPage
         If CurrentReport.DeviceFilters Is Nothing Then Exit Sub
         If UpdatingElevatorCabs Then Exit Sub
 
-        For Each ElevatorCabs As DataRow In e.RemovedItems
+        For Each ElevatorCabs As DataRowView In e.RemovedItems
             Dim id = CType(ElevatorCabs.Item("ID"), Guid)
             Dim filter = CurrentReport.DeviceFilters.ToList.Find(Function(x) x.Filter_ID = id)
 
@@ -333,7 +333,7 @@ Partial Public Class TransactionReportPage
             End If
         Next
 
-        For Each ElevatorCabs As DataRow In e.AddedItems
+        For Each ElevatorCabs As DataRowView In e.AddedItems
             Dim id = CType(ElevatorCabs.Item("ID"), Guid)
             Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = id)
 
@@ -350,7 +350,7 @@ Partial Public Class TransactionReportPage
 
         ElevatorCabsGridView.UnselectAll()
         If CurrentReport.DeviceFilters.Count > 0 AndAlso ElevatorCabsGridView.Items.Count > 0 Then
-            For Each ElevatorCabs As DataRow In ElevatorCabsGridView.Items
+            For Each ElevatorCabs As DataRowView In ElevatorCabsGridView.Items
                 Dim ID = CType(ElevatorCabs.Item("ID"), Guid)
 
                 Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = ID)
@@ -376,7 +376,7 @@ Partial Public Class TransactionReportPage
         ' remove the report's partition filters.
         If UpdatingPartitions Then Exit Sub
 
-        For Each Partition As DataRow In e.RemovedItems
+        For Each Partition As DataRowView In e.RemovedItems
             Dim id = CType(Partition.Item("ID"), Guid)
             Dim filter = CurrentReport.DeviceFilters.ToList.Find(Function(x) x.Filter_ID = id)
 
@@ -385,7 +385,7 @@ Partial Public Class TransactionReportPage
             End If
         Next
 
-        For Each Partition As DataRow In e.AddedItems
+        For Each Partition As DataRowView In e.AddedItems
             Dim id = CType(Partition.Item("ID"), Guid)
             Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = id)
 

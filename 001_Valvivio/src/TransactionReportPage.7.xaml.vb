@@ -42,7 +42,7 @@ Partial Public Class TransactionReportPage
 
         If CurrentReport.DeviceFilters.Count > 0 AndAlso PartitionGridView.Items.Count > 0 Then
 
-            For Each item As DataRow In PartitionGridView.Items
+            For Each item As DataRowView In PartitionGridView.Items
 
                 Dim id As Guid = CType(item("ID"), Guid)
 
@@ -86,7 +86,7 @@ Partial Public Class TransactionReportPage
         ' changes never add or remove filters.
         If UpdatingAreas Then Return
 
-        For Each removedItem As DataRow In e.RemovedItems
+        For Each removedItem As DataRowView In e.RemovedItems
 
             Dim id As Guid = CType(removedItem("ID"), Guid)
 
@@ -101,7 +101,7 @@ Partial Public Class TransactionReportPage
 
         Next
 
-        For Each addedItem As DataRow In e.AddedItems
+        For Each addedItem As DataRowView In e.AddedItems
 
             Dim id As Guid = CType(addedItem("ID"), Guid)
 
@@ -130,7 +130,7 @@ Partial Public Class TransactionReportPage
 
         If CurrentReport.DeviceFilters.Count > 0 AndAlso AreaGridView.Items.Count > 0 Then
 
-            For Each item As DataRow In AreaGridView.Items
+            For Each item As DataRowView In AreaGridView.Items
 
                 Dim id As Guid = CType(item("ID"), Guid)
 
@@ -168,7 +168,7 @@ Partial Public Class TransactionReportPage
 
         If UpdatingZones Then Return
 
-        For Each removedItem As DataRow In e.RemovedItems
+        For Each removedItem As DataRowView In e.RemovedItems
 
             Dim id As Guid = CType(removedItem("ID"), Guid)
 
@@ -182,7 +182,7 @@ Partial Public Class TransactionReportPage
 
         Next
 
-        For Each addedItem As DataRow In e.AddedItems
+        For Each addedItem As DataRowView In e.AddedItems
 
             Dim id As Guid = CType(addedItem("ID"), Guid)
 
@@ -207,7 +207,7 @@ Partial Public Class TransactionReportPage
 
         If CurrentReport.DeviceFilters.Count > 0 AndAlso ZoneGridView.Items.Count > 0 Then
 
-            For Each item As DataRow In ZoneGridView.Items
+            For Each item As DataRowView In ZoneGridView.Items
 
                 Dim id As Guid = CType(item("ID"), Guid)
 
@@ -244,7 +244,7 @@ Partial Public Class TransactionReportPage
 
         If UpdatingSchedules Then Return
 
-        For Each removedItem As DataRow In e.RemovedItems
+        For Each removedItem As DataRowView In e.RemovedItems
 
             Dim id As Guid = CType(removedItem("ID"), Guid)
 
@@ -258,7 +258,7 @@ Partial Public Class TransactionReportPage
 
         Next
 
-        For Each addedItem As DataRow In e.AddedItems
+        For Each addedItem As DataRowView In e.AddedItems
 
             Dim id As Guid = CType(addedItem("ID"), Guid)
 
@@ -283,7 +283,7 @@ Partial Public Class TransactionReportPage
 
         If CurrentReport.ScheduleFilters.Count > 0 AndAlso ScheduleGridView.Items.Count > 0 Then
 
-            For Each item As DataRow In ScheduleGridView.Items
+            For Each item As DataRowView In ScheduleGridView.Items
 
                 Dim id As Guid = CType(item("ID"), Guid)
 
