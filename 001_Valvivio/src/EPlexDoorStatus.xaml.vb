@@ -114,6 +114,32 @@ Partial Public Class EPlexDoorStatus
             e.CanExecute = False
         End If
     End Sub
+
+    ''' <summary>
+    ''' The toggle menu's Open item unlocks the door and its Closed item locks it; the door checks
+    ''' CanDisarm or CanArm, the roles that show the menu.
+    ''' </summary>
+    Private Sub UnlockDoor(sender As Object, e As RoutedEventArgs)
+        Try
+            CType(DataContext, IDoor).Unlock()
+        Catch ex As Security.SecurityException
+            Dim title As String = ResourceTools.LocalizationExtension.GetResource("ToggleDevice", Nothing)
+            MessageBox.Show(String.Format(ResourceTools.LocalizationExtension.GetResource("NoPermission", Nothing), title), title, MessageBoxButton.OK, MessageBoxImage.Error)
+        Catch ex As Exception
+            MessageBox.Show(ResourceTools.LocalizationExtension.GetResource("ToggleDeviceError", Nothing), ResourceTools.LocalizationExtension.GetResource("ToggleDevice", Nothing), MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+    End Sub
+
+    Private Sub LockDoor(sender As Object, e As RoutedEventArgs)
+        Try
+            CType(DataContext, IDoor).Lock()
+        Catch ex As Security.SecurityException
+            Dim title As String = ResourceTools.LocalizationExtension.GetResource("ToggleDevice", Nothing)
+            MessageBox.Show(String.Format(ResourceTools.LocalizationExtension.GetResource("NoPermission", Nothing), title), title, MessageBoxButton.OK, MessageBoxImage.Error)
+        Catch ex As Exception
+            MessageBox.Show(ResourceTools.LocalizationExtension.GetResource("ToggleDeviceError", Nothing), ResourceTools.LocalizationExtension.GetResource("ToggleDevice", Nothing), MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+    End Sub
 #End Region
 
 #Region "Pulse"
@@ -178,6 +204,36 @@ Partial Public Class EPlexDoorStatus
 
     End Sub
 
+    Private Sub UnlockUntil_SelectionChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs)
+        Dim spinner As Telerik.Windows.Controls.RadDateTimePicker = DirectCast(e.OriginalSource, Telerik.Windows.Controls.RadDateTimePicker)
+        unlockUntilValue = spinner.SelectedValue
+    End Sub
+
+    ''' <summary>
+    ''' Unlocks until the time taken from the picker. EPlexDoor.TimedUnlock takes minutes, so the
+    ''' time is given as the whole minutes from now.
+    ''' </summary>
+    Private Sub TimedUnlockCommand_Executed(sender As Object, e As ExecutedRoutedEventArgs)
+        Try
+            CType(DataContext, EPlexDoor).TimedUnlock(CInt(Math.Truncate(unlockUntilValue.Subtract(DateTime.Now).TotalMinutes)))
+            RootElementMenu.IsOpen = False
+        Catch ex As Security.SecurityException
+            Dim title As String = ResourceTools.LocalizationExtension.GetResource("TimedUnlock", Nothing)
+            MessageBox.Show(String.Format(ResourceTools.LocalizationExtension.GetResource("NoPermission", Nothing), title), title, MessageBoxButton.OK, MessageBoxImage.Error)
+        Catch ex As Exception
+            MessageBox.Show(ResourceTools.LocalizationExtension.GetResource("TimedUnlockError", Nothing), ResourceTools.LocalizationExtension.GetResource("TimedUnlock", Nothing), MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+    End Sub
+
+    Private Sub TimedUnlockCommand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
+        Dim device As TogglableDevice = TryCast(sender.DataContext, TogglableDevice)
+        If device IsNot Nothing AndAlso Not Equals(device.ArmedStatus, ArmedStatus.Unknown) AndAlso Threading.Thread.CurrentPrincipal.IsInRole("CanTimed") Then
+            e.CanExecute = True
+        Else
+            e.CanExecute = False
+        End If
+    End Sub
+
 #End Region
 
 #Region "Unload"
@@ -203,6 +259,28 @@ Partial Public Class EPlexDoorStatus
     End Sub
 
     Private Sub PageCommand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
+        Dim device As TogglableDevice = TryCast(sender.DataContext, TogglableDevice)
+        If device IsNot Nothing AndAlso Not Equals(device.ArmedStatus, ArmedStatus.Unknown) Then
+            e.CanExecute = True
+        Else
+            e.CanExecute = False
+        End If
+    End Sub
+#End Region
+
+#Region "Identify"
+    Private Sub IdentifyCommand_Executed(sender As Object, e As ExecutedRoutedEventArgs)
+        Try
+            CType(DataContext, EPlexDoor).Identify()
+        Catch ex As Security.SecurityException
+            Dim title As String = ResourceTools.LocalizationExtension.GetResource("Identify", Nothing)
+            MessageBox.Show(String.Format(ResourceTools.LocalizationExtension.GetResource("NoPermission", Nothing), title), title, MessageBoxButton.OK, MessageBoxImage.Error)
+        Catch ex As Exception
+            MessageBox.Show(ex.Message, ResourceTools.LocalizationExtension.GetResource("Identify", Nothing), MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+    End Sub
+
+    Private Sub IdentifyCommand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
         Dim device As TogglableDevice = TryCast(sender.DataContext, TogglableDevice)
         If device IsNot Nothing AndAlso Not Equals(device.ArmedStatus, ArmedStatus.Unknown) Then
             e.CanExecute = True

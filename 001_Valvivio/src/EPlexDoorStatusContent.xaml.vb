@@ -243,6 +243,53 @@ Public Class EPlexDoorStatusContent
         End If
     End Sub
 
+    ''' <summary>
+    ''' Unlocks until the time taken from the picker. EPlexDoor.TimedUnlock takes minutes, so the
+    ''' time is given as the whole minutes from now.
+    ''' </summary>
+    Private Sub TimedUnlockCommand_Executed(sender As Object, e As ExecutedRoutedEventArgs)
+        Try
+            DirectCast(e.OriginalSource.DataContext, EPlexDoor).TimedUnlock(CInt(Math.Truncate(unlockUntilValue.Subtract(DateTime.Now).TotalMinutes)))
+        Catch ex As Security.SecurityException
+            Dim action As String = GetResource("TimedUnlock", Nothing)
+            MessageBox.Show(String.Format(GetResource("NoPermission", Nothing), action), action, MessageBoxButton.OK, MessageBoxImage.Error)
+        Catch ex As Exception
+            MessageBox.Show(GetResource("CannotTimedUnlock", Nothing), GetResource("TimedUnlock", Nothing), MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+    End Sub
+
+    Private Sub TimedUnlockCommand_CanExecute(sender As System.Object, e As System.Windows.Input.CanExecuteRoutedEventArgs)
+        Dim selectedDevice As TogglableDevice = TryCast(e.OriginalSource.DataContext, TogglableDevice)
+        If selectedDevice IsNot Nothing AndAlso Not Equals(selectedDevice.ArmedStatus, ArmedStatus.Unknown) AndAlso Thread.CurrentPrincipal.IsInRole("CanTimed") Then
+            e.CanExecute = True
+        Else
+            e.CanExecute = False
+        End If
+    End Sub
+
+    Private Sub IdentifyCommand_Executed(sender As Object, e As ExecutedRoutedEventArgs)
+        Try
+            DirectCast(e.OriginalSource.DataContext, EPlexDoor).Identify()
+        Catch ex As Security.SecurityException
+            Dim action As String = GetResource("Identify", Nothing)
+            MessageBox.Show(String.Format(GetResource("NoPermission", Nothing), action), action, MessageBoxButton.OK, MessageBoxImage.Error)
+        Catch ex As Exception
+            MessageBox.Show(ex.Message, GetResource("Identify", Nothing), MessageBoxButton.OK, MessageBoxImage.Error)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' No role check here, as with Page; EPlexDoor.Identify checks none.
+    ''' </summary>
+    Private Sub IdentifyCommand_CanExecute(sender As System.Object, e As System.Windows.Input.CanExecuteRoutedEventArgs)
+        Dim selectedDevice As TogglableDevice = TryCast(e.OriginalSource.DataContext, TogglableDevice)
+        If selectedDevice IsNot Nothing AndAlso Not Equals(selectedDevice.ArmedStatus, ArmedStatus.Unknown) Then
+            e.CanExecute = True
+        Else
+            e.CanExecute = False
+        End If
+    End Sub
+
     Private Sub PageCommand_Executed(sender As Object, e As ExecutedRoutedEventArgs)
         Try
             DirectCast(e.OriginalSource.DataContext, EPlexDoor).Page()

@@ -248,6 +248,14 @@ Public Class OnlineTransactionsContent
                                         .Mode = BindingMode.TwoWay
                                      })
 
+        ' The photo setting is saved and restored through the view model as the column order is.
+        BindingOperations.SetBinding(ShowPhotosCheckBox, CheckBox.IsCheckedProperty,
+                                     New Binding() With {
+                                        .Path = New PropertyPath("ShowPhoto"),
+                                        .Source = TransactionGridView.DataContext,
+                                        .Mode = BindingMode.TwoWay
+                                     })
+
     End Sub
 End Class
 

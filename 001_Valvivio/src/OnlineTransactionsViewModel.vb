@@ -22,7 +22,7 @@ Friend Class OnlineTransactionsViewModel : Implements INotifyPropertyChanged, ID
     Private _transactions As TransactionList
     Private _selectedPanel As Object
     Dim _priorityReminderTimer As Timers.Timer
-    Public Property ShowPhoto As Boolean
+    Public Property ShowPhoto As Boolean = True
     ''' <summary>
     ''' Default column positions in the grid, with the photo column first.
     ''' </summary>
