@@ -100,7 +100,7 @@ Public Class Pane
                 pane = New CameraStatusPane()
                 pane.Title = existingRadPane.Title.Title
                 CType(pane, CameraStatusPane).SelectedSite = If(existingRadPane.Title.SelectedSite Is Nothing, "", existingRadPane.Title.SelectedSite.ToString())
-                CType(pane, CameraStatusPane).SelectedVideoDevice = If(existingRadPane.Title.SelectedPanel Is Nothing, "", existingRadPane.Title.SelectedPanel.Name.ToString())
+                CType(pane, CameraStatusPane).SelectedVideoDevice = If(existingRadPane.Title.SelectedVideoDevice Is Nothing, "", existingRadPane.Title.SelectedVideoDevice.Name.ToString())
             Case GetType(InputStatusWidget)
                 pane = New InputStatusPane()
                 pane.Title = existingRadPane.Title.Title
@@ -321,9 +321,9 @@ Public Class Pane
                     Dim site As Site = principal.Sites.FirstOrDefault(Function(x) String.Equals(x.ToString(), CType(Me, CameraStatusPane).SelectedSite))
                     If site IsNot Nothing Then
                         radPane.Title.SelectedSite = site
-                        Dim panel As Panel = site.Panels.FirstOrDefault(Function(x) String.Equals(x.Name, CType(Me, CameraStatusPane).SelectedVideoDevice))
-                        If panel IsNot Nothing Then
-                            radPane.Title.SelectedPanel = panel
+                        Dim videoDevice As VideoDevice = site.VideoDevices.FirstOrDefault(Function(x) String.Equals(x.Name, CType(Me, CameraStatusPane).SelectedVideoDevice))
+                        If videoDevice IsNot Nothing Then
+                            radPane.Title.SelectedVideoDevice = videoDevice
                         End If
                     End If
                 End If
