@@ -62,6 +62,7 @@ Public Class CredentialList
         Dim credential As Credential = Create(Enums.CredentialType.BEST, cardFormat)
         credential.Number = number
         credential.AddToSite(site)
+        Return credential
     End Function
 
     ''' <summary>
