@@ -540,9 +540,9 @@ Partial Public Class SiteInformation
     End Sub
 
     ''' <summary>
-    ''' Used for the default credential type list. Only EPlex is hidden here, so EPlexPIN
-    ''' remains selectable; the other filter hides both. PIV is offered only in Symelor
-    ''' integrated mode.
+    ''' Used for the default credential type list. Only EPlex is hidden here, so PINOnly
+    ''' remains selectable; the other filter hides both. SymelorIntegratedCredential17Byte is
+    ''' offered only in Symelor integrated mode.
     ''' </summary>
     Private Sub DefaultCredentialTypeViewSource_Filter(sender As System.Object, e As System.Windows.Data.FilterEventArgs)
         'UI does not allow selecting certain credential types that are not implemented.
@@ -562,7 +562,7 @@ Partial Public Class SiteInformation
     End Sub
 
     ''' <summary>
-    ''' Same rules as the default filter, except that EPlexPIN is also hidden.
+    ''' Same rules as the default filter, except that PINOnly is also hidden.
     ''' </summary>
     Private Sub CredentialTypeViewSource_Filter(sender As System.Object, e As System.Windows.Data.FilterEventArgs)
         'UI does not allow selecting certain credential types that are not implemented.

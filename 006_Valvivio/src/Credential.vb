@@ -336,7 +336,7 @@ Imports System.Threading
     ''' Checks a number as entered, with its batch (facility code) apart: a number is required,
     ''' must read as a number of the type and card format, and a batch needs a format that has a
     ''' facility code. err gets the resource name of the fault and formattedNumber the number with
-    ''' its batch (".012-00045"). The list is empty when the number is valid.
+    ''' its batch, both trimmed and not padded (".12-45"). The list is empty when the number is valid.
     ''' </summary>
     Public Shared Function ValidateCardNumber(ByVal type As Enums.CredentialType, ByVal cardFormat As CardFormat, ByVal batch As String, ByVal number As String, ByRef err As String, ByRef formattedNumber As String) As List(Of ValidationException)
         Dim errors As New List(Of ValidationException)
