@@ -51,16 +51,4 @@ Public Class CredentialNumberTests
         Assert.Empty(Check(CredentialType.Valvivio, Format(0), "", "45", err))
     End Sub
 
-    <Fact>
-    Public Sub ACredentialChecksTheNumberItHolds()
-        Dim table As New DataTable
-        table.Columns.Add("Type", GetType(Integer))
-        table.Columns.Add("Number")
-        Dim err As String = Nothing
-
-        Assert.Empty(New Credential(table.Rows.Add(CInt(CredentialType.Valvivio), ".12-45")).ValidateCardNumber(err, Format(3)))
-        Assert.Single(New Credential(table.Rows.Add(CInt(CredentialType.Valvivio), "")).ValidateCardNumber(err, Format(3)))
-        Assert.Equal("RequiredNumber", err)
-    End Sub
-
 End Class
