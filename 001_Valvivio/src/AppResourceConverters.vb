@@ -121,21 +121,6 @@ Public Class DateTimeToTimeSpanConverter
 End Class
 
 ''' <summary>
-''' Nothing is collapsed, anything else visible.
-''' </summary>
-Public Class IsNullToVisibilityConverter
-    Implements IValueConverter
-
-    Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
-        Return If(value Is Nothing, Visibility.Collapsed, Visibility.Visible)
-    End Function
-
-    Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
-        Throw New NotImplementedException
-    End Function
-End Class
-
-''' <summary>
 ''' The picture of a DeviceStatusImage row (its Photo); no picture when the row has none.
 ''' </summary>
 Public Class DeviceStatusImageConverter
