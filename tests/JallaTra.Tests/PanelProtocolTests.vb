@@ -60,12 +60,14 @@ Public Class PanelProtocolTests
                         Do
                             Dim n = side.Receive(buf)
                             If n = 0 Then Exit Do
-                            Dim chunk = String.Concat(buf.Take(n).Select(Function(b) ChrW(b)))
-                            SyncLock got : got.Append(chunk) : End SyncLock
-                            If chunk.Contains(Chr(16) & Chr(3)) AndAlso next_ < replies.Length Then
+                            Dim all As String
+                            SyncLock got : got.Append(String.Concat(buf.Take(n).Select(Function(b) ChrW(b)))) : all = got.ToString() : End SyncLock
+                            ' The frame goes out a byte at a time, so its end (DLE ETX) is counted over all received.
+                            Dim ends As Integer = (all.Length - all.Replace(Chr(16) & Chr(3), "").Length) \ 2
+                            While next_ < Math.Min(ends, replies.Length)
                                 side.Send(Text.Encoding.ASCII.GetBytes(Chr(16) & Chr(2) & "A" & replies(next_) & "0000000" & Chr(16) & Chr(3)))
                                 next_ += 1
-                            End If
+                            End While
                         Loop
                     Catch ex As SocketException
                     End Try
