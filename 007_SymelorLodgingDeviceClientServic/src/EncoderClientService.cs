@@ -385,6 +385,8 @@ namespace Symelor.Lodging.Device.ClientService
             {
                 try
                 {
+                    response.EncoderConnectionState = DevicesManager.Instance.EncoderOnLine() && string.Equals(DevicesManager.Instance.GetMACAddress(), encoderMacAddress, StringComparison.OrdinalIgnoreCase)
+                        ? eEncoderConnectionState.Online : eEncoderConnectionState.Offline;
                     response.IsSuccessful = true;
                     Logger.Info("Get EncoderConnection State".AddMacAddress(encoderMacAddress));
                 }

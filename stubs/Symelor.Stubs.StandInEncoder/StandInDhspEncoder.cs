@@ -72,8 +72,8 @@ namespace Symelor.Stubs.StandInEncoder
 
         /// <summary>
         /// A file of key=value lines (card=present|absent, uid=hex, type=1K|4K|Mini|2KPlus|number,
-        /// answer=yes|no, removal=ms), read again before each message when
-        /// it has changed, so the encoder can be steered while it runs.
+        /// answer=yes|no, removal=ms, plugged=yes|no), read again before each message and every half
+        /// second when it has changed, so the encoder can be steered while it runs.
         /// </summary>
         public string ControlFile { get; set; }
 
@@ -372,6 +372,18 @@ namespace Symelor.Stubs.StandInEncoder
             if (settings.TryGetValue("answer", out value) && value.Length > 0)
             {
                 Answering = !IsNo(value);
+            }
+
+            if (settings.TryGetValue("plugged", out value) && value.Length > 0)
+            {
+                if (IsNo(value))
+                {
+                    StandInHidBus.Detach(this);
+                }
+                else
+                {
+                    StandInHidBus.Attach(this);
+                }
             }
 
             int number;

@@ -17,6 +17,7 @@ namespace Symelor.Stubs.StandInEncoder
     public class StandInEncoderEntryPoints : StandInHidEntryPoints
     {
         private static readonly object PlugLock = new object();
+        private static System.Threading.Timer _controlFilePoll;
 
         public StandInEncoderEntryPoints()
         {
@@ -26,6 +27,7 @@ namespace Symelor.Stubs.StandInEncoder
                 {
                     Encoder = CreateFromSettings();
                     StandInHidBus.Attach(Encoder);
+                    _controlFilePoll = new System.Threading.Timer(_ => Encoder.ApplyControlFile(), null, 500, 500);
                 }
             }
         }

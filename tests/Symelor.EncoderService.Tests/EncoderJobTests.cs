@@ -65,6 +65,10 @@ namespace Symelor.EncoderService.Tests
             var process = NextProcess();
             var result = Answer(Hub.GetEncoderConnectionState(Mac, "desk", process), process, "GetEncoderStateResult");
             Assert.True((bool)result["IsSuccessful"]);
+            Assert.Equal(1, (int)result["EncoderConnectionState"]); // Online
+            process = NextProcess();
+            result = Answer(Hub.GetEncoderConnectionState("112233445566", "desk", process), process, "GetEncoderStateResult");
+            Assert.Equal(2, (int)result["EncoderConnectionState"]); // Offline: not this service's encoder
         }
 
         [Fact]
