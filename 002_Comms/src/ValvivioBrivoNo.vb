@@ -106,9 +106,9 @@ Partial Friend Class ValvivioBrivoNo
 
     Private Sub MainThread()
         Dim databaseStatus As Boolean = False
-        ' The whole startup repeats every 60 seconds until a CommsID is known. Each retry writes
-        ' another ServerStarted log entry and status update.
-        While Not databaseStatus
+        ' The whole startup repeats every 60 seconds until a CommsID is known or the service is
+        ' stopped. Each retry writes another ServerStarted log entry and status update.
+        While Not databaseStatus AndAlso Not exitloop
             Try
                 WriteSystemLog(vbNullString, SystemTransactionType.Started, Nothing)
                 UpdateConnectionStatus(True, True)
@@ -178,6 +178,7 @@ Partial Friend Class ValvivioBrivoNo
                 Threading.Thread.Sleep(60000)
             End Try
         End While
+        If exitloop Then Exit Sub
 
         'Perform midnight sync immediately upon launching
         MidNightSync()

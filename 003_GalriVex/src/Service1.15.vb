@@ -37,9 +37,9 @@ Partial Friend Class Service1
 
         Dim ConnectionSuccess As Boolean = False
 
-        ' Setup repeats every 60 seconds until a server ID is known. Any exception in these steps
+        ' Setup repeats every 60 seconds until a server ID is known or the service is stopped. Any exception in these steps
         ' starts the whole block again.
-        While ConnectionSuccess = False
+        While ConnectionSuccess = False AndAlso Not exitloop
             'Try to Connect to Database
             Try
                 UpdateConnectionStatus(True, True)
@@ -117,6 +117,7 @@ Partial Friend Class Service1
                 Thread.Sleep(60000)
             End Try
         End While
+        If exitloop Then Exit Sub
         ' AutoReset is off because MainLoop restarts the timer itself when each tick ends.
         maintimer = New Timers.Timer(1000)
         maintimer.AutoReset = False

@@ -408,12 +408,12 @@ Partial Class ValvivioAuroraIntrusionCommunications
 
     ''' <summary>
     ''' This thread keeps retrying every 60 s until settings load and a CommunicationServers ID is
-    ''' found or created. After that it rescans panels every 5 s and starts one Process thread per
+    ''' found or created, or the service is stopped. After that it rescans panels every 5 s and starts one Process thread per
     ''' new IP.
     ''' </summary>
     Private Sub MainThread()
         Dim success = False
-        While success = False
+        While success = False AndAlso exitloop = False
             Try
                 Using newconnection As DbConnection = DAL.Common.GetNewConnection
                     Using newcommand As DbCommand = DAL.Common.GetNewCommand("SELECT DSCDelay FROM ApplicationSettings", newconnection)
@@ -478,7 +478,7 @@ Partial Class ValvivioAuroraIntrusionCommunications
 
         End While
 
-        exitloop = False
+        If exitloop Then Exit Sub
         ' The main thread needs its own adapter, because the field initializer may have run on
         ' another thread.
         adapter = DAL.Common.GetNewDataAdapter()
