@@ -238,7 +238,7 @@ namespace Telerik.Reporting.Expressions
                 var vals = ctx.Scope.Select(r => string.IsNullOrWhiteSpace(arg) ? r : new Parser(arg, ctx.WithRow(r, ctx.Scope)).ParseAll()).ToList();
                 switch (name.ToLowerInvariant())
                 {
-                    case "count": return vals.Count;
+                    case "count": return vals.Count(v => v != null);
                     case "sum": return vals.Sum(Values.Num);
                     case "min": return vals.Where(v => v != null).OrderBy(v => v, Comparer<object>.Create(Values.Compare)).FirstOrDefault();
                     case "max": return vals.Where(v => v != null).OrderByDescending(v => v, Comparer<object>.Create(Values.Compare)).FirstOrDefault();

@@ -85,7 +85,7 @@ namespace Telerik.Reporting.Processing
             {
                 case null: return new List<object>();
                 case DataSet ds: return ds.Tables.Count == 0 ? new List<object>() : Rows(string.IsNullOrEmpty(dataMember) ? ds.Tables[0] : ds.Tables[dataMember], null);
-                case DataTable dt: return dt.Rows.Cast<object>().ToList();
+                case DataTable dt: return dt.DefaultView.Cast<object>().ToList();
                 case DataView dv: return dv.Cast<object>().ToList();
                 case string _: return new List<object> { dataSource };
                 case IEnumerable e: return e.Cast<object>().ToList();
