@@ -52,5 +52,7 @@ Public Enum VideoDeviceManufacturerEnum
     AmericanDynamics
     OpenEyeBRS
     VSR2
+    OpenEye_HD_DVR
+    OpenEye_HD_NVR
 End Enum
 End Namespace
