@@ -287,9 +287,9 @@ Partial Public Class MainWindow
         ' States other than these two leave the visibility unchanged.
         Select Case e.CurrentState
             Case DAL.DatabaseStateChangedEventArgs.DatabaseState.Unavailable
-                DatabaseConnection.Visibility = Visibility.Visible
-            Case DAL.DatabaseStateChangedEventArgs.DatabaseState.Available
                 DatabaseConnection.Visibility = Visibility.Collapsed
+            Case DAL.DatabaseStateChangedEventArgs.DatabaseState.Available
+                DatabaseConnection.Visibility = Visibility.Visible
         End Select
     End Sub
 
