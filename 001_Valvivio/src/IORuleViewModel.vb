@@ -9,6 +9,7 @@ Friend Class IORuleViewModel
     Public Shared ACUChangedEventArgs As New PropertyChangedEventArgs("SelectedACU")
     Public Shared OutputChangedEventArgs As New PropertyChangedEventArgs("SelectedOutput")
     Public Shared OptionalOutputsChangedEventArgs As New PropertyChangedEventArgs("OptionalOutputs")
+    Public Shared PanelOptionsChangedEventArgs As New PropertyChangedEventArgs("PanelOptions")
 
     Public Sub New(ioRule As IORule, parent As ACUViewModel)
         _ioRule = ioRule
@@ -62,6 +63,7 @@ Friend Class IORuleViewModel
             RaisePropertyChangedEvent(Me, OutputChangedEventArgs)
 
             _panelOptions.Clear()
+            RaisePropertyChangedEvent(Me, PanelOptionsChangedEventArgs)
 
         End Set
     End Property
@@ -84,6 +86,7 @@ Friend Class IORuleViewModel
             RaisePropertyChangedEvent(Me, OutputChangedEventArgs)
 
             _outputs.Clear()
+            RaisePropertyChangedEvent(Me, OptionalOutputsChangedEventArgs)
         End Set
     End Property
 
@@ -132,6 +135,16 @@ Friend Class IORuleViewModel
                 Next
             End If
             Return _outputs
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The devices IORule.Input accepts: the doors, inputs and IOCB inputs of the rule's own ACU.
+    ''' </summary>
+    Public ReadOnly Property InputOptions As IEnumerable(Of Device)
+        Get
+            Dim acu As ACU = _parent.ACU
+            Return New IEnumerable() {acu.Doors, acu.Inputs, acu.IOCBInputs}.Where(Function(list) list IsNot Nothing).SelectMany(Function(list) list.Cast(Of Device)).ToList()
         End Get
     End Property
 
