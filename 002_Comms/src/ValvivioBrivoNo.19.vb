@@ -43,12 +43,12 @@ Partial Class ValvivioBrivoNo
         TimeZones = New List(Of Guid)
 
         'Build Present3 schedule IDs
-        Using Connection As DbConnection = DAL.GetNewConnection
+        Using Connection As DbConnection = DAL.Common.GetNewConnection
             ' Despite its name, TimeZones here holds the Present3_ID of every reader on this
             ' panel, whatever its number, for the deletes below.
-            Using Command As DbCommand = DAL.GetNewCommand(
+            Using Command As DbCommand = DAL.Common.GetNewCommand(
                 "SELECT Present3_ID FROM Reader WITH (NOLOCK) WHERE Panel_ID = @Panel_ID ", Connection)
-                Command.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                 Connection.Open()
                 Using reader As DbDataReader = Command.ExecuteReader()
                     If reader.HasRows() Then
@@ -62,25 +62,25 @@ Partial Class ValvivioBrivoNo
         End Using
 
         'Initialise DBCommands to delete the ForPresent3Groups table
-        Using conn As DbConnection = DAL.GetNewConnection
+        Using conn As DbConnection = DAL.Common.GetNewConnection
             conn.Open()
 
             ' Rows for every reader on the panel are cleared before anything is inserted, so
             ' running recovery again does not duplicate them.
             For Each Present3_ID As Guid In TimeZones
-                Dim Delete1 As DbCommand = DAL.GetNewCommand( _
+                Dim Delete1 As DbCommand = DAL.Common.GetNewCommand( _
                     "DELETE FROM Present3Groups WHERE Present3_ID = @P3_ID", conn)
-                Delete1.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, Present3_ID))
+                Delete1.Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, Present3_ID))
                 Delete1.ExecuteNonQuery()
 
-                Dim Delete2 As DbCommand = DAL.GetNewCommand( _
+                Dim Delete2 As DbCommand = DAL.Common.GetNewCommand( _
                     "DELETE FROM Present3TimeZones WHERE Present3_ID = @P3_ID", conn)
-                Delete2.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, Present3_ID))
+                Delete2.Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, Present3_ID))
                 Delete2.ExecuteNonQuery()
 
-                Dim Delete3 As DbCommand = DAL.GetNewCommand( _
+                Dim Delete3 As DbCommand = DAL.Common.GetNewCommand( _
                     "DELETE FROM Present3IntrusionPartitions WHERE Present3_ID = @P3_ID", conn)
-                Delete3.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, Present3_ID))
+                Delete3.Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, Present3_ID))
                 Delete3.ExecuteNonQuery()
             Next
 
@@ -102,11 +102,11 @@ Partial Class ValvivioBrivoNo
             ' or an extended byte outside 0 to 4, keeps the value left by the previous reader.
             For R As Integer = 1 To Readers
 
-                Using connection As DbConnection = DAL.GetNewConnection
-                    Using Command As DbCommand = DAL.GetNewCommand(
+                Using connection As DbConnection = DAL.Common.GetNewConnection
+                    Using Command As DbCommand = DAL.Common.GetNewCommand(
                         "SELECT Present3_ID FROM Reader WITH (NOLOCK) WHERE Panel_ID = @Panel_ID AND Number = @Number ", connection)
-                        Command.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
-                        Command.Parameters.Add(DAL.CreateParameterWithValue("@Number", DbDataType.Int, 4, R))
+                        Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                        Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, R))
                         connection.Open()
                         Using reader As DbDataReader = Command.ExecuteReader()
                             If reader.HasRows() Then
@@ -137,11 +137,11 @@ Partial Class ValvivioBrivoNo
                     End If
 
                     'Update the Datbase where it interfaces with Present3
-                    Using Connection As DbConnection = DAL.GetNewConnection
-                        Using Command As DbCommand = DAL.GetNewCommand(
+                    Using Connection As DbConnection = DAL.Common.GetNewConnection
+                        Using Command As DbCommand = DAL.Common.GetNewCommand(
                             "Update Present3 Set Mode = @Mode WHERE ID = @P3_ID ", Connection)
-                            Command.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, PresentThreeID))
-                            Command.Parameters.Add(DAL.CreateParameterWithValue("@Mode", DbDataType.Int, 4, ExtendedMode))
+                            Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, PresentThreeID))
+                            Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Mode", DbDataType.Int, 4, ExtendedMode))
                             Connection.Open()
                             Command.ExecuteNonQuery()
                             Connection.Close()
@@ -167,15 +167,15 @@ Partial Class ValvivioBrivoNo
                             ' the panel's site adds nothing, so Timezones2 can hold fewer than
                             ' four IDs.
                             If ass <> "0" Then
-                                Using connection As DbConnection = DAL.GetNewConnection
-                                    Using Command As DbCommand = DAL.GetNewCommand(
+                                Using connection As DbConnection = DAL.Common.GetNewConnection
+                                    Using Command As DbCommand = DAL.Common.GetNewCommand(
                                         "SELECT [TimeZone].ID FROM [TimeZone] WITH (NOLOCK) " & _
                "INNER JOIN SiteTimeZones WITH (NOLOCK) ON SiteTimeZones.TimeZone_ID = [TimeZone].ID " & _
                " INNER JOIN Panel WITH (NOLOCK) ON Panel.Site_ID = SiteTimeZones.Site_ID " & _
                " WHERE Panel.ID = @Panel_ID" & _
                " AND [TimeZone].Deleted = 0 AND SiteTimeZones.TimeZoneNumber = @TZ_Num ", connection)
-                                        Command.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
-                                        Command.Parameters.Add(DAL.CreateParameterWithValue("@TZ_Num", DbDataType.Int, 4, CInt(ass)))
+                                        Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                                        Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@TZ_Num", DbDataType.Int, 4, CInt(ass)))
                                         connection.Open()
                                         Using reader As DbDataReader = Command.ExecuteReader()
                                             If reader.HasRows() Then
@@ -191,11 +191,11 @@ Partial Class ValvivioBrivoNo
                     End If
 
                     'Delete and write the ForPresent3TimeZones and ForPresent3Groups tables
-                    Using connection As DbConnection = DAL.GetNewConnection
+                    Using connection As DbConnection = DAL.Common.GetNewConnection
                         connection.Open()
-                        Using Insert As DbCommand = DAL.GetNewCommand("INSERT INTO Present3TimeZones VALUES (@P3_ID, @sch_ID)", connection)
-                            Insert.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, PresentThreeID))
-                            Insert.Parameters.Add(DAL.CreateParameter("@sch_ID", DbDataType.UniqueIdentifier, 16))
+                        Using Insert As DbCommand = DAL.Common.GetNewCommand("INSERT INTO Present3TimeZones VALUES (@P3_ID, @sch_ID)", connection)
+                            Insert.Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, PresentThreeID))
+                            Insert.Parameters.Add(DAL.Common.CreateParameter("@sch_ID", DbDataType.UniqueIdentifier, 16))
                             For Each tz_id As Guid In Timezones2
                                 Insert.Parameters("@sch_ID").Value = tz_id
                                 Insert.ExecuteNonQuery()
@@ -211,28 +211,28 @@ Partial Class ValvivioBrivoNo
                         ' 3 and 7 insert groups 3 and 7, 5 and 5 insert group 5 once, and 0 and 4
                         ' or 7 and 3 insert nothing.
                         If Not Group1 > Group2 AndAlso Not Group1 = 0 AndAlso Not Group2 = 0 Then
-                            Dim GroupInsert1 As DbCommand = DAL.GetNewCommand(
+                            Dim GroupInsert1 As DbCommand = DAL.Common.GetNewCommand(
                             "INSERT INTO Present3Groups VALUES " &
                                 "(@P3_ID, " &
                                 "(SELECT [Group].ID FROM [Group] WITH (NOLOCK) " &
                                 "INNER JOIN SiteGroups WITH (NOLOCK) On SiteGroups.Group_ID = [Group].ID " &
                                 "INNER JOIN Panel WITH (NOLOCK) ON Panel.Site_ID = SiteGroups.Site_ID WHERE Panel.ID = @Panel_ID" &
                                     " AND [Group].Number = @Group_Num) ,0)", connection)
-                            GroupInsert1.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, PresentThreeID))
-                            GroupInsert1.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
-                            GroupInsert1.Parameters.Add(DAL.CreateParameterWithValue("@Group_Num", DbDataType.Int, 4, Group1))
+                            GroupInsert1.Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, PresentThreeID))
+                            GroupInsert1.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                            GroupInsert1.Parameters.Add(DAL.Common.CreateParameterWithValue("@Group_Num", DbDataType.Int, 4, Group1))
                             GroupInsert1.ExecuteNonQuery()
                             If Not Group1 = Group2 Then
-                                Dim GroupInsert2 As DbCommand = DAL.GetNewCommand(
+                                Dim GroupInsert2 As DbCommand = DAL.Common.GetNewCommand(
                                 "INSERT INTO Present3Groups VALUES " &
                                     "(@P3_ID, " &
                                     "(SELECT [Group].ID FROM [Group] WITH (NOLOCK) " &
                                     "INNER JOIN SiteGroups WITH (NOLOCK) On SiteGroups.Group_ID = [Group].ID " &
                                     "INNER JOIN Panel WITH (NOLOCK) ON Panel.Site_ID = SiteGroups.Site_ID WHERE Panel.ID = @Panel_ID" &
                                         " AND [Group].Number = @Group_Num) ,0)", connection)
-                                GroupInsert2.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, PresentThreeID))
-                                GroupInsert2.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
-                                GroupInsert2.Parameters.Add(DAL.CreateParameterWithValue("@Group_Num", DbDataType.Int, 4, Group2))
+                                GroupInsert2.Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, PresentThreeID))
+                                GroupInsert2.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                                GroupInsert2.Parameters.Add(DAL.Common.CreateParameterWithValue("@Group_Num", DbDataType.Int, 4, Group2))
                                 GroupInsert2.ExecuteNonQuery()
                             End If
                         End If
@@ -243,28 +243,28 @@ Partial Class ValvivioBrivoNo
                         ' Bytes 4R-1 and 4R form the second pair under the same rules, but their
                         ' rows carry flag 1 instead of 0.
                         If Not Group3 > Group4 AndAlso Not Group3 = 0 AndAlso Not Group4 = 0 Then
-                            Dim GroupInsert3 As DbCommand = DAL.GetNewCommand(
+                            Dim GroupInsert3 As DbCommand = DAL.Common.GetNewCommand(
                                 "INSERT INTO Present3Groups VALUES " &
                                     "(@P3_ID, " &
                                     "(SELECT [Group].ID FROM [Group] WITH (NOLOCK) " &
                                     "INNER JOIN SiteGroups WITH (NOLOCK) On SiteGroups.Group_ID = [Group].ID " &
                                     "INNER JOIN Panel WITH (NOLOCK) ON Panel.Site_ID = SiteGroups.Site_ID WHERE Panel.ID = @Panel_ID" &
                                         " AND [Group].Number = @Group_Num) ,1)", connection)
-                            GroupInsert3.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, PresentThreeID))
-                            GroupInsert3.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
-                            GroupInsert3.Parameters.Add(DAL.CreateParameterWithValue("@Group_Num", DbDataType.Int, 4, Group3))
+                            GroupInsert3.Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, PresentThreeID))
+                            GroupInsert3.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                            GroupInsert3.Parameters.Add(DAL.Common.CreateParameterWithValue("@Group_Num", DbDataType.Int, 4, Group3))
                             GroupInsert3.ExecuteNonQuery()
                             If Not Group3 = Group4 Then
-                                Dim GroupInsert4 As DbCommand = DAL.GetNewCommand(
+                                Dim GroupInsert4 As DbCommand = DAL.Common.GetNewCommand(
                                     "INSERT INTO Present3Groups VALUES " &
                                         "(@P3_ID, " &
                                         "(SELECT [Group].ID FROM [Group] WITH (NOLOCK) " &
                                         "INNER JOIN SiteGroups WITH (NOLOCK) On SiteGroups.Group_ID = [Group].ID " &
                                         "INNER JOIN Panel WITH (NOLOCK) ON Panel.Site_ID = SiteGroups.Site_ID WHERE Panel.ID = @Panel_ID" &
                                             " AND [Group].Number = @Group_Num) ,1)", connection)
-                                GroupInsert4.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, PresentThreeID))
-                                GroupInsert4.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
-                                GroupInsert4.Parameters.Add(DAL.CreateParameterWithValue("@Group_Num", DbDataType.Int, 4, Group4))
+                                GroupInsert4.Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, PresentThreeID))
+                                GroupInsert4.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                                GroupInsert4.Parameters.Add(DAL.Common.CreateParameterWithValue("@Group_Num", DbDataType.Int, 4, Group4))
                                 GroupInsert4.ExecuteNonQuery()
                             End If
                         End If
@@ -275,12 +275,12 @@ Partial Class ValvivioBrivoNo
                     'Set these to 0 because they aren't reaches (if so, then this won't happen).
                     'Force the set these to 0 (default values) indicating that they haven't configured any polices in the first place
                     'since it mode 0 in the panel prior to disaster.
-                    Using Connection As DbConnection = DAL.GetNewConnection
+                    Using Connection As DbConnection = DAL.Common.GetNewConnection
                         ' No Present3TimeZones or Present3Groups rows are written for this reader,
                         ' so after the earlier deletes it has none.
-                        Using Command As DbCommand = DAL.GetNewCommand(
+                        Using Command As DbCommand = DAL.Common.GetNewCommand(
                             "Update Present3 Set Mode = 0 WHERE ID = @P3_ID", Connection)
-                            Command.Parameters.Add(DAL.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, PresentThreeID))
+                            Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@P3_ID", DbDataType.UniqueIdentifier, 16, PresentThreeID))
                             Connection.Open()
                             Command.ExecuteNonQuery()
                             Connection.Close()
@@ -310,27 +310,27 @@ Partial Class ValvivioBrivoNo
         ' Existing rows for this panel's readers are deleted only after a successful poll, so a
         ' failed poll leaves them in place.
         If Result = True Then
-            Using Connection1 As DbConnection = DAL.GetNewConnection
-                Using Delete As DbCommand = DAL.GetNewCommand(
+            Using Connection1 As DbConnection = DAL.Common.GetNewConnection
+                Using Delete As DbCommand = DAL.Common.GetNewCommand(
                     "DELETE FROM FirstPersonIn FROM FirstPersonIn INNER JOIN Reader ON Reader.ID = FirstPersonIn.Reader_ID WHERE Reader.Panel_ID = @Panel_ID ", Connection1)
-                    Delete.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                    Delete.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                     Connection1.Open()
                     Delete.ExecuteNonQuery()
                     Connection1.Close()
                 End Using
             End Using
-            Using Insert As DbConnection = DAL.GetNewConnection
+            Using Insert As DbConnection = DAL.Common.GetNewConnection
                 ' Each scalar subquery yields NULL when the reader number or timezone number is
                 ' not defined. The parameters are added once, and @TZ_Num and @Counter are
                 ' reassigned before every insert.
-                Using Command As DbCommand = DAL.GetNewCommand(
+                Using Command As DbCommand = DAL.Common.GetNewCommand(
                     "INSERT INTO FirstPersonIn (Reader_ID, TimeZone_ID) VALUES ( " &
                     "(SELECT ID FROM Reader WITH (NOLOCK) WHERE Panel_ID = @Panel_ID AND Number = @Counter), " &
                     "(SELECT TimeZone_ID FROM SiteTimeZones WITH (NOLOCK) WHERE Site_ID = @Site_ID AND TimeZoneNumber = @TZ_Num))", Insert)
-                    Command.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
-                    Command.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
-                    Command.Parameters.Add(DAL.CreateParameter("@TZ_Num", DbDataType.Int, 4))
-                    Command.Parameters.Add(DAL.CreateParameter("@Counter", DbDataType.Int, 4))
+                    Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                    Command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                    Command.Parameters.Add(DAL.Common.CreateParameter("@TZ_Num", DbDataType.Int, 4))
+                    Command.Parameters.Add(DAL.Common.CreateParameter("@Counter", DbDataType.Int, 4))
                     Insert.Open()
 
                     For index_a As Integer = 1 To 255
@@ -385,7 +385,7 @@ Partial Class ValvivioBrivoNo
             Dim objCommand As DbCommand
             Dim objConnection As DbConnection
             Dim IsShuntOnly As Integer             ' this is set true for Timezone 2, and false for others
-            objConnection = DAL.GetNewConnection
+            objConnection = DAL.Common.GetNewConnection
             objConnection.Open()
 
             For i As Integer = 1 To Inputs
@@ -399,7 +399,7 @@ Partial Class ValvivioBrivoNo
                 ' input. Bytes 0 and 255 bind fixed timezone IDs. Any other number is looked up in
                 ' the site's timezones and falls back to Default_TimeZone_ID when the site has no
                 ' such number. @TZ_Num is bound in every case and goes unused in the fixed ones.
-                objCommand = DAL.GetNewCommand(
+                objCommand = DAL.Common.GetNewCommand(
                     "UPDATE Input SET TimeZone_ID = " &
                     If(AscB(Mid(Timezones, i, 1)) = 0, "'846E966E-0000-0000-0000-0000846E966E'",
                        If(AscB(Mid(Timezones, i, 1)) = 255, "'846E966E-2400-2400-2400-2400846E966E'",
@@ -410,12 +410,12 @@ Partial Class ValvivioBrivoNo
                     "FROM SiteTimeZones WITH (NOLOCK) " &
                     "WHERE Site_ID = @Site_ID AND TimeZoneNumber = @TZ_Num) ")) &
                         ", Mode = @Mode WHERE Panel_ID = @Panel_ID AND Number = @Number", objConnection)
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Number", DbDataType.Int, 4, i))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@TZ_Num", DbDataType.Int, 4, CInt(AscB(Mid(Timezones, i, 1)))))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Mode", DbDataType.Int, 4, IsShuntOnly))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Default_TimeZone_ID", DbDataType.UniqueIdentifier, 16, Default_TimeZone_ID))
+                objCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                objCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                objCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, i))
+                objCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@TZ_Num", DbDataType.Int, 4, CInt(AscB(Mid(Timezones, i, 1)))))
+                objCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Mode", DbDataType.Int, 4, IsShuntOnly))
+                objCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Default_TimeZone_ID", DbDataType.UniqueIdentifier, 16, Default_TimeZone_ID))
                 objCommand.ExecuteNonQuery()
             Next
             objConnection.Close()
@@ -441,7 +441,7 @@ Partial Class ValvivioBrivoNo
 
             Dim objCommand As DbCommand
             Dim objConnection As DbConnection
-            objConnection = DAL.GetNewConnection
+            objConnection = DAL.Common.GetNewConnection
             objConnection.Open()
 
             ' The poll returns 16 bytes, one per output, so AuxOutputs is expected to be at most
@@ -449,7 +449,7 @@ Partial Class ValvivioBrivoNo
             For i As Integer = 1 To AuxOutputs
                 ' Each fixed branch ends with a space because WHERE follows directly here, with no
                 ' extra columns set after TimeZone_ID.
-                objCommand = DAL.GetNewCommand(
+                objCommand = DAL.Common.GetNewCommand(
                     "UPDATE AuxiliaryOutput SET TimeZone_ID = " &
                     If(AscB(Mid(Timezones, i, 1)) = 0, "'846E966E-0000-0000-0000-0000846E966E' ",
                        If(AscB(Mid(Timezones, i, 1)) = 255, "'846E966E-2400-2400-2400-2400846E966E' ",
@@ -460,11 +460,11 @@ Partial Class ValvivioBrivoNo
                         "FROM SiteTimeZones WITH (NOLOCK) " &
                         "WHERE Site_ID = @Site_ID AND TimeZoneNumber = @TZ_Num) ")) &
                     "WHERE Panel_ID = @Panel_ID AND Number = @Number", objConnection)
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Number", DbDataType.Int, 4, i))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@TZ_Num", DbDataType.Int, 4, CInt(AscB(Mid(Timezones, i, 1)))))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Default_TimeZone_ID", DbDataType.UniqueIdentifier, 16, Default_TimeZone_ID))
+                objCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                objCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                objCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, i))
+                objCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@TZ_Num", DbDataType.Int, 4, CInt(AscB(Mid(Timezones, i, 1)))))
+                objCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Default_TimeZone_ID", DbDataType.UniqueIdentifier, 16, Default_TimeZone_ID))
                 objCommand.ExecuteNonQuery()
             Next
             objConnection.Close()
@@ -494,14 +494,14 @@ Partial Class ValvivioBrivoNo
 
             Dim objCommand As DbCommand
             Dim objConnection As DbConnection
-            objConnection = DAL.GetNewConnection
+            objConnection = DAL.Common.GetNewConnection
             objConnection.Open()
             ' MaskCount walks the mask string from right to left, so door 1 takes the rightmost
             ' character and door 8 the leftmost. Mid needs a start of at least 1, so Doors must
             ' not exceed 8.
             Dim MaskCount As Integer = 8
             For i As Integer = 1 To Doors
-                objCommand = DAL.GetNewCommand(
+                objCommand = DAL.Common.GetNewCommand(
                     "UPDATE Door SET TimeZone_ID = " &
                     If(AscB(Mid(Timezones, i + 1, 1)) = 0, "'846E966E-0000-0000-0000-0000846E966E'",
                        If(AscB(Mid(Timezones, i + 1, 1)) = 255, "'846E966E-2400-2400-2400-2400846E966E'",
@@ -512,12 +512,12 @@ Partial Class ValvivioBrivoNo
                         "FROM SiteTimeZones WITH (NOLOCK) " &
                         "WHERE Site_ID = @Site_ID AND TimeZoneNumber = @TZ_Num) ")) &
                     ", ShuntOnly = @ShuntOnly WHERE Panel_ID = @Panel_ID AND Number = @Number", objConnection)
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Number", DbDataType.Int, 4, i))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@TZ_Num", DbDataType.Int, 4, CInt(AscB(Mid(Timezones, i + 1, 1)))))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@ShuntOnly", DbDataType.Int, 4, CInt(Mid(BitString, MaskCount, 1))))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Default_TimeZone_ID", DbDataType.UniqueIdentifier, 16, Default_TimeZone_ID))
+                objCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                objCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                objCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, i))
+                objCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@TZ_Num", DbDataType.Int, 4, CInt(AscB(Mid(Timezones, i + 1, 1)))))
+                objCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@ShuntOnly", DbDataType.Int, 4, CInt(Mid(BitString, MaskCount, 1))))
+                objCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Default_TimeZone_ID", DbDataType.UniqueIdentifier, 16, Default_TimeZone_ID))
                 objCommand.ExecuteNonQuery()
 
                 MaskCount = MaskCount - 1
@@ -552,12 +552,12 @@ Partial Class ValvivioBrivoNo
 
             Dim objCommand As DbCommand
             Dim objConnection As DbConnection
-            objConnection = DAL.GetNewConnection
+            objConnection = DAL.Common.GetNewConnection
             objConnection.Open()
             ' Only eight timezone bytes and eight on/off mode pairs are polled, so Readers is
             ' expected to be at most 8.
             For i As Integer = 1 To Readers
-                objCommand = DAL.GetNewCommand(
+                objCommand = DAL.Common.GetNewCommand(
                     "UPDATE Reader SET TimeZone_ID = " &
                     If(AscB(Mid(Timezones, i, 1)) = 0, "'846E966E-0000-0000-0000-0000846E966E'",
                        If(AscB(Mid(Timezones, i, 1)) = 255, "'846E966E-2400-2400-2400-2400846E966E'",
@@ -568,15 +568,15 @@ Partial Class ValvivioBrivoNo
                         "FROM SiteTimeZones WITH (NOLOCK) " &
                         "WHERE Site_ID = @Site_ID AND TimeZoneNumber = @TZ_Num) ")) &
                     ", TimeZoneOnMode = @OnMode, TimeZoneOffMode = @OffMode WHERE Panel_ID = @Panel_ID AND Number = @Number", objConnection)
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Number", DbDataType.Int, 4, i))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@TZ_Num", DbDataType.Int, 4, CInt(AscB(Mid(Timezones, i, 1)))))
+                objCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                objCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                objCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, i))
+                objCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@TZ_Num", DbDataType.Int, 4, CInt(AscB(Mid(Timezones, i, 1)))))
                 ' Stored modes are one less than the panel byte. For example, an on-mode byte of 3
                 ' for reader 2 stores 2, and that reader's off mode is read from position 10.
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@OnMode", DbDataType.Int, 4, AscB(Mid(Modes, i, 1)) - 1))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@OffMode", DbDataType.Int, 4, AscB(Mid(Modes, (i + 8), 1)) - 1))
-                objCommand.Parameters.Add(DAL.CreateParameterWithValue("@Default_TimeZone_ID", DbDataType.UniqueIdentifier, 16, Default_TimeZone_ID))
+                objCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@OnMode", DbDataType.Int, 4, AscB(Mid(Modes, i, 1)) - 1))
+                objCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@OffMode", DbDataType.Int, 4, AscB(Mid(Modes, (i + 8), 1)) - 1))
+                objCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Default_TimeZone_ID", DbDataType.UniqueIdentifier, 16, Default_TimeZone_ID))
                 objCommand.ExecuteNonQuery()
 
             Next

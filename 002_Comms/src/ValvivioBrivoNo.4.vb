@@ -150,10 +150,10 @@ Partial Friend Class ValvivioBrivoNo
 
                 'get the screen name if it was found
                 If sql IsNot Nothing Then
-                    Using dbConn As DbConnection = DAL.GetNewConnection
-                        Using cmd As DbCommand = DAL.GetNewCommand(sql, dbConn)
-                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel.ID))
-                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Number", DbDataType.Int, 4, MyTransaction.DeviceNumber))
+                    Using dbConn As DbConnection = DAL.Common.GetNewConnection
+                        Using cmd As DbCommand = DAL.Common.GetNewCommand(sql, dbConn)
+                            cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel.ID))
+                            cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, MyTransaction.DeviceNumber))
 
                             dbConn.Open()
                             Using dbReader As DbDataReader = cmd.ExecuteReader()
@@ -224,10 +224,10 @@ SkipHereForSystemEvents:
                                   "INNER JOIN DoorReaders WITH (NOLOCK) ON DoorReaders.Reader_ID = Reader.ID " & _
                                   "INNER JOIN Door WITH (NOLOCK) ON Door.ID = DoorReaders.Door_ID " & _
                                   "WHERE Reader.Number = @Number AND Reader.Panel_ID = @Panel_ID "
-                            Using dbConn As DbConnection = DAL.GetNewConnection
-                                Using cmd As DbCommand = DAL.GetNewCommand(sql, dbConn)
-                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel.ID))
-                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@Number", DbDataType.Int, 4, MyTransaction.DeviceNumber))
+                            Using dbConn As DbConnection = DAL.Common.GetNewConnection
+                                Using cmd As DbCommand = DAL.Common.GetNewCommand(sql, dbConn)
+                                    cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel.ID))
+                                    cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Number", DbDataType.Int, 4, MyTransaction.DeviceNumber))
 
                                     dbConn.Open()
                                     Using dbReader As DbDataReader = cmd.ExecuteReader()
@@ -278,9 +278,9 @@ SkipHereForSystemEvents:
                                   "INNER JOIN Person WITH (NOLOCK) ON Person.ID = PersonCredentials.Person_ID " & _
                                   "INNER JOIN Credential WITH (NOLOCK) ON Credential.ID = PersonCredentials.Credential_ID " & _
                                   "WHERE PersonCredentials.Credential_ID = @Credential_ID "
-                            Using dbConn As DbConnection = DAL.GetNewConnection
-                                Using cmd As DbCommand = DAL.GetNewCommand(sql, dbConn)
-                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
+                            Using dbConn As DbConnection = DAL.Common.GetNewConnection
+                                Using cmd As DbCommand = DAL.Common.GetNewCommand(sql, dbConn)
+                                    cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
 
                                     dbConn.Open()
                                     Using dbReader As DbDataReader = cmd.ExecuteReader()
@@ -338,10 +338,10 @@ SkipHereForSystemEvents:
                                                         "WHERE Credential.HexNumber = @CardNumber AND CredentialSettingsBySite.Site_ID = @Site_ID AND Credential.Deleted = 0 "
                             End Select
 
-                            Using dbConn As DbConnection = DAL.GetNewConnection
-                                Using cmd As DbCommand = DAL.GetNewCommand(sql, dbConn)
-                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
-                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@CardNumber", DbDataType.NVarChar, DOORALARM_STATUS, If(MyTransaction.CardNumber, String.Empty)))
+                            Using dbConn As DbConnection = DAL.Common.GetNewConnection
+                                Using cmd As DbCommand = DAL.Common.GetNewCommand(sql, dbConn)
+                                    cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                                    cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@CardNumber", DbDataType.NVarChar, DOORALARM_STATUS, If(MyTransaction.CardNumber, String.Empty)))
 
                                     dbConn.Open()
                                     Using dbReader As DbDataReader = cmd.ExecuteReader()
@@ -405,11 +405,11 @@ SkipHereForSystemEvents:
                                  "INNER JOIN Credential WITH (NOLOCK) ON Credential.ID = PersonCredentials.Credential_ID " &
                                 "INNER JOIN CredentialSettingsBySite CSBS WITH (NOLOCK) ON CSBS.Credential_ID = Credential.ID " &
                                 "WHERE (REPLICATE('0',  34-LEN(Credential.HexNumber)) + Credential.HexNumber) = @CardHex AND CSBS.Site_ID = @Site_ID AND CSBS.CredentialNumber = @SettingsCredNum"
-                            Using dbConn As DbConnection = DAL.GetNewConnection
-                                Using cmd As DbCommand = DAL.GetNewCommand(sql, dbConn)
-                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@CardHex", DbDataType.NVarChar, DOORALARM_STATUS, MyTransaction.CardNumber))
-                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@SettingsCredNum", DbDataType.Int, 4, MyTransaction.SettingSiteNumber))
-                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                            Using dbConn As DbConnection = DAL.Common.GetNewConnection
+                                Using cmd As DbCommand = DAL.Common.GetNewCommand(sql, dbConn)
+                                    cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@CardHex", DbDataType.NVarChar, DOORALARM_STATUS, MyTransaction.CardNumber))
+                                    cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@SettingsCredNum", DbDataType.Int, 4, MyTransaction.SettingSiteNumber))
+                                    cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
 
                                     dbConn.Open()
                                     Using dbReader As DbDataReader = cmd.ExecuteReader()
@@ -472,11 +472,11 @@ SkipHereForSystemEvents:
                                                         "WHERE (Credential.HexNumber = @CardNumber OR Credential.HexNumber = @PaddedCardNumber) AND CredentialSettingsBySite.Site_ID = @Site_ID AND Credential.Deleted = 0 "
                             End Select
 
-                            Using dbConn As DbConnection = DAL.GetNewConnection
-                                Using cmd As DbCommand = DAL.GetNewCommand(sql, dbConn)
-                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
-                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@CardNumber", DbDataType.NVarChar, DOORALARM_STATUS, If(MyTransaction.CardNumber, String.Empty)))
-                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@PaddedCardNumber", DbDataType.NVarChar, DOORALARM_STATUS, paddedCardNumber))
+                            Using dbConn As DbConnection = DAL.Common.GetNewConnection
+                                Using cmd As DbCommand = DAL.Common.GetNewCommand(sql, dbConn)
+                                    cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                                    cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@CardNumber", DbDataType.NVarChar, DOORALARM_STATUS, If(MyTransaction.CardNumber, String.Empty)))
+                                    cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@PaddedCardNumber", DbDataType.NVarChar, DOORALARM_STATUS, paddedCardNumber))
 
                                     dbConn.Open()
                                     Using dbReader As DbDataReader = cmd.ExecuteReader()
@@ -699,7 +699,7 @@ SkipHereForSystemEvents:
 
                             ' Runs only for transaction 54 with a known credential. command and
                             ' adapter are not declared in this method.
-                            command = DAL.GetNewCommand("SELECT  PartArea_ID, Number, Panel_ID, Device_Type FROM ( " & _
+                            command = DAL.Common.GetNewCommand("SELECT  PartArea_ID, Number, Panel_ID, Device_Type FROM ( " & _
                             "SELECT Present3IntrusionPartitions.IntrusionPartition_ID AS PartArea_ID, IntrusionPartition.Number AS Number, Present3IntrusionPartitions.IntrusionPanel_ID AS Panel_ID, 11 AS Device_Type FROM Reader " & _
                             "INNER JOIN Present3 On Present3.ID = Reader.Present3_ID " & _
                             "INNER JOIN Present3IntrusionPartitions ON Present3IntrusionPartitions.Present3_ID = Present3.ID " & _
@@ -710,9 +710,9 @@ SkipHereForSystemEvents:
                             "INNER JOIN Present3 On Present3.ID = Reader.Present3_ID " & _
                             "INNER JOIN Present3IntrusionAreas ON Present3IntrusionAreas.Present3_ID = Present3.ID " & _
                             "INNER JOIN IntrusionArea ON IntrusionArea.ID = Present3IntrusionAreas.IntrusionArea_ID " & _
-                            "WHERE Reader.ID = @Reader_ID ) s ", DAL.GetNewConnection())
+                            "WHERE Reader.ID = @Reader_ID ) s ", DAL.Common.GetNewConnection())
 
-                            command.Parameters.Add(DAL.CreateParameterWithValue("@Reader_ID", DbDataType.UniqueIdentifier, 16, ReaderGuid))
+                            command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Reader_ID", DbDataType.UniqueIdentifier, 16, ReaderGuid))
                             adapter.SelectCommand = command
 
 
@@ -732,13 +732,13 @@ SkipHereForSystemEvents:
                                 ' The PIN is looked up per intrusion panel of the row, first
                                 ' through the person's intrusion user number at this site and then
                                 ' through the credential's site groups.
-                                Using dbConn2 As DbConnection = DAL.GetNewConnection()
+                                Using dbConn2 As DbConnection = DAL.Common.GetNewConnection()
                                     dbConn2.Open()
 
-                                    Using dbCmd As DbCommand = DAL.GetNewCommand(sql, dbConn2)
-                                        dbCmd.Parameters.Add(DAL.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
-                                        dbCmd.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
-                                        dbCmd.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, r("Panel_ID")))
+                                    Using dbCmd As DbCommand = DAL.Common.GetNewCommand(sql, dbConn2)
+                                        dbCmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
+                                        dbCmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                                        dbCmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, r("Panel_ID")))
                                         Using dbReader As DbDataReader = dbCmd.ExecuteReader
                                             If dbReader.HasRows = True Then
                                                 dbReader.Read()
@@ -946,25 +946,25 @@ SkipHereForSystemEvents:
                             End If
                         End If
 
-                        Using dbConn As DbConnection = DAL.GetNewConnection
-                            Using cmd As DbCommand = DAL.GetNewCommand("INSERT INTO Alarm (ID, Credential_Number, GivenName, Surname, Type, [DateTime], Status, DateTimeDone, Site_ID, Panel_ID, TransType, AccessType_ID, Credential_ID, Person_ID, Direction, Location, DeviceType, Device_Number) VALUES (NewID(), @Credential_Number, @GivenName, @Surname, @Type, @DateTime, @Status, @DateTimeDone, @Site_ID, @Panel_ID, @TransType, @AccessType_ID, @Credential_ID, @Person_ID, @readerdirection, @Location, @DeviceType, @Device_Number)", dbConn)
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Credential_Number", DbDataType.NVarChar, DOORALARM_STATUS, If(String.IsNullOrWhiteSpace(MyTransaction.CardNumber), DBNull.Value, MyTransaction.CardNumber)))
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@GivenName", DbDataType.NVarChar, DOORALARM_STATUS, If(Trim(givenName) = "", DBNull.Value, givenName)))
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Surname", DbDataType.NVarChar, DOORALARM_STATUS, If(Trim(lastName) = "", DBNull.Value, lastName)))
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Type", DbDataType.Int, 4, If(Alarm, 1, 2)))
+                        Using dbConn As DbConnection = DAL.Common.GetNewConnection
+                            Using cmd As DbCommand = DAL.Common.GetNewCommand("INSERT INTO Alarm (ID, Credential_Number, GivenName, Surname, Type, [DateTime], Status, DateTimeDone, Site_ID, Panel_ID, TransType, AccessType_ID, Credential_ID, Person_ID, Direction, Location, DeviceType, Device_Number) VALUES (NewID(), @Credential_Number, @GivenName, @Surname, @Type, @DateTime, @Status, @DateTimeDone, @Site_ID, @Panel_ID, @TransType, @AccessType_ID, @Credential_ID, @Person_ID, @readerdirection, @Location, @DeviceType, @Device_Number)", dbConn)
+                                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_Number", DbDataType.NVarChar, DOORALARM_STATUS, If(String.IsNullOrWhiteSpace(MyTransaction.CardNumber), DBNull.Value, MyTransaction.CardNumber)))
+                                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@GivenName", DbDataType.NVarChar, DOORALARM_STATUS, If(Trim(givenName) = "", DBNull.Value, givenName)))
+                                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Surname", DbDataType.NVarChar, DOORALARM_STATUS, If(Trim(lastName) = "", DBNull.Value, lastName)))
+                                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Type", DbDataType.Int, 4, If(Alarm, 1, 2)))
                                 ' ToUniversalTime treats a stamp not marked as UTC as server-local
                                 ' time. DateTime and DateTimeDone both store the same UTC value,
                                 ' including any regional shift applied above.
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@DateTime", DbDataType.DateTime, 8, MyTransaction.TimeStamp.ToUniversalTime))
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Status", DbDataType.NVarChar, 1, InOrOut))
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@DateTimeDone", DbDataType.DateTime, 8, MyTransaction.TimeStamp.ToUniversalTime))
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel.ID))
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@TransType", DbDataType.Int, 4, commandid))
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@AccessType_ID", DbDataType.UniqueIdentifier, 16, If(ReaderGuid <> Guid.Empty, ReaderGuid, DBNull.Value)))
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, If(MyTransaction.CredentialID <> Guid.Empty, MyTransaction.CredentialID, DBNull.Value)))
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Person_ID", DbDataType.UniqueIdentifier, 16, If(Person_ID <> Guid.Empty, Person_ID, DBNull.Value)))
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Device_Number", DbDataType.Int, 4, MyTransaction.DeviceNumber))
+                                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DbDataType.DateTime, 8, MyTransaction.TimeStamp.ToUniversalTime))
+                                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Status", DbDataType.NVarChar, 1, InOrOut))
+                                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTimeDone", DbDataType.DateTime, 8, MyTransaction.TimeStamp.ToUniversalTime))
+                                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel.ID))
+                                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@TransType", DbDataType.Int, 4, commandid))
+                                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@AccessType_ID", DbDataType.UniqueIdentifier, 16, If(ReaderGuid <> Guid.Empty, ReaderGuid, DBNull.Value)))
+                                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, If(MyTransaction.CredentialID <> Guid.Empty, MyTransaction.CredentialID, DBNull.Value)))
+                                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Person_ID", DbDataType.UniqueIdentifier, 16, If(Person_ID <> Guid.Empty, Person_ID, DBNull.Value)))
+                                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_Number", DbDataType.Int, 4, MyTransaction.DeviceNumber))
 
                                 ' Direction is stored only for device type 1 and this list of
                                 ' transaction types, which differs from the list used for the
@@ -974,21 +974,21 @@ SkipHereForSystemEvents:
                                     Case 1
                                         Select Case MyTransaction.TransactionType
                                             Case 1, 2, 3, 4, 5, 6, 7, 8, 9, 10, 55, 86, 87, 88, 89, 90, 123
-                                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@readerdirection", DbDataType.Int, 4, readerDirection))
+                                                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@readerdirection", DbDataType.Int, 4, readerDirection))
                                             Case Else
-                                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@readerdirection", DbDataType.Int, 4, DBNull.Value))
+                                                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@readerdirection", DbDataType.Int, 4, DBNull.Value))
                                         End Select
                                     Case Else
-                                        cmd.Parameters.Add(DAL.CreateParameterWithValue("@readerdirection", DbDataType.Int, 4, DBNull.Value))
+                                        cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@readerdirection", DbDataType.Int, 4, DBNull.Value))
                                 End Select
 
                                 ' In VB a Nothing string equals "", so an unresolved name is also
                                 ' stored as NULL. The name parameters above follow the same rule
                                 ' through Trim, which returns "" for Nothing.
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Location", DbDataType.NVarChar, SETPANEL_AUXOUTPUTDOORALARMS2, If(DeviceName = "", DBNull.Value, DeviceName)))
+                                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Location", DbDataType.NVarChar, SETPANEL_AUXOUTPUTDOORALARMS2, If(DeviceName = "", DBNull.Value, DeviceName)))
                                 ' Device type 0 is stored as NULL and 5 is stored as 8. Types
                                 ' rewritten to 1 earlier are stored as 1.
-                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@DeviceType", DbDataType.Int, 4, If(MyTransaction.DeviceType = 0, DBNull.Value, If(MyTransaction.DeviceType = 5, 8, CInt(MyTransaction.DeviceType)))))
+                                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@DeviceType", DbDataType.Int, 4, If(MyTransaction.DeviceType = 0, DBNull.Value, If(MyTransaction.DeviceType = 5, 8, CInt(MyTransaction.DeviceType)))))
 
                                 dbConn.Open()
                                 cmd.ExecuteNonQuery()
@@ -1020,10 +1020,10 @@ SkipHereForSystemEvents:
                                     ' ELV_FLOOR_SECURE in the mapping above.
                                     sql = "SELECT LimitedUses FROM CredentialSettingsBySite WITH (NOLOCK) " & _
                                           "WHERE Credential_ID = @Credential_ID AND Site_ID = @Site_ID AND IsTemporary = 1 "
-                                    Using dbConn As DbConnection = DAL.GetNewConnection
-                                        Using cmd As DbCommand = DAL.GetNewCommand(sql, dbConn)
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                                    Using dbConn As DbConnection = DAL.Common.GetNewConnection
+                                        Using cmd As DbCommand = DAL.Common.GetNewCommand(sql, dbConn)
+                                            cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
+                                            cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
 
                                             dbConn.Open()
                                             Using dbReader As DbDataReader = cmd.ExecuteReader
@@ -1039,16 +1039,16 @@ SkipHereForSystemEvents:
                                                                 ' triggers the rebuild again on every such event.
                                                                 ' NULL is skipped entirely.
                                                                 If nLimitedUses > 0 Then
-                                                                    Using dbConn2 As DbConnection = DAL.GetNewConnection
+                                                                    Using dbConn2 As DbConnection = DAL.Common.GetNewConnection
                                                                         ' The UPDATE filters on Credential_ID only, so every
                                                                         ' site row of this credential receives the new
                                                                         ' count, not just this site's. LastUpdateBy is the
                                                                         ' same fixed principal id used by the command 85
                                                                         ' update.
-                                                                        Using cmd2 As DbCommand = DAL.GetNewCommand("UPDATE CredentialSettingsBySite SET LimitedUses = @LimitedUses WHERE CredentialSettingsBySite.Credential_ID = @Credential_ID; Update Person Set LastUpdate = GETUTCDATE(), LastUpdateBy = @PrincipalID WHERE ID = (SELECT TOP 1 Person_ID FROM PersonCredentials WHERE Credential_ID = @Credential_ID ) ", dbConn2)
-                                                                            cmd2.Parameters.Add(DAL.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
-                                                                            cmd2.Parameters.Add(DAL.CreateParameterWithValue("@LimitedUses", DbDataType.Int, 4, nLimitedUses - 1))
-                                                                            cmd2.Parameters.Add(DAL.CreateParameterWithValue("@PrincipalID", DbDataType.UniqueIdentifier, 16, New Guid("afcba8ca-6327-4e6b-b7a5-dc04c7df884b")))
+                                                                        Using cmd2 As DbCommand = DAL.Common.GetNewCommand("UPDATE CredentialSettingsBySite SET LimitedUses = @LimitedUses WHERE CredentialSettingsBySite.Credential_ID = @Credential_ID; Update Person Set LastUpdate = GETUTCDATE(), LastUpdateBy = @PrincipalID WHERE ID = (SELECT TOP 1 Person_ID FROM PersonCredentials WHERE Credential_ID = @Credential_ID ) ", dbConn2)
+                                                                            cmd2.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
+                                                                            cmd2.Parameters.Add(DAL.Common.CreateParameterWithValue("@LimitedUses", DbDataType.Int, 4, nLimitedUses - 1))
+                                                                            cmd2.Parameters.Add(DAL.Common.CreateParameterWithValue("@PrincipalID", DbDataType.UniqueIdentifier, 16, New Guid("afcba8ca-6327-4e6b-b7a5-dc04c7df884b")))
                                                                             dbConn2.Open()
                                                                             cmd2.ExecuteNonQuery()
                                                                             dbConn2.Close()
@@ -1062,10 +1062,10 @@ SkipHereForSystemEvents:
                                                                 ' when it was already zero.
                                                                 If nLimitedUses = 0 Or nLimitedUses - 1 = 0 Then
                                                                     sql = "EXEC [sp_CredentialSitePackages] @CredentialID = @Credential_ID, @SiteID = @Site_ID, @UpdateType = 'U'; EXEC [sp_MarkLocksDirtyByCredential] @Credential_ID; "
-                                                                    Using dbConn2 As DbConnection = DAL.GetNewConnection
-                                                                        Using cmd2 As DbCommand = DAL.GetNewCommand(sql, dbConn2)
-                                                                            cmd2.Parameters.Add(DAL.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
-                                                                            cmd2.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                                                                    Using dbConn2 As DbConnection = DAL.Common.GetNewConnection
+                                                                        Using cmd2 As DbCommand = DAL.Common.GetNewCommand(sql, dbConn2)
+                                                                            cmd2.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
+                                                                            cmd2.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
                                                                             dbConn2.Open()
                                                                             cmd2.ExecuteNonQuery()
                                                                             dbConn2.Close()
@@ -1108,10 +1108,10 @@ SkipHereForSystemEvents:
                             ' through a call not scoped to this site before marking its locks
                             ' dirty.
                             If Not MyTransaction.CredentialID = Guid.Empty Then
-                                Using dbConn As DbConnection = DAL.GetNewConnection
-                                    Using cmd As DbCommand = DAL.GetNewCommand("UPDATE Credential SET IsActive = 0, LastUpdate = GetUTCDate(), LastUpdateBy = @PrincipalID WHERE ID = @Credential_ID; Update Person Set LastUpdate = GETUTCDATE(), LastUpdateBy = @PrincipalID WHERE ID = (SELECT TOP 1 Person_ID FROM PersonCredentials WHERE Credential_ID = @Credential_ID ) ", dbConn)
-                                        cmd.Parameters.Add(DAL.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
-                                        cmd.Parameters.Add(DAL.CreateParameterWithValue("@PrincipalID", DbDataType.UniqueIdentifier, 16, New Guid("afcba8ca-6327-4e6b-b7a5-dc04c7df884b")))
+                                Using dbConn As DbConnection = DAL.Common.GetNewConnection
+                                    Using cmd As DbCommand = DAL.Common.GetNewCommand("UPDATE Credential SET IsActive = 0, LastUpdate = GetUTCDate(), LastUpdateBy = @PrincipalID WHERE ID = @Credential_ID; Update Person Set LastUpdate = GETUTCDATE(), LastUpdateBy = @PrincipalID WHERE ID = (SELECT TOP 1 Person_ID FROM PersonCredentials WHERE Credential_ID = @Credential_ID ) ", dbConn)
+                                        cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
+                                        cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@PrincipalID", DbDataType.UniqueIdentifier, 16, New Guid("afcba8ca-6327-4e6b-b7a5-dc04c7df884b")))
                                         dbConn.Open()
                                         cmd.ExecuteNonQuery()
                                         dbConn.Close()
@@ -1119,9 +1119,9 @@ SkipHereForSystemEvents:
                                 End Using
 
                                 sql = "EXEC [sp_CredentialPackages] @CredentialID = @Credential_ID, @UpdateType = 'U'; EXEC [sp_MarkLocksDirtyByCredential] @Credential_ID; "
-                                Using dbConn As DbConnection = DAL.GetNewConnection
-                                    Using cmd As DbCommand = DAL.GetNewCommand(sql, dbConn)
-                                        cmd.Parameters.Add(DAL.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
+                                Using dbConn As DbConnection = DAL.Common.GetNewConnection
+                                    Using cmd As DbCommand = DAL.Common.GetNewCommand(sql, dbConn)
+                                        cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
                                         dbConn.Open()
                                         cmd.ExecuteNonQuery()
                                         dbConn.Close()
@@ -1159,12 +1159,12 @@ SkipHereForSystemEvents:
                                     End Select
 
                                     sql = "UPDATE DeviceStatus SET ArmedStatus = @ArmedStatus, ArmedStatusReason = @ArmedStatusReason, ArmedStatusUpdateOn = @ArmedStatusUpdateOn WHERE Device_ID = @Device_ID "
-                                    Using dbConn As DbConnection = DAL.GetNewConnection
-                                        Using cmd As DbCommand = DAL.GetNewCommand(sql, dbConn)
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, ReaderGuid))
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@ArmedStatus", DbDataType.Int, 4, nArmedStatus))
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@ArmedStatusReason", DbDataType.Int, 4, nArmedReason))
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@ArmedStatusUpdateOn", DbDataType.DateTime, 8, DateTime.UtcNow))
+                                    Using dbConn As DbConnection = DAL.Common.GetNewConnection
+                                        Using cmd As DbCommand = DAL.Common.GetNewCommand(sql, dbConn)
+                                            cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, ReaderGuid))
+                                            cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@ArmedStatus", DbDataType.Int, 4, nArmedStatus))
+                                            cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@ArmedStatusReason", DbDataType.Int, 4, nArmedReason))
+                                            cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@ArmedStatusUpdateOn", DbDataType.DateTime, 8, DateTime.UtcNow))
                                             dbConn.Open()
                                             cmd.ExecuteNonQuery()
                                             dbConn.Close()
@@ -1201,13 +1201,13 @@ SkipHereForSystemEvents:
                                             sql = "UPDATE DeviceStatus SET Status = @Status WHERE Device_ID = @Device_ID "
                                     End Select
 
-                                    Using dbConn As DbConnection = DAL.GetNewConnection
-                                        Using cmd As DbCommand = DAL.GetNewCommand(sql, dbConn)
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, ReaderGuid))
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Status", DbDataType.Int, 4, nDeviceStatus))
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@ArmedStatus", DbDataType.Int, 4, nArmedStatus))
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@ArmedStatusReason", DbDataType.Int, 4, nArmedReason))
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@ArmedStatusUpdateOn", DbDataType.DateTime, 8, DateTime.UtcNow))
+                                    Using dbConn As DbConnection = DAL.Common.GetNewConnection
+                                        Using cmd As DbCommand = DAL.Common.GetNewCommand(sql, dbConn)
+                                            cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, ReaderGuid))
+                                            cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Status", DbDataType.Int, 4, nDeviceStatus))
+                                            cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@ArmedStatus", DbDataType.Int, 4, nArmedStatus))
+                                            cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@ArmedStatusReason", DbDataType.Int, 4, nArmedReason))
+                                            cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@ArmedStatusUpdateOn", DbDataType.DateTime, 8, DateTime.UtcNow))
                                             dbConn.Open()
                                             cmd.ExecuteNonQuery()
                                             dbConn.Close()
@@ -1221,9 +1221,9 @@ SkipHereForSystemEvents:
                                 ' that lookup did not run or found nothing, the update targets
                                 ' Guid.Empty.
                                 Case 1
-                                    Using dbConn As DbConnection = DAL.GetNewConnection
-                                        Using cmd As DbCommand = DAL.GetNewCommand("UPDATE DeviceStatus SET TroubleStatus = 3 WHERE Device_ID = @Device_ID ", dbConn)
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, credID))
+                                    Using dbConn As DbConnection = DAL.Common.GetNewConnection
+                                        Using cmd As DbCommand = DAL.Common.GetNewCommand("UPDATE DeviceStatus SET TroubleStatus = 3 WHERE Device_ID = @Device_ID ", dbConn)
+                                            cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, credID))
                                             dbConn.Open()
                                             cmd.ExecuteNonQuery()
                                             dbConn.Close()
@@ -1231,9 +1231,9 @@ SkipHereForSystemEvents:
                                     End Using
 
                                 Case 2, 8, 24 To SETPANEL_TZAO, 46, 60, READERACCESS_STATUS, VIEWMEMORYLOOPBACK
-                                    Using dbConn As DbConnection = DAL.GetNewConnection
-                                        Using cmd As DbCommand = DAL.GetNewCommand("UPDATE DeviceStatus SET Status = 4 WHERE Device_ID = @Device_ID ", dbConn)
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, ReaderGuid))
+                                    Using dbConn As DbConnection = DAL.Common.GetNewConnection
+                                        Using cmd As DbCommand = DAL.Common.GetNewCommand("UPDATE DeviceStatus SET Status = 4 WHERE Device_ID = @Device_ID ", dbConn)
+                                            cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, ReaderGuid))
                                             dbConn.Open()
                                             cmd.ExecuteNonQuery()
                                             dbConn.Close()
@@ -1253,18 +1253,18 @@ SkipHereForSystemEvents:
                                             nArmedReason = 4
                                         Case 23
                                             nArmedReason = 2
-                                            Using dbConn As DbConnection = DAL.GetNewConnection
+                                            Using dbConn As DbConnection = DAL.Common.GetNewConnection
                                                 ' This is queued in addition to the armed-status
                                                 ' update below, which for command 23 also clears
                                                 ' TimedUnlock.
-                                                Using cmd As DbCommand = DAL.GetNewCommand("[InsertServerPackage]", dbConn)
+                                                Using cmd As DbCommand = DAL.Common.GetNewCommand("[InsertServerPackage]", dbConn)
                                                     cmd.CommandType = CommandType.StoredProcedure
-                                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, Guid.NewGuid()))
-                                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel.ID))
-                                                    cmd.Parameters.Add(DAL.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
-                                                    cmd.Parameters.Add(DAL.CreateParameter("@RequestedAction", DbDataType.Int, 4))
-                                                    cmd.Parameters.Add(DAL.CreateParameter("@MemoryLocation", DbDataType.NVarChar, SETPANEL_TZ))
-                                                    cmd.Parameters.Add(DAL.CreateParameter("@MemoryAmount", DbDataType.Int, 4))
+                                                    cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, Guid.NewGuid()))
+                                                    cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel.ID))
+                                                    cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
+                                                    cmd.Parameters.Add(DAL.Common.CreateParameter("@RequestedAction", DbDataType.Int, 4))
+                                                    cmd.Parameters.Add(DAL.Common.CreateParameter("@MemoryLocation", DbDataType.NVarChar, SETPANEL_TZ))
+                                                    cmd.Parameters.Add(DAL.Common.CreateParameter("@MemoryAmount", DbDataType.Int, 4))
                                                     If MyTransaction.DeviceType = 8 Then
                                                         cmd.Parameters("@RequestedAction").Value = 5
                                                         cmd.Parameters("@MemoryLocation").Value = 769
@@ -1319,11 +1319,11 @@ SkipHereForSystemEvents:
                                     End Select
 
                                     If Not String.IsNullOrWhiteSpace(strSQL) Then
-                                        Using dbConn As DbConnection = DAL.GetNewConnection
-                                            Using cmd As DbCommand = DAL.GetNewCommand(strSQL, dbConn)
-                                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@ArmedStatusUpdateOn", DbDataType.DateTime, 8, DateTime.UtcNow))
-                                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@ArmedStatusReason", DbDataType.Int, 4, nArmedReason))
-                                                cmd.Parameters.Add(DAL.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, ReaderGuid))
+                                        Using dbConn As DbConnection = DAL.Common.GetNewConnection
+                                            Using cmd As DbCommand = DAL.Common.GetNewCommand(strSQL, dbConn)
+                                                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@ArmedStatusUpdateOn", DbDataType.DateTime, 8, DateTime.UtcNow))
+                                                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@ArmedStatusReason", DbDataType.Int, 4, nArmedReason))
+                                                cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, ReaderGuid))
                                                 dbConn.Open()
                                                 cmd.ExecuteNonQuery()
                                                 dbConn.Close()
@@ -1338,15 +1338,15 @@ SkipHereForSystemEvents:
                                         sql = "UPDATE TimeZoneStatus SET Status = 0 WHERE TimeZone_ID = @TimeZone_ID AND Panel_ID = @Panel_ID "
                                     End If
 
-                                    Using dbConn As DbConnection = DAL.GetNewConnection
-                                        Using cmd As DbCommand = DAL.GetNewCommand(sql, dbConn)
+                                    Using dbConn As DbConnection = DAL.Common.GetNewConnection
+                                        Using cmd As DbCommand = DAL.Common.GetNewCommand(sql, dbConn)
                                             ' ReaderGuid is the device id resolved at the top; for
                                             ' device type 7 it is the time zone's ID. Transactions
                                             ' 40, 41, 43, 44 and 45 already called
                                             ' UpdateTimeZoneStatus in the mapping above, before
                                             ' this update.
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@TimeZone_ID", DbDataType.UniqueIdentifier, 16, ReaderGuid))
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel.ID))
+                                            cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@TimeZone_ID", DbDataType.UniqueIdentifier, 16, ReaderGuid))
+                                            cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel.ID))
                                             dbConn.Open()
                                             cmd.ExecuteNonQuery()
                                             dbConn.Close()
@@ -1356,9 +1356,9 @@ SkipHereForSystemEvents:
                                 ' Command 124 never produces an Alarm row, but it still clears
                                 ' TroubleStatus here.
                                 Case 124
-                                    Using dbConn As DbConnection = DAL.GetNewConnection
-                                        Using cmd As DbCommand = DAL.GetNewCommand("UPDATE DeviceStatus SET TroubleStatus = 0 WHERE Device_ID = @Device_ID ", dbConn)
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, ReaderGuid))
+                                    Using dbConn As DbConnection = DAL.Common.GetNewConnection
+                                        Using cmd As DbCommand = DAL.Common.GetNewCommand("UPDATE DeviceStatus SET TroubleStatus = 0 WHERE Device_ID = @Device_ID ", dbConn)
+                                            cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, ReaderGuid))
                                             dbConn.Open()
                                             cmd.ExecuteNonQuery()
                                             dbConn.Close()
@@ -1380,10 +1380,10 @@ SkipHereForSystemEvents:
                                             nDeviceStatus = 0
                                     End Select
 
-                                    Using dbConn As DbConnection = DAL.GetNewConnection
-                                        Using cmd As DbCommand = DAL.GetNewCommand("UPDATE DeviceStatus SET Status = @Status WHERE Device_ID = @Device_ID ", dbConn)
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, ReaderGuid))
-                                            cmd.Parameters.Add(DAL.CreateParameterWithValue("@Status", DbDataType.Int, 4, nDeviceStatus))
+                                    Using dbConn As DbConnection = DAL.Common.GetNewConnection
+                                        Using cmd As DbCommand = DAL.Common.GetNewCommand("UPDATE DeviceStatus SET Status = @Status WHERE Device_ID = @Device_ID ", dbConn)
+                                            cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Device_ID", DbDataType.UniqueIdentifier, 16, ReaderGuid))
+                                            cmd.Parameters.Add(DAL.Common.CreateParameterWithValue("@Status", DbDataType.Int, 4, nDeviceStatus))
                                             dbConn.Open()
                                             cmd.ExecuteNonQuery()
                                             dbConn.Close()

@@ -90,7 +90,7 @@ Partial Friend Class DisasterRecovery
             dBank = Mid(timedata, 1, 14).Replace(vbCr, "")
             dBank = dBank.Replace(vbNullChar, "")
             If dBank <> " " Or dBank <> "" Then
-                Using cn As DbConnection = DAL.GetNewConnection()
+                Using cn As DbConnection = DAL.Common.GetNewConnection()
                     Using cmd As DbCommand = GetNewCommand("UPDATE Panel Set Name = @Name WHERE ID = @Panel_ID ", cn)
                         cmd.Parameters.Add(CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                         cmd.Parameters.Add(CreateParameterWithValue("@Name", DbDataType.NVarChar, 50, dBank.TrimEnd()))

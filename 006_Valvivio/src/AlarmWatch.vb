@@ -418,7 +418,7 @@ Public Class AlarmWatch
 
         If Valvivio.DAL.DatabaseState.CanConnect Then
             Try
-                Using connection As DbConnection = Valvivio.DAL.GetNewConnection()
+                Using connection As DbConnection = Valvivio.DAL.Common.GetNewConnection()
                     connection.Open()
                     Using transaction As DbTransaction = connection.BeginTransaction()
 

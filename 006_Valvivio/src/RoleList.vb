@@ -55,7 +55,7 @@ Friend Class RoleList
             ' Revoking a role granted since the last accept just drops its new row. Otherwise
             ' the stored row is found by its key (principal ID, role).
             If Not _addedRoles.Remove(item) Then
-                _deletedRoles.Add(item, DAL.ds.Tables("ValvivioPrincipalRoles").Rows.Find(New Object() {_principal.ID, item}))
+                _deletedRoles.Add(item, DAL.Common.ds.Tables("ValvivioPrincipalRoles").Rows.Find(New Object() {_principal.ID, item}))
             End If
 
             RaiseEvent RolesChanged(Me)
@@ -72,7 +72,7 @@ Friend Class RoleList
     Protected Overrides Sub ClearItems()
         For Each item In MyBase.Items
             If Not _addedRoles.Remove(item) Then
-                _deletedRoles.Add(item, DAL.ds.Tables("ValvivioPrincipalRoles").Rows.Find(New Object() {_principal.ID, item}))
+                _deletedRoles.Add(item, DAL.Common.ds.Tables("ValvivioPrincipalRoles").Rows.Find(New Object() {_principal.ID, item}))
             End If
         Next
         MyBase.ClearItems()

@@ -388,7 +388,7 @@ Friend Class BestDoorGroupScheduleMode
     Public Shared Function Create(ByVal bestDoorGroup_ID As Guid,
                                   ByVal timeZone_ID As Guid) As DataRow
 
-        Dim row As DataRow = DAL.CreateRow(tableName,
+        Dim row As DataRow = DAL.Common.CreateRow(tableName,
                                            "BestDoorGroup_ID", bestDoorGroup_ID,
                                            "TimeZone_ID", timeZone_ID)
 
@@ -404,25 +404,25 @@ Friend Class BestDoorGroupScheduleMode
     End Function
 
     Public Shared Sub Delete(ByVal row As DataRow)
-        DAL.DeleteRow(row)
+        DAL.Common.DeleteRow(row)
     End Sub
 
     Public Shared Sub Add(ByVal row As DataRow)
-        DAL.AddRow(row, tableName)
+        DAL.Common.AddRow(row, tableName)
     End Sub
 
     Public Shared Sub Save(ByVal row As DataRow, transaction As DbTransaction)
 
-        DAL.Save(row, theAdapter, transaction)
+        DAL.Common.Save(row, theAdapter, transaction)
 
     End Sub
 
     Public Shared Sub AcceptChanges(row As DataRow)
-        DAL.AcceptChanges(row)
+        DAL.Common.AcceptChanges(row)
     End Sub
 
     Public Shared Function GetMaxRowVersion() As Int64
-        Return DAL.GetMaxRowVersion(tableName)
+        Return DAL.Common.GetMaxRowVersion(tableName)
     End Function
 
     ''' <summary>

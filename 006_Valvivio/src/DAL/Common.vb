@@ -12,7 +12,7 @@ Imports System.Threading
 
 Namespace DAL
 
-Friend Module Common
+Friend Class Common
 
 #Region "Constants"
 
@@ -23,9 +23,9 @@ Friend Module Common
 
 #Region "Public Shared Vars"
 
-    Public _acceptChanges As Boolean = False
+    Public Shared _acceptChanges As Boolean = False
 
-    Public ReadOnly Property EPlexServer As String
+    Public Shared ReadOnly Property EPlexServer As String
         Get
             Return _serverSettings.EPlexServer
         End Get
@@ -34,15 +34,15 @@ Friend Module Common
 
 #Region "Variables"
 
-    Friend _dbTypeCheckRetrieved As Boolean = False
-    Private _dbTypeCheck As Boolean = False
-    Private _serverSettings As SQLServer
+    Protected Friend Shared _dbTypeCheckRetrieved As Boolean = False
+    Private Shared _dbTypeCheck As Boolean = False
+    Private Shared _serverSettings As SQLServer
 
 #End Region
 
 #Region "Properties"
 
-    Friend ReadOnly Property BestPassword As String
+    Friend Shared ReadOnly Property BestPassword As String
         Get
             Return _serverSettings.BestPassword
         End Get
@@ -52,8 +52,8 @@ Friend Module Common
 
 #Region "Auto Filling Manager"
 
-    Private _ds As DataSet
-    Friend ReadOnly Property ds As DataSet
+    Private Shared _ds As DataSet
+    Friend Shared ReadOnly Property ds As DataSet
         Get
             If _ds Is Nothing Then
                 _ds = New DataSet
@@ -64,7 +64,7 @@ Friend Module Common
 
     'Returns true if the database is SQL Server Express or if we are licensed for full SQL Server.
     'This function will prevent any functionality which requires full SQL Server. 
-    Private ReadOnly Property DBTypeIsValid As Boolean
+    Private Shared ReadOnly Property DBTypeIsValid As Boolean
         Get
             If Not (_dbTypeCheckRetrieved) Then
                 If DatabaseState.CheckConnection() Then
@@ -80,7 +80,7 @@ Friend Module Common
         End Get
     End Property
 
-    Friend ReadOnly Property DefaultCommandTimeout As Integer
+    Friend Shared ReadOnly Property DefaultCommandTimeout As Integer
         Get
             Return _serverSettings.DatabaseCommandTimeout
         End Get
@@ -88,7 +88,7 @@ Friend Module Common
 
 #End Region
 
-    Sub New()
+    Shared Sub New()
         If System.IO.File.Exists(System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Valvivio\Aurora\serversettings.xml")) Then
             Dim x As XmlSerializer = New XmlSerializer(GetType(SQLServer))
             Using fs As FileStream = New FileStream(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Valvivio\Aurora\serversettings.xml"), FileMode.Open, FileAccess.Read)
@@ -107,7 +107,7 @@ Friend Module Common
 
 #Region "Public function"
 
-    Public ReadOnly Property ServerLocation As String
+    Public Shared ReadOnly Property ServerLocation As String
         Get
             Return _serverSettings.ServerName
         End Get
@@ -121,7 +121,7 @@ Friend Module Common
 
 #Region "Create Parameter"
 
-    Friend Function CreateParameter(ByVal name As String, ByVal type As DbDataType) As DbParameter
+    Friend Shared Function CreateParameter(ByVal name As String, ByVal type As DbDataType) As DbParameter
         Dim typ As System.Data.SqlDbType
         'If the type is set to something that we need to do special processing for then handled here
         Select Case type
@@ -155,13 +155,13 @@ Friend Module Common
         Return New SqlParameter(name, typ)
     End Function
 
-    Friend Function CreateParameter(ByVal name As String, ByVal type As DbDataType, ByVal size As Integer) As DbParameter
+    Friend Shared Function CreateParameter(ByVal name As String, ByVal type As DbDataType, ByVal size As Integer) As DbParameter
         Dim par As DbParameter = CreateParameter(name, type)
         par.Size = size
         Return par
     End Function
 
-    Friend Function CreateParameter(ByVal name As String, ByVal type As DbDataType, ByVal size As Integer, ByVal column As String, Optional version As DataRowVersion = DataRowVersion.Current, Optional ByVal isNullable As Boolean = False, Optional ByVal direction As ParameterDirection = ParameterDirection.Input) As DbParameter
+    Friend Shared Function CreateParameter(ByVal name As String, ByVal type As DbDataType, ByVal size As Integer, ByVal column As String, Optional version As DataRowVersion = DataRowVersion.Current, Optional ByVal isNullable As Boolean = False, Optional ByVal direction As ParameterDirection = ParameterDirection.Input) As DbParameter
         Dim par As DbParameter = CreateParameter(name, type, size)
         par.SourceColumn = column
         par.Direction = direction
@@ -170,7 +170,7 @@ Friend Module Common
         Return par
     End Function
 
-    Friend Function CreateParameterCheckValue(ByVal name As String, ByVal type As DbDataType, ByVal size As Integer, ByVal value As Object) As DbParameter
+    Friend Shared Function CreateParameterCheckValue(ByVal name As String, ByVal type As DbDataType, ByVal size As Integer, ByVal value As Object) As DbParameter
         Dim par As DbParameter = CreateParameter(name, type, size)
         If value Is Nothing Then
             par.Value = DBNull.Value
@@ -180,7 +180,7 @@ Friend Module Common
         Return par
     End Function
 
-    Friend Function CreateParameterCheckValue(ByVal name As String, ByVal type As DbDataType, ByVal value As Object) As DbParameter
+    Friend Shared Function CreateParameterCheckValue(ByVal name As String, ByVal type As DbDataType, ByVal value As Object) As DbParameter
         Dim length As Integer = GetParameterSize(type)
         Dim par As DbParameter = CreateParameter(name, type, length)
         If value Is Nothing Then
@@ -191,14 +191,14 @@ Friend Module Common
         Return par
     End Function
 
-    Friend Function CreateParameterWithValue(ByVal name As String, ByVal type As DbDataType, ByVal value As Object) As DbParameter
+    Friend Shared Function CreateParameterWithValue(ByVal name As String, ByVal type As DbDataType, ByVal value As Object) As DbParameter
         Dim length As Integer = GetParameterSize(type)
         Dim par As DbParameter = CreateParameter(name, type, length)
         par.Value = value
         Return par
     End Function
 
-    Private Function GetParameterSize(type As DbDataType) As Integer
+    Private Shared Function GetParameterSize(type As DbDataType) As Integer
         Dim s As Integer
         Select Case type
             Case DbDataType.Image
@@ -221,19 +221,19 @@ Friend Module Common
         Return s
     End Function
 
-    Friend Function CreateParameterWithValue(ByVal name As String, ByVal type As DbDataType, ByVal size As Integer, ByVal value As Object) As DbParameter
+    Friend Shared Function CreateParameterWithValue(ByVal name As String, ByVal type As DbDataType, ByVal size As Integer, ByVal value As Object) As DbParameter
         Dim par As DbParameter = CreateParameter(name, type, size)
         par.Value = value
         Return par
     End Function
 
-    Friend Function CreateParameterWithValue(ByVal name As String, ByVal type As DbDataType, ByVal size As Integer, ByVal column As String, ByVal value As Object) As DbParameter
+    Friend Shared Function CreateParameterWithValue(ByVal name As String, ByVal type As DbDataType, ByVal size As Integer, ByVal column As String, ByVal value As Object) As DbParameter
         Dim par As DbParameter = CreateParameter(name, type, size, column)
         par.Value = value
         Return par
     End Function
 
-    Friend Function CreateParameterWithValue(ByVal name As String, ByVal type As SqlDbType, ByVal typeName As String, ByVal value As DataTable) As SqlParameter
+    Friend Shared Function CreateParameterWithValue(ByVal name As String, ByVal type As SqlDbType, ByVal typeName As String, ByVal value As DataTable) As SqlParameter
         Dim par As SqlParameter = CType(CreateParameter(name, CType(type, DbDataType)), SqlParameter)
         par.TypeName = typeName
         par.Value = value
@@ -244,32 +244,32 @@ Friend Module Common
 
 #Region "Managing Rows"
 
-    Public Function CreateRow(ByVal tableName As String) As DataRow
+    Public Shared Function CreateRow(ByVal tableName As String) As DataRow
         Dim row As DataRow = ds.Tables(tableName).NewRow
         row("ID") = Guid.NewGuid
         Return row
     End Function
 
-    Public Function CreateRow(ByVal tableName As String, ByVal overrideIDColumn As String, ByVal overrideID As Guid) As DataRow
+    Public Shared Function CreateRow(ByVal tableName As String, ByVal overrideIDColumn As String, ByVal overrideID As Guid) As DataRow
         Dim row As DataRow = ds.Tables(tableName).NewRow
         row(overrideIDColumn) = overrideID
         Return row
     End Function
 
-    Public Function CreateRow(ByVal tableName As String, ByVal firstColumnName As String, firstColumnID As Guid, secondColumnName As String, secondColumnID As Guid) As DataRow
+    Public Shared Function CreateRow(ByVal tableName As String, ByVal firstColumnName As String, firstColumnID As Guid, secondColumnName As String, secondColumnID As Guid) As DataRow
         Dim row As DataRow = ds.Tables(tableName).NewRow
         row(firstColumnName) = firstColumnID
         row(secondColumnName) = secondColumnID
         Return row
     End Function
 
-    Public Sub AddRow(ByVal row As DataRow, ByVal tableName As String)
+    Public Shared Sub AddRow(ByVal row As DataRow, ByVal tableName As String)
         If row.RowState = DataRowState.Detached Then
             ds.Tables(tableName).Rows.Add(row)
         End If
     End Sub
 
-    Public Sub AddRow(ByVal row As DataRow, ByVal tableName As String, hasDeletedColumn As Boolean)
+    Public Shared Sub AddRow(ByVal row As DataRow, ByVal tableName As String, hasDeletedColumn As Boolean)
         If Not row Is Nothing Then
             If row.RowState = DataRowState.Detached Then
                 If hasDeletedColumn Then
@@ -280,15 +280,15 @@ Friend Module Common
         End If
     End Sub
 
-    Public Sub DeleteRow(ByVal row As DataRow)
+    Public Shared Sub DeleteRow(ByVal row As DataRow)
         row.Delete()
     End Sub
 
     'Saves the provided data row to the database
-    Public Function Save(ByVal row As DataRow, ByVal dataAdapter As DbDataAdapter, ByVal transaction As DbTransaction) As Integer
+    Public Shared Function Save(ByVal row As DataRow, ByVal dataAdapter As DbDataAdapter, ByVal transaction As DbTransaction) As Integer
         Return Save(New DataRow() {row}, dataAdapter, transaction)
     End Function
-    Public Function Save(ByVal rows() As DataRow, ByVal dataAdapter As DbDataAdapter, ByVal transaction As DbTransaction) As Integer
+    Public Shared Function Save(ByVal rows() As DataRow, ByVal dataAdapter As DbDataAdapter, ByVal transaction As DbTransaction) As Integer
         'Setup the Commands
         dataAdapter.SetupCommands(transaction)
         dataAdapter.AcceptChangesDuringUpdate = _acceptChanges
@@ -297,10 +297,10 @@ Friend Module Common
         dataAdapter.ClearCommands()
         Return rowsWritten
     End Function
-    Public Function Save(ByVal row As DataRow, ByVal dataAdapter As DbDataAdapter, ByVal conn As DbConnection) As Integer
+    Public Shared Function Save(ByVal row As DataRow, ByVal dataAdapter As DbDataAdapter, ByVal conn As DbConnection) As Integer
         Return Save(New DataRow() {row}, dataAdapter, conn)
     End Function
-    Public Function Save(ByVal rows() As DataRow, ByVal dataAdapter As DbDataAdapter, ByVal conn As DbConnection) As Integer
+    Public Shared Function Save(ByVal rows() As DataRow, ByVal dataAdapter As DbDataAdapter, ByVal conn As DbConnection) As Integer
         'Setup the Commands
         dataAdapter.SetupCommands(conn)
         dataAdapter.AcceptChangesDuringUpdate = _acceptChanges
@@ -311,7 +311,7 @@ Friend Module Common
         Return rowsWritten
     End Function
 
-    Public Sub AcceptChanges(ByVal row As DataRow)
+    Public Shared Sub AcceptChanges(ByVal row As DataRow)
         If Not row Is Nothing Then
             If Not row.RowState = DataRowState.Detached Then
                 row.AcceptChanges()
@@ -319,7 +319,7 @@ Friend Module Common
         End If
     End Sub
 
-    Public Sub AcceptChanges(ByVal rows() As DataRow)
+    Public Shared Sub AcceptChanges(ByVal rows() As DataRow)
         For Each row As DataRow In rows
             If Not row.RowState = DataRowState.Detached Then
                 row.AcceptChanges()
@@ -327,7 +327,7 @@ Friend Module Common
         Next
     End Sub
 
-    Public Function GetMaxRowVersion(rVersions As IEnumerable(Of Object)) As Long
+    Public Shared Function GetMaxRowVersion(rVersions As IEnumerable(Of Object)) As Long
         Dim maxBytesVersion As Long = -1
         If rVersions.Count > 0 Then
             Dim maxVersion() As Byte = CType(CType(rVersions.Aggregate(Function(a, b) If(TimestampOperators.Compare(CType(a, Byte()), CType(b, Byte())) >= 0, a, b)), Byte()).Clone, Byte())
@@ -339,31 +339,30 @@ Friend Module Common
         Return maxBytesVersion
     End Function
 
-    <Runtime.CompilerServices.Extension()>
-    Public Function GetMaxRowVersion(rVersions As IEnumerable(Of DataRow)) As Long
+    Public Shared Function GetMaxRowVersion(rVersions As IEnumerable(Of DataRow)) As Long
         Return GetMaxRowVersion(rVersions.Where(AddressOf DefaultWhereClause).Select(AddressOf SelectClause))
     End Function
 
-    Private Function DefaultWhereClause(row As DataRow) As Boolean
+    Private Shared Function DefaultWhereClause(row As DataRow) As Boolean
         Return row.HasVersion(DataRowVersion.Original) AndAlso Not IsDBNull(row("RowVersion", DataRowVersion.Original))
     End Function
 
-    Private Function SelectClause(row As DataRow) As Object
+    Private Shared Function SelectClause(row As DataRow) As Object
         Return row("RowVersion", DataRowVersion.Original)
     End Function
 
-    Public Function GetMaxRowVersion(tableName As String, whereClause As Func(Of DataRow, Boolean)) As Long
+    Public Shared Function GetMaxRowVersion(tableName As String, whereClause As Func(Of DataRow, Boolean)) As Long
         Return GetMaxRowVersion((From row As DataRow In ds.Tables(tableName) Where whereClause(row) Select SelectClause(row)))
     End Function
 
-    Public Function GetMaxRowVersion(tableName As String) As Long
+    Public Shared Function GetMaxRowVersion(tableName As String) As Long
         If ds.Tables(tableName) Is Nothing Then
             Return -1
         End If
         Return GetMaxRowVersion(tableName, AddressOf DefaultWhereClause)
     End Function
 
-    Public Function GetMaxRowVersion(tableName As String, idColumnName As String, idValue As Object) As Long
+    Public Shared Function GetMaxRowVersion(tableName As String, idColumnName As String, idValue As Object) As Long
         If ds.Tables(tableName) Is Nothing Then
             Return -1
         End If
@@ -379,7 +378,7 @@ Friend Module Common
     ''' The sql server to connect to that doesn't have to perform License Checks
     ''' </summary>
     ''' <returns></returns>
-    Friend Function GetNewConnectionNoSQLServerCheck() As DbConnection
+    Friend Shared Function GetNewConnectionNoSQLServerCheck() As DbConnection
         Return GetNewConnectionNoSQLServerCheck(-1)
     End Function
 
@@ -387,7 +386,7 @@ Friend Module Common
     ''' The sql server to connect to that doesn't have to perform License Checks
     ''' </summary>
     ''' <returns></returns>
-    Friend Function GetNewConnectionNoSQLServerCheck(timeout As Integer) As DbConnection
+    Friend Shared Function GetNewConnectionNoSQLServerCheck(timeout As Integer) As DbConnection
         Return New SqlConnection(
             String.Format(ConnectionString, _serverSettings.ServerName, _serverSettings.ServerInstance, _serverSettings.DatabaseUsername, _serverSettings.DatabasePassword, If(timeout >= 0, timeout, _serverSettings.DatabaseConnectionTimeout)))
 
@@ -398,7 +397,7 @@ Friend Module Common
     ''' The sql server to connect to.  This is the shortcut to get connected.  Now we have a standard connection
     ''' </summary>
     ''' <returns></returns>
-    Friend Function GetNewConnection() As DbConnection
+    Friend Shared Function GetNewConnection() As DbConnection
         If (Not DBTypeIsValid) Then
             Throw New NoLicensesAvailableException(Utils.GetDataValidationResource("NoFullSQLLicense")) 'Throw Us out
         End If
@@ -411,7 +410,7 @@ Friend Module Common
     ''' </summary>
     ''' <param name="useMars">True for a MARS connection string</param>
     ''' <returns></returns>
-    Friend Function GetNewConnection(useMars As Boolean) As DbConnection
+    Friend Shared Function GetNewConnection(useMars As Boolean) As DbConnection
         Dim conn As DbConnection
         If useMars Then
             If (Not DBTypeIsValid) Then
@@ -428,7 +427,7 @@ Friend Module Common
     ''' Manages creating a new command object using the correct sql type
     ''' </summary>
     ''' <returns></returns>
-    Friend Function GetNewCommand() As DbCommand
+    Friend Shared Function GetNewCommand() As DbCommand
         Return GetNewCommand(_serverSettings.DatabaseCommandTimeout)
     End Function
 
@@ -437,7 +436,7 @@ Friend Module Common
     ''' </summary>
     ''' <param name="commandTimeout"></param>
     ''' <returns></returns>
-    Friend Function GetNewCommand(commandTimeout As Integer) As DbCommand
+    Friend Shared Function GetNewCommand(commandTimeout As Integer) As DbCommand
         Return New SqlCommand() With {.CommandTimeout = commandTimeout}
     End Function
 
@@ -448,7 +447,7 @@ Friend Module Common
     ''' <param name="commandTimeout"></param>
     ''' <returns></returns>
     ''' <remarks>This new command object is already bound to the provided connection.  It will not need anything else to execute.</remarks>
-    Public Function GetNewCommand(ByVal connection As DbConnection, commandTimeout As Integer) As DbCommand
+    Public Shared Function GetNewCommand(ByVal connection As DbConnection, commandTimeout As Integer) As DbCommand
         Return New SqlCommand() With {.Connection = CType(connection, SqlConnection), .CommandTimeout = commandTimeout}
     End Function
 
@@ -458,7 +457,7 @@ Friend Module Common
     ''' <param name="commandText">the text of the sql command</param>
     ''' <param name="connection">the typical DB connection object</param>
     ''' <returns></returns>
-    Friend Function GetNewCommand(ByVal commandText As String, ByVal connection As DbConnection) As DbCommand
+    Friend Shared Function GetNewCommand(ByVal commandText As String, ByVal connection As DbConnection) As DbCommand
         Return GetNewCommand(commandText, connection, _serverSettings.DatabaseCommandTimeout)
     End Function
 
@@ -469,14 +468,14 @@ Friend Module Common
     ''' <param name="connection">the typical DB connection object</param>
     ''' <param name="commandTimeout">the time in seconds that the user wishes the command to take</param>
     ''' <returns></returns>
-    Friend Function GetNewCommand(ByVal commandText As String, ByVal connection As DbConnection, commandTimeout As Integer) As DbCommand
+    Friend Shared Function GetNewCommand(ByVal commandText As String, ByVal connection As DbConnection, commandTimeout As Integer) As DbCommand
         Return New SqlCommand(commandText, CType(connection, SqlConnection)) With {.CommandTimeout = commandTimeout}
     End Function
 
     ''' <summary>
     ''' A command with its text and no connection yet; FillDataTable gives it one.
     ''' </summary>
-    Friend Function GetNewCommand(ByVal commandText As String) As DbCommand
+    Friend Shared Function GetNewCommand(ByVal commandText As String) As DbCommand
         Return New SqlCommand(commandText) With {.CommandTimeout = _serverSettings.DatabaseCommandTimeout}
     End Function
 
@@ -484,7 +483,7 @@ Friend Module Common
     ''' Fills table with what command selects, on its own connection or, when it has none, on a new
     ''' one that is closed again afterwards.
     ''' </summary>
-    Friend Sub FillDataTable(ByVal command As DbCommand, ByVal table As DataTable)
+    Friend Shared Sub FillDataTable(ByVal command As DbCommand, ByVal table As DataTable)
         If command.Connection Is Nothing Then
             Using conn As DbConnection = GetNewConnection()
                 command.Connection = conn
@@ -499,13 +498,13 @@ Friend Module Common
     ''' Manages creating a new Data Adapter properly based on the current DB provider.
     ''' </summary>
     ''' <returns></returns>
-    Friend Function GetNewDataAdapter() As DbDataAdapter
+    Friend Shared Function GetNewDataAdapter() As DbDataAdapter
         Dim adapter As New SqlDataAdapter()
         AddHandler adapter.RowUpdated, AddressOf SqlAdapterRowChanged
         Return adapter
     End Function
 
-    Private Sub SqlAdapterRowChanged(sender As Object, e As SqlRowUpdatedEventArgs)
+    Private Shared Sub SqlAdapterRowChanged(sender As Object, e As SqlRowUpdatedEventArgs)
         If e.StatementType = StatementType.Insert Then
             If e.Row.RowState = DataRowState.Unchanged Then
                 e.Row.SetAdded()
@@ -519,7 +518,7 @@ Friend Module Common
     ''' </summary>
     ''' <param name="selectCommand">The new Data Adapter needs a select command when you create it.  This provides that command.</param>
     ''' <returns></returns>
-    Friend Function GetNewDataAdapter(ByVal selectCommand As DbCommand) As DbDataAdapter
+    Friend Shared Function GetNewDataAdapter(ByVal selectCommand As DbCommand) As DbDataAdapter
         Return GetNewDataAdapter(selectCommand, _serverSettings.DatabaseCommandTimeout)
     End Function
 
@@ -529,7 +528,7 @@ Friend Module Common
     ''' <param name="selectCommand">The new Data Adapter needs a select command when you create it.  This provides that command.</param>
     ''' <param name="commandTimeout">the time in seconds that the user wishes the command to take</param>
     ''' <returns></returns>
-    Friend Function GetNewDataAdapter(ByVal selectCommand As DbCommand, commandTimeout As Integer) As DbDataAdapter
+    Friend Shared Function GetNewDataAdapter(ByVal selectCommand As DbCommand, commandTimeout As Integer) As DbDataAdapter
         selectCommand.CommandTimeout = commandTimeout
         Return New SqlDataAdapter(CType(selectCommand, SqlCommand))
     End Function
@@ -540,7 +539,7 @@ Friend Module Common
     ''' <param name="selectText">the select command used to fill records</param>
     ''' <param name="connection">The sql connection to set up the command to get records from the database</param>
     ''' <returns></returns>
-    Friend Function GetNewDataAdapter(ByVal selectText As String, ByVal connection As DbConnection) As DbDataAdapter
+    Friend Shared Function GetNewDataAdapter(ByVal selectText As String, ByVal connection As DbConnection) As DbDataAdapter
         Return GetNewDataAdapter(selectText, connection, _serverSettings.DatabaseCommandTimeout)
     End Function
 
@@ -551,7 +550,7 @@ Friend Module Common
     ''' <param name="connection">The sql connection to set up the command to get records from the database</param>
     ''' <param name="commandTimeout">the time in seconds that the user wishes the command to take</param>
     ''' <returns></returns>
-    Friend Function GetNewDataAdapter(ByVal selectText As String, ByVal connection As DbConnection, commandTimeout As Integer) As DbDataAdapter
+    Friend Shared Function GetNewDataAdapter(ByVal selectText As String, ByVal connection As DbConnection, commandTimeout As Integer) As DbDataAdapter
         Dim adapter As New SqlDataAdapter(selectText, CType(connection, SqlConnection))
         adapter.SelectCommand.CommandTimeout = commandTimeout
         Return adapter
@@ -559,7 +558,7 @@ Friend Module Common
 
 #End Region
 
-    Private Function GetDBVersion() As Integer
+    Private Shared Function GetDBVersion() As Integer
         Dim dbVersion As Integer = 0
         Using conn As DbConnection = GetNewConnectionNoSQLServerCheck()
             dbVersion = GetDBVersion(conn)
@@ -567,7 +566,7 @@ Friend Module Common
         Return dbVersion
     End Function
 
-    Private Function GetDBVersion(conn As DbConnection) As Integer
+    Private Shared Function GetDBVersion(conn As DbConnection) As Integer
         Dim dbVersion As Integer = 0
         Using command As DbCommand = GetNewCommand("SELECT MetaData.*  FROM (SELECT NULL AS CompatibleDatabaseVersion) AS ConsolidatedVersion   CROSS APPLY   (Select  DatabaseVersion, CompatibleDatabaseVersion  FROM dbo.ValvivioMetaData ) AS MetaData", conn)
             Try
@@ -590,7 +589,7 @@ Friend Module Common
         Return dbVersion
     End Function
 
-    Private Function GetNumberOfDatabaseUpdates(dbVersion As Integer)
+    Private Shared Function GetNumberOfDatabaseUpdates(dbVersion As Integer)
         Dim progressMax As Integer = 0
         For i = dbVersion + 1 To DatabaseVersion
             Dim manifestStream As Stream = Nothing
@@ -616,7 +615,7 @@ Friend Module Common
         Return progressMax
     End Function
 
-    Friend Sub CheckDatabaseVersion(Optional sender As Object = Nothing, Optional args As DoWorkEventArgs = Nothing)
+    Friend Shared Sub CheckDatabaseVersion(Optional sender As Object = Nothing, Optional args As DoWorkEventArgs = Nothing)
         If DatabaseState.CanConnect Then
             Dim worker = TryCast(sender, BackgroundWorker)
             Dim dbVersion As Integer
@@ -704,7 +703,7 @@ Friend Module Common
         End If
     End Sub
 
-    Friend Function CheckBaseClassLibraryOutOfDate() As System.Nullable(Of Boolean)
+    Friend Shared Function CheckBaseClassLibraryOutOfDate() As System.Nullable(Of Boolean)
         Dim dbVersion As Integer = GetDBVersion()
         If dbVersion > 0 Then
             If dbVersion > DatabaseVersion Then
@@ -718,11 +717,11 @@ Friend Module Common
     End Function
 
 
-    Friend Function CreateTableAndFillSchema(tableName As String) As DataTable
+    Friend Shared Function CreateTableAndFillSchema(tableName As String) As DataTable
         Return CreateTableAndFillSchema(tableName, tableName)
     End Function
 
-    Friend Function CreateTableAndFillSchema(inmemoryTableName As String, databaseTableName As String) As DataTable
+    Friend Shared Function CreateTableAndFillSchema(inmemoryTableName As String, databaseTableName As String) As DataTable
         If ds.Tables.Contains(inmemoryTableName) Then
             Return ds.Tables(inmemoryTableName)
         Else
@@ -732,11 +731,11 @@ Friend Module Common
         End If
     End Function
 
-    Friend Function FillSchema(table As DataTable) As Boolean
+    Friend Shared Function FillSchema(table As DataTable) As Boolean
         Return FillSchema(table, table.TableName)
     End Function
 
-    Friend Function FillSchema(table As DataTable, databaseTableName As String) As Boolean
+    Friend Shared Function FillSchema(table As DataTable, databaseTableName As String) As Boolean
         If Not DatabaseState.CanConnect Then Return False
         Using conn As DbConnection = GetNewConnectionNoSQLServerCheck()
             Using adapter As DbDataAdapter = GetNewDataAdapter(String.Format("SELECT TOP(0) * FROM [{0}] WITH (NOLOCK) FOR BROWSE", If(databaseTableName, String.Empty).Replace("]", "]]")), conn)
@@ -757,7 +756,7 @@ Friend Module Common
         Return True
     End Function
 
-    Friend Function ColumnWasChanged(row As DataRow, column As DataColumn)
+    Friend Shared Function ColumnWasChanged(row As DataRow, column As DataColumn)
         Dim wa As Boolean = False
         If row.RowState = DataRowState.Added Then
             wa = True
@@ -773,7 +772,7 @@ Friend Module Common
         Return wa
     End Function
 
-    Friend Function GetSQLServer() As Server
+    Friend Shared Function GetSQLServer() As Server
         ' SMO connects through its own SQL client, so it takes the server, login and database rather than a
         ' System.Data connection.
         Dim srvConn As ServerConnection = New ServerConnection(String.Format("{0}\{1}", _serverSettings.ServerName, _serverSettings.ServerInstance), _serverSettings.DatabaseUsername, _serverSettings.DatabasePassword) With {.DatabaseName = "Aurora", .EncryptConnection = False}
@@ -782,7 +781,7 @@ Friend Module Common
         Return smoServer
     End Function
 
-    Friend Sub CheckPatches(dbVersion As Integer)
+    Friend Shared Sub CheckPatches(dbVersion As Integer)
         If DatabaseState.CanConnect Then
             If dbVersion <= 25 Then
                 Using conn = GetNewConnection(True)
@@ -829,7 +828,7 @@ Friend Module Common
         End If
     End Sub
 
-    Friend Function IsLocalServer() As Boolean
+    Friend Shared Function IsLocalServer() As Boolean
         If System.IO.File.Exists(System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Valvivio\Aurora\serversettings.xml")) Then
             Dim x As XmlSerializer = New XmlSerializer(GetType(SQLServer))
             Using fs As FileStream = New FileStream(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Valvivio\Aurora\serversettings.xml"), FileMode.Open, FileAccess.Read)
@@ -857,7 +856,7 @@ Friend Module Common
         End If
     End Function
 
-    Friend Function OpenConnection(conn As DbConnection) As Boolean
+    Friend Shared Function OpenConnection(conn As DbConnection) As Boolean
         Try
             conn.Open()
         Catch ex As Exception
@@ -871,7 +870,7 @@ Friend Module Common
     ''' <summary>
     ''' Add hex numbers to credentials imported through BCL
     ''' </summary>
-    Private Sub AddEPlexHexToAllCredentials()
+    Private Shared Sub AddEPlexHexToAllCredentials()
         Dim credentialAdapter As DbDataAdapter
         Dim updateCommand As DbCommand
         Dim loadCommand As DbCommand
@@ -917,7 +916,7 @@ Friend Module Common
 
 #End Region
 
-End Module
+End Class
 
 
 End Namespace

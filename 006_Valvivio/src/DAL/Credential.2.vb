@@ -50,7 +50,7 @@ Namespace DAL
 #Region " Methods "
 
 		Public Shared Function Create() As DataRow
-			Return DAL.CreateRow(tableName)
+			Return DAL.Common.CreateRow(tableName)
 		End Function
 
 
@@ -68,10 +68,10 @@ Namespace DAL
 			' A detached row is added to the shared table first, so the adapter sees it as Added
 			' and inserts it.
 			If row.RowState = DataRowState.Detached Then
-				DAL.ds.Tables(tableName).Rows.Add(row)
+				DAL.Common.ds.Tables(tableName).Rows.Add(row)
 			End If
 
-			DAL.Save(row, theAdapter, transaction)
+			DAL.Common.Save(row, theAdapter, transaction)
 		End Sub
 
 #End Region
@@ -91,7 +91,7 @@ Namespace DAL
 							   On CredRow("ID") Equals joinTableRow("Credential_ID")
 							   Where joinTableRow.Field(Of Guid?)("Person_ID") = personID
 
-			Return DAL.GetMaxRowVersion(MatchingRows.[Select](Function(s) s.CredRow))
+			Return DAL.Common.GetMaxRowVersion(MatchingRows.[Select](Function(s) s.CredRow))
 
 
 		End Function

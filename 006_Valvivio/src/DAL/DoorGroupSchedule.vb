@@ -255,15 +255,15 @@ Friend Class DoorGroupSchedule
 	End Sub
 
 	Public Shared Sub Save(ByVal row As DataRow, ByVal transaction As DbTransaction)
-		DAL.Save(row, theAdapter, transaction)
+		DAL.Common.Save(row, theAdapter, transaction)
 	End Sub
 
 	Public Shared Sub AcceptChanges(ByVal row As DataRow)
-		DAL.AcceptChanges(row)
+		DAL.Common.AcceptChanges(row)
 	End Sub
 
 	Public Shared Function GetMaxRowVersion() As Long
-		Return DAL.GetMaxRowVersion(tableName)
+		Return DAL.Common.GetMaxRowVersion(tableName)
 	End Function
 
 	Private Shared Sub Row_Changed(ByVal sender As Object, ByVal e As DataRowChangeEventArgs)

@@ -102,40 +102,40 @@ Namespace DAL
     End Function
 
     Public Shared Function Create() As DataRow
-      Return DAL.CreateRow(tableName)
+      Return DAL.Common.CreateRow(tableName)
     End Function
 
     Public Shared Sub Delete(ByVal row As DataRow)
-      DAL.DeleteRow(row)
+      DAL.Common.DeleteRow(row)
     End Sub
 
     Public Shared Sub Save(ByVal row As DataRow, ByVal transaction As DbTransaction)
 
-      DAL.Save(row, theAdapter, transaction)
+      DAL.Common.Save(row, theAdapter, transaction)
 
     End Sub
 
     Public Shared Sub Save(ByVal rows() As DataRow, ByVal transaction As DbTransaction)
 
-      DAL.Save(rows, theAdapter, transaction)
+      DAL.Common.Save(rows, theAdapter, transaction)
 
     End Sub
 
     Public Shared Sub Add(ByVal row As DataRow)
 
-      DAL.AddRow(row, tableName, True)
+      DAL.Common.AddRow(row, tableName, True)
 
     End Sub
 
     Public Shared Sub AcceptChanges(ByVal row As DataRow)
 
-      DAL.AcceptChanges(row)
+      DAL.Common.AcceptChanges(row)
 
     End Sub
 
     Public Shared Sub AcceptChanges(ByVal rows() As DataRow)
 
-      DAL.AcceptChanges(rows)
+      DAL.Common.AcceptChanges(rows)
 
     End Sub
 
@@ -209,7 +209,7 @@ Namespace DAL
 
       ' Only server rows with a RowVersion above the highest one already cached are merged. For
       ' example, if the cache max is 2000 and the server has 1995 and 2005, only 2005 is taken.
-      Dim serverRowVersion As Long = DAL.GetMaxRowVersion(query)
+      Dim serverRowVersion As Long = DAL.Common.GetMaxRowVersion(query)
       Dim sourceRows = New List(Of DataRow)(tempData.AsEnumerable.Where(Function(r) TimestampOperators.Compare(r("RowVersion"), serverRowVersion) > 0))
 
       Dim data As DataTable = ds.Tables(tableName).Clone
@@ -254,7 +254,7 @@ Namespace DAL
     End Sub
 
     Public Shared Function GetMaxRowVersion(ByVal panelID As Guid) As Long
-      Return DAL.GetMaxRowVersion(tableName, "Panel_ID", panelID)
+      Return DAL.Common.GetMaxRowVersion(tableName, "Panel_ID", panelID)
     End Function
 
     Public Shared Function GetZoneName(ByVal Zone_ID As Guid) As String

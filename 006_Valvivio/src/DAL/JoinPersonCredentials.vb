@@ -111,11 +111,11 @@ Namespace DAL
             If row.RowState = DataRowState.Detached AndAlso Not row.HasVersion(DataRowVersion.Original) Then
                 ds.Tables(tableName).Rows.Add(row)
             End If
-            DAL.Save(row, theAdapter, transaction)
+            DAL.Common.Save(row, theAdapter, transaction)
         End Sub
 
         Friend Shared Sub AcceptChanges(ByVal rows() As DataRow)
-            DAL.AcceptChanges(rows)
+            DAL.Common.AcceptChanges(rows)
         End Sub
 
         Public Shared Function GetPeopleCredentials(peopleIDs As List(Of Guid)) As List(Of Guid)

@@ -243,7 +243,7 @@ Friend Class Person
     End If
     Dim hasSchema As Boolean = True
     If table.Columns.Count = 0 Then
-      hasSchema = DAL.FillSchema(table)
+      hasSchema = DAL.Common.FillSchema(table)
     End If
 
     If hasSchema = False Then
