@@ -9,6 +9,7 @@ Public Class BulkUpdateOptionalFieldViewModel
 
     Private _selected As Boolean
     Private _value As String
+    Private _existingValues As List(Of Object)
 
     Public Sub New(ByVal optionalField As OptionalField)
         Me.OptionalField = optionalField
@@ -41,6 +42,19 @@ Public Class BulkUpdateOptionalFieldViewModel
             _value = value
             RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs(NameOf(Value)))
         End Set
+    End Property
+
+    ''' <summary>
+    ''' The values people already hold for the field (at its site for a site field), which the value
+    ''' box offers as suggestions. Read once, on first use.
+    ''' </summary>
+    Public ReadOnly Property ExistingValues As List(Of Object)
+        Get
+            If _existingValues Is Nothing Then
+                _existingValues = If(Site Is Nothing, PersonOptionalField.GetExistingValues(OptionalField), PersonOptionalField.GetExistingValues(OptionalField, Site))
+            End If
+            Return _existingValues
+        End Get
     End Property
 
 End Class
