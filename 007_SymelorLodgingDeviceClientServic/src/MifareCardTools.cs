@@ -102,6 +102,10 @@ namespace Symelor.Lodging.Device.ClientService
             catch (Exception ex)
             {
                 Logger.Error($"{(mediaInfo != null ? $"Build Read Mifare Card ResultMessage failed. CardUid = {BitConverter.ToString(mediaInfo.CardUID)}".AddMacAddress(mediaInfo.EncoderMACAddress) : "Build Read Mifare Card ResultMessage failed. CardUid = null")}", ex);
+                if (returnObj != null)
+                {
+                    returnObj.ReadStatus = eEncoderTransactionState.CompletedFailed;
+                }
             }
             return returnObj;
         }
