@@ -60,7 +60,7 @@ namespace Symelor.Lodging.Common.Encoding
   }
 
   /// <summary>
-  /// The members carry DataMember, not EnumMember as in the other enums here.
+  /// The members carry EnumMember, as in the other enums here.
   /// </summary>
   [Serializable]
   [DataContract]
@@ -70,29 +70,29 @@ namespace Symelor.Lodging.Common.Encoding
     /// <summary>
     /// Encoder connection type is unknown .
     /// </summary>
-    [DataMember]
+    [EnumMember]
     Unknown,
     /// <summary>
     /// Encoder is a TCP/IP based encoder implementation
     /// </summary>
-    [DataMember]
+    [EnumMember]
     TcpIp,
     /// <summary>
     /// Encoder is a USB based encoder implementation
     /// </summary>
-    [DataMember]
+    [EnumMember]
     Usb,
     /// <summary>
     /// Encoder is a serial based encoder implementation
     /// </summary>
-    [DataMember]
+    [EnumMember]
     Serial,
     /// <summary>
     /// Fdu and KDS carry no documentation; the names are used as they are.
     /// </summary>
-    [DataMember]
+    [EnumMember]
     Fdu,
-    [DataMember]
+    [EnumMember]
     KDS,
   }
 
@@ -273,13 +273,13 @@ namespace Symelor.Lodging.Common.Encoding
   [XmlRoot(Namespace = "http://com.Symelor/Common/Encoding")]
   public enum eEncoderType
   {
-    [DataMember]
+    [EnumMember]
     RFID,
 
-    [DataMember]
+    [EnumMember]
     Virtual = 10,
 
-    [DataMember]
+    [EnumMember]
     BLuetooth = 11,
   }
 
