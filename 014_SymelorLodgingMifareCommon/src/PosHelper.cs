@@ -464,7 +464,7 @@ namespace Symelor.Lodging.Mifare.Common
                 // The digit count comes from the reversed string, so zeros count toward the width
                 // of the 9s.
                 reverseRoomString = String.Empty.PadLeft(reverseRoomString.Length, '9');
-                f = (int.Parse(reverseRoomString) - r).ToString();
+                f = (int.Parse(reverseRoomString) - r).ToString().PadLeft(reverseRoomString.Length, '0');
             }
 
             return f;

@@ -6,12 +6,14 @@ namespace Symelor.Tests
 {
     public class PosHelperTests
     {
-        [Fact]
-        public void Format1RoundTripsRoomAndDates()
+        [Theory]
+        [InlineData("1020")]
+        [InlineData("109")]
+        public void Format1RoundTripsRoomAndDates(string room)
         {
-            var bytes = PosHelper.GetBytesFormat1("1020", new DateTime(2026, 5, 1, 14, 0, 0), new DateTime(2026, 5, 3, 11, 30, 0), 7);
+            var bytes = PosHelper.GetBytesFormat1(room, new DateTime(2026, 5, 1, 14, 0, 0), new DateTime(2026, 5, 3, 11, 30, 0), 7);
             Assert.Equal(PosReadBackResult.Format1, PosHelper.BytesToSource(bytes, out var result));
-            Assert.Equal(new[] { "1020", "2026-05-01 14:00:00", "2026-05-03 11:30:00" }, result);
+            Assert.Equal(new[] { room, "2026-05-01 14:00:00", "2026-05-03 11:30:00" }, result);
         }
 
         [Fact]
