@@ -55,6 +55,8 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 			{
 				if(M_XDHSP_Obj != null)
 				{
+					if (M_XDHSP_Obj.GetMessageClass() != eMessageClass.VIPMessageCommand)
+						return XDHSP_MessengerVIPCommand.eVIPCommand.VIPCmdNone;
 					return ((XDHSP_MessengerVIPCommand)(M_XDHSP_Obj.GetMessage())).VIPCommand;
 				}
 				return XDHSP_MessengerVIPCommand.eVIPCommand.VIPCmdNone;
