@@ -737,7 +737,11 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 			get
 			{
 				if (DHSPMsg.MHAL_msgType == eMHAL_MSG_TYPE.MHAL_MSG_CLASS_COMISSION_HUB)
-					return new System.Net.IPAddress(DHSPMsg.MHAL_msg.bulk.MHAL_msg.commData.registeredHubIP);
+					return new System.Net.IPAddress(new byte[]
+						{ (byte)(DHSPMsg.MHAL_msg.bulk.MHAL_msg.commData.registeredHubIP >> 24),
+						  (byte)(DHSPMsg.MHAL_msg.bulk.MHAL_msg.commData.registeredHubIP >> 16),
+						  (byte)(DHSPMsg.MHAL_msg.bulk.MHAL_msg.commData.registeredHubIP >> 8),
+						  (byte)(DHSPMsg.MHAL_msg.bulk.MHAL_msg.commData.registeredHubIP) });
 				else
 					return new System.Net.IPAddress(0);
 			}
