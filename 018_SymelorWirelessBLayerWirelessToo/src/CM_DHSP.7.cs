@@ -450,7 +450,8 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 
             try
             {
-                CM_DHSP.GetDetailKeyInfofromKeyBuffer(byteArray, ref bKeyLevel, ref bKeyID, ref bKeyType, ref usKeyIndex, ref usKeySequence, ref dtNewKeyTime, ref usPropertyID);
+                if (!CM_DHSP.GetDetailKeyInfofromKeyBuffer(byteArray, ref bKeyLevel, ref bKeyID, ref bKeyType, ref usKeyIndex, ref usKeySequence, ref dtNewKeyTime, ref usPropertyID))
+                    return false;
 
                 sRefKEY = MakeKeyREF(bKeyLevel, bKeyID, bKeyType, usKeyIndex, usKeySequence, dtNewKeyTime, usPropertyID);
 
@@ -474,9 +475,12 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 
             try
             {
-                // Exceptions reset the sequence, level and index outputs to zero and return false.
-                CM_DHSP.GetDetailKeyInfofromKeyBuffer(byteArray, ref bKeyLevel, ref bKeyID, ref bKeyType, ref usKeyIndex, ref usKeySequence, ref dtNewKeyTime, ref usPropertyID);
-                return true;
+                // Failures and exceptions reset the sequence, level and index outputs to zero and return false.
+                if (CM_DHSP.GetDetailKeyInfofromKeyBuffer(byteArray, ref bKeyLevel, ref bKeyID, ref bKeyType, ref usKeyIndex, ref usKeySequence, ref dtNewKeyTime, ref usPropertyID))
+                    return true;
+                usKeySequence = 0;
+                bKeyLevel = 0;
+                usKeyIndex = 0;
             }
             catch
             {
