@@ -153,16 +153,16 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 
                             MetaDHSP.MessageTime = dtMsgTimestamp;
                             
-                            // Only the Hours and Minutes parts of this span are used below, so
-                            // days and seconds are dropped. A 90-second span gives 1 minute; a
-                            // span of 1 day 2 hours gives 120 minutes, not 1560.
+                            // Only the whole minutes of this span are used below, so seconds
+                            // are dropped. A 90-second span gives 1 minute; a span of 1 day
+                            // 2 hours gives 1560 minutes.
                             TimeSpan tsTTL = TimeSpan.FromTicks(dtMsgExpiryTimestamp.Ticks - dtMsgTimestamp.Ticks);
 
-                            //TTL in minutes, taken from the hours and minutes of the span
-                            int iMinutes = (tsTTL.Hours * 60) + tsTTL.Minutes;
+                            //TTL in minutes, taken from the whole minutes of the span
+                            int iMinutes = (int)tsTTL.TotalMinutes;
                             // A span under one minute, or an expiry at or before the send time,
                             // yields zero; the floor of 1 keeps a zero TTL from ever being sent. A
-                            // negative span gives negative parts and is not raised by this check.
+                            // negative span gives a negative value and is not raised by this check.
                             if (iMinutes == 0)
                             {
                              iMinutes = 1;   
