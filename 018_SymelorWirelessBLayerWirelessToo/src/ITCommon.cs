@@ -305,8 +305,8 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 				//------------------------------------------
 				//Match collection of n = 'ID =   nnn   node'
 				//if there are three, find each and then extract the data
-				//after that line, since the data collection routine
-				//will bounce from the starting point of the 'ID' to the 
+				//after that line up to the next 'ID', since the data collection routine
+				//would otherwise bounce from the starting point of the 'ID' to the 
 				//next 'ID' whenever the locking node does not return
 				//a field
 				pattern = @"ID =[ ]+[0-9]+   node";
@@ -325,6 +325,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 					//Save the starting point in our file for the next Regex operation which will
 					//start at this point
 					int startindex = Mchcol[Mcount].Index;
+					int blocklen = (Mcount + 1 < Mchcol.Count ? Mchcol[Mcount + 1].Index : mybuf.Length) - startindex;
 
 					//-------------------------
 					// Parse the following line
@@ -337,19 +338,18 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 
 					pattern = @"Reg @ [a-zA-Z]+[ ]+[a-zA-Z]+[ ]+[0-9]+[ ]+[0-9]+:[0-9]+:[0-9]+[ ]+[0-9]+";
 					rx  = new Regex  (pattern);
-					// Each search starts at this device's ID line but is not bounded by the next
-					// ID line, so a field missing from this block is taken from a later device's
-					// block. When nothing follows, Value is empty.
-					Match MchRegDt = rx.Match(mybuf,startindex);
+					// Each search covers only this device's block, from its ID line up to the next
+					// ID line, so a field missing from this block leaves Value empty.
+					Match MchRegDt = rx.Match(mybuf,startindex,blocklen);
 
 					//grab the registration values and convert them when here
 					string DtTime =  MchRegDt.Value.Substring(MchRegDt.Value.IndexOf('@')+1);
 					char[] chTrim = new char[]{' ',':'};
 					DtTime = DtTime.TrimStart(chTrim);
 					// Splitting on space and colon turns "Mon Feb 12 09:10:31 2007" into Mon, Feb,
-					// 12, 09, 10, 31, 2007. A doubled space, such as a padded single-digit day,
-					// adds an empty part, and the count is then no longer 7.
-					string[] strVal = DtTime.Split(chTrim);
+					// 12, 09, 10, 31, 2007. Empty parts from a doubled space, such as a padded
+					// single-digit day, are dropped.
+					string[] strVal = DtTime.Split(chTrim, StringSplitOptions.RemoveEmptyEntries);
 
 					if (strVal.Length == 7)
 					{
@@ -371,7 +371,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 					//-------------------------
 					pattern = @"Offline count[ ]+[0-9]+";
 					rx  = new Regex  (pattern);
-					Match MchOffCt = rx.Match(mybuf,startindex);
+					Match MchOffCt = rx.Match(mybuf,startindex,blocklen);
 					// The first 't' is the last letter of "count", so the rest is the padded
 					// number. When the plain form is absent the result is empty, which sends the
 					// search to the font-tagged form below.
@@ -382,7 +382,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 						// check to see if we are at 593 code base
 						pattern = @"Offline count <font size=""4"" color=""magenta"">[0-9]+";
 						rx  = new Regex  (pattern);
-						MchOffCt = rx.Match(mybuf,startindex);
+						MchOffCt = rx.Match(mybuf,startindex,blocklen);
 						// The first '>' closes the opening font tag, so for 'Offline count <font
 						// size="4" color="magenta">5' the rest is "5".
 						sOffline = MchOffCt.Value.Substring(MchOffCt.Value.IndexOf('>')+1);
@@ -392,7 +392,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 						sOffline = sOffline.TrimStart(chTrim);
 
 
-					// This is empty when neither form is found at or after the ID line, which
+					// This is empty when neither form is found in this device's block, which
 					// gives 0.
 					if (!string.IsNullOrEmpty(sOffline))
 						Device[Mcount].OfflineCT = Convert.ToInt32(sOffline);
@@ -405,7 +405,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 					//-------------------------
 					pattern = @"RSSI  hub[ ]+[-,0-9]+";
 					rx  = new Regex  (pattern);
-					Match MchRSSI = rx.Match(mybuf,startindex);
+					Match MchRSSI = rx.Match(mybuf,startindex,blocklen);
 					// The first 'b' ends "hub". The pattern admits a minus sign, so negative
 					// readings such as "-37" convert.
 					string sRSSIHub = MchRSSI.Value.Substring(MchRSSI.Value.IndexOf('b')+1);
@@ -415,11 +415,11 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 					else
 						Device[Mcount].RSSIHubValue = 0;
 
-					// This takes the first "lock" followed by spaces and a number at or after the
-					// ID line, which in the sample is the "RSSI  lock      35" field.
+					// This takes the first "lock" followed by spaces and a number in this device's
+					// block, which in the sample is the "RSSI  lock      35" field.
 					pattern = @"lock[ ]+[-,0-9]+";
 					rx  = new Regex  (pattern);
-					Match MchLckVal = rx.Match(mybuf,startindex);
+					Match MchLckVal = rx.Match(mybuf,startindex,blocklen);
 					string sLock = MchLckVal.Value.Substring(MchLckVal.Value.IndexOf('k')+1);
 					sLock = sLock.TrimStart(chTrim);
 					if (!string.IsNullOrEmpty(sLock))
@@ -434,7 +434,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 					//grab the poll misses 
 					pattern = @"Poll: Missed[ ]+[-,0-9]+";
 					rx  = new Regex  (pattern);
-					Match MchPollMissed = rx.Match(mybuf,startindex);
+					Match MchPollMissed = rx.Match(mybuf,startindex,blocklen);
 
 					// The first 'd' ends "Missed", leaving the padded count.
 					string sPollMissed  = MchPollMissed.Value.Substring(MchPollMissed.Value.IndexOf('d')+1);

@@ -8,6 +8,26 @@ namespace Symelor.Wireless.Tests
     public class HubToolsTests
     {
         [Fact]
+        public void HubStats_ReadEachDeviceFromItsOwnBlock()
+        {
+            var stats = new HubStatsInfo(
+                "ID = 117   node  3 buf 0  <connect>  3 handle\n" +
+                "Reg @ Mon Feb  2 09:10:31 2007\n" +
+                "Offline count         4\n" +
+                "RSSI  hub      37     in   37   RSSI  lock      35      out  35\n" +
+                "ID = 118   node  4 buf 0  <connect>  3 handle\n" +
+                "Reg @ Tue Mar 13 10:11:12 2007\n" +
+                "Offline count         1\n" +
+                "RSSI  hub      40     in   40   RSSI  lock      38      out  38\n" +
+                "Poll: Missed    7\n");
+
+            Assert.Equal(2, stats.EffectiveCT);
+            Assert.Equal(new DateTime(2007, 2, 2, 9, 10, 31), stats.Device[0].RegDateTime);
+            Assert.Equal(0, stats.Device[0].PollMissedCT);
+            Assert.Equal(7, stats.Device[1].PollMissedCT);
+        }
+
+        [Fact]
         public void CommissionMessage_CarriesTheRegisteredHubIP()
         {
             var sent = new CM_DHSP();
