@@ -263,7 +263,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
     [Serializable, StructLayout(LayoutKind.Sequential, Pack = 1, CharSet = CharSet.Ansi)]
     internal struct MHAL_HUBSTATS_STATUS
     {
-        [MarshalAs(UnmanagedType.ByValArray, SizeConst = 32, ArraySubType = UnmanagedType.U1)]
+        [MarshalAs(UnmanagedType.ByValArray, SizeConst = 32, ArraySubType = UnmanagedType.Struct)]
         public MHAL_LOCK_STATS[] data;
         public UInt16 numDevices;
         public UInt32 uptimeSeconds;
