@@ -29,7 +29,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             if (fmt.Size > 0)
             {
                 // The trailing payload begins right after the fixed MHAL_HUB_COMMISSION header.
-                pNativeData = new IntPtr(pNativeData.ToInt32() + System.Runtime.InteropServices.Marshal.SizeOf(typeof(MHAL_HUB_COMMISSION)) );
+                pNativeData = new IntPtr(pNativeData.ToInt64() + System.Runtime.InteropServices.Marshal.SizeOf(typeof(MHAL_HUB_COMMISSION)) );
 
                 fmt.data = new byte[fmt.Size];
                 System.Runtime.InteropServices.Marshal.Copy(pNativeData, fmt.data, 0, fmt.Size);
@@ -53,7 +53,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             {
                 // The payload is written after the fixed header, the same offset the
                 // native-to-managed path reads from.
-                IntPtr data = new IntPtr(mem.ToInt32() + System.Runtime.InteropServices.Marshal.SizeOf(typeof(MHAL_HUB_COMMISSION)));
+                IntPtr data = new IntPtr(mem.ToInt64() + System.Runtime.InteropServices.Marshal.SizeOf(typeof(MHAL_HUB_COMMISSION)));
                 // At most data.Length bytes are copied, so an array shorter than Size is never
                 // read past its end.
                 System.Runtime.InteropServices.Marshal.Copy(fmt.data, 0, data, Math.Min(fmt.Size, fmt.data.Length));
