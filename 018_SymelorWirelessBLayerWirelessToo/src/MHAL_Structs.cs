@@ -388,7 +388,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
         /// A fixed 32 entries are always marshalled; numDevices says how many of them hold real
         /// data.
         /// </summary>
-        [MarshalAs(UnmanagedType.ByValArray, SizeConst = 32, ArraySubType = UnmanagedType.U1)]
+        [MarshalAs(UnmanagedType.ByValArray, SizeConst = 32, ArraySubType = UnmanagedType.Struct)]
         public MHAL_LOCK_VERSION[] data;
         public UInt32   hubDate;
         public UInt16   numDevices;
@@ -425,7 +425,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
         /// <summary>
         /// A fixed 10 entries; numDevices gives how many are filled.
         /// </summary>
-        [MarshalAs(UnmanagedType.ByValArray, SizeConst = 10, ArraySubType = UnmanagedType.U1)]
+        [MarshalAs(UnmanagedType.ByValArray, SizeConst = 10, ArraySubType = UnmanagedType.Struct)]
         public MHAL_LOCK_XVERSION[] data;
         public UInt32   hubDate;
         public UInt16   numDevices;
@@ -800,7 +800,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
         /// Always 18 slots of 26 bytes each (4-byte header plus a 22-byte record); recCount gives
         /// how many are valid.
         /// </summary>
-        [MarshalAs(UnmanagedType.ByValArray, SizeConst = 18, ArraySubType = UnmanagedType.U1)]
+        [MarshalAs(UnmanagedType.ByValArray, SizeConst = 18, ArraySubType = UnmanagedType.Struct)]
         public MHAL_AUDITREC[] records;
 
         [MarshalAs(UnmanagedType.U4)]
