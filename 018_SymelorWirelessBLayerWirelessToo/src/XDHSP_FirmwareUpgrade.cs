@@ -162,10 +162,10 @@ namespace Symelor.Wireless.BLayer.WirelessTools
           }
         case eFWARE_UPDATE_TYPE.MHAL_FW_TYPE_DOWNLOAD_COMPLETED:
           {
-          XDHSP_FirmwareUpgrade.eFirmwareUpgradeAttributes Obj = XDHSP_FirmwareUpgrade.eFirmwareUpgradeAttributes.ESGIP_FIRMWARE_UPGRADE_FIRMWARE_UPDATE;
+          XDHSP_FirmwareUpgrade.eDownloadCompetedAttributes Obj = XDHSP_FirmwareUpgrade.eDownloadCompetedAttributes.ESGIP_FIRMWARE_UPGRADE_FIRMWARE_UPDATE;
           oAttDefines = Enum.GetValues(Obj.GetType());
-          oAttDefines.SetValue(XDHSP_FirmwareUpgrade.eFirmwareUpgradeAttributes.ESGIP_FIRMWARE_UPGRADE_FIRMWARE_UPDATE, 0);
-          oAttDefines.SetValue(XDHSP_FirmwareUpgrade.eFirmwareUpgradeAttributes.ESGIP_FIRMWARE_UPGRADE_TRANS_ID, 1);
+          oAttDefines.SetValue(XDHSP_FirmwareUpgrade.eDownloadCompetedAttributes.ESGIP_FIRMWARE_UPGRADE_FIRMWARE_UPDATE, 0);
+          oAttDefines.SetValue(XDHSP_FirmwareUpgrade.eDownloadCompetedAttributes.ESGIP_FIRMWARE_UPGRADE_TRANS_ID, 1);
           break;
           }
         case eFWARE_UPDATE_TYPE.MHAL_FW_TYPE_GATEWAY_ROUTER:
