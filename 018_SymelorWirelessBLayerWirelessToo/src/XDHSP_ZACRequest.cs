@@ -135,11 +135,10 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                         case (UInt16)eZACRequestAttributes.ESGIP_LOCK_ZAC_CODE:
                             {
                                 Byte[] Data = (Byte[])oData;
-                                // The getter runs here to seed the temporary value, so a stored
-                                // value with a digit a–f makes this decode fail. The setter then
+                                // The raw field seeds the temporary value. The setter then
                                 // stores the decoded value unconverted.
-                                object oTmp = this.LockZACID;
-                                DeSerialize(ref Data, Marshal.SizeOf(this.LockZACID), this.LockZACID.GetType(), ref oTmp);
+                                object oTmp = this.m_LockZACID;
+                                DeSerialize(ref Data, Marshal.SizeOf(this.m_LockZACID), this.m_LockZACID.GetType(), ref oTmp);
                                 this.LockZACID = Convert.ToUInt32(oTmp);
                                 break;
                             }
