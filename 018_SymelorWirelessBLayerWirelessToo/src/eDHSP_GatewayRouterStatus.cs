@@ -307,12 +307,12 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                                 AddToList();
                             }
                             String sResults = eDHSP.HexEncoder.ToString((Byte[])oData);
-                            ControlerType = Convert.ToByte(sResults);
+                            ControlerType = Convert.ToByte(sResults, 16);
                             break;
                         case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_GATEWAY_MAC:
                             sDebug = "OSGIP_HUB_STATUS_GATEWAY_MAC";
                             byte[] bMACAddress = (Byte[])oData;
-                            object _L_o = StatusGatewayMAC;
+                            object _L_o = bMACAddress;
                             StatusGatewayMAC = (byte[])_L_o;
                             break;
                         case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_NODE_ID:
@@ -476,6 +476,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     DSTStart = eGRInfo.m_DSTStart;
                     DSTEnd = eGRInfo.m_DSTEnd;
                     ZoneName = eGRInfo.m_ZoneName;
+                    TransitionDSTOffset = eGRInfo.m_DSTOffset;
                     m_GatewayState = eGRInfo.m_GatewayState;
                 }
 
@@ -582,7 +583,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
         /// <returns></returns>
         private static bool IsEqualController(eDHSP_GatewayRouterStatus.ControllerStatusInfo obj)
         {
-            if ((obj.m_StatusGatewayMAC == CurrentGatewayMAC)
+            if (M_eDHSP.CompArrays(obj.m_StatusGatewayMAC, CurrentGatewayMAC)
                 && (obj.m_NodeID == CurrentNodeID))
             {
                 return (true);
@@ -597,7 +598,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
         private bool ExistInList()
         {
             //Set the sarch critieria
-            CurrentGatewayMAC = GatewayMAC;
+            CurrentGatewayMAC = StatusGatewayMAC;
             CurrentNodeID = NodeID;
 
             // Find returns the first entry the predicate accepts, or null when none matches
@@ -645,6 +646,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                 pResponseInfo.m_DSTStart = DSTStart;
                 pResponseInfo.m_DSTEnd = DSTEnd;
                 pResponseInfo.m_GatewayState = GatewayState;
+                pResponseInfo.m_DSTOffset = TransitionDSTOffset;
 
 
                 //Copy the zone name
