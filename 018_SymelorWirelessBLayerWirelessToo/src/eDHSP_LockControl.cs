@@ -482,7 +482,8 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                         break;
 
                     case eLockControlAttributes.OSGIP_LOCK_CONTROL_GET_AUDIT_START_TIME:         //32 bit UTC Time number.... audit start date-time
-                        m_eSelLockControl = (eLockControlAttributes)ID;
+                        m_eSelLockControl = eLockControlAttributes.OSGIP_LOCK_CONTROL_NONE;
+                        m_AuditActionType = eAuditActionType.BySelectedDates;
                         {
                             byte[] BA_Data = (byte[])oData;
                             object val = m_AuditStartDateTime;
