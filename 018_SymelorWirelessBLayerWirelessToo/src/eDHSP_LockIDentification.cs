@@ -422,11 +422,10 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                             break;
                         case eLockIdentificationAttributes.OSGIP_LOCK_ID_LOCK_TYPE:
                             {
-                                // The bytes are turned into hex text, then read as a decimal
-                                // number, e.g. byte 0x12 gives "12" and LockType 12; a hex digit A
-                                // to F makes Convert.ToByte throw.
+                                // The bytes are turned into hex text, then read back as a hex
+                                // number, e.g. byte 0x12 gives "12" and LockType 0x12.
                                 string sVal = HexEncoder.ToString((Byte[])oData);
-                                LockType = Convert.ToByte(sVal);
+                                LockType = Convert.ToByte(sVal, 16);
                             }
                             break;
                         case eLockIdentificationAttributes.OSGIP_LOCK_ID_AVR_VER:
