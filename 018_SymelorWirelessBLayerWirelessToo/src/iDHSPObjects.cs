@@ -645,6 +645,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     DeSerialize(ref tmpData, Marshal.SizeOf(TransactionID), TransactionID.GetType(), ref curProperty);
                     TransactionID = Convert.ToUInt32(curProperty);
                     bSuccess = true;
+                    return bSuccess;
                 }
                 switch ((eEncoderConfigurationAttributes)ID)
                 {
