@@ -384,6 +384,8 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                 // result is "1" + "." + 5, which is "1.5". The part after the first hex '0' is
                 // parsed as hex and printed in decimal, so 0x1A0B gives "1A.11".
                 int iDotPos = sReturnValue.IndexOf("0", 0);
+                if (iDotPos < 0 || iDotPos == sReturnValue.Length - 1)
+                    return sReturnValue;
                 return sReturnValue.Substring(0, iDotPos) + "." + Convert.ToInt32(sReturnValue.Substring(iDotPos + 1), 16).ToString();
             }
             private set { EncoderVersionStr = value; }
