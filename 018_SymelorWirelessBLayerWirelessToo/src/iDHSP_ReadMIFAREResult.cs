@@ -315,12 +315,9 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                                 m_BlockNumberRead = Convert.ToInt16(m_CompleteBlockDataRead[1]);
                             }
 
-                            // Only item indexes above 1 are stored in the block list; indexes 0
-                            // and 1 only update the current buffer.
-                            if (1 < iIndex)
-                            {
-                                this.AddToList();
-                            }
+                            // Every received item is stored in the block list and also becomes
+                            // the current buffer.
+                            this.AddToList();
 
                             result = true;
 
@@ -394,10 +391,10 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 
 
                         Array.Copy(btReadResultBlockNumber, 0, btBlock, 0, 2);
-                        // Copies 16 bytes starting at buffer index 0, so the data part of the
-                        // output holds buffer bytes 0 to 15. Throws and returns false if the
-                        // buffer is null or shorter than 16.
-                        Array.Copy(m_CompleteBlockDataRead, 0, btBlock, 2, m_DataOnlyBufferLength);
+                        // Copies 16 bytes starting at buffer index 2, so the data part of the
+                        // output holds buffer bytes 2 to 17. Throws and returns false if the
+                        // buffer is null or shorter than 18.
+                        Array.Copy(m_CompleteBlockDataRead, 2, btBlock, 2, m_DataOnlyBufferLength);
 
                         oData = btBlock;
                         AType = eAttributeTypes.ZCL_OCTET_STRING_ATTRIBUTE_TYPE;

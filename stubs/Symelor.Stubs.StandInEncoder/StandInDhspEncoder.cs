@@ -232,12 +232,14 @@ namespace Symelor.Stubs.StandInEncoder
             result.CardType = (iDHSP_ReadMIFAREResult.eMFCardType)CardType;
             var image = CardImage;
             var blocks = image.Length / 16;
-            // On the wire every block is an item of its own; the reader keeps the blocks of the
-            // items after the first, so the first item carries block 0 once more.
-            for (var i = -1; i < blocks; i++)
+            // On the wire every block is an item of its own: the read status, the block number
+            // and the block's 16 bytes.
+            for (var i = 0; i < blocks; i++)
             {
-                var data = new byte[16];
-                Array.Copy(image, Math.Max(i, 0) * 16, data, 0, 16);
+                var data = new byte[result.CompleteBlockDataReadLength];
+                data[0] = (byte)result.ReadStatus;
+                data[1] = (byte)i;
+                Array.Copy(image, i * 16, data, 2, 16);
                 // The plain AddToList keeps every block; the one taking a BlockInfo drops blocks
                 // whose second byte it has seen before.
                 result.CompleteBlockDataRead = data;

@@ -98,9 +98,9 @@ namespace Symelor.EncoderService.Tests
             result.EncoderUniqueID = MacBytes;
             result.TransactionID = 10;
             result.ReadStatus = iDHSP_ReadMIFAREResult.eReadResult.Success;
-            for (var block = -1; block < 4; block++)
+            for (var block = 0; block < 4; block++)
             {
-                result.CompleteBlockDataRead = Enumerable.Repeat((byte)Math.Max(block, 0), 16).ToArray();
+                result.CompleteBlockDataRead = Enumerable.Repeat((byte)block, 18).ToArray();
                 result.AddToList();
             }
 
