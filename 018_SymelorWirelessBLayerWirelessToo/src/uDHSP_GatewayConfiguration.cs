@@ -569,6 +569,15 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 			{
 				switch((eGatewayConfigurationAttributes)ID)
 				{
+					case eGatewayConfigurationAttributes.ESGIP_CONFIG_SERVER_NAME:
+						if (!OnlyUpdatingCACert && !string.IsNullOrEmpty(ServerName))
+						{
+							oData = System.Text.Encoding.UTF8.GetBytes(ServerName);
+							AType = eAttributeTypes.ZCL_CHAR_STRING_ATTRIBUTE_TYPE;
+						} else {
+							bRc = false;
+						}
+						break;
 					case eGatewayConfigurationAttributes.ESGIP_CONFIG_SERVER_STATIC_IP:
 						if (!OnlyUpdatingCACert)
 						{
@@ -688,6 +697,15 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 							{
 								bRc = false;
 							}
+						} else {
+							bRc = false;
+						}
+						break;
+					case eGatewayConfigurationAttributes.ESGIP_CONFIG_LOCAL_DOMAIN_NAME:
+						if (!OnlyUpdatingCACert && !string.IsNullOrEmpty(LocalDomainName))
+						{
+							oData = System.Text.Encoding.UTF8.GetBytes(LocalDomainName);
+							AType = eAttributeTypes.ZCL_CHAR_STRING_ATTRIBUTE_TYPE;
 						} else {
 							bRc = false;
 						}
