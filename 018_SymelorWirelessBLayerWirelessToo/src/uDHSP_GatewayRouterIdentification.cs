@@ -76,10 +76,19 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 
         /// <summary>
         /// Not a DataMember, so it is left out of JSON. DataContractJsonSerializer does not run the
-        /// constructor, so after JsonDeserialization this field is null, and the null checks in
-        /// MACExistInList, GetMessageItemCT and MapToAttributs cover that case.
+        /// constructor, so the OnDeserialized callback below creates the list when it is missing,
+        /// and the null checks in MACExistInList, GetMessageItemCT and MapToAttributs remain.
         /// </summary>
         private List<ControllerInfo> m_ControllerList;
+
+        [OnDeserialized]
+        private void OnDeserializedCreateControllerList(StreamingContext context)
+        {
+            if (this.m_ControllerList == null)
+            {
+                this.m_ControllerList = new List<ControllerInfo>();
+            }
+        }
 
         /// <summary>
         /// Wire IDs of the attributes. Only the first member has a fixed value, so the rest count
@@ -366,7 +375,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                 }
                 else if (0xF0FF == ID)
                 {
-                    // At iIndex 1 or below there is no earlier controller to flush.
+                    // Stores the last controller; iIndex is 1 here only when the message held none.
                     if (iIndex > 1)
                     {
                         this.AddToList();
@@ -383,11 +392,11 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                             {
                                 this.AddToList();
                             }
-                            // The hex text is then parsed by Convert.ToByte as a decimal number.
-                            // Only text made of digits with a value from 0 to 255 succeeds, and
+                            // The hex text is then parsed by Convert.ToByte as a hexadecimal number.
+                            // Only text with a value from 0 to 255 succeeds, and
                             // anything else throws and is wrapped below.
                             string sValue = HexEncoder.ToString((Byte[])oData);
-                            this.ControllerType = Convert.ToByte(sValue);
+                            this.ControllerType = Convert.ToByte(sValue, 16);
                             break;
                         case eGatewayRouterIdentificationAttributes.ESGIP_HUB_ID_GATEWAY_FW_FAMILY_ID:
                             Byte[] TempData = (Byte[])oData;

@@ -24,5 +24,17 @@ namespace Symelor.Wireless.Tests
             Assert.Equal("pms", back.ServerName);
             Assert.Equal("hotel", back.LocalDomainName);
         }
+
+        [Fact]
+        public void GatewayRouterIdentification_KeepsItsOnlyControllerAndItsType()
+        {
+            var sent = new M_uDHSP(eMultiSegmentMessageClass.Gateway_Identification, eWirelessTechnology.Zigbee);
+            var id = (uDHSP_GatewayRouterIdentification)sent.GetMessage();
+            id.AddToList(new uDHSP_GatewayRouterIdentification.ControllerInfo { m_ControllerType = 0x1A, m_ZigBeeNodeID = 7 });
+
+            var only = Assert.Single(RoundTrip<uDHSP_GatewayRouterIdentification>(sent).GetControllerList());
+            Assert.Equal(0x1A, only.m_ControllerType);
+            Assert.Equal(7, only.m_ZigBeeNodeID);
+        }
     }
 }
