@@ -357,7 +357,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
         {
             foreach (PropertyInfo pi in OtherBase.GetType().GetProperties())
             {
-                PropertyInfo Other = OtherBase.GetType().GetProperty(pi.Name);
+                PropertyInfo Other = this.GetType().GetProperty(pi.Name);
                 if (this.GetType().GetProperty(pi.Name) != null)
                 {
                     if (this.GetType().GetProperty(pi.Name).CanWrite == true)
