@@ -282,8 +282,8 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                 }
                 else if (ID == 0xF0FF)
                 {
-                    // Commits the last record. When iIndex is 1 nothing is added, so a single
-                    // record stays only in the fields.
+                    // Commits the last record. iIndex is 1 here only when the message held no
+                    // record.
                     if (iIndex > 1)
                     {
                         AddToList();

@@ -251,8 +251,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                 }
                 else if (0xF0FF == ID)
                 {
-                    // Saves the row built so far, but only when iIndex is above 1; at lower
-                    // indexes nothing is stored.
+                    // Saves the last row. iIndex is 1 here only when the message held no row.
                     if (iIndex > 1)
                     {
                         AddToList();

@@ -282,7 +282,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     if (iIndex > 1)
                     {
                         // End of stream: saves the fields gathered for the last controller block.
-                        // When the index is 1 or less, nothing is saved here.
+                        // The index is 1 here only when the message held no controller.
                         AddToList();
                     }
                 }

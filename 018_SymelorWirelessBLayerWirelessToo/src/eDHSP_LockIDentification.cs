@@ -349,8 +349,8 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                 }
                 else if (0xF0FF == ID)
                 {
-                    // Marker that the previous lock's record is complete; with iIndex 1 nothing is
-                    // stored yet, so the first record's fields are not saved here.
+                    // Marker that the last lock's record is complete; iIndex is 1 here only when
+                    // the message held no lock.
                     if (iIndex > 1)
                     {
                         AddToList();

@@ -294,9 +294,8 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     //gateway will send word type attributs, when we receive this attribut, we know we will receive new controller topology information
                     if (iIndex > 1)
                     {
-                        // A staged record is added only when the next record begins, and only when
-                        // iIndex is above 1. So indexes 0 and 1 flush nothing, and the last record
-                        // stays staged.
+                        // Adds the last staged record; iIndex is 1 here only when the message held
+                        // none.
                         this.AddToList();
                     }
                 }

@@ -366,7 +366,8 @@ namespace Symelor.Wireless.BLayer.WirelessTools
         /// <summary>
         /// Checks the CRC of an opened frame and reads its header and attribute records into this
         /// message, the items numbered from 1; the closing 0xF0FF record is handed on with the
-        /// last item's number. False when the CRC is wrong or the records end early.
+        /// number after the last item's, or with 1 when the message holds no item. False when the
+        /// CRC is wrong or the records end early.
         /// </summary>
         protected bool ReadFrame(byte[] frame, ref ushort AttributeCount)
         {
@@ -386,6 +387,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                 r.BaseStream.Position = FramePrefixSize + 2;
                 ReadHeader(r);
                 ushort item = 1;
+                bool itemRead = false;
                 while (true)
                 {
                     ushort ID = r.ReadUInt16();
@@ -399,7 +401,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                             item++;
                             continue;
                         }
-                        MapFromAttributs(ID, null, item);
+                        MapFromAttributs(ID, null, itemRead ? (ushort)(item + 1) : item);
                         return true;
                     }
                     if (data.Length == 0 && AType != eAttributeTypes.ZCL_NO_DATA_ATTRIBUTE_TYPE)
@@ -407,7 +409,10 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     if (ID == (ushort)eGlobalAttributes.ESGIP_TRANS_ID && data.Length >= 4)
                         TransactionID = BitConverter.ToUInt32(data, 0);
                     else
+                    {
                         AttributeCount++;
+                        itemRead = true;
+                    }
                     if (!MapFromAttributs(ID, AType == eAttributeTypes.ZCL_NO_DATA_ATTRIBUTE_TYPE ? null : data, item))
                         m_EventLog?.LogWarning(GetType().Name + ": attribute 0x" + ID.ToString("X4") + " not taken.");
                 }
