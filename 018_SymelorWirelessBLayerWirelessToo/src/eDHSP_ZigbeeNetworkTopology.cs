@@ -315,11 +315,10 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                             {
                                 this.AddToList();
                             }
-                            // Parsed from HexEncoder's text form rather than with DeSerialize.
-                            // Convert.ToByte throws unless that text is a decimal 0 to 255, and
-                            // the exception is caught below.
+                            // Parsed from HexEncoder's text form rather than with DeSerialize,
+                            // read back as a hex number.
                             string val = eDHSP.HexEncoder.ToString((byte[])oData);
-                            this.ZDeviceType = Convert.ToByte(val);
+                            this.ZDeviceType = Convert.ToByte(val, 16);
                             break;
                         
                         case eZigbeeNetworkTopologyAttributes.OSGIP_ROUTE_INFO_NODE_ID:
