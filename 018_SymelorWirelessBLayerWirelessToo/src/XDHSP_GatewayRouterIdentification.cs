@@ -266,11 +266,9 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                             {
                                 this.AddToList();
                             }
-                            // The bytes are turned into a hex string and then parsed as a decimal
-                            // number. A string Convert.ToByte cannot parse throws, and the catch
-                            // below returns false.
+                            // The bytes are turned into a hex string and read back as a hex number.
                             String valueStr = XDHSP.HexEncoder.ToString((byte[])oData);
-                            this.ControlerType = Convert.ToByte(valueStr);
+                            this.ControlerType = Convert.ToByte(valueStr, 16);
                             break;
                         case eGatewayRouterIdentificationAttributes.ESGIP_HUB_ID_GATEWAY_ID:
                             Byte[] IdGatewayIDData = ((Byte[])(oData));

@@ -272,9 +272,8 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                                 AddToList();
                             }
                             string strTemp = HexEncoder.ToString((byte[])oData);
-                            // Convert.ToByte parses the text as decimal. Text that is not a
-                            // decimal number from 0 to 255 throws, and the method returns false.
-                            ZDeviceType = Convert.ToByte(strTemp); // 1 for coordinator, 2 for Router and 3 for End Device
+                            // The hex text is read back as a hex number.
+                            ZDeviceType = Convert.ToByte(strTemp, 16); // 1 for coordinator, 2 for Router and 3 for End Device
                             break;
                         case eZigbeeNetworkTopologyAttributes.ESGIP_ROUTE_INFO_NODE_ID:
                             byte[] dat2 = (byte[])oData;
