@@ -14,8 +14,8 @@ namespace Symelor.Wireless.BLayer.WirelessTools
     }
 
     /// <summary>
-    /// The members of CM_DHSP that its other parts use and none holds: the rest of the
-    /// commissioning fields, the key data of a key update, and the hub statistics.
+    /// The rest of CM_DHSP: the remaining commissioning fields, the key data of a key update,
+    /// and the hub statistics.
     /// </summary>
     public partial class CM_DHSP
     {
