@@ -593,24 +593,24 @@ Partial Friend Class ValvivioBrivoNo
     ' byte of &H10 after the start sent twice.
     Public Function gsAssembleDataPackageDoorBulkLockUnlock(psSNum As String, Doors As Byte, State As Byte) As String
         Dim DataLen As Integer = 12 + 2
-        Dim CheckSum As Integer = &H10 + 2 + DoorBulkLockUnlock + Doors + State + &H10 + 3
+        Dim CheckSum As Integer = DLE + STX + DoorBulkLockUnlock + Doors + State + DLE + ETX
         For i As Integer = 1 To 7
             CheckSum += AscB(Mid(psSNum, i, 1))
         Next
-        Dim Body As String = ChrW(Doors) & If(Doors = &H10, ChrW(&H10), "") & ChrW(State) & If(State = &H10, ChrW(&H10), "")
-        If Doors = &H10 Then DataLen += 1 : CheckSum += &H10
-        If State = &H10 Then DataLen += 1 : CheckSum += &H10
+        Dim Body As String = ChrW(Doors) & If(Doors = DLE, ChrW(DLE), "") & ChrW(State) & If(State = DLE, ChrW(DLE), "")
+        If Doors = DLE Then DataLen += 1 : CheckSum += DLE
+        If State = DLE Then DataLen += 1 : CheckSum += DLE
         Dim Trailer As String = ""
         For Each b As Integer In {DataLen Mod 256, (DataLen \ 256) Mod 256}
             CheckSum += b
             Trailer &= ChrW(b)
-            If b = &H10 Then Trailer &= ChrW(&H10) : CheckSum += &H10
+            If b = DLE Then Trailer &= ChrW(DLE) : CheckSum += DLE
         Next
         For Each b As Integer In {CheckSum Mod 256, (CheckSum \ 256) Mod 256}
             Trailer &= ChrW(b)
-            If b = &H10 Then Trailer &= ChrW(&H10)
+            If b = DLE Then Trailer &= ChrW(DLE)
         Next
-        Return Chr(&H10) & Chr(2) & psSNum & ChrW(DoorBulkLockUnlock) & Body & Chr(&H10) & Chr(3) & Trailer
+        Return Chr(DLE) & Chr(STX) & psSNum & ChrW(DoorBulkLockUnlock) & Body & Chr(DLE) & Chr(ETX) & Trailer
     End Function
 
 End Class
