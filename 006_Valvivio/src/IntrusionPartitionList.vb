@@ -446,8 +446,7 @@ Public Class IntrusionPartitionList
 #End Region
 
     Public Function AllPartitionsDisarmed() As Boolean
-        Dim result As Boolean = DAL.IntrusionPartition.AllDisarmed(_parent.id)
-        Return result
+        Return DAL.IntrusionPartition.AllDisarmed(_parent.id)
     End Function
 
     ''' <summary>

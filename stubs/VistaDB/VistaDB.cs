@@ -188,8 +188,7 @@ namespace VistaDB.Provider
 
         public VistaDBCommand GetInsertCommand()
         {
-            var cmd = new VistaDBCommand(inner.GetInsertCommand()) { Connection = adapter.SelectCommand.Connection };
-            return cmd;
+            return new VistaDBCommand(inner.GetInsertCommand()) { Connection = adapter.SelectCommand.Connection };
         }
 
         public void Dispose() => inner.Dispose();
