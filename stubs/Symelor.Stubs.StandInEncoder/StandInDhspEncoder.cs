@@ -239,7 +239,7 @@ namespace Symelor.Stubs.StandInEncoder
                 var data = new byte[result.CompleteBlockDataReadLength];
                 data[0] = (byte)result.ReadStatus;
                 data[1] = (byte)i;
-                Array.Copy(image, i * 16, data, 2, 16);
+                Array.Copy(image, i * 16, data, 2, result.DataOnlyBufferLength);
                 // The plain AddToList keeps every block; the one taking a BlockInfo drops blocks
                 // whose second byte it has seen before.
                 result.CompleteBlockDataRead = data;

@@ -100,7 +100,7 @@ namespace Symelor.EncoderService.Tests
             result.ReadStatus = iDHSP_ReadMIFAREResult.eReadResult.Success;
             for (var block = 0; block < 4; block++)
             {
-                result.CompleteBlockDataRead = Enumerable.Repeat((byte)block, 18).ToArray();
+                result.CompleteBlockDataRead = Enumerable.Repeat((byte)block, result.CompleteBlockDataReadLength).ToArray();
                 result.AddToList();
             }
 

@@ -317,7 +317,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 
             WriteAttribute(w, (ushort)eGlobalAttributes.ESGIP_MSG_EOS, eAttributeTypes.ZCL_NO_DATA_ATTRIBUTE_TYPE, new byte[0]);
             w.Flush();
-            ms.Position = 4;
+            ms.Position = SyncBytes.Length;
             w.Write((uint)(ms.Length + 4));
             w.Flush();
             ms.Position = ms.Length;
@@ -352,9 +352,9 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     return false;
                 }
             }
-            if (BitConverter.ToUInt32(frame, 4) != frame.Length)
+            if (BitConverter.ToUInt32(frame, SyncBytes.Length) != frame.Length)
             {
-                log?.LogError("DHSP frame length " + BitConverter.ToUInt32(frame, 4) + " but " + frame.Length + " bytes received.");
+                log?.LogError("DHSP frame length " + BitConverter.ToUInt32(frame, SyncBytes.Length) + " but " + frame.Length + " bytes received.");
                 return false;
             }
             if (bUseEncryption)
