@@ -106,6 +106,9 @@ Friend Class ACUViewModel
         ' Only Add and Remove are mirrored, so Replace, Move and Reset leave IORules unchanged.
         ' Added rules are appended without the principal's site check that is applied when the
         ' list is first built.
+        If _ioRules Is Nothing Then
+            Return
+        End If
         If e.Action = System.Collections.Specialized.NotifyCollectionChangedAction.Add Then
             For Each newItem In e.NewItems
                 _ioRules.Add(New IORuleViewModel(DirectCast(newItem, IORule), Me))
