@@ -29,7 +29,7 @@ Public Class ADSearch
             ' accounts.
             Using pc As New PrincipalContext(If(SearchMode = Enums.IdentityType.ADDS, ContextType.Domain, ContextType.Machine))
                 Dim up As UserPrincipal = New UserPrincipal(pc)
-                Dim ps As New PrincipalSearcher(up)
+                Using ps As New PrincipalSearcher(up)
 
 
                 ' Blank fields are skipped so they do not narrow the query-by-example filter.
@@ -67,7 +67,7 @@ Public Class ADSearch
                     End If
                 End If
 
-                Dim Principals As PrincipalSearchResult(Of Principal) = ps.FindAll()
+                Using Principals As PrincipalSearchResult(Of Principal) = ps.FindAll()
                 ' The size limit is set only for domain searches, so machine searches may fetch
                 ' every match before this check.
                 If Principals.Count > MaximumFoundPrincipal Then
@@ -81,6 +81,8 @@ Public Class ADSearch
                 Next
 
                 If ADUserList.Items.Count <= 0 Then SearchInfo.Text = CStr(ResourceTools.LocalizationExtension.GetResource("NoUsersFound", Nothing))
+                End Using
+                End Using
             End Using
 
         Catch ex As PrincipalServerDownException
