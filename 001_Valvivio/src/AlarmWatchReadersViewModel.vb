@@ -80,9 +80,10 @@ Class AlarmWatchReadersViewModel
 
     Public Sub New(site As Site)
         Me.New()
-        ' Sets the field directly, so no Panels handler is attached; only the Site setter
-        ' subscribes to panel changes.
+        ' Sets the field directly and attaches the Panels handler here, as the Site setter does.
         _site = site
+        AddHandler CType(_site.Panels, MTObservableCollection(Of Panel)).CollectionChanged,
+                      New NotifyCollectionChangedEventHandler(AddressOf PanelsCollectionChanged)
         ConfigureForSite(site)
     End Sub
 
