@@ -389,9 +389,9 @@ Partial Public Class ApplicationUtilities : Inherits Page
                Dim gateway = ApplicationSettings.Gateways.Create(GatewayTypes.SelectedType)
                SelectedGateway.SelectedItem = gateway
             Catch ex As SecurityException
-               Title = GetResource("Hardware", Nothing)
-               Dim message As String = String.Format(GetResource("NoPermissionToAdd", Nothing), Title)
-               MessageBox.Show(message, Title, MessageBoxButton.OK, MessageBoxImage.Error)
+               Dim hardwareTitle As String = GetResource("Hardware", Nothing)
+               Dim message As String = String.Format(GetResource("NoPermissionToAdd", Nothing), hardwareTitle)
+               MessageBox.Show(message, hardwareTitle, MessageBoxButton.OK, MessageBoxImage.Error)
             Catch ex As Exception
                Dim message As String = GetResource("AddError", Nothing)
                ErrorManagement.LogError($"Add Error{Environment.NewLine}{ex.ToString()}{Environment.NewLine}{ex.StackTrace}")
