@@ -31,7 +31,7 @@ Partial Public Class ApplicationUtilities
                 End If
             End If
         Catch ex As SecurityException
-            Title = ResourceTools.GetResource("Hardware")
+            Dim Title As String = ResourceTools.GetResource("Hardware")
             MessageBox.Show(String.Format(ResourceTools.GetResource("NoPermissionToDelete"), Title), Title, MessageBoxButton.OK, MessageBoxImage.Error)
         Catch ex As Exception
             Dim msg As String = ResourceTools.GetResource("DeleteError")
