@@ -123,7 +123,14 @@ Partial Public Class ApplicationUtilities
       ' CreatingKey is set before the task starts so CanExecute disables the command while the key
       ' is generated. With no continuation options, the continuation runs after any outcome of the
       ' task.
-      ApplicationSettings.AppSettings.CreateRSAKeyAsync().ContinueWith(Sub() CreateRSAKeyCompleted())
+      ApplicationSettings.AppSettings.CreateRSAKeyAsync().ContinueWith(Sub(t)
+                                                                         If t.IsFaulted Then
+                                                                           CreatingKey = False
+                                                                           MessageBox.Show(t.Exception.GetBaseException().Message, FileAttributes.AssemblyProduct, MessageBoxButton.OK, MessageBoxImage.Error)
+                                                                         Else
+                                                                           CreateRSAKeyCompleted()
+                                                                         End If
+                                                                       End Sub)
     End If
   End Sub
 
@@ -299,7 +306,7 @@ Partial Public Class ApplicationUtilities
       Try
         ApplicationSettings.AppSettings.ExportRootCertificate(exportPublicCertificateViewModel.FilePath)
       Catch ex As Exception
-
+        MessageBox.Show(ex.Message, FileAttributes.AssemblyProduct, MessageBoxButton.OK, MessageBoxImage.Error)
       End Try
     End If
   End Sub
@@ -324,7 +331,7 @@ Partial Public Class ApplicationUtilities
         Dim endEntityCert As Security.Cryptography.X509Certificates.X509Certificate2 = vm.DataContext
         ApplicationSettings.AppSettings.ExportPKCS12(exportPrivateCertificateViewModel.FilePath, endEntityCert, exportPrivateCertificateViewModel.Password)
       Catch ex As Exception
-
+        MessageBox.Show(ex.Message, FileAttributes.AssemblyProduct, MessageBoxButton.OK, MessageBoxImage.Error)
       End Try
     End If
   End Sub
@@ -345,7 +352,7 @@ Partial Public Class ApplicationUtilities
         Dim endEntityCert As Security.Cryptography.X509Certificates.X509Certificate2 = vm.DataContext
         ApplicationSettings.AppSettings.ExportX509(exportPublicCertificateViewModel.FilePath, endEntityCert)
       Catch ex As Exception
-
+        MessageBox.Show(ex.Message, FileAttributes.AssemblyProduct, MessageBoxButton.OK, MessageBoxImage.Error)
       End Try
     End If
   End Sub
@@ -360,7 +367,7 @@ Partial Public Class ApplicationUtilities
       Dim endentitycert As Security.Cryptography.X509Certificates.X509Certificate2 = vm.DataContext
       ApplicationSettings.AppSettings.DeleteEndEntityCertificate(endentitycert)
     Catch ex As Exception
-
+      MessageBox.Show(ex.Message, FileAttributes.AssemblyProduct, MessageBoxButton.OK, MessageBoxImage.Error)
     End Try
   End Sub
 
