@@ -145,11 +145,11 @@ Partial Public Class ApplicationUtilities
     End Sub
 
     Private Sub ImportCertificate_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
-        ' The alternation is not grouped. A match is either a dotted name with no leading or
-        ' trailing hyphen whose last label has 2 to 6 letters, or any text ending in a letter or
-        ' digit. An empty box always disables both import commands.
+        ' The alternation is grouped inside the anchors. A match is either a dotted name with no
+        ' leading or trailing hyphen whose last label has 2 to 6 letters, or a single run of
+        ' letters and digits. An empty box always disables both import commands.
         e.CanExecute = Not String.IsNullOrEmpty(NewCertificateCN.Text) AndAlso
-                       Regex.IsMatch(NewCertificateCN.Text, "^(?!-)(?!.*-$)[a-zA-Z0-9-]+([\-\.]{1}[a-zA-Z0-9]+)*\.[a-zA-Z]{2,6}$|[a-zA-Z0-9]+$")
+                       Regex.IsMatch(NewCertificateCN.Text, "^(?:(?!-)(?!.*-$)[a-zA-Z0-9-]+([\-\.]{1}[a-zA-Z0-9]+)*\.[a-zA-Z]{2,6}|[a-zA-Z0-9]+)$")
     End Sub
 
     Private Sub InsertEPlexFirmware_Executed(sender As Object, e As ExecutedRoutedEventArgs)
