@@ -323,16 +323,16 @@ Partial Public Class ApplicationUtilities
                 Try
                     ApplicationSettings.EnableEliteEditionBranding(
                         EliteEditionImageFile, _ivFile)
+                    PickEncryptedEliteEditionImage.IsEnabled = False
+                    EnableEliteEditionBrandingButton.IsEnabled = False
+                    ClearEliteEditionBrandingButton.IsEnabled = True
+                    CustomLogoMissingMessage.Visibility = Visibility.Collapsed
                 Catch ex As Exception
                     DisplayExceptionMessage(
                         CStr(GetResource("ErrorImportingFile", Nothing)),
                         CStr(GetResource("EliteEditionImage", Nothing)), ex)
                 End Try
             End If
-            PickEncryptedEliteEditionImage.IsEnabled = False
-            EnableEliteEditionBrandingButton.IsEnabled = False
-            ClearEliteEditionBrandingButton.IsEnabled = True
-            CustomLogoMissingMessage.Visibility = Visibility.Collapsed
         Else
             DisplayErrorMessage(CStr(GetResource("ImageAndIVRequired", Nothing)), CStr(GetResource("EliteEditionImage", Nothing)))
         End If
@@ -344,13 +344,14 @@ Partial Public Class ApplicationUtilities
                 Try
                     ApplicationSettings.EnableEliteEditionBranding(
                         EliteEditionImageFile, _ivFile)
+                    PickEncryptedEliteEditionImage.IsEnabled = False
+                    EnableEliteEditionBrandingButton.IsEnabled = False
+                    ClearEliteEditionBrandingButton.IsEnabled = True
+                    CustomLogoMissingMessage.Visibility = Visibility.Collapsed
                 Catch ex As Exception
                     DisplayExceptionMessage(CStr(GetResource("ErrorImportingFile", Nothing)), CStr(GetResource("EliteEditionImage", Nothing)), ex)
                 End Try
             End If
-            PickEncryptedEliteEditionImage.IsEnabled = False
-            EnableEliteEditionBrandingButton.IsEnabled = False
-            ClearEliteEditionBrandingButton.IsEnabled = True
         Else
             DisplayErrorMessage(CStr(GetResource("ImageAndIVRequired", Nothing)),
                             CStr(GetResource("EliteEditionImage", Nothing)))
