@@ -33,6 +33,10 @@ Public Class AreaStatus
         ' DataContext must be an IntrusionArea by Loaded; this sets the baseline for the first
         ' comparison.
         oldStatus = CType(Me.DataContext, IntrusionArea).Status
+        ' Re-attach the default image handler after a previous unload; removing first keeps a single subscription.
+        RemoveHandler ApplicationSettings.DefaultDeviceImages.Where(Function(x) x.Type = Enums.DeviceType.IntrusionArea).First.PropertyChanged, AddressOf DefaultImageHasChanged
+        AddHandler ApplicationSettings.DefaultDeviceImages.Where(Function(x) x.Type = Enums.DeviceType.IntrusionArea).First.PropertyChanged, AddressOf DefaultImageHasChanged
+        DefaultImageHasChanged(Me, Nothing)
     End Sub
 
     ''' <summary>
@@ -61,6 +65,7 @@ Public Class AreaStatus
     Private Sub AreaStatus_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
         ' unhook the device status change event...
         RemoveHandler CType(Me.DataContext, UniqueBase).PropertyChanged, AddressOf PropertyHasChanged
+        RemoveHandler ApplicationSettings.DefaultDeviceImages.Where(Function(x) x.Type = Enums.DeviceType.IntrusionArea).First.PropertyChanged, AddressOf DefaultImageHasChanged
     End Sub
 
     Private Sub Arm(sender As Object, e As RoutedEventArgs)
