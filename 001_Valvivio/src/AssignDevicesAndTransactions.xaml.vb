@@ -189,15 +189,17 @@ Public Class AssignDevicesAndTransactions
 
         If Not AddToggleButton.IsChecked Then Return
 
+        If addingTransactions = True Then Return
+
         Dim setting As TransactionSettings = TryCast(Me.DataContext, TransactionSettings)
         If setting IsNot Nothing Then
 
             If DeviceComboBox.SelectedItem IsNot Nothing Then
                 Dim thisDevice As Device
 
-                ' Unlike the Checked handler, only the texts are compared here. A device whose
-                ' text matches the panel's text resolves to the panel.
-                If PanelComboBox.Text = DeviceComboBox.Text Then
+                ' As in the Checked handler, a plain ComboBoxItem whose text matches the panel's
+                ' text resolves to the panel.
+                If PanelComboBox.SelectedItem IsNot Nothing AndAlso TypeOf DeviceComboBox.SelectedItem Is ComboBoxItem AndAlso PanelComboBox.Text = DeviceComboBox.Text Then
                     thisDevice = DirectCast(PanelComboBox.SelectedItem, Device)
                 Else
                     thisDevice = DirectCast(DeviceComboBox.SelectedItem, Device)
@@ -248,9 +250,14 @@ Public Class AssignDevicesAndTransactions
     End Sub
 
     Private Sub ClearTransactions()
-        For Each item As TransactionEnumListItem In DeviceTransactionListBox.Items
-            item.IsSelected = False
-        Next
+        addingTransactions = True
+        Try
+            For Each item As TransactionEnumListItem In DeviceTransactionListBox.Items
+                item.IsSelected = False
+            Next
+        Finally
+            addingTransactions = False
+        End Try
     End Sub
 
     Public Sub Refresh()
