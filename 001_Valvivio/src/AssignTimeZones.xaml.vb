@@ -138,6 +138,17 @@ Public Class AssignTimeZones
     End Sub
 
     Private Sub AssignTimeZones_DataContextChanged(sender As Object, e As System.Windows.DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
+        ' The previous site's collections stop notifying this page before the new site is hooked.
+        Dim oldSiteVM = TryCast(e.OldValue, SiteViewModel)
+        If oldSiteVM IsNot Nothing Then
+            If oldSiteVM.Site.Panels IsNot Nothing Then
+                RemoveHandler oldSiteVM.Site.Panels.CollectionChanged, AddressOf PanelsCollectionChanged
+            End If
+            If oldSiteVM.Site.Banks IsNot Nothing Then
+                RemoveHandler oldSiteVM.Site.Banks.CollectionChanged, AddressOf BanksCollectionChanged
+            End If
+        End If
+
         RefreshSitePanels()
         RefreshBankFloors()
 
