@@ -1406,6 +1406,9 @@ Partial Public Class AuroraCardTemplate
                             'Load the refreshed template
                             Load(_cardTemplate)
 
+                            'The subscription is restored once below.
+                            RemoveHandler _cardTemplate.PropertyChanged, AddressOf TemplatePropertyChanged
+
                         Else
                             'if concurrency was forced refresh and reapply the changes
 
@@ -2438,6 +2441,9 @@ Partial Public Class AuroraCardTemplate
                     Dim fBytes2(fs2.Length - 1) As Byte
                     fs2.Read(fBytes2, 0, fs2.Length)
                     Dim newExt As Enums.ImageExtension
+                    If [Enum].IsDefined(GetType(Enums.ImageExtension), ex) Then
+                        newExt = CType([Enum].Parse(GetType(Enums.ImageExtension), ex), Enums.ImageExtension)
+                    End If
                     Me.ChangeTemplateBackground(fBytes2, newExt)
                 End Using
 
