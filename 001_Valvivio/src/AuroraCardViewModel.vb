@@ -158,6 +158,7 @@ Public Class AuroraCardViewModel
         Get
             ' Sizes are matched by exact equality against the stored inch values. Any other size
             ' reports None.
+            If Template Is Nothing Then Return CardTemplateOrientation.Custom
             If Template.CardWidth = 3.375 And Template.CardHeight = 2.125 Then
                 Return CardTemplateOrientation.CR80Landscape
             ElseIf Template.CardHeight = 3.375 And Template.CardWidth = 2.125 Then
@@ -208,6 +209,7 @@ Public Class AuroraCardViewModel
     Protected Shared ReadOnly CardTemplateTypeEventArgs As New PropertyChangedEventArgs("CardTemplateType")
     Public Property CardTemplateType As CardTemplateType
         Get
+            If Template Is Nothing Then Return Nothing
             Return Template.CardTemplateType
         End Get
         Set(value As CardTemplateType)
@@ -274,7 +276,7 @@ Public Class AuroraCardViewModel
         End Get
         Set(value As Boolean)
             ' Without a card template nothing is changed and no notifications are raised.
-            If _auroraCardTemplate.CardTemplate Is Nothing Then
+            If _auroraCardTemplate Is Nothing OrElse _auroraCardTemplate.CardTemplate Is Nothing Then
                 Exit Property
             End If
 
