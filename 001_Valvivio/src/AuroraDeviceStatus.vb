@@ -131,8 +131,12 @@ Public MustInherit Class AuroraDeviceStatus
 
     Private Sub OnDataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
 
-        ' DataContext must be a Device that is also a UniqueBase; subclasses get its
-        ' PropertyChanged events.
+        ' A DataContext that is not Nothing must be a Device that is also a UniqueBase; subclasses
+        ' get its PropertyChanged events.
+        If e.OldValue IsNot Nothing Then
+            RemoveHandler DirectCast(DirectCast(e.OldValue, Device), UniqueBase).PropertyChanged, AddressOf PropertyHasChanged
+        End If
+        If DataContext Is Nothing Then Return
         AddHandler DirectCast(DirectCast(DataContext, Device), UniqueBase).PropertyChanged, AddressOf PropertyHasChanged
         DefaultImageHasChanged(Me, Nothing)
 
