@@ -94,11 +94,14 @@ Friend Class AuroraGroupRange
         End If
 
         ' When not required, both sides Nothing is valid. One side without the other is an error
-        ' on the side named.
+        ' on the missing side.
         If propertyName = "BeginningGroup" Then
             If Me.BeginningGroup Is Nothing AndAlso Me.EndingGroup IsNot Nothing Then
                 isValid = False
                 AddError(propertyName, "Please provide a starting group for this group range", False)
+            ElseIf Me.BeginningGroup IsNot Nothing AndAlso Me.EndingGroup Is Nothing Then
+                isValid = False
+                AddError("EndingGroup", "Please provide an ending group for this group range", False)
             ElseIf Me.BeginningGroup IsNot Nothing AndAlso EndingGroup IsNot Nothing AndAlso Me.BeginningGroup.Number > Me.EndingGroup.Number Then
                 isValid = False
                 AddError(propertyName, "Please select a starting group that is less than the ending group for this group range", False)
@@ -107,6 +110,9 @@ Friend Class AuroraGroupRange
             If Me.BeginningGroup IsNot Nothing AndAlso Me.EndingGroup Is Nothing Then
                 isValid = False
                 AddError(propertyName, "Please provide an ending group for this group range", False)
+            ElseIf Me.BeginningGroup Is Nothing AndAlso Me.EndingGroup IsNot Nothing Then
+                isValid = False
+                AddError("BeginningGroup", "Please provide a starting group for this group range", False)
             ElseIf Me.BeginningGroup IsNot Nothing AndAlso Me.EndingGroup IsNot Nothing AndAlso Me.BeginningGroup.Number > Me.EndingGroup.Number Then
                 isValid = False
                 AddError(propertyName, "Please select an ending group that is greater than the starting group for this group range", False)
