@@ -650,7 +650,7 @@ Inherits AuroraTemplate
                     End If
 
                 Else
-                    If t.BackgroundColor <> Nothing Then
+                    If t IsNot Nothing AndAlso t.BackgroundColor <> Nothing Then
                         Root.Background = New SolidColorBrush(t.BackgroundColor)
                     Else
                         If Not [ReadOnly] Then
@@ -1234,6 +1234,7 @@ Inherits AuroraTemplate
 
                     Else
                         CurrentInkCanvas.Children.Remove(_itemBeingResized)
+                        _itemBeingResized = Nothing
                     End If
 
                     If _itemBeingResized IsNot Nothing Then
@@ -1243,8 +1244,6 @@ Inherits AuroraTemplate
                     _deviceToAdd = Nothing
                 Case EditorMode.LineMode
                     _continuousLineCount = 1
-                    'add item created by draw motion of mouse to state watcher.
-                    stateWatcher.Add(st, CurrentInkCanvas, {"Created"}, Nothing, Nothing)
 
 
                 Case EditorMode.ContinuousLine
@@ -1346,6 +1345,7 @@ Inherits AuroraTemplate
 
                     Dim t = (System.IO.Path.GetExtension(fileName).ToLower()).Substring(1, System.IO.Path.GetExtension(fileName).Length - 1)
                     Dim imageFormat As ImageExtension
+                    [Enum].TryParse(t, True, imageFormat)
 
                     ChangeTemplateBackground(buffer, imageFormat)
                 End Using
