@@ -99,9 +99,8 @@ Public Class AuroraMapViewModel
 
     Public Property MapHeight As Double
         Get
-            ' Reads through Template without a null check, so Template must be set before this is
-            ' read.
-            Return Me.Template.MapHeight
+            ' Reads as zero when Template is Nothing.
+            Return If(Me.Template Is Nothing, 0.0, Me.Template.MapHeight)
         End Get
         Set(ByVal value As Double)
             ' When there is no template the new value is dropped and nothing is raised.
@@ -114,7 +113,7 @@ Public Class AuroraMapViewModel
 
     Public Property MapWidth As Double
         Get
-            Return Me.Template.MapWidth
+            Return If(Me.Template Is Nothing, 0.0, Me.Template.MapWidth)
         End Get
         Set(ByVal value As Double)
             If (Not (Me.Template) Is Nothing) AndAlso TypeOf Me.Template Is AuroraMap Then
@@ -125,11 +124,11 @@ Public Class AuroraMapViewModel
     End Property
 
     ''' <summary>
-    ''' Detaches from the current template and its map. _auroraMapTemplate must be non-null when
-    ''' this runs with disposing True.
+    ''' Detaches from the current template and its map. Nothing is done when _auroraMapTemplate is
+    ''' Nothing.
     ''' </summary>
     Protected Overridable Sub Dispose(disposing As Boolean)
-        If disposing Then
+        If disposing AndAlso _auroraMapTemplate IsNot Nothing Then
             If (_auroraMapTemplate.Map IsNot Nothing) Then
                 RemoveHandler (CType(_auroraMapTemplate.Map, UniqueBase)).PropertyChanged, AddressOf Me.mapTemplatePropertyChanged
             End If
