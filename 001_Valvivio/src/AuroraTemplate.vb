@@ -493,9 +493,9 @@ Public MustInherit Class AuroraTemplate
         Set(value As String)
             SetValue(TemplateNameProperty, value)
 
-            ' The event passes the template as AuroraMap, so this setter requires the instance to
-            ' be an AuroraMap.
-            RaiseEvent NameChange(CType(Me, AuroraMap))
+            ' The event passes the template as AuroraMap, so it is raised only when the instance
+            ' is an AuroraMap.
+            If TypeOf Me Is AuroraMap Then RaiseEvent NameChange(CType(Me, AuroraMap))
 
         End Set
     End Property
@@ -920,6 +920,11 @@ Public MustInherit Class AuroraTemplate
                                 bi.EndInit()
                             End Using
 
+                            ' The element starts at the loaded bitmap's size, and with Stretch.Fill
+                            ' the picture fills that box exactly.
+                            img.Height = bi.Height
+                            img.Width = bi.Width
+
                             If formatConverted Is System.Drawing.Imaging.ImageFormat.Gif Then
 
                                 If bi.Width > curTemplate._root.Width Or bi.Height > curTemplate._root.Height Then
@@ -932,11 +937,6 @@ Public MustInherit Class AuroraTemplate
                             img.Source = bi
 
                             img.Stretch = Stretch.Fill
-
-                            ' The element takes the loaded bitmap's size, and with Stretch.Fill
-                            ' the picture fills that box exactly.
-                            img.Height = bi.Height
-                            img.Width = bi.Width
 
                             ' The photo becomes the item being resized, so a following drag sizes
                             ' it.
@@ -2228,6 +2228,8 @@ Public MustInherit Class AuroraTemplate
                             End If
 
                             Dim propToSet As PropertyInfo = tmpProp.FirstOrDefault(Function(pinfo) pinfo.Name = propToRestore)
+
+                            If propToSet Is Nothing AndAlso Not TypeOf pstate.ObjectEffected Is Ink.Stroke Then propToSet = pstate.ObjectEffected.GetType.GetProperty(propToRestore, BindingFlags.Instance Or BindingFlags.NonPublic)
 
                             If Not TypeOf pstate.ObjectEffected Is Ink.Stroke Then
 
