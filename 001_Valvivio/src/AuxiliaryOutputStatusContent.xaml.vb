@@ -129,8 +129,8 @@ Public Class AuxiliaryOutputStatusContent
     End Sub
     Private Sub ArmCommand_CanExecute(ByVal sender As Object, ByVal e As CanExecuteRoutedEventArgs)
 
-        ' The role is read from Thread.CurrentPrincipal on every query. All three commands also
-        ' require that the output is not Armed.
+        ' The role is read from Thread.CurrentPrincipal on every query. Arm and Revert also
+        ' require that the output is not Armed; Disarm requires that it is Armed.
         If System.Threading.Thread.CurrentPrincipal.IsInRole("CanArm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Armed) Then
             e.CanExecute = True
         Else
@@ -144,7 +144,7 @@ Public Class AuxiliaryOutputStatusContent
     End Sub
     Private Sub DisarmCommand_CanExecute(ByVal sender As Object, ByVal e As CanExecuteRoutedEventArgs)
 
-        If System.Threading.Thread.CurrentPrincipal.IsInRole("CanDisarm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Armed) Then
+        If System.Threading.Thread.CurrentPrincipal.IsInRole("CanDisarm") AndAlso Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Armed) Then
             e.CanExecute = True
         Else
             e.CanExecute = False
