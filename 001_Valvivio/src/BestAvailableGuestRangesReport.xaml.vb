@@ -38,6 +38,7 @@ Public Class BestAvailableGuestRangesReport
 
         ' Cleared first so rows from the previous site are not left showing if the query fails.
         ReportGridView.ItemsSource = Nothing
+        ReportDataTable = Nothing
         Dim selectedSite As Site = CType(SiteComboBox.SelectedItem, Site)
 
         If selectedSite Is Nothing Then
