@@ -230,6 +230,8 @@ Class DuplicateBESTDoorDialogViewModel
                     End Select
                 End If
 
+            Else
+                _doorGroup = value
             End If
         End Set
     End Property
