@@ -54,6 +54,7 @@ Public Class BlockAddSiteViewModel
                     For Each group As Group In _siteGroups
                         RemoveHandler group.PropertyChanged, AddressOf Group_PropertyChangedHandler
                     Next
+                    _siteGroups = Nothing
                     Me.AssignedGroups.Clear()
                 End If
                 RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("ActiveGroups"))
