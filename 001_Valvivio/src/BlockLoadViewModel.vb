@@ -167,7 +167,7 @@ Public Class BlockLoadViewModel
                 End If
             End If
             If _credentialType = Enums.CredentialType.ExtendedCard Then
-                If CardFormat Is Nothing AndAlso (value.HasValue OrElse value.Value > 0) Then
+                If CardFormat Is Nothing AndAlso (value.HasValue AndAlso value.Value > 0) Then
                     Throw New ValidationException(CStr(ResourceTools.LocalizationExtension.GetResource("BatchRange", Nothing)))
                 ElseIf CardFormat IsNot Nothing AndAlso CardFormat.FacilityCodeLength = 0 AndAlso (value.HasValue AndAlso value.Value > 0) Then
                     Throw New ValidationException(Utils.GetDataValidationResource("FormatDoesNotSupportBatchNumbers"))
