@@ -362,7 +362,7 @@ Class BubbleBarMenuManager
         ' Otherwise the change is ignored and no event is raised.
         If Not principal Is Nothing AndAlso principal.IsInRole("CanViewCCTV") AndAlso SoftwareRegistration.IsLicensedFor(LicenseType.KEDC) Then
             If menu Is Nothing Then
-                menu = New BubbleBarMenuItem("DVR")
+                menu = New BubbleBarMenuItem("/Aurora;component/Resources/Images/MenuDVR.png", "DVR")
                 _menuItems.Add(menu)
             End If
 
@@ -373,7 +373,8 @@ Class BubbleBarMenuManager
                     Dim manufacturerMenu As BubbleBarMenuItem = menu.SubMenu.Find(Function(x As BubbleBarMenuItem) x.DetailsKey.Equals(i.Type.ToString))
                     If manufacturerMenu Is Nothing Then
                         ' A device type not seen before gets its own group.
-                        manufacturerMenu = New BubbleBarMenuItem(i.Type.ToString, False)
+                        manufacturerMenu = New BubbleBarMenuItem(Utils.GetEnumResource(i.Type.ToString), False)
+                        manufacturerMenu.DetailsKey = i.Type.ToString
                         menu.SubMenu.Add(manufacturerMenu)
                     End If
 
