@@ -88,11 +88,27 @@ Friend Class BulkPrintingRowReorderBehavior
 
         Me.UnsubscribeFromDragDropEvents()
         Me.SubscribeToDragDropEvents()
+
+        RemoveHandler Me.AssociatedObject.Loaded, AddressOf Me.AssociatedObject_Loaded
+        AddHandler Me.AssociatedObject.Loaded, AddressOf Me.AssociatedObject_Loaded
+        RemoveHandler Me.AssociatedObject.Unloaded, AddressOf Me.AssociatedObject_Unloaded
+        AddHandler Me.AssociatedObject.Unloaded, AddressOf Me.AssociatedObject_Unloaded
+    End Sub
+
+    Private Sub AssociatedObject_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        instances(Me.AssociatedObject) = Me
+    End Sub
+
+    Private Sub AssociatedObject_Unloaded(ByVal sender As Object, ByVal e As RoutedEventArgs)
+        instances.Remove(Me.AssociatedObject)
     End Sub
 
     Protected Overridable Sub CleanUp()
         RemoveHandler Me.AssociatedObject.RowLoaded, New EventHandler(Of RowLoadedEventArgs)(AddressOf Me.AssociatedObject_RowLoaded)
         Me.UnsubscribeFromDragDropEvents()
+        RemoveHandler Me.AssociatedObject.Loaded, AddressOf Me.AssociatedObject_Loaded
+        RemoveHandler Me.AssociatedObject.Unloaded, AddressOf Me.AssociatedObject_Unloaded
+        instances.Remove(Me.AssociatedObject)
     End Sub
 
     Private Sub AssociatedObject_RowLoaded(ByVal sender As Object, ByVal e As RowLoadedEventArgs)
@@ -248,10 +264,17 @@ Friend Class BulkPrintingRowReorderBehavior
             If dragOverIndex >= (TryCast(row, GridViewRowItem).GridViewDataControl.Items.Count - 1) AndAlso dropDetails.CurrentDropPosition = DropPosition.After Then
                 dropDetails.DropIndex = dragOverIndex
             Else
-                ' When dragging downward, removing the dragged item shifts later rows up by one.
+                ' Removing the dragged items shifts later rows up by one for each dragged item above.
                 ' Example: in A B C D E, dragging B (1) before D (3) gives 2, and after removal A
                 ' C D E becomes A C B D E.
-                dragOverIndex = If(dragIndex > dragOverIndex, dragOverIndex, dragOverIndex - 1)
+                Dim removedAbove As Integer = 0
+                For Each draggedElement In dropDetails.CurrentDraggedItems
+                    Dim draggedElementIndex As Integer = TryCast(Me.AssociatedObject.Items, IList).IndexOf(draggedElement)
+                    If draggedElementIndex >= 0 AndAlso draggedElementIndex < dragOverIndex Then
+                        removedAbove += 1
+                    End If
+                Next
+                dragOverIndex -= removedAbove
                 dropDetails.DropIndex = If(dropDetails.CurrentDropPosition = DropPosition.Before, dragOverIndex, dragOverIndex + 1)
             End If
         End If
