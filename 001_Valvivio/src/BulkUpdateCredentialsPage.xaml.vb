@@ -19,6 +19,7 @@ Public Class BulkUpdateCredentialsPage
 #Region "Private Fields"
     Private IsLoading As Boolean
     Protected WithEvents WaitTimer As Timers.Timer
+    Private ReadOnly WaitTimerLock As New Object
     Property CredentialsNo As Long
     Private SearchedCredentials As DataTable
     Private ReadOnly GroupCollection As New ObjectModel.ObservableCollection(Of Group)
@@ -60,10 +61,10 @@ Public Class BulkUpdateCredentialsPage
         ' This is the total from the unfiltered search on load, used as the "/ total" part of the
         ' count label. SearchCredentials wrote the label before this value was set, so the label
         ' is rewritten below.
-        CredentialsNo = SearchedCredentials.Rows.Count
+        CredentialsNo = If(SearchedCredentials Is Nothing, 0, SearchedCredentials.Rows.Count)
 
         DisplayCount.Content = String.Format("{0} {1} / {2} {3}", GetResource("Displaying"),
-                                              SearchedCredentials.Rows.Count, CredentialsNo, GetResource("CredentialsL"))
+                                              CredentialsNo, CredentialsNo, GetResource("CredentialsL"))
 
         ActionComboBox.Focus()
     End Sub
@@ -90,6 +91,7 @@ Public Class BulkUpdateCredentialsPage
         ' While filters are being reset during load, criteria changes must not start the debounce
         ' timer.
         If IsLoading Then Exit Sub
+        SyncLock WaitTimerLock
         If WaitTimer Is Nothing Then
             WaitTimer = New Timers.Timer(400)
             AddHandler WaitTimer.Elapsed, AddressOf WaitTimerElapsed
@@ -105,6 +107,7 @@ Public Class BulkUpdateCredentialsPage
             WaitTimer.Stop()
             WaitTimer.Start()
         End If
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -113,11 +116,15 @@ Public Class BulkUpdateCredentialsPage
     ''' thread because it touches controls.
     ''' </summary>
     Private Sub WaitTimerElapsed(sender As Object, e As Timers.ElapsedEventArgs)
-        WaitTimer.Stop()
-        RemoveHandler WaitTimer.Elapsed, AddressOf WaitTimerElapsed
-        WaitTimer.Close()
-        WaitTimer.Dispose()
-        WaitTimer = Nothing
+        SyncLock WaitTimerLock
+            If WaitTimer IsNot Nothing Then
+                WaitTimer.Stop()
+                RemoveHandler WaitTimer.Elapsed, AddressOf WaitTimerElapsed
+                WaitTimer.Close()
+                WaitTimer.Dispose()
+                WaitTimer = Nothing
+            End If
+        End SyncLock
         Dispatcher.BeginInvoke(Sub() SearchCredentials())
     End Sub
 
