@@ -15,6 +15,7 @@ Public Class BulkUpdatePage
 
     Private IsLoading As Boolean
     Protected WithEvents WaitTimer As Timer
+    Private ReadOnly WaitTimerLock As New Object
 
     Public Property PeopleNo As Long
 
@@ -156,6 +157,7 @@ Public Class BulkUpdatePage
             RemoveHandler searchCriteria.PropertyChanged, AddressOf FilterPropertyChanged
             SearchButton.Visibility = Visibility.Visible
         Else
+            RemoveHandler searchCriteria.PropertyChanged, AddressOf FilterPropertyChanged
             AddHandler searchCriteria.PropertyChanged, AddressOf FilterPropertyChanged
             SearchButton.Visibility = Visibility.Collapsed
         End If
@@ -174,6 +176,7 @@ Public Class BulkUpdatePage
             Exit Sub
         End If
 
+        SyncLock WaitTimerLock
         If WaitTimer Is Nothing Then
             WaitTimer = New Timer(400)
             AddHandler WaitTimer.Elapsed, AddressOf WaitTimerElapsed
@@ -185,6 +188,7 @@ Public Class BulkUpdatePage
             WaitTimer.Stop()
             WaitTimer.Start()
         End If
+        End SyncLock
 
     End Sub
 
@@ -195,6 +199,7 @@ Public Class BulkUpdatePage
     ''' </summary>
     Private Sub WaitTimerElapsed(sender As Object, e As ElapsedEventArgs)
 
+        SyncLock WaitTimerLock
         If WaitTimer Is Nothing Then
             Exit Sub
         End If
@@ -205,6 +210,7 @@ Public Class BulkUpdatePage
         WaitTimer.Close()
         WaitTimer.Dispose()
         WaitTimer = Nothing
+        End SyncLock
 
         ' Manual search may have been switched on after the timer started. In that case the
         ' pending automatic search is dropped.
