@@ -44,6 +44,7 @@ Partial Public Class CardFormatSetup
         If items IsNot Nothing Then
             For Each dr In items
                 Dim itemContainer As ListBoxItem = TryCast(CardFormatListBox.ItemContainerGenerator.ContainerFromItem(dr), ListBoxItem)
+                If itemContainer Is Nothing Then Continue For
                 ' DeleteButton is named in the ListBox ItemTemplate; its IsEnabled is the inverse
                 ' of the item's IsAssigned.
                 Dim deleteButton As Button = itemContainer.ChildrenOfType(Of Button)()?.FirstOrDefault(Function(x) x.Name = "DeleteButton")
@@ -341,7 +342,7 @@ Partial Public Class CardFormatSetup
         clickSenderPopup = DirectCast(sender, FrameworkElement).ParentOfType(Of System.Windows.Controls.Primitives.Popup)()
         ' The popup is closed before the card format is created.
         ClosePopup()
-        AddCardFormatButton_Click(sender, e)
+        AddCardFormatButton_Click(AddCardFormatButton, e)
     End Sub
 
     Private Sub ClosePopup()
