@@ -370,9 +370,9 @@ Class CardPrintPreviewViewModel
             If SelectedCardBackTemplate IsNot Nothing Then
                 ' Front and back go into one print job, front first, named surname then given
                 ' name.
-                PrintTemplate(New AuroraCardTemplate() {AuroraCardTemplate, AuroraCardBackTemplate}, printDlg, $"{_owner.Surname} {_owner.GivenName}")
+                PrintTemplate(New AuroraCardTemplate() {AuroraCardTemplate, AuroraCardBackTemplate}, printDlg, $"{_owner?.Surname} {_owner?.GivenName}")
             Else
-                PrintTemplate(New AuroraCardTemplate() {AuroraCardTemplate}, printDlg, $"{_owner.Surname} {_owner.GivenName}")
+                PrintTemplate(New AuroraCardTemplate() {AuroraCardTemplate}, printDlg, $"{_owner?.Surname} {_owner?.GivenName}")
             End If
 
         End If
@@ -541,6 +541,7 @@ Class CardPrintPreviewViewModel
         _auroraCardBackTemplate.Zoom = 0.5
         _auroraCardBackTemplate.ZoomEnabled = False
         _auroraCardBackTemplate.ZoomControls.Visibility = Visibility.Hidden
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("AuroraCardBackTemplate"))
     End Sub
 
     Public Sub ReloadSiteOptions()
