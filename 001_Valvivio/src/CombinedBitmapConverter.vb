@@ -7,6 +7,7 @@ Imports System.Windows.Media.Imaging
 
 Public Class CombinedBitmapConverter
     Implements IMultiValueConverter
+    Private Declare Function DeleteObject Lib "gdi32" (ByVal hObject As IntPtr) As Boolean
     Public Function Convert(values() As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IMultiValueConverter.Convert
         Dim newImage As New BitmapImage
         ' The converter needs exactly two bound values. If the status value is missing or unset,
@@ -99,9 +100,13 @@ Public Class CombinedBitmapConverter
                 ' Icon resources are expected to be System.Drawing.Bitmap instances.
                 Dim Img As System.Drawing.Bitmap = TryCast(genericImage, System.Drawing.Bitmap)
                 Dim hBitmap = Img.GetHbitmap
-                ' This converts the GDI bitmap for WPF. IntPtr.Zero means no palette, and
-                ' Int32Rect.Empty copies the whole bitmap.
-                bitMapImage = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(hBitmap, IntPtr.Zero, Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions)
+                Try
+                    ' This converts the GDI bitmap for WPF. IntPtr.Zero means no palette, and
+                    ' Int32Rect.Empty copies the whole bitmap.
+                    bitMapImage = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(hBitmap, IntPtr.Zero, Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions)
+                Finally
+                    DeleteObject(hBitmap)
+                End Try
 
                 ' Freezing makes the source immutable, so it can be used on threads other than the
                 ' one that created it.
