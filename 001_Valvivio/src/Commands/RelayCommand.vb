@@ -21,7 +21,17 @@ Class RelayCommand
         _canExecute = canExecute
     End Sub
 
-    Public Event CanExecuteChanged As System.EventHandler Implements System.Windows.Input.ICommand.CanExecuteChanged
+    Public Custom Event CanExecuteChanged As System.EventHandler Implements System.Windows.Input.ICommand.CanExecuteChanged
+        AddHandler(value As System.EventHandler)
+            AddHandler System.Windows.Input.CommandManager.RequerySuggested, value
+        End AddHandler
+        RemoveHandler(value As System.EventHandler)
+            RemoveHandler System.Windows.Input.CommandManager.RequerySuggested, value
+        End RemoveHandler
+        RaiseEvent(sender As Object, e As System.EventArgs)
+            System.Windows.Input.CommandManager.InvalidateRequerySuggested()
+        End RaiseEvent
+    End Event
 
     <System.Diagnostics.DebuggerStepThrough()>
     Public Function CanExecute(parameter As Object) As Boolean Implements System.Windows.Input.ICommand.CanExecute
