@@ -96,6 +96,9 @@ Namespace Converters
                     Else
                         cardBatch = String.Empty
                     End If
+                Case Else
+                    ' Any other parameter edits the full value, unsplit.
+                    Return value
             End Select
             ' Output always starts with a dot. A dash is written only when there is a batch.
             If Not String.IsNullOrEmpty(cardBatch) Then
