@@ -14,8 +14,8 @@ Namespace Converters
                 Return False
             End Try
             ' Values not defined in CredentialType read as False.
-            If [Enum].IsDefined(GetType(Enums.CredentialType), value) Then
-                Select Case CType(value, Enums.CredentialType)
+            If [Enum].IsDefined(GetType(Enums.CredentialType), CType(credentialType, Enums.CredentialType)) Then
+                Select Case CType(credentialType, Enums.CredentialType)
                     Case Enums.CredentialType.Edi, Enums.CredentialType.Tandel,
                         Enums.CredentialType.Prox, Enums.CredentialType.Wiegand,
                         Enums.CredentialType.XceedID, Enums.CredentialType.Parallel,
