@@ -17,7 +17,7 @@ Namespace Converters
                 Return Visibility.Collapsed
             End Try
 
-            If [Enum].IsDefined(GetType(Enums.CredentialType), value) Then
+            If [Enum].IsDefined(GetType(Enums.CredentialType), credentialType) Then
                 Select Case value
                     Case Enums.CredentialType.PinOnly
                         Return Visibility.Collapsed
