@@ -17,7 +17,7 @@ Namespace Converters
 
             ' UnsetValue appears while the binding is still unresolved. It reads as False instead
             ' of being cast.
-            If click IsNot Nothing AndAlso click Is DependencyProperty.UnsetValue Then
+            If click Is Nothing OrElse click Is DependencyProperty.UnsetValue Then
                 Return False
             End If
 
@@ -27,8 +27,8 @@ Namespace Converters
             Catch ex As InvalidCastException
                 Return False
             End Try
-            If [Enum].IsDefined(GetType(Enums.CredentialType), click) Then
-                Select Case CType(click, Enums.CredentialType)
+            If [Enum].IsDefined(GetType(Enums.CredentialType), CType(credentialType, Enums.CredentialType)) Then
+                Select Case CType(credentialType, Enums.CredentialType)
                     ' Same list as IsCardAndBatch; change both together.
                     Case Enums.CredentialType.Edi, Enums.CredentialType.Tandel,
                         Enums.CredentialType.Prox, Enums.CredentialType.Wiegand,
