@@ -9,7 +9,7 @@ Public Class ZoneStatusVisibilityConverter
 
     Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
         Dim zone As IntrusionZone
-        If TypeOf CType(value, IntrusionZone) Is IntrusionZone Then
+        If TypeOf value Is IntrusionZone Then
             zone = CType(value, IntrusionZone)
             If DirectCast(zone.Parent, Panel).PanelType = PanelType.ZKAXPanel Or DirectCast(zone.Parent, Panel).PanelType = PanelType.ZKAXII Then
                 If CInt(zone.Status) <> 0 Then Return Visibility.Visible
