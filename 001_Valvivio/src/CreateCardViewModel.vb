@@ -19,6 +19,7 @@ Class CreateCardViewModel
         Set(value As Double)
             _cardWidth = value
             RaiseEvent PropertyChanged(Me, CardWidthPropertyChangedEventArgs)
+            RaiseEvent PropertyChanged(Me, OrientationPropertyChangedEventArgs)
         End Set
     End Property
 
@@ -30,6 +31,7 @@ Class CreateCardViewModel
         Set(value As Double)
             _cardHeight = value
             RaiseEvent PropertyChanged(Me, CardHeightPropertyChangedEventArgs)
+            RaiseEvent PropertyChanged(Me, OrientationPropertyChangedEventArgs)
         End Set
     End Property
 
