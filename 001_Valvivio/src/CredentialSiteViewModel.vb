@@ -96,6 +96,7 @@ Public Class CredentialSiteViewModel
             ' Every property that depends on the credential or its settings is re-announced,
             ' because all of them may now come from a different source.
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(Credential)))
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(CredentialNumber)))
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(IsEnrolled)))
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(ActiveGroups)))
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(IsTemporary)))
@@ -183,14 +184,15 @@ Public Class CredentialSiteViewModel
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(AssignedGroups)))
             RefreshEncodingDetails()
         ElseIf e.PropertyName = NameOf(Credential.CardNumber) Then
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(CredentialNumber)))
             RefreshEncodingDetails()
         End If
     End Sub
 
     Public ReadOnly Property CredentialNumber As String
         Get
-            ' Requires a credential, because this getter has no Nothing check.
-            Return _credential.CardNumber
+            ' Returns Nothing when there is no credential.
+            Return If(_credential Is Nothing, Nothing, _credential.CardNumber)
         End Get
     End Property
 
@@ -264,12 +266,12 @@ Public Class CredentialSiteViewModel
         End Get
         Set(value As Boolean)
             ' Enrolling only adds the credential when it has no live settings for this site, so
-            ' setting True twice does not add it twice. Both branches need a credential.
+            ' setting True twice does not add it twice. Both branches do nothing without a credential.
             If value = True Then
-                If _credentialSiteSettings Is Nothing OrElse _credentialSiteSettings.MarkedForDeletion = True Then
+                If _credential IsNot Nothing AndAlso (_credentialSiteSettings Is Nothing OrElse _credentialSiteSettings.MarkedForDeletion = True) Then
                     _credential.AddToSite(_site)
                 End If
-            Else
+            ElseIf _credential IsNot Nothing Then
                 _credential.RemoveFromSite(_site)
             End If
 
@@ -441,6 +443,8 @@ Public Class CredentialSiteViewModel
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(ValidTo)))
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(LimitedUses)))
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(TemporaryGroup)))
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(OriginalLimitedUses)))
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(AssignedGroups)))
         RefreshEncodingDetails()
     End Sub
 
@@ -451,6 +455,13 @@ Public Class CredentialSiteViewModel
             Select Case e.PropertyName
                 Case NameOf(CredentialSettingsBySite.MarkedForDeletion)
                     RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(IsEnrolled)))
+                    RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(ValidFrom)))
+                    RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(ValidTo)))
+                    RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(LimitedUses)))
+                    RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(IsTemporary)))
+                    RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(TemporaryGroup)))
+                    RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(OriginalLimitedUses)))
+                    RefreshEncodingDetails()
                 Case NameOf(CredentialSettingsBySite.OriginalLimitedUses)
                     RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(OriginalLimitedUses)))
                 Case NameOf(CredentialSettingsBySite.IsTemporary)
