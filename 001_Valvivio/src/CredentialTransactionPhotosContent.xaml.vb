@@ -22,7 +22,7 @@ Public Class CredentialTransactionPhotosContent
     End Sub
 
     Private Sub OnlineTransactionsContent_Initialized(sender As Object, e As EventArgs) Handles Me.Initialized
-        If CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).People Is Nothing Then
+        If CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).People IsNot Nothing Then
             CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).People?.Refresh(False)
         End If
     End Sub
