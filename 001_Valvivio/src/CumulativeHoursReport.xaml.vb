@@ -85,7 +85,7 @@ Partial Public Class CumulativeHoursReport
         'When the user selects a site, we get the readers that are associated. 
         ReaderInGridView.ItemsSource = Nothing
         ReaderOutGridView.ItemsSource = Nothing
-        PeopleGridView.ItemsSource = Nothing
+        If PeopleGridView IsNot Nothing Then PeopleGridView.ItemsSource = Nothing
 
         If SiteGridView.SelectedItems.Count = 0 Then
             Exit Sub
@@ -134,6 +134,7 @@ Partial Public Class CumulativeHoursReport
             RemoveHandler CriteriaObject.PropertyChanged, AddressOf FilterPropertyChanged
             SearchButton.Visibility = Visibility.Visible
         Else
+            RemoveHandler CriteriaObject.PropertyChanged, AddressOf FilterPropertyChanged
             AddHandler CriteriaObject.PropertyChanged, AddressOf FilterPropertyChanged
             SearchButton.Visibility = Visibility.Collapsed
         End If
@@ -165,25 +166,25 @@ Partial Public Class CumulativeHoursReport
     End Sub
 
     ''' <summary>
-    ''' Elapsed runs on a thread-pool thread. The timer is disposed and set to Nothing so the next
-    ''' change builds a fresh one, and the search is sent to the UI thread because it touches the
-    ''' grids.
+    ''' Elapsed runs on a thread-pool thread, so the work is sent to the UI thread. There the timer
+    ''' is disposed and set to Nothing so the next change builds a fresh one, and the search runs
+    ''' there because it touches the grids.
     ''' </summary>
     Private Sub WaitTimerElapsed(sender As Object, e As System.Timers.ElapsedEventArgs)
-        If WaitTimer Is Nothing Then Exit Sub
-        WaitTimer.Stop()
-
-        RemoveHandler WaitTimer.Elapsed, AddressOf WaitTimerElapsed
-
-        WaitTimer.Close()
-        WaitTimer.Dispose()
-        WaitTimer = Nothing
-
-        ' The search mode may have switched to manual while the timer was running.
-        If ManualSearch Then Exit Sub
-
         Me.Dispatcher.BeginInvoke(
             Sub()
+                If WaitTimer Is Nothing Then Exit Sub
+                WaitTimer.Stop()
+
+                RemoveHandler WaitTimer.Elapsed, AddressOf WaitTimerElapsed
+
+                WaitTimer.Close()
+                WaitTimer.Dispose()
+                WaitTimer = Nothing
+
+                ' The search mode may have switched to manual while the timer was running.
+                If ManualSearch Then Exit Sub
+
                 SearchPeople()
             End Sub)
 
@@ -448,7 +449,12 @@ Partial Public Class CumulativeHoursReport
                 ' For the last-days mode, start is N days before now at the From time, and end is
                 ' today at the To time. With N = 7 and the default times, that runs from 00:00:00
                 ' seven days ago to 23:59:59 today.
-                Dim TempDate As Date = Now.AddDays(-CInt(DayPicker.Text))
+                Dim days As Integer
+                If Not Integer.TryParse(DayPicker.Text, days) OrElse days > (Now - DateTime.MinValue).TotalDays Then
+                    HelperFunctions.DisplayErrorMessage(Utils.GetResource("PleaseEnterNumberOfDays"), Title)
+                    Return False
+                End If
+                Dim TempDate As Date = Now.AddDays(-days)
 
                 StartReport = New Date(
                     TempDate.Year,
