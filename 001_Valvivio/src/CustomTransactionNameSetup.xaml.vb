@@ -44,6 +44,11 @@ Partial Public Class CustomTransactionNameSetup
         If Not DbExtensions.DatabaseState.CanConnect Then MessageBox.Show(Utils.GetResource("DatabaseNotFoundMessage"), FileAttributes.AssemblyTitle, MessageBoxButton.OK, MessageBoxImage.Error)
     End Sub
 
+    Private Sub CustomTransactionNameSetup_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        ' Detached here so the page stops handling changes once it leaves; Loaded attaches it again.
+        If ApplicationSettings.CustomTransactionNames IsNot Nothing Then RemoveHandler CType(ApplicationSettings.CustomTransactionNames, HelperClasses.MTObservableCollection(Of CustomTransactionName)).CollectionChanged, AddressOf CustomTransactionNameListChanged
+    End Sub
+
     Private Sub DeviceType_Filter(ByVal sender As Object, ByVal e As FilterEventArgs)
         Dim enumItem = CType(e.Item, DeviceType)
 
@@ -216,7 +221,7 @@ Partial Public Class CustomTransactionNameSetup
         End If
     End Sub
 
-    Private Sub CustomTransactionNameListChanged(sender As CustomTransactionNameList, e As NotifyCollectionChangedEventArgs)
+    Private Sub CustomTransactionNameListChanged(sender As Object, e As NotifyCollectionChangedEventArgs)
         Dim vm As ApplicationSettingsViewModel = CType(FindResource("ApplicationSettingsVM"), ApplicationSettingsViewModel)
 
         If e.Action = NotifyCollectionChangedAction.Add Then
