@@ -175,8 +175,8 @@ Partial Public Class DatabaseMaintenanceSetup
     Private Sub SetDates()
         ' Both pickers start on the same day, running from midnight to 11:59:59 PM, so the
         ' default range covers one full day.
-        FromDate.SelectedValue = #1/1/2014#
-        ToDate.SelectedValue = #1/1/2014 11:59:59 PM#
+        FromDate.SelectedValue = Date.Today
+        ToDate.SelectedValue = Date.Today.AddDays(1).AddSeconds(-1)
     End Sub
 
     Private Sub GetDatabaseSize()
@@ -334,7 +334,12 @@ Partial Public Class DatabaseMaintenanceSetup
     ''' agent's status into the field that the wait loop reads.
     ''' </summary>
     Public Sub dbTimer_Elapsed(sender As Object, e As System.Timers.ElapsedEventArgs)
-        BackupStatus = Agent.ManualBackupStatus
+        Try
+            Volatile.Write(BackupStatus, Agent.ManualBackupStatus)
+        Catch ex As Exception
+            ' A status that cannot be read counts as a failed backup, so the wait loop ends.
+            Volatile.Write(BackupStatus, 3)
+        End Try
     End Sub
 
     Private Sub RestoreButton_Click(sender As Object, e As RoutedEventArgs) Handles RestoreButton.Click
