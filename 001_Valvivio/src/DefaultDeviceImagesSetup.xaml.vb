@@ -112,6 +112,8 @@ End Class
 Public Class DeviceImageBitmapConverter
     Implements IMultiValueConverter
 
+    Private Declare Function DeleteObject Lib "gdi32" (ByVal hObject As IntPtr) As Boolean
+
     Public Function Convert(ByVal values() As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As System.Globalization.CultureInfo) As Object Implements IMultiValueConverter.Convert
         Dim bitmap = New BitmapImage()
 
@@ -192,9 +194,13 @@ Public Class DeviceImageBitmapConverter
                 Dim hBitmap As IntPtr = bmpImage.GetHbitmap()
                 ' This copies the GDI bitmap into a WPF source. Int32Rect.Empty takes the
                 ' whole bitmap.
-                imageSource =
-                    Imaging.CreateBitmapSourceFromHBitmap(hBitmap, IntPtr.Zero, Int32Rect.Empty,
-                                                          BitmapSizeOptions.FromEmptyOptions())
+                Try
+                    imageSource =
+                        Imaging.CreateBitmapSourceFromHBitmap(hBitmap, IntPtr.Zero, Int32Rect.Empty,
+                                                              BitmapSizeOptions.FromEmptyOptions())
+                Finally
+                    DeleteObject(hBitmap)
+                End Try
                 ' A frozen source is read-only and can be shared across threads and bindings.
                 imageSource.Freeze()
                 Return imageSource
