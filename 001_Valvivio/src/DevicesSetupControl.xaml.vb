@@ -47,6 +47,8 @@ Partial Public Class VideoDeviceSetup
             If VD.Password IsNot Nothing Then
                 Dim myPass As String = VD.Password
                 PasswordBox.Password = myPass
+            Else
+                PasswordBox.Password = String.Empty
             End If
         End If
     End Sub
