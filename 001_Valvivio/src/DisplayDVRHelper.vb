@@ -30,7 +30,7 @@ Public Class DisplayDVRHelper
             If Not String.IsNullOrWhiteSpace(videoDeviceToDisplay.Password) Then
                 password = videoDeviceToDisplay.Password
             ElseIf currentPrincipal.Preferences.VideoDevicePassword IsNot Nothing Then
-                password = Marshal.PtrToStringBSTR(Marshal.SecureStringToBSTR(currentPrincipal.Preferences.VideoDevicePassword))
+                password = currentPrincipal.Preferences.VideoDevicePassword.ToUnsecureString()
             End If
 
             exePath = $"{Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86)}{"\ValvivioAvigilon\ValvivioAvigilonViewer.exe"}"
@@ -64,7 +64,7 @@ Public Class DisplayDVRHelper
             If Not String.IsNullOrWhiteSpace(videoDeviceToDisplay.Password) Then
                 password = videoDeviceToDisplay.Password
             ElseIf currentPrincipal.Preferences.VideoDevicePassword IsNot Nothing Then
-                password = Marshal.PtrToStringBSTR(Marshal.SecureStringToBSTR(currentPrincipal.Preferences.VideoDevicePassword))
+                password = currentPrincipal.Preferences.VideoDevicePassword.ToUnsecureString()
             End If
 
 
@@ -109,7 +109,7 @@ Public Class DisplayDVRHelper
                 userName = videoDeviceToDisplay.UserName
                 password = videoDeviceToDisplay.Password
             ElseIf Not String.IsNullOrEmpty(currentPrincipal.Preferences.VideoDeviceUserName) AndAlso currentPrincipal.Preferences.VideoDevicePassword IsNot Nothing Then
-                password = Marshal.PtrToStringBSTR(Marshal.SecureStringToBSTR(currentPrincipal.Preferences.VideoDevicePassword))
+                password = currentPrincipal.Preferences.VideoDevicePassword.ToUnsecureString()
                 userName = currentPrincipal.Preferences.VideoDeviceUserName
             End If
 
@@ -136,7 +136,9 @@ Public Class DisplayDVRHelper
                     exacqVisionProcess.StartInfo.Arguments = exeArg1
                     exacqVisionProcess.EnableRaisingEvents = True
                     If exacqVisionProcess.Start Then
-                        ExacqVisionLaunchXML.Add(exacqVisionProcess, pathFile)
+                        SyncLock CType(ExacqVisionLaunchXML, ICollection).SyncRoot
+                            ExacqVisionLaunchXML.Add(exacqVisionProcess, pathFile)
+                        End SyncLock
                         ' Add the exited event only after successful attempt to open the exacqVision player
                         AddHandler exacqVisionProcess.Exited, AddressOf ExacqVision_Exited
                     End If
@@ -168,7 +170,7 @@ Public Class DisplayDVRHelper
                 userName = videoDeviceToDisplay.UserName
                 password = videoDeviceToDisplay.Password
             ElseIf Not String.IsNullOrEmpty(currentPrincipal.Preferences.VideoDeviceUserName) AndAlso currentPrincipal.Preferences.VideoDevicePassword IsNot Nothing Then
-                password = Marshal.PtrToStringBSTR(Marshal.SecureStringToBSTR(currentPrincipal.Preferences.VideoDevicePassword))
+                password = currentPrincipal.Preferences.VideoDevicePassword.ToUnsecureString()
                 userName = currentPrincipal.Preferences.VideoDeviceUserName
             End If
 
@@ -190,7 +192,9 @@ Public Class DisplayDVRHelper
                     exacqVisionProcess.StartInfo.Arguments = exeArg1
                     exacqVisionProcess.EnableRaisingEvents = True
                     If exacqVisionProcess.Start Then
-                        ExacqVisionLaunchXML.Add(exacqVisionProcess, pathFile)
+                        SyncLock CType(ExacqVisionLaunchXML, ICollection).SyncRoot
+                            ExacqVisionLaunchXML.Add(exacqVisionProcess, pathFile)
+                        End SyncLock
                         ' Add the exited event only after successful attempt to open the exacqVision player
                         AddHandler exacqVisionProcess.Exited, AddressOf ExacqVision_Exited
                     End If
@@ -346,17 +350,20 @@ Public Class DisplayDVRHelper
     Private Shared Sub ExacqVision_Exited(sender As Object, e As EventArgs)
         Dim exacqProcess As Process = TryCast(sender, Process)
         If exacqProcess IsNot Nothing Then
-            If exacqProcess.HasExited Then
-                Dim pathAndFilename As String = String.Empty
-                ExacqVisionLaunchXML.TryGetValue(exacqProcess, pathAndFilename)
-                If Not pathAndFilename.Equals(String.Empty) Then
-                    Try
-                        File.Delete(pathAndFilename)
-                    Finally
-                        ExacqVisionLaunchXML.Remove(exacqProcess)
-                    End Try
+            SyncLock CType(ExacqVisionLaunchXML, ICollection).SyncRoot
+                If exacqProcess.HasExited Then
+                    Dim pathAndFilename As String = String.Empty
+                    ExacqVisionLaunchXML.TryGetValue(exacqProcess, pathAndFilename)
+                    If Not pathAndFilename.Equals(String.Empty) Then
+                        Try
+                            File.Delete(pathAndFilename)
+                        Finally
+                            ExacqVisionLaunchXML.Remove(exacqProcess)
+                            exacqProcess.Dispose()
+                        End Try
+                    End If
                 End If
-            End If
+            End SyncLock
         End If
     End Sub
 
@@ -483,7 +490,7 @@ Public Class DisplayDVRHelper
             If Not String.IsNullOrWhiteSpace(device.Password) Then
                 password = device.Password
             ElseIf currentPrincipal.Preferences.VideoDevicePassword IsNot Nothing Then
-                password = Marshal.PtrToStringBSTR(Marshal.SecureStringToBSTR(currentPrincipal.Preferences.VideoDevicePassword))
+                password = currentPrincipal.Preferences.VideoDevicePassword.ToUnsecureString()
             End If
 
             exePath = $"{Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Wow6432Node\i3 International Inc.\VPClient", "AppPath", Nothing)}\video.exe"
@@ -520,7 +527,7 @@ Public Class DisplayDVRHelper
             If Not String.IsNullOrWhiteSpace(device.Password) Then
                 password = device.Password
             ElseIf currentPrincipal.Preferences.VideoDevicePassword IsNot Nothing Then
-                password = Marshal.PtrToStringBSTR(Marshal.SecureStringToBSTR(currentPrincipal.Preferences.VideoDevicePassword))
+                password = currentPrincipal.Preferences.VideoDevicePassword.ToUnsecureString()
             End If
 
             exePath = $"{Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Wow6432Node\i3 International Inc.\VPClient", "AppPath", Nothing)}\video.exe"
@@ -557,7 +564,7 @@ Public Class DisplayDVRHelper
             If Not String.IsNullOrWhiteSpace(device.Password) Then
                 password = device.Password
             ElseIf currentPrincipal.Preferences.VideoDevicePassword IsNot Nothing Then
-                password = Marshal.PtrToStringBSTR(Marshal.SecureStringToBSTR(currentPrincipal.Preferences.VideoDevicePassword))
+                password = currentPrincipal.Preferences.VideoDevicePassword.ToUnsecureString()
             End If
 
             Dim endTime As New TimeSpan(23, 59, 59)
@@ -623,7 +630,7 @@ Public Class DisplayDVRHelper
             If Not String.IsNullOrWhiteSpace(videoDeviceToDisplay.Password) Then
                 password = videoDeviceToDisplay.Password
             ElseIf currentPrincipal.Preferences.VideoDevicePassword IsNot Nothing Then
-                password = Marshal.PtrToStringBSTR(Marshal.SecureStringToBSTR(currentPrincipal.Preferences.VideoDevicePassword))
+                password = currentPrincipal.Preferences.VideoDevicePassword.ToUnsecureString()
             End If
             exePath = $"{Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\ConvergenceTP\CTP ValviVio Bridge", "K2OB", Nothing)}\K2OB.exe"
             programArguments = $"-s{videoDeviceToDisplay.Host}:{videoDeviceToDisplay.Port} -u{userName} -p{password} -c{videoDeviceToDisplay.Cameras.Item(channel - 1).Name}"
@@ -683,7 +690,7 @@ Public Class DisplayDVRHelper
             If Not String.IsNullOrWhiteSpace(videoDeviceToDisplay.Password) Then
                 password = videoDeviceToDisplay.Password
             ElseIf currentPrincipal.Preferences.VideoDevicePassword IsNot Nothing Then
-                password = Marshal.PtrToStringBSTR(Marshal.SecureStringToBSTR(currentPrincipal.Preferences.VideoDevicePassword))
+                password = currentPrincipal.Preferences.VideoDevicePassword.ToUnsecureString()
             End If
 
 
@@ -750,7 +757,7 @@ Public Class DisplayDVRHelper
             If Not String.IsNullOrWhiteSpace(videoDeviceToDisplay.Password) Then
                 password = videoDeviceToDisplay.Password
             ElseIf currentPrincipal.Preferences.VideoDevicePassword IsNot Nothing Then
-                password = Marshal.PtrToStringBSTR(Marshal.SecureStringToBSTR(currentPrincipal.Preferences.VideoDevicePassword))
+                password = currentPrincipal.Preferences.VideoDevicePassword.ToUnsecureString()
             End If
 
 
@@ -817,16 +824,18 @@ Public Class DisplayDVRHelper
         If Not String.IsNullOrWhiteSpace(videoDeviceToDisplay.Password) Then
             password = videoDeviceToDisplay.Password
         ElseIf currentPrincipal.Preferences.VideoDevicePassword IsNot Nothing Then
-            password = Marshal.PtrToStringBSTR(Marshal.SecureStringToBSTR(currentPrincipal.Preferences.VideoDevicePassword))
+            password = currentPrincipal.Preferences.VideoDevicePassword.ToUnsecureString()
         End If
 
         Dim executable = CStr(Microsoft.Win32.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Wavestore Global Ltd.", "LatestExecutable", Nothing))
         If String.IsNullOrWhiteSpace(executable) Then
-            Dim hklm As RegistryKey =
+            Using hklm As RegistryKey =
                 RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Registry64)
-            Dim subKey = hklm.OpenSubKey("SOFTWARE\Wavestore Global Ltd.")
-            If subKey IsNot Nothing Then _
-            executable = CStr(subKey.GetValue("LatestExecutable"))
+                Using subKey = hklm.OpenSubKey("SOFTWARE\Wavestore Global Ltd.")
+                    If subKey IsNot Nothing Then _
+                    executable = CStr(subKey.GetValue("LatestExecutable"))
+                End Using
+            End Using
         End If
 
         If String.IsNullOrWhiteSpace(executable) Then
@@ -903,16 +912,18 @@ Public Class DisplayDVRHelper
         If Not String.IsNullOrWhiteSpace(videoDeviceToDisplay.Password) Then
             password = videoDeviceToDisplay.Password
         ElseIf currentPrincipal.Preferences.VideoDevicePassword IsNot Nothing Then
-            password = Marshal.PtrToStringBSTR(Marshal.SecureStringToBSTR(currentPrincipal.Preferences.VideoDevicePassword))
+            password = currentPrincipal.Preferences.VideoDevicePassword.ToUnsecureString()
         End If
 
         Dim exePath = CStr(Microsoft.Win32.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\OpenEyeViewer", "Path", Nothing))
         If String.IsNullOrWhiteSpace(exePath) Then
-            Dim hklm As RegistryKey =
+            Using hklm As RegistryKey =
                 RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Registry64)
-            Dim subKey = hklm.OpenSubKey("SOFTWARE\OpenEyeViewer")
-            If subKey IsNot Nothing Then _
-                exePath = CStr(subKey.GetValue("Path"))
+                Using subKey = hklm.OpenSubKey("SOFTWARE\OpenEyeViewer")
+                    If subKey IsNot Nothing Then _
+                        exePath = CStr(subKey.GetValue("Path"))
+                End Using
+            End Using
         End If
 
         If String.IsNullOrWhiteSpace(exePath) Then
@@ -989,7 +1000,7 @@ Public Class DisplayDVRHelper
             If Not String.IsNullOrWhiteSpace(videoDeviceToDisplay.Password) Then
                 password = videoDeviceToDisplay.Password
             ElseIf currentPrincipal.Preferences.VideoDevicePassword IsNot Nothing Then
-                password = Marshal.PtrToStringBSTR(Marshal.SecureStringToBSTR(currentPrincipal.Preferences.VideoDevicePassword))
+                password = currentPrincipal.Preferences.VideoDevicePassword.ToUnsecureString()
             End If
 
             Dim executable = "exampleviewer.exe"
@@ -1056,7 +1067,7 @@ Public Class DisplayDVRHelper
             If Not String.IsNullOrWhiteSpace(videoDeviceToDisplay.Password) Then
                 password = videoDeviceToDisplay.Password
             ElseIf currentPrincipal.Preferences.VideoDevicePassword IsNot Nothing Then
-                password = Marshal.PtrToStringBSTR(Marshal.SecureStringToBSTR(currentPrincipal.Preferences.VideoDevicePassword))
+                password = currentPrincipal.Preferences.VideoDevicePassword.ToUnsecureString()
             End If
 
             Dim InstallationPath = CStr(Microsoft.Win32.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Hikvision\HikvisionClip", "InstallationPath", Nothing))
@@ -1130,18 +1141,20 @@ Public Class DisplayDVRHelper
             If Not String.IsNullOrWhiteSpace(videoDeviceToDisplay.Password) Then
                 password = videoDeviceToDisplay.Password
             ElseIf currentPrincipal.Preferences.VideoDevicePassword IsNot Nothing Then
-                password = Marshal.PtrToStringBSTR(Marshal.SecureStringToBSTR(currentPrincipal.Preferences.VideoDevicePassword))
+                password = currentPrincipal.Preferences.VideoDevicePassword.ToUnsecureString()
             End If
 
             Dim INSTALL_PATH = CStr(Microsoft.Win32.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\VIVOTEK, Inc.\VAST", "INSTALL_PATH", Nothing))
             If String.IsNullOrWhiteSpace(INSTALL_PATH) Then
-                Dim hklm As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Registry64)
+                Using hklm As RegistryKey = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Registry64)
 
-                Dim subKey = hklm.OpenSubKey("SOFTWARE\VIVOTEK, Inc.\VAST")
+                    Using subKey = hklm.OpenSubKey("SOFTWARE\VIVOTEK, Inc.\VAST")
 
-                If subKey IsNot Nothing Then
-                    INSTALL_PATH = CStr(subKey.GetValue("INSTALL_PATH"))
-                End If
+                        If subKey IsNot Nothing Then
+                            INSTALL_PATH = CStr(subKey.GetValue("INSTALL_PATH"))
+                        End If
+                    End Using
+                End Using
             End If
 
             If String.IsNullOrWhiteSpace(INSTALL_PATH) Then
