@@ -243,7 +243,18 @@ Public Class DoorInOutSummaryReport
 
         ' The start is N days before today at the From time, and the end is today at the To time.
         ' N = 1 runs from yesterday to today, and N = 0 covers only today.
-        Dim lBackDays As DateTime = Now.AddDays(-CInt(DayPicker.Text))
+        Dim lBackDays As DateTime
+
+        Try
+
+          lBackDays = Now.AddDays(-CInt(DayPicker.Text))
+
+        Catch ex As Exception When TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException OrElse TypeOf ex Is ArgumentOutOfRangeException
+
+          HelperFunctions.DisplayErrorMessage(Utils.GetResource("PleaseEnterNumberOfDays"), Title)
+          Exit Sub
+
+        End Try
 
         lStartDate = New DateTime(lBackDays.Year, lBackDays.Month, lBackDays.Day, FromTime.SelectedTime.Value.Hours, FromTime.SelectedTime.Value.Minutes, FromTime.SelectedTime.Value.Seconds)
         lEndDate = New DateTime(Date.Now.Year, Date.Now.Month, Date.Now.Day, ToTime.SelectedTime.Value.Hours, ToTime.SelectedTime.Value.Minutes, ToTime.SelectedTime.Value.Seconds)
