@@ -57,6 +57,13 @@ Public Class DoorStatus
 
     Private Sub DoorStatus_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         UpdatePermissionBindings()
+        ' The handler on the shared default image is taken off at unload, so it is attached
+        ' again here; removing first keeps a single subscription. The image is read again for a
+        ' change made while the tile was unloaded.
+        Dim doorDefaultImage = ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.Door)
+        RemoveHandler doorDefaultImage.PropertyChanged, New System.ComponentModel.PropertyChangedEventHandler(AddressOf DefaultImageHasChanged)
+        AddHandler doorDefaultImage.PropertyChanged, New System.ComponentModel.PropertyChangedEventHandler(AddressOf DefaultImageHasChanged)
+        DefaultImageHasChanged(Me, Nothing)
         ' Taking the baseline at load keeps the first notification from sounding for the state
         ' the door already had. DataContext must already be a Door here.
         oldArmedStatus = CType(DataContext, Door).ArmedStatus
@@ -162,8 +169,10 @@ Public Class DoorStatus
 
     Private Sub UnlockUntil_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs)
         Dim picker = CType(e.OriginalSource, RadDateTimePicker)
-        picker.DateTimeText = CStr(picker.SelectedValue.Value)
-        unlockUntilValue = picker.SelectedValue.Value
+        If picker.SelectedValue.HasValue Then
+            picker.DateTimeText = CStr(picker.SelectedValue.Value)
+            unlockUntilValue = picker.SelectedValue.Value
+        End If
     End Sub
 
     Private Sub UnlockUntil_IsVisibleChanged(sender As Object, e As DependencyPropertyChangedEventArgs)
@@ -201,6 +210,8 @@ Public Class DoorStatus
         ' A new delegate to the same method on this instance matches the one that was added,
         ' so this removes it. DataContext must still be a Door here.
         RemoveHandler CType(DataContext, Door).PropertyChanged, New System.ComponentModel.PropertyChangedEventHandler(AddressOf PropertyHasChanged)
+        Dim doorDefaultImage = ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.Door)
+        RemoveHandler doorDefaultImage.PropertyChanged, New System.ComponentModel.PropertyChangedEventHandler(AddressOf DefaultImageHasChanged)
     End Sub
 
 End Class
