@@ -185,8 +185,10 @@ Public Class DoorStatusContent
     ''' </summary>
     Private Sub UnlockUntil_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
         Dim picker As Telerik.Windows.Controls.RadDateTimePicker = CType(e.OriginalSource, Telerik.Windows.Controls.RadDateTimePicker)
-        picker.DateTimeText = CStr(picker.SelectedValue.Value)
-        unlockUntilValue = picker.SelectedValue.Value
+        If picker.SelectedValue.HasValue Then
+            picker.DateTimeText = CStr(picker.SelectedValue.Value)
+            unlockUntilValue = picker.SelectedValue.Value
+        End If
     End Sub
 
     ''' <summary>
