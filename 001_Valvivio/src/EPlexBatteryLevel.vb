@@ -240,13 +240,13 @@ Public Class EPlexBatteryLevel
         '
         'TextBox13
         '
-        FormattingRule4.Filters.Add(New Telerik.Reporting.Filter("Fields.BatteryStatus", Telerik.Reporting.FilterOperator.Equal, "1"))
+        FormattingRule4.Filters.Add(New Telerik.Reporting.Filter("=Fields.BatteryStatus", Telerik.Reporting.FilterOperator.Equal, "1"))
         FormattingRule4.StopIfTrue = True
         FormattingRule4.Style.Color = System.Drawing.Color.FromArgb(CType(CType(140, Byte), Integer), CType(CType(181, Byte), Integer), CType(CType(116, Byte), Integer))
         FormattingRule5.Filters.Add(New Telerik.Reporting.Filter("=Fields.BatteryStatus", Telerik.Reporting.FilterOperator.Equal, "2"))
         FormattingRule5.StopIfTrue = True
         FormattingRule5.Style.Color = System.Drawing.Color.FromArgb(CType(CType(255, Byte), Integer), CType(CType(170, Byte), Integer), CType(CType(1, Byte), Integer))
-        FormattingRule6.Filters.Add(New Telerik.Reporting.Filter("Fields.BatteryStatus", Telerik.Reporting.FilterOperator.Equal, "3"))
+        FormattingRule6.Filters.Add(New Telerik.Reporting.Filter("=Fields.BatteryStatus", Telerik.Reporting.FilterOperator.Equal, "3"))
         FormattingRule6.StopIfTrue = True
         FormattingRule6.Style.BackgroundColor = System.Drawing.Color.Empty
         FormattingRule6.Style.Color = System.Drawing.Color.FromArgb(CType(CType(249, Byte), Integer), CType(CType(1, Byte), Integer), CType(CType(1, Byte), Integer))
