@@ -48,6 +48,11 @@ Partial Public Class EPlexDoorStatus
         'set permissions
         UpdatePermissionBindings()
 
+        'Rebind the default image when the tile is loaded again after an unload, and show a change made meanwhile
+        RemoveHandler ApplicationSettings.DefaultDeviceImages.First(Function(defaultImage As DefaultDeviceImage) defaultImage.Type = DeviceType.EplexDoor).PropertyChanged, AddressOf DefaultImageHasChanged
+        AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(defaultImage As DefaultDeviceImage) defaultImage.Type = DeviceType.EplexDoor).PropertyChanged, AddressOf DefaultImageHasChanged
+        DefaultImageHasChanged(Me, Nothing)
+
         ' Records the starting values so the first change event compares against the door's state
         ' at load. Without this, a change from an unset value would play a sound. DataContext must
         ' already be an EPlexDoor here, or CType throws.
@@ -238,6 +243,8 @@ Partial Public Class EPlexDoorStatus
 
 #Region "Unload"
     Private Sub EPlexDoorStatus_Unloaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles MyBase.Unloaded
+        ' Detaches the tile from the shared default image; Loaded attaches it again.
+        RemoveHandler ApplicationSettings.DefaultDeviceImages.First(Function(defaultImage As DefaultDeviceImage) defaultImage.Type = DeviceType.EplexDoor).PropertyChanged, AddressOf DefaultImageHasChanged
         ' Detaches PropertyHasChanged from the door, so changes to the door no longer reach this
         ' tile or play its sounds after unload.
         RemoveHandler CType(DataContext, EPlexDoor).PropertyChanged, AddressOf Me.PropertyHasChanged
