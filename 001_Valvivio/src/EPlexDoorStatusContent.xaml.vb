@@ -188,7 +188,7 @@ Public Class EPlexDoorStatusContent
 
     Private Sub DisarmCommand_CanExecute(sender As System.Object, e As System.Windows.Input.CanExecuteRoutedEventArgs)
         Dim selectedDevice As TogglableDevice = TryCast(e.OriginalSource.DataContext, TogglableDevice)
-        If selectedDevice IsNot Nothing AndAlso Not Equals(selectedDevice.ArmedStatus, ArmedStatus.Armed) AndAlso Thread.CurrentPrincipal.IsInRole("CanDisarm") Then
+        If selectedDevice IsNot Nothing AndAlso Equals(selectedDevice.ArmedStatus, ArmedStatus.Armed) AndAlso Thread.CurrentPrincipal.IsInRole("CanDisarm") Then
             e.CanExecute = True
         Else
             e.CanExecute = False
@@ -225,8 +225,10 @@ Public Class EPlexDoorStatusContent
         Dim picker As Telerik.Windows.Controls.RadDateTimePicker = DirectCast(e.OriginalSource, Telerik.Windows.Controls.RadDateTimePicker)
         ' Mirrors the selection into the text and into unlockUntilValue, so both stay consistent
         ' with the picker.
-        picker.DateTimeText = picker.SelectedValue
-        unlockUntilValue = picker.SelectedValue
+        If picker.SelectedValue.HasValue Then
+            picker.DateTimeText = picker.SelectedValue
+            unlockUntilValue = picker.SelectedValue
+        End If
     End Sub
 
     Private Sub UnlockUntil_LostFocus(ByVal sender As Object, ByVal e As RoutedEventArgs)
@@ -436,8 +438,9 @@ Public Class EPlexDoorStatusContent
 
     Private Sub NumberOfAudits_TextChanged(sender As Object, e As RoutedEventArgs)
         Dim text As TextBox = TryCast(e.Source, TextBox)
-        If text IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(text.Text) AndAlso IsNumeric(text.Text) Then
-            ' Only numeric text updates the field; anything else keeps the previous count.
+        If text IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(text.Text) AndAlso IsNumeric(text.Text) AndAlso CDbl(text.Text) >= Int32.MinValue AndAlso CDbl(text.Text) <= Int32.MaxValue Then
+            ' Only numeric text within the Int32 range updates the field; anything else keeps the
+            ' previous count.
             ' Fractional text is rounded to the nearest integer with ties to even: "12.5" stores
             ' 12, "12.7" stores 13.
             numberOfAudits = text.Text
