@@ -261,7 +261,7 @@ Public Class EPlexLowBatteries
         '
         FormattingRule3.Filters.Add(New Telerik.Reporting.Filter("=Fields.BatteryStatus", Telerik.Reporting.FilterOperator.Equal, "2"))
         FormattingRule3.Style.Color = System.Drawing.Color.FromArgb(CType(CType(255, Byte), Integer), CType(CType(170, Byte), Integer), CType(CType(1, Byte), Integer))
-        FormattingRule4.Filters.Add(New Telerik.Reporting.Filter("Fields.BatteryStatus", Telerik.Reporting.FilterOperator.Equal, "3"))
+        FormattingRule4.Filters.Add(New Telerik.Reporting.Filter("=Fields.BatteryStatus", Telerik.Reporting.FilterOperator.Equal, "3"))
         FormattingRule4.Style.BackgroundColor = System.Drawing.Color.Empty
         FormattingRule4.Style.Color = System.Drawing.Color.Red
         Me.TextBox13.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {FormattingRule3, FormattingRule4})
