@@ -52,13 +52,14 @@ Public Class ElevatorSetup
     Dim _tempECU As ECU
 
     Private Sub ElevatorSetup_DataContextChanged(sender As Object, e As System.Windows.DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
-        If Me.DataContext IsNot Nothing AndAlso TypeOf Me.DataContext Is ECU Then
+        ' Unhook the previous unit first so a deleted-mask notice from an ECU no longer shown
+        ' never reaches this view and handlers do not pile up when the context changes.
+        If _tempECU IsNot Nothing Then
+            RemoveHandler _tempECU.ModifiedMaskDeleted, AddressOf Me.ModifiedMaskDeleted
+            _tempECU = Nothing
+        End If
 
-            ' Unhook the previous unit first so a deleted-mask notice from an ECU no longer shown
-            ' never reaches this view and handlers do not pile up when the context changes.
-            If _tempECU IsNot Nothing Then
-                RemoveHandler _tempECU.ModifiedMaskDeleted, AddressOf Me.ModifiedMaskDeleted
-            End If
+        If Me.DataContext IsNot Nothing AndAlso TypeOf Me.DataContext Is ECU Then
 
             _tempECU = CType(Me.DataContext, ECU)
 
