@@ -4,6 +4,7 @@ Imports System.Windows.Controls
 
 Public Class EmailActionSetup
     Dim PeopleFilter As New Telerik.Windows.Controls.RadDataFilter()
+    Dim SearchFilter As Telerik.Windows.Data.FilterDescriptor
 
     Private Sub DeletePersonButton_Click(sender As Object, e As RoutedEventArgs)
         If HelperFunctions.ConfirmDeleteType(CType(sender.DataContext, Person).Name, CStr(ResourceTools.LocalizationExtension.GetResource("EventSetup", Nothing))) Then
@@ -58,8 +59,9 @@ Public Class EmailActionSetup
     End Sub
 
     Private Sub PersonTextBox_TextChanged(sender As Object, e As TextChangedEventArgs) Handles PersonTextBox.TextChanged
-        PeopleFilter.FilterDescriptors.Clear()
-        PeopleFilter.FilterDescriptors.Add(New Telerik.Windows.Data.FilterDescriptor("Name", Telerik.Windows.Data.FilterOperator.Contains, CType(e.OriginalSource, TextBox).Text))
+        PeopleFilter.FilterDescriptors.Remove(SearchFilter)
+        SearchFilter = New Telerik.Windows.Data.FilterDescriptor("Name", Telerik.Windows.Data.FilterOperator.Contains, CType(e.OriginalSource, TextBox).Text)
+        PeopleFilter.FilterDescriptors.Add(SearchFilter)
     End Sub
 
     Private Sub AddPersonButton_Click(sender As Object, e As RoutedEventArgs)
