@@ -52,11 +52,17 @@ Public Class FirstPersonInSetup
     Private _timeZoneSettings As TimeZoneSettingsBySite
     Private _siteReaders As ObservableCollection(Of Reader) = New ObservableCollection(Of Reader)
     Private _availableReadersSource As ObservableCollection(Of Reader) = New ObservableCollection(Of Reader)
+    Private _site As Site
+
+    Private Sub FirstPersonInSetup_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        FirstPersonInSetup_DataContextChanged(Me, Nothing)
+    End Sub
 
     Private Sub FirstPersonInSetup_DataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
-        ' Changes before Loaded are ignored. Until then, the lists are filled only through the
-        ' TimeZone setter.
+        ' Changes before Loaded are picked up when Loaded fires.
         If Not IsLoaded Then Return
+        If _site IsNot Nothing Then RemoveHandler _site.Panels.CollectionChanged, AddressOf PanelsCollectionChanged
+        _site = Nothing
         If Not DAL.DbExtensions.DatabaseState.CanConnect Then
             MessageBox.Show(LocalizationExtension.GetResource("DatabaseConnectionDeleteFail", Nothing), LocalizationExtension.GetResource("DatabaseConnectionLost", Nothing), MessageBoxButton.OK, MessageBoxImage.Error)
             Return
@@ -87,6 +93,7 @@ Public Class FirstPersonInSetup
                 ' Keeps _siteReaders in step with panels added or removed later. The picker list
                 ' only picks this up on the next rebuild.
                 AddHandler site.Panels.CollectionChanged, AddressOf PanelsCollectionChanged
+                _site = site
                 AvailableReaders.ItemsSource = _availableReadersSource
 
                 If _timeZoneSettings IsNot Nothing Then
@@ -97,7 +104,9 @@ Public Class FirstPersonInSetup
                 _siteReaders.Clear()
             End If
         Catch ex As Exception
-
+            AvailableReaders.ItemsSource = Nothing
+            CurrentFPI.ItemsSource = Nothing
+            MessageBox.Show(ex.Message, String.Empty, MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
     End Sub
 
