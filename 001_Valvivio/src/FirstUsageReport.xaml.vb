@@ -291,7 +291,12 @@ Public Class FirstUsageReport
             Else
                 ' The Last days text holds only digits. N=1 starts yesterday at the From time and
                 ' ends today at the To time, so it spans two calendar days. N=0 gives today only.
-                Dim temp As DateTime = Now().AddDays(-CInt(DayPicker.Text))
+                Dim days As Integer
+                If Not Integer.TryParse(DayPicker.Text, days) OrElse days > (Now() - DateTime.MinValue).TotalDays Then
+                    DisplayErrorMessage(Utils.GetResource("PleaseEnterNumberOfDays"), Title)
+                    Return False
+                End If
+                Dim temp As DateTime = Now().AddDays(-days)
                 StartReport = New DateTime(temp.Year, temp.Month, temp.Day, FromTime.SelectedTime.Value.Hours, FromTime.SelectedTime.Value.Minutes, FromTime.SelectedTime.Value.Seconds)
                 EndReport = New DateTime(DateTime.Now.Year, DateTime.Now.Month, DateTime.Now.Day, ToTime.SelectedTime.Value.Hours, ToTime.SelectedTime.Value.Minutes, ToTime.SelectedTime.Value.Seconds)
             End If
