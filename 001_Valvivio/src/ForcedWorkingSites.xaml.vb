@@ -95,9 +95,9 @@ Partial Public Class ForcedWorkingSites
 
             Dim workingsites As Integer = sites.Count
             Dim TotalSitesEnrolled As Integer = principal.EnrolledSites.Count
-            ' Proceeds only with fewer sites than the principal is enrolled in. With 5 enrolled,
-            ' picking 4 continues, while picking all 5 shows the limit message.
-            If workingsites < TotalSitesEnrolled Then
+            ' Proceeds only with no more sites than the principal is enrolled in. With 5 enrolled,
+            ' picking 4 or all 5 continues, while picking more shows the limit message.
+            If workingsites <= TotalSitesEnrolled Then
 
                 Dim sitesVM As UserWorkingSitesVM = CType(FindResource("UserWorkingSitesVM"), UserWorkingSitesVM)
                 sitesVM.SetWorkingSites(sites, redirectToMainPage)
