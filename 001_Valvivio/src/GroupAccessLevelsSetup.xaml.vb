@@ -698,6 +698,7 @@ Partial Public Class GroupAccessLevelsSetup
                     End If
 
                     If BasicViewBestGroups.SelectedItem Is Nothing Then
+                        group = DirectCast(DataContext, SiteViewModel).Site.Groups.FirstOrDefault(Function(x) x.Active)
                         BasicViewBestGroups.SelectedItem = group
                         BasicViewBestGroups.SelectedItems.Add(group)
                     End If
@@ -709,7 +710,7 @@ Partial Public Class GroupAccessLevelsSetup
             ' Row selections from the previous site are dropped so Apply cannot act on them.
             BasicViewReaders.SelectedItems.Clear()
             GroupAccessLevelsGrid.SelectedItems.Clear()
-            BasicViewElevatorGroups.SelectedItems.Clear()
+            BasicViewFloors.SelectedItems.Clear()
             ElevatorGroupAccessLevelsGrid.SelectedItems.Clear()
             BasicViewEPlexDoors.SelectedItems.Clear()
             EPlexGroupAccessLevelsGrid.SelectedItems.Clear()
@@ -1097,7 +1098,7 @@ Partial Public Class GroupAccessLevelsSetup
         ' special list already supplies. With no door group selected, only the special entries
         ' remain. This is re-run only when DoorGroupOptions_SelectionChanged or Loaded
         ' refreshes the view.
-        If DoorGroupOptions.SelectedItem IsNot Nothing AndAlso CType(DoorGroupOptions.SelectedItem, DoorGroup).Schedules.FirstOrDefault(Function(x) x.TimeZone.Equals(CType(e.Item, TimeZoneSettingsBySite).TimeZone)) IsNot Nothing AndAlso Not CType(e.Item, TimeZoneSettingsBySite).TimeZone.Equals(TimeZone.Always) Then
+        If TypeOf DoorGroupOptions.SelectedItem Is DoorGroup AndAlso CType(DoorGroupOptions.SelectedItem, DoorGroup).Schedules.FirstOrDefault(Function(x) x.TimeZone.Equals(CType(e.Item, TimeZoneSettingsBySite).TimeZone)) IsNot Nothing AndAlso Not CType(e.Item, TimeZoneSettingsBySite).TimeZone.Equals(TimeZone.Always) Then
             e.Accepted = True
         Else
             e.Accepted = False
