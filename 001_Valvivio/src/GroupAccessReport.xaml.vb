@@ -17,6 +17,7 @@ Public Class GroupAccessReport
 
     Private ReportSite As Site
     Private ReportOptionalField As OptionalField
+    Private _optionalFieldsSite As Site
 
 #Region " Optional fields "
 
@@ -126,6 +127,10 @@ Public Class GroupAccessReport
 
         ' Keeps the grid in step with fields added to or removed from this site after the list was
         ' built.
+        If _optionalFieldsSite IsNot Nothing Then
+            RemoveHandler _optionalFieldsSite.OptionalFields.CollectionChanged, AddressOf OptionalFieldsCollectionChanged
+        End If
+        _optionalFieldsSite = ReportSite
         AddHandler ReportSite.OptionalFields.CollectionChanged, AddressOf OptionalFieldsCollectionChanged
     End Sub
 
