@@ -115,7 +115,7 @@ Partial Public Class GroupSetup
                 Catch ex As SecurityException
                     Dim title As String = ResourceTools.LocalizationExtension.GetResource("Group", Nothing).ToString()
                     Dim message As String = String.Format(ResourceTools.LocalizationExtension.GetResource("NoPermissionToEdit", Nothing).ToString(), title)
-                    MessageBox.Show(ex.Message, title, MessageBoxButton.OK, MessageBoxImage.Error)
+                    MessageBox.Show(message, title, MessageBoxButton.OK, MessageBoxImage.Error)
                 Catch ex As ValvivioDatabaseConnectionLostException
                     MessageBox.Show(ResourceTools.LocalizationExtension.GetResource("DatabaseConnectionSaveFail", Nothing).ToString(), ResourceTools.LocalizationExtension.GetResource("DatabaseConnectionLost", Nothing).ToString(), MessageBoxButton.OK, MessageBoxImage.Error)
                 Catch ex As ValvivioConcurrencyException
