@@ -16,6 +16,9 @@ Public Class GroupSiteViewModel : Implements INotifyPropertyChanged
 
     Private _group As Group
 
+    ''' <summary>The AssignedGroups collection this row is currently subscribed to.</summary>
+    Private _assignedGroups As INotifyCollectionChanged
+
 
     Friend Sub New(ByVal parent As CredentialSiteViewModel, ByVal group As Group)
         _parent = parent
@@ -26,6 +29,7 @@ Public Class GroupSiteViewModel : Implements INotifyPropertyChanged
         ' Settings may still be Nothing here, in which case the collection is hooked later from
         ' the parent's property change.
         If _parent.Settings IsNot Nothing Then
+            _assignedGroups = _parent.Settings.AssignedGroups
             AddHandler _parent.Settings.AssignedGroups.CollectionChanged, AddressOf AssignedGroups_CollectionChanged
         End If
     End Sub
@@ -88,7 +92,12 @@ Public Class GroupSiteViewModel : Implements INotifyPropertyChanged
 
     Private Sub CredentialSiteViewModel_PropertyChanged(ByVal sender As Object, ByVal e As PropertyChangedEventArgs)
         If e.PropertyName = "Settings" Then
-            AddHandler _parent.Settings.AssignedGroups.CollectionChanged, AddressOf AssignedGroups_CollectionChanged
+            If _assignedGroups IsNot Nothing Then
+                RemoveHandler _assignedGroups.CollectionChanged, AddressOf AssignedGroups_CollectionChanged
+            End If
+            _assignedGroups = _parent.Settings.AssignedGroups
+            AddHandler _assignedGroups.CollectionChanged, AddressOf AssignedGroups_CollectionChanged
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("IsAssigned"))
         End If
     End Sub
 
