@@ -410,7 +410,7 @@ Partial Public Class HardwareSetup
                     e.Handled = True
                 End If
             Else
-                Me.IntrusionSetup.DataContext = Nothing
+                Me.IntrusionSetupControl.DataContext = Nothing
             End If
         End Using
     End Sub
