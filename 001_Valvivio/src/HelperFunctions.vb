@@ -108,7 +108,7 @@ Friend Module HelperFunctions
             type = type.ToLower()
         End If
 
-        Dim resultMB As MessageBoxResult = MessageBox.Show(String.Format(String.Format(Utils.GetResource("ConfirmDeletionOfTypeAndName"), type, name)), title, MessageBoxButton.YesNo, MessageBoxImage.Warning, MessageBoxResult.No)
+        Dim resultMB As MessageBoxResult = MessageBox.Show(String.Format(Utils.GetResource("ConfirmDeletionOfTypeAndName"), type, name), title, MessageBoxButton.YesNo, MessageBoxImage.Warning, MessageBoxResult.No)
         If resultMB = MessageBoxResult.Yes Then
             Return True
         Else
