@@ -192,6 +192,7 @@ Partial Public Class ImageEditorUI
 						End Using
 
 						DirectCast(Me.Parent, ValvivioDialogWindow).Close()
+						Return
 					Catch ex As Exception
 						ErrorManagement.LogError(String.Format("{0}{1}{2}{1}{3}", "Unable to open image for editing", Environment.NewLine, ex.ToString, ex.StackTrace))
 
@@ -385,6 +386,9 @@ Partial Public Class ImageEditorUI
 		' The image is imported before the popup closes and the preview stops, because the
 		' stream is read from the file already written.
 		CameraPopup.IsOpen = False
+		If SavedImageName IsNot Nothing Then
+			File.Delete(SavedImageName)
+		End If
 		SavedImageName = imageLocation
 		fsImage.Close()
 
@@ -444,6 +448,9 @@ Partial Public Class ImageEditorUI
 			Exit Sub
 		End If
 		' Create a new live encoding job.
+		If _job IsNot Nothing Then
+			_job.Dispose()
+		End If
 		_job = New LiveJob()
 
 		Dim di As EncoderDevice = videoDevice
@@ -495,6 +502,14 @@ Partial Public Class ImageEditorUI
 			If disposing Then
 				TelerikImageEditorUI.Image = Nothing
 				TelerikImageEditorUI = Nothing
+				If _job IsNot Nothing Then
+					_job.Dispose()
+					_job = Nothing
+				End If
+				If SavedImageName IsNot Nothing Then
+					File.Delete(SavedImageName)
+					SavedImageName = Nothing
+				End If
 			End If
 		End If
 		Me.disposedValue = True

@@ -76,7 +76,7 @@ namespace Microsoft.Expression.Encoder.Live
         }
     }
 
-    public class LiveJob
+    public class LiveJob : IDisposable
     {
         private readonly List<LiveDeviceSource> _sources = new List<LiveDeviceSource>();
         private readonly OutputFormat _outputFormat = new OutputFormat();
@@ -104,6 +104,11 @@ namespace Microsoft.Expression.Encoder.Live
 
         public void StopEncoding()
         {
+        }
+
+        public void Dispose()
+        {
+            _sources.Clear();
         }
     }
 }
