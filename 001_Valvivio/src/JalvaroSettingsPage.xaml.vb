@@ -59,6 +59,17 @@ Public Class JalvaroSettingsPage
     Private Sub JalvaroSettingsPage_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         UpdatePermissionBindings()
         AddHandler NavigationService.Navigating, AddressOf NavigationService_Navigating
+        RemoveHandler CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites.CollectionChanged, AddressOf SitesCollectionChanged
+        AddHandler CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites.CollectionChanged, AddressOf SitesCollectionChanged
+    End Sub
+
+    ''' <summary>
+    ''' Unhooks the page from the sites collection when the page is unloaded.
+    ''' </summary>
+    ''' <param name="sender">The page.</param>
+    ''' <param name="e">The event data.</param>
+    Private Sub JalvaroSettingsPage_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        RemoveHandler CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites.CollectionChanged, AddressOf SitesCollectionChanged
     End Sub
 
     Private Sub UpdatePermissionBindings()
@@ -279,17 +290,20 @@ Public Class JalvaroSettingsPage
             ' against Forms.DialogResult.
             If OpenFileDialog.ShowDialog() = Forms.DialogResult.OK Then
                 If OpenFileDialog.SafeFileName IsNot Nothing Then
+                    Dim previousCertificateData = JalvaroSiteObject.CertificateData
                     Try
                         JalvaroSiteObject.CertificateData = IO.File.ReadAllBytes(OpenFileDialog.FileName)
                         ' If no certificate can be read from the loaded bytes, the file is
                         ' reported as not importable.
                         If JalvaroSiteObject.Certificate Is Nothing Then
+                            JalvaroSiteObject.CertificateData = previousCertificateData
                             MessageBox.Show(LocalizationExtension.GetResource("ErrorImportingFile", Nothing), Title, MessageBoxButton.OK, MessageBoxImage.Error)
                             Return
                         End If
                     Catch ex As Exception
                         ' Read and import errors are shown here without being logged. The
                         ' outer handler logs anything else and also shows it.
+                        JalvaroSiteObject.CertificateData = previousCertificateData
                         HelperFunctions.DisplayExceptionMessage(LocalizationExtension.GetResource("ErrorImportingFile", Nothing), Title, ex)
                         Return
                     End Try
