@@ -84,15 +84,15 @@ Public Class PaneGroup
         ' The size is applied only when both dimensions were recorded. Otherwise the panel's
         ' default sizing is used.
         If RelativeWidth <> 0 AndAlso RelativeHeight <> 0 Then ProportionalStackPanel.SetRelativeSize(returnPaneGroup, New Size(RelativeWidth, RelativeHeight))
-        ' The index is clamped to -1 through Items.Count - 1. With 3 items, a saved 5 becomes 2
-        ' and a saved -4 becomes -1.
-        returnPaneGroup.SelectedIndex = Math.Max(-1, Math.Min(Items.Count - 1, SelectedIndex))
-
         For Each pn As Pane In Items
             Dim returnpane = pn.GetRadPane()
             ' Panes that return Nothing are left out of the rebuilt group.
             If returnpane IsNot Nothing Then returnPaneGroup.Items.Add(returnpane)
         Next
+
+        ' The index is clamped to -1 through Items.Count - 1. With 3 items, a saved 5 becomes 2
+        ' and a saved -4 becomes -1.
+        returnPaneGroup.SelectedIndex = Math.Max(-1, Math.Min(Items.Count - 1, SelectedIndex))
         Return returnPaneGroup
     End Function
 End Class
