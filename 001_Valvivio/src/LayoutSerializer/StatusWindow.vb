@@ -32,7 +32,7 @@ Namespace LayoutSerializer
 
             ' Rect.ToString can separate values with ";". The replace stores commas, matching the
             ' default format.
-            returnWindow.RestoreBounds = existingStatusDock.ParentWindow.RestoreBounds.ToString().Replace(";", ",")
+            returnWindow.RestoreBounds = existingStatusDock.ParentWindow.RestoreBounds.ToString(System.Globalization.CultureInfo.InvariantCulture).Replace(";", ",")
             returnWindow.Docking = Docking.CreateFromRadDocking(existingStatusDock.WidgetArea)
             ' With no blacklisted widgets this is ReDim (-1), which gives an empty array rather
             ' than Nothing.
