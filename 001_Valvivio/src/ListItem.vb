@@ -138,7 +138,7 @@ Public Sub New(value As Object, Optional nameResourceKey As String = "", Optiona
     Private Sub ValuePropertyChanged(sender As Object, e As PropertyChangedEventArgs)
         ' Any property whose name contains "Name" is copied, so a change to "FirstName" sets Name
         ' to value.FirstName. The most recent such change wins.
-        If e.PropertyName.Contains("Name") Then
+        If e.PropertyName IsNot Nothing AndAlso e.PropertyName.Contains("Name") Then
             'Appearently the object has been modified, lets get the property and force a change notification
 
             Dim prop = Value.GetType().GetProperty(e.PropertyName)
