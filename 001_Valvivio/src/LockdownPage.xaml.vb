@@ -59,6 +59,7 @@ Public Class LockdownPage
         ' queued.
         If Not Me._isRefreshing Then
             Me._isRefreshing = True
+            Try
             For Each itm As Panel In Panels.Items
                 itm.RefreshStatus()
             Next
@@ -66,19 +67,24 @@ Public Class LockdownPage
             For Each itm In EPlexDoors.Items
                 DirectCast(itm, Device).RefreshStatus()
             Next
-            Me._isRefreshing = False
+            Finally
+                Me._isRefreshing = False
+            End Try
         End If
     End Sub
 
     Private Sub SendRefreshLockdownPackage(sender As Object, e As EventArgs)
         If Not Me._isSendingRefreshPackage Then
             Me._isSendingRefreshPackage = True
+            Try
 
             For Each itm As Panel In Panels.Items
                 itm.RefreshLockDownStatus()
             Next
 
-            Me._isSendingRefreshPackage = False
+            Finally
+                Me._isSendingRefreshPackage = False
+            End Try
         End If
     End Sub
 
