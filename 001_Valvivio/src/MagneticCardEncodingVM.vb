@@ -218,7 +218,7 @@ Friend Class MagneticCardEncodingVM
         End Set
     End Property
 
-    Private Property SelectedParity As Parity
+    Public Property SelectedParity As Parity
         Get
             Return _selectedParity
         End Get
@@ -269,7 +269,7 @@ Friend Class MagneticCardEncodingVM
         _comPortOptions = New List(Of String)(IO.Ports.SerialPort.GetPortNames())
         ' Only 9600 baud is offered.
         _baudRateOptions = New List(Of Integer) From {9600}
-        _dataBitsOptions = New List(Of Integer)
+        _dataBitsOptions = New List(Of Integer) From {5, 6, 7, 8}
         _parityOptions = New List(Of Parity) From {
             Parity.Even,
             Parity.Odd,
@@ -486,11 +486,14 @@ Friend Class MagneticCardEncodingVM
                         Try
                             _credSiteSettings.RecordEncodingTransaction()
 
-                            _credSiteSettings.UpdateIssueCode(_incrementIssueCode.Value)
+                            Dim wasIncremented As Boolean = _incrementIssueCode.Value
+                            _credSiteSettings.UpdateIssueCode(wasIncremented)
 
                             ' Reset clears IncrementIssueCode back to Nothing, so the user must
                             ' choose again before the next Encode can run.
                             Reset()
+                            _issueCodeWasIncremented = wasIncremented
+                            RaisePropertyChangedEvent(Me, New PropertyChangedEventArgs(NameOf(IssueCodeIncremented)))
 
                         Catch ex As Exception
                             result = LocalizationExtension.GetResource("EncodingSaveFailed", Nothing)
@@ -542,7 +545,7 @@ Friend Class MagneticCardEncodingVM
     Private _issueCode As Integer
 
     Public Sub Reset()
-        _incrementIssueCode = Nothing
+        IncrementIssueCode = Nothing
         _issueCodeWasIncremented = False
         _lastCommand = EncodingCommands.None
     End Sub
