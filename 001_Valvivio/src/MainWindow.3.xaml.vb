@@ -883,7 +883,7 @@ Partial Public Class MainWindow
     ''' skipped without an error.
     ''' </summary>
     Friend Sub CheckSystemHealth()
-        Dim problems As HealthProblems = DirectCast(FindResource("HealthProblems"), HealthProblems)
+        Dim problems As HealthProblems = DirectCast(Dispatcher.Invoke(New Func(Of Object)(Function() FindResource("HealthProblems"))), HealthProblems)
         If problems IsNot Nothing Then problems.Refresh()
     End Sub
 #End Region
