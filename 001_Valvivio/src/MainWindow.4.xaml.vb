@@ -92,12 +92,13 @@ Partial Public Class MainWindow
             Select Case e.OriginalSource.datacontext.Details
                 Case "EliteEdition"
                     Try
-                        If CType(SoftwareRegistration.DealerContact, ApplicationContact).EmailAddress IsNot Nothing Or CType(SoftwareRegistration.DealerContact, ApplicationContact).WebSite <> "" Then
+                        If Not String.IsNullOrEmpty(CType(SoftwareRegistration.DealerContact, ApplicationContact).WebSite) Then
                             System.Diagnostics.Process.Start(CType(SoftwareRegistration.DealerContact, ApplicationContact).WebSite)
                         Else
                             DisplayErrorMessage(GetResource("EliteEditionDealerWebsiteInfoMissing"), AssemblyTitle)
                         End If
-                    Catch
+                    Catch ex As Exception
+                        DisplayErrorMessage(ex.Message, AssemblyTitle)
                     End Try
             End Select
         End If
