@@ -273,10 +273,14 @@ Partial Public Class MainWindow
                             Try
                                 statusWindow.Show()
                             Catch ex As Exception
-                                ' Return leaves the whole handler, so with the database
-                                ' unreachable the dock is not shown, no message appears and
-                                ' CurrentFeature keeps the "Status" key instead of being restored.
-                                If Not Valvivio.DAL.DbExtensions.DatabaseState.CanConnect Then Return
+                                ' With the database unreachable the dock is not shown; the
+                                ' connection message appears and CurrentFeature is restored
+                                ' before Return leaves the whole handler.
+                                If Not Valvivio.DAL.DbExtensions.DatabaseState.CanConnect Then
+                                    MessageBox.Show(Utils.GetResource("DatabaseNotFoundMessage"), FileAttributes.AssemblyTitle, MessageBoxButton.OK, MessageBoxImage.Error)
+                                    Application.Current.Properties("CurrentFeature") = currentFeature
+                                    Return
+                                End If
                                 Dim kp = DirectCast(Thread.CurrentPrincipal, ValvivioPrincipal)
 
                                 'Clear the existing profile, and display an error message
