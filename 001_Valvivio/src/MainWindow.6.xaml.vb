@@ -108,9 +108,9 @@ Partial Public Class MainWindow
 		Dim removedSiteMapWindow As Map = Nothing
 		Dim removedSiteMapWindowContainer As ValvivioDialogWindow = Nothing
 
-		' Only the first dialog hosting an AuroraMap is examined, whichever site it shows.
+		' The first dialog hosting an AuroraMap of the removed site is examined.
 		For Each openWindow In Application.Current.Windows
-			If TypeOf openWindow Is ValvivioDialogWindow AndAlso TypeOf openWindow.Content Is AuroraMap Then
+			If TypeOf openWindow Is ValvivioDialogWindow AndAlso TypeOf openWindow.Content Is AuroraMap AndAlso removedWorkingSite.Equals(CType(CType(openWindow.Content, AuroraMap).Map?.Parent, Site)) Then
 				removedSiteMapWindowContainer = CType(openWindow, ValvivioDialogWindow)
 				removedSiteMapWindow = CType(openWindow.Content, AuroraMap).Map
 				Exit For
@@ -469,12 +469,15 @@ Partial Public Class MainWindow
 		If e.PropertyName = "CurrentCulture" Then
 			Dim vm = TryCast(sender, MainWindowVM)
 			If _user IsNot Nothing Then
-				' Reverting the culture below raises this event again. This check then ends that
-				' second call instead of asking the user a second time.
+				' Choosing the culture already in use ends here without asking the user.
 				If Equals(vm.CurrentCulture, vm.PreviousCulture) Then Return
 				'We need to check the culture change like a cancelled page going back to the menu settings
 				If Not CanExitToMainPage() Then
+					' The handler is detached while the culture is reverted, so the user is not
+					' asked a second time.
+					RemoveHandler vm.PropertyChanged, AddressOf CurrentCultureChanged
 					vm.CurrentCulture = vm.PreviousCulture
+					AddHandler vm.PropertyChanged, AddressOf CurrentCultureChanged
 					Return
 				End If
 				' BackgroundWorker.RunWorkerAsync throws if the worker is still busy, so a second
@@ -496,8 +499,7 @@ Partial Public Class MainWindow
 	''' <remarks></remarks>
 	Private Sub LanguageSwitch_Click(sender As Object, e As RoutedEventArgs)
 
-		' The user can cancel here before the culture is touched.
-		If Not CanExitToMainPage() Then Return
+		' The culture handler asks the user before the switch goes ahead.
 
 		Dim vm = TryCast(FindResource("MainWindowVM"), MainWindowVM)
 		' Late-bound access: the clicked item's DataContext must be a CultureListItem, or nothing
@@ -505,7 +507,7 @@ Partial Public Class MainWindow
 		Dim item = TryCast(sender.datacontext, CultureListItem)
 
 		If vm IsNot Nothing AndAlso item IsNot Nothing Then
-			If CanExitToMainPage() Then vm.CurrentCulture = item.Culture
+			vm.CurrentCulture = item.Culture
 		End If
 	End Sub
 
