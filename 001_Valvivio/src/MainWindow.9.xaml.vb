@@ -42,7 +42,7 @@ Partial Public Class MainWindow
             ' and a last input of now.
             If (GetLastInputInfo(lii)) Then
                 lastInputTicks = lii.dwTime
-                idleTicks = systemUptime - lastInputTicks
+                idleTicks = CInt(((CLng(systemUptime) - lastInputTicks + &H80000000L) And &HFFFFFFFFL) - &H80000000L)
             End If
             Dim idleTimeInfo As New IdleTimeInfo
             ' LastInputTime is derived from the local clock minus the idle span, because dwTime is
