@@ -14,10 +14,10 @@ Friend Class MainWindowVM
         _supportedCultures.Add(New CultureListItem(New System.Globalization.CultureInfo("fr"), "Français"))
         _supportedCultures.Add(New CultureListItem(New System.Globalization.CultureInfo("es"), "Español"))
         _supportedCultures.Add(New CultureListItem(New System.Globalization.CultureInfo("pt"), "Português"))
-        ' Contains widens the thread culture to a CultureListItem named by its DisplayName and
-        ' uses item equality. Both culture and name must match an entry, ignoring case, or the UI
+        ' The thread culture, or its neutral parent, must match the culture of an entry, or the UI
         ' culture falls back to English.
-        If Not SupportedCultures.Contains(Thread.CurrentThread.CurrentUICulture) Then
+        If Not SupportedCultures.Any(Function(x) Object.Equals(x.Culture, Thread.CurrentThread.CurrentUICulture) OrElse
+                                         Object.Equals(x.Culture, Thread.CurrentThread.CurrentUICulture.Parent)) Then
             Thread.CurrentThread.CurrentUICulture = New System.Globalization.CultureInfo("en")
         End If
         _previousCulture = Thread.CurrentThread.CurrentUICulture
@@ -129,7 +129,7 @@ Friend Class MainWindowVM
                 Dim cultureArray As String() = currentUICulture.ToString.Split("-"c)
                 If cultureArray.Length > 0 Then
                     Dim cult As System.Globalization.CultureInfo = New System.Globalization.CultureInfo(CStr(cultureArray(0)))
-                    If SupportedCultures.Contains(cult) Then culture = cult
+                    If SupportedCultures.Any(Function(x) Object.Equals(x.Culture, cult)) Then culture = cult
                 End If
                 Thread.CurrentThread.CurrentUICulture = culture
                 Thread.CurrentThread.CurrentCulture = culture
