@@ -190,7 +190,7 @@ Partial Public Class MasterHolidaySetup : Inherits Page
 		End If
 
 		'add permission to EDIT
-		If Not TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Master") OrElse Not TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Edit-Holidays") Then
+		If Not Thread.CurrentPrincipal.IsInRole("Master") OrElse Not Thread.CurrentPrincipal.IsInRole("Edit-Holidays") Then
 			MessageBox.Show(String.Format(GetResource("NoPermissionToEdit", Nothing), GetResource("Holidays", Nothing)), MyBase.Title, MessageBoxButton.OK, MessageBoxImage.Hand)
 			Return False
 		End If
@@ -312,6 +312,7 @@ Partial Public Class MasterHolidaySetup : Inherits Page
 				' The handler is detached only when leaving is allowed. A cancelled navigation
 				' keeps it attached so the next attempt is checked again.
 				RemoveHandler NavigationService.Navigating, AddressOf NavigationService_Navigating
+				If Not (ApplicationSettings.MasterHolidays Is Nothing) Then RemoveHandler ApplicationSettings.MasterHolidays.CollectionChanged, AddressOf MasterHolidayListChanged
 			Else
 				e.Cancel = True
 			End If
