@@ -60,7 +60,7 @@ Public Class MoveThumb
             Canvas.SetLeft(currentItem, Canvas.GetLeft(currentItem) + offsets.X)
             Canvas.SetTop(currentItem, Canvas.GetTop(currentItem) + offsets.Y)
             ' The element on the InkCanvas gets the same offsets as the wrapper on its Canvas.
-            If currentItem.GetType Is GetType(PlaceableMapItem) And CType(currentItem, PlaceableMapItem).SelectedItem IsNot Nothing Then
+            If currentItem.GetType Is GetType(PlaceableMapItem) AndAlso CType(currentItem, PlaceableMapItem).SelectedItem IsNot Nothing Then
                 Dim element = CType(CType(currentItem, PlaceableMapItem).SelectedItem, FrameworkElement)
                 InkCanvas.SetLeft(element, InkCanvas.GetLeft(element) + offsets.X)
                 InkCanvas.SetTop(element, InkCanvas.GetTop(element) + offsets.Y)
