@@ -23,7 +23,7 @@ Public Class OnlineTransactionsContent
     End Sub
 
     Private Sub OnlineTransactionsContent_Initialized(sender As Object, e As EventArgs) Handles Me.Initialized
-        If CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).People Is Nothing Then
+        If CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal) IsNot Nothing Then
             If CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).People IsNot Nothing Then
                 CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).People.Refresh(False)
             End If
@@ -138,6 +138,7 @@ Public Class OnlineTransactionsContent
             'We don't want to sort by the Photo column because the photos are invisible, so it doesn't do anything
             'No action is taken, the sort order is not reversed
             If e.Column.SortMemberPath = "Photo" Then
+                e.Handled = True
                 Return
             End If
 
@@ -275,11 +276,11 @@ Public Class DateTimeConverter
 
             If SoftwareRegistration.IsAmazonLicense Then
                 ' The time is shifted from the machine's zone into the site's zone using the
-                ' offsets in effect now. For example, a site at UTC+2 viewed on a machine at UTC-5
+                ' offsets in effect at the event's date. For example, a site at UTC+2 viewed on a machine at UTC-5
                 ' adds 7 hours.
-                Return value.Add(timeZone.GetUtcOffset(DateTime.UtcNow) - TimeZoneInfo.Local.GetUtcOffset(DateTime.UtcNow)).ToString(Utils.DateFormatWithMilliseconds())
+                Return value.Add(timeZone.GetUtcOffset(value.ToUniversalTime()) - TimeZoneInfo.Local.GetUtcOffset(value.ToUniversalTime())).ToString(Utils.DateFormatWithMilliseconds())
             Else
-                Return value.Add(timeZone.GetUtcOffset(DateTime.UtcNow) - TimeZoneInfo.Local.GetUtcOffset(DateTime.UtcNow)).ToString
+                Return value.Add(timeZone.GetUtcOffset(value.ToUniversalTime()) - TimeZoneInfo.Local.GetUtcOffset(value.ToUniversalTime())).ToString
             End If
         End If
 
