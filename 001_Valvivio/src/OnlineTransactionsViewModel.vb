@@ -460,9 +460,9 @@ Friend Class OnlineTransactionsViewModel : Implements INotifyPropertyChanged, ID
     Private Sub PriorityReminder()
         ' Also covers a tick that fires before a site is chosen or after Dispose has cleared
         ' the list.
-        If _transactions Is Nothing Then Exit Sub
         'get the list of unacknowledged transactions with a priority number of < 1000
-        Dim tmpTransList As List(Of Transaction) = _transactions.ToList
+        Dim tmpTransList As List(Of Transaction) = Application.Current.Dispatcher.Invoke(Of List(Of Transaction))(Function() If(_transactions Is Nothing, Nothing, _transactions.ToList()))
+        If tmpTransList Is Nothing Then Exit Sub
         ' Only unacknowledged transactions with PriorityNumber below 1000 take part. For
         ' example, with numbers 5, 20 and 1500, the 1500 is dropped and 5 wins. OrderBy is
         ' stable, so on a tie the earliest transaction in the list wins.
