@@ -13,6 +13,9 @@ Partial Public Class OptionalFieldSetup
 	Private Delegate Sub AddItemDelegate(optField As OptionalField, list As ObservableCollection(Of OptionalField))
 	Private Delegate Sub RemoveItemDelegate(optField As OptionalField, list As ObservableCollection(Of OptionalField))
 
+	Private ReadOnly _commonListChangedHandler As NotifyCollectionChangedEventHandler = AddressOf CommonOptionalFieldsListChanged
+	Private ReadOnly _siteListChangedHandler As NotifyCollectionChangedEventHandler = AddressOf SiteOptionalFieldsListChanged
+
 	Public Sub New()
 		InitializeComponent()
 	End Sub
@@ -21,8 +24,8 @@ Partial Public Class OptionalFieldSetup
 
 		' The lists must be MTObservableCollection instances, or the cast throws. A null list
 		' gets no handler and is not mirrored.
-		If ApplicationSettings.CommonOptionalFields IsNot Nothing Then AddHandler CType(ApplicationSettings.CommonOptionalFields, MTObservableCollection(Of OptionalField)).CollectionChanged, AddressOf CommonOptionalFieldsListChanged
-		If ApplicationSettings.SiteOptionalFields IsNot Nothing Then AddHandler CType(ApplicationSettings.SiteOptionalFields, MTObservableCollection(Of OptionalField)).CollectionChanged, AddressOf SiteOptionalFieldsListChanged
+		If ApplicationSettings.CommonOptionalFields IsNot Nothing Then AddHandler CType(ApplicationSettings.CommonOptionalFields, MTObservableCollection(Of OptionalField)).CollectionChanged, _commonListChangedHandler
+		If ApplicationSettings.SiteOptionalFields IsNot Nothing Then AddHandler CType(ApplicationSettings.SiteOptionalFields, MTObservableCollection(Of OptionalField)).CollectionChanged, _siteListChangedHandler
 
 		AddHandler NavigationService.Navigating, AddressOf NavigationService_Navigating
 
@@ -36,8 +39,8 @@ Partial Public Class OptionalFieldSetup
 		If Not DAL.DbExtensions.DatabaseState.CanConnect Then
 			MessageBox.Show(Utils.GetResource("DatabaseNotFoundMessage"), FileAttributes.AssemblyTitle, MessageBoxButton.OK, MessageBoxImage.Error)
 		Else
-			ApplicationSettings.CommonOptionalFields.Refresh(False)
-			ApplicationSettings.SiteOptionalFields.Refresh(False)
+			If ApplicationSettings.CommonOptionalFields IsNot Nothing Then ApplicationSettings.CommonOptionalFields.Refresh(False)
+			If ApplicationSettings.SiteOptionalFields IsNot Nothing Then ApplicationSettings.SiteOptionalFields.Refresh(False)
 		End If
 
 	End Sub
@@ -445,8 +448,8 @@ Partial Public Class OptionalFieldSetup
 				' Detaching this handler stops later navigations from prompting again once the
 				' page has been left.
 				RemoveHandler NavigationService.Navigating, AddressOf NavigationService_Navigating
-				RemoveHandler CType(ApplicationSettings.CommonOptionalFields, MTObservableCollection(Of OptionalField)).CollectionChanged, Nothing
-				RemoveHandler CType(ApplicationSettings.SiteOptionalFields, MTObservableCollection(Of OptionalField)).CollectionChanged, Nothing
+				If ApplicationSettings.CommonOptionalFields IsNot Nothing Then RemoveHandler CType(ApplicationSettings.CommonOptionalFields, MTObservableCollection(Of OptionalField)).CollectionChanged, _commonListChangedHandler
+				If ApplicationSettings.SiteOptionalFields IsNot Nothing Then RemoveHandler CType(ApplicationSettings.SiteOptionalFields, MTObservableCollection(Of OptionalField)).CollectionChanged, _siteListChangedHandler
 			Else
 				e.Cancel = True
 			End If
