@@ -8,7 +8,7 @@ Partial Public Class PanelCardCountContent
     Private _refreshTimer As DispatcherTimer
 
     Private Sub CardCountGrid_DataContextChanged(sender As Object, e As System.Windows.DependencyPropertyChangedEventArgs) Handles CardCountGrid.DataContextChanged
-        If Me.DataContext.selectedPanel IsNot Nothing Then
+        If Me.DataContext IsNot Nothing AndAlso Me.DataContext.selectedPanel IsNot Nothing Then
             LastRefreshed.Content = Now()
         End If
     End Sub
