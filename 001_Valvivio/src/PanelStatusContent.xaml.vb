@@ -48,11 +48,11 @@ Public Class PanelStatusContent
                 sitePanel.RefreshStatus()
                 sitePanel.Packages.Refresh(True)
             Next
-            TransactionRefreshDisplay.Text = GetResource("LastRefreshed") & Format(Now(), "M/d/yyyy H:mm:ss tt")
+            TransactionRefreshDisplay.Text = GetResource("LastRefreshed") & Format(Now(), "M/d/yyyy h:mm:ss tt")
         End If
     End Sub
     Private Sub PanelGridView_DataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles PanelGridView.DataContextChanged
-        TransactionRefreshDisplay.Text = GetResource("LastRefreshed") & Format(Now(), "M/d/yyyy H:mm:ss tt")
+        TransactionRefreshDisplay.Text = GetResource("LastRefreshed") & Format(Now(), "M/d/yyyy h:mm:ss tt")
     End Sub
 
     Private Sub PanelGridView_Loaded(sender As Object, e As RoutedEventArgs) Handles PanelGridView.Loaded
@@ -233,7 +233,7 @@ Public Class PanelStatusContent
 							dt.Interval = 10000
 							dt.Start()
 							Try
-								While BackupStatus < 2
+								While Threading.Volatile.Read(BackupStatus) < 2
 
 								End While
 								dt.Stop()
@@ -279,7 +279,12 @@ Public Class PanelStatusContent
 
     Private BackupStatus As Integer = 0
     Public Sub dbTimer_Elapsed(sender As Object, e As Timers.ElapsedEventArgs)
-        BackupStatus = Agent.ManualBackupStatus()
+        Try
+            Threading.Volatile.Write(BackupStatus, Agent.ManualBackupStatus())
+        Catch ex As Exception
+            ' A status that cannot be read counts as a failed backup, so the wait loop ends.
+            Threading.Volatile.Write(BackupStatus, 3)
+        End Try
     End Sub
 
     Private Sub Auto_Checked(sender As Object, e As RoutedEventArgs) Handles Auto.Checked
