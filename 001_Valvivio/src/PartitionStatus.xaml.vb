@@ -26,6 +26,9 @@ Partial Public Class PartitionStatus
         ' sounds only if the value differs from what was already shown. DataContext must already
         ' be an IntrusionPartition here, or DirectCast throws.
         Me.oldStatus = DirectCast(Me.DataContext, IntrusionPartition).Status
+        RemoveHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.IntrusionPartition).PropertyChanged, AddressOf DefaultImageHasChanged
+        AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.IntrusionPartition).PropertyChanged, AddressOf DefaultImageHasChanged
+        DefaultImageHasChanged(Me, Nothing)
     End Sub
 
 
@@ -64,6 +67,7 @@ Partial Public Class PartitionStatus
 
     Private Sub PartitionStatus_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
         RemoveHandler DirectCast(Me.DataContext, IntrusionPartition).PropertyChanged, AddressOf PropertyHasChanged
+        RemoveHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.IntrusionPartition).PropertyChanged, AddressOf DefaultImageHasChanged
     End Sub
 
     Private Sub Arm(sender As Object, e As RoutedEventArgs)
