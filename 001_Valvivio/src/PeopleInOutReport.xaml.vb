@@ -75,6 +75,7 @@ Partial Public Class PeopleInOutReport
 #Region "Search"
     Private IsLoading As Boolean
     Protected WithEvents WaitTimer As Timers.Timer
+    Private ReadOnly WaitTimerLock As New Object
     Private IncludedCommonOptionalFields As List(Of OptionalField)
 
     Private ManualSearch As Boolean
@@ -96,6 +97,7 @@ Partial Public Class PeopleInOutReport
 
 			Me.SearchButton.Visibility = System.Windows.Visibility.Visible
 		Else
+            RemoveHandler Criteria.PropertyChanged, AddressOf FilterPropertyChanged
             AddHandler Criteria.PropertyChanged, AddressOf FilterPropertyChanged
 
 			Me.SearchButton.Visibility = System.Windows.Visibility.Hidden
@@ -109,6 +111,7 @@ Partial Public Class PeopleInOutReport
     Private Sub FilterPropertyChanged(sender As Object, e As PropertyChangedEventArgs)
         If Me.IsLoading Then Exit Sub
 
+        SyncLock WaitTimerLock
         If Me.WaitTimer Is Nothing Then
             Me.WaitTimer = New System.Timers.Timer(400)
             AddHandler Me.WaitTimer.Elapsed, AddressOf WaitTimerElapsed
@@ -120,6 +123,7 @@ Partial Public Class PeopleInOutReport
             WaitTimer.Stop()
             WaitTimer.Start()
         End If
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -128,6 +132,7 @@ Partial Public Class PeopleInOutReport
     ''' Dispatcher.
     ''' </summary>
     Private Sub WaitTimerElapsed(sender As Object, e As System.Timers.ElapsedEventArgs)
+        SyncLock WaitTimerLock
         If WaitTimer Is Nothing Then Exit Sub
 
         Me.WaitTimer.Stop()
@@ -135,6 +140,7 @@ Partial Public Class PeopleInOutReport
         Me.WaitTimer.Close()
         Me.WaitTimer.Dispose()
         Me.WaitTimer = Nothing
+        End SyncLock
 
         ' The mode may have switched to manual while the countdown ran.
         If Me.ManualSearch Then Exit Sub
