@@ -15,6 +15,7 @@ Class PeopleInformationReport
 	Private IsLoading As Boolean
 	Protected WithEvents WaitTimer As System.Timers.Timer
 	Private ManualSearch As Boolean
+	Private ReadOnly WaitTimerLock As New Object
 
 	Public Sub New()
 
@@ -77,6 +78,7 @@ Class PeopleInformationReport
 			RemoveHandler Criteria.PropertyChanged, AddressOf FilterPropertyChanged
 			SearchButton.Visibility = Windows.Visibility.Visible
 		Else
+			RemoveHandler Criteria.PropertyChanged, AddressOf FilterPropertyChanged
 			AddHandler Criteria.PropertyChanged, AddressOf FilterPropertyChanged
 			SearchButton.Visibility = Windows.Visibility.Collapsed
 		End If
@@ -92,6 +94,7 @@ Class PeopleInformationReport
 		' This debounces filter edits. AutoReset is False, so the timer fires once, 400 ms after
 		' the last change. Each later change restarts the countdown with Stop/Start, so typing
 		' five letters quickly runs one search.
+		SyncLock WaitTimerLock
 		If WaitTimer Is Nothing Then
 			WaitTimer = New System.Timers.Timer(400)
 			AddHandler WaitTimer.Elapsed, AddressOf WaitTimerElapsed
@@ -103,6 +106,7 @@ Class PeopleInformationReport
 			WaitTimer.Stop()
 			WaitTimer.Start()
 		End If
+		End SyncLock
 		Return
 
 	End Sub
@@ -110,6 +114,7 @@ Class PeopleInformationReport
 	Private Sub WaitTimerElapsed(ByVal sender As Object, ByVal e As ElapsedEventArgs)
 		' A System.Timers.Timer raises Elapsed on a worker thread. The timer is torn down here and
 		' set to Nothing so that the next filter change builds a new one.
+		SyncLock WaitTimerLock
 		If WaitTimer Is Nothing Then
 			Return
 		End If
@@ -118,6 +123,7 @@ Class PeopleInformationReport
 		WaitTimer.Close()
 		WaitTimer.Dispose()
 		WaitTimer = Nothing
+		End SyncLock
 		If ManualSearch Then
 			Return
 		End If
