@@ -44,7 +44,7 @@ Friend Class PeopleLastSeenStatusViewModel
             ' Reloads at once rather than waiting for the next tick.
             _lookBackDays = value
             RefreshPeopleLastSeen()
-            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("SelectedNumberofDays"))
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(SelectedLookBackDays)))
         End Set
     End Property
 
