@@ -266,7 +266,7 @@ Class PeopleList
         'CredentialValid
         '
         Me.CredentialValid.CanGrow = True
-        FormattingRule3.Filters.Add(New Telerik.Reporting.Filter("Fields.IsTemporary", Telerik.Reporting.FilterOperator.Equal, "False"))
+        FormattingRule3.Filters.Add(New Telerik.Reporting.Filter("=Fields.IsTemporary", Telerik.Reporting.FilterOperator.Equal, "=False"))
         FormattingRule3.Style.Visible = False
         Me.CredentialValid.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {FormattingRule3})
         Me.CredentialValid.Name = "CredentialValid"
