@@ -393,6 +393,7 @@ Partial Public Class PersonPage
         Select Case e.Action
             Case NotifyCollectionChangedAction.Add
                 For Each item As OptionalField In e.NewItems
+                    If _personfieldVMs.Any(Function(x) Object.Equals(x.OptionalField, item)) Then Continue For
                     Dim pofvm = New PersonOptionalFieldViewModel(item) With {.Person = _person}
                     AddHandler pofvm.PropertyChanged, AddressOf POFVMChanged
                     _personfieldVMs.Add(pofvm)
@@ -458,6 +459,7 @@ Partial Public Class PersonPage
         Select Case e.Action
             Case NotifyCollectionChangedAction.Add
                 For Each pof As PreviewOptionalField In e.NewItems
+                    If _previewfieldVMs.Any(Function(x) Object.Equals(x.PreviewOptionalField, pof)) Then Continue For
                     _previewfieldVMs.Add(New PreviewOptionalFieldViewModel(pof) With {.Person = DataContext})
                 Next
             Case NotifyCollectionChangedAction.Remove
