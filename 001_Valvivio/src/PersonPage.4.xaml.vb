@@ -100,7 +100,7 @@ Partial Public Class PersonPage
         If _person Is Nothing Then Exit Sub
         ' Editing needs a person with at least one photo. The selected index is then used
         ' directly to read the photo.
-        If _person.Photos.Count = 0 Then Exit Sub
+        If _person.Photos Is Nothing OrElse _person.Photos.Count = 0 OrElse PhotoSelector.SelectedIndex < 0 Then Exit Sub
         Dim imageEditor = New ImageEditorUI()
         imageEditor.DataContext = _person
         imageEditor.IsEditing = True
