@@ -241,7 +241,7 @@ Partial Public Class PersonPage
                     Next
 
                     ' After the rollback, the first credential is selected if none is.
-                    If SelectedCredential Is Nothing AndAlso _person.Credentials.Count > 0 Then
+                    If SelectedCredential Is Nothing AndAlso _person.Credentials IsNot Nothing AndAlso _person.Credentials.Count > 0 Then
                         SelectedCredential = _person.Credentials.Item(0)
                     End If
 
