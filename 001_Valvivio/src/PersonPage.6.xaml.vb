@@ -219,8 +219,8 @@ Partial Public Class PersonPage
 
         ' sender is Object, so dropdowncontent and its members are resolved late, at run time.
         If e.Key = Key.Down Then
-            If ((sender.dropdowncontent.SelectedIndex + 1) > sender.dropdowncontent.Items.Count) Then
-                sender.dropdowncontent.selectedindex = sender.dropdowncontent.items.count + 1
+            If ((sender.dropdowncontent.SelectedIndex + 1) >= sender.dropdowncontent.Items.Count) Then
+                sender.dropdowncontent.selectedindex = sender.dropdowncontent.items.count - 1
                 e.Handled = True
             Else
                 sender.dropdowncontent.SelectedIndex += 1
