@@ -48,7 +48,7 @@ Partial Public Class PersonPage
                 If e.Key = Key.Down Then
                     Dim parent = VisualTreeHelper.GetParent(e.OriginalSource)
                     Dim parentListBox = parent.GetVisualParent(Of ListBox)
-                    If (parentListBox.SelectedIndex + 1) <= parentListBox.Items.Count Then
+                    If (parentListBox.SelectedIndex + 1) < parentListBox.Items.Count Then
                         parentListBox.SelectedIndex += 1
                         e.Handled = True
                     End If
@@ -317,7 +317,7 @@ Partial Public Class PersonPage
                                     e.Handled = True
                                     Exit Sub
                                 End If
-                            Else
+                            ElseIf i = 0 Then
                                 DelayedFocus(SiteEnrolmentTab)
                                 e.Handled = True
                                 Exit Sub
