@@ -264,7 +264,7 @@ Partial Public Class PersonPage
     Private Sub cloneSiteSettingsCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs)
 
         Try
-            Dim newSettings = e.Result
+            Dim newSettings = If(e.Error Is Nothing AndAlso Not e.Cancelled, e.Result, Nothing)
             Dim bw As BackgroundWorker = TryCast(sender, BackgroundWorker)
             If bw IsNot Nothing Then
                 RemoveHandler bw.DoWork, AddressOf cloneSiteSettingsDoWork
@@ -310,6 +310,9 @@ Partial Public Class PersonPage
                                       progressWindow.Close()
                                   End If
                               End Sub, Windows.Threading.DispatcherPriority.Background)
+            If e.Error IsNot Nothing Then
+                MessageBox.Show(e.Error.Message)
+            End If
         Catch ex As Exception
         End Try
     End Sub
