@@ -87,7 +87,7 @@ Partial Class PersonReaderAccessCredentials
         '
         'PersonReaderAccessCredentials
         '
-        Me.Filters.Add(New Telerik.Reporting.Filter("Fields.SiteID", Telerik.Reporting.FilterOperator.Equal, "=Parameters.SiteID.Value"))
+        Me.Filters.Add(New Telerik.Reporting.Filter("=Fields.SiteID", Telerik.Reporting.FilterOperator.Equal, "=Parameters.SiteID.Value"))
         reportGroup1.GroupFooter = Me.GroupFooter
         reportGroup1.GroupHeader = Me.GroupHeader
         reportGroup1.Name = "Group1"
