@@ -17,6 +17,7 @@ Partial Public Class PersonReaderAccessReport
   Private IsLoading As Boolean
 
   Protected WithEvents WaitTimer As Timer
+  Private ReadOnly WaitTimerLock As New Object
   Private ManualSearch As Boolean
 
 #Region "Initialize Form"
@@ -66,6 +67,7 @@ Partial Public Class PersonReaderAccessReport
 
   Private Sub FilterPropertyChanged(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs)
     If IsLoading Then Return
+    SyncLock WaitTimerLock
     If WaitTimer Is Nothing Then
       ' The first criteria change creates a one-shot 400 ms timer, and it fires only once because
       ' AutoReset is False.
@@ -81,16 +83,19 @@ Partial Public Class PersonReaderAccessReport
       WaitTimer.Stop()
       WaitTimer.Start()
     End If
+    End SyncLock
   End Sub
 
   Private Sub WaitTimerElapsed(ByVal sender As Object, ByVal e As ElapsedEventArgs)
     ' The timer is torn down after each firing so the next criteria change starts a fresh one.
+    SyncLock WaitTimerLock
     If WaitTimer Is Nothing Then Return
     WaitTimer.Stop()
     RemoveHandler WaitTimer.Elapsed, AddressOf WaitTimerElapsed
     WaitTimer.Close()
     WaitTimer.Dispose()
     WaitTimer = Nothing
+    End SyncLock
     ' Manual search may have been switched on since the countdown began.
     If Not ManualSearch Then
       ' This timer raises Elapsed off the UI thread, so the search, which touches the grids, is
@@ -117,6 +122,7 @@ Partial Public Class PersonReaderAccessReport
       RemoveHandler personCriteria.PropertyChanged, AddressOf FilterPropertyChanged
       SearchButton.Visibility = Visibility.Visible
     Else
+      RemoveHandler personCriteria.PropertyChanged, AddressOf FilterPropertyChanged
       AddHandler personCriteria.PropertyChanged, AddressOf FilterPropertyChanged
       SearchButton.Visibility = Visibility.Collapsed
     End If
