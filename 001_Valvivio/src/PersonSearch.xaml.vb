@@ -204,6 +204,7 @@ Public Class PersonSearch
             RemoveHandler criteria.PropertyChanged, AddressOf FilterPropertyChanged
             SearchButton.Visibility = Visibility.Visible
         Else
+            RemoveHandler criteria.PropertyChanged, AddressOf FilterPropertyChanged
             AddHandler criteria.PropertyChanged, AddressOf FilterPropertyChanged
             SearchButton.Visibility = Visibility.Collapsed
         End If
@@ -236,6 +237,7 @@ Public Class PersonSearch
     End Sub
 
     Private Sub FilterPropertyChanged(ByVal sender As Object, ByVal e As PropertyChangedEventArgs)
+        SyncLock _waitTimerLock
         If WaitTimer Is Nothing Then
             ' Debounce: each criteria change restarts a 400 ms one-shot timer. Typing several
             ' characters within 400 ms of each other gives one lookup, 400 ms after the last one.
@@ -251,14 +253,17 @@ Public Class PersonSearch
             WaitTimer.Stop()
             WaitTimer.Start()
         End If
+        End SyncLock
     End Sub
 
+    Private ReadOnly _waitTimerLock As New Object
     Protected WithEvents WaitTimer As System.Timers.Timer
     ''' <summary>
     ''' Elapsed runs on a thread-pool thread, not the UI thread. So it touches no controls itself
     ''' and hands the refresh to the Dispatcher.
     ''' </summary>
     Private Sub WaitTimerElapsed(ByVal sender As Object, ByVal e As ElapsedEventArgs)
+        SyncLock _waitTimerLock
         ' Abort if the timer doesn't exist
         If WaitTimer Is Nothing Then Exit Sub
 
@@ -269,6 +274,7 @@ Public Class PersonSearch
         ' Clearing the field makes the next FilterPropertyChanged create a fresh timer instead of
         ' restarting this disposed one.
         WaitTimer = Nothing
+        End SyncLock
 
         If ManualSearch Then
             ' _waitTimer has already been disposed, we're here because we're queued to wait on the UI thread. Don't do anything, the Search button will do it.
