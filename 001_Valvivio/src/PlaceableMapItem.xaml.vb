@@ -135,6 +135,7 @@ Public Class PlaceableMapItem
             'this removes it from the placable item adorner
             'and resets the adorner element to allow it's properties to be viewed in other panes
             Dim placeableMapLabel As MapLabel = DirectCast(rootElement.Child, MapLabel)
+            placeableMapLabel.IsHitTestVisible = originalHitTestVisibility
             rootElement.Child = Nothing
             SelectedItemParent.Children.Add(placeableMapLabel)
 
@@ -261,9 +262,9 @@ Public Class PlaceableMapItem
 
         Else
 
-            ' For ink, each change adds the whole current angle, not the difference. Changes to 10
-            ' and then 20 leave 30.
-            _rotateAngle += DirectCast(Me.RenderTransform, RotateTransform).Angle
+            ' For ink, the stored angle follows the current angle. Changes to 10
+            ' and then 20 leave 20.
+            _rotateAngle = DirectCast(Me.RenderTransform, RotateTransform).Angle
 
         End If
 
