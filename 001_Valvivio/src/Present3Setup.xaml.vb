@@ -149,7 +149,7 @@ Public Class Present3Setup
         End If
     End Sub
     Private Sub RemoveTimeZone_Executed(sender As Object, e As ExecutedRoutedEventArgs)
-        Dim pres As Reader = DirectCast(Me.Readers.SelectedItem, Reader)
+        Dim pres As Reader = ReaderOf(e.OriginalSource)
         ' The Remove button's DataContext is its grid row, a TimeZone.
         Dim tz As TimeZone = e.OriginalSource.DataContext
         If pres IsNot Nothing AndAlso _
@@ -159,9 +159,11 @@ Public Class Present3Setup
         End If
     End Sub
     Private Sub AddTimeZone_Executed(sender As Object, e As ExecutedRoutedEventArgs)
-        Dim pres As Reader = DirectCast(Me.Readers.SelectedItem, Reader)
+        Dim pres As Reader = ReaderOf(e.OriginalSource)
         Dim tz As TimeZoneSettingsBySite = TryCast(e.OriginalSource.DataContext, TimeZoneSettingsBySite)
-        If tz IsNot Nothing Then
+        If tz IsNot Nothing AndAlso pres IsNot Nothing AndAlso _
+            pres.Present3 IsNot Nothing AndAlso _
+            pres.Present3.ToggleTimeZones IsNot Nothing Then
             Try
                 pres.Present3.ToggleTimeZones.Add(tz.TimeZone)
             Catch ex As ArgumentException
@@ -171,6 +173,16 @@ Public Class Present3Setup
         ' Refilters the pop-up so a zone that was just added drops out of it.
         _filteredTimeZones.View.Refresh()
     End Sub
+    ''' <summary>
+    ''' Returns the Reader of the expander that contains the given element, or Nothing.
+    ''' </summary>
+    Private Function ReaderOf(source As Object) As Reader
+        Dim element As DependencyObject = TryCast(source, DependencyObject)
+        If element Is Nothing Then Return Nothing
+        Dim parentExpander As Expander = element.ParentOfType(Of Expander)()
+        If parentExpander Is Nothing Then Return Nothing
+        Return TryCast(parentExpander.DataContext, Reader)
+    End Function
     Private Sub ItemsControl_Loaded(sender As Object, e As RoutedEventArgs)
 
         Dim timeZoneItems As ItemsControl = TryCast(sender, ItemsControl)
@@ -288,7 +300,7 @@ Public Class Present3Setup
                     Dim partitionGrid = currentPartitionTab.findName("IntrusionPartitionGrid")
                     Dim partitionCheckBoxes As IEnumerable(Of CheckBox) = DirectCast(partitionGrid, RadGridView).ChildrenOfType(Of CheckBox)()
                     For Each currentBox As CheckBox In partitionCheckBoxes
-                        currentBox.IsChecked = currentpresent3.Present3.ArmPartitions.Contains(DirectCast(currentBox.DataContext, IntrusionPartition))
+                        If currentpresent3.Present3 IsNot Nothing AndAlso currentpresent3.Present3.ArmPartitions IsNot Nothing Then currentBox.IsChecked = currentpresent3.Present3.ArmPartitions.Contains(DirectCast(currentBox.DataContext, IntrusionPartition))
 
                     Next
                     Dim currentAreaTab = currentGrid.findname("AreaTab")
@@ -296,7 +308,7 @@ Public Class Present3Setup
                     partitionCheckBoxes = Nothing
                     partitionCheckBoxes = DirectCast(intrusionAreaGrid, RadGridView).ChildrenOfType(Of CheckBox)()
                     For Each currentBox As CheckBox In partitionCheckBoxes
-                        currentBox.IsChecked = currentpresent3.Present3.ArmAreas.Contains(DirectCast(currentBox.DataContext, IntrusionArea))
+                        If currentpresent3.Present3 IsNot Nothing AndAlso currentpresent3.Present3.ArmAreas IsNot Nothing Then currentBox.IsChecked = currentpresent3.Present3.ArmAreas.Contains(DirectCast(currentBox.DataContext, IntrusionArea))
 
                     Next
 
