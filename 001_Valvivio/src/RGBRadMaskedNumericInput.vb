@@ -15,9 +15,11 @@ Public Class RGBRadMaskedNumericInput
         If e.NewValue < 0 Then
             Me.Text = "255"
             Me.Value = "255"
+            e.Handled = True
         ElseIf e.NewValue > 255 Then
             Me.Text = "0"
             Me.Value = "0"
+            e.Handled = True
         End If
 
     End Sub
