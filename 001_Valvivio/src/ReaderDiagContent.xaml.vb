@@ -60,7 +60,7 @@ Partial Public Class ReaderDiagContent
     End Sub
 
     Private Sub ReaderDiagGridView_DataContextChanged(sender As Object, e As System.Windows.DependencyPropertyChangedEventArgs) Handles ReaderDiagGridView.DataContextChanged
-        If DataContext.selectedPanel IsNot Nothing Then
+        If DataContext IsNot Nothing AndAlso DataContext.selectedPanel IsNot Nothing Then
             ReaderDiagGridView.ItemsSource = CType(DataContext.SelectedPanel, Panel).ReaderDiagnostics
         End If
     End Sub
