@@ -38,4 +38,14 @@ Partial Public Class ReaderStatus
         ' The refresh timer runs only while the tile is visible.
         RefreshTimerEnabled = IsVisible
     End Sub
+
+    Private Sub ReaderStatus_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        RemoveHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.Reader).PropertyChanged, AddressOf DefaultImageHasChanged
+        AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.Reader).PropertyChanged, AddressOf DefaultImageHasChanged
+        DefaultImageHasChanged(Me, Nothing)
+    End Sub
+
+    Private Sub ReaderStatus_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+        RemoveHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.Reader).PropertyChanged, AddressOf DefaultImageHasChanged
+    End Sub
 End Class
