@@ -1364,7 +1364,7 @@ Public Class ReportViewerPage
                 ' Without EPlex, the Best cell takes the EPlex slot, so no empty column is
                 ' left before it.
                 holidaysReport.Best.Location = holidaysReport.EPlex.Location
-                holidaysReport.BestHeader.Location = holidaysReport.EPlex.Location
+                holidaysReport.BestHeader.Location = holidaysReport.EPlexHeader.Location
             End If
 
             If (ApplicationSettings.AppSettings.BestVisible) Then
