@@ -15,7 +15,7 @@ Public Class ResetAntiPassbackContent
     ''' previous list stays bound.
     ''' </summary>
     Private Sub AntiPassbackAlarmGridView_DataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles AntiPassbackAlarmGridView.DataContextChanged
-        Dim context As Site = TryCast(DataContext.SelectedSite, Site)
+        Dim context As Site = If(DataContext Is Nothing, Nothing, TryCast(DataContext.SelectedSite, Site))
         If context IsNot Nothing Then
             _AntiPassbackAlarms = New TransactionList(context, True)
             AntiPassbackAlarmGridView.ItemsSource = _AntiPassbackAlarms
