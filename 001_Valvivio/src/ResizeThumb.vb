@@ -83,15 +83,15 @@ Public Class ResizeThumb
                     ' This is an exact type check, so subclasses of PlaceableMapItem skip this
                     ' step. The distance from the computed point to its nearest grid point is
                     ' added to the changes.
-                    If itemToResize.GetType Is GetType(PlaceableMapItem) And CType(itemToResize, PlaceableMapItem).SelectedItem IsNot Nothing Then
+                    If itemToResize.GetType Is GetType(PlaceableMapItem) AndAlso CType(itemToResize, PlaceableMapItem).SelectedItem IsNot Nothing Then
                         Dim element = CType(CType(itemToResize, PlaceableMapItem).SelectedItem, FrameworkElement)
                         Dim top = 0.0
                         Dim left = 0.0
                         If valign = VerticalAlignment.Bottom Then
-                            top = InkCanvas.GetTop(element) + element.ActualHeight
+                            top = element.ActualHeight
                         End If
                         If halign = HorizontalAlignment.Right Then
-                            left = InkCanvas.GetLeft(element) + element.ActualWidth
+                            left = element.ActualWidth
                         End If
                         Dim currentBottomRight As New Point(InkCanvas.GetLeft(element) + left, InkCanvas.GetTop(element) + top)
                         Dim optimalBottomRight As New Point(Math.Round(currentBottomRight.X / GridAdorner.GridIntervalValue) * GridAdorner.GridIntervalValue, Math.Round(currentBottomRight.Y / GridAdorner.GridIntervalValue) * GridAdorner.GridIntervalValue)
@@ -107,7 +107,7 @@ Public Class ResizeThumb
                 'maintain ratio between height and width if ctrl key is down or if item being resized is an AuroraDeviceStatus or a PersonImage
                 If (Keyboard.IsKeyDown(Key.RightCtrl) Or Keyboard.IsKeyDown(Key.LeftCtrl)) OrElse
                (TypeOf itemToResize Is PlaceableMapItem AndAlso CType(itemToResize, PlaceableMapItem).SelectedItem IsNot Nothing AndAlso CType(itemToResize, PlaceableMapItem).SelectedItem.GetType.IsSubclassOf(GetType(AuroraDeviceStatus))) _
-                OrElse TypeOf (CType(itemToResize, PlaceableMapItem).SelectedItem) Is PersonImage Then
+                OrElse (TypeOf itemToResize Is PlaceableMapItem AndAlso TypeOf (CType(itemToResize, PlaceableMapItem).SelectedItem) Is PersonImage) Then
                     ' The ratio is kept when either Ctrl key is down, or the selected item derives
                     ' from AuroraDeviceStatus, or it is a PersonImage. IsSubclassOf excludes
                     ' AuroraDeviceStatus itself. itemRatio is height over width from the size
@@ -273,8 +273,8 @@ Public Class ResizeThumb
 
             ' newWidth/newHeight are taken before rounding here, so the ratio test sees the
             ' unrounded changes.
-            newWidth = itemToResize2.ActualWidth - linearWidthChange
-            newHeight = itemToResize2.ActualHeight - linearHeightChange
+            newWidth = itemToResize.ActualWidth - linearWidthChange
+            newHeight = itemToResize.ActualHeight - linearHeightChange
 
             'Correct Change in dimentions to multiple of grid interval if snapTo Grid is true
             If snapToGrid Then
