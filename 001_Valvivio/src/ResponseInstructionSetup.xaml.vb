@@ -14,6 +14,7 @@ Partial Public Class ResponseInstructionSetup
     Private inEditMode As Boolean
     Private originalOptionalFields As New List(Of OptionalField)
     Private _optionalFieldOptions As New ObjectModel.ObservableCollection(Of Object)
+    Private optionalFieldsSite As Site
 #End Region
 
 
@@ -24,6 +25,7 @@ Partial Public Class ResponseInstructionSetup
             ' GetContacts adds the site fields.
             If _optionalFieldOptions.Count = 0 Then
                 _optionalFieldOptions = New ObjectModel.ObservableCollection(Of Object)(ApplicationSettings.CommonOptionalFields)
+                RemoveHandler ApplicationSettings.CommonOptionalFields.CollectionChanged, AddressOf OptionalFieldsCollectionChanged
                 AddHandler ApplicationSettings.CommonOptionalFields.CollectionChanged, AddressOf OptionalFieldsCollectionChanged
             End If
             Return _optionalFieldOptions
@@ -78,7 +80,9 @@ Partial Public Class ResponseInstructionSetup
         _optionalFieldOptions.AddRange(ApplicationSettings.CommonOptionalFields)
         _optionalFieldOptions.AddRange(site.OptionalFields)
 
+        If optionalFieldsSite IsNot Nothing Then RemoveHandler optionalFieldsSite.OptionalFields.CollectionChanged, AddressOf OptionalFieldsCollectionChanged
         AddHandler site.OptionalFields.CollectionChanged, AddressOf OptionalFieldsCollectionChanged
+        optionalFieldsSite = site
 
         Dim ids As New List(Of Guid)
         ids.Add(site.ID)
@@ -140,7 +144,7 @@ Partial Public Class ResponseInstructionSetup
 
     Private Sub DeleteContactButton_Click(sender As Object, e As Windows.RoutedEventArgs)
 
-        contact = TryCast(DirectCast(sender, Button).DataContext, Contact)
+        Dim contact As Contact = TryCast(DirectCast(sender, Button).DataContext, Contact)
 
         If contact IsNot Nothing Then
 
