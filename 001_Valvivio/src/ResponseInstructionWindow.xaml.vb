@@ -197,7 +197,12 @@ Public Class ResponseInstructionWindow
                     CurrentTransaction.Refresh(False)
                 Else
                     CurrentTransaction.Refresh(True)
-                    CurrentTransaction.Save()
+                    Try
+                        CurrentTransaction.Save()
+                        UpdateResponse()
+                    Catch retryEx As Exception
+                        HelperFunctions.DisplayExceptionMessageLogError("Save Error", CStr(LocalizationExtension.GetResource("SaveError", Nothing)), Title, retryEx)
+                    End Try
                 End If
             Catch ex As Exception
                 HelperFunctions.DisplayExceptionMessageLogError("Save Error", CStr(LocalizationExtension.GetResource("SaveError", Nothing)), Title, ex)
