@@ -113,7 +113,7 @@ Public Class RotateInkThumb
 
         'Need to capture the bounds of the skinny rect
         Dim contentControl As FrameworkElement = TryCast(Me.DataContext, FrameworkElement)
-        If contentControl.GetType Is GetType(PlaceableMapItem) And (CType(contentControl, PlaceableMapItem).SelectedItem) IsNot Nothing Then
+        If contentControl.GetType Is GetType(PlaceableMapItem) AndAlso (CType(contentControl, PlaceableMapItem).SelectedItem) IsNot Nothing Then
             Dim selectedStroke As Stroke = CType(CType(contentControl, PlaceableMapItem).SelectedItem, Stroke)
             Dim vectorX As Double = selectedStroke.GetBounds.TopRight.X - selectedStroke.GetBounds.TopLeft.X
             Dim vectorY As Double = selectedStroke.GetBounds.BottomLeft.Y - selectedStroke.GetBounds.TopLeft.Y
@@ -150,7 +150,7 @@ Public Class RotateInkThumb
             End If
 
             'Special case to handle rotation of a skinny rectangle (only consider the currently selected item)
-            If contentControl.GetType Is GetType(PlaceableMapItem) And (CType(contentControl, PlaceableMapItem).SelectedItem) IsNot Nothing Then
+            If contentControl.GetType Is GetType(PlaceableMapItem) AndAlso (CType(contentControl, PlaceableMapItem).SelectedItem) IsNot Nothing Then
                 Dim selectedStroke As Stroke
                 selectedStroke = CType(CType(contentControl, PlaceableMapItem).SelectedItem, Stroke)
                 Dim lastTransform As New Matrix
@@ -189,6 +189,7 @@ Public Class RotateInkThumb
         ' By now the stroke's points carry the rotation, so the control is moved and resized to
         ' the stroke's new bounds. For example, bounds at (10,20) sized 40x6 put the control at
         ' Left 10, Top 20, Width 40, Height 6.
+        If TypeOf contentControl Is PlaceableMapItem AndAlso (CType(contentControl, PlaceableMapItem).SelectedItem) IsNot Nothing Then
         Dim selectedStroke As Stroke = CType(CType(contentControl, PlaceableMapItem).SelectedItem, Stroke)
         Canvas.SetTop(contentControl, selectedStroke.GetBounds.TopLeft.Y)
         Canvas.SetLeft(contentControl, selectedStroke.GetBounds.TopLeft.X)
@@ -196,6 +197,7 @@ Public Class RotateInkThumb
         contentControl.Width = selectedStroke.GetBounds.TopRight.X - selectedStroke.GetBounds.TopLeft.X
 
         contentControl.InvalidateMeasure()
+        End If
     End Sub
 
     Private Sub DetachGroupedThumbs()
@@ -241,9 +243,9 @@ Public Class RotateThumbCursorConverter
                 ret = Cursors.SizeNS
             ElseIf parameter = "LeftLine" Or parameter = "RightLine" Then
                 ret = Cursors.SizeWE
-            ElseIf parameter = "TopRight" Or parameter = "BottomRight" Then
+            ElseIf parameter = "TopRight" Or parameter = "BottomLeft" Then
                 ret = Cursors.SizeNESW
-            ElseIf parameter = "TopLeft" Or parameter = "BottomLeft" Then
+            ElseIf parameter = "TopLeft" Or parameter = "BottomRight" Then
                 ret = Cursors.SizeNWSE
             End If
 
