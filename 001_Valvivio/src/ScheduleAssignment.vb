@@ -58,8 +58,8 @@ Public Class ScheduleAssignment
         Me.AssignedTo.Action = Nothing
         Me.AssignedTo.CanGrow = True
         Me.AssignedTo.CanShrink = False
-        formattingRule1.Filters.Add(New Telerik.Reporting.Filter("Fields.RowType Mod 2", Telerik.Reporting.FilterOperator.Equal, "=1"))
-        formattingRule1.Filters.Add(New Telerik.Reporting.Filter("Len(Fields.AssignedTo)", Telerik.Reporting.FilterOperator.Like, "=0"))
+        formattingRule1.Filters.Add(New Telerik.Reporting.Filter("=Fields.RowType Mod 2", Telerik.Reporting.FilterOperator.Equal, "=1"))
+        formattingRule1.Filters.Add(New Telerik.Reporting.Filter("=Len(Fields.AssignedTo)", Telerik.Reporting.FilterOperator.GreaterThan, "=0"))
         formattingRule1.Style.Color = System.Drawing.Color.Navy
         formattingRule1.Style.Font.Bold = True
         formattingRule1.Style.Font.Size = Telerik.Reporting.Drawing.Unit.Point(12R)
@@ -84,7 +84,7 @@ Public Class ScheduleAssignment
         '
         Me.DeviceName.Action = Nothing
         Me.DeviceName.CanGrow = True
-        formattingRule7.Filters.Add(New Telerik.Reporting.Filter("Fields.RowType Mod 2", Telerik.Reporting.FilterOperator.Equal, "=1"))
+        formattingRule7.Filters.Add(New Telerik.Reporting.Filter("=Fields.RowType Mod 2", Telerik.Reporting.FilterOperator.Equal, "=1"))
         formattingRule7.Style.BorderColor.Bottom = System.Drawing.Color.Black
         formattingRule7.Style.BorderStyle.Bottom = Telerik.Reporting.Drawing.BorderType.Solid
         formattingRule7.Style.BorderStyle.Default = Telerik.Reporting.Drawing.BorderType.Solid
@@ -93,7 +93,7 @@ Public Class ScheduleAssignment
         formattingRule7.Style.Font.Size = Telerik.Reporting.Drawing.Unit.Point(10R)
         formattingRule7.Style.Padding.Bottom = Telerik.Reporting.Drawing.Unit.Cm(0.20000000298023224R)
         formattingRule7.Style.Padding.Top = Telerik.Reporting.Drawing.Unit.Cm(0.5R)
-        formattingRule8.Filters.Add(New Telerik.Reporting.Filter("Len(Fields.Name)", Telerik.Reporting.FilterOperator.Equal, "=0"))
+        formattingRule8.Filters.Add(New Telerik.Reporting.Filter("=Len(Fields.Name)", Telerik.Reporting.FilterOperator.Equal, "=0"))
         formattingRule8.Style.Visible = False
         Me.DeviceName.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {formattingRule7, formattingRule8})
         Me.DeviceName.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(1.5R), Telerik.Reporting.Drawing.Unit.Cm(0R))
@@ -110,14 +110,14 @@ Public Class ScheduleAssignment
         '
         Me.OptionalField.Action = Nothing
         Me.OptionalField.CanGrow = True
-        formattingRule9.Filters.Add(New Telerik.Reporting.Filter("Fields.RowType Mod 2", Telerik.Reporting.FilterOperator.Equal, "=1"))
+        formattingRule9.Filters.Add(New Telerik.Reporting.Filter("=Fields.RowType Mod 2", Telerik.Reporting.FilterOperator.Equal, "=1"))
         formattingRule9.Style.BorderColor.Bottom = System.Drawing.Color.Black
         formattingRule9.Style.BorderStyle.Bottom = Telerik.Reporting.Drawing.BorderType.Solid
         formattingRule9.Style.Color = System.Drawing.Color.Navy
         formattingRule9.Style.Font.Bold = True
         formattingRule9.Style.Padding.Bottom = Telerik.Reporting.Drawing.Unit.Cm(0.20000000298023224R)
         formattingRule9.Style.Padding.Top = Telerik.Reporting.Drawing.Unit.Cm(0.5R)
-        formattingRule10.Filters.Add(New Telerik.Reporting.Filter("Len(Fields.Name)", Telerik.Reporting.FilterOperator.Equal, "=0"))
+        formattingRule10.Filters.Add(New Telerik.Reporting.Filter("=Len(Fields.Name)", Telerik.Reporting.FilterOperator.Equal, "=0"))
         formattingRule10.Style.Visible = False
         Me.OptionalField.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {formattingRule9, formattingRule10})
         Me.OptionalField.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(9.499998092651367R), Telerik.Reporting.Drawing.Unit.Cm(0R))
