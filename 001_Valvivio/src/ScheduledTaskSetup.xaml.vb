@@ -273,12 +273,12 @@ Partial Public Class ScheduledTaskSetup
 
             ' The sender is the Delete button in the row template; its DataContext is that row's
             ' task.
-            CurrentTask = TryCast(sender.DataContext, ScheduledTask)
+            Dim rowTask As ScheduledTask = TryCast(sender.DataContext, ScheduledTask)
 
-            If CurrentTask IsNot Nothing Then
+            If rowTask IsNot Nothing Then
 
-                If HelperFunctions.ConfirmInstantDelete(Utils.GetResource("ScheduledTask"), CurrentTask.Name, Me.Title) Then
-                    ApplicationSettings.ScheduledTasks.Remove(CurrentTask)
+                If HelperFunctions.ConfirmInstantDelete(Utils.GetResource("ScheduledTask"), rowTask.Name, Me.Title) Then
+                    ApplicationSettings.ScheduledTasks.Remove(rowTask)
                     CurrentTask = Nothing
                     ' Clearing the selection unbinds the details grid.
                     ScheduledTaskComboBox.SelectedItem = Nothing
@@ -317,20 +317,20 @@ Partial Public Class ScheduledTaskSetup
 
         'Setup local variables
         Dim Saved As Boolean = False
-        ' Binding errors from the grid and model errors from Validate are merged below into one
+        ' Binding errors from the details and model errors from Validate are merged below into one
         ' message.
         Dim ValidationList As New List(Of String)
         Dim InvalidPropertyErrors As New List(Of ValvivioValidationError)
 
         'Only perform save if the data passes validation
-        If ValidationHelper.IsValid(Me.ScheduledTaskGridView, ValidationList) AndAlso CurrentTask.Validate(InvalidPropertyErrors) Then
+        If ValidationHelper.IsValid(Me.ScheduledTaskDetails, ValidationList) AndAlso CurrentTask.Validate(InvalidPropertyErrors) Then
 
             Try
                 CurrentTask.Save()
                 Saved = True
 
             Catch ex As ValvivioValidationException
-                ValidationHelper.RevalidateBindings(Me.ScheduledTaskGridView, ex.InvalidPropertyErrors)
+                ValidationHelper.RevalidateBindings(Me.ScheduledTaskDetails, ex.InvalidPropertyErrors)
                 HelperFunctions.DisplayErrorMessage(ex.Message, Me.Title)
 
             Catch ex As ValvivioConcurrencyException
@@ -512,6 +512,7 @@ Partial Public Class ScheduledTaskSetup
         End Try
     End Sub
     Private Sub DeletePathButton_Click(sender As Object, e As RoutedEventArgs) Handles DeletePathButton.Click
+        If CurrentTask Is Nothing Then Exit Sub
         CurrentTask.Location = Nothing
     End Sub
 
