@@ -74,6 +74,7 @@ Friend Class SchedulerWindowFactory
             _window = New Window()
             _window.SizeToContent = SizeToContent.WidthAndHeight
             _window.DataContext = Me._dataContext
+            _window.Style = Me._style
             _window.WindowStartupLocation = WindowStartupLocation.CenterScreen
             ' A new Window has no content yet, so the stored content is placed into it.
             If _window.Content Is Nothing Then
@@ -96,7 +97,6 @@ Friend Class SchedulerWindowFactory
         ''' the next Show builds a new window.
         ''' </summary>
         Private Sub window_Closed(sender As Object, e As EventArgs)
-            _window.Close()
             Dim args As New Telerik.Windows.Controls.WindowClosedEventArgs()
             RaiseEvent Closed(Me, args)
             If _window IsNot Nothing Then
@@ -107,7 +107,7 @@ Friend Class SchedulerWindowFactory
 
         Public Property Style As Style Implements IScheduleViewDialogHost.Style
             Get
-                Return _window.Style
+                Return _style
             End Get
             Set
                 If _window IsNot Nothing Then
