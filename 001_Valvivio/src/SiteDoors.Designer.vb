@@ -66,7 +66,7 @@ Partial Class SiteDoors
         Me.RelayUnlockTime.Name = "RelayUnlockTime"
         Me.RelayUnlockTime.Size = New Telerik.Reporting.Drawing.SizeU(Telerik.Reporting.Drawing.Unit.Cm(11.5R), Telerik.Reporting.Drawing.Unit.Cm(0.6000000238418579R))
         Me.RelayUnlockTime.StyleName = "Data"
-        Me.RelayUnlockTime.Value = "=Fields.AccessibilityRelayUnlockTime"
+        Me.RelayUnlockTime.Value = "=Fields.RelayUnlockTime"
         '
         'DoorHeldOpen
         '
@@ -156,7 +156,7 @@ Partial Class SiteDoors
         Me.ExtendedEntry.Name = "ExtendedEntry"
         Me.ExtendedEntry.Size = New Telerik.Reporting.Drawing.SizeU(Telerik.Reporting.Drawing.Unit.Cm(11.5R), Telerik.Reporting.Drawing.Unit.Cm(0.6000000238418579R))
         Me.ExtendedEntry.StyleName = "Data"
-        Me.ExtendedEntry.Value = "=Fields.RelayUnlockTime"
+        Me.ExtendedEntry.Value = "=Fields.AccessibilityRelayUnlockTime"
         '
         'AlarmHeldOpenHeader
         '
