@@ -55,6 +55,10 @@ Public Class SiteHolidaySetup
 
   End Sub
 
+  Private Sub SiteHolidaySetup_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+    RemoveHandler LocalizationExtension.CurrentCultureChanged, AddressOf CultureChanged
+  End Sub
+
   Private Sub UpdatePermissionBindings()
 
     ' Update the listbox header button
@@ -349,7 +353,7 @@ Public Class SiteHolidaySetup
 
         ' Get the detailed errors
         If Validation.GetErrors(HolidayDateSettings).Count > 0 Then
-          validationSummaries.Add(DirectCast(HolidayDateSettings.DataContext, Holiday).Name + ": " + Validation.GetErrors(HolidayDateSettings)(0).ErrorContent)
+          validationSummaries.Add(DirectCast(HolidayDateSettings.DataContext, SiteHoliday).Name + ": " + Validation.GetErrors(HolidayDateSettings)(0).ErrorContent)
         End If
 
         ' Track all the errors found so far.
