@@ -39,7 +39,18 @@ Partial Public Class SiteInformation
 
     End Sub
 
+    Private Sub SiteInformation_Unloaded(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles Me.Unloaded
+
+        ' Stop listening to the shared site collection while the page is not shown.
+        RemoveHandler CType(CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites, HelperClasses.MTObservableCollection(Of Site)).CollectionChanged, AddressOf SitesCollectionChanged
+
+    End Sub
+
     Private Sub SiteInformation_Loaded(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+
+        ' Listen to the shared site collection again, attached once only.
+        RemoveHandler CType(CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites, HelperClasses.MTObservableCollection(Of Site)).CollectionChanged, AddressOf SitesCollectionChanged
+        AddHandler CType(CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Sites, HelperClasses.MTObservableCollection(Of Site)).CollectionChanged, AddressOf SitesCollectionChanged
 
         ' Check if the Site has been deleted
         If CheckSiteDeleted() Then
@@ -680,7 +691,7 @@ Partial Public Class SiteInformation
     ''' </summary>
     Private Sub initializeSelectedUsers()
         'Unregister the Selection Changed event to prevent irregular highlights
-        If Me.UserGridView.Visibility = System.Windows.Visibility.Visible Then RemoveHandler Me.UserGridView.SelectionChanged, AddressOf UserGridView_SelectionChanged
+        RemoveHandler Me.UserGridView.SelectionChanged, AddressOf UserGridView_SelectionChanged
 
         'Bind appropriate grid for user's credentials
         Dim currentViewModel As SiteViewModel = TryCast(Me.DataContext, SiteViewModel)
@@ -997,7 +1008,7 @@ Partial Public Class SiteInformation
                             ' The imported file is copied into its own folder under the site
                             ' name plus a timestamp, overwriting any existing copy with that
                             ' name.
-                            Dim copyFileName As String = $"{importFolderName}\{siteName}BESTOfflineSeries {Now.ToString("yyyy-MM-dd hhmm")}.vdb5"
+                            Dim copyFileName As String = $"{importFolderName}\{siteName}BESTOfflineSeries {Now.ToString("yyyy-MM-dd HHmm")}.vdb5"
                             Try
                                 IO.File.Copy(importFilePathName, copyFileName, True)
                                 ' History is deleted only after the copy succeeds. If copying
