@@ -81,7 +81,7 @@ Public Class SiteScheduleFPI
         '
         'ReportHeader
         '
-        FormattingRule1.Filters.Add(New Telerik.Reporting.Filter("Fields.DoorName", Telerik.Reporting.FilterOperator.NotEqual, ""))
+        FormattingRule1.Filters.Add(New Telerik.Reporting.Filter("=IsNull(Fields.DoorName, '')", Telerik.Reporting.FilterOperator.NotEqual, ""))
         FormattingRule1.Style.Visible = True
         Me.ReportHeader.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {FormattingRule1})
         Me.ReportHeader.Height = Telerik.Reporting.Drawing.Unit.Cm(2.0999999046325684R)
