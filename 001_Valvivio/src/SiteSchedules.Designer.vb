@@ -235,7 +235,7 @@ Partial Class SiteSchedules
         'H2Header
         '
         Me.H2Header.CanGrow = True
-        FormattingRule4.Filters.Add(New Telerik.Reporting.Filter("Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
+        FormattingRule4.Filters.Add(New Telerik.Reporting.Filter("=Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
         FormattingRule4.Style.Visible = False
         Me.H2Header.ConditionalFormatting.AddRange(New FormattingRule() {FormattingRule4})
         Me.H2Header.Location = New PointU(Unit.Cm(15.5R), Unit.Cm(1.55R))
@@ -249,7 +249,7 @@ Partial Class SiteSchedules
         'H3Header
         '
         Me.H3Header.CanGrow = True
-        FormattingRule5.Filters.Add(New Telerik.Reporting.Filter("Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
+        FormattingRule5.Filters.Add(New Telerik.Reporting.Filter("=Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
         FormattingRule5.Style.Visible = False
         Me.H3Header.ConditionalFormatting.AddRange(New FormattingRule() {FormattingRule5})
         Me.H3Header.Location = New PointU(Unit.Cm(17.0R), Unit.Cm(1.55R))
@@ -299,7 +299,7 @@ Partial Class SiteSchedules
         'H2End
         '
         Me.H2End.CanGrow = True
-        FormattingRule6.Filters.Add(New Telerik.Reporting.Filter("Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
+        FormattingRule6.Filters.Add(New Telerik.Reporting.Filter("=Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
         FormattingRule6.Style.Visible = False
         Me.H2End.ConditionalFormatting.AddRange(New FormattingRule() {FormattingRule6})
         Me.H2End.Location = New PointU(Unit.Cm(15.5R), Unit.Cm(0.6R))
@@ -312,7 +312,7 @@ Partial Class SiteSchedules
         'H2Start
         '
         Me.H2Start.CanGrow = True
-        FormattingRule7.Filters.Add(New Telerik.Reporting.Filter("Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
+        FormattingRule7.Filters.Add(New Telerik.Reporting.Filter("=Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
         FormattingRule7.Style.Visible = False
         Me.H2Start.ConditionalFormatting.AddRange(New FormattingRule() {FormattingRule7})
         Me.H2Start.Location = New PointU(Unit.Cm(15.5R), Unit.Cm(0R))
@@ -325,7 +325,7 @@ Partial Class SiteSchedules
         'H1End
         '
         Me.H1End.CanGrow = True
-        FormattingRule8.Filters.Add(New Telerik.Reporting.Filter("Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
+        FormattingRule8.Filters.Add(New Telerik.Reporting.Filter("=Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
         FormattingRule8.Style.Visible = False
         Me.H1End.ConditionalFormatting.AddRange(New FormattingRule() {FormattingRule8})
         Me.H1End.Location = New PointU(Unit.Cm(14.0R), Unit.Cm(0.6R))
@@ -338,7 +338,7 @@ Partial Class SiteSchedules
         'H1Start
         '
         Me.H1Start.CanGrow = True
-        FormattingRule9.Filters.Add(New Telerik.Reporting.Filter("Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
+        FormattingRule9.Filters.Add(New Telerik.Reporting.Filter("=Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
         FormattingRule9.Style.Visible = False
         Me.H1Start.ConditionalFormatting.AddRange(New FormattingRule() {FormattingRule9})
         Me.H1Start.Location = New PointU(Unit.Cm(14.0R), Unit.Cm(0R))
@@ -371,7 +371,7 @@ Partial Class SiteSchedules
         'H3End
         '
         Me.H3End.CanGrow = True
-        FormattingRule10.Filters.Add(New Telerik.Reporting.Filter("Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
+        FormattingRule10.Filters.Add(New Telerik.Reporting.Filter("=Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
         FormattingRule10.Style.Visible = False
         Me.H3End.ConditionalFormatting.AddRange(New FormattingRule() {FormattingRule10})
         Me.H3End.Location = New PointU(Unit.Cm(17.0R), Unit.Cm(0.6R))
@@ -384,7 +384,7 @@ Partial Class SiteSchedules
         'H3Start
         '
         Me.H3Start.CanGrow = True
-        FormattingRule11.Filters.Add(New Telerik.Reporting.Filter("Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
+        FormattingRule11.Filters.Add(New Telerik.Reporting.Filter("=Fields.Type", Telerik.Reporting.FilterOperator.NotEqual, "0"))
         FormattingRule11.Style.Visible = False
         Me.H3Start.ConditionalFormatting.AddRange(New FormattingRule() {FormattingRule11})
         Me.H3Start.Location = New PointU(Unit.Cm(17.0R), Unit.Cm(0R))
