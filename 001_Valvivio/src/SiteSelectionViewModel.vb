@@ -256,9 +256,9 @@ Friend Class SiteSelectionViewModel
         Dim selectedCount As Integer = _siteOptions.Where(Function(sLI) sLI.IsSelected).Count
         Dim filteredCount As Integer = _siteOptions.Where(Function(sLI) SiteNameFilter(sLI)).Count
 
-        ' True only when every option, hidden or not, is selected. An empty list also counts as
+        ' True only when every option that passes the filter is selected. An empty list also counts as
         ' all selected.
-        If selectedCount = _siteOptions.Count Then
+        If selectedCount = filteredCount Then
             _selectAll = True
         Else
             _selectAll = False
