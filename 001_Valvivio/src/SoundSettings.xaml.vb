@@ -44,12 +44,23 @@ Partial Public Class SoundSettings
     End Sub
 
     Private Sub SoundSettings_DataContextChanged(ByVal sender As Object, ByVal e As DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
+        RemoveHandler Valvivio.Sound.SoundStopped, AddressOf SoundStopped
+        RemoveHandler Valvivio.Sound.SoundStarted, AddressOf SoundStopped
         If Me.DataContext IsNot Nothing AndAlso Me.DataContext.GetType Is GetType(Valvivio.Sound) Then
             ' These events are reached through the Sound type, not an instance, so this control
             ' reacts to any sound starting or stopping.
             AddHandler Valvivio.Sound.SoundStopped, AddressOf SoundStopped
             AddHandler Valvivio.Sound.SoundStarted, AddressOf SoundStopped
         End If
+    End Sub
+
+    Private Sub SoundSettings_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Me.Loaded
+        SoundSettings_DataContextChanged(Me, New DependencyPropertyChangedEventArgs())
+    End Sub
+
+    Private Sub SoundSettings_Unloaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Me.Unloaded
+        RemoveHandler Valvivio.Sound.SoundStopped, AddressOf SoundStopped
+        RemoveHandler Valvivio.Sound.SoundStarted, AddressOf SoundStopped
     End Sub
 
     Private Sub SoundStopped()
