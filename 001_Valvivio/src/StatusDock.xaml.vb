@@ -250,8 +250,6 @@ Public Class StatusDock
                 ' does not loop.
                 ParentWindow.WindowState = WindowState.Normal
             End If
-            System.Runtime.InteropServices.Marshal.Release(hwnd)
-            System.Runtime.InteropServices.Marshal.Release(hmonitor)
         End If
     End Sub
 
