@@ -382,8 +382,8 @@ Public Class TemplateItem
         Me.OptFieldID = field.ID
         Me.ContentType = field.GetType.Name
 
-        Me.Foreground = CType(CType(initialData, ContentControl).Foreground, SolidColorBrush).Color
-        Me.Background = CType(CType(initialData, ContentControl).Background, SolidColorBrush).Color
+        Me.Foreground = If(CType(CType(initialData, ContentControl).Foreground, SolidColorBrush)?.Color, Me.Foreground)
+        Me.Background = If(CType(CType(initialData, ContentControl).Background, SolidColorBrush)?.Color, Me.Background)
 
         Me.FontSize = CType(initialData, ContentControl).FontSize
 
