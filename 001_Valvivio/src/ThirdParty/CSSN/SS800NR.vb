@@ -167,7 +167,7 @@ Namespace ThirdParty.CSSN
             Get
                 Dim Contact As String = Nothing
                 CBizScan.GetBizData(2, 0, Contact, "")
-                Return Globalization.CultureInfo.CurrentCulture.TextInfo.ToTitleCase(Contact.ToLower())
+                Return Contact
             End Get
         End Property
 
@@ -175,7 +175,7 @@ Namespace ThirdParty.CSSN
             Get
                 Dim Contact As String = Nothing
                 CBizScan.GetBizData(3, 0, Contact, "")
-                Return Globalization.CultureInfo.CurrentCulture.TextInfo.ToTitleCase(Contact.ToLower())
+                Return Contact
             End Get
         End Property
 
