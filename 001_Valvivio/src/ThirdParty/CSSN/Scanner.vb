@@ -166,10 +166,11 @@ Namespace ThirdParty.CSSN
             ' + Extract face image.
             Result = IdData.GetFaceImage(m_ScanPath, m_FacePath, StateID)
 
-            ' On failure _scannedPhoto is not cleared, so ScannedPhoto keeps whatever an earlier
-            ' scan left (Nothing on the first scan).
+            ' On failure _scannedPhoto is cleared, so ScannedPhoto returns Nothing for this card.
             If Result = ID_ERR_NONE Then
                 _scannedPhoto = GetImage(m_FacePath)
+            Else
+                _scannedPhoto = Nothing
             End If
             ' - Extract face image.
 
