@@ -25,6 +25,9 @@ Friend Class TimePeriodDayFormatter
         Dim myDate As DateTime
         ' A failed parse leaves myDate at DateTime.MinValue, and its weekday is then used.
         DateTime.TryParse(value, myDate)
+        ' A bare day name, as produced by Convert, is matched against the current culture's names.
+        Dim dayIndex As Integer = Array.IndexOf(Globalization.CultureInfo.CurrentCulture.DateTimeFormat.DayNames, value)
+        If dayIndex >= 0 Then myDate = DateTime.MinValue.AddDays((dayIndex - DateTime.MinValue.DayOfWeek + 7) Mod 7)
         Dim diff As Integer = 0
         Dim DayOfMonth As Date = DateAndTime.Today
         ' Maps the weekday into the current Sunday-to-Saturday week, since DayOfWeek counts
