@@ -285,7 +285,7 @@ Class TimePicker
             ' delete single character
             If (position > 0 AndAlso length = 0) Then
                 ' Backspace steps left and zeroes that digit, leaving the caret on it.
-                position = position - 1
+                position = provider.FindEditPositionFrom(position - 1, False)
                 If (provider.Replace("0"c, position)) Then
 
                     RefreshText(provider, position)
@@ -297,9 +297,7 @@ Class TimePicker
             If (length <> 0) Then
                 For i = position To end1
                     If (provider.Replace("0"c, i)) Then
-                        If (position > 0) Then
-                            position = position - 1
-                        End If
+
                     End If
                 Next
 
