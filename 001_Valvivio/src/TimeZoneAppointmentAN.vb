@@ -235,9 +235,9 @@ Friend Class TimeZoneAppointment
         Get
             Dim defaultEndTime As New DateTime(1000, 1, 1)
             If (_endDay = defaultEndTime) And (Me.End.Date <> defaultEndTime.Date) Then
-                _endTime = Me.End
+                _endDay = Me.End
             End If
-            Return _endTime
+            Return _endDay
         End Get
         Set(dt As DateTime)
             Dim et As DateTime = dt.Date
@@ -351,6 +351,14 @@ Friend Class TimeZoneAppointment
     End Sub
 
     Private Sub BasePropertyChanged(sender As Object, e As PropertyChangedEventArgs)
+        If e.PropertyName = "Start" Then
+            _startTime = Me.Start
+            _startDay = Me.Start
+        ElseIf e.PropertyName = "End" Then
+            _endTime = Me.End
+            _endDay = Me.End
+        End If
+
         If Not FreezeTimes Then
             If _timePeriod IsNot Nothing Then
                 If e.PropertyName = "Start" Then
