@@ -12,11 +12,10 @@ Class TimeZoneAppointmentDragAndDropManager
     Public Overrides Sub Resize(state As DragDropState)
         Try
             Dim apt As TimeZoneAppointment = Nothing
-            ' These are exact type matches, so subclasses fall through. apt then stays Nothing and
-            ' the resize changes nothing.
-            If state.Appointment.GetType Is GetType(Telerik.Windows.Controls.ScheduleView.Occurrence) Then
+            ' Any other type leaves apt as Nothing, and the resize changes nothing.
+            If TypeOf state.Appointment Is Telerik.Windows.Controls.ScheduleView.Occurrence Then
                 apt = CType(CType(state.Appointment, Telerik.Windows.Controls.ScheduleView.Occurrence).Appointment, TimeZoneAppointment)
-            ElseIf state.Appointment.GetType Is GetType(Telerik.Windows.Controls.ScheduleView.Appointment) Then
+            ElseIf TypeOf state.Appointment Is TimeZoneAppointment Then
                 apt = CType(state.Appointment, TimeZoneAppointment)
             End If
             If apt IsNot Nothing Then
