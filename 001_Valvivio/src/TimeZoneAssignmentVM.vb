@@ -250,6 +250,12 @@ Friend Class TimeZoneAssignmentVM
                     _floors = Me.Floors
                 End If
             End If
+            If _ePlexDoorTZAssignments IsNot Nothing Then
+                If _ePlexDoorTZAssignments.Count > 0 Then
+                    _ePlexDoorTZAssignments.Clear()
+                    _ePlexDoorTZAssignments = Me.EPlexDoorTZAssignments
+                End If
+            End If
             ' These raises make bindings re-read each getter. That is what fills a collection that
             ' was still empty under the old site.
             Me.RaisePropertyChangedEvent(Me, SitePropertyChanged)
@@ -259,6 +265,8 @@ Friend Class TimeZoneAssignmentVM
             Me.RaisePropertyChangedEvent(Me, ReaderTZAssignmentsPropertyChanged)
             Me.RaisePropertyChangedEvent(Me, IOCBInputTZAssignmentsPropertyChanged)
             Me.RaisePropertyChangedEvent(Me, IOCBOutputTZAssignmentsPropertyChanged)
+            Me.RaisePropertyChangedEvent(Me, New System.ComponentModel.PropertyChangedEventArgs("EPlexDoorTZAssignments"))
+            Me.RaisePropertyChangedEvent(Me, New System.ComponentModel.PropertyChangedEventArgs("Floors"))
         End Set
     End Property
 
