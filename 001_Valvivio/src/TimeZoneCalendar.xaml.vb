@@ -14,6 +14,7 @@ Partial Public Class TimeZoneCalendar
 
     Private stylesDictionary As New ResourceDictionary
     Private copiedAppointments As New List(Of TimeZoneAppointment)
+    Private vmPropertyChangedHandler As System.ComponentModel.PropertyChangedEventHandler = AddressOf TimeZoneVMPropertyChanged
 
 #Region "Properties"
     ''' <summary>
@@ -80,10 +81,15 @@ Partial Public Class TimeZoneCalendar
         ' Every time the data context changes, we need to clear all selected appointments
         Me.ClearAllSelections()
 
+        Dim oldVm As TimeZoneViewModel = TryCast(e.OldValue, TimeZoneViewModel)
+        If oldVm IsNot Nothing Then
+            RemoveHandler oldVm.PropertyChanged, vmPropertyChangedHandler
+        End If
+
         If TypeOf Me.DataContext Is TimeZoneViewModel Then
             Dim vm As TimeZoneViewModel = TryCast(Me.DataContext, TimeZoneViewModel)
             If vm IsNot Nothing Then
-                AddHandler vm.PropertyChanged, AddressOf TimeZoneVMPropertyChanged
+                AddHandler vm.PropertyChanged, vmPropertyChangedHandler
             End If
 
         ElseIf TypeOf Me.DataContext Is TimeZone Then
@@ -475,9 +481,9 @@ Partial Public Class TimeZoneCalendar
                 ' and then completely create a new OCCURRENCE and appointment on the fly
 
                 Dim occ As TimeZoneAppointment = CType(sv.EditedOccurrence.Appointment, TimeZoneAppointment)
-                Dim vm As HolidayAppointmentViewModel = TryCast(Me.DataContext, HolidayAppointmentViewModel)
-                Dim tz As TimeZone = vm.TimeZoneSettingsBySite.TimeZone
+                Dim vm As HolidayAppointmentViewModel = TryCast(sv.DataContext, HolidayAppointmentViewModel)
                 If vm IsNot Nothing Then
+                    Dim tz As TimeZone = vm.TimeZoneSettingsBySite.TimeZone
 
                     Dim trueStart As TimeSpan = occ.Start.TimeOfDay.Add(New TimeSpan(CInt(occ.Start.DayOfWeek), 0, 0, 0))
                     Dim trueEnd As TimeSpan = occ.End.TimeOfDay.Add(New TimeSpan(CInt(occ.End.DayOfWeek), 0, 0, 0))
@@ -717,6 +723,7 @@ Partial Public Class TimeZoneCalendar
             If sSlot IsNot Nothing Then
 
                 Dim vm As TimeZoneViewModel = TryCast(Me.DataContext, TimeZoneViewModel)
+                If vm Is Nothing Then vm = TryCast(Me.TZDetails.DataContext, TimeZoneViewModel)
                 Dim startDay As DayOfWeek = sSlot.Start.DayOfWeek
                 Dim endDay As DayOfWeek = sSlot.End.DayOfWeek
 
@@ -797,6 +804,7 @@ Partial Public Class TimeZoneCalendar
         If copiedAppointments.Count > 0 And sSlot IsNot Nothing Then
 
             Dim vm As TimeZoneViewModel = TryCast(Me.DataContext, TimeZoneViewModel)
+            If vm Is Nothing Then vm = TryCast(Me.TZDetails.DataContext, TimeZoneViewModel)
 
             ' For pasting, we need to find the difference between where we have copied and the Selected Slot of where we are pasting
             ' In other words, find the difference in timespan between where the selected slot starts, versus the copied item starts
@@ -830,14 +838,14 @@ Partial Public Class TimeZoneCalendar
                     Dim startDayDifference As Integer = CInt(apptToPaste.StartDay.DayOfWeek) + selectedPeriodDifference.Days
 
                     ' Validate dif
-                    Do While startDayDifference > 7
+                    Do While startDayDifference >= 7
                         startDayDifference -= 7
                     Loop
 
                     Dim endDayDifference As Integer = CInt(apptToPaste.EndDay.DayOfWeek) + selectedPeriodDifference.Days
 
                     ' Validate dif
-                    Do While endDayDifference > 7
+                    Do While endDayDifference >= 7
                         endDayDifference -= 7
                     Loop
 
@@ -913,10 +921,10 @@ Partial Public Class TimeZoneCalendar
                         ' Now, for all elems in the copiedAppointments collection, we add a new timeperiod to the newPeriods collection
                         For Each copiedAppt As TimeZoneAppointment In Me.copiedAppointments
 
-                            ' This is the day of the month of the end minus that of the start. For
+                            ' This is the number of days from the start date to the end date. For
                             ' example, 22:00 on the 5th to 02:00 on the 6th gives 1, and the end
                             ' is placed one day after the holiday day.
-                            Dim dayDifference As Integer = copiedAppt.End.Day - copiedAppt.Start.Day
+                            Dim dayDifference As Integer = (copiedAppt.End.Date - copiedAppt.Start.Date).Days
 
                             Dim tempStartTime As TimeSpan = New TimeSpan(CInt(holidayDayOfWeek), copiedAppt.StartTime.Hour, copiedAppt.StartTime.Minute, copiedAppt.StartTime.Second)
 
@@ -995,6 +1003,7 @@ Partial Public Class TimeZoneCalendar
             Dim newPeriods As New List(Of TimePeriod)
             If isWeekDayAppointment Then
                 Dim vm As TimeZoneViewModel = TryCast(Me.DataContext, TimeZoneViewModel)
+                If vm Is Nothing Then vm = TryCast(Me.TZDetails.DataContext, TimeZoneViewModel)
 
                 For Each appt As TimeZoneAppointment In copiedAppointments
 
@@ -1010,10 +1019,9 @@ Partial Public Class TimeZoneCalendar
 
                         ' The start day is the day we copy to, the end day keeps the length of the copied appointment
                         Dim startDay As DayOfWeek = x
-                        ' endDay can go past Saturday. For example, Saturday (6) with a one-day
-                        ' block gives 7, and the period's end day becomes 7, which is not a named
-                        ' DayOfWeek.
-                        Dim endDay As Integer = CInt(x) + dayDifference
+                        ' endDay wraps past Saturday. For example, Saturday (6) with a one-day
+                        ' block gives Sunday (0).
+                        Dim endDay As Integer = (CInt(x) + dayDifference) Mod 7
 
                         Dim tempStartTime As New TimeSpan(startDay, appt.StartTime.Hour, appt.StartTime.Minute, appt.StartTime.Second)
                         Dim tempEndTime As New TimeSpan(endDay, appt.EndTime.Hour, appt.EndTime.Minute, appt.EndTime.Second)
@@ -1035,9 +1043,10 @@ Partial Public Class TimeZoneCalendar
                                 ' Each weekly block is projected onto holiday numbers 0, 1 and 2
                                 ' with the same hours and minutes, seconds dropped, so overlaps
                                 ' with the three holiday schedules raise the same single prompt.
-                                Dim tempHolidaySunday As New TimePeriod(DayOfWeek.Sunday, New TimeSpan(tp.StartTime.Hours, tp.StartTime.Minutes, 0), New TimeSpan(tp.EndTime.Hours, tp.EndTime.Minutes, 0), tp.EndDay)
-                                Dim tempHolidayMonday As New TimePeriod(DayOfWeek.Monday, New TimeSpan(tp.StartTime.Hours, tp.StartTime.Minutes, 0), New TimeSpan(tp.EndTime.Hours, tp.EndTime.Minutes, 0), tp.EndDay)
-                                Dim tempHolidayTuesday As New TimePeriod(DayOfWeek.Tuesday, New TimeSpan(tp.StartTime.Hours, tp.StartTime.Minutes, 0), New TimeSpan(tp.EndTime.Hours, tp.EndTime.Minutes, 0), tp.EndDay)
+                                Dim holidaySpanDays As Integer = (CInt(tp.EndDay) - CInt(tp.Day) + 7) Mod 7
+                                Dim tempHolidaySunday As New TimePeriod(DayOfWeek.Sunday, New TimeSpan(tp.StartTime.Hours, tp.StartTime.Minutes, 0), New TimeSpan(tp.EndTime.Hours, tp.EndTime.Minutes, 0), CType((CInt(DayOfWeek.Sunday) + holidaySpanDays) Mod 7, DayOfWeek))
+                                Dim tempHolidayMonday As New TimePeriod(DayOfWeek.Monday, New TimeSpan(tp.StartTime.Hours, tp.StartTime.Minutes, 0), New TimeSpan(tp.EndTime.Hours, tp.EndTime.Minutes, 0), CType((CInt(DayOfWeek.Monday) + holidaySpanDays) Mod 7, DayOfWeek))
+                                Dim tempHolidayTuesday As New TimePeriod(DayOfWeek.Tuesday, New TimeSpan(tp.StartTime.Hours, tp.StartTime.Minutes, 0), New TimeSpan(tp.EndTime.Hours, tp.EndTime.Minutes, 0), CType((CInt(DayOfWeek.Tuesday) + holidaySpanDays) Mod 7, DayOfWeek))
 
 
                                 If vm.TimeZone.CheckTimePeriodOverlap(tempHolidaySunday, CInt(DayOfWeek.Sunday)) <> 0 Then
@@ -1071,11 +1080,11 @@ Partial Public Class TimeZoneCalendar
 
                                 End If
                             Else
-                                ' The same two limits are applied here, measured against the start
-                                ' day plus 7.
-                                If CInt(tp.EndDay - (tp.Day + 7)) > 1 Then
+                                ' The same two limits are applied here, with the end day
+                                ' counted in the next week (end day plus 7).
+                                If CInt((tp.EndDay + 7) - tp.Day) > 1 Then
                                     badlyCrosses = True
-                                ElseIf CInt(tp.EndDay - (tp.Day + 7)) > 0 Then
+                                ElseIf CInt((tp.EndDay + 7) - tp.Day) > 0 Then
 
                                     Dim fStart As New TimeSpan(tp.StartTime.Hours, tp.StartTime.Minutes, 0)
                                     Dim fEnd As New TimeSpan(tp.EndTime.Hours, tp.EndTime.Minutes, 0)
@@ -1132,7 +1141,7 @@ Partial Public Class TimeZoneCalendar
 
                 For Each copiedAppt As TimeZoneAppointment In Me.copiedAppointments
 
-                    Dim dayDifference As Integer = copiedAppt.End.Day - copiedAppt.Start.Day
+                    Dim dayDifference As Integer = (copiedAppt.End.Date - copiedAppt.Start.Date).Days
 
                     Dim tempStartTime As TimeSpan = New TimeSpan(CInt(holidayDayOfWeek), copiedAppt.StartTime.Hour, copiedAppt.StartTime.Minute, copiedAppt.StartTime.Second)
 
@@ -1154,9 +1163,14 @@ Partial Public Class TimeZoneCalendar
 
                 'For user friendliness, parse thru the entire newPeriods
                 For Each tz In newPeriods
-                    ' There is no Try here, so a ValidationException from a holiday add leaves
-                    ' this method and reaches the click handler.
-                    avm.TimeZoneSettingsBySite.TimeZone.AddHolidayTimePeriod(tz, avm.HolidayNumber)
+                    ' A ValidationException from a holiday add is shown, and adding stops there.
+                    Try
+                        avm.TimeZoneSettingsBySite.TimeZone.AddHolidayTimePeriod(tz, avm.HolidayNumber)
+                    Catch vex As ValidationException
+                        MessageBox.Show(vex.Message, messageTitle, MessageBoxButton.OK, MessageBoxImage.Error)
+                        hasCancelled = True
+                        Exit For
+                    End Try
                 Next
 
 
