@@ -220,9 +220,9 @@ Public Class TimeZoneDefaultOffSetup
         If (Me.DataContext IsNot Nothing) AndAlso TypeOf (Me.DataContext) Is TimeZone Then
             Dim zone As TimeZone = Me.DataContext
             If Not (zone Is Nothing) Then
-                ' The days part is the holiday type itself, 1 to 3. For example, type 2 at 18:00
-                ' gives 2.18:00:00.
-                Dim endTime As New TimeSpan(holidayType, Me.endTimeSelector.Value.Value.Hour, Me.endTimeSelector.Value.Value.Minute, 0)
+                ' The days part is the holiday type minus one, 0 to 2. For example, type 2 at 18:00
+                ' gives 1.18:00:00.
+                Dim endTime As New TimeSpan(holidayType - 1, Me.endTimeSelector.Value.Value.Hour, Me.endTimeSelector.Value.Value.Minute, 0)
                 zone.AddDefaultHolidayOffTime(holidayType, endTime)
             End If
         End If
