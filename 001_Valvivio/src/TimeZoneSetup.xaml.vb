@@ -609,7 +609,7 @@ Public Class TimeZoneSetup
                             Exit For
                         Catch ex As ValvivioConcurrencyException
                             MessageBox.Show(String.Format(LocalizationExtension.GetResource("ScheduleHasBeenChanged", Nothing).ToString()), LocalizationExtension.GetResource("ConcurrencyExceptionTitle", Nothing).ToString(), MessageBoxButton.OK, MessageBoxImage.Error)
-                            CType(_tzvm.TimeZoneSettingsBySite.Parent, Site).TimeZones.Refresh(False)
+                            CurrentSite.TimeZones.Refresh(False)
                             Exit For
                         Catch ex As Exception
                             Dim ErrorMessage As String = LocalizationExtension.GetResource("SaveError", Nothing).ToString()
@@ -670,6 +670,7 @@ Public Class TimeZoneSetup
         DataContext = New SiteViewModel(site)
         SitesListing.SelectedItem = site
         If Not DataContext Is Nothing AndAlso TypeOf DataContext Is SiteViewModel AndAlso Not DirectCast(DataContext, SiteViewModel).Site Is Nothing AndAlso Not DirectCast(DataContext, SiteViewModel).Site.TimeZones Is Nothing Then
+            RemoveHandler DirectCast(DataContext, SiteViewModel).Site.TimeZones.CollectionChanged, AddressOf TimeZonesCollectionChanged
             AddHandler DirectCast(DataContext, SiteViewModel).Site.TimeZones.CollectionChanged, AddressOf TimeZonesCollectionChanged 'keeps track of changes - if a TZ gets deleted while we're editing it, we need to close the TZ, since it is inactive
         End If
         _previousTabIndex = 0
