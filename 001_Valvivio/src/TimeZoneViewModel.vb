@@ -131,11 +131,15 @@ Friend Class TimeZoneViewModel
                         removedHolidayAppointments.Add(New List(Of TimeZoneAppointment))
                         For Each tza In Me.HolidayAppointments(i).Appointments
                             Dim pParam As TimeZoneAppointment = tza
-                            Dim tp = _timeZone.HolidayTimePeriods(i).Find(Function(x) x.Equals(pParam))
+                            Dim tp = _timeZone.HolidayTimePeriods(i).Find(Function(x) x.Equals(pParam.TimePeriod))
                             If tp Is Nothing Then
                                 removedHolidayAppointments(i).Add(tza)
                             End If
                         Next
+                    Next
+                    For k As Integer = Me.HolidayAppointments.Count To _timeZone.HolidayTimePeriods.Count - 1
+                        Me.HolidayAppointments.Add(New HolidayAppointmentViewModel(k, New ObservableCollection(Of TimeZoneAppointment), _timeZoneSettingsBySite))
+                        removedHolidayAppointments.Add(New List(Of TimeZoneAppointment))
                     Next
                     ' This loop and the one below index HolidayAppointments and
                     ' removedHolidayAppointments by the HolidayTimePeriods count, so all three
@@ -154,7 +158,7 @@ Friend Class TimeZoneViewModel
                     'This should add any newly created time periods.
                     For t As Integer = 0 To _timeZone.HolidayTimePeriods.Count - 1
                         For Each tp As TimePeriod In _timeZone.HolidayTimePeriods(t)
-                            Dim tza As TimeZoneAppointment = Me.HolidayAppointments(t).Appointments.FirstOrDefault(Function(x) x.Equals(tp))
+                            Dim tza As TimeZoneAppointment = Me.HolidayAppointments(t).Appointments.FirstOrDefault(Function(x) x.TimePeriod IsNot Nothing AndAlso x.TimePeriod.Equals(tp))
                             If tza Is Nothing Then
                                 Me.HolidayAppointments(t).Appointments.Add(New TimeZoneAppointment(tp, _timeZone, True))
                             Else
@@ -266,10 +270,10 @@ Friend Class TimeZoneViewModel
                 RemoveHandler CType(_timeZone, UniqueBase).PropertyChanged, AddressOf SynchronizeTimePeriodsAndAppointments
             End If
             _timeZone = value
+            Me.HolidayAppointments.Clear()
+            Me.Appointments.Clear()
             If _timeZone IsNot Nothing Then
                 ID = _timeZone.ID
-                Me.HolidayAppointments.Clear()
-                Me.Appointments.Clear()
                 For Each tp As TimePeriod In _timeZone.TimeZoneTimePeriods
                     Appointments.Add(New TimeZoneAppointment(tp, _timeZone))
                 Next
@@ -350,7 +354,7 @@ Friend Class TimeZoneViewModel
                         ' no original values.
                         Case "TimeZoneTimePeriods"
                             'We must remove TimeZoneTimePeriods first, before we restore previous state
-                            If p.OriginalValues Is Nothing Then
+                            If originalValues Is Nothing Then
                                 effectedTimeZone.TimeZoneTimePeriods.Clear()
                             Else
                             End If
