@@ -20,6 +20,7 @@ Public Class TotalPeopleByHourReportPage
     Private CurrentReport As TotalPeopleByHourReport
 
     Private UpdatingReaders As Boolean
+    Private RevertingSite As Boolean
     Private ReportReaders As New ObservableCollection(Of Reader)
 
     Private Sub TotalPeopleByHourReportPage_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
@@ -37,8 +38,16 @@ Public Class TotalPeopleByHourReportPage
     Private Sub SiteComboBox_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles SiteComboBox.SelectionChanged
         If SiteComboBox.SelectedItem Is Nothing Then Return
 
+        If RevertingSite Then Return
+
         'When a new site is selected, display the report and populate the readers grivdview for that site.
-        ConfirmExit()
+        If Not ConfirmExit() Then
+            'Stay on the site whose report is still shown.
+            RevertingSite = True
+            If e.RemovedItems.Count > 0 Then SiteComboBox.SelectedItem = e.RemovedItems(0)
+            RevertingSite = False
+            Return
+        End If
         PopulateReaderGridView()
     End Sub
     Private Sub PopulateReaderGridView()
@@ -226,7 +235,7 @@ Public Class TotalPeopleByHourReportPage
         If CurrentReport Is Nothing Then Return
 
         'Refresh and rebind report readers.
-        CurrentReport.Refresh(True, False)
+        CurrentReport.Refresh(False, False)
         PopulateReaderGridView()
     End Sub
 #End Region
