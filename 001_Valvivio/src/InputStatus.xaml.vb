@@ -40,6 +40,10 @@ Public Class InputStatus
 
         UpdatePermissionBindings()
         oldStatus = DirectCast(DataContext, Input).Status
+        ' Subscribes again after an unload; removing first keeps a single subscription.
+        RemoveHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.Input).PropertyChanged, AddressOf DefaultImageHasChanged
+        AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.Input).PropertyChanged, AddressOf DefaultImageHasChanged
+        DefaultImageHasChanged(Me, Nothing)
 
     End Sub
 
@@ -73,6 +77,7 @@ Public Class InputStatus
     Private Sub InputStatus_Unloaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Unloaded
 
         RemoveHandler DirectCast(DataContext, Input).PropertyChanged, AddressOf PropertyHasChanged
+        RemoveHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.Input).PropertyChanged, AddressOf DefaultImageHasChanged
 
     End Sub
 
