@@ -15,7 +15,7 @@ Partial Public Class TransactionReportPage
     Inherits System.Windows.Controls.Page
 
 #Region "Member Variables"
-
+    Private ReadOnly WaitTimerLock As New Object
 #End Region
 
 
@@ -67,6 +67,7 @@ Partial Public Class TransactionReportPage
         ' The timer debounces the search. Each criteria change restarts a 400 ms countdown, and
         ' AutoReset False makes it fire once. Typing three letters 100 ms apart gives one search
         ' about 400 ms after the last letter.
+        SyncLock WaitTimerLock
         If WaitTimer Is Nothing Then
             WaitTimer = New System.Timers.Timer(400)
             AddHandler WaitTimer.Elapsed, AddressOf WaitTimerElapsed
@@ -80,6 +81,7 @@ Partial Public Class TransactionReportPage
             WaitTimer.Stop()
             WaitTimer.Start()
         End If
+        End SyncLock
     End Sub
     ''' <summary>
     ''' This runs on a thread-pool thread because the timer has no synchronizing object. The search
@@ -87,6 +89,7 @@ Partial Public Class TransactionReportPage
     ''' directly.
     ''' </summary>
     Private Sub WaitTimerElapsed(sender As Object, e As ElapsedEventArgs)
+        SyncLock WaitTimerLock
         If WaitTimer Is Nothing Then Return
         WaitTimer.Stop()
         ' The timer is torn down and cleared after every firing. The next filter change then
@@ -95,6 +98,7 @@ Partial Public Class TransactionReportPage
         WaitTimer.Close()
         WaitTimer.Dispose()
         WaitTimer = Nothing
+        End SyncLock
 
         ' A timer already running when manual mode was chosen still ends here without searching.
         If ManualSearch Then Return ' only auto search if the system is not set for manual searches. 
