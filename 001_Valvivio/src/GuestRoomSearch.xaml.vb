@@ -136,6 +136,7 @@ Public Class GuestRoomSearch
       '  When one of the filters is changed, then delay the application of that filter
       '  in case other filter changes are coming.  Otherwise, we will try to update the Results for each
       '  filter change and the user will be distracted by a flickering view.
+      SyncLock waitTimerLock
       If waitTimer Is Nothing Then
         ' AutoReset is False, so the timer fires once, 400 ms after it is enabled.
         waitTimer = New Timers.Timer(400)
@@ -150,6 +151,7 @@ Public Class GuestRoomSearch
         waitTimer.Stop()
         waitTimer.Start()
       End If
+      End SyncLock
     End If
   End Sub
 
@@ -160,17 +162,21 @@ Public Class GuestRoomSearch
   Private Sub WaitTimerElapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
     ' The timer is thrown away here, so the next filter change builds a fresh one through the
     ' Nothing check above.
+    SyncLock waitTimerLock
+    If waitTimer Is Nothing Then Return
     waitTimer.Stop()
     RemoveHandler waitTimer.Elapsed, AddressOf WaitTimerElapsed
     waitTimer.Close()
     waitTimer.Dispose()
     waitTimer = Nothing
+    End SyncLock
     ' System.Timers.Timer raises Elapsed on a thread-pool thread, so the refresh, which touches
     ' the ListBox and resources, must be marshalled to the UI thread.
     Dispatcher.BeginInvoke(Sub() RefreshFilter())
   End Sub
 
   Protected WithEvents waitTimer As Timers.Timer
+  Private ReadOnly waitTimerLock As New Object
 
   ''' <summary>
   ''' Takes the selected item from the SortDirection list box and sort the grid
