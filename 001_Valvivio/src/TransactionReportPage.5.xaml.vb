@@ -41,6 +41,7 @@ Partial Public Class TransactionReportPage
             RemoveHandler Searching.PropertyChanged, AddressOf FilterPropertyChanged
             SearchButton.Visibility = Visibility.Visible
         Else
+            RemoveHandler Searching.PropertyChanged, AddressOf FilterPropertyChanged
             AddHandler Searching.PropertyChanged, AddressOf FilterPropertyChanged
             SearchButton.Visibility = Visibility.Collapsed
         End If
