@@ -161,7 +161,12 @@ Partial Public Class DoorAccessSummaryReport
                         ' The range starts N days before today at FromTime and ends today at
                         ' ToTime. For example, N = 7 on the 10th gives the 3rd at FromTime to the
                         ' 10th at ToTime.
-                        Dim dateresults As DateTime = Now.AddDays(-CInt(Me.DayPicker.Text))
+                        Dim days As Integer
+                        If Not Integer.TryParse(Me.DayPicker.Text, days) OrElse days > (Now - DateTime.MinValue).TotalDays Then
+                            Windows.MessageBox.Show(GetResource("PleaseEnterNumberOfDays"), Me.Title, MessageBoxButton.OK, MessageBoxImage.Error)
+                            Exit Sub
+                        End If
+                        Dim dateresults As DateTime = Now.AddDays(-days)
                         reportFromDate = New DateTime(dateresults.Year, dateresults.Month, dateresults.Day, FromTime.SelectedTime.Value.Hours, FromTime.SelectedTime.Value.Minutes, FromTime.SelectedTime.Value.Seconds)
                         reportToDate = New DateTime(DateTime.Now.Year, DateTime.Now.Month, DateTime.Now.Day, ToTime.SelectedTime.Value.Hours, ToTime.SelectedTime.Value.Minutes, ToTime.SelectedTime.Value.Seconds)
                     End If
