@@ -336,10 +336,11 @@ Partial Public Class TransactionReportPage
                 If FromDateTime IsNot Nothing Then
                     ' An empty box sets both dates to today. "7" sets From to seven days ago and
                     ' To to now.
+                    Dim days As Integer
                     If String.IsNullOrWhiteSpace(DayPicker.Text) Then
                         FromDateTime.SelectedDate = Now
-                    Else
-                        FromDateTime.SelectedDate = Now.AddDays(-CInt(DayPicker.Text))
+                    ElseIf Integer.TryParse(DayPicker.Text, days) AndAlso days <= (Now - DateTime.MinValue).TotalDays Then
+                        FromDateTime.SelectedDate = Now.AddDays(-days)
                     End If
                     If ToDateTime IsNot Nothing Then
                         ToDateTime.SelectedDate = Now
