@@ -212,6 +212,7 @@ Partial Public Class FloorStatusContent
     Private Sub UnlockUntil_SelectionChanged(ByVal sender As Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs)
 
         Dim dtPicker As RadDateTimePicker = e.OriginalSource
+        If Not dtPicker.SelectedValue.HasValue Then Return
         dtPicker.DateTimeText = dtPicker.SelectedValue.Value
         ' This is the time TimedUnlock uses when the command carries no parameter.
         unlockUntilValue = dtPicker.SelectedValue.Value
