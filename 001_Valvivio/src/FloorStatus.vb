@@ -56,6 +56,7 @@ Public Class FloorStatus : Inherits AuroraTogglableDeviceStatus
         Dim s As RadDateTimePicker = DirectCast(e.OriginalSource, RadDateTimePicker)
         ' Writing the value back into the text keeps it in step with the selection, which
         ' LostFocus parses again.
+        If Not s.SelectedValue.HasValue Then Return
         s.DateTimeText = s.SelectedValue.Value
         unlockUntilValue = s.SelectedValue.Value
     End Sub
