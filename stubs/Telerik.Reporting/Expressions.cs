@@ -1,6 +1,6 @@
 // Stand-in for Telerik Reporting's expression engine (Telerik.Reporting.Expressions): user
 // functions marked with FunctionAttribute, and a plain evaluator for the expressions that report
-// items hold ("= Fields.X", "=Parameters.X.Value", literals, "&"/"+" joins, function calls).
+// items hold ("= Fields.X", "=Parameters.X.Value", literals, "&"/"+" joins, arithmetic with Mod, function calls).
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -142,6 +142,7 @@ namespace Telerik.Reporting.Expressions
                 {
                     if (Eat("*")) v = Values.Num(v) * Values.Num(Unary());
                     else if (Eat("/")) v = Values.Num(v) / Values.Num(Unary());
+                    else if (Eat("Mod")) v = Values.Num(v) % Values.Num(Unary());
                     else return v;
                 }
             }
