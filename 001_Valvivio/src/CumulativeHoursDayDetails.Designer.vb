@@ -73,8 +73,8 @@ Partial Class CumulativeHoursDayDetails
         '
         'CumulativeHoursDayDetails
         '
-        Me.Filters.Add(New Telerik.Reporting.Filter("PersonID", Telerik.Reporting.FilterOperator.Equal, "=Parameters.PersonID.Value"))
-        Me.Filters.Add(New Telerik.Reporting.Filter("CurrentDate", Telerik.Reporting.FilterOperator.Equal, "=Parameters.CurrentDate.Value"))
+        Me.Filters.Add(New Telerik.Reporting.Filter("=Fields.PersonID", Telerik.Reporting.FilterOperator.Equal, "=Parameters.PersonID.Value"))
+        Me.Filters.Add(New Telerik.Reporting.Filter("=Fields.CurrentDate", Telerik.Reporting.FilterOperator.Equal, "=Parameters.CurrentDate.Value"))
         group5.GroupFooter = Me.GroupFooter
         group5.GroupHeader = Me.GroupHeader
         group5.Name = "labelsGroup"
