@@ -94,7 +94,7 @@ Partial Class CumulativeHoursDays
         '
         'CumulativeHoursDays
         '
-        Me.Filters.Add(New Telerik.Reporting.Filter("PersonID", Telerik.Reporting.FilterOperator.Equal, "=Parameters.PersonID.Value"))
+        Me.Filters.Add(New Telerik.Reporting.Filter("=Fields.PersonID", Telerik.Reporting.FilterOperator.Equal, "=Parameters.PersonID.Value"))
         group4.GroupFooter = Me.GroupFooter
         group4.GroupHeader = Me.GroupHeader
         group4.Name = "labelsGroup"
