@@ -38,7 +38,7 @@ Partial Class CumulativeHoursTotals
         '
         'CumulativeHoursTotals
         '
-        Me.Filters.Add(New Telerik.Reporting.Filter("PersonID", Telerik.Reporting.FilterOperator.Equal, "=Parameters.PersonID.Value"))
+        Me.Filters.Add(New Telerik.Reporting.Filter("=Fields.PersonID", Telerik.Reporting.FilterOperator.Equal, "=Parameters.PersonID.Value"))
         Me.Items.AddRange(New Telerik.Reporting.ReportItemBase() {Me.Detail})
         Me.Name = "CumulativeHoursTotals"
         Me.PageSettings.Landscape = False
