@@ -368,7 +368,7 @@ Partial Class PersonInformation
         'CredentialValid
         '
         Me.CredentialValid.CanGrow = True
-        FormattingRule2.Filters.Add(New Telerik.Reporting.Filter("Fields.IsTemporary", Telerik.Reporting.FilterOperator.Equal, "False"))
+        FormattingRule2.Filters.Add(New Telerik.Reporting.Filter("=Fields.IsTemporary", Telerik.Reporting.FilterOperator.Equal, "=False"))
         FormattingRule2.Style.Visible = False
         Me.CredentialValid.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {FormattingRule2})
         Me.CredentialValid.Name = "CredentialValid"
@@ -382,7 +382,7 @@ Partial Class PersonInformation
         'CredentialLimited
         '
         Me.CredentialLimited.CanGrow = True
-        FormattingRule3.Filters.Add(New Telerik.Reporting.Filter("Fields.IsTemporary", Telerik.Reporting.FilterOperator.Equal, "False"))
+        FormattingRule3.Filters.Add(New Telerik.Reporting.Filter("=Fields.IsTemporary", Telerik.Reporting.FilterOperator.Equal, "=False"))
         FormattingRule3.Style.Visible = False
         Me.CredentialLimited.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {FormattingRule3})
         Me.CredentialLimited.Name = "CredentialLimited"
