@@ -280,7 +280,7 @@ Public Class SiteBestDoors
         '
         'GuestOperationsPanel
         '
-        FormattingRule5.Filters.Add(New Telerik.Reporting.Filter("Fields.EnableGuestOperation", Telerik.Reporting.FilterOperator.Equal, "=False"))
+        FormattingRule5.Filters.Add(New Telerik.Reporting.Filter("=Fields.EnableGuestOperation", Telerik.Reporting.FilterOperator.Equal, "=False"))
         FormattingRule5.Style.Visible = False
         Me.GuestOperationsPanel.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {FormattingRule5})
         Me.GuestOperationsPanel.Items.AddRange(New Telerik.Reporting.ReportItemBase() {Me.HasGuestOperations, Me.LookAheadRange, Me.GuestCardRange, Me.LookAheadOffset, Me.LookAheadRangeHeader, Me.GuestCardRangeHeader, Me.LookAheadOffsetHeader, Me.GuestCardNumberStartHeader, Me.GuestCardNumberStart, Me.EnableUseLimit, Me.EnableLookAhead, Me.EnableActivationDate, Me.EnableDeactivationDate, Me.IsCommonDoor})
