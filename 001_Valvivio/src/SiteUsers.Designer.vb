@@ -146,7 +146,7 @@ Partial Class SiteUsers
         'Active
         '
         Me.Active.CanGrow = True
-        formattingrule1.Filters.Add(New Telerik.Reporting.Filter("Fields.IsActive", Telerik.Reporting.FilterOperator.Equal, "False"))
+        formattingrule1.Filters.Add(New Telerik.Reporting.Filter("=Fields.IsActive", Telerik.Reporting.FilterOperator.Equal, "=False"))
         formattingrule1.Style.Color = System.Drawing.Color.FromArgb(CType(CType(249, Byte), Integer), CType(CType(1, Byte), Integer), CType(CType(1, Byte), Integer))
         Me.Active.ConditionalFormatting.AddRange(New Telerik.Reporting.Drawing.FormattingRule() {formattingrule1})
         Me.Active.Location = New Telerik.Reporting.Drawing.PointU(Telerik.Reporting.Drawing.Unit.Cm(17), Telerik.Reporting.Drawing.Unit.Cm(0))
