@@ -21,6 +21,7 @@ Public Class AreaStatus
         ' At least one default image of type Area_Zone_Partition must exist; First throws
         ' otherwise.
         AddHandler ApplicationSettings.DefaultDeviceImages.Where(Function(x) x.Type = Enums.DeviceType.IntrusionArea).First.PropertyChanged, AddressOf DefaultImageHasChanged
+        FollowDefaultImage(Enums.DeviceType.IntrusionArea)
 
     End Sub
 
@@ -33,10 +34,6 @@ Public Class AreaStatus
         ' DataContext must be an IntrusionArea by Loaded; this sets the baseline for the first
         ' comparison.
         oldStatus = CType(Me.DataContext, IntrusionArea).Status
-        ' Re-attach the default image handler after a previous unload; removing first keeps a single subscription.
-        RemoveHandler ApplicationSettings.DefaultDeviceImages.Where(Function(x) x.Type = Enums.DeviceType.IntrusionArea).First.PropertyChanged, AddressOf DefaultImageHasChanged
-        AddHandler ApplicationSettings.DefaultDeviceImages.Where(Function(x) x.Type = Enums.DeviceType.IntrusionArea).First.PropertyChanged, AddressOf DefaultImageHasChanged
-        DefaultImageHasChanged(Me, Nothing)
     End Sub
 
     ''' <summary>
@@ -65,7 +62,6 @@ Public Class AreaStatus
     Private Sub AreaStatus_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
         ' unhook the device status change event...
         RemoveHandler CType(Me.DataContext, UniqueBase).PropertyChanged, AddressOf PropertyHasChanged
-        RemoveHandler ApplicationSettings.DefaultDeviceImages.Where(Function(x) x.Type = Enums.DeviceType.IntrusionArea).First.PropertyChanged, AddressOf DefaultImageHasChanged
     End Sub
 
     Private Sub Arm(sender As Object, e As RoutedEventArgs)

@@ -15,6 +15,7 @@ Public MustInherit Class AuroraDeviceStatus
     Private _deviceImage As System.Windows.Controls.Image
     Private _angle As Double
     Private _refreshTimer As DispatcherTimer
+    Private _defaultImage As DefaultDeviceImage
     Protected WithEvents clickTimer As Timers.Timer
     Protected MustOverride Sub PropertyHasChanged(sender As Object, e As PropertyChangedEventArgs)
     Public Shared ReadOnly RefreshTimerEnabledProperty As DependencyProperty = _
@@ -26,6 +27,12 @@ Public MustInherit Class AuroraDeviceStatus
             RefreshTimerEnabled = True
             RefreshTimer.Start()
         End If
+        ' The shared default image is followed again, and a change made while unloaded is shown.
+        If _defaultImage IsNot Nothing Then
+            RemoveHandler _defaultImage.PropertyChanged, AddressOf DefaultImageHasChanged
+            AddHandler _defaultImage.PropertyChanged, AddressOf DefaultImageHasChanged
+            If DataContext IsNot Nothing Then DefaultImageHasChanged(Me, Nothing)
+        End If
     End Sub
 
     ''' <summary>
@@ -34,6 +41,15 @@ Public MustInherit Class AuroraDeviceStatus
     Private Sub AuroraTogglableDeviceStatus_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
         RefreshTimer.Stop()
         RefreshTimerEnabled = False
+        If _defaultImage IsNot Nothing Then RemoveHandler _defaultImage.PropertyChanged, AddressOf DefaultImageHasChanged
+    End Sub
+
+    ''' <summary>
+    ''' The shared default image of the given type that this tile follows while it is loaded, so an
+    ''' unloaded tile is not kept alive by it.
+    ''' </summary>
+    Protected Sub FollowDefaultImage(deviceType As Enums.DeviceType)
+        _defaultImage = ApplicationSettings.DefaultDeviceImages.FirstOrDefault(Function(x) x.Type = deviceType)
     End Sub
 
 

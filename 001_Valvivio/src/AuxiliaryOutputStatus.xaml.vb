@@ -21,6 +21,7 @@ Partial Public Class AuxiliaryOutputStatus
     ' construction fails.
     AddHandler (From x In ApplicationSettings.DefaultDeviceImages
                 Where x.Type = DeviceType.AuxiliaryOutput).First.PropertyChanged, AddressOf Me.DefaultImageHasChanged
+    FollowDefaultImage(DeviceType.AuxiliaryOutput)
   End Sub
 #End Region
 
@@ -50,13 +51,6 @@ Partial Public Class AuxiliaryOutputStatus
 
   Private Sub AuxiliaryOutputStatus_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
     Me.UpdatePermissionBindings()
-
-    ' Subscribes again after an unload; removing first keeps a single subscription.
-    RemoveHandler (From x In ApplicationSettings.DefaultDeviceImages
-                   Where x.Type = DeviceType.AuxiliaryOutput).First.PropertyChanged, AddressOf Me.DefaultImageHasChanged
-    AddHandler (From x In ApplicationSettings.DefaultDeviceImages
-                Where x.Type = DeviceType.AuxiliaryOutput).First.PropertyChanged, AddressOf Me.DefaultImageHasChanged
-    Me.DefaultImageHasChanged(Me, Nothing)
 
     ' Seeding the baseline keeps an alarm already present at load from sounding on the first
     ' Status notification.
@@ -89,8 +83,6 @@ Partial Public Class AuxiliaryOutputStatus
 
   Private Sub AuxiliaryOutputStatus_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
     RemoveHandler CType(Me.DataContext, UniqueBase).PropertyChanged, New PropertyChangedEventHandler(AddressOf Me.PropertyHasChanged)
-    RemoveHandler (From x In ApplicationSettings.DefaultDeviceImages
-                   Where x.Type = DeviceType.AuxiliaryOutput).First.PropertyChanged, AddressOf Me.DefaultImageHasChanged
   End Sub
 
 End Class

@@ -47,6 +47,7 @@ Public Class DoorStatus
         ' First throws if no default image of type Door exists, which stops construction.
         Dim doorDefaultImage = ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.Door)
         AddHandler doorDefaultImage.PropertyChanged, New System.ComponentModel.PropertyChangedEventHandler(AddressOf DefaultImageHasChanged)
+        FollowDefaultImage(DeviceType.Door)
 
     End Sub
 
@@ -57,13 +58,6 @@ Public Class DoorStatus
 
     Private Sub DoorStatus_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         UpdatePermissionBindings()
-        ' The handler on the shared default image is taken off at unload, so it is attached
-        ' again here; removing first keeps a single subscription. The image is read again for a
-        ' change made while the tile was unloaded.
-        Dim doorDefaultImage = ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.Door)
-        RemoveHandler doorDefaultImage.PropertyChanged, New System.ComponentModel.PropertyChangedEventHandler(AddressOf DefaultImageHasChanged)
-        AddHandler doorDefaultImage.PropertyChanged, New System.ComponentModel.PropertyChangedEventHandler(AddressOf DefaultImageHasChanged)
-        DefaultImageHasChanged(Me, Nothing)
         ' Taking the baseline at load keeps the first notification from sounding for the state
         ' the door already had. DataContext must already be a Door here.
         oldArmedStatus = CType(DataContext, Door).ArmedStatus
@@ -210,8 +204,6 @@ Public Class DoorStatus
         ' A new delegate to the same method on this instance matches the one that was added,
         ' so this removes it. DataContext must still be a Door here.
         RemoveHandler CType(DataContext, Door).PropertyChanged, New System.ComponentModel.PropertyChangedEventHandler(AddressOf PropertyHasChanged)
-        Dim doorDefaultImage = ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.Door)
-        RemoveHandler doorDefaultImage.PropertyChanged, New System.ComponentModel.PropertyChangedEventHandler(AddressOf DefaultImageHasChanged)
     End Sub
 
 End Class

@@ -36,6 +36,7 @@ Partial Public Class EPlexDoorStatus
 
         'Bind the default image to property changed
         AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(defaultImage As DefaultDeviceImage) defaultImage.Type = DeviceType.EplexDoor).PropertyChanged, AddressOf DefaultImageHasChanged
+        FollowDefaultImage(DeviceType.EplexDoor)
 
     End Sub
 
@@ -47,11 +48,6 @@ Partial Public Class EPlexDoorStatus
     Private Sub EPlexDoorStatus_Loaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles MyBase.Loaded
         'set permissions
         UpdatePermissionBindings()
-
-        'Rebind the default image when the tile is loaded again after an unload, and show a change made meanwhile
-        RemoveHandler ApplicationSettings.DefaultDeviceImages.First(Function(defaultImage As DefaultDeviceImage) defaultImage.Type = DeviceType.EplexDoor).PropertyChanged, AddressOf DefaultImageHasChanged
-        AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(defaultImage As DefaultDeviceImage) defaultImage.Type = DeviceType.EplexDoor).PropertyChanged, AddressOf DefaultImageHasChanged
-        DefaultImageHasChanged(Me, Nothing)
 
         ' Records the starting values so the first change event compares against the door's state
         ' at load. Without this, a change from an unset value would play a sound. DataContext must
@@ -243,8 +239,6 @@ Partial Public Class EPlexDoorStatus
 
 #Region "Unload"
     Private Sub EPlexDoorStatus_Unloaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles MyBase.Unloaded
-        ' Detaches the tile from the shared default image; Loaded attaches it again.
-        RemoveHandler ApplicationSettings.DefaultDeviceImages.First(Function(defaultImage As DefaultDeviceImage) defaultImage.Type = DeviceType.EplexDoor).PropertyChanged, AddressOf DefaultImageHasChanged
         ' Detaches PropertyHasChanged from the door, so changes to the door no longer reach this
         ' tile or play its sounds after unload.
         RemoveHandler CType(DataContext, EPlexDoor).PropertyChanged, AddressOf Me.PropertyHasChanged

@@ -10,16 +10,8 @@ Partial Public Class GatewayStatus
         Initialize(RootElement, DeviceImage)
 
         Dim defaultImage = ApplicationSettings.DefaultDeviceImages.FirstOrDefault(Function(x) x.Type = Enums.DeviceType.Gateway)
-        If defaultImage IsNot Nothing Then
-            AddHandler defaultImage.PropertyChanged, AddressOf DefaultImageHasChanged
-            ' Released while unloaded and taken again when loaded, so a dropped tile is not kept.
-            AddHandler Unloaded, Sub(s, e) RemoveHandler defaultImage.PropertyChanged, AddressOf DefaultImageHasChanged
-            AddHandler Loaded, Sub(s, e)
-                                   RemoveHandler defaultImage.PropertyChanged, AddressOf DefaultImageHasChanged
-                                   AddHandler defaultImage.PropertyChanged, AddressOf DefaultImageHasChanged
-                                   DefaultImageHasChanged(Me, Nothing)
-                               End Sub
-        End If
+        If defaultImage IsNot Nothing Then AddHandler defaultImage.PropertyChanged, AddressOf DefaultImageHasChanged
+        FollowDefaultImage(Enums.DeviceType.Gateway)
     End Sub
 
     Protected Overrides Sub PropertyHasChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)

@@ -17,6 +17,7 @@ Public Class IOCBInputStatus
         Initialize(RootElement, DeviceImage)
 
         AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.IOCB).PropertyChanged, AddressOf DefaultImageHasChanged
+        FollowDefaultImage(DeviceType.IOCB)
 
     End Sub
 
@@ -40,10 +41,6 @@ Public Class IOCBInputStatus
     Private Sub IOCBInputStatus_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
         UpdatePermissionBindings()
         oldStatus = DirectCast(DataContext, IOCB).Status
-        ' Subscribes again after an unload; removing first keeps a single subscription.
-        RemoveHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.IOCB).PropertyChanged, AddressOf DefaultImageHasChanged
-        AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.IOCB).PropertyChanged, AddressOf DefaultImageHasChanged
-        DefaultImageHasChanged(Me, Nothing)
     End Sub
 
     Private Sub UpdatePermissionBindings()
@@ -77,7 +74,6 @@ Public Class IOCBInputStatus
     Private Sub IOCBInputStatus_Unloaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Unloaded
 
         RemoveHandler DirectCast(DataContext, IOCB).PropertyChanged, AddressOf PropertyHasChanged
-        RemoveHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.IOCB).PropertyChanged, AddressOf DefaultImageHasChanged
 
     End Sub
 

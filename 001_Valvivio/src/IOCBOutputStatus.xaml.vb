@@ -24,6 +24,7 @@ Partial Public Class IOCBOutputStatus
 
         ' whenever this item's image preference changes, change it
         AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.IOCBOutput).PropertyChanged, AddressOf DefaultImageHasChanged
+        FollowDefaultImage(Enums.DeviceType.IOCBOutput)
     End Sub
 
     Private Sub IOCBOutputStatus_IsVisibleChanged(sender As Object, e As System.Windows.DependencyPropertyChangedEventArgs) Handles Me.IsVisibleChanged
@@ -32,9 +33,6 @@ Partial Public Class IOCBOutputStatus
     End Sub
 
     Private Sub IOCBOutputStatus_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
-        RemoveHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.IOCBOutput).PropertyChanged, AddressOf DefaultImageHasChanged
-        AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.IOCBOutput).PropertyChanged, AddressOf DefaultImageHasChanged
-        DefaultImageHasChanged(Me, Nothing)
         UpdatePermissionBindings()
         ' Seeded at load, so a device already in alarm when the tile appears does not play the
         ' sound until it leaves alarm and enters it again.
@@ -103,7 +101,6 @@ Partial Public Class IOCBOutputStatus
     Private Sub IOCBOutputStatus_Unloaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles Me.Unloaded
         ' DataContext must still be an IOCB when the tile unloads.
         RemoveHandler CType(DataContext, IOCB).PropertyChanged, AddressOf PropertyHasChanged
-        RemoveHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.IOCBOutput).PropertyChanged, AddressOf DefaultImageHasChanged
     End Sub
 
 End Class

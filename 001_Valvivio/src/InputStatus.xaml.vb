@@ -16,6 +16,7 @@ Public Class InputStatus
         Initialize(RootElement, DeviceImage)
 
         AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.Input).PropertyChanged, AddressOf DefaultImageHasChanged
+        FollowDefaultImage(DeviceType.Input)
 
     End Sub
 
@@ -40,10 +41,6 @@ Public Class InputStatus
 
         UpdatePermissionBindings()
         oldStatus = DirectCast(DataContext, Input).Status
-        ' Subscribes again after an unload; removing first keeps a single subscription.
-        RemoveHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.Input).PropertyChanged, AddressOf DefaultImageHasChanged
-        AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.Input).PropertyChanged, AddressOf DefaultImageHasChanged
-        DefaultImageHasChanged(Me, Nothing)
 
     End Sub
 
@@ -77,7 +74,6 @@ Public Class InputStatus
     Private Sub InputStatus_Unloaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Unloaded
 
         RemoveHandler DirectCast(DataContext, Input).PropertyChanged, AddressOf PropertyHasChanged
-        RemoveHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.Input).PropertyChanged, AddressOf DefaultImageHasChanged
 
     End Sub
 

@@ -9,20 +9,10 @@ Partial Public Class PanelStatus : Inherits AuroraDeviceStatus
         ' before a panel tile is built; its later PropertyChanged events reach
         ' DefaultImageHasChanged.
         AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.Panel).PropertyChanged, AddressOf DefaultImageHasChanged
+        FollowDefaultImage(Enums.DeviceType.Panel)
 
     End Sub
 #End Region
-
-    Private Sub PanelStatus_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
-        ' Subscribes again after an unload; removing first keeps a single subscription.
-        RemoveHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.Panel).PropertyChanged, AddressOf DefaultImageHasChanged
-        AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.Panel).PropertyChanged, AddressOf DefaultImageHasChanged
-        DefaultImageHasChanged(Me, Nothing)
-    End Sub
-
-    Private Sub PanelStatus_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
-        RemoveHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.Panel).PropertyChanged, AddressOf DefaultImageHasChanged
-    End Sub
 
 #Region "View Properties"
 

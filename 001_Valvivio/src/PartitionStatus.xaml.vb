@@ -15,6 +15,7 @@ Partial Public Class PartitionStatus
         ' First throws if the settings hold no default image of type IntrusionPartition. The tile
         ' cannot be built without one.
         AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.IntrusionPartition).PropertyChanged, AddressOf DefaultImageHasChanged
+        FollowDefaultImage(DeviceType.IntrusionPartition)
     End Sub
     Private Sub PartitionStatus_IsVisibleChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles Me.IsVisibleChanged
         ' The refresh timer runs only while the tile is visible.
@@ -26,9 +27,6 @@ Partial Public Class PartitionStatus
         ' sounds only if the value differs from what was already shown. DataContext must already
         ' be an IntrusionPartition here, or DirectCast throws.
         Me.oldStatus = DirectCast(Me.DataContext, IntrusionPartition).Status
-        RemoveHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.IntrusionPartition).PropertyChanged, AddressOf DefaultImageHasChanged
-        AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.IntrusionPartition).PropertyChanged, AddressOf DefaultImageHasChanged
-        DefaultImageHasChanged(Me, Nothing)
     End Sub
 
 
@@ -67,7 +65,6 @@ Partial Public Class PartitionStatus
 
     Private Sub PartitionStatus_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
         RemoveHandler DirectCast(Me.DataContext, IntrusionPartition).PropertyChanged, AddressOf PropertyHasChanged
-        RemoveHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = DeviceType.IntrusionPartition).PropertyChanged, AddressOf DefaultImageHasChanged
     End Sub
 
     Private Sub Arm(sender As Object, e As RoutedEventArgs)

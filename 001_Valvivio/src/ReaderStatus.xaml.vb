@@ -13,6 +13,7 @@ Partial Public Class ReaderStatus
         ' First throws if ApplicationSettings holds no default image of type Reader, so
         ' construction fails without one.
         AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.Reader).PropertyChanged, AddressOf DefaultImageHasChanged
+        FollowDefaultImage(Enums.DeviceType.Reader)
 
     End Sub
 
@@ -37,15 +38,5 @@ Partial Public Class ReaderStatus
     Private Sub ReaderStatus_IsVisibleChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles Me.IsVisibleChanged
         ' The refresh timer runs only while the tile is visible.
         RefreshTimerEnabled = IsVisible
-    End Sub
-
-    Private Sub ReaderStatus_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
-        RemoveHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.Reader).PropertyChanged, AddressOf DefaultImageHasChanged
-        AddHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.Reader).PropertyChanged, AddressOf DefaultImageHasChanged
-        DefaultImageHasChanged(Me, Nothing)
-    End Sub
-
-    Private Sub ReaderStatus_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
-        RemoveHandler ApplicationSettings.DefaultDeviceImages.First(Function(x) x.Type = Enums.DeviceType.Reader).PropertyChanged, AddressOf DefaultImageHasChanged
     End Sub
 End Class

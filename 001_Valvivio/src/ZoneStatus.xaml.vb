@@ -37,14 +37,9 @@ Public Class ZoneStatus : Inherits AuroraTogglableDeviceStatus
     Private Sub ZoneStatus_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
         ' Seeding here means a zone already in alarm when loaded does not sound.
         oldStatus = CType(DataContext, IntrusionZone).Status
-        ' Subscribes again after an unload; removing first keeps a single subscription.
-        RemoveHandler (From Img In ApplicationSettings.DefaultDeviceImages Where Img.Type = Valvivio.Enums.DeviceType.IntrusionZone Select Img).First.PropertyChanged, AddressOf DefaultImageHasChanged
-        AddHandler (From Img In ApplicationSettings.DefaultDeviceImages Where Img.Type = Valvivio.Enums.DeviceType.IntrusionZone Select Img).First.PropertyChanged, AddressOf DefaultImageHasChanged
-        DefaultImageHasChanged(Me, Nothing)
     End Sub
     Private Sub ZoneStatus_Unloaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Unloaded
         RemoveHandler CType(DataContext, IntrusionZone).PropertyChanged, AddressOf PropertyHasChanged
-        RemoveHandler (From Img In ApplicationSettings.DefaultDeviceImages Where Img.Type = Valvivio.Enums.DeviceType.IntrusionZone Select Img).First.PropertyChanged, AddressOf DefaultImageHasChanged
     End Sub
 
     Public Sub New()
@@ -56,6 +51,7 @@ Public Class ZoneStatus : Inherits AuroraTogglableDeviceStatus
         Initialize(RootElement, DeviceImage)
         ' First throws if no default image has the alarm type.
         AddHandler (From Img In ApplicationSettings.DefaultDeviceImages Where Img.Type = Valvivio.Enums.DeviceType.IntrusionZone Select Img).First.PropertyChanged, AddressOf DefaultImageHasChanged
+        FollowDefaultImage(Valvivio.Enums.DeviceType.IntrusionZone)
 
     End Sub
 
