@@ -32,7 +32,7 @@ Public Class TransactionName
             If deviceEnum IsNot Nothing Then result = CustomTransactionName.CustomNameExists(CType(deviceEnum, DeviceType), transactionEnumItem.TheEnum)
 
             If String.IsNullOrEmpty(result) Then
-                ' With no names loaded, the result stays empty and the item shows no text.
+                ' With no names loaded, the item shows its display name.
                 If ApplicationSettings.CustomTransactionNames IsNot Nothing Then
                     For i As Integer = 0 To ApplicationSettings.CustomTransactionNames.Count - 1
                         ' Compares by ToString, so a saved name for the same transaction under any
@@ -48,6 +48,8 @@ Public Class TransactionName
                     Else
                         result = transactionEnumItem.Name
                     End If
+                Else
+                    result = transactionEnumItem.Name
                 End If
             Else
                 result = String.Empty
