@@ -45,11 +45,12 @@ Friend Class TransactionSettingsViewModel
     End Property
 
     ''' <summary>
-    ''' Stays Nothing until _transactions is first read, because that getter fills it as a side
+    ''' Reads _transactions first, because that getter fills it as a side
     ''' effect.
     ''' </summary>
     Public ReadOnly Property TransactionTypes As List(Of DeviceTransactionEnumListItem)
         Get
+            Dim built = _transactions
             Return _transactionTypes
         End Get
     End Property
