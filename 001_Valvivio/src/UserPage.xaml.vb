@@ -151,7 +151,7 @@ Partial Public Class UserPage
             End If
         Else
             Dim aLayer As AdornerLayer = AdornerLayer.GetAdornerLayer(ReenterPassword)
-            If aLayer.GetAdorners(ReenterPassword) Is Nothing Then
+            If aLayer.GetAdorners(password) Is Nothing Then
                 aLayer.Add(New InvalidAdorner(Me.password))
                 Dim tt As New ToolTip
                 tt.Content = ResourceTools.GetResource("PasswordDoesNotMatch")
@@ -180,7 +180,7 @@ Partial Public Class UserPage
                 For i = 0 To System.Linq.Enumerable.Count(ar1) - 1
                     highLayer.Remove(ar1(i))
                 Next i
-                ReenterPassword.ToolTip = Nothing
+                password.ToolTip = Nothing
             End If
         Else
             Dim aLayer As AdornerLayer = AdornerLayer.GetAdornerLayer(ReenterPassword)
@@ -279,7 +279,7 @@ Partial Public Class UserPage
                         reEnterLayer = Nothing
                         If badInputs.Count > 0 Then
                             Dim reEnterpasswordRequired As String = String.Format("{0}: {1}", ResourceTools.GetResource("Password"), ResourceTools.GetResource("ReenterPasswordRequired"))
-                            For Each item As String In badInputs
+                            For Each item As String In New List(Of String)(badInputs)
                                 If item.ToString = reEnterpasswordRequired Then
                                     badInputs.Remove(item)
                                 End If
@@ -1645,9 +1645,10 @@ Partial Public Class UserPage
     End Sub
 
     Private Sub CloneButton_Click(sender As Object, e As RoutedEventArgs) Handles CloneButton.Click
+        Dim source As ValvivioPrincipal = CType(Me.DataContext, ValvivioPrincipal)
         If Not ConfirmExit() Then Return
         Try
-            Dim clone As ValvivioPrincipal = DirectCast(CType(Thread.CurrentPrincipal, ValvivioPrincipal).Principals.Create(CType(Me.DataContext, ValvivioPrincipal)), ValvivioPrincipal)
+            Dim clone As ValvivioPrincipal = DirectCast(CType(Thread.CurrentPrincipal, ValvivioPrincipal).Principals.Create(source), ValvivioPrincipal)
             Me.DataContext = clone
             UpdatePermissionBindings()
         Catch sEx As Security.SecurityException
