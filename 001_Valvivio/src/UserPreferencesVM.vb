@@ -381,7 +381,7 @@ Friend Class UserPreferencesVM
                 Dim cultureNameParts = uiCulture.ToString.Split("-")
                 If cultureNameParts.Length > 0 Then
                     Dim languageOnlyCulture As CultureInfo = New CultureInfo(cultureNameParts(0))
-                    If SupportedCultures.Contains(languageOnlyCulture) Then defaultCulture = languageOnlyCulture
+                    If SupportedCultures.Any(Function(x) Object.Equals(x.Culture, languageOnlyCulture)) Then defaultCulture = languageOnlyCulture
                 End If
                 If AssociatedUser IsNot Nothing Then
                     AssociatedUser.Preferences.PreferredCulture = defaultCulture
@@ -658,8 +658,10 @@ Friend Class UserPreferencesVM
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("CurrentCulture"))
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("UseAdvancedSearch"))
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("CorporateID"))
-        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("CredentialTemplateOptions"))
-        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("VisitTemplateOptions"))
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("FrontCredentialTemplateOptions"))
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("BackCredentialTemplateOptions"))
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("FrontVisitTemplateOptions"))
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("BackVisitTemplateOptions"))
 
     End Sub
 
