@@ -104,9 +104,9 @@ Partial Public Class UserSearch
 
     Catch secEx As SecurityException
       If selectedUser IsNot Nothing Then
-        MessageBox.Show(String.Format(CStr(ResourceTools.LocalizationExtension.GetResource("NoPermissionToDelete")), caption), caption, MessageBoxButton.OK, MessageBoxImage.Error)
-      Else
         MessageBox.Show(String.Format(CStr(ResourceTools.LocalizationExtension.GetResource("NoPermissionToDelete")), selectedUser.Name), caption, MessageBoxButton.OK, MessageBoxImage.Error)
+      Else
+        MessageBox.Show(String.Format(CStr(ResourceTools.LocalizationExtension.GetResource("NoPermissionToDelete")), caption), caption, MessageBoxButton.OK, MessageBoxImage.Error)
       End If
 
       ' restore, e.g. if a required empty property was deleted
