@@ -815,7 +815,7 @@ Class UserWorkingSitesVM
 			_forcedWorkingSitesView.SortDescriptions.Clear()
 			_forcedWorkingSitesView.SortDescriptions.Add(New System.ComponentModel.SortDescription(Me.SortOn, If(Me._sortIsAsc, System.ComponentModel.ListSortDirection.Ascending, System.ComponentModel.ListSortDirection.Descending)))
 			Me._forcedWorkingSitesView.Refresh()
-			Me.RaisePropertyChangedEvent(Me, New System.ComponentModel.PropertyChangedEventArgs("SortOn"))
+			Me.RaisePropertyChangedEvent(Me, New System.ComponentModel.PropertyChangedEventArgs("SortDirection"))
 		End Set
 	End Property
 End Class
