@@ -18,7 +18,7 @@ Friend Class VOURoleToVisibilityConverter
                 person = TryCast(value, Person)
                 ' A new person needs a ConverterParameter here because ToString is called on
                 ' it. Photo bindings keep their own role even for new people.
-                If person.IsNew AndAlso Not parameter.ToString.Contains("PersonPhotos") Then
+                If person.IsNew AndAlso Not HasPhotoRole(parameter) Then
                     'trick to force only one option on people.. hard-coded parameters are bad...
                     parameter = "Add-People"
                 End If
@@ -78,6 +78,16 @@ Friend Class VOURoleToVisibilityConverter
         Else
             Return Nothing
         End If
+    End Function
+
+    Private Function HasPhotoRole(parameter As Object) As Boolean
+        If TypeOf parameter Is Array Then 'allow for multiple parameters in xaml
+            For Each role As Object In CType(parameter, Array)
+                If role IsNot Nothing AndAlso CStr(role).Contains("PersonPhotos") Then Return True
+            Next
+            Return False
+        End If
+        Return parameter.ToString.Contains("PersonPhotos")
     End Function
 
     Private Function TestIsInRole(principal As ValvivioPrincipal, parameter As Object, truePart As Object, falsePart As Object) As Object
