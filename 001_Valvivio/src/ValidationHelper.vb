@@ -92,7 +92,7 @@ Friend NotInheritable Class ValidationHelper
                         ' A match needs the same data item (by Equals) and the exact binding path
                         ' text among PropertyNames. A nested path such as "A.B" matches only if it
                         ' is listed in that form.
-                        If be.DataItem IsNot Nothing AndAlso be.DataItem.Equals(validationEx.Instance) AndAlso validationEx.PropertyNames.Contains(be.ParentBinding.Path.Path) Then
+                        If be.DataItem IsNot Nothing AndAlso be.ParentBinding.Path IsNot Nothing AndAlso be.DataItem.Equals(validationEx.Instance) AndAlso validationEx.PropertyNames.Contains(be.ParentBinding.Path.Path) Then
                             ' Exit For marks each binding with at most one error, the first
                             ' matching entry.
                             Validation.MarkInvalid(be, New ValidationError(New DataErrorValidationRule(), be, validationEx.ErrorMessage, Nothing))
