@@ -40,7 +40,7 @@ Public Class ValvivioBarcode
             ' barcode's own resources. Showing clears all of the barcode's resources, not just
             ' that style.
             If _hideBarCodeText Then
-                Barcode.Resources.Add(GetType(Viewbox), _stylesDictionary("hiddenBarcodeTextStyle"))
+                Barcode.Resources(GetType(Viewbox)) = _stylesDictionary("hiddenBarcodeTextStyle")
             Else
                 Barcode.Resources.Clear()
             End If
