@@ -14,6 +14,8 @@ Partial Public Class ValvivioDialogWindow
     ''' Other DataContext types are ignored.
     ''' </summary>
     Private Sub ValvivioDialogWindow_DataContextChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles Me.DataContextChanged
+        Dim oldViewModel As DialogViewModel = TryCast(e.OldValue, DialogViewModel)
+        If oldViewModel IsNot Nothing Then RemoveHandler oldViewModel.CloseWindow, AddressOf CloseWindow
         Dim viewModel As DialogViewModel = TryCast(DataContext, DialogViewModel)
         If viewModel Is Nothing Then Return
 
