@@ -16,6 +16,8 @@ Public Class PreviewOptionalFieldViewModel
 
     Private _existingOptionalFieldValues As List(Of Object)
 
+    Private _siteFields As PersonOptionalFieldList
+
     Public ReadOnly Property IsEnabled As Boolean
         Get
             Dim enabled = False
@@ -58,8 +60,9 @@ Public Class PreviewOptionalFieldViewModel
         Set(value As Person)
             ' Handlers are detached from the previous cardholder before the new one is stored,
             ' so edits to a replaced cardholder stop raising Value here.
-            If Not _person Is Nothing AndAlso Not Equals(value, _person) Then
+            If Not _person Is Nothing Then
                 If _previewOptionalField.Site Is Nothing Then
+                    RemoveHandler _person.CommonFields.CollectionChanged, AddressOf PersonOptionalField_CollectionChanged
                     Dim personOptionalField = _person.CommonFields.GetPersonOptionalField(_previewOptionalField.OptionalField)
                     If Not personOptionalField Is Nothing Then
                         RemoveHandler personOptionalField.PropertyChanged, AddressOf PersonOptionalField_PropertyChanged
@@ -67,6 +70,7 @@ Public Class PreviewOptionalFieldViewModel
                 Else
                     Dim personSettings = _person.EnrolledSites.FirstOrDefault(Function(x) x.Equals(_previewOptionalField.Site))
                     If Not personSettings Is Nothing Then
+                        RemoveHandler personSettings.SiteFields.CollectionChanged, AddressOf PersonOptionalField_CollectionChanged
                         Dim personOptionalField = personSettings.SiteFields.GetPersonOptionalField(_previewOptionalField.OptionalField)
                         If Not personOptionalField Is Nothing Then
                             RemoveHandler personOptionalField.PropertyChanged, AddressOf PersonOptionalField_PropertyChanged
@@ -92,6 +96,7 @@ Public Class PreviewOptionalFieldViewModel
                         If Not personSettings Is Nothing Then
                             If Not personSettings.SiteFields Is Nothing Then
                                 AddHandler personSettings.SiteFields.CollectionChanged, AddressOf PersonOptionalField_CollectionChanged
+                                _siteFields = personSettings.SiteFields
                                 Dim personOptionalField = personSettings.SiteFields.GetPersonOptionalField(_previewOptionalField.OptionalField)
                                 If Not personOptionalField Is Nothing Then
                                     AddHandler personOptionalField.PropertyChanged, AddressOf PersonOptionalField_PropertyChanged
@@ -200,10 +205,17 @@ Public Class PreviewOptionalFieldViewModel
                 ' Enrolment can be replaced after Person was set. The new settings' site
                 ' fields are hooked here, since the setter only saw the sites present at that
                 ' time.
+                If Not _siteFields Is Nothing Then
+                    RemoveHandler _siteFields.CollectionChanged, AddressOf PersonOptionalField_CollectionChanged
+                    Dim oldField = _siteFields.GetPersonOptionalField(_previewOptionalField.OptionalField)
+                    If Not oldField Is Nothing Then RemoveHandler oldField.PropertyChanged, AddressOf PersonOptionalField_PropertyChanged
+                    _siteFields = Nothing
+                End If
                 If Not _person Is Nothing AndAlso Not _person.EnrolledSites Is Nothing AndAlso Not _previewOptionalField.Site Is Nothing Then
                     Dim personSettings = _person.EnrolledSites.FirstOrDefault(Function(x) x.Equals(_previewOptionalField.Site))
                     If Not personSettings Is Nothing AndAlso Not personSettings.SiteFields Is Nothing Then
                         AddHandler personSettings.SiteFields.CollectionChanged, AddressOf PersonOptionalField_CollectionChanged
+                        _siteFields = personSettings.SiteFields
                         Dim personOptionalField = personSettings.SiteFields.GetPersonOptionalField(_previewOptionalField.OptionalField)
                         If Not personOptionalField Is Nothing Then
                             AddHandler personOptionalField.PropertyChanged, AddressOf PersonOptionalField_PropertyChanged
@@ -265,6 +277,7 @@ Public Class PersonTransactionViewModel
                 End If
                 _person = value
                 RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Person"))
+                RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Transactions"))
             End If
         End Set
     End Property
