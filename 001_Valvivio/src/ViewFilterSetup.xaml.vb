@@ -92,6 +92,7 @@ Public Class ViewFilterSetup
 
         If viewFilter IsNot Nothing AndAlso CType(DataContext, ViewFilter).Sound IsNot Nothing Then
             Try
+                RemoveHandler Sound.SoundStarted, AddressOf SoundStopped
                 AddHandler Sound.SoundStarted, AddressOf SoundStopped
                 ' If Play throws, the button swap below never runs, so Play stays visible while
                 ' the error is shown.
@@ -177,6 +178,7 @@ Public Class ViewFilterSetup
                 CType(DataContext, ViewFilter).Users.Add(user)
             End If
         Next
+        originalUsers.Clear()
 
         UsersSection.Visibility = Visibility.Visible
         AddUserButton.Visibility = Visibility.Visible
@@ -184,8 +186,8 @@ Public Class ViewFilterSetup
     End Sub
 
     ''' <summary>
-    ''' Runs only when the DataContext is exactly a ViewFilter, not a subclass. Removals are applied
-    ''' only when the event carries no added items.
+    ''' Runs only when the DataContext is exactly a ViewFilter, not a subclass. Additions and removals
+    ''' carried by the same event are both applied.
     ''' </summary>
     Private Sub UserGrid_SelectionChanged(sender As Object, e As SelectionChangeEventArgs) Handles UserGrid.SelectionChanged
         If DataContext.GetType() Is GetType(ViewFilter) Then
@@ -207,7 +209,8 @@ Public Class ViewFilterSetup
 
                 Next
 
-            Else
+            End If
+            If e.RemovedItems.Count > 0 Then
                 For Each removedUser In e.RemovedItems
                     Try
                         CType(DataContext, ViewFilter).Users.Remove(removedUser)
