@@ -115,7 +115,7 @@ Friend MustInherit Class ViewModelBase
     End Operator
 
     Public Shared Operator <>(ByVal left As ViewModelBase, ByVal right As Object) As Boolean
-        If left.GetType Is GetType(ViewModelBase) And right.GetType Is GetType(ViewModelBase) Then
+        If TypeOf left Is ViewModelBase And TypeOf right Is ViewModelBase Then
             Return Not left.Equals(right)
         Else
             Return True
@@ -123,7 +123,7 @@ Friend MustInherit Class ViewModelBase
     End Operator
 
     Public Shared Operator <>(ByVal left As Object, ByVal right As ViewModelBase) As Boolean
-        If left.GetType Is GetType(ViewModelBase) And right.GetType Is GetType(ViewModelBase) Then
+        If TypeOf left Is ViewModelBase And TypeOf right Is ViewModelBase Then
             Return Not left.Equals(right)
         Else
             Return True
@@ -139,7 +139,7 @@ Friend MustInherit Class ViewModelBase
     End Operator
 
     Public Shared Operator =(ByVal left As Object, ByVal right As ViewModelBase) As Boolean
-        If left.GetType Is GetType(ViewModelBase) And right.GetType Is GetType(ViewModelBase) Then
+        If TypeOf left Is ViewModelBase And TypeOf right Is ViewModelBase Then
             Return left.Equals(right)
         Else
             Return False
@@ -147,7 +147,7 @@ Friend MustInherit Class ViewModelBase
     End Operator
 
     Public Shared Operator =(ByVal left As ViewModelBase, ByVal right As Object) As Boolean
-        If left.GetType Is GetType(ViewModelBase) And right.GetType Is GetType(ViewModelBase) Then
+        If TypeOf left Is ViewModelBase And TypeOf right Is ViewModelBase Then
             Return left.Equals(right)
         Else
             Return False
