@@ -277,7 +277,7 @@ Friend Class PanelViewModel
         If String.IsNullOrWhiteSpace(_panel.Communication.IP) Then
             HelperFunctions.DisplayErrorMessage(ResourceTools.LocalizationExtension.GetResource("ProvideIPAddress", Nothing), title)
         Else
-            Dim pinger As New System.Net.NetworkInformation.Ping
+            Using pinger As New System.Net.NetworkInformation.Ping
             Try
                 ' Send is synchronous, so the caller waits until a reply arrives or the default
                 ' timeout passes.
@@ -302,6 +302,7 @@ Friend Class PanelViewModel
                 End If
                 HelperFunctions.DisplayErrorMessage(msg, title)
             End Try
+            End Using
         End If
     End Sub
 #End Region
@@ -323,13 +324,13 @@ Friend Class PanelViewModel
     ''' as well.
     ''' </summary>
     Public Overloads Shared Operator <>(ByVal left As PanelViewModel, ByVal right As Object) As Boolean
-        If (left.GetType Is GetType(PanelViewModel) And right.GetType Is GetType(PanelViewModel)) Then
+        If (right IsNot Nothing AndAlso left.GetType Is GetType(PanelViewModel) AndAlso right.GetType Is GetType(PanelViewModel)) Then
             Return Not left.Equals(right)
         End If
         Return True
     End Operator
     Public Overloads Shared Operator <>(ByVal left As Object, ByVal right As PanelViewModel) As Boolean
-        If (left.GetType Is GetType(PanelViewModel) And right.GetType Is GetType(PanelViewModel)) Then
+        If (left IsNot Nothing AndAlso left.GetType Is GetType(PanelViewModel) AndAlso right.GetType Is GetType(PanelViewModel)) Then
             Return Not left.Equals(right)
         End If
         Return True
@@ -338,13 +339,13 @@ Friend Class PanelViewModel
         Return left.Equals(right)
     End Operator
     Public Overloads Shared Operator =(ByVal left As Object, ByVal right As PanelViewModel) As Boolean
-        If (left.GetType Is GetType(PanelViewModel) And right.GetType Is GetType(PanelViewModel)) Then
+        If (left IsNot Nothing AndAlso left.GetType Is GetType(PanelViewModel) AndAlso right.GetType Is GetType(PanelViewModel)) Then
             Return left.Equals(right)
         End If
         Return False
     End Operator
     Public Overloads Shared Operator =(ByVal left As PanelViewModel, ByVal right As Object) As Boolean
-        If (left.GetType Is GetType(PanelViewModel) And right.GetType Is GetType(PanelViewModel)) Then
+        If (right IsNot Nothing AndAlso left.GetType Is GetType(PanelViewModel) AndAlso right.GetType Is GetType(PanelViewModel)) Then
             Return left.Equals(right)
         End If
         Return False
@@ -392,7 +393,7 @@ Public Class PersonOptionalFieldViewModel
             ' changes cannot update this view model.
             If (_person IsNot Nothing) Then
                 If (_person.CommonFields IsNot Nothing) Then pof = _person.CommonFields.GetPersonOptionalField(_optionalField)
-                RemoveHandler _person.CommonFields.CollectionChanged, AddressOf PersonOptionFieldValue
+                If (_person.CommonFields IsNot Nothing) Then RemoveHandler _person.CommonFields.CollectionChanged, AddressOf PersonOptionFieldValue
                 If (pof IsNot Nothing) Then RemoveHandler pof.PropertyChanged, AddressOf PersonOptionalField_PropertyChanged
             End If
             _person = value
@@ -473,9 +474,9 @@ Public Class PersonOptionalFieldViewModel
             End If
         End If
         If e.Action = Specialized.NotifyCollectionChangedAction.Remove Then
-            If e.OldItems.Contains(pof) Then
-                RemoveHandler pof.PropertyChanged, AddressOf PersonOptionalField_PropertyChanged
-            End If
+            For Each oldPof In e.OldItems.OfType(Of PersonOptionalField)()
+                RemoveHandler oldPof.PropertyChanged, AddressOf PersonOptionalField_PropertyChanged
+            Next
         End If
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("OptionalFieldValue"))
     End Sub
