@@ -15,10 +15,10 @@ Friend Class VisitRoleToVisibilityConverter
         Dim systemprincipal As ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
         Dim visit As Visit = TryCast(value, Visit)
         If systemprincipal IsNot Nothing AndAlso visit IsNot Nothing Then
-            ' Cancelled or completed visits return Boolean False even when the target is
+            ' Cancelled or completed visits return False, or Collapsed when the target is
             ' Visibility.
             If visit.Status = VisitStatus.Cancelled Or visit.Status = VisitStatus.Completed Then
-                Return False 'don't allow edits
+                Return If(targetType Is GetType(Visibility), CObj(Visibility.Collapsed), CObj(False)) 'don't allow edits
             End If
 
             'new Hard-coded cause im lazy
