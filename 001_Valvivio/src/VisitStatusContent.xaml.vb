@@ -105,7 +105,7 @@ Public Class VisitStatusContent
     End Sub
 
     ''' <summary>
-    ''' The timer starts here and stops on Unloaded.
+    ''' The timer starts here and on Loaded, and stops on Unloaded.
     ''' </summary>
     Public Sub New()
 
@@ -118,11 +118,16 @@ Public Class VisitStatusContent
     Private Sub RefreshStatus(ByVal sender As Object, ByVal e As EventArgs)
         If _stillRefreshing = False Then
             _stillRefreshing = True
-            DirectCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Visits.Refresh(True)
+            Try
+                DirectCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Visits.Refresh(True)
 
-            Dim vm As VisitStatusViewModel = DataContext
-            vm.VisitsCVS.Refresh()
-            _stillRefreshing = False
+                Dim vm As VisitStatusViewModel = DataContext
+                vm.VisitsCVS.Refresh()
+            Catch ex As Exception
+                ' The reload is tried again on the next tick.
+            Finally
+                _stillRefreshing = False
+            End Try
         End If
 
 
@@ -130,6 +135,10 @@ Public Class VisitStatusContent
 
     Private Sub VisitStatusContent_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
         RefreshTimer.Stop()
+    End Sub
+
+    Private Sub VisitStatusContent_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+        RefreshTimer.Start()
     End Sub
 
     ''' <summary>
