@@ -75,7 +75,7 @@ Public Class VisitorInformationCredentials
         Me.Credential.Style.Font.Size = Telerik.Reporting.Drawing.Unit.Point(10R)
         Me.Credential.StyleName = "Data"
         Me.Credential.Value = "=iif(Substr(Fields.CredentialNumber,0,1) = ""."", Substr(Fields.CredentialNumber" & _ 
-            ",1, Len(Fields.CredentialNumber)), Fields.CredentialNumber)"
+            ",1, Len(Fields.CredentialNumber) - 1), Fields.CredentialNumber)"
         '
         'CredentialType
         '
