@@ -164,7 +164,7 @@ Public Class VisitorList
         Me.Credential.Size = New Telerik.Reporting.Drawing.SizeU(Telerik.Reporting.Drawing.Unit.Cm(5R), Telerik.Reporting.Drawing.Unit.Cm(0.60000002384185791R))
         Me.Credential.StyleName = "Data"
         Me.Credential.Value = "=iif(Substr(Fields.CredentialNumber,0,1) = ""."", Substr(Fields.CredentialNumber,1" &
-    ", Len(Fields.CredentialNumber)), Fields.CredentialNumber)"
+    ", Len(Fields.CredentialNumber) - 1), Fields.CredentialNumber)"
         '
         'PersonType
         '
