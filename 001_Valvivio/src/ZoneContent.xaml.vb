@@ -58,7 +58,8 @@ Partial Public Class ZoneStatusContent
 
     Private Sub ToggleCommand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
         ' Toggling is allowed only for intrusion panels.
-        If CType(sender.datacontext.SelectedPanel, ICU).PanelType = PanelType.Intrusion Then
+        Dim myPanel As ICU = CType(sender.datacontext.SelectedPanel, ICU)
+        If myPanel IsNot Nothing AndAlso myPanel.PanelType = PanelType.Intrusion Then
             e.CanExecute = True
         Else
             e.CanExecute = False
