@@ -61,7 +61,7 @@ Partial Public Class HardwareSetup
                     End If
                 ElseIf e.Key = Key.Right Or e.Key = Key.Down Then
                     Dim ownerTabs As Object = e.OriginalSource.Parent
-                    If ownerTabs.selectedindex + 1 < ownerTabs.Items.Count + 2 Then
+                    If ownerTabs.selectedindex + 1 < ownerTabs.Items.Count Then
                         With ownerTabs
                             .SelectedIndex += 1
                         End With
@@ -75,7 +75,7 @@ Partial Public Class HardwareSetup
                     ' so the expander must sit inside a ListBox.
                     Dim expanderParent As DependencyObject = Media.VisualTreeHelper.GetParent(e.OriginalSource)
                     Dim visualparent As ListBox = expanderParent.GetVisualParent(Of ListBox)()
-                    If (visualparent.SelectedIndex + 1) > visualparent.Items.Count Then
+                    If (visualparent.SelectedIndex + 1) >= visualparent.Items.Count Then
                     Else
                         With visualparent
                             .SelectedIndex += 1
@@ -143,9 +143,9 @@ Partial Public Class HardwareSetup
                 ' Enter or Space on a button raises Click directly on that button.
                 Dim args As New RoutedEventArgs(Button.ClickEvent, btn)
                 btn.RaiseEvent(args)
-                ' Only the new click args are marked handled. e stays unhandled, so the key keeps
-                ' routing after the click.
+                ' The key is marked handled as well, so the button does not click a second time.
                 args.Handled = True
+                e.Handled = True
             End If
         End If
 
@@ -156,7 +156,7 @@ Partial Public Class HardwareSetup
         If e.Key = Key.Tab Then
             ' The panel tab's order is rebuilt from the current communication choice on every
             ' press, so adding or hiding a field means editing the lists below.
-            If ACUSetupTab.SelectedIndex = 0 Then
+            If PanelTabs.SelectedIndex <> 2 AndAlso ACUSetupTab.SelectedIndex = 0 Then
                 Dim tabControls As New ObservableCollection(Of Object)
                 Dim noSerialNo As New ObservableCollection(Of Object)
                 Dim serialNoOnly As New ObservableCollection(Of Object)
@@ -227,7 +227,7 @@ Partial Public Class HardwareSetup
                         Next
                 End Select
 
-                If Keyboard.Modifiers And ModifierKeys.Shift = ModifierKeys.Shift Then
+                If (Keyboard.Modifiers And ModifierKeys.Shift) = ModifierKeys.Shift Then
                     'wrote code for the tabcontrols working in reverse order'
                     If ACUPanelSetupTab.IsFocused = True Then
                         ' Shift+Tab from the panel tab header wraps to the last field of the list.
@@ -282,13 +282,12 @@ Partial Public Class HardwareSetup
                         Next
                     End If
                 End If
-            ElseIf ACUSetupTab.SelectedIndex = 1 'DOORS TAB CONTROL
+            ElseIf PanelTabs.SelectedIndex <> 2 AndAlso ACUSetupTab.SelectedIndex = 1 'DOORS TAB CONTROL
 
                 'only want to send the entire tablist on the currently expanded section'
                 Dim doorsSections As IEnumerable(Of Expander) = doorsSetup.ChildrenOfType(Of Expander)
                 ' The first expander that is open or focused becomes the current section. If none
-                ' is, currentSection stays Nothing and the lines below throw, so one door section
-                ' must be open or focused when Tab is pressed here.
+                ' is, currentSection stays Nothing and the key is left to the default navigation.
                 Dim currentSection As Expander = Nothing
                 For Each section As Expander In doorsSections
                     If section.IsExpanded OrElse section.IsFocused Then
@@ -297,6 +296,7 @@ Partial Public Class HardwareSetup
                     End If
                 Next
 
+                If currentSection Is Nothing Then Return
                 If Not currentSection.IsExpanded Then currentSection.IsExpanded = True
 
                 Dim tabControls As TabControl = currentSection.FindChildByType(Of TabControl)
@@ -364,7 +364,7 @@ Partial Public Class HardwareSetup
                             .Add(apTimeValues)
                         End If
                     End With
-                    If Keyboard.Modifiers And ModifierKeys.Shift = ModifierKeys.Shift Then
+                    If (Keyboard.Modifiers And ModifierKeys.Shift) = ModifierKeys.Shift Then
                         ' From the Doors tab header, Shift+Tab goes to the current section.
                         If DoorsSetupTab.IsFocused = True Then
                             currentSection.Focus()
@@ -535,7 +535,7 @@ Partial Public Class HardwareSetup
                             .Add(apTimeValues)
                         End If
                     End With
-                    If Keyboard.Modifiers And ModifierKeys.Shift = ModifierKeys.Shift Then
+                    If (Keyboard.Modifiers And ModifierKeys.Shift) = ModifierKeys.Shift Then
                         If DoorsSetupTab.IsFocused = True Then
                             'shift + tab means that calling focus on the tab controls first tab passes the focus on to the first tab'
                             currentSection.Focus()
@@ -628,7 +628,7 @@ Partial Public Class HardwareSetup
                         End If
                     End If
                 End If
-            ElseIf ACUSetupTab.SelectedIndex = 2 Then
+            ElseIf PanelTabs.SelectedIndex <> 2 AndAlso ACUSetupTab.SelectedIndex = 2 Then
                 ' Only cells of editable columns are Tab stops on the outputs tab.
                 Dim auxsetup As AuxiliaryOutputsSetup = auxiliaryOutputsSetup
                 Dim outputsGrid As RadGridView = auxsetup.FindName("AuxiliaryOutputsSetupGrid")
@@ -638,7 +638,7 @@ Partial Public Class HardwareSetup
                         AuxCell.Add(cell)
                     End If
                 Next
-                If Keyboard.Modifiers And ModifierKeys.Shift = ModifierKeys.Shift Then
+                If (Keyboard.Modifiers And ModifierKeys.Shift) = ModifierKeys.Shift Then
                     Dim collectionofenabledcellstosend = New ObservableCollection(Of GridViewCell)
                     For Each itm In AuxCell.Reverse.Where(Function(x) x.IsEnabled = True)
                         collectionofenabledcellstosend.Add(itm)
@@ -686,7 +686,7 @@ Partial Public Class HardwareSetup
                     ' Tab is always consumed on this tab.
                     e.Handled = True
                 End If
-            ElseIf ACUSetupTab.SelectedIndex = 3 Then
+            ElseIf PanelTabs.SelectedIndex <> 2 AndAlso ACUSetupTab.SelectedIndex = 3 Then
                 ' The inputs grid follows the same Tab rules as the outputs tab.
                 Dim inputsPage As InputsSetup = inputsSetup
                 Dim inputsGrid As RadGridView = inputsPage.FindName("InputsSetupGrid")
@@ -696,7 +696,7 @@ Partial Public Class HardwareSetup
                         AuxCell.Add(cell)
                     End If
                 Next
-                If Keyboard.Modifiers And ModifierKeys.Shift = ModifierKeys.Shift Then
+                If (Keyboard.Modifiers And ModifierKeys.Shift) = ModifierKeys.Shift Then
                     Dim collectionofenabledcellstosend = New ObservableCollection(Of GridViewCell)
                     For Each itm In AuxCell.Reverse.Where(Function(x) x.IsEnabled = True)
                         collectionofenabledcellstosend.Add(itm)
@@ -736,7 +736,7 @@ Partial Public Class HardwareSetup
                     End If
                     e.Handled = True
                 End If
-            ElseIf ACUSetupTab.SelectedIndex = 4 Then
+            ElseIf PanelTabs.SelectedIndex <> 2 AndAlso ACUSetupTab.SelectedIndex = 4 Then
                 Dim allcells = New ObservableCollection(Of GridViewCell)
                 Dim iosetup As IOCBsSetup = iocbsSetup
                 ' Inner indexes 0, 1 and 2 are paired below with the inputs, outputs and rules
@@ -751,7 +751,7 @@ Partial Public Class HardwareSetup
                     ' On an inner tab header, Tab enters the first editable cell of that tab's
                     ' grid, which needs at least one editable cell. Shift+Tab is consumed without
                     ' moving focus.
-                    If Keyboard.Modifiers And ModifierKeys.Shift = ModifierKeys.Shift Then
+                    If (Keyboard.Modifiers And ModifierKeys.Shift) = ModifierKeys.Shift Then
 
                     ElseIf e.Key = Key.Tab Then
                         Dim iob As RadGridView = iosetup.FindName("IOCBInputsGrid")
@@ -764,7 +764,7 @@ Partial Public Class HardwareSetup
                     End If
                     e.Handled = True
                 ElseIf ((ACUSetupTab.SelectedIndex = 4) AndAlso (rtb.selectedIndex = 1) AndAlso (rtb.Items(1).isfocused = True)) Then
-                    If Keyboard.Modifiers And ModifierKeys.Shift = ModifierKeys.Shift Then
+                    If (Keyboard.Modifiers And ModifierKeys.Shift) = ModifierKeys.Shift Then
 
                     ElseIf e.Key = Key.Tab Then
                         Dim iob As RadGridView = iosetup.FindName("IOCBOutputsGrid")
@@ -780,7 +780,7 @@ Partial Public Class HardwareSetup
                 ElseIf ((ACUSetupTab.SelectedIndex = 4) AndAlso (rtb.selectedIndex = 2) AndAlso (rtb.Items(2).isfocused = True)) Then '3 iocb rules tab'
                     ' Only the forward Tab is consumed here. Shift+Tab on the rules header is left
                     ' unhandled.
-                    If Keyboard.Modifiers And ModifierKeys.Shift = ModifierKeys.Shift Then
+                    If (Keyboard.Modifiers And ModifierKeys.Shift) = ModifierKeys.Shift Then
 
                     ElseIf e.Key = Key.Tab Then
                         Dim iob As RadGridView = iosetup.FindName("IOCBRules")
@@ -800,7 +800,7 @@ Partial Public Class HardwareSetup
                             allcells.Add(cell)
                         End If
                     Next
-                    If Keyboard.Modifiers And ModifierKeys.Shift = ModifierKeys.Shift Then
+                    If (Keyboard.Modifiers And ModifierKeys.Shift) = ModifierKeys.Shift Then
                         Dim groupofenabledcells As IEnumerable(Of GridViewCell) = allcells.Reverse
                         Dim currentpos As Integer = groupofenabledcells.Count
                         For I = 0 To currentpos
@@ -841,7 +841,7 @@ Partial Public Class HardwareSetup
                         e.Handled = True
                     End If
                 End If
-            ElseIf ACUSetupTab.SelectedIndex = 5 Then
+            ElseIf PanelTabs.SelectedIndex <> 2 AndAlso ACUSetupTab.SelectedIndex = 5 Then
                 Dim iorulesSetup As GlobalIORuleSetup = globalIORuleSetup
                 Dim addRuleButton As Button = DirectCast(iorulesSetup.FindName("AddIORule"), Button)
                 Dim alarmTrippedChkbox As CheckBox = DirectCast(iorulesSetup.FindName("AlarmTrippedCheckBox"), CheckBox)
@@ -865,7 +865,7 @@ Partial Public Class HardwareSetup
                     e.Handled = True
                     Return
                 End If
-                If Keyboard.Modifiers And ModifierKeys.Shift = ModifierKeys.Shift Then
+                If (Keyboard.Modifiers And ModifierKeys.Shift) = ModifierKeys.Shift Then
                     Dim reversedlist = New ObservableCollection(Of Object)
                     Dim listlength As Integer = fulllist.Count
                     For I = listlength To 0 Step -1
@@ -913,7 +913,7 @@ Partial Public Class HardwareSetup
                         End If
                     Next
                 End If
-            ElseIf ACUSetupTab.SelectedIndex = 6 Then 'acu information'
+            ElseIf PanelTabs.SelectedIndex <> 2 AndAlso ACUSetupTab.SelectedIndex = 6 Then 'acu information'
                 Dim ACUInfo As AcuInformationSetup = ACUInformationSetup
                 Dim acuCollection = New ObservableCollection(Of Object)
                 Dim pwrFailure As Object = ACUInfo.FindName("PowerFailureComboBox")
@@ -945,7 +945,7 @@ Partial Public Class HardwareSetup
                     .Add(supervisionMode)
                     .Add(ReaderJumpers)
                 End With
-                If (Keyboard.Modifiers And ModifierKeys.Shift = ModifierKeys.Shift) Then
+                If ((Keyboard.Modifiers And ModifierKeys.Shift) = ModifierKeys.Shift) Then
                     For I As Integer = acuCollection.Count - 1 To 0 Step -1
                         ' Stepping back uses IsFocused from any entry, but uses
                         ' IsKeyboardFocusWithin only from index 2 up. The pass at index 0 always
@@ -1126,6 +1126,8 @@ Partial Public Class HardwareSetup
                 For Each itm In setup.Where(Function(x) x.isenabled = True)
                     seteverything.Add(itm)
                 Next
+                ' Shift+Tab is left to the default navigation.
+                If (Keyboard.Modifiers And ModifierKeys.Shift) = ModifierKeys.Shift Then Return
                 ' Tab moves only while the next index is below Count - 1, so the last enabled
                 ' entry is never reached this way. With 12 enabled entries, focus on index 9 moves
                 ' to 10, and focus on index 10 leaves the key unhandled for the default
