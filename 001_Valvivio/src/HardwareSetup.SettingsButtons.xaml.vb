@@ -108,10 +108,11 @@ Partial Public Class HardwareSetup
     End Sub
 
     Private Sub PanelSettingsBtn_Click(sender As Object, e As System.Windows.RoutedEventArgs)
-        ' Unlike the other handlers, this cast is not guarded. A DataContext of any other type
-        ' throws InvalidCastException, and a DataContext of Nothing gives a Nothing viewmodel to
-        ' the next line.
+        ' Unlike the other handlers, this cast uses CType rather than TryCast. A DataContext of any other type
+        ' throws InvalidCastException, and a DataContext of Nothing gives a Nothing viewmodel, so the
+        ' handler returns.
         Dim viewmodel As ACUViewModel = CType(CType(sender, FrameworkElement).DataContext, ACUViewModel)
+        If viewmodel Is Nothing Then Return
 
         If viewmodel.ACU IsNot Nothing AndAlso viewmodel.Panel IsNot Nothing Then
             If viewmodel.Panel.PanelType = PanelType.ACU3000 OrElse viewmodel.Panel.PanelType = PanelType.ACU5000 OrElse viewmodel.Panel.PanelType = PanelType.ACU4000 Then
