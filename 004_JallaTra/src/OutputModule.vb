@@ -201,7 +201,7 @@ Public Class OutputModule
                     Using udpClient As New UdpClient(localEndpoint)
                         ' ASCII encoding replaces any non-ASCII character with '?'. The datagram
                         ' has no line terminator.
-                        Dim udpBytes = System.Text.Encoding.ASCII.GetBytes(String.Join(",", message))
+                        Dim udpBytes = System.Text.Encoding.ASCII.GetBytes(String.Join(",", message.Select(Function(m) QuoteField(m))))
                         udpClient.Send(udpBytes, udpBytes.Length, UDPRemoteHost, UDPRemotePort)
                     End Using
                 End If
@@ -222,7 +222,7 @@ Public Class OutputModule
                     ' The True argument appends to the file, and a missing file is created.
                     Using outfile = My.Computer.FileSystem.OpenTextFileWriter(OutputFilePath, True)
                         outfile.WriteLine(
-                            String.Join(",", message)
+                            String.Join(",", message.Select(Function(m) QuoteField(m)))
                         )
                     End Using
                 End If
@@ -240,5 +240,10 @@ Public Class OutputModule
 
         End If
     End Sub
+
+    Private Shared Function QuoteField(ByVal value As String) As String
+        If value Is Nothing OrElse value.IndexOfAny({","c, """"c, ControlChars.Cr, ControlChars.Lf}) < 0 Then Return value
+        Return """" & value.Replace("""", """""") & """"
+    End Function
 
 End Class
