@@ -16,8 +16,9 @@ Public Class ProjectInstaller
     ''' Starts the service once the install has committed, so it runs without waiting for a reboot.
     ''' </summary>
     Private Sub ProjectInstaller_Committed(ByVal sender As Object, ByVal e As System.Configuration.Install.InstallEventArgs) Handles Me.Committed
-        Dim sc As New ServiceController(ServiceInstaller1.ServiceName)
-        sc.Start()
+        Using sc As New ServiceController(ServiceInstaller1.ServiceName)
+            sc.Start()
+        End Using
     End Sub
 
     Private Sub ServiceInstaller1_AfterInstall(ByVal sender As Object, ByVal e As System.Configuration.Install.InstallEventArgs) Handles ServiceInstaller1.AfterInstall
