@@ -139,6 +139,7 @@ Partial Friend Class ValvivioBrivoNo
     End Sub
 
     Private Sub WriteSystemLog(ByVal Site_ID As String, ByVal SysTransType As Integer, ByVal Description As String)
+        Dim connection As System.Data.Common.DbConnection = Nothing
         Try
             ' Keeps the Description parameter from being null.
             If Description = vbNullString Then
@@ -155,9 +156,10 @@ Partial Friend Class ValvivioBrivoNo
   "VALUES (NEWID(), @Site_ID, @DateTime, @SysTransType, 'Comms', @MachineName, 'afcba8ca-6327-4e6b-b7a5-dc04c7df884b', @MachineName, @Description)"
             End If
 
-            command = DAL.Common.GetNewCommand(SqlString, DAL.Common.GetNewConnection)
+            connection = DAL.Common.GetNewConnection
+            command = DAL.Common.GetNewCommand(SqlString, connection)
 
-            If Site_ID IsNot Nothing Then command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, New Guid(Site_ID)))
+            If Site_ID <> vbNullString Then command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, New Guid(Site_ID)))
             command.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DbDataType.DateTime, 8, Format(Now.ToUniversalTime, "yyyy-MM-dd HH:mm:ss")))
             command.Parameters.Add(DAL.Common.CreateParameterWithValue("@SysTransType", DbDataType.Int, 4, SysTransType))
             command.Parameters.Add(DAL.Common.CreateParameterWithValue("@MachineName", DbDataType.NVarChar, -1, Environment.MachineName))
@@ -169,6 +171,8 @@ Partial Friend Class ValvivioBrivoNo
         Catch ex As Exception
             EventLog1.WriteEntry("Failed to write system Log", EventLogEntryType.Error)
             EventLog1.WriteEntry(ex.Message)
+        Finally
+            If connection IsNot Nothing Then connection.Dispose()
         End Try
     End Sub
     ''' <summary>
@@ -315,6 +319,8 @@ Partial Friend Class ValvivioBrivoNo
             Else
                 If Not Panel.ACUStatus = 0 Then
                     DoorSql = ", Status = 0"
+
+                    Panel.ACUStatus = 0
                 End If
 
                 ' Restore alarm 97 fires only if the outage reached 20. Recovery after 10 to 19
