@@ -372,7 +372,7 @@ Partial Friend Class ValvivioBrivoNo
             End If
         End While
 
-        If (tmpscratchcounter) Then
+        If (tmpreturnedcheck) Then
             PulseIOCBOutput = CheckAck()
         Else
             PulseIOCBOutput = False
