@@ -460,6 +460,7 @@ Partial Friend Class ValvivioBrivoNo
 
         ' Unlike Fill, ExecuteNonQuery needs the connection opened explicitly.
         command.Connection.Open()
+        Try
         For Each Row In Table.Rows
             command.Parameters("@TimeZone_ID").Value = Row("TimeZone_ID")
             ' TimeZoneNumber indexes the 254-character string from PollTZStatus. "O" stores 1 and
@@ -467,9 +468,11 @@ Partial Friend Class ValvivioBrivoNo
             command.Parameters("@Status").Value = If(Mid(Answer, CType(Row("TimeZoneNumber"), Int32), 1) = "O", 1, 0)
             command.ExecuteNonQuery()
         Next
+        Finally
         command.Connection.Close()
 
         command.Dispose()
+        End Try
     End Sub
 
 End Class
