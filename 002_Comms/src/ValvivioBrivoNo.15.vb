@@ -55,9 +55,9 @@ Partial Friend Class ValvivioBrivoNo
                     ' A character of 0 gives status 4 and 1 gives status 2. Any other value leaves
                     ' the status at 0 before the tag is applied.
                     Select Case Mid(Answer, ciomrow("Number"), 1)
-                        Case 0
+                        Case "0"
                             thisstatus = 4
-                        Case 1
+                        Case "1"
                             thisstatus = 2
                     End Select
 
@@ -80,7 +80,8 @@ Partial Friend Class ValvivioBrivoNo
 
             End Select
 
-            ' Each device row opens its own connection and runs one update.
+            ' Each device row with a command opens its own connection and runs one update.
+            If thiscommand <> "" Then
             Using thiscn As DbConnection = DAL.Common.GetNewConnection
                 Using thiscm As DbCommand = DAL.Common.GetNewCommand(thiscommand, thiscn)
                     thiscm.Parameters.Add(DAL.Common.CreateParameterWithValue("@IOCB_ID", DbDataType.UniqueIdentifier, 16, ciomrow("ID")))
@@ -93,6 +94,7 @@ Partial Friend Class ValvivioBrivoNo
                     thiscn.Close()
                 End Using
             End Using
+            End If
         Next
 
     End Sub
