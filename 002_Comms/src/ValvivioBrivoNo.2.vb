@@ -84,11 +84,15 @@ Partial Friend Class ValvivioBrivoNo
 
         Try
             ' This thread's IP is removed from the shared IPConnected list once its loop ends.
-            IPConnected.RemoveAll(Function(ip_adr As String) ip_adr = IP)
+            SyncLock IPConnected
+                IPConnected.RemoveAll(Function(ip_adr As String) ip_adr = IP)
+            End SyncLock
         Catch ex As Exception
-            'Because of the way list.removeall is performed, there are some collisions. Add a small random delay with retry.
+            ' A failed removal is retried once after a small random delay.
             Thread.Sleep(101 * Rnd() + 500)
-            IPConnected.Remove(IP)
+            SyncLock IPConnected
+                IPConnected.RemoveAll(Function(ip_adr As String) ip_adr = IP)
+            End SyncLock
         End Try
 
     End Sub
