@@ -38,6 +38,7 @@ Partial Class ValvivioBrivoNo
       Dim objConn As DbConnection
       objConn = DAL.Common.GetNewConnection
       objConn.Open()
+      Try
 
 
       ' If the reply is shorter than the loop count, Mid returns an empty string and AscB throws,
@@ -59,7 +60,9 @@ Partial Class ValvivioBrivoNo
 
       Next
 
+      Finally
       objConn.Close()
+      End Try
 
       ' DOORTIMER2 marks a completed pass and MASTERPIN a failed read. Both are used here only as
       ' log codes.
@@ -149,9 +152,9 @@ Partial Class ValvivioBrivoNo
       objConn.Close()
 
 
-      WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Floor Schedule Assignment")
+      WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Floor Schedule Assignment")
     Else
-      WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Floor Schedule Assignment")
+      WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Floor Schedule Assignment")
     End If
 
   End Sub
@@ -174,6 +177,7 @@ Partial Class ValvivioBrivoNo
 
     ' One connection stays open for all 511 reads and their updates.
     objConn.Open()
+    Try
 
     For Group_Number As Integer = 1 To 511
 
@@ -205,7 +209,9 @@ Partial Class ValvivioBrivoNo
       End If
     Next
 
+    Finally
     objConn.Close()
+    End Try
 
     WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Door Group Access Levels")
 
@@ -228,6 +234,7 @@ Partial Class ValvivioBrivoNo
     WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Elevator Group Access Levels")
 
     objConn.Open()
+    Try
 
     For Group_Number As Integer = 1 To 511
 
@@ -262,7 +269,9 @@ Partial Class ValvivioBrivoNo
       End If
     Next
 
+    Finally
     objConn.Close()
+    End Try
 
     WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Elevator Group Access Levels")
 
