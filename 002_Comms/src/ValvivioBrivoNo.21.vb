@@ -65,13 +65,18 @@ Partial Class ValvivioBrivoNo
                 If DecimalDoubleToHex(AscB(Mid(sDataReceived, (i + 1), 1))) = "" Then Exit For
                 iMonth = DecimalDoubleToHex(AscB(Mid(sDataReceived, (i + 1), 1)))
 
-                ' An empty year means the holiday repeats every year. The current year is stored
-                ' only so HolidayDate is not null. RecurrenceMonth, RecurrenceWeek and
-                ' RecurrenceDay are inserted as NULL.
+                ' An empty year means the holiday repeats every year. The current year, or the next
+                ' leap year for 29 February, is stored only so HolidayDate is not null.
+                ' RecurrenceMonth, RecurrenceWeek and RecurrenceDay are inserted as NULL.
                 If DecimalDoubleToHex(AscB(Mid(sDataReceived, (i + 2), 1))) = "" Then
                     'no Year assumes recurring holiday on this day each year
                     RecurrenceMode = 1
                     iYear = Date.Now.Year  'leaves off year so fix nulls when inserting into database
+                    If iMonth = 2 AndAlso iDay = 29 Then
+                        Do While Not Date.IsLeapYear(iYear)
+                            iYear += 1
+                        Loop
+                    End If
 
                 Else
                     RecurrenceMode = 0
@@ -84,9 +89,8 @@ Partial Class ValvivioBrivoNo
                 ' HolidayType 0.
                 RelayNumber = AscB(Mid(sDataReceived, (i + 3), 1)) - 1
 
-                ' New Date throws for an impossible day or month, such as a recurring 29 February
-                ' when the current year is not a leap year. Nothing here catches it, so later
-                ' records are not written.
+                ' New Date throws for an impossible day or month, such as 30 February. Nothing
+                ' here catches it, so later records are not written.
                 Dim d As Date = New Date(iYear, iMonth, iDay, 0, 0, 0)
 
                 ' The same Guid keys the Holiday row and its SiteHolidays link row.
@@ -192,10 +196,15 @@ Partial Class ValvivioBrivoNo
                 iMonth = DecimalDoubleToHex(AscB(Mid(sDataReceived, (i + 2), 1)))
 
                 ' Same rule as single holidays: an empty year means recurring, stored with the
-                ' current year.
+                ' current year, or the next leap year when the block includes 29 February.
                 If DecimalDoubleToHex(AscB(Mid(sDataReceived, (i + 3), 1))) = "" Then
                     RecurrenceMode = 1
                     HolidayYear = Date.Now.Year  'leaves off year so fix nulls when inserting into database
+                    If iMonth = 2 AndAlso (iDay = 29 OrElse HolidayDay = 29) Then
+                        Do While Not Date.IsLeapYear(HolidayYear)
+                            HolidayYear += 1
+                        Loop
+                    End If
                 Else
                     RecurrenceMode = 0
                     HolidayYear = 2000 + DecimalDoubleToHex(AscB(Mid(sDataReceived, (i + 3), 1)))
