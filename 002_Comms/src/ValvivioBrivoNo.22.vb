@@ -65,7 +65,7 @@ Partial Friend Class ValvivioBrivoNo
 
             CN.Open()
 
-            While GroupNumber <= EndOfMemory Or PreviousSetting < 32768
+            While GroupNumber <= EndOfMemory AndAlso PreviousSetting < 32768
 
                 ' Cleared each pass so the Nothing check below sees only what this poll returns.
                 Response = Nothing
@@ -143,7 +143,7 @@ Partial Friend Class ValvivioBrivoNo
                             If CDec(HexToDecimal(Right(Hex(AscB(Mid(Response, SETPANEL_DOORNAMES, 1))), 1))) <> 0 Then
                                 HasTimeSpecific = True
 
-                                MonthPart = (Mid(Hex(AscB(Mid(Response, SETPANEL_DOORNAMES, 1))), 1, 1))
+                                MonthPart = (Mid(ZPad(Hex(AscB(Mid(Response, SETPANEL_DOORNAMES, 1))), 2), 1, 1))
                                 DayPart = CInt(HexToDecimal(MonthPart))
 
                                 YearByte = AscB(Mid(Response, SETPANEL_AUXINPUTNAMES, 1))
@@ -167,7 +167,7 @@ Partial Friend Class ValvivioBrivoNo
                                 ' method catches it.
                                 FromDate = New Date(YearPart, CInt(HexToDecimal(MonthPart)), DayPart, CInt(Hex(AscB(Mid(Response, SETPANEL_SUPINPUTNAMES, 1)))), 0, 0)
 
-                                MonthPart = (Mid(Hex(AscB(Mid(Response, SETPANEL_READERNAMES, 1))), 1, 1))
+                                MonthPart = (Mid(ZPad(Hex(AscB(Mid(Response, SETPANEL_READERNAMES, 1))), 2), 1, 1))
                                 DayPart = CInt(HexToDecimal(MonthPart))
                                 YearByte = AscB(Mid(Response, 16, 1))
 
@@ -210,23 +210,23 @@ Partial Friend Class ValvivioBrivoNo
                                         End If
 
                                     Case 9 To 16
-                                        If AscB(Mid(Response, SETPANEL_AUXOUTPUTAUXINPUT, 1)) And (2 ^ (GroupReadBit - 1)) Then
+                                        If AscB(Mid(Response, SETPANEL_AUXOUTPUTAUXINPUT, 1)) And (2 ^ (GroupReadBit - 9)) Then
                                             GroupDataBit = GroupDataBit Xor 256
                                         End If
 
                                     Case DOOR_UNLOCK_ALL_PANELS To 24
-                                        If AscB(Mid(Response, 24, 1)) And (2 ^ (GroupReadBit - 1)) Then
+                                        If AscB(Mid(Response, 24, 1)) And (2 ^ (GroupReadBit - DOOR_UNLOCK_ALL_PANELS)) Then
                                             GroupDataBit = GroupDataBit Xor 256
                                         End If
 
                                     Case SETPANEL_AUXOUTPUTDOORALARMS To SETPANEL_ASSIGNOUTPUTREADERKEYPAD
-                                        If AscB(Mid(Response, SETPANEL_AUXOUTPUTDOORALARMS, 1)) And (2 ^ (GroupReadBit - 1)) Then
+                                        If AscB(Mid(Response, SETPANEL_AUXOUTPUTDOORALARMS, 1)) And (2 ^ (GroupReadBit - SETPANEL_AUXOUTPUTDOORALARMS)) Then
                                             GroupDataBit = GroupDataBit Xor 256
                                         End If
 
                                     Case Else
 
-                                        If AscB(Mid(Response, SETPANEL_READERINFO, 1)) And (2 ^ (GroupReadBit - 1)) Then
+                                        If AscB(Mid(Response, SETPANEL_READERINFO, 1)) And (2 ^ (GroupReadBit - SETPANEL_ASSIGNOUTPUTREADERKEYPAD - 1)) Then
                                             GroupDataBit = GroupDataBit Xor 256
                                         End If
                                 End Select
