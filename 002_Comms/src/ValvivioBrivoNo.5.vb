@@ -181,7 +181,7 @@ Partial Friend Class ValvivioBrivoNo
         Const cmd As Integer = 150
         ' Stays 60 when the panel row is missing or its CallbackTime is NULL.
         Dim ReturnCallBackTime As Integer = SETPANEL_AUXOUTPUTDOORALARMS2
-        Using dbComm As DbCommand = DAL.Common.GetNewCommand("SELECT CallbackTime FROM [Panel] WHERE ID = @Panel_ID", DAL.Common.GetNewConnection())
+        Using DBConn As DbConnection = DAL.Common.GetNewConnection(), dbComm As DbCommand = DAL.Common.GetNewCommand("SELECT CallbackTime FROM [Panel] WHERE ID = @Panel_ID", DBConn)
             dbComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
             dbComm.Connection.Open()
 
@@ -249,7 +249,7 @@ Partial Friend Class ValvivioBrivoNo
             sSQL = sSQL & "ORDER BY Credential.Number "
         End If
         Dim newDt As New DataTable
-        Using DBComm As DbCommand = DAL.Common.GetNewCommand(sSQL, DAL.Common.GetNewConnection)
+        Using DBConn As DbConnection = DAL.Common.GetNewConnection, DBComm As DbCommand = DAL.Common.GetNewCommand(sSQL, DBConn)
             DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
             DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, credID))
             DBComm.Parameters.Add(DAL.Common.CreateParameterWithValue("@Amount", DbDataType.Int, 4, If(ExtendedMemory, 90000, 45000)))
@@ -258,6 +258,8 @@ Partial Friend Class ValvivioBrivoNo
                 newDt.Load(DBDR)
             End Using
         End Using
+        ' Voided cards have no TOP limit, so the array grows to hold every row.
+        If newDt.Rows.Count > UBound(UpldCardArray) Then ReDim UpldCardArray(newDt.Rows.Count)
 
         For Each CardDr As DataRow In newDt.Rows
             Try
