@@ -248,9 +248,13 @@ End_dates:
             Dim Groups_table As New DataTable
             ' Fill opens and closes the connection itself when it finds it closed.
             adapter.Fill(Groups_table)
-            ' This count includes the temporary group whenever it is also one of the credential's
-            ' site groups.
-            szTemp_string &= ChrW(Groups_table.Rows.Count) 'number of groups 
+            ' This count includes the temporary group, and stops at the thirty slots.
+            Dim GroupCount As Integer = 0
+            If Group_number Then GroupCount = 1
+            For Each r_Group As DataRow In Groups_table.Rows
+                If r_Group("Number") <> Group_number AndAlso GroupCount < 30 Then GroupCount += 1
+            Next
+            szTemp_string &= ChrW(GroupCount) 'number of groups
             ' The PIN becomes three bytes, high byte first. A PIN of 1234 is "0004D2", which gives
             ' 0, 4 and 210. Only the first six hex digits are used.
             Dim PinNum As String = Hex(r("Pin")).PadLeft(6, "0")
@@ -275,7 +279,7 @@ End_dates:
             ' slot 2.
             If Group_number Then
                 If (Group_number \ 256) Mod 256 > 0 Then
-                    b500_Group_16_31 = b500_Group_16_31 Xor 2 ^ (Goo - 1)
+                    b500_Group_16_31 = b500_Group_16_31 Xor 2 ^ Goo
                 End If
                 Goo += 1
             End If
@@ -308,14 +312,17 @@ End_dates:
                 End If
             Next
             szTemp_string &= ChrW(b500_Group_16_31) & ChrW(b500_Group_32_47) & ChrW(b500_Group_48_63) & ChrW(b500_Group_LSB)
+            Dim SlotStart As Integer = szTemp_string.Length
             If Group_number Then szTemp_string &= ChrW(Group_number Mod 256)
             For Each r_Group As DataRow In Groups_table.Rows
                 If Group_number <> r_Group("Number") Then szTemp_string &= ChrW(r_Group("Number") Mod 256)
             Next
-            ' Zero bytes fill the group list out to thirty entries.
-            For i = Groups_table.Rows.Count To 29
+            ' Zero bytes fill the group list out to thirty entries. A temporary group outside
+            ' thirty site groups leaves room for only 29 site slots, so the last one is dropped.
+            For i = GroupCount To 29
                 szTemp_string &= Chr(0)
             Next
+            szTemp_string = szTemp_string.Substring(0, SlotStart + 30)
             'end of card group data
             If (IsDBNull(r("ID")) = False) Then
                 '----------------------------------------------------------------------------------
