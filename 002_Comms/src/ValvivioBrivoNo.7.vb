@@ -199,7 +199,7 @@ Partial Class ValvivioBrivoNo
                     End If
                     Dim prodValidDate As DateTime = LocalDateTime
 
-                    If r("ValidTo") < prodValidDate AndAlso CardOptions And &H8 Then
+                    If r("ValidTo") < prodValidDate AndAlso (CardOptions And &H8) <> 0 Then
                         ' card is outside of active days/times so lock it
                         CardOptions = CardOptions Xor &H8
                     End If
@@ -285,9 +285,9 @@ Close_Connection:
                 ' afterwards.
                 adapter.Fill(ret)
 
-                ' Counts only the site-group rows. The active-days group is not added when it is
-                ' not among them.
-                TempOutput = TempOutput & ChrW(ret.Rows.Count)
+                ' Counts the site-group rows. The active-days group is added when it is not among
+                ' them.
+                TempOutput = TempOutput & ChrW(ret.Rows.Count + If(ActiveDaysGroupNumber <> 0 AndAlso ret.Select("Number = " & ActiveDaysGroupNumber).Length = 0, 1, 0))
 
                 Dim strByteA0 As Long = 0
                 Dim strByteA1 As Long = 0
@@ -336,7 +336,7 @@ Close_Connection:
                     End If
                 Next
                 'Now make record to be the correct length
-                For pinCount = (ret.Rows.Count) To 39
+                For pinCount = pinCount To 39
                     TempOutput = TempOutput & ChrW(&H0)
                 Next
                 If Not IsDBNull(r("ID")) Then
