@@ -105,11 +105,11 @@ Partial Class ValvivioBrivoNo
             ' full pass leaves tmpcount at upperbound + 1, and an early exit on the last entry
             ' leaves it at upperbound.
             If UpdateAllCards = True And tmpcount >= upperbound Then
-                For tmpcount = 1 To tmpuploaddatalength
+                For counter = 1 To tmpuploaddatalength
 
-                    If tmpcount = SETPANEL_AUXOUTPUTNAMES Or tmpcount = 16 Then
+                    If counter = SETPANEL_AUXOUTPUTNAMES Or counter = 16 Then
                         tmpinputdata = Chr(32)
-                    ElseIf In17ByteMode = True AndAlso (tmpcount = 22 OrElse tmpcount = 23 OrElse tmpcount = 24) Then
+                    ElseIf In17ByteMode = True AndAlso (counter = 22 OrElse counter = 23 OrElse counter = 24) Then
                         tmpinputdata = ChrW(255)
                     Else
                         tmpinputdata = Chr(0)
@@ -543,7 +543,7 @@ CreateNewCardArray_Error:
 
             Succ = CheckAck()
 
-            If Succ = -3 Then Exit While
+            If Succ = -3 Then Succ = 0 : Exit While
 
             Succ = CInt(Succ = MemoryViewer)
 
@@ -555,7 +555,7 @@ CreateNewCardArray_Error:
 
     Public Sub SetUploadACUPassword(ByRef Site_ID As Guid, ByRef Panel_ID As Guid, ByVal ACUType As Integer)
 
-        ' Any error ends the method silently, so the packages after the failing step are not sent.
+        ' Any error ends the method and is passed to the caller, so the packages after the failing step are not sent.
         On Error GoTo SetUploadACUPassword_Error
 
         Dim newACUPassword As String = ""
@@ -701,9 +701,10 @@ CreateNewCardArray_Error:
             CreatePackage(SetAntiPassBackResetTimer, 151, 0, 1, upackage, pvalue, Panel_ID, Site_ID)
 
         End If
+        Exit Sub
 
 SetUploadACUPassword_Error:
-
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
 
     Public Sub TriggerCardCount(ByRef tmpserialnumber As String, ByRef tmpacupass As String, ByRef succup As Integer)
