@@ -36,7 +36,7 @@ Partial Class ValvivioBrivoNo
                 timerstart = Timer - 3
             End If
         Loop
-        If sendlooper Then
+        If trysend <> 0 Then
             ToggleTZ = CheckAck()
         Else
             ToggleTZ = 0
@@ -494,7 +494,7 @@ ErrorHandler:
         Loop
         ' There is no commloc() wait here. The acknowledgement is checked straight after the send
         ' loop.
-        If sendlooper Then
+        If trysend <> 0 Then
             CallNewSyncClock = CheckAck()
         Else
             CallNewSyncClock = 0
