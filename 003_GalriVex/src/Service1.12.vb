@@ -451,8 +451,8 @@ Partial Friend Class Service1
 
     ''' <summary>
     ''' Writes one row into ServerPackage through InsertServerPackage. Answer is overwritten with a
-    ''' status token derived from the action. On any error the sub ends without raising, so callers
-    ''' cannot tell whether the row was written.
+    ''' status token derived from the action. On any error the error is raised again to the caller,
+    ''' so callers can tell whether the row was written.
     ''' </summary>
     Sub CreatePackage(ByVal requestedaction As Integer, _
                       ByRef memlocation As String, _
@@ -522,6 +522,9 @@ Partial Friend Class Service1
         End Using
 
 L0:
+        If Err.Number <> 0 Then
+            Err.Raise(Err.Number, Err.Source, Err.Description)
+        End If
 
         Exit Sub
 
