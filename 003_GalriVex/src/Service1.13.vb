@@ -337,6 +337,7 @@ Partial Class Service1
 
         ' Fill closed the connection again, so it has to be opened here for the updates.
         command.Connection.Open()
+        Try
 
         For Each Row In DS.Rows
             command.Parameters("@TimeZone_ID").Value = Row.Item("TimeZone_ID")
@@ -345,9 +346,11 @@ Partial Class Service1
             command.Parameters("@Status").Value = If(Mid$(Answer, Row.Item("TimeZoneNumber"), 1) = "O", 1, 0)
             command.ExecuteNonQuery()
         Next
-        command.Connection.Close()
+        Finally
+            command.Connection.Close()
 
-        command.Dispose()
+            command.Dispose()
+        End Try
     End Sub
     ''' <summary>
     ''' Type 0 reads letter codes from Answer. Type 1 reads digit codes from Answer and letter codes
@@ -412,6 +415,7 @@ Partial Class Service1
             End If
             ' The statement text can differ per row, so each row gets its own command and
             ' connection.
+            If tmpstatement <> "" Then
             Using conn As DbConnection = GetNewConnection()
                 Using tableCommand As DbCommand = GetNewCommand(tmpstatement, conn)
                     tableCommand.Parameters.Add(CreateParameterWithValue("@IOCB_ID", DbDataType.UniqueIdentifier, 16, Row.Item("ID")))
@@ -421,6 +425,7 @@ Partial Class Service1
                     conn.Close()
                 End Using
             End Using
+            End If
         Next
 
     End Sub
