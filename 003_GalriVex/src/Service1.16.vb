@@ -22,8 +22,8 @@ Partial Friend Class Service1
         Dim DR As DbDataReader
         Dim PanelList As Integer
 
-        ' Stays -1 when no row is read. An error jumps to the label at the end, so the function
-        ' returns whatever count it had reached.
+        ' Stays -1 when no row is read. An error jumps to the label at the end, which logs it
+        ' and returns -1.
         LoadACUList = -1
 
         ' Element 0 is preset so the caller always gets at least one element. The first row read
@@ -173,8 +173,11 @@ Partial Friend Class Service1
             End Using
             DBCon.Close()
         End Using
+        Exit Function
 
 LoadACUList_Error:
+        EventLog1.WriteEntry(String.Format("Failed to load ACU list ({0})", Err.Description))
+        LoadACUList = -1
     End Function
 
     Private Sub UpdateIPAddress(ByVal Master_ID As Guid, ByVal IP As String)
