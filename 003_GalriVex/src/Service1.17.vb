@@ -198,9 +198,9 @@ Partial Friend Class Service1
 
             ElseIf HolidayTrue = False Then
 
-                ' The weekday column is chosen from the current clock (Now), not from TransDate.
-                ' Only the hour and minute comparisons below use TransDate.
-                Select Case Now.DayOfWeek
+                ' The weekday column is chosen from TransDate, as are the hour and minute
+                ' comparisons below.
+                Select Case TransDate.DayOfWeek
                     Case DayOfWeek.Sunday
                         If IsDBNull(r.Item("SundayStart")) = False Then
                             Start_Hour = DatePart("h", r.Item("SundayStart"))
