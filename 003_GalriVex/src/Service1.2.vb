@@ -86,8 +86,8 @@ Partial Class ValvivioBrivoNo
         Dim CardHigh As String
         Dim CardLow As String
         Dim LoadElevGroups As Boolean
-        ' noSerial is set only by action 49 and is not reset between rows. Once set, it keeps
-        ' later failed 49 and 39 rows in this call from being requeued.
+        ' noSerial is set only by action 49 and is cleared at the start of each row. Once set,
+        ' it keeps that failed row from being requeued.
         Dim noSerial As Boolean = False
         Dim SendFailed As Boolean
         Dim GlobalMessageMap As String
@@ -158,6 +158,7 @@ Partial Class ValvivioBrivoNo
             End If
 
             Answer = Nothing
+            noSerial = False
 
             ID = PackageRow("ID")
             ActionID = PackageRow("RequestedAction")
@@ -558,10 +559,10 @@ Partial Class ValvivioBrivoNo
 
                                 If Not (JallaTra.Commands.LoadGroup(PanelID, LoadElevGroups, UpldGroupArray)) Then
                                     ReDim UpldGroupArray(0)
-                                    Exit Sub
+                                    Exit Select
                                 End If
                                 If (UBound(UpldGroupArray) = 0) Then
-                                    Exit Sub
+                                    Exit Select
                                 End If
 
                                 GroupIndex = 0
@@ -617,7 +618,7 @@ Partial Class ValvivioBrivoNo
                                 End If
 
                                 If (UBound(UpldGroupArray) = 0) Then
-                                    Exit Sub
+                                    Exit Select
                                 End If
 
                                 SendFailed = False
@@ -701,7 +702,7 @@ Partial Class ValvivioBrivoNo
                             ' local day. PanelTimeZone must be a Windows time zone ID.
                             ' FindSystemTimeZoneById throws for an unknown ID, and that error
                             ' ends in the handler.
-                            If PanelTimeZone <> TimeZoneInfo.Local.Id Then
+                            If PanelTimeZone <> "" AndAlso PanelTimeZone <> TimeZoneInfo.Local.Id Then
                                 Dim routerTimespan As TimeSpan = Nothing
                                 Dim timeZone As TimeZoneInfo = TimeZoneInfo.FindSystemTimeZoneById(PanelTimeZone)
 
@@ -973,8 +974,8 @@ Partial Class ValvivioBrivoNo
                                             Exit Do
                                         End If
                                     End If
-                                    Package = Nothing
                                 Loop
+                                Package = Nothing
                             End If
 
                             ' Once a block ends at 18944, the next one starts at 19456. The
@@ -1011,8 +1012,8 @@ Partial Class ValvivioBrivoNo
                                             Exit Do
                                         End If
                                     End If
-                                    Package = Nothing
                                 Loop
+                                Package = Nothing
                             End If
 
                             If CDbl(Location) = 18944 Then
@@ -1020,7 +1021,7 @@ Partial Class ValvivioBrivoNo
                             End If
 
                             If (ActionID = 56 Or ActionID = 57 Or ActionID = 74 Or ActionID = 75) AndAlso CDbl(Location) < 30208 Then
-                                For n = 1 To CInt((30208 - CDbl(Location)) / 672)
+                                For n = 1 To CInt(Int((30208 - CDbl(Location)) / 672))
                                     Package = New String(ChrW(0), 672)
                                     TimeZoneCount = TimeZoneCount + 16
                                     CreateUploadPackage(SerialNumber, Package, CLng(Location), 2)
@@ -1083,16 +1084,16 @@ Partial Class ValvivioBrivoNo
 
                             For Each ScheduleRow As DataRow In ScheduleTable.Rows
                                 ' The panel's hour and minute are used for the active-window
-                                ' test, so zones switch on the panel's clock. The offset's
-                                ' hours and minutes are added without normalizing.
-                                If PanelTimeZone <> TimeZoneInfo.Local.Id Then
+                                ' test, so zones switch on the panel's clock. They are read
+                                ' from the panel's converted time.
+                                If PanelTimeZone <> "" AndAlso PanelTimeZone <> TimeZoneInfo.Local.Id Then
                                     Dim PanelZone As TimeZoneInfo = TimeZoneInfo.FindSystemTimeZoneById(PanelTimeZone)
                                     If PanelZone IsNot Nothing Then
                                         Dim PanelNow As DateTime = TimeZoneInfo.ConvertTime(Now, PanelZone)
                                         Dim PanelOffset As TimeSpan = Nothing
                                         PanelOffset = PanelNow.Subtract(Now)
-                                        CurrentHour = Hour(Now) + PanelOffset.Hours
-                                        CurrentMinute = Minute(Now) + PanelOffset.Minutes
+                                        CurrentHour = PanelNow.Hour
+                                        CurrentMinute = PanelNow.Minute
                                     End If
                                 Else
                                     CurrentHour = Hour(Now)
@@ -1303,7 +1304,7 @@ Partial Class ValvivioBrivoNo
                                             End If
                                             FoundTable.Clear()
                                         End If
-                                    ElseIf (CurrentHour > StartHour Or CurrentHour = StartHour And CurrentMinute > StartMinute) AndAlso (CurrentHour < StopHour Or CurrentHour = StopHour And CurrentMinute <= StopMinute) Then
+                                    ElseIf (CurrentHour > StartHour Or CurrentHour = StartHour And CurrentMinute >= StartMinute) AndAlso (CurrentHour < StopHour Or CurrentHour = StopHour And CurrentMinute < StopMinute) Then
                                         Mid(Package, CInt(ScheduleRow("TimeZoneNumber")), 1) = "1"
                                         SQL = "SELECT Count(DISTINCT FirstPersonIn.Reader_ID) AS FoundCount FROM FirstPersonIn INNER JOIN Reader ON Reader.ID = FirstPersonIn.Reader_ID WHERE FirstPersonIn.TimeZone_ID = @TimeZone_ID AND Reader.Panel_ID = @Panel_ID "
                                         command = GetNewCommand(SQL, GetNewConnection())
@@ -1436,7 +1437,9 @@ Partial Class ValvivioBrivoNo
                                     End Select
                                 Next
 
-                                Mid(Package, CInt(NumberRow("TimeZoneNumber")), 1) = ChrW(CInt(calcbin2den(TimeZoneRecord)))
+                                If CInt(NumberRow("TimeZoneNumber")) <= Len(Package) Then
+                                    Mid(Package, CInt(NumberRow("TimeZoneNumber")), 1) = ChrW(CInt(calcbin2den(TimeZoneRecord)))
+                                End If
                                 ReaderTable = Nothing
                             Next
 
@@ -1787,7 +1790,7 @@ Partial Class ValvivioBrivoNo
                         ' Six zero bytes are sent when the panel's zone has no daylight rule
                         ' in force.
                         Dim DaylightPackage As String = New String(ChrW(0), 6)
-                        Dim PanelZone As TimeZoneInfo = TimeZoneInfo.FindSystemTimeZoneById(PanelTimeZone)
+                        Dim PanelZone As TimeZoneInfo = If(PanelTimeZone = "", TimeZoneInfo.Local, TimeZoneInfo.FindSystemTimeZoneById(PanelTimeZone))
 
                         If PanelZone IsNot Nothing Then
                             PanelNow = TimeZoneInfo.ConvertTime(Now, PanelZone)
@@ -2212,7 +2215,7 @@ Partial Class ValvivioBrivoNo
                             ' Bytes 1 to 3 are seconds, minutes and hours, and bytes 5 to 7
                             ' are day, month and two-digit year. The year is prefixed with
                             ' "20".
-                            PanelTime = New DateTime(CInt("20" & ZPad(DecimalDoubleToHex(Asc(Mid(PanelData, 7, 1))), 2)), CInt(DecimalDoubleToHex(AscB(Mid(PanelData, 6, 1)))), CInt(DecimalDoubleToHex(AscB(Mid(PanelData, 5, 1)))), CInt(DecimalDoubleToHex(AscB(Mid(PanelData, 1, 1)))), CInt(DecimalDoubleToHex(AscB(Mid(PanelData, 2, 1)))), CInt(DecimalDoubleToHex(AscB(Mid(PanelData, 3, 1)))))
+                            PanelTime = New DateTime(CInt("20" & ZPad(DecimalDoubleToHex(Asc(Mid(PanelData, 7, 1))), 2)), CInt(DecimalDoubleToHex(AscB(Mid(PanelData, 6, 1)))), CInt(DecimalDoubleToHex(AscB(Mid(PanelData, 5, 1)))), CInt(DecimalDoubleToHex(AscB(Mid(PanelData, 3, 1)))), CInt(DecimalDoubleToHex(AscB(Mid(PanelData, 2, 1)))), CInt(DecimalDoubleToHex(AscB(Mid(PanelData, 1, 1)))))
                         End If
 
                         Dim PCBBoardID As String = Nothing
