@@ -59,7 +59,7 @@ Partial Friend Class Service1
             'Processing it page by page would be easiest but also slowest because we would need to connect to a panel for every page
             'Getirng the whole memory at once would require that we have enough space in a local variable to store it. And enough time to process it all before we need to free the memory
             'I don't want to rule out option one straight away to limit the chances of a stack overflow.
-            Do While LocBlock <= locMemory Or LocAddress < 32768
+            Do While LocBlock <= locMemory AndAlso LocAddress < 32768
                 ' This is cleared before each poll, so a poll that fills nothing leaves it empty
                 ' and the record is skipped instead of the previous page being processed again.
                 EepromString = Nothing
@@ -150,7 +150,7 @@ Partial Friend Class Service1
 
                             'Type 1 display says that even if valid from or valid to is specified but limited uses isn't specified by default to 1 on the panel. Probably would only have limited uses default to 1 if they also specified one or the other of valid from or valid to though
 
-                            LocDate = Mid(Hex(AscB(Mid(EepromString, SETPANEL_DOORNAMES, 1))), 1, 1)
+                            LocDate = Mid(Right("00" & Hex(AscB(Mid(EepromString, SETPANEL_DOORNAMES, 1))), 2), 1, 1)
                             ' The day is the high hex digit of this byte, and the year offset is
                             ' the byte at SETPANEL_AUXINPUTNAMES. A year byte above 99 carries the
                             ' day's fifth bit in its top bit. Example: high digit 3 with year byte
@@ -171,7 +171,7 @@ Partial Friend Class Service1
                             ' ends the walk.
                             ValidFromDate = New DateTime(CInt(TempValidFromTime) + 2000, Convert.ToInt32(HexToDecimal(LocDate)), ValidFromInt, CInt(Hex(AscB(Mid(EepromString, SETPANEL_SUPINPUTNAMES, 1)))), 0, 0)
 
-                            LocDate = Mid(Hex(AscB(Mid(EepromString, SETPANEL_READERNAMES, 1))), 1, 1)
+                            LocDate = Mid(Right("00" & Hex(AscB(Mid(EepromString, SETPANEL_READERNAMES, 1))), 2), 1, 1)
                             ' The valid-to date uses the same packing. The day comes from the high
                             ' digit of the SETPANEL_READERNAMES byte and the year from byte 16,
                             ' with the same top-bit carry. The month is the low digit and the hour
@@ -210,22 +210,22 @@ Partial Friend Class Service1
                                         TimeZoneGroupNumber = TimeZoneGroupNumber Xor 256
                                     End If
                                 Case 9 To 16
-                                    If (AscB(Mid(EepromString, SETPANEL_AUXOUTPUTAUXINPUT, 1)) And 2 ^ (TempBlock - 1)) > 0 Then
+                                    If (AscB(Mid(EepromString, SETPANEL_AUXOUTPUTAUXINPUT, 1)) And 2 ^ (TempBlock - 9)) > 0 Then
                                         'add 256 to each of them for the colour time zone
                                         TimeZoneGroupNumber = TimeZoneGroupNumber Xor 256
                                     End If
                                 Case DOOR_UNLOCK_ALL_PANELS To 24
-                                    If (AscB(Mid(EepromString, 24, 1)) And 2 ^ (TempBlock - 1)) > 0 Then
+                                    If (AscB(Mid(EepromString, 24, 1)) And 2 ^ (TempBlock - DOOR_UNLOCK_ALL_PANELS)) > 0 Then
                                         'add 256 to each of them for the colour time zone
                                         TimeZoneGroupNumber = TimeZoneGroupNumber Xor 256
                                     End If
                                 Case SETPANEL_AUXOUTPUTDOORALARMS To SETPANEL_ASSIGNOUTPUTREADERKEYPAD
-                                    If (AscB(Mid(EepromString, SETPANEL_AUXOUTPUTDOORALARMS, 1)) And 2 ^ (TempBlock - 1)) > 0 Then
+                                    If (AscB(Mid(EepromString, SETPANEL_AUXOUTPUTDOORALARMS, 1)) And 2 ^ (TempBlock - SETPANEL_AUXOUTPUTDOORALARMS)) > 0 Then
                                         'add 256 to each of them for the colour time zone
                                         TimeZoneGroupNumber = TimeZoneGroupNumber Xor 256
                                     End If
                                 Case Else
-                                    If (AscB(Mid(EepromString, SETPANEL_READERINFO, 1)) And 2 ^ (TempBlock - 1)) > 0 Then
+                                    If (AscB(Mid(EepromString, SETPANEL_READERINFO, 1)) And 2 ^ (TempBlock - 33)) > 0 Then
                                         'add 256 to each of them for the colour time zone
                                         TimeZoneGroupNumber = TimeZoneGroupNumber Xor 256
                                     End If
@@ -244,6 +244,7 @@ Partial Friend Class Service1
                         ' If the top bit of the SETPANEL_DOORTIMER2 byte is set, the first group
                         ' read becomes the temporary group and the card is marked temporary. With
                         ' no groups the flag has no effect.
+                        TempGroupNumber = 0
                         If (AscB(Mid(EepromString, SETPANEL_DOORTIMER2, 1)) And 128) > 0 Then
                             If TimeZoneGroupNumbers.Count > 0 Then
                                 TempGroupNumber = TimeZoneGroupNumbers(0)
