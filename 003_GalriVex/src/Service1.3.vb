@@ -44,6 +44,8 @@ Partial Friend Class Service1
                 DoorName = Nothing
                 User_ID = Nothing
                 EntranceReader2 = Nothing
+                Status = Nothing
+                TransCode = Nothing
 
                 thispass = Left(DataPkg, Panel.TransactionLength)
 
@@ -1062,8 +1064,9 @@ skipdeviceNum:
                                                                 ' panel's serial and ACU type.
                                                                 If LimitedUses > 0 Then
                                                                     Using connection2 As DbConnection = Common.GetNewConnection()
-                                                                        Using command2 As DbCommand = Common.GetNewCommand("UPDATE CredentialSettingsBySite SET LimitedUses = @LimitedUses WHERE CredentialSettingsBySite.Credential_ID = @Credential_ID; Update Person Set LastUpdate = GETUTCDATE(), LastUpdateBy = @PrincipalID WHERE ID = (SELECT TOP 1 Person_ID FROM PersonCredentials WHERE Credential_ID = @Credential_ID ) ", connection2)
+                                                                        Using command2 As DbCommand = Common.GetNewCommand("UPDATE CredentialSettingsBySite SET LimitedUses = @LimitedUses WHERE CredentialSettingsBySite.Credential_ID = @Credential_ID AND CredentialSettingsBySite.Site_ID = @Site_ID; Update Person Set LastUpdate = GETUTCDATE(), LastUpdateBy = @PrincipalID WHERE ID = (SELECT TOP 1 Person_ID FROM PersonCredentials WHERE Credential_ID = @Credential_ID ) ", connection2)
                                                                             command2.Parameters.Add(Common.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, Credential_ID))
+                                                                            command2.Parameters.Add(Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
                                                                             command2.Parameters.Add(Common.CreateParameterWithValue("@LimitedUses", DbDataType.Int, 4, LimitedUses - 1))
                                                                             command2.Parameters.Add(Common.CreateParameterWithValue("@PrincipalID", DbDataType.UniqueIdentifier, 16, New Guid("afcba8ca-6327-4e6b-b7a5-dc04c7df884b")))
                                                                             connection2.Open()
