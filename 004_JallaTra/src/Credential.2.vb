@@ -342,6 +342,7 @@ Partial Friend Class Credential
                     End If
                 Next
                 CreatedString &= ChrW(AccessGroup1) & ChrW(AccessGroup2) & ChrW(AccessGroup3) & ChrW(AccessGroup4)
+                Dim SlotStart As Integer = CreatedString.Length
 
                 If GroupNumber <> 0 Then
                     CreatedString &= ChrW(GroupNumber Mod 256)
@@ -353,11 +354,12 @@ Partial Friend Class Credential
                     End If
                 Next
 
-                ' Pads to 30 slots counted from the site rows. The slots total 30 when there is no
-                ' temporary group or it also appears in the site list, and 31 otherwise.
-                For i = resultsTable.Rows.Count To 29
+                ' Pads or trims the slots to exactly 30. A temporary group outside the site list
+                ' leaves room for only 29 site slots, so the last site slot is dropped.
+                Do While CreatedString.Length < SlotStart + 30
                     CreatedString &= ChrW(0)
-                Next
+                Loop
+                CreatedString = CreatedString.Substring(0, SlotStart + 30)
 
                 If Not IsDBNull(r("ID")) Then
                     Dim TempS As String = r("ID").ToString()
