@@ -169,8 +169,9 @@ jmpoutquit:
         On Error GoTo jmpout
 
         'Update the panel with the password stored in the DB
+        Using dbPanelCon As DbConnection = Common.GetNewConnection
         Using dbCon1 As DbCommand = Common.GetNewCommand("SELECT * FROM Panel WITH (NOLOCK) WHERE ID = @Panel_ID ", _
-                                Common.GetNewConnection)
+                                dbPanelCon)
 
             dbCon1.Parameters.Add(Common.CreateParameterWithValue( _
                                         "@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
@@ -250,6 +251,7 @@ jmpoutquit:
                 End If
             End Using
             dbCon1.Connection.Close()
+        End Using
         End Using
 
 
