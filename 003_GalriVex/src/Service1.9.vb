@@ -42,10 +42,10 @@ Partial Friend Class Service1
         Dim strDTR As String = Nothing
 
         Dim strRelayUnlock1 As String = Nothing
-        ' New String("0", 8) fills with the text character '0' (code 48), not code 0. A door with
-        ' a held-open time overwrites only its own position, chosen by door Number.
-        Dim strHeldOpen1 As String = New String("0", 8)
-        Dim strHeldOpen2 As String = New String("0", 8)
+        ' New String(ChrW(0), 8) fills with character code 0. Each door overwrites only its own
+        ' position, chosen by door Number.
+        Dim strHeldOpen1 As String = New String(ChrW(0), 8)
+        Dim strHeldOpen2 As String = New String(ChrW(0), 8)
 
         Dim strOPType As String = Nothing
 
@@ -88,8 +88,8 @@ Partial Friend Class Service1
                 Mid(strHeldOpen2, Door("Number")) = ChrW(Convert.ToInt32(HexToDecimal(ZPad(Mid(hold, 1, 2), 3))))
             Else
                 ' Defaults are held-open 25 in the low byte and 0 in the high byte.
-                strHeldOpen1 = strHeldOpen1 & ChrW("025")
-                strHeldOpen2 = strHeldOpen2 & ChrW("000")
+                Mid(strHeldOpen1, Door("Number")) = ChrW("025")
+                Mid(strHeldOpen2, Door("Number")) = ChrW("000")
             End If
 
             If Not IsDBNull(Door("OperationMode")) Then
@@ -241,7 +241,7 @@ Partial Friend Class Service1
 
         ' 7104 read in
         CreatePackage(SETPANEL_READERNAMES, 7104, 0, Len(strDTR), strMessage, strDTR, Panel_ID, Site_ID)
-        CreatePackage(SETPANEL_READERNAMES, 2545, 0, Len(strDTR), strMessage, ChrW(calcbin2den(TempString)), Panel_ID, Site_ID)
+        CreatePackage(SETPANEL_READERNAMES, 2545, 0, 1, strMessage, ChrW(calcbin2den(TempString)), Panel_ID, Site_ID)
         strDTR = strCheckDoorNumber
         CreatePackage(SETPANEL_READERINFO, 929, 0, 8, strMessage, strDTR, Panel_ID, Site_ID)
 
@@ -275,7 +275,7 @@ Partial Friend Class Service1
 
         For Each Present3 As DataRow In tblPresent3.Rows
 
-            If Present3("Mode") = 0 Then
+            If IsDBNull(Present3("Mode")) OrElse Present3("Mode") = 0 Then
 
                 If Present3("Number") = 1 Then
                     Mid(strDoor2_5DoorsPresent1, 8, 1) = "0"
@@ -317,14 +317,14 @@ Partial Friend Class Service1
 
             End If
 
-            ' Declared inside the loop without initialisers, these four keep their values from the
-            ' previous reader's pass in VB. They are 0 only on the first row.
-            Dim intMin1 As Integer
-            Dim intMin2 As Integer
-            Dim intMax1 As Integer
-            Dim intMax2 As Integer
+            ' Declared inside the loop with initialisers, these four start at 0 on every reader's
+            ' pass.
+            Dim intMin1 As Integer = 0
+            Dim intMin2 As Integer = 0
+            Dim intMax1 As Integer = 0
+            Dim intMax2 As Integer = 0
 
-            ' This query filters by panel only, so every reader's pass reads the same set of group
+            ' This query filters by panel and reader, so each pass reads only that reader's group
             ' rows.
             command = GetNewCommand("SELECT Present3Groups.Type, [Group].Number" & _
                     " FROM Present3" & _
@@ -332,8 +332,9 @@ Partial Friend Class Service1
                     " ON Present3.ID = Reader.Present3_ID" & _
                     " INNER JOIN Present3Groups On Present3.ID = Present3Groups.Present3_ID" & _
                     " INNER JOIN [Group] ON [Group].ID = Present3Groups.Group_ID" & _
-                    " WHERE Reader.Panel_ID = @Panel_ID ", GetNewConnection())
+                    " WHERE Reader.Panel_ID = @Panel_ID AND Reader.ID = @Reader_ID ", GetNewConnection())
             command.Parameters.Add(CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+            command.Parameters.Add(CreateParameterWithValue("@Reader_ID", DbDataType.UniqueIdentifier, 16, Present3("ID")))
             adapter.SelectCommand = command
             Dim tblPresent3Groups As New DataTable
             adapter.Fill(tblPresent3Groups)
