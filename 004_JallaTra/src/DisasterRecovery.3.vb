@@ -73,9 +73,9 @@ Partial Class DisasterRecovery
                     HolidayYear = System.DateTime.Now.Year
                 Else
                     RecurrenceMode = 0
-                    ' Here the raw byte value is added to 2000 without DecimalDoubleToHex, so byte
-                    ' 25 gives 2025.
-                    HolidayYear = 2000 + AscB(CChar(Mid(sReceive, i + 2, 1)))
+                    ' The year byte goes through DecimalDoubleToHex, like the day and month bytes,
+                    ' before 2000 is added.
+                    HolidayYear = 2000 + DecimalDoubleToHex(AscB(CChar(Mid(sReceive, i + 2, 1))))
                 End If
 
                 ' The stored type byte is one higher than HolidayType, so byte 1 is saved as type
@@ -186,7 +186,7 @@ Partial Class DisasterRecovery
                     BlockYear = System.DateTime.Now.Year
                 Else
                     RecurrenceMode = 0
-                    ' Unlike DRHolidays, the year byte here goes through DecimalDoubleToHex before
+                    ' As in DRHolidays, the year byte here goes through DecimalDoubleToHex before
                     ' 2000 is added.
                     BlockYear = 2000 + DecimalDoubleToHex(AscB(CChar(Mid(sReceive, i + 3, 1))))
                 End If
