@@ -129,7 +129,7 @@ Partial Friend Class DisasterRecovery
                                 TempExpiry = True
 
                                 ' The upper hex digit of byte 12 holds the day's low four bits.
-                                HexDigit = Mid(Hex(Utils.AscB(Mid(EpromData, 12, 1))), 1, 1)
+                                HexDigit = Mid(Right("00" & Hex(Utils.AscB(Mid(EpromData, 12, 1))), 2), 1, 1)
                                 Dim StartDay As Integer = CInt(Utils.HexToDecimal(HexDigit))
                                 Dim StartYear As Integer = Utils.AscB(Mid(EpromData, 13, 1))
 
@@ -150,7 +150,7 @@ Partial Friend Class DisasterRecovery
 
                                 ' The end date in bytes 15-17 uses the same layout as the start
                                 ' date.
-                                HexDigit = Mid(Hex(Utils.AscB(Mid(EpromData, 15, 1))), 1, 1)
+                                HexDigit = Mid(Right("00" & Hex(Utils.AscB(Mid(EpromData, 15, 1))), 2), 1, 1)
                                 Dim EndDay As Integer = CInt(Utils.HexToDecimal(HexDigit))
                                 Dim EndYear As Integer = Utils.AscB(Mid(EpromData, 16, 1))
 
