@@ -16,6 +16,8 @@ Imports JallaTra.SharedValues
 Public Class MainLoop
     Private Shared CommsObj As Comms = Nothing
     Private Shared AlreadyDoingSerial As Boolean = False
+    Private Shared StopRequested As Boolean = False
+    Private Shared ReadOnly ConnectedIPsLock As New Object
 
     ''' <summary>
     ''' Each step has its own Try, so a failure in logging or timers still lets StopLooping be set.
@@ -30,6 +32,7 @@ Public Class MainLoop
         Catch : End Try
 
         Try
+            StopRequested = True
             CommsObj.StopLooping = True
         Catch ex As Exception
         End Try
@@ -42,7 +45,7 @@ Public Class MainLoop
         LogInfo("Valvivio Aurora Virtual Elevator Communications Started")
 
         ' Retries every 60 s until Comms can be constructed. Nothing below runs before that.
-        Do Until Not CommsObj Is Nothing 'Waits until DB connection is created before proceeding
+        Do Until Not CommsObj Is Nothing OrElse StopRequested 'Waits until DB connection is created before proceeding
             Try
                 CommsObj = New Comms(CommsType.VirtualElevator)
             Catch ex As Exception
@@ -55,6 +58,9 @@ Public Class MainLoop
             End Try
         Loop
 
+
+        If CommsObj Is Nothing Then Return
+        If StopRequested Then CommsObj.StopLooping = True
 
         ' Each pass starts threads only for addresses not already in ConnectedIPs, then waits 5 s.
         ' Any error waits 60 s before the next pass.
@@ -134,6 +140,7 @@ Public Class MainLoop
                                     ' The entry is added before the thread starts, so the next 5 s
                                     ' pass does not start a second thread for the same address.
                                     ' The thread removes its own entry when it stops.
+                                    SyncLock ConnectedIPsLock
                                     If CommsObj.ConnectedIPs.FirstOrDefault(Function(x) x.IP = IP) Is Nothing Then
                                         Dim tmp As New IPInfo()
                                         tmp.IP = IP
@@ -143,6 +150,7 @@ Public Class MainLoop
                                         Dim newThread As New Thread(Sub() Process(IP))
                                         newThread.Start()
                                     End If
+                                    End SyncLock
                                 End While
                             End If
                         End Using
@@ -220,15 +228,19 @@ Public Class MainLoop
         Try
             ' Removing the entry lets the main loop start a fresh thread for this address on a
             ' later pass.
+            SyncLock ConnectedIPsLock
             CommsObj.ConnectedIPs.RemoveAll(Function(x) x.IP = IP)
+            End SyncLock
         Catch ex As Exception
             ' Waits 500 to 601 ms (Rnd() * 101 + 500, rounded) before one more attempt at removing
             ' the entry by index.
             Sleep(CType(Rnd() * 101 + 500, Integer))
+            SyncLock ConnectedIPsLock
             Dim indx As Integer = CommsObj.ConnectedIPs.FindIndex(Function(x) x.IP = IP)
             If indx >= 0 Then
                 CommsObj.ConnectedIPs.RemoveAt(indx)
             End If
+            End SyncLock
         End Try
     End Sub
 
