@@ -39,6 +39,7 @@ Partial Friend Class PackageProcessing
         Dim intActionNotExecuted As Boolean
 
         Dim blnAlarmsPendingUpload As Boolean
+        Dim blnPanelUnlocked As Boolean
 
         Dim strSearch As String
         Dim objPanel As Panel
@@ -119,10 +120,12 @@ Partial Friend Class PackageProcessing
             ' --- Process all requests ---
             '   For each ServerPackage record
             For Each dRow As DataRow In DBData.Rows
-                ' Only strFullStr is reset per row. TmpByte is declared outside the loop, so an
-                ' action that does not assign it leaves the previous row's value for the status
-                ' decision at the end.
+                ' Only strFullStr, blnAlarmsPendingUpload and blnPanelUnlocked are reset per row.
+                ' TmpByte is declared outside the loop, so an action that does not assign it
+                ' leaves the previous row's value for the status decision at the end.
                 strFullStr = Nothing
+                blnAlarmsPendingUpload = False
+                blnPanelUnlocked = False
                 PackageID = dRow.Item("ID")
                 lngActionID = CLng(dRow("RequestedAction"))
                 Dim foundPanel_ID = dRow("Panel_ID")
@@ -162,6 +165,7 @@ Partial Friend Class PackageProcessing
 
                     ' When Unlock returns False no action runs, but the status update and LockUnit
                     ' below still run.
+                    blnPanelUnlocked = True
                     If objPanel.Unlock() Then
                     ' --- process the action requested ---
                     Select Case lngActionID
@@ -241,9 +245,9 @@ Partial Friend Class PackageProcessing
                                         End Using
                                     End If
                                     If Not TmpByte Then
-                                        ' blnAlarmsPendingUpload is never cleared within this
-                                        ' call. Once set, later failed 49 and 39 rows in the same
-                                        ' batch also go to 20 instead of 1.
+                                        ' blnAlarmsPendingUpload is cleared at the start of each
+                                        ' row. Once set, this row goes to 20 instead of 1 if it
+                                        ' falls through.
                                         blnAlarmsPendingUpload = True
                                         ' MemoryBank of this row is reused as a try counter.
                                         ' Values 0 to 5 are raised by one and the row keeps its
@@ -491,9 +495,9 @@ Partial Friend Class PackageProcessing
                                                     ' and with any other mode are ignored.
                                                     If reader("RecurrenceMode") = 2 Then
                                                         ' The year is the current one when the current month
-                                                        ' is past RecurrenceMonth, otherwise the next one.
+                                                        ' is at or past RecurrenceMonth, otherwise the next one.
                                                         ' The search starts on the first of that month.
-                                                        Dim monthDate As Date = IIf(Now.Month > reader("RecurrenceMonth"), Now.Year, Now.Year + 1) & "-" & reader("RecurrenceMonth") & "-01"
+                                                        Dim monthDate As Date = IIf(Now.Month >= reader("RecurrenceMonth"), Now.Year, Now.Year + 1) & "-" & reader("RecurrenceMonth") & "-01"
                                                         If monthDate.DayOfWeek <> reader("RecurrenceDay") Then
                                                             Do Until monthDate.DayOfWeek = reader("RecurrenceDay")
                                                                 monthDate = monthDate.AddDays(1)
@@ -790,7 +794,7 @@ Partial Friend Class PackageProcessing
                                         ' address is 18944 + 512 = 19456, leaving 30208 - 19456 =
                                         ' 10752 bytes, exactly sixteen blocks. Any remainder below
                                         ' &H7600 goes as one shorter block afterwards.
-                                        For i = 1 To ((&H7600 - strMemoryLocation) / 672)
+                                        For i = 1 To ((&H7600 - CLng(strMemoryLocation)) \ 672)
                                             strPackage = New String(Chr(0), 672)
                                             k += 16
                                             PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), 2) ' --- make up the full header and calc the check sum ---
@@ -855,16 +859,16 @@ Partial Friend Class PackageProcessing
 
                                 For Each FTZRow As DataRow In tmpTblFTimezone.Rows
                                     ' k and j are reused for the panel's current hour and minute.
-                                    ' They are shifted by the offset between the panel's zone and
-                                    ' the server clock and are compared against the window below.
+                                    ' They are read from the server clock converted to the panel's
+                                    ' zone and are compared against the window below.
                                     If objPanel.TimeZone <> TimeZoneInfo.Local.Id Then
                                         Dim targetZone = TimeZoneInfo.FindSystemTimeZoneById(objPanel.TimeZone)
                                         If Not targetZone Is Nothing Then
                                             Dim newDate = TimeZoneInfo.ConvertTime(Now, targetZone)
                                             Dim tsOffset As New TimeSpan
                                             tsOffset = newDate.Subtract(Now)
-                                            k = Now.Hour + tsOffset.Hours
-                                            j = Now.Minute + tsOffset.Minutes
+                                            k = newDate.Hour
+                                            j = newDate.Minute
                                         End If
                                     Else
                                         k = Now.Hour
@@ -1354,7 +1358,7 @@ Partial Friend Class PackageProcessing
                                                 ' read as one number and added to UTC now. Bytes
                                                 ' &H1E and &H00 give "0" & "1E", which is 30
                                                 ' minutes.
-                                                strSearch = Hex(Utils.AscB(Mid(strSearch, 2, 1))) & Hex(Utils.AscB(Mid(strSearch, 1, 1)))
+                                                strSearch = Hex(Utils.AscB(Mid(strSearch, 2, 1))) & Hex(Utils.AscB(Mid(strSearch, 1, 1))).PadLeft(2, "0")
                                                 Dim unlockTime As Integer = CInt(Utils.HexToDecimal(strSearch))
                                                 Dim unlockDateTime As DateTime = DateTime.UtcNow.AddMinutes(unlockTime)
                                                 ' The floor is looked up by number, taken from the
@@ -1373,6 +1377,8 @@ Partial Friend Class PackageProcessing
                                                     End Using
                                                 End Using
                                             End If
+                                        Else
+                                            TmpByte = False
                                         End If
                                     Case Else
                                         PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryBury) ' --- make up the full header and calc the check sum ---
@@ -1836,9 +1842,9 @@ Partial Friend Class PackageProcessing
                                 ' The 16-bit tick is byte 2 * 256 + byte 1, plus 500. It is
                                 ' written back low byte first, with byte 3 unchanged, to &HD and
                                 ' again to &H27. Bytes &H10 and &H00 give 16 + 500 = 516, written
-                                ' as 4 and 2. The sum is not wrapped at 65536, so from a tick of
-                                ' 65036 upward the high character exceeds 255.
-                                Dim lngClockTick As Long = (Utils.AscB(CChar(Mid(strFullStr, 2, 1))) * 256) + Utils.AscB(CChar(Mid(strFullStr, 1, 1))) + 500
+                                ' as 4 and 2. The sum is wrapped at 65536, so the high character
+                                ' never exceeds 255.
+                                Dim lngClockTick As Long = ((Utils.AscB(CChar(Mid(strFullStr, 2, 1))) * 256) + Utils.AscB(CChar(Mid(strFullStr, 1, 1))) + 500) Mod 65536
                                 clockMinute1 = ChrW(lngClockTick Mod 256)
                                 clockMinute2 = ChrW(lngClockTick \ 256)
                                 clockRelay = ChrW(Utils.AscB(CChar(Mid(strFullStr, 3, 1))))
@@ -2399,6 +2405,7 @@ Partial Friend Class PackageProcessing
 
         Catch ex As Exception
             If SharedValues.Debug Then ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, ex.ToString, ex.StackTrace))
+            If blnPanelUnlocked Then Commands.LockUnit(objPanel.Serial)
 
             ' A database error leaves the row's status unchanged, so the row is taken again later,
             ' and the thread pauses for 60 s. Any other error marks PackageID 20. PackageID is the
