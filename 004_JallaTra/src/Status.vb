@@ -1041,7 +1041,8 @@ Friend Class Status
                 DAL.Common.FillDataTable(auxr, tzresults)
             End Using
 
-            Using MyCommand As DbCommand = DAL.Common.GetNewCommand("UPDATE TimeZoneStatus SET Status = @Status " & "WHERE Panel_ID = @Panel_ID AND TimeZone_ID = @TimeZone_ID ", DAL.Common.GetNewConnection())
+            Using MyConnection As DbConnection = DAL.Common.GetNewConnection()
+            Using MyCommand As DbCommand = DAL.Common.GetNewCommand("UPDATE TimeZoneStatus SET Status = @Status " & "WHERE Panel_ID = @Panel_ID AND TimeZone_ID = @TimeZone_ID ", MyConnection)
                 MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
                 MyCommand.Parameters.Add(DAL.Common.CreateParameter("@TimeZone_ID", DbDataType.UniqueIdentifier, 16, "TimeZone_ID", DataRowVersion.Current, False, ParameterDirection.Input))
                 MyCommand.Parameters.Add(DAL.Common.CreateParameterWithValue("@Status", DbDataType.Int, 4, 0))
@@ -1055,6 +1056,7 @@ Friend Class Status
                 Next
                 MyCommand.Connection.Close()
 
+            End Using
             End Using
 
         Catch ex As Exception
@@ -1435,7 +1437,7 @@ Friend Class Status
                 If AmaredStatus <> -1 Then
                     UpdateDeviceStatusCMD.Parameters.Add(DAL.Common.CreateParameterWithValue("@ArmedStatus", DbDataType.Int, 4, AmaredStatus))
                     UpdateDeviceStatusCMD.Parameters.Add(DAL.Common.CreateParameterWithValue("@ArmedStatusUpdateOn", DbDataType.DateTime, 8, Date.UtcNow))
-                    UpdateString &= " ArmedStatus = @ArmedStatus, ArmedStatusUpdateOn = @ArmedStatusUpdateOn, "
+                    UpdateString &= " ArmedStatus = @ArmedStatus, ArmedStatusUpdateOn = @ArmedStatusUpdateOn,"
                 End If
 
                 If ArmedStatusReason <> -1 Then
