@@ -346,6 +346,7 @@ Class TKEDispatchEventCommand : Inherits TKECommandBase
         s.userID = Me.UserID
         s.destinationLanding = Me.DestinationLanding
         s.destinationSide = Me.DestinationSide
+        s.allocation = Me.Allocation
 
         Return Serialize(s, Marshal.SizeOf(s))
 
@@ -360,6 +361,7 @@ Class TKEDispatchEventCommand : Inherits TKECommandBase
         _UserID = dispatch.userID
         _DestinationLanding = dispatch.destinationLanding
         _DestinationSide = dispatch.destinationSide
+        _Allocation = dispatch.allocation
 
     End Sub
 
