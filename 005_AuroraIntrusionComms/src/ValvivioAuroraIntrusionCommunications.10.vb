@@ -89,14 +89,9 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
                                     Dim RecStart As Date
                                     Dim FirstTransDOW As Date
                                     Dim NewMonth As Integer
-                                    ' A recurrence month that is already past this year is
-                                    ' computed for next year. NewMonth holds that year, not a
-                                    ' month.
-                                    If Now.Month > reader("RecurrenceMonth") Then
-                                        NewMonth = Now.Year + 1
-                                    Else
-                                        NewMonth = Now.Year
-                                    End If
+                                    ' The occurrence is computed in the year of TransDate.
+                                    ' NewMonth holds that year, not a month.
+                                    NewMonth = TransDate.Year
                                     RecStart = New Date(NewMonth, reader("RecurrenceMonth"), 1)
                                     ' RecurrenceDay is compared with DayOfWeek, where 0 is Sunday.
                                     ' The loop advances at most six days to reach the first such
@@ -147,7 +142,12 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
         Dim StopHour As Integer
         Dim StopMinute As Integer
 
-        adapter.Fill(ds)
+        Try
+            adapter.Fill(ds)
+        Finally
+            command.Connection.Dispose()
+            command.Dispose()
+        End Try
         ' Each schedule row of the time zone is checked in turn, and the first window that
         ' contains the time returns True. With no rows, or no match, the result is False.
         For Each row As DataRow In ds.Rows
@@ -203,7 +203,7 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
                         End If
                 End Select
             Else
-                Select Case Now.DayOfWeek
+                Select Case TransDate.DayOfWeek
                     Case DayOfWeek.Sunday
                         If IsDBNull(row("SundayStart")) = False Then
                             StartHour = DatePart("h", row("SundayStart"))
@@ -330,10 +330,10 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
                         End If
                     End If
                 Else
-                    ' In a same-day window the start minute itself is outside and the stop minute
-                    ' is inside. For example, with 08:00 to 17:00, 08:00 is False and 17:00 is
+                    ' In a same-day window the start minute itself is inside and the stop minute
+                    ' is inside. For example, with 08:00 to 17:00, 08:00 is True and 17:00 is
                     ' True.
-                    If (TransDate.Hour > StartHour Or (TransDate.Hour = StartHour And TransDate.Minute > StartMinute)) AndAlso (TransDate.Hour < StopHour Or (TransDate.Hour = StopHour And TransDate.Minute <= StopMinute)) Then
+                    If (TransDate.Hour > StartHour Or (TransDate.Hour = StartHour And TransDate.Minute >= StartMinute)) AndAlso (TransDate.Hour < StopHour Or (TransDate.Hour = StopHour And TransDate.Minute <= StopMinute)) Then
                         Return True
                     End If
                 End If
