@@ -72,6 +72,7 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
         Else
             If ICUL(0).Status <> 0 Then
                 StatusUpd = ", Status = 0"
+                ICUL(0).Status = 0
             End If
 
             ' A restore event (97) is written only if the outage reached 20 failures. An outage
