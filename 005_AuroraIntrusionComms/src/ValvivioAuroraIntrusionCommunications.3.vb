@@ -216,13 +216,18 @@ Partial Class ValvivioAuroraIntrusionCommunications
                                     zoneId = sdr.Item("RegionalTimeZone")
                                     Dim utcRightNow As DateTime = DateAndTime.Now
                                     If zoneId <> TimeZoneInfo.Local.Id Then
-                                        Dim systemzone As TimeZoneInfo = TimeZoneInfo.FindSystemTimeZoneById(zoneId)
+                                        Dim systemzone As TimeZoneInfo = Nothing
+                                        Try
+                                            systemzone = TimeZoneInfo.FindSystemTimeZoneById(zoneId)
+                                        Catch ex As TimeZoneNotFoundException
+                                        Catch ex As InvalidTimeZoneException
+                                        End Try
                                         If systemzone IsNot Nothing Then utcRightNow = TimeZoneInfo.ConvertTime(DateAndTime.Now, systemzone)
                                         ' The clock is sent as ten digits: hours, minutes, month,
                                         ' day and two-digit year. It starts as this machine's
                                         ' local time and is converted only when the panel's zone
-                                        ' id differs. FindSystemTimeZoneById throws for an id that
-                                        ' is not installed.
+                                        ' id differs. An id that is not installed leaves the
+                                        ' local time unconverted.
                                         CommPrint(DSCPoll010 & Format(utcRightNow, "HHmmMMddyy"))
                                     Else
                                         CommPrint(DSCPoll010 & Format(utcRightNow, "HHmmMMddyy"))
