@@ -124,7 +124,7 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
                                 If MemoryLocation > 0 Then
                                     'Area armed
                                     Using dbConnection = GetNewConnection()
-                                        Using updateCommand = GetNewCommand("UPDATE DeviceStatus SET ArmedStatus = 2 " &
+                                        Using updateCommand = GetNewCommand("UPDATE DeviceStatus SET ArmedStatus = 1 " &
                                                                             "WHERE Device_ID = (SELECT ID FROM IntrusionArea WITH (NOLOCK) WHERE Number = @Number AND Panel_ID = @Panel_ID) ", dbConnection)
                                             updateCommand.Parameters.Add(CreateParameterWithValue("@Panel_ID", UniqueIdentifier, 16, ICUL(0).ID))
                                             updateCommand.Parameters.Add(CreateParameterWithValue("@Number", Int, 4, MemoryLocation))
@@ -136,7 +136,7 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
                                 Else
                                     'Panel armed
                                     Using dbConnection = GetNewConnection()
-                                        Using updateCommand = GetNewCommand("UPDATE DeviceStatus SET ArmedStatus = 2 " &
+                                        Using updateCommand = GetNewCommand("UPDATE DeviceStatus SET ArmedStatus = 1 " &
                                                                         "FROM DeviceStatus INNER JOIN Area ON Area.ID = DeviceStatus.Device_ID " &
                                                                         "where Area.Panel_ID = @Panel_ID", dbConnection)
                                             updateCommand.Parameters.Add(CreateParameterWithValue("@Panel_ID", UniqueIdentifier, 16, ICUL(0).ID))
@@ -240,6 +240,7 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
                             Exit For
                         End If
                     Next
+                    If Time = Date.MinValue Then Exit Select
                     Dim Hour24Format As Integer
                     ' Hours 0 to 11 are sent unchanged. From 12 on, 68 is added, so 13 goes out as
                     ' 81 and 23 as 91.
@@ -464,6 +465,7 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
                                 End Using
 
                                 'Now, check for Fire Status
+                                sql = Nothing
                                 Select Case Mid(Response, 18, 1)            'Check for Panel Fire
                                     ' N and R both write 4, T writes 800. Partition 10 below
                                     ' follows the same rule with 802.
@@ -485,6 +487,7 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
                                     End Using
                                 End If
 
+                                sql = Nothing
                                 Select Case Mid(Response, 17, 1)            'Check for Common Alarm Fire
                                     Case "N", "R"                                 'No Trouble or trouble restore
                                         sql = "UPDATE DeviceStatus SET Status = 4 " &
