@@ -144,6 +144,8 @@ Partial Class ValvivioAuroraIntrusionCommunications
 
         Catch ex As Exception
 
+            EventLog1.WriteEntry("GetData failed: " & ex.ToString(), EventLogEntryType.Error)
+
         End Try
 
 
