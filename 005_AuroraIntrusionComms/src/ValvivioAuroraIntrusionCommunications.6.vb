@@ -15,8 +15,8 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
     ''' element is read as a three-character control ID, then optional data, then two hex checksum
     ''' characters, ending in a carriage return. Every record written here is tied to ICUL(0), so
     ''' ICUL must hold at least one entry. Any exception, such as a non-numeric field reaching CInt,
-    ''' ends the whole batch: the Try surrounds the loop and the Catch is empty, so the remaining
-    ''' elements are not processed and nothing is logged.
+    ''' ends only the current element: it is written to the service event log and the remaining
+    ''' elements are still processed.
     ''' </summary>
     Public Sub ProcessDataDSC(ByVal tmpdataarray() As String)
         Dim ReturnStr As Boolean
@@ -35,12 +35,15 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
             Dim Site_ID As String = ICUL(0).Site_ID.ToString
 
             For Pos_Data = 0 To UBound(tmpdataarray)
+                Try
                 ' Elements that are empty or contain only whitespace are skipped without being
                 ' parsed.
                 If Not Trim(tmpdataarray(Pos_Data)) = "" Then
                     DSCMsg = ""
                     DSCChecksum = ""
                     DSCControlID = ""
+                    tmpdata = ""
+                    ReturnStr = False
                     ' The trailing carriage return is removed before the frame is split, so the
                     ' checksum is read from the last two characters that come before it.
                     If Right$(tmpdataarray(Pos_Data), 1) = Chr(13) Then
@@ -470,8 +473,8 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
                             Case DSCRespond751
                                 ' "Special Closing Disarmed"
                                 part = CInt(Mid$(DSCMsg, 1, 1))
-                                ' tmpuserid is not read from this message. It keeps any value set
-                                ' by an earlier message in the same batch, or stays empty.
+                                ' tmpuserid is not read from this message, so it is left empty.
+                                tmpuserid = String.Empty
                                 InsertAlarm(120, "Partition Disarmed Special # " & part & " User: " & tmpuserid, ICUL(0).Site_ID, ICUL(0).ID, part, 1, True, False, tmpuserid)
                                 UpdateStatus(751, ICUL(0).ID, part, 1)
                             Case DSCRespond800
@@ -619,6 +622,9 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
 
                     End If
                 End If
+                Catch ex As Exception
+                    EventLog1.WriteEntry("DSC message could not be processed: " & ex.Message, EventLogEntryType.Error)
+                End Try
             Next Pos_Data
         Catch ex As Exception
 
