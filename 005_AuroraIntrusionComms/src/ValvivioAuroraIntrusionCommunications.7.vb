@@ -54,11 +54,11 @@ Partial Class ValvivioAuroraIntrusionCommunications
                                     ' Each event starts after "<AccountNumber> /", so piece 0 is
                                     ' whatever came before the first separator. A piece whose
                                     ' first 5 characters are not numeric, including an empty
-                                    ' trailing piece, makes the CInt below throw. That stops this
-                                    ' and every later entry.
+                                    ' trailing piece, is skipped.
                                     Dim strArray() As String = tmpdatastring.Split(New String() {String.Format("{0} /", ICUL(0).AccountNumber)}, StringSplitOptions.None)
                                     For n As Integer = 0 To UBound(strArray)
                                         Dim strLine As String = strArray(n)
+                                        If Not IsNumeric(Mid(strLine, 1, 5)) Then Continue For
                                         ' The first 5 characters of each piece are its message
                                         ' number. The message code follows at 6-7.
                                         Dim tmpMessageNumber As Integer = CInt(Mid(strLine, 1, 5))
@@ -202,8 +202,11 @@ Partial Class ValvivioAuroraIntrusionCommunications
                                                 command = DAL.Common.GetNewCommand("UPDATE DeviceStatus SET DeviceStatus.Status = 4 FROM DeviceStatus INNER JOIN IntrusionZone ON IntrusionZone.ID = DeviceStatus.Device_ID WHERE IntrusionZone.Panel_ID = @PanelID  ", DAL.Common.GetNewConnection())
                                                 command.Parameters.Add(DAL.Common.CreateParameterWithValue("@PanelID", DbDataType.UniqueIdentifier, 16, ICUL(0).ID))
                                                 command.Connection.Open()
-                                                command.ExecuteNonQuery()
-                                                command.Connection.Close()
+                                                Try
+                                                    command.ExecuteNonQuery()
+                                                Finally
+                                                    command.Connection.Close()
+                                                End Try
 
                                             Case """CL"
                                                 If UserID <> 0 Then
