@@ -470,8 +470,9 @@ ErrorHandler:
             End If
 
             ' Any exception from here on is caught and discarded, so a failed log write is silent.
-            command = DAL.Common.GetNewCommand(Sql, DAL.Common.GetNewConnection)
-            If Site_ID IsNot Nothing Then
+            Using DB_Connection As DbConnection = DAL.Common.GetNewConnection
+            command = DAL.Common.GetNewCommand(Sql, DB_Connection)
+            If Not String.IsNullOrEmpty(Site_ID) Then
                 command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, New Guid(Site_ID)))
             End If
             command.Parameters.Add(DAL.Common.CreateParameterWithValue("@DateTime", DbDataType.DateTime, 8, Format(Now.ToUniversalTime, "yyyy-MM-dd HH:mm:ss")))
@@ -482,6 +483,7 @@ ErrorHandler:
             command.Connection.Open()
             command.ExecuteNonQuery()
             command.Connection.Close()
+            End Using
         Catch ex As Exception
         End Try
     End Sub
