@@ -171,7 +171,7 @@ Public Class ACU
     <Range(1, 99, ErrorMessageResourceName:="RangePowerFailureDelay", ErrorMessageResourceType:=GetType(My.Resources.DataValidation))>
     Public Property PowerFailureDelay() As Integer?
         Get
-            Return DirectCast(If(IsDBNull(Me._rowACU.Item("PowerFailureDelay")) Or Me._rowACU.RowState = DataRowState.Deleted, Nothing, Me._rowACU.Item("PowerFailureDelay")), Integer?)
+            Return DirectCast(If(Me._rowACU.RowState = DataRowState.Deleted OrElse IsDBNull(Me._rowACU.Item("PowerFailureDelay")), Nothing, Me._rowACU.Item("PowerFailureDelay")), Integer?)
         End Get
         Set(ByVal value As Integer?)
             ' Throws ValidationException for values outside 1 to 99, e.g. 0 or 100, before
@@ -260,10 +260,8 @@ Public Class ACU
                     Try
                         Dim ar As New List(Of ValidationResult)
                         Dim vc As New ValidationContext(Me, Nothing, Nothing) With {.MemberName = propertyName}
-                        ' Attribute failures are collected rather than thrown. An
-                        ' ArgumentException from the validator is swallowed below and leaves the
-                        ' property with no attribute error.
-                        Validator.TryValidateProperty(Me, vc, ar)
+                        ' Attribute failures are collected rather than thrown.
+                        Validator.TryValidateProperty(Me.GetType().GetProperty(propertyName).GetValue(Me, Nothing), vc, ar)
                         If ar.Count > 0 Then
                             Dim sbErrors As New Text.StringBuilder
                             For Each validationResult As ValidationResult In ar
@@ -859,7 +857,9 @@ Public Class ACU
             Dim validationErrors = New List(Of ValvivioValidationError)
 
             For Each device In acus
-                device.Validate(validationErrors)
+                Dim deviceErrors As New List(Of ValvivioValidationError)
+                device.Validate(deviceErrors)
+                validationErrors.AddRange(deviceErrors)
             Next
 
             If validationErrors IsNot Nothing AndAlso validationErrors.Count > 0 Then Throw New ValvivioValidationException(validationErrors)
