@@ -227,6 +227,7 @@ Public Class AlarmWatch
             Else
                 _propertyHistory.Add("Input", Input, Me)
                 _row("Input_ID") = DBNull.Value
+                _input = Nothing
             End If
             OnPropertyChanged(InputEventArgs)
         End Set
@@ -354,7 +355,7 @@ Public Class AlarmWatch
                         Dim context As New ValidationContext(Me, Nothing, Nothing) With {.MemberName = propertyName}
                         ' An ArgumentException from the validator is ignored and leaves the result
                         ' empty, so the extra checks still run.
-                        Validator.TryValidateProperty(Me, context, errors)
+                        Validator.TryValidateProperty(Me.GetType().GetProperty(propertyName).GetValue(Me, Nothing), context, errors)
                         If errors.Count > 0 Then
                             Dim sb As New StringBuilder
                             For Each vr In errors
