@@ -43,7 +43,7 @@ Public Class AntiPassback
       Else
         _row("AntiPassbackGlobalExecutive") = DBNull.Value
       End If
-      ExecutiveGroups.IsRequired = value.Value
+      ExecutiveGroups.IsRequired = value.GetValueOrDefault()
       OnPropertyChanged(GlobalExecutiveEventArgs)
       OnPropertyChanged(ExecutiveGroupsEventArgs)
     End Set
@@ -349,12 +349,12 @@ Public Class AntiPassback
 
   Public Overrides Sub RejectChanges()
 
+    MyBase.RejectChanges()
+
     If _executiveGroups IsNot Nothing Then
-      _executiveGroups.IsRequired = CBool(GlobalExecutive)
+      If _row.RowState <> DataRowState.Detached Then _executiveGroups.IsRequired = CBool(GlobalExecutive)
       _executiveGroups.RejectChanges()
     End If
-
-    MyBase.RejectChanges()
 
     For Each r In _CommsAntiPassbackRows
       DAL.ServerPackage.RejectChanges(r)
@@ -370,7 +370,10 @@ Public Class AntiPassback
       RaisePropertyChangedEvents()
     End If
     _propertyHistory.Clear()
-    If _savedSystemTransaction IsNot Nothing Then _savedSystemTransaction.RejectChanges()
+    If _savedSystemTransaction IsNot Nothing Then
+      _savedSystemTransaction.RejectChanges()
+      _savedSystemTransaction = Nothing
+    End If
 
 
   End Sub
@@ -395,7 +398,7 @@ Public Class AntiPassback
 
   Public Overrides Function Validate(ByVal validationErrors As List(Of ValvivioValidationError)) As Boolean
 	' Don’t bother validating if the antipassback hasn’t been modified.
-	If WasModified Then
+	If WasModified OrElse (_executiveGroups IsNot Nothing AndAlso _executiveGroups.WasModified) Then
 
 	' Validate the base antipassback.
 	Dim valid As Boolean = MyBase.Validate(validationErrors)
