@@ -395,7 +395,7 @@ Public Class AppSettings
         Set
             Validator.ValidateProperty(Value, ReducePhotosToSizeValidationContext)
 
-            _propertyHistory.Add("ToSize", ReducePhotosToSize, Me, False)
+            _propertyHistory.Add("ReducePhotosToSize", ReducePhotosToSize, Me, False)
             _row("ReducePhotosToSize") = Value
             OnPropertyChanged(ReducePhotosToSizeEventArgs)
         End Set
@@ -499,7 +499,7 @@ Public Class AppSettings
 
                     Try
                         ' Validate the property
-                        Validator.TryValidateProperty(Me, vc, validationErrors)
+                        Validator.TryValidateProperty(RefreshTime, vc, validationErrors)
                     Catch ex As ArgumentException
                         ' Do nothing as the error only happens when the sub error is asked for 
                     End Try
