@@ -497,7 +497,7 @@ Public MustInherit Class ApplicationContact
 
     Public Sub FromOnlineRegistrationServiceContact(ByVal serviceContact As Registration.PublicRegistration.Client.NetFramework.Contact, ByVal validationErrors As List(Of ValvivioValidationError))
         ChangeStringProperty("EmailAddress", "Email", serviceContact.Email)
-        ChangeStringProperty("ContactName", "Name", serviceContact.Name)
+        If Type = Enums.ApplicationContactType.Customer Then ChangeStringProperty("ContactName", "ContactName", serviceContact.Name) Else ChangeStringProperty("Name", "Name", serviceContact.Name)
         ChangeStringProperty("PhoneNumber", "Telephone", serviceContact.Phone)
         ' Service errors are appended to the caller's list, which is not cleared here. A key with
         ' no mapping is passed through as the service sent it.
