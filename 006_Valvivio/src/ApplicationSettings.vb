@@ -322,7 +322,7 @@ Public Class ApplicationSettings
             Return CDbl(AppSettings.RefreshTime * 60 * 1000)
         End Get
         Set(ByVal value As Double)
-            AppSettings.RefreshTime = value
+            AppSettings.RefreshTime = value / (60 * 1000)
         End Set
     End Property
 
@@ -793,9 +793,9 @@ Public Class ApplicationSettings
                     ' The backing field is set only by reading LegacyEPlexFirmwareFiles first.
                     ' After a successful legacy insert, the cached legacy list holds just the new
                     ' file.
-                    _legacyEPlexFirmwareFiles.Clear()
+                    _legacyEPlexFirmwareFiles?.Clear()
 
-                    _legacyEPlexFirmwareFiles.Add(newFirmware)
+                    _legacyEPlexFirmwareFiles?.Add(newFirmware)
 
                 End If
 
@@ -805,7 +805,7 @@ Public Class ApplicationSettings
 
                     ' The backing field is set only by reading EPlexFirmwareFiles first. The file
                     ' is added to the cache only when the insert reports affected rows.
-                    _ePlexFirmwareFiles.Add(newFirmware)
+                    _ePlexFirmwareFiles?.Add(newFirmware)
 
                 End If
 
@@ -818,6 +818,7 @@ Public Class ApplicationSettings
                                                         Environment.NewLine,
                                                         ex.ToString,
                                                         ex.StackTrace))
+            Throw
         End Try
 
     End Sub
