@@ -149,9 +149,6 @@ Public Class AuxiliaryOutputList
             For Each location As AuxiliaryOutput In Me.Items
                 deletedRows.Add(location, JoinEscalationOutputs.Find(DirectCast(Me.parent, Escalation).ID, location.ID))
             Next
-            For Each row As DataRow In deletedRows.Values
-                JoinEscalationOutputs.Delete(row)
-            Next
         End If
         ' ClearItems skips the Shadows Remove, so no pending rows are recorded beyond those set up
         ' above.
@@ -428,7 +425,11 @@ Public Class AuxiliaryOutputList
                 ElseIf deletedRows.ContainsKey(mostLikelyItem) Then
                     deletedRows.Remove(mostLikelyItem)
                 End If
-                MyBase.Add(mostLikelyItem)
+                If Not Me.Contains(mostLikelyItem) Then
+                    RemoveHandler mostLikelyItem.PropertyChanged, AddressOf ItemWasChanged
+                    AddHandler mostLikelyItem.PropertyChanged, AddressOf ItemWasChanged
+                    MyBase.Add(mostLikelyItem)
+                End If
             End If
         End If
     End Sub
