@@ -141,7 +141,7 @@ Imports System.Runtime.Serialization
                         Dim results As New List(Of ValidationResult)
                         Dim context As New ValidationContext(Me, Nothing, Nothing) With {.MemberName = propertyName}
 
-                        Validator.TryValidateProperty(Me, context, results)
+                        Validator.TryValidateProperty(Me.Name, context, results)
 
                         If results.Count > 0 Then
                             Dim message As New Text.StringBuilder
@@ -859,6 +859,11 @@ Imports System.Runtime.Serialization
                         For Each f As Floor In _removedFloors.ToList
                             Floors.Add(f)
                             _removedFloors.Remove(f)
+                        Next
+                        For i = Floors.Count + 1 To 40
+                            Dim floor As New Floor(Me, i)
+                            Floors.Add(floor)
+                            _newFloors.Add(floor)
                         Next
                     End If
                     Me.Parent.ElevatorGroupAccessLevels.AdditionalFloors(_newFloors)
