@@ -14,6 +14,7 @@ Public Class BankList
 
     Public Event ItemChanged(sender As Bank)
     Private _isRefreshing As Boolean
+    Private ReadOnly _refreshLock As New Object
 
     Private ReadOnly Property RefreshTimer As Timers.Timer
         Get
@@ -103,6 +104,7 @@ Public Class BankList
         For Each d In _deletedItems
             d.AcceptChanges()
         Next
+        _deletedItems.Clear()
 
     End Sub
 
@@ -111,6 +113,7 @@ Public Class BankList
             ' Deleted banks are added back before the loop below, so they are rolled back too.
             MyBase.Add(d)
         Next
+        _deletedItems.Clear()
 
         For Each b In Items
             b.RejectChanges()
@@ -120,12 +123,16 @@ Public Class BankList
 
     Public Shadows Sub Refresh(Optional ByVal keepChanges As Boolean = False)
         ' A timer tick that arrives during a refresh returns at once instead of refreshing twice.
-        If _isRefreshing Then Exit Sub
-        _isRefreshing = True
+        SyncLock _refreshLock
+            If _isRefreshing Then Exit Sub
+            _isRefreshing = True
+        End SyncLock
+        Try
         If DAL.DbExtensions.DatabaseState.CanConnect And MyBase.Items IsNot Nothing Then
 
             Dim changedObjects As New List(Of Guid)
             parent.BeginRefreshElevatorPanels()
+            Try
 
             ' The IDs of modified banks are passed to Populate so that local edits survive the
             ' reload.
@@ -146,10 +153,13 @@ Public Class BankList
             Next
 
 
-            parent.EndRefreshElevatorPanels()
+            Finally
+                parent.EndRefreshElevatorPanels()
+            End Try
         End If
-
-        _isRefreshing = False
+        Finally
+            _isRefreshing = False
+        End Try
     End Sub
 
     Private Sub RowAddedEventHandler(ByVal row As DataRow, ByVal e As EventArgs)
