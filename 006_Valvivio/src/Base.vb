@@ -256,7 +256,8 @@ Public MustInherit Class Base : Implements IEquatable(Of Base), IEquatable(Of Gu
             ' result is an empty string.
             Try
                 ' Attempt to validate the passed property.
-                Validator.TryValidateProperty(Me, valContext, _validationResults)
+                Dim prop As PropertyDescriptor = TypeDescriptor.GetProperties(Me).Find(propertyName, False)
+                Validator.TryValidateProperty(If(prop IsNot Nothing, prop.GetValue(Me), Nothing), valContext, _validationResults)
             Catch e As ArgumentException
                 ' This exception will be thrown if property is not found 
                 ' on the current object.
