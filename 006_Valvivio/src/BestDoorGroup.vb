@@ -775,7 +775,8 @@ Public Class BestDoorGroup
             Try
                 Dim results = New List(Of ValidationResult)()
                 Dim context = New ValidationContext(Me, Nothing, Nothing) With {.MemberName = propertyName}
-                Validator.TryValidateProperty(Me, context, results)
+                Dim prop = Me.GetType().GetProperty(propertyName)
+                Validator.TryValidateProperty(If(prop IsNot Nothing, prop.GetValue(Me, Nothing), Nothing), context, results)
 
                 If results.Count > 0 Then
                     Dim compositeResults As New System.Text.StringBuilder
@@ -789,6 +790,10 @@ Public Class BestDoorGroup
 
             Catch ex As ArgumentException
                 'ignore invalidarg exception, it is because the programmer missed something
+            Catch ex As InvalidCastException
+                'the string length attribute cannot read a SecureString; the password is checked below
+            Catch ex As Reflection.AmbiguousMatchException
+                'a shadowed property has no single value to validate
             End Try
 
             If String.IsNullOrEmpty(result) Then
