@@ -102,13 +102,14 @@ Public Class BestDoorGroupList
         For Each bdg In _deletedItems
             bdg.AcceptChanges()
         Next
+        _deletedItems.Clear()
         For Each bdg In Me.Items
             bdg.AcceptChanges()
         Next
     End Sub
 
     Public Sub RejectChanges()
-        For Each bdg In Me.Items
+        For Each bdg In Me.Items.ToArray
             bdg.RejectChanges()
         Next
         ' Current items are rejected first, so restored groups are rejected only once. They go
