@@ -136,7 +136,8 @@ Public Class BestDoorGroupScheduleMode
                 Dim results As New List(Of ValidationResult)
                 Dim context As New ValidationContext(Me, Nothing, Nothing)
                 context.MemberName = propertyName
-                Validator.TryValidateProperty(Me, context, results)
+                Dim descriptor As PropertyDescriptor = TypeDescriptor.GetProperties(Me)(propertyName)
+                Validator.TryValidateProperty(If(descriptor Is Nothing, Nothing, descriptor.GetValue(Me)), context, results)
                 If results.Count > 0 Then
                     Dim errorMessage As New StringBuilder
                     For Each itemResult As ValidationResult In results
@@ -168,7 +169,7 @@ Public Class BestDoorGroupScheduleMode
                             ' pairs. Validate reports only the on-mode message and attaches it to
                             ' both members.
                             If Not TimeZoneOnMode = BestReaderScheduleModes.NoMode And TimeZoneOffMode = BestReaderScheduleModes.NoMode Or TimeZoneOnMode = BestReaderScheduleModes.NoMode And Not TimeZoneOffMode = BestReaderScheduleModes.NoMode Then
-                                result = String.Format("({0}) {1}", TimeZone.Name, GetDataValidationResource("AllDayTimeZoneReaderModesUsageMismatch"))
+                                result = String.Format("({0}) {1}", TimeZone.Name, GetDataValidationResource("TimeZoneReaderModesUsageMismatch"))
                             End If
                         ElseIf Not TimeZoneOnMode = TimeZoneOffMode Then
                             result = String.Format("({0}) {1}", TimeZone.Name, GetDataValidationResource("AllDayTimeZoneReaderModesUsageMismatch"))
@@ -347,11 +348,11 @@ Public Class BestDoorGroupScheduleMode
                 MyBase.RaisePropertyChangedEvents()
             End If
 
-            Dim treeTimeZoneOnMode As BestReaderScheduleModes = If(IsDBNull(_row("TimeZoneOnMode")), BestReaderScheduleModes.NoMode, CInt(_row("TimeZoneOnMode")))
-            Dim treeTimeZoneOffMode As BestReaderScheduleModes = If(IsDBNull(_row("TimeZoneOffMode")), BestReaderScheduleModes.NoMode, CInt(_row("TimeZoneOffMode")))
             ' The in-memory modes are reloaded only for a live row with an original version, and
             ' an event is raised only for a mode that differs.
             If _row.RowState <> DataRowState.Deleted AndAlso _row.HasVersion(DataRowVersion.Original) Then
+                Dim treeTimeZoneOnMode As BestReaderScheduleModes = If(IsDBNull(_row("TimeZoneOnMode")), BestReaderScheduleModes.NoMode, CInt(_row("TimeZoneOnMode")))
+                Dim treeTimeZoneOffMode As BestReaderScheduleModes = If(IsDBNull(_row("TimeZoneOffMode")), BestReaderScheduleModes.NoMode, CInt(_row("TimeZoneOffMode")))
                 If Me._timeZoneOnMode <> treeTimeZoneOnMode Then
                     Me._timeZoneOnMode = If(IsDBNull(_row("TimeZoneOnMode")), BestReaderScheduleModes.NoMode, CInt(_row("TimeZoneOnMode")))
                     OnPropertyChanged(TimeZoneOnModeEventArgs)
@@ -429,16 +430,16 @@ Public Class BestDoorGroupScheduleMode
     ''' </summary>
     Friend Sub ReplaceRow(row As DataRow, keepChanges As Boolean)
         If keepChanges Then
-            If _timeZoneOffMode <> row("TimeZoneOffMode") Then
+            If _timeZoneOffMode <> If(IsDBNull(row("TimeZoneOffMode")), BestReaderScheduleModes.NoMode, CInt(row("TimeZoneOffMode"))) Then
                 row("TimeZoneOffMode") = _timeZoneOffMode
             End If
-            If _timeZoneOnMode <> row("TimeZoneOnMode") Then
+            If _timeZoneOnMode <> If(IsDBNull(row("TimeZoneOnMode")), BestReaderScheduleModes.NoMode, CInt(row("TimeZoneOnMode"))) Then
                 row("TimeZoneOnMode") = _timeZoneOnMode
             End If
 
         End If
-        _timeZoneOffMode = row("TimeZoneOffMode")
-        _timeZoneOnMode = row("TimeZoneOnMode")
+        _timeZoneOffMode = If(IsDBNull(row("TimeZoneOffMode")), BestReaderScheduleModes.NoMode, CInt(row("TimeZoneOffMode")))
+        _timeZoneOnMode = If(IsDBNull(row("TimeZoneOnMode")), BestReaderScheduleModes.NoMode, CInt(row("TimeZoneOnMode")))
         _row = row
     End Sub
 
