@@ -189,7 +189,7 @@ Public Class BestDoorGroupScheduleModeList : Inherits HelperClasses.MTObservable
     Public Sub Save(ByVal transaction As DbTransaction)
         ' Validate before saving
         Dim validationErrors As New List(Of ValvivioValidationError)
-        If Not Validate() Then Throw New ValvivioValidationException(validationErrors)
+        If Not Validate(validationErrors) Then Throw New ValvivioValidationException(validationErrors)
 
         ' A system transaction left by an earlier Save that was never accepted is rejected here,
         ' so a retried save logs the current lists instead of the old ones.
@@ -316,12 +316,12 @@ Public Class BestDoorGroupScheduleModeList : Inherits HelperClasses.MTObservable
         _removedItems.Clear()
 
         If _deletedSystemTransaction IsNot Nothing Then
-            _deletedSystemTransaction.AcceptChanges()
+            _deletedSystemTransaction.RejectChanges()
             _deletedSystemTransaction = Nothing
         End If
 
         If _addedSystemTransaction IsNot Nothing Then
-            _addedSystemTransaction.AcceptChanges()
+            _addedSystemTransaction.RejectChanges()
             _addedSystemTransaction = Nothing
         End If
     End Sub
@@ -399,13 +399,17 @@ Public Class BestDoorGroupScheduleModeList : Inherits HelperClasses.MTObservable
     End Function
 
     ''' <summary>
-    ''' Every item goes to _removedItems, N/A and All Day included, because the guard in Remove is
-    ''' not used here.
+    ''' Every saved item goes to _removedItems, N/A and All Day included, because the guard in Remove is
+    ''' not used here. Items added since the last save just leave _addedItems.
     ''' </summary>
     Friend Sub DeleteAllItems()
         For Each i In Items
             i.Delete()
-            _removedItems.Add(i)
+            If _addedItems.Contains(i) Then
+                _addedItems.Remove(i)
+            Else
+                _removedItems.Add(i)
+            End If
         Next
 
         MyBase.ClearItems()
