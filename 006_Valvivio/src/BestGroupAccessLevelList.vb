@@ -137,8 +137,8 @@ Public Class BestGroupAccessLevelList
 
     Public Sub Refresh(Optional ByVal keepChanges As Boolean = False)
         ' Any PropertyChanged raised during the reload or CheckForChanges sets _wasModified
-        ' through PropertyWasChanged. The saved value restores the true state when keepChanges is
-        ' set.
+        ' through PropertyWasChanged. With keepChanges, the saved value, or a row edited in the
+        ' meantime, restores the true state.
         Dim tmp As Boolean = _wasModified
 
         Try
@@ -161,7 +161,7 @@ Public Class BestGroupAccessLevelList
         MyBase.OnPropertyChanged(New System.ComponentModel.PropertyChangedEventArgs("Count"))
 
         If keepChanges Then
-            _wasModified = tmp
+            _wasModified = tmp OrElse MyBase.Items.Any(Function(x) x.WasModified)
         Else
             _wasModified = False
             _modifiedDoorGroups.Clear()
@@ -389,6 +389,8 @@ Public Class BestGroupAccessLevelList
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
+                RemoveHandler DAL.BestGroupAccessLevel.BestGroupAccessLevelRemoved, AddressOf BestGroupAccessLevelRemovedHandler
+                RemoveHandler DAL.BestGroupAccessLevel.BestGroupAccessLevelAdded, AddressOf BestGroupAccessLevelAddedHandler
                 Me.RefreshTimer.Dispose()
             End If
         End If
