@@ -75,7 +75,7 @@ Public Class Camera
                         context.MemberName = propertyName
 
                         ' Populate the ValidationResults List if any are invalid
-                        Validator.TryValidateProperty(Me, context, validationResults)
+                        Validator.TryValidateProperty(Me.Type, context, validationResults)
 
                         ' If any errors are found, build a string to display to the user
                         If validationResults.Count > 0 Then
