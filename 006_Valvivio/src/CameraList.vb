@@ -47,6 +47,8 @@ Public Class CameraList
         End If
 
         'Add class handling and propagate row
+        RemoveHandler item.PropertyChanged, AddressOf ItemHasChanged
+        RemoveHandler item.CameraRejectedEvent, AddressOf CameraRejectedEventHandler
         AddHandler item.PropertyChanged, AddressOf ItemHasChanged
         AddHandler item.CameraRejectedEvent, AddressOf CameraRejectedEventHandler
         MyBase.Add(item)
@@ -182,6 +184,7 @@ Public Class CameraList
             'Make sure the camera doesn't already exist
             If Items.FirstOrDefault(Function(x) x.ID = DirectCast(row("ID"), Guid)) Is Nothing Then
                 Dim c As New Camera(row, parent)
+                AddHandler c.PropertyChanged, AddressOf ItemHasChanged
                 AddHandler c.CameraRejectedEvent, AddressOf CameraRejectedEventHandler
                 ' The base Add keeps rows from other sources out of the add tracking, so Save does
                 ' not insert them again.
