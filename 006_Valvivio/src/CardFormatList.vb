@@ -166,8 +166,8 @@ Public Class CardFormatList
       Throw New ValvivioValidationException(validationErrors)
     End If
 
-    ' The added-assignment transaction is kept between saves, so its pending changes are
-    ' rejected before it is queued again.
+    ' The added-assignment transaction is kept until AcceptChanges, so on a retried save its
+    ' pending changes are rejected before it is queued again.
     If Not _addedSystemTransaction Is Nothing Then
       _addedSystemTransaction.RejectChanges()
     End If
@@ -226,6 +226,7 @@ Public Class CardFormatList
           _addedSystemTransaction = PropertyHistory.CreateSystemTransaction(SystemTransactionType.Assigned, associatedObjects, Nothing, _parent.Parent, desc.ToString, "")
         End If
         cardFormatList.Clear()
+        _addedSystemTransaction.Save(transaction)
         _systemTransactions.Add(_addedSystemTransaction)
       End If
 
@@ -282,6 +283,7 @@ Public Class CardFormatList
       _deletedSystemTransaction.AcceptChanges()
       _deletedSystemTransaction = Nothing
     End If
+    _addedSystemTransaction = Nothing
 
     If Not _systemTransactions Is Nothing Then
       _systemTransactions.AcceptChanges()
@@ -466,7 +468,7 @@ Public Class CardFormatList
       ' deletion is dropped.
       If cf Is Nothing Then
         cf = deletedCardFormatRows.Keys.FirstOrDefault(Function(x) Equals(x.ID, cardFormat_ID))
-        If deletedCardFormatRows.ContainsKey(cf) Then
+        If cf IsNot Nothing AndAlso deletedCardFormatRows.ContainsKey(cf) Then
           deletedCardFormatRows.Remove(cf)
         End If
       Else
