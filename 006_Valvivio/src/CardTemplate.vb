@@ -133,12 +133,19 @@ Partial Public Class CardTemplate
 
     Public Overrides Sub RejectChanges()
         MyBase.RejectChanges()
+        ReadTypeFromRow()
 
         If _assignedSites IsNot Nothing Then
             _assignedSites.RejectChanges()
         End If
 
         RaisePropertyChangedEvents()
+    End Sub
+
+    Private Sub ReadTypeFromRow()
+        If _row.RowState <> DataRowState.Detached AndAlso _row.RowState <> DataRowState.Deleted Then
+            _type = DirectCast(_row.Item("CardTemplateType"), Enums.CardTemplateType)
+        End If
     End Sub
 
 #Region "ctors"
@@ -239,6 +246,7 @@ Partial Public Class CardTemplate
 
     Public Overrides Sub Refresh(Optional keepChanges As Boolean = False)
         MyBase.Refresh(keepChanges)
+        ReadTypeFromRow()
 
         ' Sites are refreshed only if already loaded, which avoids a needless load.
         If _assignedSites IsNot Nothing Then
