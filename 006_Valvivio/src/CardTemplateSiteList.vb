@@ -254,6 +254,8 @@ Public Class CardTemplateSiteList : Inherits HelperClasses.MTObservableCollectio
             _systemTransactions.Clear()
         End If
 
+        _addedSystemTransaction = Nothing
+
     End Sub
 
     Public Sub Refresh(Optional keepChanges As Boolean = False)
@@ -272,7 +274,7 @@ Public Class CardTemplateSiteList : Inherits HelperClasses.MTObservableCollectio
                 For Each ch In addChanges
                     If Not Items.Contains(ch) Then addedRows.Add(ch, DAL.JoinSiteCardTemplates.Create(ch.ID, _parent.ID))
 
-                    Items.Add(ch)
+                    If Not Items.Contains(ch) Then Items.Add(ch)
 
                 Next
 
@@ -462,7 +464,7 @@ Public Class CardTemplateSiteList : Inherits HelperClasses.MTObservableCollectio
             Dim site As Site = principal.EnrolledSites.FirstOrDefault(Function(x) Equals(x.ID, siteID))
             If site IsNot Nothing Then
                 If Not Items.Contains(site) Then
-                    Items.Add(site)
+                    MyBase.Add(site)
                 Else
                     If addedRows.ContainsKey(site) Then
                         addedRows(site).RejectChanges()
