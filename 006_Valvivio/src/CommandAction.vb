@@ -129,6 +129,9 @@ Public Class CommandAction
   ''' </summary>
   Friend Sub AcceptChanges()
     _row.AcceptChanges()
+    If _row.RowState = DataRowState.Detached Then
+      RemoveHandler DAL.CommandAction.ModifiedRowDeletedEvent, AddressOf ModifiedRowDeletedEventHandler
+    End If
 
     _propertyHistory.Clear()
     If _savedSystemTransaction IsNot Nothing Then
@@ -180,10 +183,12 @@ Public Class CommandAction
   ''' </summary>
   Public Overrides Sub RejectChanges()
     If _row.RowState = DataRowState.Detached Then
+      RemoveHandler DAL.CommandAction.ModifiedRowDeletedEvent, AddressOf ModifiedRowDeletedEventHandler
       RaiseEvent CommandActionRejectedEvent(Me)
     Else
       MyBase.RejectChanges()
       If _row.RowState = DataRowState.Detached Then
+        RemoveHandler DAL.CommandAction.ModifiedRowDeletedEvent, AddressOf ModifiedRowDeletedEventHandler
         RaiseEvent CommandActionRejectedEvent(Me)
       Else
         RaisePropertyChangedEvents()
