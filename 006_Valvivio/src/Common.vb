@@ -349,11 +349,13 @@ Public Class DoorSearchCriteria
     End Sub
 
     Public Function Search() As DataTable
+        Dim startedSearch As Boolean = False
         Try
             ' A call that arrives while a search is running only sets _needsResultsRefresh, so
             ' a second query never starts on top of the first.
             If Not _isSearching Then
                 _isSearching = True
+                startedSearch = True
                 ' TryCast yields Nothing instead of throwing when the thread principal is not
                 ' a ValvivioPrincipal.
                 _searchResults = DAL.BestDoor.SearchRoomAvailability(TryCast(Threading.Thread.CurrentPrincipal, ValvivioPrincipal), Me)
@@ -361,9 +363,9 @@ Public Class DoorSearchCriteria
                 ' A change that came in during the query starts another search once this one
                 ' has finished.
                 If _needsResultsRefresh Then
+                    _needsResultsRefresh = False
                     Search()
                 End If
-                _needsResultsRefresh = False
             Else
                 _needsResultsRefresh = True
             End If
@@ -372,7 +374,7 @@ Public Class DoorSearchCriteria
         Finally
             ' This runs even when the query throws, so a failed search does not block every
             ' later one.
-            _isSearching = False
+            If startedSearch Then _isSearching = False
         End Try
         Return _searchResults
     End Function
