@@ -177,7 +177,7 @@ Partial Public Class Comms
         ' supervisor, any card, to match the D148 to D163 layout above. The block is
         ' 8+8+8+8+16+16+16 = 80 characters. The package is queued under the panel's parent ID and
         ' the panel's own ID.
-        Valvivio.DAL.ServerPackage.NewPackage(CType(p.Parent.ID, Guid), p.ID, 0, Nothing, BLOB, PackageType.ReaderSettings, CStr(11712), 0, 80, Nothing, PackagePriority.Normal)
+        Return Valvivio.DAL.ServerPackage.NewPackage(CType(p.Parent.ID, Guid), p.ID, 0, Nothing, BLOB, PackageType.ReaderSettings, CStr(11712), 0, 80, Nothing, PackagePriority.Normal)
     End Function
 
 End Class
