@@ -62,9 +62,12 @@ Partial Public Class Comms
         Else
             Dim First8 As Long
             Dim Second8 As Long
+            Dim Upper8 As Long
             For Each Aux As AuxiliaryOutput In A.AuxiliaryOutputs
                 If Aux.Number < 9 Then
                     Second8 = Second8 Xor Math.Pow(2, Aux.Number - 1)
+                Else
+                    Upper8 = Upper8 Xor Math.Pow(2, Aux.Number - 9)
                 End If
             Next
 
@@ -78,7 +81,7 @@ Partial Public Class Comms
             ' The &H6C8 packet is sent only with more than 8 outputs, and its ID is not kept. Only
             ' the &H6C0 package ID is returned.
             If A.AuxiliaryOutputs.Count > 8 Then
-                ServerPackage.NewPackage(A.Parent.ID, A.ID, 0, A.ID, ChrW(First8) & ChrW(Second8), Enums.PackageType.DeviceToggle, &H6C8, 0, 2)
+                ServerPackage.NewPackage(A.Parent.ID, A.ID, 0, A.ID, ChrW(First8) & ChrW(Upper8), Enums.PackageType.DeviceToggle, &H6C8, 0, 2)
             End If
             Return ServerPackage.NewPackage(A.Parent.ID, A.ID, 0, A.ID, ChrW(First8) & ChrW(Second8), Enums.PackageType.DeviceToggle, &H6C0, 0, 2)
         End If
@@ -164,7 +167,7 @@ Partial Public Class Comms
                 If u = i Then
                     If u.ArmedStatus.ToString = Enums.ArmedStatus.Disarmed.ToString Then
                         Mid(strBits, u.Number) = (ChrW(64))
-                    ElseIf u.ArmedStatus.ToString = Enums.ArmedStatus.Disarmed.ToString Then
+                    ElseIf u.ArmedStatus.ToString = Enums.ArmedStatus.Armed.ToString Then
                         Mid(strBits, u.Number) = ChrW(192)
                     End If
                 Else
@@ -285,7 +288,7 @@ Partial Public Class Comms
                 ' A listed schedule gets its bit when its status is off, and any other schedule
                 ' when it is on. So the bits carry the wanted state after the listed ones flip. A
                 ' schedule with no status entry stays 0.
-                If TZNumber.Find(Function(u) u = i) Then
+                If TZNumber.Contains(i) Then
                     If tImeZ.Status = False Then tmpByte = tmpByte Or Math.Pow(2, (i Mod 8))
                 Else
                     If tImeZ.Status Then tmpByte = tmpByte Or Math.Pow(2, (i Mod 8))
