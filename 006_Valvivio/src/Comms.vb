@@ -31,8 +31,8 @@ Partial Public Class Comms
 
         End If
 
-        ' These start as Nothing. With no doors DoorNames stays Nothing, so reading its Length
-        ' below throws.
+        ' These start as Nothing. With no doors DoorNames stays Nothing, and Len below gives
+        ' 0 for it.
         Dim DoorNames As String = Nothing
         Dim DoorUnlockTime As String = Nothing
         Dim DoorHeldOpenHiByte As String = New String("0"c, 8)
@@ -105,7 +105,7 @@ Partial Public Class Comms
             PackageType.DoorName, _
             2560, _
             0, _
-            DoorNames.Length, _
+            Len(DoorNames), _
             Nothing, _
             PackagePriority.Normal))
 
