@@ -31,6 +31,9 @@ Public Class Contact
             If _person Is Nothing Then
                 Dim cp As ValvivioPrincipal = TryCast(Thread.CurrentPrincipal, ValvivioPrincipal)
                 _person = cp.People.FirstOrDefault(Function(x) Object.Equals(x.ID, _row("Person_ID")))
+                If _person IsNot Nothing Then
+                    AttachPersonHandlers()
+                End If
             End If
             Return _person
         End Get
@@ -42,7 +45,9 @@ Public Class Contact
             If _person IsNot Nothing Then
                 RemoveHandler _person.CommonFields.CollectionChanged, AddressOf PersonOptionalFieldsCollectionHasChanged
                 For Each ide As PersonSettingsBySite In _person.LoadedEnrolledSites
-                    RemoveHandler ide.SiteFields.CollectionChanged, AddressOf PersonOptionalFieldsCollectionHasChanged
+                    If ide.SiteFields IsNot Nothing Then
+                        RemoveHandler ide.SiteFields.CollectionChanged, AddressOf PersonOptionalFieldsCollectionHasChanged
+                    End If
                 Next
             End If
             _person = value
@@ -50,7 +55,9 @@ Public Class Contact
             _row("Person_ID") = _person.ID
             AddHandler _person.CommonFields.CollectionChanged, AddressOf PersonOptionalFieldsCollectionHasChanged
             For Each ens As PersonSettingsBySite In _person.EnrolledSites
-                AddHandler ens.SiteFields.CollectionChanged, AddressOf PersonOptionalFieldsCollectionHasChanged
+                If ens.SiteFields IsNot Nothing Then
+                    AddHandler ens.SiteFields.CollectionChanged, AddressOf PersonOptionalFieldsCollectionHasChanged
+                End If
             Next
             ' This is raised inline, unlike OnPropertyChanged, which goes through
             ' MTDispatchHelper.
@@ -104,6 +111,7 @@ Public Class Contact
         MyBase.New(DAL.Contact.Create(), parentResponseInstruction)
         _person = person
         _row("Person_ID") = _person.ID
+        AttachPersonHandlers()
         _optionalFields = New ContactOptionalFieldList(Me)
         AddHandler _optionalFields.ContactOptionalFieldsChanged, AddressOf ContactOptFieldsChanged
     End Sub
@@ -170,7 +178,7 @@ Public Class Contact
 
     Friend Sub RefreshChildren(Optional keepChanges As Boolean = False, Optional modifiedIDs As List(Of Guid) = Nothing)
         If _optionalFields IsNot Nothing Then
-            _optionalFields.Refresh(keepChanges, changedFields)
+            _optionalFields.Refresh(keepChanges, If(modifiedIDs, changedFields))
         End If
     End Sub
 
@@ -228,6 +236,15 @@ Public Class Contact
                 End If
             Next
         End If
+    End Sub
+
+    Private Sub AttachPersonHandlers()
+        AddHandler _person.CommonFields.CollectionChanged, AddressOf PersonOptionalFieldsCollectionHasChanged
+        For Each pss As PersonSettingsBySite In _person.EnrolledSites
+            If pss.SiteFields IsNot Nothing Then
+                AddHandler pss.SiteFields.CollectionChanged, AddressOf PersonOptionalFieldsCollectionHasChanged
+            End If
+        Next
     End Sub
 
     Protected Sub OnPropertyChanged(ByVal e As PropertyChangedEventArgs)
