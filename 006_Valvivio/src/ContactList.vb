@@ -42,14 +42,21 @@ Public Class ContactList : Inherits Valvivio.HelperClasses.MTObservableCollectio
         End If
         ' The cap only applies here. RowAddedEventHandler and RejectChanges add through MyBase and
         ' skip this check.
-        If Items.Count = maxContacts Then
+        If Items.Count >= maxContacts Then
             Throw New ArgumentOutOfRangeException(Nothing, String.Format("{0} ({1})", GetResource("ReachedMaxContacts"), maxContacts))
         End If
         If deletedRows.ContainsKey(item) Then
+            Dim deletedRow = deletedRows(item)
+            If deletedRow IsNot Nothing AndAlso deletedRow.RowState = DataRowState.Deleted Then
+                deletedRow.RejectChanges()
+                item.RejectChanges()
+            End If
             deletedRows.Remove(item)
         Else
             addedRows.Add(item, DAL.JoinResponseInstructionContacts.Create(parent.ID, item.ID))
         End If
+        RemoveHandler item.ContactOptionalFieldsChanged, AddressOf ContactOptionalFieldsChanged
+        RemoveHandler item.ContactRejectedEvent, AddressOf ContactRejectedEventHandler
         AddHandler item.ContactOptionalFieldsChanged, AddressOf ContactOptionalFieldsChanged
         AddHandler item.ContactRejectedEvent, AddressOf ContactRejectedEventHandler
         ' This is raised before the item is in the list, so handlers still see the old contents.
@@ -129,8 +136,8 @@ Public Class ContactList : Inherits Valvivio.HelperClasses.MTObservableCollectio
                 additionalValues.Add(parent.Parent)
                 additionalValues.AddRange(addedContacts)
                 _addedSystemTransaction = PropertyHistory.CreateSystemTransaction(Enums.SystemTransactionType.Updated, additionalValues, Nothing, parent.Parent.Parent, sb.ToString, "")
+                _systemTransactions.Add(_addedSystemTransaction)
             End If
-            _systemTransactions.Add(_addedSystemTransaction)
         End If
         If _deletedSystemTransaction IsNot Nothing Then
             _deletedSystemTransaction.Save(transaction)
@@ -240,6 +247,7 @@ Public Class ContactList : Inherits Valvivio.HelperClasses.MTObservableCollectio
             Dim contactPerson = DAL.Person.GetPerson(row("Person_ID"))
             contactItem = New Contact(row, parent, contactPerson)
             AddHandler contactItem.ContactRejectedEvent, AddressOf ContactRejectedEventHandler
+            AddHandler contactItem.ContactOptionalFieldsChanged, AddressOf ContactOptionalFieldsChanged
             MyBase.Add(contactItem)
         End If
     End Sub
