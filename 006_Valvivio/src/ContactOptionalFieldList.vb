@@ -191,8 +191,6 @@ Public Class ContactOptionalFieldList
     End Sub
 
     Friend Sub Refresh(Optional keepChanges As Boolean = False, Optional modifiedIDs As List(Of Guid) = Nothing)
-        maxRowVersion = CommonOptionalField.GetMaxRowVersion
-
         JoinContactOptionalFields.Populate(parent.ID, keepChanges, False)
 
         CheckForChanges()
@@ -244,6 +242,7 @@ Public Class ContactOptionalFieldList
     Private Sub OptionalFieldRemoved(optionalFieldID As Guid, e As EventArgs)
         Dim optionalField = Me.FirstOrDefault(Function(x) x.ID = optionalFieldID)
         If optionalField IsNot Nothing Then
+            addedRows.Remove(optionalField)
             MyBase.Remove(optionalField)
         End If
     End Sub
