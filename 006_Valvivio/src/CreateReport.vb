@@ -180,6 +180,7 @@ Public Class CreateReport
 
     Public Shared Function PeopleList1000(peopleIDs As List(Of Guid), noSite As Boolean, siteID As Guid) As DataSet
         Dim CreateReportPrincipal As ValvivioPrincipal = TryCast(Thread.CurrentPrincipal, ValvivioPrincipal)
+        If Not (CreateReportPrincipal.IsInRole("CanRunReports") AndAlso CreateReportPrincipal.IsInRole("View-People")) Then Throw New SecurityException
         Return DAL.CreateReport.PeopleList1000(peopleIDs, noSite, siteID, CreateReportPrincipal.ID, CreateReportPrincipal.SessionID, ApplicationSettings.AppSettings.MiddleNameEnabled)
     End Function
 
@@ -271,6 +272,7 @@ Public Class CreateReport
     End Function
 
     Public Shared Function PeopleInOutStatus(siteIDs As List(Of Guid), lookbackTime As Date, psc As PersonSearchCriteria)
+        If Not TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-People") Then Throw New SecurityException
         If siteIDs.Count = 0 Then Throw New ArgumentNullException(Nothing, Utils.GetResource("PleaseSelectSite"))
 
         Return DAL.CreateReport.PeopleInOutStatus(siteIDs, lookbackTime, psc)
