@@ -318,7 +318,7 @@ Imports Valvivio.Enums
             If _sortDirection <> value Then
                 ' Case-insensitive. "desc" is stored as "DESC", while any other word becomes
                 ' "ASC".
-                value = value.ToUpper
+                value = If(value, String.Empty).ToUpper
                 If Not (value = "ASC" Or value = "DESC") Then
                     value = "ASC"
                 End If
@@ -422,6 +422,7 @@ Imports Valvivio.Enums
             Else
                 _assignedStartDate = value
             End If
+            _wasModified = True
             OnPropertyChanged(_assignedStartDatePropertyChangedArgs)
         End Set
     End Property
@@ -441,6 +442,7 @@ Imports Valvivio.Enums
                 _assignedEndDate = value
             End If
 
+            _wasModified = True
             OnPropertyChanged(_assignedEndDatePropertyChangedArgs)
         End Set
     End Property
@@ -460,6 +462,7 @@ Imports Valvivio.Enums
                 _removedStartDate = value
             End If
 
+            _wasModified = True
             OnPropertyChanged(_removedStartDatePropertyChangedArgs)
         End Set
     End Property
@@ -479,6 +482,7 @@ Imports Valvivio.Enums
                 _removedEndDate = value
             End If
 
+            _wasModified = True
             OnPropertyChanged(_removedEndDatePropertyChangedArgs)
         End Set
     End Property
@@ -600,18 +604,18 @@ Imports Valvivio.Enums
 
     ''' <summary>
     ''' Copies only owner, card number, site, the assigned, removed and unused dates, person type
-    ''' and card format; every other filter keeps its field default. The dates are read through the
-    ''' local-time getters.
+    ''' and card format; every other filter keeps its field default. The dates are copied directly
+    ''' from the UTC fields.
     ''' </summary>
     Public Sub New(csc As CredentialSearchCriteria)
         _ownerName = csc.OwnerName
         _cardNumber = csc.CardNumber
         _site = csc.Site
-        _assignedStartDate = csc.AssignedStartDate
-        _assignedEndDate = csc.AssignedEndDate
-        _removedStartDate = csc.RemovedStartDate
-        _removedEndDate = csc.RemovedEndDate
-        _unusedSince = csc.UnusedSince
+        _assignedStartDate = csc._assignedStartDate
+        _assignedEndDate = csc._assignedEndDate
+        _removedStartDate = csc._removedStartDate
+        _removedEndDate = csc._removedEndDate
+        _unusedSince = csc._unusedSince
         _personType = csc.PersonType
         _cardFormat = csc.CardFormat
         _wasModified = False
@@ -674,7 +678,7 @@ Imports Valvivio.Enums
             ._cardNumber = Me._cardNumber,
             ._pinNumber = Me._pinNumber,
             ._groupName = Me._groupName,
-            ._siteIDs = New List(Of Guid)(Me._siteIDs),
+            ._siteIDs = If(Me._siteIDs Is Nothing, Nothing, New List(Of Guid)(Me._siteIDs)),
             ._siteName = Me._siteName,
             ._anyActiveType = Me._anyActiveType,
             ._group = Me._group,
