@@ -990,7 +990,7 @@ Public Class CredentialSettingsBySite
         ' to read. The new row is never added to the table, so it stays Detached. The guarded
         ' getters and setters then act as if there were no row.
         For Each column In _row.Table.Columns
-            newRow(column) = _row(column)
+            newRow(column) = If(_row.HasVersion(DataRowVersion.Original), _row(column, DataRowVersion.Original), _row(column))
         Next
         _row.Table.Rows.Remove(_row)
         _row = newRow
@@ -1128,8 +1128,8 @@ Public Class CredentialSettingsBySite
     End Function
 
     Public Overrides Function GetHashCode() As Integer
-        ' Combines both IDs, so a credential/site pair keeps one hash code while its row changes.
-        Return _credentialID.GetHashCode Xor _siteID.GetHashCode
+        ' Uses the site ID only, matching Equals, and stays stable while the row changes.
+        Return _siteID.GetHashCode
     End Function
 
     Public Overloads Function Equals(other As Site) As Boolean Implements IEquatable(Of Site).Equals
