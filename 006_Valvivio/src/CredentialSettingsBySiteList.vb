@@ -142,7 +142,7 @@ Public Class CredentialSettingsBySiteList
                 Continue For
             End If
 
-            If foundSetting IsNot Nothing AndAlso Not foundSetting.MarkedForDeletion Then
+            If foundSetting Is Nothing OrElse Not foundSetting.MarkedForDeletion Then
                 If site.SiteAtMaxCredentials Then
                     Throw New InvalidOperationException(String.Format(Utils.GetDataValidationResource("TooManyCredentialsPerSite"), site, If(site.ExtendedMemory, 90000, 45000)))
                 End If
@@ -181,9 +181,9 @@ Public Class CredentialSettingsBySiteList
                                            On groupToClone.Name.ToLower Equals csettingGroup.Name.ToLower).Count()
 
 
-                        ' Here the count of shared names is added to the deleted setting's group
+                        ' Here the count of new group names is added to the deleted setting's group
                         ' count.
-                        If settingsDeletedAtSite.AssignedGroups.Count + totalGroups > CredentialSettingsBySite.MaxGroups Then
+                        If settingsDeletedAtSite.AssignedGroups.Count + (settingsToClone.AssignedGroups.Count - totalGroups) > CredentialSettingsBySite.MaxGroups Then
                             Throw New ValidationException(String.Format(Utils.GetResource("ExceededMaxGroupsPerSite"), CredentialSettingsBySite.MaxGroups))
                         End If
                     Next
@@ -284,11 +284,12 @@ Public Class CredentialSettingsBySiteList
 		Else
 			If foundSetting.MarkedForDeletion Then
 				foundSetting.MarkedForDeletion = False
+				returnSetting = foundSetting
 			Else
 				Throw New ArgumentException($"There are already site settings for the credential at {site.Name}")
 			End If
-			' When a marked setting is revived, this overload returns Nothing, unlike the
-			' single-site overload, which returns the setting.
+			' When a marked setting is revived, this overload returns it, like the
+			' single-site overload.
 			Return returnSetting
 		End If
 	End Function
@@ -492,7 +493,7 @@ Public Class CredentialSettingsBySiteList
 			End If
 			Dim credID As Guid = CType(row("Credential_ID"), Guid)
 			Dim SiteID As Guid = CType(row("Site_ID"), Guid)
-			Dim index As Integer = Me.Items.ToList.FindIndex(Function(x) x.Site IsNot Nothing AndAlso Object.Equals(x.Credential.ID, credID) And Object.Equals(x.Site.ID, SiteID))
+			Dim index As Integer = Me.Items.ToList.FindIndex(Function(x) x.Site IsNot Nothing AndAlso Object.Equals(x.Credential.ID, credID) AndAlso Object.Equals(x.Site.ID, SiteID))
 
 			' A row with no local match becomes a new setting. A matching row confirms a setting
 			' created locally, so the site accepts it.
@@ -525,7 +526,7 @@ Public Class CredentialSettingsBySiteList
 	Private Sub CredentialSettingRemoved(ByVal CredID As Guid, ByVal SiteID As Guid, ByVal e As System.EventArgs)
 		Dim person_was_refreshing As Boolean = False
 		Dim cred_was_refreshing As Boolean = False
-		Dim index As Integer = Me.Items.ToList.FindIndex(Function(x) x.Site IsNot Nothing AndAlso Object.Equals(x.Credential.ID, CredID) And Object.Equals(x.Site.ID, SiteID))
+		Dim index As Integer = Me.Items.ToList.FindIndex(Function(x) x.Site IsNot Nothing AndAlso Object.Equals(x.Credential.ID, CredID) AndAlso Object.Equals(x.Site.ID, SiteID))
 		If index >= 0 And index < Me.Items.Count Then
 			If _credential IsNot Nothing Then
 				If _credential.IsRefreshing Then
