@@ -131,9 +131,12 @@ Friend Class Crypto
                 Dim csDecrypt As New CryptoStream(msDecrypt, decryptor, _
                     CryptoStreamMode.Read)
 
-                Dim buffer(CInt(msDecrypt.Length)) As Byte
+                Dim buffer() As Byte
 
-                csDecrypt.Read(buffer, 0, CInt(msDecrypt.Length))
+                Using msPlain As New MemoryStream()
+                    csDecrypt.CopyTo(msPlain)
+                    buffer = msPlain.ToArray()
+                End Using
 
                 csDecrypt.Close()
                 msDecrypt.Close()
