@@ -84,6 +84,13 @@ Class ACU
 
     End Function
 
+    Private Shared Function LoadedVersion(row As DataRow) As DataRowVersion
+        If row.HasVersion(DataRowVersion.Original) Then
+            Return DataRowVersion.Original
+        End If
+        Return DataRowVersion.Current
+    End Function
+
     Public Shared Function GetACURow(panel As Valvivio.Panel) As DataRow
         ' Returns Nothing when the panel has no cached ACU row.
         Return Common.ds.Tables(tableName).Rows.Find(panel.ID)
@@ -120,23 +127,26 @@ Class ACU
                 DbExtensions.DatabaseState.CanConnect = False
                 Return
             End Try
-            theAdapter.Fill(tempTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(tempTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
-        ' Deferred query, re-run on each enumeration. It joins on Original values so rows whose
-        ' keys were edited locally still match their loaded site. Callers take ToArray before
-        ' removing rows.
+        ' Deferred query, re-run on each enumeration. It joins on Original values, or Current
+        ' values for added rows, so rows whose keys were edited locally still match their loaded
+        ' site. Callers take ToArray before removing rows.
         Dim acuRows = From r As DataRow In Common.ds.Tables(tableName)
                       Join panelRow As DataRow
                            In Common.ds.Tables("Panel")
-                          On r("Panel_ID", DataRowVersion.Original) Equals _
-                             panelRow("ID", DataRowVersion.Original)
+                          On r("Panel_ID", LoadedVersion(r)) Equals _
+                             panelRow("ID", LoadedVersion(panelRow))
                          Where _
                              r.RowState <> DataRowState.Deleted AndAlso _
                              Equals( _
                                  panelRow("Site_ID", _
-                                          DataRowVersion.Original), _
+                                          LoadedVersion(panelRow)), _
                                  siteID)
                          Select r
 
@@ -180,6 +190,7 @@ Class ACU
 
         End If
 
+        SyncLock Common.ds.Tables(tableName)
         For Each row As DataRow In acuRows.ToArray()
 
             ' Added rows exist only locally and are kept. Rows.Remove drops the row outright
@@ -192,6 +203,7 @@ Class ACU
             End If
 
         Next row
+        End SyncLock
 
         ' Only server rows newer than the newest cached row count as changed. For example, with
         ' cached versions 100 and 250 the max is 250, so of server rows at 250 and 260 only 260 is
