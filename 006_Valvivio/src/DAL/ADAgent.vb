@@ -118,8 +118,11 @@ Namespace DAL
                             DbExtensions.DatabaseState.CanConnect = False
                             Exit Sub
                         End Try
-                        theAdapter.Fill(dbTable)
-                        theAdapter.SelectCommand.Connection.Close()
+                        Try
+                            theAdapter.Fill(dbTable)
+                        Finally
+                            theAdapter.SelectCommand.Connection.Close()
+                        End Try
                     End SyncLock
                     Dim matchingRows As IEnumerable(Of DataRow) = (From r In Common.ds.Tables(tableName) Select r)
                     ' For example, if the cache's newest RowVersion is 1000 and the database holds
@@ -141,8 +144,8 @@ Namespace DAL
                     Next
                     ' Rows that are unchanged locally are replaced outright with the database
                     ' values.
-                    If missingRows.Count > 0 Then Common.ds.Merge(missingRows.ToArray, preserveChanges:=False, missingSchemaAction:=MissingSchemaAction.Ignore)
                     SyncLock Common.ds.Tables(tableName)
+                        If missingRows.Count > 0 Then Common.ds.Merge(missingRows.ToArray, preserveChanges:=False, missingSchemaAction:=MissingSchemaAction.Ignore)
                         ' This locks the cached table while merging, for code that reads it
                         ' concurrently.
                         Common.ds.Merge(dbTableRows.ToArray, preserveChanges:=KeepChanges, missingSchemaAction:=MissingSchemaAction.Ignore)
@@ -322,9 +325,13 @@ Namespace DAL
             ' class.
             command.Parameters.Add(Common.CreateParameterWithValue("@LastUpdateBy", DbDataType.UniqueIdentifier, 16, New Guid("afcba8ca-6327-4e6b-b7a5-dc04c7df884b")))
 
-            command.Connection.Open()
-            command.ExecuteNonQuery()
-            command.Connection.Close()
+            Try
+                command.Connection.Open()
+                command.ExecuteNonQuery()
+            Finally
+                command.Connection.Close()
+                command.Dispose()
+            End Try
         End Sub
         ''' <summary>
         ''' Enrolls the person into all listed sites in one procedure call and writes one audit
@@ -645,10 +652,14 @@ Namespace DAL
             command.Parameters.Add(Common.CreateParameterWithValue("@PersonID", DbDataType.UniqueIdentifier, 16, Person_ID))
             command.Parameters.Add(Common.CreateParameterWithValue("@UpdateType", DbDataType.NVarChar, 1, Action))
 
-            command.Connection.Open()
-            command.CommandType = CommandType.StoredProcedure
-            command.ExecuteNonQuery()
-            command.Connection.Close()
+            Try
+                command.Connection.Open()
+                command.CommandType = CommandType.StoredProcedure
+                command.ExecuteNonQuery()
+            Finally
+                command.Connection.Close()
+                command.Dispose()
+            End Try
         End Sub
         ''' <summary>
         ''' Site-scoped variant that runs inside the caller's transaction.
@@ -682,8 +693,8 @@ Namespace DAL
 
                     Dim paramCount As Integer = 0
                     Dim paramNames As String = Nothing
-                    ' GetGroups must yield at least one name, because the IN list below is built
-                    ' only from these parameters. Each group gets its own numbered parameter
+                    ' When GetGroups yields no name, the IN list below holds only NULL and matches
+                    ' nothing. Each group gets its own numbered parameter
                     ' rather than being pasted into the SQL.
                     For Each Group As String In agent.GetGroups(User)
                         dbCmd.Parameters.Add(Common.CreateParameterWithValue(String.Format("@Group{0}", paramCount), DbDataType.NVarChar, 50, Group))
@@ -692,7 +703,7 @@ Namespace DAL
                     Next
                     ' Drops the trailing comma. For example, three groups give
                     ' "@Group0,@Group1,@Group2".
-                    If paramNames IsNot Nothing Then paramNames = paramNames.Remove(paramNames.Length - 1, 1)
+                    If paramNames IsNot Nothing Then paramNames = paramNames.Remove(paramNames.Length - 1, 1) Else paramNames = "NULL"
 
                     ' ROW_NUMBER restarts for each site and is ordered by group Number, so each
                     ' site reports at most MaxGroups groups, lowest numbers first. For example,
@@ -1132,9 +1143,12 @@ Namespace DAL
             Using commd As DbCommand = Common.GetNewCommand("Update Person Set LastUpdate = GETUTCDATE(), LastUpdateBy = @PrincipalID WHERE ID = @Person_ID ", Common.GetNewConnection())
                 commd.Parameters.Add(Common.CreateParameterWithValue("@Person_ID", DbDataType.UniqueIdentifier, 16, Person_ID))
                 commd.Parameters.Add(Common.CreateParameterWithValue("@PrincipalID", DbDataType.UniqueIdentifier, 16, New Guid("afcba8ca-6327-4e6b-b7a5-dc04c7df884b")))
-                commd.Connection.Open()
-                commd.ExecuteNonQuery()
-                commd.Connection.Close()
+                Try
+                    commd.Connection.Open()
+                    commd.ExecuteNonQuery()
+                Finally
+                    commd.Connection.Close()
+                End Try
             End Using
         End Sub
 
