@@ -101,8 +101,11 @@ Friend Class AlarmWatch
                 Exit Sub
             End Try
 
-            theAdapter.Fill(exists)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(exists)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
 
         End SyncLock
 
