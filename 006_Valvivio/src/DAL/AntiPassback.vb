@@ -91,8 +91,11 @@ Friend Class AntiPassback
 
         ' temp is a clone of the dataset table, so it has that table's primary key, which
         ' Rows.Find below relies on.
-        theAdapter.Fill(temp)
-        theAdapter.SelectCommand.Connection.Close()
+        Try
+          theAdapter.Fill(temp)
+        Finally
+          theAdapter.SelectCommand.Connection.Close()
+        End Try
       End SyncLock
 
       ' This query is deferred, so it is evaluated again each time it is enumerated and sees the
