@@ -74,8 +74,11 @@ Friend Class ApplicationContact
           Exit Sub
         End Try
 
-        theAdapter.Fill(temp)
-        theAdapter.SelectCommand.Connection.Close()
+        Try
+          theAdapter.Fill(temp)
+        Finally
+          theAdapter.SelectCommand.Connection.Close()
+        End Try
       End SyncLock
 
       ' This is Nothing when there are no pending edits, and then the server rows are merged as
