@@ -149,8 +149,11 @@ Friend Class ApplicationSettings
                     DatabaseState.CanConnect = False
                     Return
                 End Try
-                theAdapter.Fill(tempDt)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(tempDt)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             ' This query is deferred, so it rereads the live table each time it is enumerated:
