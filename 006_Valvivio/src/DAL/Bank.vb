@@ -113,8 +113,11 @@ Namespace DAL
                         DatabaseState.CanConnect = False
                         Exit Sub
                     End Try
-                    theAdapter.Fill(populateTable)
-                    theAdapter.SelectCommand.Connection.Close()
+                    Try
+                        theAdapter.Fill(populateTable)
+                    Finally
+                        theAdapter.SelectCommand.Connection.Close()
+                    End Try
                 End SyncLock
 
                 ' This query is deferred, so it is re-run at each use: after the removals below,
