@@ -419,6 +419,7 @@ Partial Public Class TransactionReportPage
     ''' </summary>
     Private Sub IncludeSimilarTransactions_Checked(sender As Object, e As RoutedEventArgs) Handles IncludeSimilarTransactions.Checked
         If AllTransactionsCheckBox.IsChecked.GetValueOrDefault Then Return
+        If CurrentReport Is Nothing Then Return
         If CurrentReport.TransactionFilters Is Nothing Then Return
         CheckIncludeAccessGranted()
         CheckIncludeAccessDenied()
