@@ -233,7 +233,7 @@ Partial Public Class TransactionReportPage
             SelectedPeopleGrid.SelectedItems.Clear()
         End If
     End Sub
-    Private Sub SelectedPeopleGrid_ManipulationStarted(sender As Object, e As ManipulationStartedEventArgs) Handles SelectedPeopleGrid.ManipulationStarted
+    Private Sub SelectedPeopleGrid_ManipulationStarted(sender As Object, e As EventArgs) Handles SelectedPeopleGrid.ManipulationStarted, SelectedPeopleGrid.SelectionChanged
         ' This applies the same rule as the search list: all rows selected and the list not empty.
         If SelectedPeopleGrid.SelectedItems.Count = SelectedPeopleGrid.Items.Count AndAlso SelectedPeopleGrid.Items.Count <> 0 Then
             ReportPeopleSelectAll.IsChecked = True
