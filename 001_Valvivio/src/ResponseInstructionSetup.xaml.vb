@@ -205,7 +205,7 @@ Partial Public Class ResponseInstructionSetup
             Exit Sub
         End If
 
-        ' Removals are processed only when the event adds nothing.
+        ' Additions and removals carried by the same event are both processed.
         If e.AddedItems IsNot Nothing AndAlso e.AddedItems.Count > 0 Then
             Try
                 For Each item In e.AddedItems
@@ -219,7 +219,8 @@ Partial Public Class ResponseInstructionSetup
                     OptionalFieldGridView.SelectedItems.Remove(item)
                 Next
             End Try
-        Else
+        End If
+        If e.RemovedItems IsNot Nothing Then
             For Each item In e.RemovedItems
                 If TypeOf item Is OptionalField Then
 
