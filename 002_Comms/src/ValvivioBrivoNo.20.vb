@@ -82,6 +82,7 @@ Partial Class ValvivioBrivoNo
       Dim objConn As DbConnection
       objConn = DAL.Common.GetNewConnection
       objConn.Open()
+      Try
 
 
       For iCount = 1 To 64
@@ -101,7 +102,9 @@ Partial Class ValvivioBrivoNo
 
       Next
 
+      Finally
       objConn.Close()
+      End Try
 
       WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve IOCB Output Schedule Assignment")
 
@@ -129,6 +132,7 @@ Partial Class ValvivioBrivoNo
 
       objConn = DAL.Common.GetNewConnection
       objConn.Open()
+      Try
 
       For iCount = 1 To Floors
         ' The join updates every floor with this number in any bank served by an ECU on this
@@ -149,7 +153,9 @@ Partial Class ValvivioBrivoNo
 
       Next
 
+      Finally
       objConn.Close()
+      End Try
 
 
       WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Floor Schedule Assignment")
