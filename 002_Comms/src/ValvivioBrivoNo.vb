@@ -235,11 +235,13 @@ Partial Friend Class ValvivioBrivoNo
                                     ' Only one Nic thread is started per distinct IP address. ip
                                     ' is declared inside the loop, so each thread captures its own
                                     ' value.
+                                    SyncLock IPConnected
                                     If Not IPConnected.Contains(ip) Then
                                         IPConnected.Add(ip)
                                         Dim threadnic As New System.Threading.Thread(Sub() Process(ip))
                                         threadnic.Start()
                                     End If
+                                    End SyncLock
                                 End While
                             End If
                         End Using
