@@ -1041,8 +1041,8 @@ Partial Class ValvivioBrivoNo
                                             Call CancelPackage()
                                             DLLResponse = 0
                                         End If
-                                        Package = Nothing
                                     Loop
+                                    Package = Nothing
                                 Next
 
                                 ' Writes whatever is left below 30208 in one shorter zero
@@ -1062,8 +1062,8 @@ Partial Class ValvivioBrivoNo
                                             Call CancelPackage()
                                             DLLResponse = 0
                                         End If
-                                        Package = Nothing
                                     Loop
+                                    Package = Nothing
                                 End If
                             End If
 
@@ -1357,8 +1357,8 @@ Partial Class ValvivioBrivoNo
                                         Call CancelPackage()
                                         DLLResponse = 0
                                     End If
-                                    Package = Nothing
                                 Loop
+                                Package = Nothing
                             End If
 
                             BytePackage = Nothing
@@ -1386,8 +1386,8 @@ Partial Class ValvivioBrivoNo
                                     Call CancelPackage()
                                     DLLResponse = 0
                                 End If
-                                FirstInPackage = Nothing
                             Loop
+                            FirstInPackage = Nothing
 
                             SQL = "SELECT SiteTimeZones.TimeZoneNumber, SiteTimeZones.TimeZone_ID FROM SiteTimeZones INNER JOIN Panel ON Panel.Site_ID = SiteTimeZones.Site_ID INNER JOIN [TimeZone] ON [TimeZone].ID = SiteTimeZones.TimeZone_ID WHERE SiteTimeZones.Site_ID = @Site_ID AND Panel.ID = @Panel_ID AND [TimeZone].Type = 0 ORDER BY SiteTimeZones.TimeZoneNumber"
                             command = GetNewCommand(SQL, GetNewConnection())
@@ -1456,8 +1456,8 @@ Partial Class ValvivioBrivoNo
                                     Call CancelPackage()
                                     DLLResponse = 0
                                 End If
-                                Package = Nothing
                             Loop
+                            Package = Nothing
 
                             If IsHoliday Then
                                 ' Writes 1 to 3 for HolidayType 0 to 2, or 0 when today is not
