@@ -2021,7 +2021,7 @@ Partial Class ValvivioBrivoNo
                             ' The 16-bit counter at 10 is low byte first, plus 500. For
                             ' example, &HE8, &H03 is 1000 and becomes 1500, which is &HDC,
                             ' &H05. The third byte is copied unchanged.
-                            Dim CounterValue As Long = AscB(Mid(Answer, 2, 1)) * 256 + AscB(Mid(Answer, 1, 1)) + 500
+                            Dim CounterValue As Long = (AscB(Mid(Answer, 2, 1)) * 256 + AscB(Mid(Answer, 1, 1)) + 500) Mod 65536
                             Dim LowByte As String = ChrW(CInt(CounterValue Mod 256))
                             Dim HighByte As String = ChrW(CInt(CounterValue \ 256))
                             Dim ThirdByte As String = ChrW(AscB(Mid(Answer, 3, 1)))
