@@ -728,8 +728,8 @@ Partial Friend Class PackageProcessing
                                         PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), 2) ' --- make up the full header and calc the check sum ---
                                         j = 0
                                         TmpByte = False
-                                        ' Up to four tries per block, and strPackage is cleared
-                                        ' after each try. After the fourth failed try
+                                        ' Up to four tries per block, each sending strPackage,
+                                        ' which is cleared after them. After the fourth failed try
                                         ' boolGroupDownloadFailed is set, and the row loop stops
                                         ' at its next pass with TmpByte False.
                                         While (TmpByte = False And j < 4)
@@ -739,13 +739,13 @@ Partial Friend Class PackageProcessing
                                                 strMemoryLocation += 672
                                             Else : PackagesComm.CancelPackage()
                                             End If
-                                            strPackage = Nothing
                                             j += 1
                                             If j = 4 Then
                                                 boolGroupDownloadFailed = True
                                                 Exit While
                                             End If
                                         End While
+                                        strPackage = Nothing
                                     End If
 
                                     ' When the address reaches exactly &H4A00 it jumps 512
@@ -782,8 +782,8 @@ Partial Friend Class PackageProcessing
                                                 Exit While
                                             End If
                                         End If
-                                        strPackage = Nothing
                                     End While
+                                    strPackage = Nothing
                                 End If
                                 If strMemoryLocation = &H4A00 Then strMemoryLocation += 512
                                 'INSERT DEFAULT OFF SCHEDULE
@@ -811,8 +811,8 @@ Partial Friend Class PackageProcessing
                                                     PackagesComm.CancelPackage()
                                                     TmpByte = False
                                                 End If
-                                                strPackage = Nothing
                                             End While
+                                            strPackage = Nothing
                                         Next
                                         If strMemoryLocation < &H7600 Then
                                             strPackage = New String(Chr(0), CInt(&H7600 - strMemoryLocation))
@@ -829,8 +829,8 @@ Partial Friend Class PackageProcessing
                                                     PackagesComm.CancelPackage()
                                                     TmpByte = False
                                                 End If
-                                                strPackage = Nothing
                                             End While
+                                            strPackage = Nothing
                                         End If
                                     End If
                                 End If
@@ -1156,9 +1156,9 @@ Partial Friend Class PackageProcessing
                                         TmpByte = PackagesComm.Senddata(strPackage)
                                         TmpByte = PackagesComm.CheckAck()
                                         If TmpByte = False Then PackagesComm.CancelPackage()
-                                        strPackage = Nothing
                                         j += 1
                                     End While
+                                    strPackage = Nothing
                                 End If
                                 'First person in secondary enable
                                 Dim strNewPackage2 As String = Nothing
@@ -1183,9 +1183,9 @@ Partial Friend Class PackageProcessing
                                     TmpByte = PackagesComm.Senddata(strPackage2)
                                     TmpByte = PackagesComm.CheckAck()
                                     If TmpByte = False Then PackagesComm.CancelPackage()
-                                    strPackage2 = Nothing
                                     j += 1
                                 End While
+                                strPackage2 = Nothing
 
                                 SQL = "SELECT SiteTimeZones.TimeZoneNumber, SiteTimeZones.TimeZone_ID " &
                                       "FROM SiteTimeZones " &
@@ -1262,9 +1262,9 @@ Partial Friend Class PackageProcessing
                                     If TmpByte = False Then
                                         PackagesComm.CancelPackage()
                                     End If
-                                    strPackage = Nothing
                                     j += 1
                                 End While
+                                strPackage = Nothing
 
                                 ' A single byte goes to &H65: the matched HolidayType, or zero
                                 ' when today is not a holiday.
