@@ -1398,7 +1398,7 @@ Partial Friend Class PackageProcessing
                                                 Dim sqlSearch As String
                                                 Dim doorNumber As Integer = CInt(((CLng(strMemoryLocation) - 1776) \ 2) + 1)
                                                 sqlSearch = Nothing
-                                                strSearch = Hex(Utils.AscB(Mid(strSearch, 2, 1))) & Hex(Utils.AscB(Mid(strSearch, 1, 1)))
+                                                strSearch = Hex(Utils.AscB(Mid(strSearch, 2, 1))) & Hex(Utils.AscB(Mid(strSearch, 1, 1))).PadLeft(2, "0")
                                                 Dim unlockTime As Integer = CInt(Utils.HexToDecimal(strSearch))
                                                 Dim unlockDateTime As DateTime = DateTime.UtcNow.AddMinutes(unlockTime)
                                                 sqlSearch = "UPDATE DeviceStatus SET TimedUnlock = @UnlockTime WHERE Device_ID = (SELECT ID FROM Door WHERE Number = @Door_Number AND Panel_ID = @Panel_ID)"
