@@ -1548,7 +1548,7 @@ Partial Class ValvivioBrivoNo
                                                 ' low byte first, read as hex text with the second
                                                 ' byte in front. For example, &H2C then &H01 give
                                                 ' "12C". The result is then added to UTC now.
-                                                Dim UnlockMinutes As Integer = Convert.ToInt32(HexToDecimal(Hex(AscB(Mid(OriginalPackage, 2, 1))) & Hex(AscB(Mid(OriginalPackage, 1, 1)))))
+                                                Dim UnlockMinutes As Integer = Convert.ToInt32(HexToDecimal(Hex(AscB(Mid(OriginalPackage, 2, 1))) & ZPad(Hex(AscB(Mid(OriginalPackage, 1, 1))), 2)))
                                                 Dim UnlockTime As DateTime = DateTime.UtcNow.AddMinutes(UnlockMinutes)
                                                 Dim UpdateSQL As String = "UPDATE DeviceStatus SET TimedUnlock = @UnlockTime WHERE Device_ID = (SELECT ID FROM Floor INNER JOIN BankFloors ON BankFloors.Floor_ID = Floor.ID INNER JOIN ECU ON ECU.Bank_ID = BankFloors.Bank_ID WHERE ECU.Panel_ID = @Panel_ID AND Floor.Number = @Floor_Number)"
                                                 Using SQLConnection As DbConnection = GetNewConnection(), SQLCommand As DbCommand = GetNewCommand(UpdateSQL, SQLConnection)
@@ -1636,7 +1636,7 @@ Partial Class ValvivioBrivoNo
                                             ' floors.
                                             If DLLResponse <> 0 AndAlso ActionID = 1 AndAlso CDbl(Location) >= 1776 AndAlso CDbl(Location) <= 1790 Then
                                                 Dim DoorNumber As Integer = CInt((CDbl(Location) - 1776) / 2 + 1)
-                                                Dim UnlockMinutes As Integer = Convert.ToInt32(HexToDecimal(Hex(AscB(Mid(OriginalPackage, 2, 1))) & Hex(AscB(Mid(OriginalPackage, 1, 1)))))
+                                                Dim UnlockMinutes As Integer = Convert.ToInt32(HexToDecimal(Hex(AscB(Mid(OriginalPackage, 2, 1))) & ZPad(Hex(AscB(Mid(OriginalPackage, 1, 1))), 2)))
                                                 Dim UnlockTime As DateTime = DateTime.UtcNow.AddMinutes(UnlockMinutes)
                                                 Dim UpdateSQL As String = "UPDATE DeviceStatus SET TimedUnlock = @UnlockTime WHERE Device_ID = (SELECT ID FROM Door WHERE Number = @Door_Number AND Panel_ID = @Panel_ID)"
                                                 Using SQLConnection As DbConnection = GetNewConnection(), SQLCommand As DbCommand = GetNewCommand(UpdateSQL, SQLConnection)
