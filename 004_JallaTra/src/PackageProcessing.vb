@@ -1100,12 +1100,12 @@ Partial Friend Class PackageProcessing
                                                 tmpTbl.Clear()
                                             End If
                                         Else
-                                            ' Otherwise the window lies within one day and is open
-                                            ' after the start up to and including the stop. With
-                                            ' 08:00 to 17:00, 08:00 is outside and 17:00 inside.
+                                            ' Otherwise the window lies within one day and, as above,
+                                            ' is open from the start up to the stop, exclusive. With
+                                            ' 08:00 to 17:00, 08:00 is inside and 17:00 outside.
                                             ' Equal start and stop never opens.
-                                            If (k > intLastGroupStart) Or ((k = intLastGroupStart) And (j > intLastMemoryLocation)) Then
-                                                If (k < intOriginalBuryAmount) Or ((k = intOriginalBuryAmount) And (j <= intOriginalAmount)) Then
+                                            If (k > intLastGroupStart) Or ((k = intLastGroupStart) And (j >= intLastMemoryLocation)) Then
+                                                If (k < intOriginalBuryAmount) Or ((k = intOriginalBuryAmount) And (j < intOriginalAmount)) Then
                                                     Mid(strPackage, FTZRow("TimeZoneNumber"), 1) = "1"
                                                     SQL = "SELECT Count(DISTINCT FirstPersonIn.Reader_ID) AS FoundCount " &
                                                           "FROM FirstPersonIn " &
