@@ -326,12 +326,12 @@ Partial Friend Class Service1
                     Return True
                 End If
 
-            ElseIf TransDate.Hour > Start_Hour Or (TransDate.Hour = Start_Hour And TransDate.Minute > Start_Minutes) Then 'IT STARTS AFTER MIDNIGHT
+            ElseIf TransDate.Hour > Start_Hour Or (TransDate.Hour = Start_Hour And TransDate.Minute >= Start_Minutes) Then 'IT STARTS AFTER MIDNIGHT
 
-                ' For a window within one day, start is exclusive and stop is inclusive. For
-                ' 08:00–17:00, 08:00 is False and 17:00 is True. A time before the start falls
+                ' For a window within one day, start is inclusive and stop is exclusive, as above.
+                ' For 08:00–17:00, 08:00 is True and 17:00 is False. A time before the start falls
                 ' through to the next row.
-                If TransDate.Hour < Stop_Hour Or (TransDate.Hour = Stop_Hour And TransDate.Minute <= Stop_Minutes) Then 'TRANS IS BEFORE STOP
+                If TransDate.Hour < Stop_Hour Or (TransDate.Hour = Stop_Hour And TransDate.Minute < Stop_Minutes) Then 'TRANS IS BEFORE STOP
                     Return True
                 End If
 
