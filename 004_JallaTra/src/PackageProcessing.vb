@@ -1247,7 +1247,9 @@ Partial Friend Class PackageProcessing
                                                 Mid(strInfo, 1, 1) = "1"
                                         End Select
                                     Next
+                                    If CInt(rowTZ("TimeZoneNumber")) <= Len(strPackage) Then
                                     Mid(strPackage, rowTZ("TimeZoneNumber"), 1) = ChrW(Utils.calcbin2den(strInfo))
+                                    End If
                                     tmpTblRed = Nothing
                                 Next
                                 tmpTblRTZ = Nothing
