@@ -2047,13 +2047,13 @@ Partial Friend Class PackageProcessing
                             End If
 
                             If Status.PollPanelTypeStatus(objPanel.Serial, strData, 1, 7, 0, strFullStr) Then
-                                ' Seven bytes are read from address 1. Bytes 1, 2 and 3 give hour,
-                                ' minute and second, and bytes 5, 6 and 7 give day, month and
+                                ' Seven bytes are read from address 1. Bytes 1, 2 and 3 give second,
+                                ' minute and hour, and bytes 5, 6 and 7 give day, month and
                                 ' year. Each BCD byte is read back as its hex digits, so &H31
                                 ' gives 31, and the year gets "20" in front. Digits that do not
                                 ' form a valid date raise an error into the outer Catch. If the
                                 ' poll fails, dtmPanelTime keeps the value it already had.
-                                dtmPanelTime = New DateTime(CInt("20" & Utils.ZPad(Utils.DecimalDoubleToHex(Asc(Mid(strFullStr, 7, 1))), 2)), CInt(Utils.DecimalDoubleToHex(Utils.AscB(CChar(Mid(strFullStr, 6, 1))))), CInt(Utils.DecimalDoubleToHex(Utils.AscB(CChar(Mid(strFullStr, 5, 1))))), CInt(Utils.DecimalDoubleToHex(Utils.AscB(CChar(Mid(strFullStr, 1, 1))))), CInt(Utils.DecimalDoubleToHex(Utils.AscB(CChar(Mid(strFullStr, 2, 1))))), CInt(Utils.DecimalDoubleToHex(Utils.AscB(CChar(Mid(strFullStr, 3, 1))))))
+                                dtmPanelTime = New DateTime(CInt("20" & Utils.ZPad(Utils.DecimalDoubleToHex(Asc(Mid(strFullStr, 7, 1))), 2)), CInt(Utils.DecimalDoubleToHex(Utils.AscB(CChar(Mid(strFullStr, 6, 1))))), CInt(Utils.DecimalDoubleToHex(Utils.AscB(CChar(Mid(strFullStr, 5, 1))))), CInt(Utils.DecimalDoubleToHex(Utils.AscB(CChar(Mid(strFullStr, 3, 1))))), CInt(Utils.DecimalDoubleToHex(Utils.AscB(CChar(Mid(strFullStr, 2, 1))))), CInt(Utils.DecimalDoubleToHex(Utils.AscB(CChar(Mid(strFullStr, 1, 1))))))
                             End If
 
                             Dim strPCBBoardID As String = Nothing
