@@ -1136,6 +1136,7 @@ Friend Class Status
 
                 End Select
 
+                If SQL <> "" Then
                 Using MyConnection As DbConnection = DAL.Common.GetNewConnection
                     Using MyCommand As DbCommand = DAL.Common.GetNewCommand(SQL, MyConnection)
 
@@ -1148,6 +1149,7 @@ Friend Class Status
                         MyConnection.Close()
                     End Using
                 End Using
+                End If
 
             Next
         Catch ex As Exception
