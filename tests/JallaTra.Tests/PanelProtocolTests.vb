@@ -33,6 +33,13 @@ Public Class PanelProtocolTests
     End Sub
 
     <Fact>
+    Public Sub TkeDispatchEventCarriesItsAllocation()
+        Dim dispatch As New JallaTra.TKEDispatchEventCommand(New Byte() {2, 0, 12, 0, 1, 4, 3, 1, 4, 3, 2, 1, 8, 2, 5})
+        Assert.Equal(5, dispatch.Allocation)
+        Assert.Equal(9, New JallaTra.TKEDispatchEventCommand() With {.Allocation = 9}.XSerialize().Last())
+    End Sub
+
+    <Fact>
     Public Sub OldPanelFrameDoublesDleAndEndsWithLengthAndChecksum()
         ' Serial chosen so the checksum's low byte is DLE: 18+144+16+3+12 + 335 = 528 = &H210.
         Dim frame As String = JallaTra.PackagesComm.GsAssembleDataPackage(OptCodes.Panel_Status, "000000/", "")
