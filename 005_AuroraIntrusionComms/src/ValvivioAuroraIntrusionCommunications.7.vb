@@ -15,8 +15,9 @@ Partial Class ValvivioAuroraIntrusionCommunications
     ''' changes and updates DMPNextTransNumber from the transaction field.
     ''' </summary>
     Public Sub ProcessDataDMP(ByVal tmpdataarray() As String)
-        ' Any exception in any entry or piece is swallowed here. Nothing is logged, and the
-        ' remaining entries of the array are not processed.
+        ' An exception in one event piece is logged and only that piece is skipped. Any other
+        ' exception in an entry is swallowed here. Nothing is logged, and the remaining entries
+        ' of the array are not processed.
         Try
             Dim i As Long
             Dim strIntCode As String
@@ -57,6 +58,7 @@ Partial Class ValvivioAuroraIntrusionCommunications
                                     ' trailing piece, is skipped.
                                     Dim strArray() As String = tmpdatastring.Split(New String() {String.Format("{0} /", ICUL(0).AccountNumber)}, StringSplitOptions.None)
                                     For n As Integer = 0 To UBound(strArray)
+                                        Try
                                         Dim strLine As String = strArray(n)
                                         If Not IsNumeric(Mid(strLine, 1, 5)) Then Continue For
                                         ' The first 5 characters of each piece are its message
@@ -197,8 +199,8 @@ Partial Class ValvivioAuroraIntrusionCommunications
                                                 ' Opening an area resets every zone of this panel to
                                                 ' status 4, the same status an unbypass sets. This
                                                 ' happens after the area itself is set to status 2.
-                                                ' If the command throws, the outer Catch ends the
-                                                ' batch.
+                                                ' If the command throws, only this piece is
+                                                ' skipped.
                                                 command = DAL.Common.GetNewCommand("UPDATE DeviceStatus SET DeviceStatus.Status = 4 FROM DeviceStatus INNER JOIN IntrusionZone ON IntrusionZone.ID = DeviceStatus.Device_ID WHERE IntrusionZone.Panel_ID = @PanelID  ", DAL.Common.GetNewConnection())
                                                 command.Parameters.Add(DAL.Common.CreateParameterWithValue("@PanelID", DbDataType.UniqueIdentifier, 16, ICUL(0).ID))
                                                 command.Connection.Open()
@@ -442,6 +444,9 @@ Partial Class ValvivioAuroraIntrusionCommunications
                                             Case "154"
                                             Case "155"
                                         End Select
+                                        Catch ex As Exception
+                                            EventLog1.WriteEntry("DMP message could not be processed: " & ex.Message, EventLogEntryType.Error)
+                                        End Try
                                     Next
                                 End If
                             Case "EM"
