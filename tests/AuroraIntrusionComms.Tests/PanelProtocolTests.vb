@@ -57,6 +57,25 @@ Public Class PanelProtocolTests
     End Sub
 
     <Fact>
+    Public Sub DscElementWithoutLineEndDoesNotReplayThePreviousFrame()
+        SetPanel(6, "  123")
+        Field("DSCResponse").SetValue(Nothing, "-")
+        ' Noise before a "500" frame fails the checksum; the partial "5" after it must not
+        ' bring that frame's tail back as a reply.
+        Run("ProcessDataDSC", New Object() {New String() {"XYZ50000126" & vbCr, "5"}})
+        Assert.Equal("-", Field("DSCResponse").GetValue(Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub DscBadZoneFieldDoesNotDropTheRestOfTheBatch()
+        SetPanel(6, "  123")
+        Field("DSCResponse").SetValue(Nothing, "-")
+        ' "605" (zone fault) with zone "ABC": 54+48+53+65+66+67 = 353, low byte 0x61.
+        Run("ProcessDataDSC", New Object() {New String() {"605ABC61" & vbCr, "50000126" & vbCr}})
+        Assert.Equal("001", Field("DSCResponse").GetValue(Nothing))
+    End Sub
+
+    <Fact>
     Public Sub DmpEventReplySetsNextTransactionAndHeartbeat()
         SetPanel(11, "  123")
         Field("DMPNextTransNumber").SetValue(Nothing, -1)
