@@ -75,7 +75,7 @@ Public MustInherit Class UniqueBase
                        .MemberName = propertyName
                    }
                     Try
-                        Validator.TryValidateProperty(Me, context, validationResults)
+                        Validator.TryValidateProperty(TypeDescriptor.GetProperties(Me)(propertyName).GetValue(Me), context, validationResults)
                     Catch ex As ArgumentException
                         'Just ignore for now
                     End Try
