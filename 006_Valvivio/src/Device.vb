@@ -748,7 +748,7 @@ Public MustInherit Class Device
                     Try
                         Dim results As New List(Of ValidationResult)
                         Dim vc As New ValidationContext(Me, Nothing, Nothing) With {.MemberName = propertyName}
-                        Validator.TryValidateProperty(Me, vc, results)
+                        Validator.TryValidateProperty(TypeDescriptor.GetProperties(Me)(propertyName).GetValue(Me), vc, results)
                         If results.Count > 0 Then
                             Dim sb As New Text.StringBuilder
                             For Each result As ValidationResult In results
