@@ -420,7 +420,7 @@ Public MustInherit Class Panel
                         vc.MemberName = propertyName
 
                         ' Now, validate the user against the built-in data annotations validators
-                        Validator.TryValidateProperty(Me, vc, validationErrors)
+                        Validator.TryValidateProperty(ComponentModel.TypeDescriptor.GetProperties(Me)(propertyName).GetValue(Me), vc, validationErrors)
 
                         'If there are any messages, add them to the return string
                         If validationErrors.Count > 0 Then
