@@ -197,11 +197,11 @@ Public Class CommandAction
 
     _propertyHistory.Clear()
     If _savedSystemTransaction IsNot Nothing Then
-      _savedSystemTransaction.AcceptChanges()
+      _savedSystemTransaction.RejectChanges()
       _savedSystemTransaction = Nothing
     End If
     If _deletedSystemTransaction IsNot Nothing Then
-      _deletedSystemTransaction.AcceptChanges()
+      _deletedSystemTransaction.RejectChanges()
       _deletedSystemTransaction = Nothing
     End If
     _wasModified = False
