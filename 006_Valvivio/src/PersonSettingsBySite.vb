@@ -203,7 +203,7 @@ Public Class PersonSettingsBySite
         End If
         _propertyHistory.Clear()
         If _deletedSystemTransaction IsNot Nothing Then
-            _deletedSystemTransaction.AcceptChanges()
+            _deletedSystemTransaction.RejectChanges()
             _deletedSystemTransaction.Dispose()
             _deletedSystemTransaction = Nothing
         End If
