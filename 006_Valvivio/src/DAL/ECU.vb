@@ -123,7 +123,7 @@ Friend Class ECU
         ' it no longer yields the removed rows. The join uses Original values, so a row locally
         ' moved to another panel still matches what it was loaded as.
         Dim rowsToDelete = From row In ds.Tables(tableName).AsEnumerable
-                    Join panelRow In ds.Tables("Panel").AsEnumerable On row("Panel_ID", DataRowVersion.Original) Equals panelRow("ID", DataRowVersion.Original)
+                    Join panelRow In ds.Tables("Panel").AsEnumerable On row("Panel_ID", If(row.HasVersion(DataRowVersion.Original), DataRowVersion.Original, DataRowVersion.Current)) Equals panelRow("ID", If(panelRow.HasVersion(DataRowVersion.Original), DataRowVersion.Original, DataRowVersion.Current))
                     Where row.RowState <> DataRowState.Deleted AndAlso Object.Equals(panelRow("Site_ID"), siteID)
                     Select row
 
@@ -164,7 +164,7 @@ Friend Class ECU
         ' ToArray takes a snapshot, because removing rows while the live query is enumerated would
         ' break the enumeration.
         For Each row In rowsToDelete.ToArray()
-            If tempTable.Rows.Find(row("Panel_ID")) Is Nothing Then
+            If tempTable.Rows.Find(row("Panel_ID")) Is Nothing AndAlso row.RowState <> DataRowState.Added Then
                 RaiseEvent RowDeletedEvent(row("Panel_ID"), New EventArgs())
                 ' Remove detaches the row without marking it Deleted, so a later save sends no
                 ' delete for it.
