@@ -745,9 +745,12 @@ Namespace DAL
 
                 End Try
 
-                theAdapter.Fill(ds)
-                ' Fill leaves an already-open connection open, so it is closed explicitly.
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(ds)
+                Finally
+                    ' Fill leaves an already-open connection open, so it is closed explicitly.
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             ' This is a deferred query over the live table, not a snapshot. Every later
