@@ -114,8 +114,11 @@ Friend Class BestDoorGroup
 						DatabaseState.CanConnect = False
 						Exit Sub
 					End Try
-					theAdapter.Fill(tempTable)
-					theAdapter.SelectCommand.Connection.Close()
+					Try
+						theAdapter.Fill(tempTable)
+					Finally
+						theAdapter.SelectCommand.Connection.Close()
+					End Try
 				End SyncLock
 				' Find deleted rows
 				deletedRows = From row In ds.Tables(tableName) Where row.RowState <> DataRowState.Deleted AndAlso _
