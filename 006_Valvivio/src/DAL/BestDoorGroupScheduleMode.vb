@@ -190,8 +190,11 @@ Friend Class BestDoorGroupScheduleMode
                 DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(tempTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(tempTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' Deleted rows are collected as well as current ones, because they must be compared and
