@@ -188,8 +188,11 @@ Class BestGroupAccessLevel
                     DatabaseState.CanConnect = False
                     Return
                 End Try
-                theAdapter.Fill(rowsTemp)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(rowsTemp)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             ' Taken before the merge so local pending edits can be carried onto the incoming rows.
