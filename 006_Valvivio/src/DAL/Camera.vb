@@ -95,8 +95,11 @@ Friend Class Camera
                     'So we skip all this until it's needed
                     Exit Sub
                 End Try
-                theAdapter.Fill(tempTable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(tempTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
             ' This query is deferred and is re-evaluated on every use, so after rows are removed
             ' below, later uses see only the remaining rows.
