@@ -176,8 +176,11 @@ Friend Class CardFormat
             End Try
 
             'Grab the persistent data and throw it in the temporary table.
-            theAdapter.Fill(serverTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(serverTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         'Remove any rows from our cached data that no longer exist in the server table.
