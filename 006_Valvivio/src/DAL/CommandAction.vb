@@ -107,9 +107,12 @@ Namespace DAL
 					End Try
 
 					' fill table 
-					theAdapter.Fill(serverTable)
-					' close the command again
-					theAdapter.SelectCommand.Connection.Close()
+					Try
+						theAdapter.Fill(serverTable)
+					Finally
+						' close the command again
+						theAdapter.SelectCommand.Connection.Close()
+					End Try
 				End SyncLock
 
 				' join tables together
