@@ -125,8 +125,11 @@ Friend Class CommunicationServer
                 DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(TempTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(TempTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         Dim rowList = From row As DataRow In ds.Tables(tableName) Select row
