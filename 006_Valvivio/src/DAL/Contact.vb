@@ -128,9 +128,11 @@ Friend Class Contact
                 End Try
 
                 'Execute the command and close the connection
-                theAdapter.Fill(freshTable)
-
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(freshTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             'Remove deleted rows 
