@@ -154,8 +154,11 @@ Partial Class Credential
 
                     ' Filled into the schema-only clone so the shared cache changes only in the
                     ' merge below. The clone carries the primary key that Rows.Find relies on.
-                    theAdapter.Fill(credentialTable)
-                    theAdapter.SelectCommand.Connection.Close()
+                    Try
+                        theAdapter.Fill(credentialTable)
+                    Finally
+                        theAdapter.SelectCommand.Connection.Close()
+                    End Try
                 End SyncLock
 
                 ' Deferred query that is re-run each time it is enumerated, so after the removals
