@@ -106,9 +106,11 @@ Namespace DAL
 
                     ' The fill goes into a separate table, so the cached rows and their local
                     ' changes stay untouched until they are compared below.
-                    theAdapter.Fill(fetchedTable)
-
-                    theAdapter.SelectCommand.Connection.Close()
+                    Try
+                        theAdapter.Fill(fetchedTable)
+                    Finally
+                        theAdapter.SelectCommand.Connection.Close()
+                    End Try
                 End SyncLock
 
 
