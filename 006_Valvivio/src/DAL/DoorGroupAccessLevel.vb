@@ -152,8 +152,11 @@ Friend Class DoorGroupAccessLevel
             DatabaseState.CanConnect = False
             Exit Sub
          End Try
-         theAdapter.Fill(tmpTable)
-         theAdapter.SelectCommand.Connection.Close()
+         Try
+            theAdapter.Fill(tmpTable)
+         Finally
+            theAdapter.SelectCommand.Connection.Close()
+         End Try
       End SyncLock
 
       'if user changes aren't to be preserved then clear them
