@@ -108,9 +108,11 @@ Friend Class DoorGroupSchedule
 				Exit Sub
 			End Try
 
-			theAdapter.Fill(tempTable)
-
-			theAdapter.SelectCommand.Connection.Close()
+			Try
+				theAdapter.Fill(tempTable)
+			Finally
+				theAdapter.SelectCommand.Connection.Close()
+			End Try
 		End SyncLock
 
 		'Remove rows from the dataset table.
