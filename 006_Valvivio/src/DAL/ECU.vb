@@ -114,9 +114,12 @@ Friend Class ECU
                 Exit Sub
             End Try
 
-            theAdapter.Fill(tempTable)
-            ' Fill does not close a connection it did not open itself.
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(tempTable)
+            Finally
+                ' Fill does not close a connection it did not open itself.
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' This query is deferred. It is evaluated again at each use, so after the removals below
