@@ -222,9 +222,12 @@ Namespace DAL
                     End Try
 
                     'fill the dataTable
-                    theAdapter.Fill(newDataTable)
-                    'close the connection
-                    theAdapter.SelectCommand.Connection.Close()
+                    Try
+                        theAdapter.Fill(newDataTable)
+                    Finally
+                        'close the connection
+                        theAdapter.SelectCommand.Connection.Close()
+                    End Try
                 End SyncLock
 
                 Dim changes As DataTable = Common.ds.Tables(tableName).GetChanges()
