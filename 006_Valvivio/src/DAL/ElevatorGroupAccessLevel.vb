@@ -164,8 +164,11 @@ Friend Class ElevatorGroupAccessLevel
                 DbExtensions.DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(dtEGAL)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(dtEGAL)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' GetChanges returns Nothing when there are no pending changes, hence the check below.
