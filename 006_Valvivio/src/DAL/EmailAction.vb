@@ -104,8 +104,11 @@ Friend Class EmailAction
                 DbExtensions.DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(newTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(newTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' This query is deferred and re-runs on each enumeration, so later uses see rows removed
