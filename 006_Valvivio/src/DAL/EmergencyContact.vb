@@ -103,10 +103,13 @@ Friend Class EmergencyContact
                 Exit Sub
             End Try
             ' Populate the table.
-            theAdapter.Fill(newTable)
-            ' The connection is opened explicitly before Fill, and Fill leaves an already open
-            ' connection open, so it must be closed here.
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(newTable)
+            Finally
+                ' The connection is opened explicitly before Fill, and Fill leaves an already open
+                ' connection open, so it must be closed here.
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' Get the expired/current rows.
