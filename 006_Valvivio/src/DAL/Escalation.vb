@@ -137,10 +137,12 @@ Friend Class Escalation
                     End Try
 
                     'Load the data
-                    theAdapter.Fill(tempTable)
-
-                    'Close the connection
-                    theAdapter.SelectCommand.Connection.Close()
+                    Try
+                        theAdapter.Fill(tempTable)
+                    Finally
+                        'Close the connection
+                        theAdapter.SelectCommand.Connection.Close()
+                    End Try
 
                 End SyncLock
 
