@@ -155,8 +155,11 @@ Friend Class Floor
                 DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(newTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(newTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' Get the local rows that belong to the bank
