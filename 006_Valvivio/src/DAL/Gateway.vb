@@ -139,8 +139,11 @@ Friend Class Gateway
                 DatabaseState.CanConnect = False
                 Return
             End Try
-            theAdapter.Fill(newTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(newTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         'Remove rows that are not part of the newly downloaded data
