@@ -115,8 +115,11 @@ Friend Class IORule
                 DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(tempTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(tempTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' The query is lazy and reads the live table each time it is enumerated, so after rows are
