@@ -180,10 +180,13 @@ Friend Class IntrusionUser
 						DatabaseState.CanConnect = False
 						Exit Sub
 					End Try
-					theAdapter.Fill(temp) ' fill the temp table rather then the real table to avoid clearing out the real table
-					' Fill leaves a connection open if it was already open before the call, so it
-					' has to be closed here.
-					theAdapter.SelectCommand.Connection.Close()
+					Try
+						theAdapter.Fill(temp) ' fill the temp table rather then the real table to avoid clearing out the real table
+					Finally
+						' Fill leaves a connection open if it was already open before the call, so it
+						' has to be closed here.
+						theAdapter.SelectCommand.Connection.Close()
+					End Try
 				End SyncLock
 
 				' This query is deferred. Every later use re-reads the live table, so after the
