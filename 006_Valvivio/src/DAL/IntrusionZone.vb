@@ -173,8 +173,11 @@ Namespace DAL
 
         End Try
 
-        theAdapter.Fill(tempData)
-        theAdapter.SelectCommand.Connection.Close()
+        Try
+          theAdapter.Fill(tempData)
+        Finally
+          theAdapter.SelectCommand.Connection.Close()
+        End Try
 
       End SyncLock
 
