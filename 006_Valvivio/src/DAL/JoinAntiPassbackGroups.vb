@@ -93,8 +93,11 @@ Friend Class JoinAntiPassbackGroups
                 DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(dbTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(dbTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         Dim existingMemoryRows As New List(Of DataRow)(ds.Tables(tableName).Select(String.Format("AntiPassback_ID = '{0}' ", antiPassbackID), vbNullString, DataViewRowState.OriginalRows))
