@@ -117,8 +117,11 @@ Friend Class JoinBankFloors
                 DbExtensions.DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(fromServer)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(fromServer)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' retrieve all rows for the given Bank_ID that are not deleted
