@@ -158,8 +158,11 @@ Friend Class JoinCredentialSettingsBySite
                 theAdapter.SelectCommand.Parameters("@Credential_ID").Value = credentialID
 
                 If OpenConnection(theAdapter.SelectCommand.Connection) Then
-                    theAdapter.Fill(fillTable)
-                    theAdapter.SelectCommand.Connection.Close()
+                    Try
+                        theAdapter.Fill(fillTable)
+                    Finally
+                        theAdapter.SelectCommand.Connection.Close()
+                    End Try
 
                 Else
 
