@@ -233,9 +233,12 @@ Friend Class JoinCredentialSiteGroups
 
             ' Fill the data table. The SqlDataAdapter will open the connection if it is not open,
             ' then close the connection after the fill operation is complete.
-            theAdapter.Fill(tempTable)
-            ' Fill leaves a connection open if it was already open, so it is closed here.
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(tempTable)
+            Finally
+                ' Fill leaves a connection open if it was already open, so it is closed here.
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
         ' OriginalRows covers unchanged, modified and deleted rows, so a deleted row can also come
         ' back from the next Select. A second copy is skipped because the row is already Detached.
