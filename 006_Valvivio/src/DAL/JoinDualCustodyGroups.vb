@@ -81,8 +81,11 @@ Friend Class JoinDualCustodyGroups
                     End Try
                     ' Filling a clone keeps the cache unchanged until the comparison with it is
                     ' done.
-                    theAdapter.Fill(readTable)
-                    theAdapter.SelectCommand.Connection.Close()
+                    Try
+                        theAdapter.Fill(readTable)
+                    Finally
+                        theAdapter.SelectCommand.Connection.Close()
+                    End Try
                 End SyncLock
 
                 'WARNING: This has a gotcha. We won't be caching deleted records, so they won't "magically" come back.
