@@ -72,8 +72,11 @@ Friend Class JoinEPlexPresent3Groups
                 DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(freshData)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(freshData)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
 
