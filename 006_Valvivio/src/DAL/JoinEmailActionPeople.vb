@@ -78,8 +78,11 @@ Friend Class JoinEmailActionPeople
               DatabaseState.CanConnect = False
               Return
             End Try
-            theAdapter.Fill(temp)
-            selectCmd.Connection.Close()
+            Try
+              theAdapter.Fill(temp)
+            Finally
+              selectCmd.Connection.Close()
+            End Try
           End SyncLock
 
           ' Deleted rows are excluded because reading their fields throws. This query is re-run
