@@ -103,8 +103,11 @@ Friend Class JoinEscalationOutputs
         End Try
 
         'Fill the DataTable.
-        theAdapter.Fill(tempTable)
-        theAdapter.SelectCommand.Connection.Close()
+        Try
+          theAdapter.Fill(tempTable)
+        Finally
+          theAdapter.SelectCommand.Connection.Close()
+        End Try
       End SyncLock
 
       'Do a differential merge
