@@ -143,8 +143,11 @@ Friend Class JoinFirstPersonInGroups
 					Return
 				End Try
 
-				theAdapter.Fill(DS_Table)
-				theAdapter.SelectCommand.Connection.Close()
+				Try
+					theAdapter.Fill(DS_Table)
+				Finally
+					theAdapter.SelectCommand.Connection.Close()
+				End Try
 			End SyncLock
 
 			' A deleted row is picked up again by the second Select below. After the first pass
