@@ -154,8 +154,11 @@ Friend Class JoinImageLookup
 				DatabaseState.CanConnect = False
 				Exit Sub
 			End Try
-			theAdapter.Fill(tempTable)
-			theAdapter.SelectCommand.Connection.Close()
+			Try
+				theAdapter.Fill(tempTable)
+			Finally
+				theAdapter.SelectCommand.Connection.Close()
+			End Try
 		End SyncLock
 
 		' A Deleted row throws if its Current version is read, so ObjectID comes from the Original
