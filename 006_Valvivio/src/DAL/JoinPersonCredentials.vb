@@ -67,8 +67,11 @@ Namespace DAL
                             DatabaseState.CanConnect = False
                             Exit Sub
                         End Try
-                        theAdapter.Fill(toBeAdded)
-                        theAdapter.SelectCommand.Connection.Close()
+                        Try
+                            theAdapter.Fill(toBeAdded)
+                        Finally
+                            theAdapter.SelectCommand.Connection.Close()
+                        End Try
                     End SyncLock
                     ' Merge matches rows by primary key, so reloading a person updates that
                     ' person's cached rows instead of duplicating them.
