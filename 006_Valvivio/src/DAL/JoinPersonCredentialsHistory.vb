@@ -171,10 +171,12 @@ Namespace DAL
                     End Try
 
                     ' fill the table with the fresh data
-                    theAdapter.Fill(ds, tableName)
-
-                    ' close the connection
-                    theAdapter.SelectCommand.Connection.Close()
+                    Try
+                        theAdapter.Fill(ds, tableName)
+                    Finally
+                        ' close the connection
+                        theAdapter.SelectCommand.Connection.Close()
+                    End Try
 
                 End SyncLock
 
