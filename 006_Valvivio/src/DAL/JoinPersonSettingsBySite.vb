@@ -133,8 +133,11 @@ Namespace DAL
                 ' When the connection can't be opened, the working table is left as it was and no
                 ' events are raised.
                 If Common.OpenConnection(theAdapter.SelectCommand.Connection) = False Then Exit Sub
-                theAdapter.Fill(tempTable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(tempTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             ' Process Data Database Changes to Working Data
