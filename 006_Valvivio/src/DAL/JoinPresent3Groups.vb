@@ -162,8 +162,11 @@ Namespace DAL
                     DbExtensions.DatabaseState.CanConnect = False
                     Exit Sub
                 End Try
-                theAdapter.Fill(dt)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(dt)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             'Get a list of the original versions of the rows in the local table
