@@ -104,8 +104,11 @@ Friend Class JoinPresent3IntrusionAreas
                     Exit Sub
                 End Try
 
-                theAdapter.Fill(incomingData)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(incomingData)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             'Get all the rows in the table that match the supplied Present3 ID
