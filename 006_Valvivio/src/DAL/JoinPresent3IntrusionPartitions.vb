@@ -93,8 +93,11 @@ Friend Class JoinPresent3IntrusionPartitions
           Return
         End Try
 
-        theAdapter.Fill(tableCopy)
-        theAdapter.SelectCommand.Connection.Close()
+        Try
+          theAdapter.Fill(tableCopy)
+        Finally
+          theAdapter.SelectCommand.Connection.Close()
+        End Try
       End SyncLock
 
       ' OriginalRows leaves out Added rows, so links created locally are not compared with the
