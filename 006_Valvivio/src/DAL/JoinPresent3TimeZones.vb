@@ -176,8 +176,11 @@ Namespace DAL
                     DatabaseState.CanConnect = False
                     Return
                 End Try
-                theAdapter.Fill(newTable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(newTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             'this collection will contain the rows that match the params of the
