@@ -41,8 +41,11 @@ Partial Friend Class JoinResponseInstructionContacts
                     Return
                 End Try
 
-                theAdapter.Fill(joinResponseInstructionContactsTable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(joinResponseInstructionContactsTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             ' This query is deferred and is re-run for each fetched row in the filter below.
