@@ -29,8 +29,11 @@ Partial Friend Class JoinSiteGroups
                     Return
                 End Try
 
-                theAdapter.Fill(joinTable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(joinTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             SyncLock table
