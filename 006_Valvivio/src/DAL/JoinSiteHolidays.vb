@@ -133,8 +133,11 @@ Friend Class JoinSiteHolidays
                     End Try
                     ' Fill leaves a connection open if it was already open when called, so it is
                     ' closed explicitly here.
-                    theAdapter.Fill(currentRows)
-                    theAdapter.SelectCommand.Connection.Close()
+                    Try
+                        theAdapter.Fill(currentRows)
+                    Finally
+                        theAdapter.SelectCommand.Connection.Close()
+                    End Try
                 End SyncLock
 
                 ' This query is deferred and runs again on every use, so after the removals below,
