@@ -103,8 +103,11 @@ Namespace DAL
                         End Try
                         ' Fill leaves a connection open when it was already open on entry, so it
                         ' is closed explicitly afterwards.
-                        theAdapter.Fill(additionalDataTable)
-                        theAdapter.SelectCommand.Connection.Close()
+                        Try
+                            theAdapter.Fill(additionalDataTable)
+                        Finally
+                            theAdapter.SelectCommand.Connection.Close()
+                        End Try
                     End SyncLock
                     If keepChanges Then
                         changesToKeep = table.GetChanges()
