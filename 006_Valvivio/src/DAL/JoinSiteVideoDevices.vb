@@ -79,8 +79,11 @@ Friend Class JoinSiteVideoDevices
                         DatabaseState.CanConnect = False
                         Return
                     End Try
-                    theAdapter.Fill(sqlTable)
-                    theAdapter.SelectCommand.Connection.Close()
+                    Try
+                        theAdapter.Fill(sqlTable)
+                    Finally
+                        theAdapter.SelectCommand.Connection.Close()
+                    End Try
                 End SyncLock
 
                 Dim inMemoryRows As DataRow()
