@@ -83,8 +83,11 @@ Friend Class JoinTransactionSettingsCommandActions
           DbExtensions.DatabaseState.CanConnect = False
           Exit Sub
         End Try
-        theAdapter.Fill(tmp)
-        theAdapter.SelectCommand.Connection.Close()
+        Try
+          theAdapter.Fill(tmp)
+        Finally
+          theAdapter.SelectCommand.Connection.Close()
+        End Try
       End SyncLock
 
       Dim rowsToMerge = From row As DataRow In Common.ds.Tables(tableName).AsEnumerable()
