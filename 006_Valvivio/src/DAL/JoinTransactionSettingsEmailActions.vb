@@ -96,8 +96,11 @@ Friend Class JoinTransactionSettingsEmailActions
                             DbExtensions.DatabaseState.CanConnect = False
                             Return
                         End Try
-                        theAdapter.Fill(theTable)
-                        theAdapter.SelectCommand.Connection.Close()
+                        Try
+                            theAdapter.Fill(theTable)
+                        Finally
+                            theAdapter.SelectCommand.Connection.Close()
+                        End Try
                     End SyncLock
 
 
