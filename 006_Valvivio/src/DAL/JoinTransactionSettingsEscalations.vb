@@ -89,8 +89,11 @@ Friend Class JoinTransactionSettingsEscalations
                         Return
                     End Try
 
-                    theAdapter.Fill(dbTable)
-                    theAdapter.SelectCommand.Connection.Close()
+                    Try
+                        theAdapter.Fill(dbTable)
+                    Finally
+                        theAdapter.SelectCommand.Connection.Close()
+                    End Try
                 End SyncLock
 
                 ' This query is lazy and is evaluated again each time it is enumerated, including
