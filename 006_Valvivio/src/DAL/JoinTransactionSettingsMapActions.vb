@@ -98,8 +98,11 @@ Friend Class JoinTransactionSettingsMapActions
 					DatabaseState.CanConnect = False
 					Exit Sub
 				End Try
-				theAdapter.Fill(newData)
-				selectCMD.Connection.Close()
+				Try
+					theAdapter.Fill(newData)
+				Finally
+					selectCMD.Connection.Close()
+				End Try
 			End SyncLock
 
 			'   Remove rows that were saved/deleted from another workstation.
