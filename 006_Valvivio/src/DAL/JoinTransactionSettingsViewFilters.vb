@@ -93,9 +93,11 @@ Friend Class JoinTransactionSettingsViewFilters
                     Exit Sub
                 End Try
 
-                theAdapter.Fill(existingRows)
-
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(existingRows)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             ' This query is lazy. Deleted rows are skipped because their current field values
