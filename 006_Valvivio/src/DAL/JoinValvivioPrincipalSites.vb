@@ -159,8 +159,11 @@ Friend Class JoinValvivioPrincipalSites
                         DbExtensions.DatabaseState.CanConnect = False
                         Exit Sub
                     End Try
-                    theAdapter.Fill(dt)
-                    theAdapter.SelectCommand.Connection.Close()
+                    Try
+                        theAdapter.Fill(dt)
+                    Finally
+                        theAdapter.SelectCommand.Connection.Close()
+                    End Try
                 End SyncLock
 
                 'Delete all the users that have been deleted elsewhere.
