@@ -93,8 +93,11 @@ Friend Class JoinViewFilterPrincipals
                             ' Marks the database unreachable, so later calls skip database work.
                             Exit Sub
                         End Try
-                        theAdapter.Fill(tmpTable)
-                        theAdapter.SelectCommand.Connection.Close()
+                        Try
+                            theAdapter.Fill(tmpTable)
+                        Finally
+                            theAdapter.SelectCommand.Connection.Close()
+                        End Try
                     End SyncLock
 
                     'remove all obsolete records from the dataset
