@@ -124,8 +124,11 @@ Friend Class License
           DatabaseState.CanConnect = False
           Exit Sub
         End Try
-        theAdapter.Fill(clone)
-        theAdapter.SelectCommand.Connection.Close()
+        Try
+          theAdapter.Fill(clone)
+        Finally
+          theAdapter.SelectCommand.Connection.Close()
+        End Try
       End SyncLock
 
       Dim allRows = From r In Common.ds.Tables(tableName)
