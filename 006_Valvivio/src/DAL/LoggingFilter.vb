@@ -95,8 +95,11 @@ Friend Class LoggingFilter
 				DbExtensions.DatabaseState.CanConnect = False
 				Return
 			End Try
-			theAdapter.Fill(tempTable)
-			theAdapter.SelectCommand.Connection.Close()
+			Try
+				theAdapter.Fill(tempTable)
+			Finally
+				theAdapter.SelectCommand.Connection.Close()
+			End Try
 		End SyncLock
 		' This query is deferred, so each use re-reads the table. After the removals below it no
 		' longer yields the removed rows.
