@@ -100,9 +100,11 @@ Namespace DAL
                             Return
                         End Try
 
-                        theAdapter.Fill(schemaTable)
-
-                        theAdapter.SelectCommand.Connection.Close()
+                        Try
+                            theAdapter.Fill(schemaTable)
+                        Finally
+                            theAdapter.SelectCommand.Connection.Close()
+                        End Try
 
                     End SyncLock
 
