@@ -125,9 +125,11 @@ Friend Class LoggingSettings
                 Exit Sub
             End Try
 
-            theAdapter.Fill(fromDb)
-
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(fromDb)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
 
         End SyncLock
 
