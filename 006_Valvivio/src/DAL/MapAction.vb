@@ -98,8 +98,11 @@ Friend Class MapAction
                     DatabaseState.CanConnect = False
                     Exit Sub
                 End Try
-                theAdapter.Fill(table)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(table)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             Dim result = _
