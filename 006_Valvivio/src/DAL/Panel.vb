@@ -312,8 +312,11 @@ Friend Class Panel
                     Return
                 End Try
 
-                theAdapter.Fill(tempTable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(tempTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             ' This is a deferred query. It is re-run against the current table each time it is
