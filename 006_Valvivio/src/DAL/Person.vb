@@ -449,8 +449,11 @@ Friend Class Person
         DatabaseState.CanConnect = False
         Return Nothing
       End Try
-      peopleByVisitDataAdapter.Fill(tempTable)
-      peopleByVisitDataAdapter.SelectCommand.Connection.Close()
+      Try
+        peopleByVisitDataAdapter.Fill(tempTable)
+      Finally
+        peopleByVisitDataAdapter.SelectCommand.Connection.Close()
+      End Try
     End SyncLock
 
     'Get all entries that were already in the table from before and transfer old deleted ones.
