@@ -114,9 +114,11 @@ Friend Class PersonOptionalFieldsSite
                 Return
             End Try
 
-            theAdapter.Fill(tempTable)
-
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(tempTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
 
         End SyncLock
 
