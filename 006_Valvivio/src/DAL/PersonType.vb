@@ -104,8 +104,11 @@ Friend Class PersonType
                     DatabaseState.CanConnect = False
                     Exit Sub
                 End Try
-                theAdapter.Fill(personTypeTable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(personTypeTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             Dim existingRowsInDataset = From personType In ds.Tables(tableName)
