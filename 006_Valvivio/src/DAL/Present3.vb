@@ -220,8 +220,11 @@ Friend Class Present3
                 Return
             End Try
 
-            theAdapter.Fill(theDataTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(theDataTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' This query is deferred and runs again each time it is enumerated. The removal loop
