@@ -101,10 +101,13 @@ Friend Class Priority
             DatabaseState.CanConnect = False
 						Exit Sub
 					End Try
-					theAdapter.Fill(DownloadedData)
-					' Fill leaves a connection it did not open itself still open, so it is closed
-					' here.
-					theAdapter.SelectCommand.Connection.Close()
+					Try
+						theAdapter.Fill(DownloadedData)
+					Finally
+						' Fill leaves a connection it did not open itself still open, so it is closed
+						' here.
+						theAdapter.SelectCommand.Connection.Close()
+					End Try
 				End SyncLock
 
 				' This query is deferred, so each later use re-reads the cache and no longer sees
