@@ -115,8 +115,11 @@ Namespace DAL
                             DatabaseState.CanConnect = False
                             Exit Sub
                         End Try
-                        theAdapter.Fill(dtTemp)
-                        theAdapter.SelectCommand.Connection.Close()
+                        Try
+                            theAdapter.Fill(dtTemp)
+                        Finally
+                            theAdapter.SelectCommand.Connection.Close()
+                        End Try
                     End SyncLock
 
                     ' dbData holds the rows already cached in ds, not the rows just fetched.
