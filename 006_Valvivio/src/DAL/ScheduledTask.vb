@@ -138,8 +138,11 @@ Namespace DAL
                     DbExtensions.DatabaseState.CanConnect = False
                     Return
                 End Try
-                theAdapter.Fill(tempDt)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(tempDt)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             ' This query is lazy and rereads the live table each time it is enumerated, so later
