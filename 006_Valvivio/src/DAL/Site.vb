@@ -136,10 +136,12 @@ Namespace DAL
                 End Try
 
                 'fill the buffer
-                theAdapter.Fill(buffer)
-
-                'close the adapter
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(buffer)
+                Finally
+                    'close the adapter
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             'Merge the changes 
