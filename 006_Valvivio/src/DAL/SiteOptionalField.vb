@@ -125,8 +125,11 @@ Friend Class SiteOptionalField
                 DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(populateTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(populateTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' This query is deferred and runs again on each use, so it reflects the removals made
