@@ -127,8 +127,11 @@ Namespace DAL
                         DatabaseState.CanConnect = False
                         Return
                     End Try
-                    theAdapter.Fill(temp)
-                    theAdapter.SelectCommand.Connection.Close()
+                    Try
+                        theAdapter.Fill(temp)
+                    Finally
+                        theAdapter.SelectCommand.Connection.Close()
+                    End Try
                 End SyncLock
                 ' First get rid of all connections that don't belong anymore
                 Dim rows As DataRow() = table.AsEnumerable().ToArray()
