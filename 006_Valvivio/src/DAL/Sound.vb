@@ -103,9 +103,11 @@ Friend Class Sound
                 DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(originalTable)
-
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(originalTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
 
         End SyncLock
 
