@@ -113,8 +113,11 @@ Friend Class Template
 				Exit Sub
 			End Try
 			' Fill leaves an already-open connection open, so it is closed explicitly afterwards.
-			theAdapter.Fill(dbTable)
-			theAdapter.SelectCommand.Connection.Close()
+			Try
+				theAdapter.Fill(dbTable)
+			Finally
+				theAdapter.SelectCommand.Connection.Close()
+			End Try
 		End SyncLock
 
 		Dim rows As IEnumerable(Of DataRow)
