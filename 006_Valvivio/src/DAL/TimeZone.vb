@@ -265,8 +265,11 @@ Namespace DAL
                     DbExtensions.DatabaseState.CanConnect = False
                     Return
                 End Try
-                theAdapter.Fill(newTable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(newTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             ' The loop runs over a copy, so rows can be removed from the cached table while it
