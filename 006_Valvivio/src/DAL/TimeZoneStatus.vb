@@ -180,8 +180,11 @@ Friend Class TimeZoneStatus
                     DatabaseState.CanConnect = False
                     Exit Sub
                 End Try
-                theAdapter.Fill(mytable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(mytable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             ' This query is lazy. It is read again at each use, so later lookups see the data set
