@@ -114,8 +114,11 @@ Namespace DAL
                         Return
                     End Try
 
-                    theAdapter.Fill(dbTable)
-                    theAdapter.SelectCommand.Connection.Close()
+                    Try
+                        theAdapter.Fill(dbTable)
+                    Finally
+                        theAdapter.SelectCommand.Connection.Close()
+                    End Try
                 End SyncLock
 
                 'Rows deleted site side to be deleted here....
