@@ -117,8 +117,11 @@ Friend Class ValvivioImage
                 DatabaseState.CanConnect = False
                 Return
             End Try
-            theAdapter.Fill(tempTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(tempTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
         'Remove any that may not be linked to the object any more
         Dim imageLookupRowsForObject = From imageLookupRow In workingDataSet.Tables("ImageLookup") Where Object.Equals(DirectCast(imageLookupRow("ObjectID", If(imageLookupRow.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)), System.Guid), objectID)
