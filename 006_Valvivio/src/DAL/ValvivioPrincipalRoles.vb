@@ -107,8 +107,11 @@ Friend Class ValvivioPrincipalRoles
                 DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            daPrincipalRoles.Fill(tableCopy)
-            daPrincipalRoles.SelectCommand.Connection.Close()
+            Try
+                daPrincipalRoles.Fill(tableCopy)
+            Finally
+                daPrincipalRoles.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' Select returns an array, so removing rows from the cached table inside this loop does
