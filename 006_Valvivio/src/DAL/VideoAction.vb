@@ -87,8 +87,11 @@ Friend Class VideoAction
                 DbExtensions.DatabaseState.CanConnect = False
                 Exit Sub
             End Try
-            theAdapter.Fill(bufferTable)
-            theAdapter.SelectCommand.Connection.Close()
+            Try
+                theAdapter.Fill(bufferTable)
+            Finally
+                theAdapter.SelectCommand.Connection.Close()
+            End Try
         End SyncLock
 
         ' This query is deferred and runs again on every enumeration. After the removals below,
