@@ -117,8 +117,11 @@ Friend Class VideoDevice
             DatabaseState.CanConnect = False
             Exit Sub
           End Try
-          theAdapter.Fill(tempTable)
-          theAdapter.SelectCommand.Connection.Close()
+          Try
+            theAdapter.Fill(tempTable)
+          Finally
+            theAdapter.SelectCommand.Connection.Close()
+          End Try
         End SyncLock
 
         Dim databaseTable = ds.Tables(tableName)
