@@ -98,8 +98,11 @@ Friend Class ViewFilter
                     DatabaseState.CanConnect = False
                     Exit Sub
                 End Try
-                theAdapter.Fill(fillTable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    theAdapter.Fill(fillTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             'read the IDs of the view filters not yet deleted that are joined on the Transaction Settings ID
