@@ -321,8 +321,11 @@ Namespace DAL
                     DatabaseState.CanConnect = False
                     Return
                 End Try
-                visitByPersonAdapter.Fill(originalData)
-                visitByPersonAdapter.SelectCommand.Connection.Close()
+                Try
+                    visitByPersonAdapter.Fill(originalData)
+                Finally
+                    visitByPersonAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             ' This snapshot is taken before the merge so that visits whose RowVersion changed can
@@ -382,8 +385,11 @@ Namespace DAL
                         Return
                     End Try
 
-                    selectFromJoinTableByPersonAdapter.Fill(originalData)
-                    selectFromJoinTableByPersonAdapter.SelectCommand.Connection.Close()
+                    Try
+                        selectFromJoinTableByPersonAdapter.Fill(originalData)
+                    Finally
+                        selectFromJoinTableByPersonAdapter.SelectCommand.Connection.Close()
+                    End Try
                 End SyncLock
 
                 'Remove any rows which have been modified - logically they correspond to rows which have been locally modified also
@@ -447,8 +453,11 @@ Namespace DAL
                         DatabaseState.CanConnect = False
                         Return
                     End Try
-                    selectFromJoinTableByVisitAdapter.Fill(originalData)
-                    selectFromJoinTableByVisitAdapter.SelectCommand.Connection.Close()
+                    Try
+                        selectFromJoinTableByVisitAdapter.Fill(originalData)
+                    Finally
+                        selectFromJoinTableByVisitAdapter.SelectCommand.Connection.Close()
+                    End Try
                 End SyncLock
 
                 If KeepChanges And changes IsNot Nothing Then
