@@ -14,6 +14,14 @@ Public Class CryptoTests
     End Sub
 
     <Fact>
+    Public Sub DecryptedImageHoldsExactlyThePlainBytes()
+        Dim iv(15) As Byte
+        Dim cipher As Byte() = Crypto.EncryptStringToBytes_Aes("logo bytes", iv)
+
+        Assert.Equal(Text.Encoding.UTF8.GetBytes("logo bytes"), Crypto.DecryptImageFromBytes_Aes(cipher, iv))
+    End Sub
+
+    <Fact>
     Public Sub AesRejectsEmptyTextAndAMissingIV()
         Assert.Throws(Of ArgumentNullException)(Function() Crypto.EncryptStringToBytes_Aes("", New Byte(15) {}))
         Assert.Throws(Of ArgumentNullException)(Function() Crypto.EncryptStringToBytes_Aes("x", Nothing))
