@@ -264,6 +264,7 @@ namespace Telerik.Reporting.Expressions
                     case "today": return DateTime.Today;
                     case "format": return string.Format(CultureInfo.CurrentCulture, Convert.ToString(a[0]), a.Skip(1).ToArray());
                     case "len": return Convert.ToString(a[0]).Length;
+                    case "substr": return Convert.ToString(a[0]).Substring(Convert.ToInt32(a[1]), Convert.ToInt32(a[2]));
                     case "trim": return Convert.ToString(a[0]).Trim();
                     case "toupper": return Convert.ToString(a[0]).ToUpper(CultureInfo.CurrentCulture);
                     case "tolower": return Convert.ToString(a[0]).ToLower(CultureInfo.CurrentCulture);
