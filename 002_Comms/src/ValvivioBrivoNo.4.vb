@@ -1040,13 +1040,13 @@ SkipHereForSystemEvents:
                                                                 ' NULL is skipped entirely.
                                                                 If nLimitedUses > 0 Then
                                                                     Using dbConn2 As DbConnection = DAL.Common.GetNewConnection
-                                                                        ' The UPDATE filters on Credential_ID only, so every
-                                                                        ' site row of this credential receives the new
-                                                                        ' count, not just this site's. LastUpdateBy is the
-                                                                        ' same fixed principal id used by the command 85
-                                                                        ' update.
-                                                                        Using cmd2 As DbCommand = DAL.Common.GetNewCommand("UPDATE CredentialSettingsBySite SET LimitedUses = @LimitedUses WHERE CredentialSettingsBySite.Credential_ID = @Credential_ID; Update Person Set LastUpdate = GETUTCDATE(), LastUpdateBy = @PrincipalID WHERE ID = (SELECT TOP 1 Person_ID FROM PersonCredentials WHERE Credential_ID = @Credential_ID ) ", dbConn2)
+                                                                        ' The UPDATE filters on Credential_ID and Site_ID, so
+                                                                        ' only this site's row receives the new count.
+                                                                        ' LastUpdateBy is the same fixed principal id used
+                                                                        ' by the command 85 update.
+                                                                        Using cmd2 As DbCommand = DAL.Common.GetNewCommand("UPDATE CredentialSettingsBySite SET LimitedUses = @LimitedUses WHERE CredentialSettingsBySite.Credential_ID = @Credential_ID AND CredentialSettingsBySite.Site_ID = @Site_ID; Update Person Set LastUpdate = GETUTCDATE(), LastUpdateBy = @PrincipalID WHERE ID = (SELECT TOP 1 Person_ID FROM PersonCredentials WHERE Credential_ID = @Credential_ID ) ", dbConn2)
                                                                             cmd2.Parameters.Add(DAL.Common.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, MyTransaction.CredentialID))
+                                                                            cmd2.Parameters.Add(DAL.Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
                                                                             cmd2.Parameters.Add(DAL.Common.CreateParameterWithValue("@LimitedUses", DbDataType.Int, 4, nLimitedUses - 1))
                                                                             cmd2.Parameters.Add(DAL.Common.CreateParameterWithValue("@PrincipalID", DbDataType.UniqueIdentifier, 16, New Guid("afcba8ca-6327-4e6b-b7a5-dc04c7df884b")))
                                                                             dbConn2.Open()
