@@ -36,8 +36,8 @@ Partial Friend Class ValvivioBrivoNo
             Case 0 To 3, SETPANEL_ACUNAME
                 'Upload Config DoorTimers
                 Dim StrDoorNames As String = Nothing : Dim StrRelayTimes As String = Nothing
-                Dim StrsecsWE As String = New String("0", 8)
-                Dim StrorsecsWE As String = New String("0", 8)
+                Dim StrsecsWE As String = New String(ChrW(0), 8)
+                Dim StrorsecsWE As String = New String(ChrW(0), 8)
                 Dim StrDOM As String = Nothing : Dim StrDAT As String = Nothing
                 Dim StrADT As String = Nothing
 
@@ -73,8 +73,8 @@ Partial Friend Class ValvivioBrivoNo
 
                         Mid(StrorsecsWE, rowGetDoors!Number) = ChrW(Convert.ToInt32(HexToDecimal(ZPad(Mid(strDoorHeldOpenTime, 1, 2), 3))))
                     Else
-                        StrsecsWE &= ChrW("025")
-                        StrorsecsWE &= ChrW("000")
+                        Mid(StrsecsWE, rowGetDoors!Number) = ChrW("025")
+                        Mid(StrorsecsWE, rowGetDoors!Number) = ChrW("000")
                     End If
 
                     If Not IsDBNull(rowGetDoors!OperationMode) Then
