@@ -44,9 +44,8 @@ Partial Friend Class ValvivioBrivoNo
                             If holdr("RecurrenceMode") = 2 Then
                                 ' RecurrenceMode 2 rows have no HolidayDate. The date is rebuilt
                                 ' as the Nth RecurrenceDay weekday of RecurrenceMonth, in the
-                                ' current year, or in the next year once the current month is past
-                                ' RecurrenceMonth.
-                                Dim tmpDate As Date = New Date(If(Now.Month > holdr("RecurrenceMonth"), Now.Year + 1, Now.Year), holdr("RecurrenceMonth"), 1)
+                                ' year of TransDate.
+                                Dim tmpDate As Date = New Date(TransDate.Year, holdr("RecurrenceMonth"), 1)
                                 If Not tmpDate.DayOfWeek = holdr("RecurrenceDay") Then
                                     Do Until tmpDate.DayOfWeek = holdr("RecurrenceDay")
                                         tmpDate = tmpDate.AddDays(1)
@@ -144,7 +143,7 @@ Partial Friend Class ValvivioBrivoNo
                         End If
                 End Select
             Else
-                Select Case Now.DayOfWeek
+                Select Case TransDate.DayOfWeek
                     Case DayOfWeek.Sunday
                         If Not IsDBNull(row("SundayStart")) Then
                             hst = DatePart("h", row("SundayStart"))
@@ -269,10 +268,10 @@ Partial Friend Class ValvivioBrivoNo
                         End If
                     End If
                 Else
-                    ' In a same-day window the start minute is exclusive and the stop minute is
-                    ' inclusive. With 08:00 to 17:00, 08:00 is outside and 17:00 is inside.
-                    If (TransDate.Hour > hst Or (TransDate.Hour = hst And TransDate.Minute > hsn)) AndAlso _
-                (TransDate.Hour < hfin Or (TransDate.Hour = hfin And TransDate.Minute <= hfn)) Then
+                    ' In a same-day window the start minute is inclusive and the stop minute is
+                    ' exclusive, as above. With 08:00 to 17:00, 08:00 is inside and 17:00 is outside.
+                    If (TransDate.Hour > hst Or (TransDate.Hour = hst And TransDate.Minute >= hsn)) AndAlso _
+                (TransDate.Hour < hfin Or (TransDate.Hour = hfin And TransDate.Minute < hfn)) Then
                         Return True
                     End If
                 End If
