@@ -1106,9 +1106,9 @@ Friend Class Status
                         ' The digit "0" gives status 4 and "1" gives 2. The letter from
                         ' SIAnswer below can then override this.
                         Select Case Mid(Answer, CInt(IOCB("Number")), 1)
-                            Case 0
+                            Case "0"
                                 IOCBStatus = 4
-                            Case 1
+                            Case "1"
                                 IOCBStatus = 2
                         End Select
                         ' "B" and "D" force status 1, while "X" and "A" keep the status taken
