@@ -329,6 +329,8 @@ Partial Class Service1
                 Persons.Load(reader)
             End Using
         End Using
+        ' Voided cards have no TOP limit, so the array grows to hold every row.
+        If Persons.Rows.Count > UBound(UpldCardArray) Then ReDim UpldCardArray(Persons.Rows.Count)
 
         For Each person As DataRow In Persons.Rows
 
