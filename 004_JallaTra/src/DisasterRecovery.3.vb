@@ -67,10 +67,15 @@ Partial Class DisasterRecovery
                 End If
 
                 ' An empty year byte marks a holiday that recurs every year. It is dated in the
-                ' current local year.
+                ' current local year, or the next leap year for 29 February.
                 If DecimalDoubleToHex(AscB(CChar(Mid(sReceive, i + 2, 1)))) = "" Then
                     RecurrenceMode = 1
                     HolidayYear = System.DateTime.Now.Year
+                    If HolidayMonth = 2 AndAlso HolidayDate = 29 Then
+                        Do While Not System.DateTime.IsLeapYear(HolidayYear)
+                            HolidayYear += 1
+                        Loop
+                    End If
                 Else
                     RecurrenceMode = 0
                     ' The year byte goes through DecimalDoubleToHex, like the day and month bytes,
