@@ -62,10 +62,16 @@ Partial Class Service1
                     Month = DecimalDoubleToHex(AscB(Mid(RxData, i + 1, 1)))
                 End If
                 ' An empty year byte marks a recurring holiday, which is stored with the current
-                ' year. Otherwise the converted year is an offset from 2000, so "24" gives 2024.
+                ' year, or the next leap year for 29 February. Otherwise the converted year is an
+                ' offset from 2000, so "24" gives 2024.
                 If DecimalDoubleToHex(AscB(Mid(RxData, i + 2, 1))) = "" Then
                     Recurring = 1
                     YEAR = DateTime.Now.Year
+                    If Month = 2 AndAlso Day = 29 Then
+                        Do While Not DateTime.IsLeapYear(YEAR)
+                            YEAR += 1
+                        Loop
+                    End If
                 Else
                     Recurring = 0
                     YEAR = 2000 + DecimalDoubleToHex(AscB(Mid(RxData, i + 2, 1)))
@@ -173,10 +179,16 @@ Partial Class Service1
                 End If
 
                 ' An empty fourth byte marks a recurring block, which is stored with the current
-                ' year. Otherwise the year is 2000 plus the converted value.
+                ' year, or the next leap year when the block includes 29 February. Otherwise the
+                ' year is 2000 plus the converted value.
                 If DecimalDoubleToHex(AscB(Mid(RxData, HCnt + 3, 1))) = "" Then
                     RM = 1
                     HEYear = DateTime.Now.Year
+                    If HY = 2 AndAlso (HD = 29 OrElse HM = 29) Then
+                        Do While Not DateTime.IsLeapYear(HEYear)
+                            HEYear += 1
+                        Loop
+                    End If
                 Else
                     RM = 0
                     HEYear = 2000 + DecimalDoubleToHex(AscB(Mid(RxData, HCnt + 3, 1)))
