@@ -330,10 +330,10 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
                         End If
                     End If
                 Else
-                    ' In a same-day window the start minute itself is inside and the stop minute
-                    ' is inside. For example, with 08:00 to 17:00, 08:00 is True and 17:00 is
-                    ' True.
-                    If (TransDate.Hour > StartHour Or (TransDate.Hour = StartHour And TransDate.Minute >= StartMinute)) AndAlso (TransDate.Hour < StopHour Or (TransDate.Hour = StopHour And TransDate.Minute <= StopMinute)) Then
+                    ' In a same-day window, as above, the start minute itself is inside and the
+                    ' stop minute is not. For example, with 08:00 to 17:00, 08:00 is True and 17:00
+                    ' is False.
+                    If (TransDate.Hour > StartHour Or (TransDate.Hour = StartHour And TransDate.Minute >= StartMinute)) AndAlso (TransDate.Hour < StopHour Or (TransDate.Hour = StopHour And TransDate.Minute < StopMinute)) Then
                         Return True
                     End If
                 End If
