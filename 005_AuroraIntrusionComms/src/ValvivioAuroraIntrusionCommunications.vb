@@ -519,6 +519,7 @@ Partial Class ValvivioAuroraIntrusionCommunications
                     ' until its worker ends, and workers only end once OnStop sets exitloop. A
                     ' panel that later drops out of this query keeps its worker until the service
                     ' stops.
+                    SyncLock IPConnected
                     If Not IPConnected.Contains(newip) Then
                         IPConnected.Add(newip)
                         ' newip and newsiteid are declared inside the loop body, so each lambda
@@ -526,6 +527,7 @@ Partial Class ValvivioAuroraIntrusionCommunications
                         Dim t2 As New Thread(Sub() Process(newip, newsiteid))
                         t2.Start()
                     End If
+                    End SyncLock
                 Next
 
                 ' New panels are picked up within about 5 s of being assigned.
@@ -671,13 +673,17 @@ Partial Class ValvivioAuroraIntrusionCommunications
         Try
             ' Every entry for this IP is removed, so the main loop can start a fresh worker for
             ' it. If the removal throws, the worker waits a random delay of roughly 500 to 601 ms
-            ' and tries once more with Remove.
+            ' and tries once more.
+            SyncLock IPConnected
             IPConnected.RemoveAll(Function(o As String)
                                       Return o = IP
                                   End Function)
+            End SyncLock
         Catch ex As Exception
             Thread.Sleep(CInt(Rnd() * 101 + 500))
-            IPConnected.Remove(IP)
+            SyncLock IPConnected
+            IPConnected.RemoveAll(Function(o As String) o = IP)
+            End SyncLock
         End Try
 
     End Sub
