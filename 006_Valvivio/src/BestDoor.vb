@@ -650,7 +650,8 @@ Public Class BestDoor
 				Dim results As New List(Of ValidationResult)
 				Dim context As New ValidationContext(Me, Nothing, Nothing)
 				context.MemberName = propertyName
-				Validator.TryValidateProperty(Me, context, results)
+				Dim prop As PropertyDescriptor = TypeDescriptor.GetProperties(Me)(propertyName)
+				Validator.TryValidateProperty(If(prop IsNot Nothing, prop.GetValue(Me), Nothing), context, results)
 				If (results.Count > 0) Then
 					Dim sb As New StringBuilder
 					For Each result In results
