@@ -786,7 +786,8 @@ Public Class CardFormat
                 Dim ctxt As New ValidationContext(Me, Nothing, Nothing)
                 ctxt.MemberName = propertyName
 
-                Validator.TryValidateProperty(Me, ctxt, results)
+                Dim prop As PropertyDescriptor = TypeDescriptor.GetProperties(Me)(propertyName)
+                Validator.TryValidateProperty(If(prop IsNot Nothing, prop.GetValue(Me), Nothing), ctxt, results)
                 If results.Count > 0 Then
                     Dim builder As New StringBuilder
                     For Each ve As ValidationResult In results
