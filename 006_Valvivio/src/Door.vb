@@ -243,7 +243,7 @@ Public Class Door
             Dim vc As New ValidationContext(Me, Nothing, Nothing) With {.MemberName = propertyName}
             ' An ArgumentException raised during validation is swallowed, leaving an empty
             ' result that reads as "no error".
-            Validator.TryValidateProperty(Me, vc, results)
+            Validator.TryValidateProperty(TypeDescriptor.GetProperties(Me)(propertyName).GetValue(Me), vc, results)
             If results.Count > 0 Then
               Dim sb As New System.Text.StringBuilder()
               For Each singleResult As ValidationResult In results
