@@ -111,7 +111,7 @@ Public Class ECU
                         context.MemberName = propertyName
                         ' Each error message is on its own line. An ArgumentException from
                         ' validation leaves the text empty.
-                        Validator.TryValidateProperty(Me, context, results)
+                        Validator.TryValidateProperty(TypeDescriptor.GetProperties(Me)(propertyName).GetValue(Me), context, results)
                         If results.Count > 0 Then
                             Dim builder As New System.Text.StringBuilder
                             For Each result As ValidationResult In results
