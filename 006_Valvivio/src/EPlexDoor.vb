@@ -633,7 +633,8 @@ Public Class EPlexDoor
                         ' because the member name varies with each call.
                         Dim validationContext As New ValidationContext(Me, Nothing, Nothing)
                         validationContext.MemberName = propertyName
-                        Validator.TryValidateProperty(Me, validationContext, validationResults)
+                        Dim prop As PropertyDescriptor = TypeDescriptor.GetProperties(Me)(propertyName)
+                        Validator.TryValidateProperty(If(prop IsNot Nothing, prop.GetValue(Me), Nothing), validationContext, validationResults)
                         If validationResults.Count > 0 Then
                             Dim errorMessages As New StringBuilder
                             For Each validationResult As ValidationResult In validationResults
