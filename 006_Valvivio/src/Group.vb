@@ -173,7 +173,7 @@ Public Class Group : Inherits UniqueBase
                     Dim CheckAllDb As New List(Of ValidationResult)
                     Dim ValidationContext As New ValidationContext(Me, Nothing, Nothing) With {.MemberName = propertyName}
                     Try
-                        Validator.TryValidateProperty(Me, ValidationContext, CheckAllDb)
+                        Validator.TryValidateProperty(ComponentModel.TypeDescriptor.GetProperties(Me)(propertyName).GetValue(Me), ValidationContext, CheckAllDb)
                     Catch ex As ArgumentException
                     End Try
                     If CheckAllDb.Count > 0 Then
