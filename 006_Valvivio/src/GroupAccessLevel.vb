@@ -101,7 +101,7 @@ Imports System.Runtime.Serialization
                     Dim errors As New List(Of System.ComponentModel.DataAnnotations.ValidationResult)
                     Dim context = New ValidationContext(Me, Nothing, Nothing) With {.MemberName = propertyName}
                     Try
-                        Validator.TryValidateProperty(Me, context, errors)
+                        Validator.TryValidateProperty(TypeDescriptor.GetProperties(Me)(propertyName).GetValue(Me), context, errors)
                         If errors.Count > 0 Then
                             Dim sb = New Text.StringBuilder
                             For Each notValid As System.ComponentModel.DataAnnotations.ValidationResult In errors
