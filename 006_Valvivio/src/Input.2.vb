@@ -128,7 +128,7 @@ Public Class Input
                             Dim vc As New ValidationContext(Me) With {.MemberName = propertyName}
                             ' An ArgumentException raised here is caught below and leaves the
                             ' result empty.
-                            Validator.TryValidateProperty(Me, vc, results)
+                            Validator.TryValidateProperty(ComponentModel.TypeDescriptor.GetProperties(Me)(propertyName).GetValue(Me), vc, results)
                             If results.Count > 0 Then
                                 Dim sb As New System.Text.StringBuilder
                                 For Each vr In results
