@@ -104,7 +104,7 @@ Public Class OptionalField
                     'Get a context for validation 
                     Dim validationContext As New ValidationContext(Me) With {.MemberName = propertyName}
                     Try
-                        System.ComponentModel.DataAnnotations.Validator.TryValidateProperty(Me, validationContext, validationResults)
+                        System.ComponentModel.DataAnnotations.Validator.TryValidateProperty(System.ComponentModel.TypeDescriptor.GetProperties(Me)(propertyName).GetValue(Me), validationContext, validationResults)
                     Catch ex As ArgumentException
                         'this will occur if the property doesnt exist on the class
                     End Try
