@@ -277,7 +277,8 @@ Public Class PanelCommunication
                     Try
                         Dim validationResults = New List(Of ValidationResult)
                         Dim context = New ValidationContext(Me, Nothing, Nothing) With {.MemberName = propertyName}
-                        Validator.TryValidateProperty(Me, context, validationResults)
+                        Dim prop As PropertyDescriptor = TypeDescriptor.GetProperties(Me)(propertyName)
+                        Validator.TryValidateProperty(If(prop IsNot Nothing, prop.GetValue(Me), Nothing), context, validationResults)
                         If validationResults.Count > 0 Then
                             Dim sb As New Text.StringBuilder
                             For Each validationResult As ValidationResult In validationResults
