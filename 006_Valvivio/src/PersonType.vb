@@ -101,7 +101,7 @@ Public Class PersonType
                 Dim context As New ValidationContext(Me, Nothing, Nothing) With {.MemberName = propertyName}
                 ' An ArgumentException here is ignored and reported as no error.
                 Try
-                    Validator.TryValidateProperty(Me, context, valuesErrorList)
+                    Validator.TryValidateProperty(TypeDescriptor.GetProperties(Me)(propertyName).GetValue(Me), context, valuesErrorList)
                 Catch ex As ArgumentException
                 End Try  'Validate value of property
 
