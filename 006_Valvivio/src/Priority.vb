@@ -137,7 +137,7 @@ Public Class Priority
                     Try
                         Dim errors As New List(Of System.ComponentModel.DataAnnotations.ValidationResult)
                         Dim context = New ValidationContext(Me, Nothing, Nothing) With {.MemberName = propertyName}
-                        Validator.TryValidateProperty(Me, context, errors)
+                        Validator.TryValidateProperty(TypeDescriptor.GetProperties(Me)(propertyName).GetValue(Me), context, errors)
                         If errors.Count > 0 Then
                             Dim sb = New Text.StringBuilder
                             For Each notValid As System.ComponentModel.DataAnnotations.ValidationResult In errors
