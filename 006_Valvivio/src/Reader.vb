@@ -275,7 +275,7 @@ Public Class Reader
                     Try
                         Dim errors As List(Of System.ComponentModel.DataAnnotations.ValidationResult) = New List(Of System.ComponentModel.DataAnnotations.ValidationResult)
                         Dim validationContext = New System.ComponentModel.DataAnnotations.ValidationContext(Me, Nothing, Nothing) With {.MemberName = propertyName}
-                        System.ComponentModel.DataAnnotations.Validator.TryValidateProperty(Me, validationContext, errors)
+                        System.ComponentModel.DataAnnotations.Validator.TryValidateProperty(TypeDescriptor.GetProperties(Me)(propertyName).GetValue(Me), validationContext, errors)
                         If errors.Count > 0 Then
                             Dim sb As New StringBuilder
                             For Each validationError In errors
