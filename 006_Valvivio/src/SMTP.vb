@@ -47,7 +47,7 @@ Public Class SMTP
                     Try
                         ' An ArgumentException is swallowed, so the property counts as passing the
                         ' attribute rules and only the checks below apply.
-                        Validator.TryValidateProperty(Me, valContext, validationResults)
+                        Validator.TryValidateProperty(TypeDescriptor.GetProperties(Me)(propertyName).GetValue(Me), valContext, validationResults)
                     Catch ex As ArgumentException
                     End Try
                     If (validationResults.Count > 0) Then
