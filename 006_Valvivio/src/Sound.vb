@@ -109,7 +109,7 @@ Public Class Sound
                         Dim results As New List(Of ValidationResult)()
                         Dim context = New ValidationContext(Me, Nothing, Nothing)
                         context.MemberName = propertyName
-                        Validator.TryValidateProperty(Me, context, results)
+                        Validator.TryValidateProperty(ComponentModel.TypeDescriptor.GetProperties(Me)(propertyName).GetValue(Me), context, results)
                         If results.Count > 0 Then
                             Dim compositeResults As New System.Text.StringBuilder()
                             For Each result As ValidationResult In results
