@@ -384,7 +384,7 @@ Public Class TimeZone
                     Dim validationContext As New ComponentModel.DataAnnotations.ValidationContext(Me, Nothing, Nothing)
                     validationContext.MemberName = propertyName
                     Try
-                        ComponentModel.DataAnnotations.Validator.TryValidateProperty(Me, validationContext, results)
+                        ComponentModel.DataAnnotations.Validator.TryValidateProperty(ComponentModel.TypeDescriptor.GetProperties(Me)(propertyName).GetValue(Me), validationContext, results)
                         If results.Count > 0 Then
 
                             Dim errorBuilder As New Text.StringBuilder
