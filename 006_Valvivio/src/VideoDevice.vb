@@ -191,7 +191,7 @@ Public Class VideoDevice
                         'Look out for the use of the StringLength = 0, then the error will be blank
                         Dim validationErrors As New List(Of ComponentModel.DataAnnotations.ValidationResult)
                         Dim validationContext As New ComponentModel.DataAnnotations.ValidationContext(Me) With {.MemberName = propertyName}
-                        Validator.TryValidateProperty(Me, validationContext, validationErrors)
+                        Validator.TryValidateProperty(ComponentModel.TypeDescriptor.GetProperties(Me)(propertyName).GetValue(Me), validationContext, validationErrors)
                         If validationErrors.Count > 0 Then
                             Dim errorMessages As New Text.StringBuilder
                             For Each validationError In validationErrors
