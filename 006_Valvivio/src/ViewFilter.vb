@@ -132,7 +132,7 @@ Public Class ViewFilter
                         .MemberName = propertyName
                         }
                     Try
-                        Dim isValid As Boolean = Validator.TryValidateProperty(Me, validationContext, results)
+                        Dim isValid As Boolean = Validator.TryValidateProperty(TypeDescriptor.GetProperties(Me)(propertyName).GetValue(Me), validationContext, results)
                         If results.Count > 0 Then
                             Dim builder As New Text.StringBuilder
                             For Each valResult As ValidationResult In results
