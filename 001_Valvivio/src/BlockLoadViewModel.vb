@@ -399,7 +399,7 @@ Public Class BlockLoadViewModel
                     Dim validationResults As List(Of ValidationResult) = New List(Of ValidationResult)
                     Dim vc As ValidationContext = New ValidationContext(Me, Nothing, Nothing)
                     vc.MemberName = propertyName
-                    Validator.TryValidateProperty((Me), vc, validationResults)
+                    Validator.TryValidateProperty(TypeDescriptor.GetProperties(Me)(propertyName).GetValue(Me), vc, validationResults)
                     If validationResults.Count > 0 Then
                         For Each attribute As ValidationResult In validationResults
                             message.AppendLine(attribute.ErrorMessage)
