@@ -161,7 +161,7 @@ Public Class BestDoorGroupScheduleMode
                                 result = String.Format("({0}) {1}", TimeZone.Name, GetDataValidationResource("TimeZoneReaderModesUsageMismatch"))
                             End If
                         ElseIf Not TimeZoneOnMode = TimeZoneOffMode Then
-                            result = String.Format("({0}) {1}", TimeZone.Name, GetDataValidationResource("TimeZoneReaderModesUsageMismatch"))
+                            result = String.Format("({0}) {1}", TimeZone.Name, GetDataValidationResource("AllDayTimeZoneReaderModesUsageMismatch"))
                         End If
                     Case "TimeZoneOffMode".ToLower
                         If Not Equals(DAL.TimeZone.AllDayTimeZoneID, TimeZoneID) Then
