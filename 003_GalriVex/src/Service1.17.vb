@@ -67,14 +67,8 @@ Partial Friend Class Service1
                             ' are ignored.
                             If HolidayReader.Item("RecurrenceMode") = HolidayRecurrenceMode.AnnuallyBasedOnPattern Then
                                 Dim TempStartDate As Date
-                                ' The target month is taken in the current year unless it has
-                                ' already passed, in which case next year is used. The year comes
-                                ' from Now, not from TransDate.
-                                If Now.Month <= HolidayReader.Item("RecurrenceMonth") Then
-                                    TempStartDate = New Date(Now.Year, HolidayReader.Item("RecurrenceMonth"), 1)
-                                Else
-                                    TempStartDate = New Date(Now.Year + 1, HolidayReader.Item("RecurrenceMonth"), 1)
-                                End If
+                                ' The target month is taken in the year of TransDate.
+                                TempStartDate = New Date(TransDate.Year, HolidayReader.Item("RecurrenceMonth"), 1)
                                 ' This walks forward at most six days to the first RecurrenceDay
                                 ' in the month.
                                 If TempStartDate.DayOfWeek <> HolidayReader.Item("RecurrenceDay") Then
