@@ -117,6 +117,7 @@ Friend Class AlarmWatch
 
         ' ToArray takes a snapshot first; removing rows while enumerating the live query would
         ' change the collection being iterated.
+        SyncLock ds.Tables(tableName)
         For Each row In remainingRecords.ToArray()
             ' A cached row missing from the fresh fetch was deleted in the database and is
             ' dropped, unless it is a new local row that has not been saved yet.
@@ -124,6 +125,7 @@ Friend Class AlarmWatch
                 ds.Tables(tableName).Rows.Remove(row)
             End If
         Next
+        End SyncLock
 
         Dim lastUpdateCheck As Long = GetMaxRowVersion(remainingRecords)
 
