@@ -164,7 +164,9 @@ Namespace DAL
                 For Each row As DataRow In modRows.ToArray()
                     If populateTable.Rows.Find(row("ID")) Is Nothing Then
                         RaiseEvent RowDeletedEvent(CType(row("ID"), Guid), New EventArgs)
+                        SyncLock ds.Tables(tableName)
                         ds.Tables(tableName).Rows.Remove(row)
+                        End SyncLock
                     End If
                 Next
 
