@@ -818,7 +818,9 @@ Namespace DAL
                     RaiseEvent RowDeletedEvent(row("ID", DataRowVersion.Original), doorGroupID, New EventArgs)
                     ' Rows.Remove detaches the row outright instead of marking it Deleted, so a
                     ' later save sends no delete for it.
+                    SyncLock Common.ds.Tables(tableName)
                     Common.ds.Tables(tableName).Rows.Remove(row)
+                    End SyncLock
                 End If
             Next
 
