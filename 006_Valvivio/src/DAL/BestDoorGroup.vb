@@ -158,7 +158,9 @@ Friend Class BestDoorGroup
 					' even though the server did not return them.
 					If tempTable.Rows.Find(row("ID")) Is Nothing AndAlso row.RowState <> DataRowState.Added Then
 						RaiseEvent DoorGroupDeleted(row("ID"))
+						SyncLock ds.Tables(tableName)
 						ds.Tables(tableName).Rows.Remove(row)
+						End SyncLock
 					End If
 				Next
 				' Find the maximum row version
