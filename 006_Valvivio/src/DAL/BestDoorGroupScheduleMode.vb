@@ -280,7 +280,9 @@ Friend Class BestDoorGroupScheduleMode
                     ElseIf changedRow.RowState = DataRowState.Deleted Then
 
                         RaiseEvent BestDoorGroupScheduleModeChanged(New DataRowChangeEventArgs(changedRow, DataRowAction.Delete), keepChanges)
+                        SyncLock ds.Tables(tableName)
                         ds.Tables(tableName).Rows.Remove(changedRow)
+                        End SyncLock
                     End If
                 Else
                     ' its a modified record, reapply dirty changes
@@ -319,7 +321,9 @@ Friend Class BestDoorGroupScheduleMode
                     If userChangesRow IsNot Nothing Then userChangesRow.SetAdded()
                 Else
                     RaiseEvent BestDoorGroupScheduleModeChanged(New DataRowChangeEventArgs(d, DataRowAction.Delete), keepChanges)
+                    SyncLock ds.Tables(tableName)
                     ds.Tables(tableName).Rows.Remove(d)
+                    End SyncLock
                 End If
             ElseIf tempRow IsNot Nothing Then
                 ' Reapply user modifications
