@@ -167,10 +167,12 @@ Class BestGroupAccessLevel
 
             ' Delete followed by AcceptChanges takes the row out of the cache without leaving a
             ' pending delete, so the next Save does not send it to the server.
+            SyncLock ds.Tables(tableName)
             For index = deletedRows.Count() - 1 To 0 Step -1
                 deletedRows.Item(index).Delete() 'Remove hidden. This will also fire the delete event
                 deletedRows.Item(index).AcceptChanges()
             Next
+            End SyncLock
             BestDoorsTable.Dispose()
 
             Dim maxRow As Int64 = GetMaxRowVersion(filteredRows)
