@@ -128,7 +128,9 @@ Friend Class Camera
                 ' from the fresh result does not mean they were deleted.
                 If tempTable.Rows.Find(row("ID")) Is Nothing And row.RowState <> DataRowState.Added Then
                     RaiseEvent RowDeletedEvent(CType(row("ID"), Guid), New EventArgs())
+                    SyncLock ds.Tables(tableName)
                     ds.Tables(tableName).Rows.Remove(row)
+                    End SyncLock
                 End If
             Next
             'end of removal
