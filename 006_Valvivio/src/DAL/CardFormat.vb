@@ -192,7 +192,9 @@ Friend Class CardFormat
                 ' The event is raised before the removal, so handlers still find the row in the
                 ' cache.
                 RaiseEvent CardFormatRemoved(Row("ID"), New EventArgs())
+                SyncLock table
                 table.Rows.Remove(Row)
+                End SyncLock
             End If
 
         Next
