@@ -147,7 +147,9 @@ Namespace DAL
 					' their absence from the server result does not mean they were deleted there.
 					If serverTable.Rows.Find(row("ID")) Is Nothing And row.RowState <> DataRowState.Added Then
 						RaiseEvent RowDeletedEvent(CType(row("ID"), Guid), New EventArgs)
+						SyncLock ds.Tables(tableName)
 						ds.Tables(tableName).Rows.Remove(row)
+						End SyncLock
 					End If
 				Next
 
