@@ -129,7 +129,9 @@ Namespace DAL
                 ' absence from the database does not remove them.
                 If tempTable.Rows.Find(removed("ID")) Is Nothing And removed.RowState <> DataRowState.Added Then
                     RaiseEvent OptionalFieldDeleted(CType(removed("ID"), Guid), New EventArgs())
+                    SyncLock ds.Tables(tableName)
                     ds.Tables(tableName).Rows.Remove(removed)
+                    End SyncLock
                 End If
             Next
             maxRowVersion = Common.GetMaxRowVersion(allActiveRows)
