@@ -142,7 +142,9 @@ Friend Class CommunicationServer
                 ' expected.
                 If row.RowState = DataRowState.Added Then Continue For
                 RaiseEvent CommunicationServerDeleted(row)
+                SyncLock ds.Tables(tableName)
                 ds.Tables(tableName).Rows.Remove(row)
+                End SyncLock
             End If
         Next
 
