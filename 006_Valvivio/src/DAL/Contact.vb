@@ -153,7 +153,9 @@ Friend Class Contact
                     ' Looked up first because Find goes through the link table, which is changed
                     ' in the next steps.
                     Dim riRow As DataRow = JoinResponseInstructionContacts.Find(responseInstructionID, row("ID"))
+                    SyncLock (Common.ds.Tables(tableName))
                     Common.ds.Tables(tableName).Rows.Remove(row)
+                    End SyncLock
                     Common.ds.Tables("ResponseInstructionContacts").Rows.Remove(riRow)
                 End If
 
