@@ -216,7 +216,9 @@ Partial Class Credential
                         ' Raised before the removal, so handlers can still find the row in the
                         ' cache.
                         RaiseEvent CredentialDeleted(dr("ID"))
+                        SyncLock ds.Tables(tableName)
                         ds.Tables(tableName).Rows.Remove(dr)
+                        End SyncLock
                     End If
                 Next
 
