@@ -159,7 +159,9 @@ Namespace DAL
 				' yet saved are kept.
 				If tempData.Rows.Find(row("ID")) Is Nothing And row.RowState <> DataRowState.Added Then
 					RaiseEvent RowDeletedEvent(row("ID"), New EventArgs())
+					SyncLock ds.Tables(tableName)
 					ds.Tables(tableName).Rows.Remove(row)
+					End SyncLock
 				End If
 
 			Next
