@@ -168,7 +168,9 @@ Namespace DAL
                         Else
                             ' Rows.Remove detaches the row instead of marking it Deleted, so the
                             ' next save sends no delete for it.
+                            SyncLock ds.Tables(tableName)
                             ds.Tables(tableName).Rows.Remove(deviceTransactionDeviceDataRow)
+                            End SyncLock
                         End If
 
                     End If
