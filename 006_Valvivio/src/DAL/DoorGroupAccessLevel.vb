@@ -131,6 +131,7 @@ Friend Class DoorGroupAccessLevel
 
                                      End Sub)
 
+      SyncLock ds.Tables(tableName)
       For index = lstDeletables.Count - 1 To 0 Step -1
          ' Delete followed by AcceptChanges takes the row out of the cache without leaving a
          ' pending delete for a later Save. It still raises DoorGroupAccessLevelRemoved.
@@ -138,6 +139,7 @@ Friend Class DoorGroupAccessLevel
          lstDeletables(index).AcceptChanges()
 
       Next
+      End SyncLock
       readersToKeep.Dispose()
 
       'gets the records for the site that the user is logged into
