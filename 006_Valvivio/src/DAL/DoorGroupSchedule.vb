@@ -156,7 +156,9 @@ Friend Class DoorGroupSchedule
 						' The event is raised before Remove, so handlers still see the row in the
 						' table.
 						RaiseEvent DoorGroupScheduleChanged(New DataRowChangeEventArgs(keepRow, DataRowAction.Delete), keepChanges)
+						SyncLock ds.Tables(tableName)
 						ds.Tables(tableName).Rows.Remove(keepRow)
+						End SyncLock
 					End If 'else don't care about added rows
 				Else
 					For Each column As DataColumn In ds.Tables(tableName).Columns
@@ -182,7 +184,9 @@ Friend Class DoorGroupSchedule
 					End If
 				Else
 					RaiseEvent DoorGroupScheduleChanged(New DataRowChangeEventArgs(staleRow, DataRowAction.Delete), keepChanges)
+					SyncLock ds.Tables(tableName)
 					ds.Tables(tableName).Rows.Remove(staleRow)
+					End SyncLock
 				End If
 			ElseIf freshRow IsNot Nothing Then
 				' Only modified IDs keep their edits. Other rows take the database values through
