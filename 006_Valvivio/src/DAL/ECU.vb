@@ -171,7 +171,9 @@ Friend Class ECU
                 RaiseEvent RowDeletedEvent(row("Panel_ID"), New EventArgs())
                 ' Remove detaches the row without marking it Deleted, so a later save sends no
                 ' delete for it.
+                SyncLock ds.Tables(tableName)
                 ds.Tables(tableName).Rows.Remove(row)
+                End SyncLock
             End If
         Next
 
@@ -287,7 +289,9 @@ Friend Class ECU
         For Each row In rowsToRefresh.ToArray()
             If tempTable.Rows.Find(row("Panel_ID")) Is Nothing Then
                 RaiseEvent RowDeletedEvent(row("Panel_ID"), New EventArgs())
+                SyncLock ds.Tables(tableName)
                 ds.Tables(tableName).Rows.Remove(row)
+                End SyncLock
             End If
         Next
 
@@ -365,7 +369,9 @@ Friend Class ECU
         ' The unit no longer exists in the database, not even soft-deleted.
         If row2 Is Nothing Then
             RaiseEvent RowDeletedEvent(panelID, New EventArgs())
+            SyncLock ds.Tables(tableName)
             ds.Tables(tableName).Rows.Remove(row)
+            End SyncLock
         Else
             SyncLock ds.Tables(tableName)
                 ds.Merge(New DataRow() {row2}, False, MissingSchemaAction.Ignore)
