@@ -192,12 +192,14 @@ Namespace DAL
                                  End Sub)
 
                 'remove only loaded deleted rows
+                SyncLock Common.ds.Tables(tableName)
                 For i As Integer = rowsToRemove.Count - 1 To 0 Step -1
                     ' Delete then AcceptChanges detaches the row without queuing a database
                     ' delete, but Delete still raises EPlexGroupAccessLevelRemoved.
                     rowsToRemove.Item(i).Delete()
                     rowsToRemove.Item(i).AcceptChanges()
                 Next
+                End SyncLock
 
                 ' now that the rows I want have been deleted, clean-up
                 doorsToKeep.Dispose()
