@@ -143,7 +143,9 @@ Friend Class EmailAction
             ' does not mean they were deleted there.
             If newTable.Rows.Find(row("ID")) Is Nothing And row.RowState <> DataRowState.Added Then
                 RaiseEvent RowDeletedEvent(CType(row("ID"), Guid), New EventArgs())
+                SyncLock ds.Tables(tableName)
                 ds.Tables(tableName).Rows.Remove(row)
+                End SyncLock
             End If
         Next
         ' This is taken after stale rows are removed, so only surviving cached rows set the
