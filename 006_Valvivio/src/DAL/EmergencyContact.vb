@@ -143,7 +143,9 @@ Friend Class EmergencyContact
             If newTable.Rows.Find(currentRow("ID")) Is Nothing And currentRow.RowState <> DataRowState.Added Then
                 ' Raised while the row is still in the table.
                 RaiseEvent RowDeletedEvent(currentRow("ID"), New EventArgs)
+                SyncLock ds.Tables(tableName)
                 ds.Tables(tableName).Rows.Remove(currentRow)
+                End SyncLock
             End If
         Next
         ' Set the current max row version.
