@@ -195,7 +195,9 @@ Friend Class Escalation
                         ' Rows.Remove drops the row without marking it deleted, so no delete is
                         ' sent for a row the database no longer has. Rows in the Added state are
                         ' kept above because they have not been saved yet.
+                        SyncLock ds.Tables(tableName)
                         ds.Tables(tableName).Rows.Remove(ordersRow)
+                        End SyncLock
 
                     End If
 
