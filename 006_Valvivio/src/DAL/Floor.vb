@@ -224,7 +224,9 @@ Friend Class Floor
             If newTable.Rows.Find(existingRow.Item("ID")) Is Nothing Then
                 RaiseEvent RowDeletedEvent(CType(existingRow.Item("ID", If(existingRow.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)), Guid), bankID, New EventArgs)
 
+                SyncLock ds.Tables(tableName)
                 ds.Tables(tableName).Rows.Remove(existingRow)
+                End SyncLock
             End If
         Next
 
