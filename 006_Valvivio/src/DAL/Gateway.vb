@@ -156,7 +156,9 @@ Friend Class Gateway
             'if row no longer exists on the server then remove it from ds
             If newTable.Rows.Find(r("ID")) Is Nothing And r.RowState <> DataRowState.Added Then
                 RaiseEvent GatewayDeleted(r)
+                SyncLock ds.Tables(tableName)
                 ds.Tables(tableName).Rows.Remove(r)
+                End SyncLock
             End If
         Next
 
