@@ -130,7 +130,9 @@ Friend Class GatewayEPlexOperation
       If newTable.Rows.Find(row("TransactionDeviceID")) Is Nothing Then
         ' The event is raised before Remove, so handlers can still read the row's values.
         RaiseEvent OperationChanged(New DataRowChangeEventArgs(row, DataRowAction.Delete))
+        SyncLock ds.Tables(tableName)
         ds.Tables(tableName).Rows.Remove(row)
+        End SyncLock
       End If
     Next
 
