@@ -312,7 +312,9 @@ Friend Class Holiday
 
                 RaiseEvent HolidayDeleted(CType(holidayRow("ID"), Guid), New EventArgs)
 
+                SyncLock ds.Tables(tableName)
                 ds.Tables(tableName).Rows.Remove(holidayRow)
+                End SyncLock
 
             End If
 
@@ -370,7 +372,6 @@ Friend Class Holiday
 
         Next
 
-        ' Only the merges run under this lock; the removals above do not.
         SyncLock ds.Tables(tableName)
 
             If existingRows.Rows.Count > 0 Then
