@@ -164,7 +164,9 @@ Friend Class IORule
             If (tempTable.Rows.Find(row("ID")) Is Nothing) And (row.RowState <> DataRowState.Added) Then
                 ' Raised before the removal, while the row is still in the table.
                 RaiseEvent IORuleDeleted(row("ID"), New EventArgs)
+                SyncLock ds.Tables(tableName)
                 ds.Tables(tableName).Rows.Remove(row)
+                End SyncLock
             End If
         Next
 
