@@ -214,7 +214,9 @@ Friend Class IntrusionUser
 					If temp.Rows.Find(row("ID")) Is Nothing And row.RowState <> DataRowState.Added Then
 						' No matching row found in the database so delete 
 						RaiseEvent UserRemoved(row, New EventArgs)
+						SyncLock Common.ds.Tables(tableName)
 						Common.ds.Tables(tableName).Rows.Remove(row)
+						End SyncLock
 					End If
 				Next
 
