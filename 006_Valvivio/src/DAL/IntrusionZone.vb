@@ -200,6 +200,7 @@ Namespace DAL
 
       ' ToArray is required because rows are removed while looping; removing from the live
       ' collection during enumeration would throw.
+      SyncLock (ds.Tables(tableName))
       For Each row As DataRow In query.ToArray
 
         ' A cached row missing from the server result was soft-deleted or no longer belongs to
@@ -209,6 +210,7 @@ Namespace DAL
         End If
 
       Next
+      End SyncLock
 
       ' Only server rows with a RowVersion above the highest one already cached are merged. For
       ' example, if the cache max is 2000 and the server has 1995 and 2005, only 2005 is taken.
