@@ -156,7 +156,9 @@ Namespace DAL
                 ' from the database is expected.
                 If tempTable.Rows.Find(removeRow("ID")) Is Nothing And Not removeRow.RowState = DataRowState.Added Then
                     RaiseEvent RowDeletedEvent(CType(removeRow("ID"), Guid), New EventArgs)
+                    SyncLock ds.Tables(tableName)
                     ds.Tables(tableName).Rows.Remove(removeRow)
+                    End SyncLock
                 End If
             Next
 
