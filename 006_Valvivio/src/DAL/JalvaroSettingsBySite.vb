@@ -105,6 +105,7 @@ Namespace DAL
             ' qDataRows is deferred and would see its own removals, so it is snapshotted with
             ' ToArray. Cached rows for this site that the database no longer returns are dropped.
             ' Rows that are still Added locally are kept, since they were never saved.
+            SyncLock Common.ds.Tables(tableName)
             For Each deletedRow In qDataRows.ToArray
                 ' Find works because Clone carries over the primary key on Site_ID.
                 Dim fm As DataRow = newTable.Rows.Find(deletedRow("Site_ID"))
@@ -113,6 +114,7 @@ Namespace DAL
                     Common.ds.Tables(tableName).Rows.Remove(deletedRow)
                 End If
             Next
+            End SyncLock
 
             ' Get the highest RowVersion.
 
