@@ -122,7 +122,9 @@ Friend Class JoinAntiPassbackGroups
                     End If
                 Else
                     RaiseEvent AntiPassbackGroupRemoved(antiPassbackID, row(groupIDColumnName, version))
+                    SyncLock ds.Tables(tableName)
                     ds.Tables(tableName).Rows.Remove(row)
+                    End SyncLock
                 End If
             End If
         Next
