@@ -193,7 +193,9 @@ Friend Class JoinBankFloors
                                 RaiseEvent RowDeletedEvent(
                                     CType(changedLocalRow("Bank_ID", DataRowVersion.Original), Guid),
                                     CType(changedLocalRow("Floor_ID", DataRowVersion.Original), Guid))
+                                SyncLock Common.ds.Tables(tableName)
                                 Common.ds.Tables(tableName).Rows.Remove(changedLocalRow)
+                                End SyncLock
                             End If
                         End If
                     End If
@@ -226,7 +228,9 @@ Friend Class JoinBankFloors
                         RaiseEvent RowDeletedEvent(CType(unmodifiedLocalRow("Bank_ID", DataRowVersion.Original), Guid),
                                                    CType(unmodifiedLocalRow("Floor_ID", DataRowVersion.Original),
                                                          Guid))
+                        SyncLock Common.ds.Tables(tableName)
                         Common.ds.Tables(tableName).Rows.Remove(unmodifiedLocalRow)
+                        End SyncLock
                     End If
                 Else
                     ' row found
