@@ -113,7 +113,9 @@ Namespace DAL
                 If tempDataTable.Rows.Find(New Object() {r("Contact_ID"), r("OptionalField_ID")}) Is Nothing Then
                     RaiseEvent RowDeletedEvent(r("Contact_ID"), r("OptionalField_ID"))
                     'deleted site optional field
+                    SyncLock Common.ds.Tables(tableName)
                     Common.ds.Tables(tableName).Rows.Remove(r)
+                    End SyncLock
                 End If
             Next
 
