@@ -248,7 +248,9 @@ Friend Class JoinCredentialSettingsBySite
 
                             RaiseEvent CredentialSettingDeleted(rowActionList("Credential_ID", DataRowVersion.Original), rowActionList("Site_ID", DataRowVersion.Original), New EventArgs())
 
+                            SyncLock ds.Tables(tableName)
                             ds.Tables(tableName).Rows.Remove(rowActionList)
+                            End SyncLock
 
                         End If
 
@@ -290,7 +292,9 @@ Friend Class JoinCredentialSettingsBySite
                         ' The row is removed from the table rather than deleted. A removed row is
                         ' detached, so no delete is sent for a record that no longer exists.
                         RaiseEvent CredentialSettingDeleted(rowToDelete("Credential_ID", originalVersion), rowToDelete("Site_ID", originalVersion), New EventArgs())
+                        SyncLock ds.Tables(tableName)
                         ds.Tables(tableName).Rows.Remove(rowToDelete)
+                        End SyncLock
 
                     End If
 
