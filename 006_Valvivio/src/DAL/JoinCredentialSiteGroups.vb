@@ -267,7 +267,9 @@ Friend Class JoinCredentialSiteGroups
                         ' Values are read before Remove. Remove takes the row out of the cache
                         ' without marking it Deleted, so a later save sends no delete for it.
                         RaiseEvent CredentialSiteGroupDeleted(row("Group_ID", version), row("Site_ID", version), row("Credential_ID", version))
+                        SyncLock (ds.Tables(tableName))
                         ds.Tables(tableName).Rows.Remove(row)
+                        End SyncLock
                     End If
                 End If
             End If
