@@ -119,7 +119,9 @@ Friend Class JoinDualCustodyGroups
                             ' elsewhere. It is reported with its original key and then removed
                             ' from the cache without being marked deleted.
                             RaiseEvent DualCustodyGroupRemoved(doorID, CType(row(groupIDColumnName, version), Guid), CInt(row("Type", version)))
+                            SyncLock Common.ds.Tables(tableName)
                             Common.ds.Tables(tableName).Rows.Remove(row)
+                            End SyncLock
                         End If
                     End If
                 Next
