@@ -103,7 +103,9 @@ Friend Class JoinEPlexPresent3Groups
                     If oldRow IsNot Nothing Then oldRow.SetAdded()
                 Else
                     RaiseEvent EPlexPresent3GroupRemoved(Door_ID, row(groupIDColumnName, version))
+                    SyncLock ds.Tables(tableName)
                     ds.Tables(tableName).Rows.Remove(row)
+                    End SyncLock
                 End If
             End If
         Next
