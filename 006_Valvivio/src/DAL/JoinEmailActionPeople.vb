@@ -95,7 +95,9 @@ Friend Class JoinEmailActionPeople
               RaiseEvent RowDeletedEvent(row("EmailAction_ID"), row("Person_ID"))
               ' Remove takes the row out entirely rather than marking it deleted, so a later save
               ' sends no delete for it.
+              SyncLock ds.Tables(tableName)
               ds.Tables(tableName).Rows.Remove(row)
+              End SyncLock
             End If
           Next
 
