@@ -124,7 +124,9 @@ Friend Class JoinEscalationOutputs
         If tempTable.Rows.Find(New Object() {EscalationOutputRow("Escalation_ID"), EscalationOutputRow("AuxiliaryOutput_ID")}) Is Nothing Then
           ' The event is raised before removal, while the row's values are still readable.
           RaiseEvent RowDeletedEvent(EscalationOutputRow("Escalation_ID"), EscalationOutputRow("AuxiliaryOutput_ID"))
+          SyncLock ds.Tables(tableName)
           ds.Tables(tableName).Rows.Remove(EscalationOutputRow)
+          End SyncLock
         End If
 
       Next
