@@ -176,7 +176,9 @@ Friend Class JoinFirstPersonInGroups
 							' The event fires before Remove, while the row's values can still be
 							' read.
 							RaiseEvent FirstPersonInGroupRemoved(Door_ID, row.Item(groupIDColumnName, versAtt))
+							SyncLock ds.Tables(tableName)
 							ds.Tables(tableName).Rows.Remove(row)
+							End SyncLock
 
 						End If
 					End If
