@@ -187,7 +187,9 @@ Friend Class JoinImageLookup
 			For Each dRow In rowsInNeed
 				If dRow.RowState <> DataRowState.Added Then
 					RaiseEvent ImageRemoved(dRow)
+					SyncLock workingTable
 					workingTable.Rows.Remove(dRow)
+					End SyncLock
 					ValvivioImage.Remove(objectID, valvivioImageTable)
 				End If
 			Next
@@ -199,13 +201,17 @@ Friend Class JoinImageLookup
 					If valvivioImageRow Is Nothing OrElse valvivioImageRow.RowState = DataRowState.Unchanged Then
 						' This row is to be removed.
 						RaiseEvent ImageRemoved(dRow)
+						SyncLock workingTable
 						workingTable.Rows.Remove(dRow)
+						End SyncLock
 						ValvivioImage.Remove(objectID, valvivioImageTable)
 					ElseIf valvivioImageRow IsNot Nothing And valvivioImageRow.RowState = DataRowState.Deleted Then
 						' The image is already deleted locally and the link is gone from the
 						' database, so the image delete is accepted and no DELETE is issued.
 						RaiseEvent ImageRemoved(dRow)
+						SyncLock workingTable
 						workingTable.Rows.Remove(dRow)
+						End SyncLock
 						valvivioImageRow.AcceptChanges()
 					ElseIf valvivioImageRow IsNot Nothing Then
 						' If there is another client that has modified the record, let it know that it needs to be saved:
@@ -249,7 +255,9 @@ Friend Class JoinImageLookup
 					Else
 						RaiseEvent ImageRemoved(dRow)
 						dRow.RejectChanges()
+						SyncLock workingTable
 						workingTable.Rows.Remove(dRow)
+						End SyncLock
 						ValvivioImage.Remove(objectID, valvivioImageTable)
 					End If
 				End If
