@@ -227,7 +227,9 @@ Namespace DAL
 
                         ' Rows.Remove detaches the row rather than marking it Deleted, so no later
                         ' save sends a delete for a row the database no longer has.
+                        SyncLock Common.ds.Tables(tableName)
                         Common.ds.Tables(tableName).Rows.Remove(diffRow)
+                        End SyncLock
                     End If
                 End If
             Next
