@@ -144,7 +144,9 @@ Friend Class JoinPresent3IntrusionAreas
                             ' The event is raised before the row is removed, while its values can
                             ' still be read.
                             RaiseEvent P3AreaAssignmentRemoved(present3ID, theRow(areaIDColumnName, theDataRowVersion), theRow(panelIDColumnName, theDataRowVersion))
+                            SyncLock ds.Tables(tableName)
                             ds.Tables(tableName).Rows.Remove(theRow)
+                            End SyncLock
                         End If
 
                     ElseIf theRow.RowState <> DataRowState.Added Then
