@@ -130,7 +130,9 @@ Friend Class JoinPresent3IntrusionPartitions
               ' The values are read before Remove, which detaches the row.
               RaiseEvent P3PartitionAssignmentRemoved(present3ID, row.Item(partitionIDColumnName, version), row.Item(panelIDColumnName, version))
 
+              SyncLock Common.ds.Tables(tableName)
               Common.ds.Tables(tableName).Rows.Remove(row) ' this will result in a RowDeleting event being raised
+              End SyncLock
             End If
           End If
         End If
