@@ -213,7 +213,9 @@ Namespace DAL
                         ' The event is raised before Remove, while the row's values can still be
                         ' read.
                         RaiseEvent P3TimeZoneAssignmentRemoved(p3ID, CType(oldRow(timeZoneIDColumnName, vs), Guid))
+                        SyncLock ds.Tables(tableName)
                         ds.Tables(tableName).Rows.Remove(oldRow)
+                        End SyncLock
                     End If
                 End If
 
