@@ -186,7 +186,9 @@ Friend Class JoinSiteHolidays
                 For Each deletedRow In existingRows.ToArray
                     If currentRows.Rows.Find(New Object() {deletedRow(siteIDColumn), deletedRow(holidayIDColumn)}) Is Nothing Then
                         RaiseEvent HolidayDeleted(CType(deletedRow("Holiday_ID"), Guid))
+                        SyncLock ds.Tables(tableName)
                         ds.Tables(tableName).Rows.Remove(deletedRow)
+                        End SyncLock
                     End If
                 Next
 
