@@ -101,7 +101,9 @@ Friend Class JoinSiteVideoDevices
                     ' and Find takes values in (Site_ID, VideoDevice_ID) order.
                     If sqlTable.Rows.Find(New Object() {row("Site_ID"), row("VideoDevice_ID")}) Is Nothing Then
                         RaiseEvent RowDeletedEvent(row("Site_ID"), row("VideoDevice_ID"))
+                        SyncLock ds.Tables(tableName)
                         ds.Tables(tableName).Rows.Remove(row)
+                        End SyncLock
                     End If
                 Next
 
