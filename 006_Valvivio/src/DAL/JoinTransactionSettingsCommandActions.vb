@@ -103,7 +103,9 @@ Friend Class JoinTransactionSettingsCommandActions
           RaiseEvent RowDeletedEvent(CType(existingRow("TransactionSettings_ID"), Guid), CType(existingRow("CommandAction_ID"), Guid))
           ' Remove, unlike Delete, detaches the row without marking it Deleted, so a later save
           ' sends no delete for a row the database no longer has.
+          SyncLock Common.ds.Tables(tableName)
           Common.ds.Tables(tableName).Rows.Remove(existingRow)
+          End SyncLock
         End If
       Next
 
