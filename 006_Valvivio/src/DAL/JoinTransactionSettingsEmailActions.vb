@@ -123,7 +123,9 @@ Friend Class JoinTransactionSettingsEmailActions
                             RaiseEvent RowDeletedEvent(CType(row("TransactionSettings_ID"), System.Guid), CType(row("EmailAction_ID"), System.Guid))
                             ' Rows.Remove drops the row from memory without marking it deleted, so
                             ' no delete is sent to the database.
+                            SyncLock Common.ds.Tables(tableName)
                             Common.ds.Tables(tableName).Rows.Remove(row)
+                            End SyncLock
                         End If
                     Next
 
