@@ -115,7 +115,9 @@ Friend Class JoinTransactionSettingsMapActions
 					RaiseEvent RowDeletedEvent(CType(dataRow("TransactionSettings_ID"), System.Guid), CType(dataRow("MapAction_ID"), System.Guid))
 					' Remove rather than Delete, so a later Save never sends a DELETE for a link
 					' already gone from the database.
+					SyncLock ds.Tables(tableName)
 					ds.Tables(tableName).Rows.Remove(dataRow)
+					End SyncLock
 				End If
 			Next
 
