@@ -109,7 +109,9 @@ Friend Class JoinTransactionSettingsVideoActions
                     RaiseEvent RowDeletedEvent(row("TransactionSettings_ID"), row("VideoAction_ID"))
                     ' Rows.Remove drops the row without marking it Deleted, so no delete is sent
                     ' to the database for it.
+                    SyncLock ds.Tables(tableName)
                     ds.Tables(tableName).Rows.Remove(row)
+                    End SyncLock
                 End If
             Next
 
