@@ -112,7 +112,9 @@ Friend Class JoinTransactionSettingsViewFilters
                 ' reload runs.
                 If existingRows.Rows.Find(New Object() {row("TransactionSettings_ID"), row("ViewFilter_ID")}) Is Nothing Then
                     RaiseEvent RowDeletedEvent(row("TransactionSettings_ID"), row("ViewFilter_ID"))
+                    SyncLock Common.ds.Tables(tableName)
                     Common.ds.Tables(tableName).Rows.Remove(row)
+                    End SyncLock
                 End If
             Next
 
