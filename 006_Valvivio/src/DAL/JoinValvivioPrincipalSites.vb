@@ -174,10 +174,12 @@ Friend Class JoinValvivioPrincipalSites
                         RaiseEvent SiteRemovedFromUser(row)
 
                         'Remove the rows only if they're attached.
+                        SyncLock Common.ds.Tables(tableName)
                         If row.RowState <> DataRowState.Detached Then
                             ' A SiteRemovedFromUser handler may already have removed the row.
                             table.Rows.Remove(row)
                         End If
+                        End SyncLock
                     End If
                 Next row
 
@@ -278,12 +280,14 @@ Friend Class JoinValvivioPrincipalSites
                         ' Unchanged rows can be removed directly. Others first drop pending edits:
                         ' an Added row becomes Detached on RejectChanges, while Modified and
                         ' Deleted rows revert to Unchanged and are then removed.
+                        SyncLock Common.ds.Tables(tableName)
                         If row.RowState = DataRowState.Unchanged Then
                             table.Rows.Remove(row)
                         Else
                             row.RejectChanges()
                             If row.RowState = DataRowState.Unchanged Then table.Rows.Remove(row)
                         End If
+                        End SyncLock
                     End If
                 Next row
 
