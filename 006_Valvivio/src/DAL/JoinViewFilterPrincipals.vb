@@ -111,7 +111,9 @@ Friend Class JoinViewFilterPrincipals
                             ' Raised before removal, so the row is still cached while handlers
                             ' run.
                             RaiseEvent RowDeletedEvent(row("ViewFilter_ID"), row("ValvivioPrincipal_ID"))
+                            SyncLock ds.Tables(tableName)
                             ds.Tables(tableName).Rows.Remove(row)
+                            End SyncLock
                         End If
                     Next
 
