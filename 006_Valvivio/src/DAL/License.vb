@@ -153,7 +153,9 @@ Friend Class License
           ' reported through a copy.
           If Not deletedRow.Item("IsRegistered") Then
             RaiseEvent LicenseRemoved(deletedRow.Item("ID"))
+            SyncLock Common.ds.Tables(tableName)
             Common.ds.Tables(tableName).Rows.Remove(deletedRow)
+            End SyncLock
           Else
             Dim newRow = Common.ds.Tables(tableName).NewRow
             For Each col In Common.ds.Tables(tableName).Columns
