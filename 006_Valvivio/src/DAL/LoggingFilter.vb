@@ -126,7 +126,9 @@ Friend Class LoggingFilter
 			' and not yet saved. The event is raised before the row is removed.
 			If tempTable.Rows.Find(row("ID")) Is Nothing And row.RowState <> DataRowState.Added Then
 				RaiseEvent RowDeletedEvent(CType(row("ID"), Guid), New EventArgs)
+				SyncLock Common.ds.Tables(tableName)
 				Common.ds.Tables(tableName).Rows.Remove(row)
+				End SyncLock
 			End If
 		Next
 		' This maximum is computed after the removals. Only database rows with a higher RowVersion
