@@ -139,7 +139,9 @@ Namespace DAL
                         ' unsaved edits. Rows added locally and not yet saved are kept.
                         If schemaTable.Rows.Find(row.Item("ID")) Is Nothing And row.RowState <> DataRowState.Added Then
                             RaiseEvent RowDeletedEvent(CType(row.Item("ID"), Guid), New EventArgs)
+                            SyncLock Common.ds.Tables(tableName)
                             Common.ds.Tables(tableName).Rows.Remove(row)
+                            End SyncLock
                         End If
 
                     Next
