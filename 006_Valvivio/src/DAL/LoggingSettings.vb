@@ -178,7 +178,9 @@ Friend Class LoggingSettings
 
             RaiseEvent RowDeletedEvent(row("ID"), New EventArgs())
 
+            SyncLock ds.Tables(tableName)
             ds.Tables(tableName).Rows.Remove(row)
+            End SyncLock
 
         Next
 
