@@ -132,7 +132,9 @@ Friend Class MapAction
                 ' never been saved.
                 If table.Rows.Find(row("ID")) Is Nothing And row.RowState <> DataRowState.Added Then
                     RaiseEvent RowDeletedEvent(CType(row("ID"), Guid), New EventArgs)
+                    SyncLock ds.Tables(tableName)
                     ds.Tables(tableName).Rows.Remove(row)
+                    End SyncLock
                 End If
             Next
 
