@@ -130,7 +130,9 @@ Namespace DAL
                 If fm Is Nothing And deleted.RowState <> DataRowState.Added Then
                     ' Raised before Remove, so handlers still find the row in the table.
                     RaiseEvent RowDeletedEvent(CType(deleted("Type"), OutputModuleTypes), New EventArgs)
+                    SyncLock Common.ds.Tables(tableName)
                     Common.ds.Tables(tableName).Rows.Remove(deleted)
+                    End SyncLock
                 End If
             Next
 
