@@ -505,7 +505,9 @@ Friend Class Panel
                     ' Rows.Remove detaches the row without marking it deleted, so a later save
                     ' sends no delete to the database. The event fires first, so a handler calling
                     ' Find still sees the row.
+                    SyncLock (ds.Tables(tableName))
                     ds.Tables(tableName).Rows.Remove(delRow)
+                    End SyncLock
                 End If
             Next
 
