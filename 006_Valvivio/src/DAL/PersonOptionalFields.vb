@@ -210,7 +210,9 @@ Namespace DAL
                             ' can no longer be read.
                             RaiseEvent PersonOptionalFieldDeleted(CType(workingRow.Item("ID", DataRowVersion.Original), Guid), New EventArgs)
 
+                            SyncLock workingTable
                             workingTable.Rows.Remove(workingRow)
+                            End SyncLock
                         End If
                     ElseIf cleanupRow IsNot Nothing Then
                         ' In effect this holds only for Modified rows. Copying the local value
