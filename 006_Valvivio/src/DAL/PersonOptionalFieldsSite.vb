@@ -155,7 +155,9 @@ Friend Class PersonOptionalFieldsSite
                     'remove from person
                     RaiseEvent PersonOptionalFieldDeleted(delRow("ID", DataRowVersion.Original), New EventArgs)
 
+                    SyncLock workingTable
                     workingTable.Rows.Remove(delRow)
+                    End SyncLock
                 End If
             ElseIf newRow IsNot Nothing Then
                 If keepChanges AndAlso (Not delRow.RowState = DataRowState.Unchanged And Not delRow.RowState = DataRowState.Added And _
