@@ -135,7 +135,9 @@ Friend Class PersonType
 
                     RaiseEvent PersonTypeRemoved(personType("ID"), New EventArgs)
 
+                    SyncLock ds.Tables(tableName)
                     ds.Tables(tableName).Rows.Remove(personType)
+                    End SyncLock
                 End If
             Next
 
