@@ -278,7 +278,9 @@ Friend Class Present3
             If theDataTable.Rows.Find(theRow.Item("ID")) Is Nothing And theRow.RowState <> DataRowState.Added Then
 
                 RaiseEvent Present3Removed(theRow.Item("ID"), New EventArgs())
+                SyncLock ds.Tables(tableName)
                 ds.Tables(tableName).Rows.Remove(theRow)
+                End SyncLock
             End If
         Next
 
