@@ -136,7 +136,9 @@ Friend Class Priority
 					' database yet.
 					If (DownloadedData.Rows.Find(row("ID")) Is Nothing) And (Not row.RowState = DataRowState.Added) Then
 						RaiseEvent RowDeletedEvent(row("ID"), New EventArgs)
+						SyncLock Common.ds.Tables(tableName)
 						Common.ds.Tables(tableName).Rows.Remove(row)
+						End SyncLock
 					End If
 				Next
 
