@@ -120,7 +120,9 @@ Friend Class ResponseInstruction
                 ' database is expected and they are kept.
                 If tempTable.Rows.Find(row("ID")) Is Nothing And row.RowState <> DataRowState.Added Then
                     RaiseEvent RowDeletedEvent(row("ID"), New System.EventArgs)
+                    SyncLock ds.Tables(tableName)
                     ds.Tables(tableName).Rows.Remove(row)
+                    End SyncLock
                 End If
             Next
 
