@@ -104,7 +104,9 @@ Namespace DAL
                         RaiseEvent RouterDeleted(row)
                         ' The event is raised before removal, so handlers receive the row while it
                         ' is still in the table.
+                        SyncLock ds.Tables(tableName)
                         ds.Tables(tableName).Rows.Remove(row)
+                        End SyncLock
                     End If
                 Next
 
