@@ -173,7 +173,9 @@ Namespace DAL
                 If tempDt.Rows.Find(row("ID")) Is Nothing And Not row.RowState = DataRowState.Added Then
                     ' Raised before the row is removed, so handlers can still look it up by ID.
                     RaiseEvent RowDeletedEvent(CType(row("ID"), System.Guid), New System.EventArgs)
+                    SyncLock Common.ds.Tables(tableName)
                     Common.ds.Tables(tableName).Rows.Remove(row)
+                    End SyncLock
                 End If
             Next
 
