@@ -157,7 +157,9 @@ Friend Class SiteOptionalField
             ' Added rows exist only locally, so their absence from the fetch is expected.
             If populateTable.Rows.Find(r("ID")) Is Nothing And r.RowState <> DataRowState.Added Then
                 RaiseEvent SiteOptionalFieldDeleted(r("ID"), New EventArgs)
+                SyncLock ds.Tables(tableName)
                 ds.Tables(tableName).Rows.Remove(r)
+                End SyncLock
             End If
         Next
 
