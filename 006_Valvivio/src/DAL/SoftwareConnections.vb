@@ -138,11 +138,13 @@ Namespace DAL
                 ' Iterates a snapshot array, because removing rows while enumerating table.Rows
                 ' would fail. Find needs a three-part primary key on temp, in PrincipalID,
                 ' MachineName, SoftwareName order.
+                SyncLock table
                 For Each row As DataRow In rows
                     If temp.Rows.Find(New Object() {row("PrincipalID"), row("MachineName"), row("SoftwareName")}) Is Nothing Then
                         table.Rows.Remove(row)
                     End If
                 Next
+                End SyncLock
 
                 ' Now add/update
                 SyncLock table
