@@ -144,7 +144,9 @@ Friend Class Sound
             If foundRow Is Nothing And row.RowState <> DataRowState.Added Then
                 ' The row has been removed from the database
                 RaiseEvent RowDeletedEvent(CType(row("ID"), System.Guid), New System.EventArgs)
+                SyncLock ds.Tables(tableName)
                 ds.Tables(tableName).Rows.Remove(row)
+                End SyncLock
             End If
         Next
 
