@@ -137,7 +137,9 @@ Friend Class Template
 				' Rows.Remove detaches the row rather than marking it Deleted, so no delete is
 				' sent back through the adapter. Listeners are told before removal, while the row
 				' is still in the table. The loop walks a copy because the table changes under it.
+				SyncLock Common.ds.Tables(tableName)
 				Common.ds.Tables(tableName).Rows.Remove(row)
+				End SyncLock
 			End If
 		Next
 
