@@ -284,7 +284,9 @@ Namespace DAL
                     Dim existingRow As DataRow = table.Rows.Find(row("ID"))
                     If existingRow IsNot Nothing Then
                         RaiseEvent TimeZoneDeleted(CType(row("ID"), Guid))
+                        SyncLock table
                         table.Rows.Remove(existingRow)
+                        End SyncLock
                     End If
                 End If
             Next
