@@ -192,6 +192,7 @@ Friend Class TimeZoneStatus
             Dim rowsin_ds As IEnumerable(Of DataRow) = ds.Tables(tableName).AsEnumerable.Where(Function(row) (row.RowState <> DataRowState.Deleted AndAlso Object.Equals(row("Panel_ID"), Panel_ID)))
             ' ToArray takes a snapshot, because removing rows while enumerating the table would
             ' break the enumeration.
+            SyncLock ds.Tables(tableName)
             For Each row As DataRow In rowsin_ds.ToArray
                 ' Rows in Added state are not yet saved, so they are kept even though the database
                 ' lacks them.
@@ -201,6 +202,7 @@ Friend Class TimeZoneStatus
                     ds.Tables(tableName).Rows.Remove(row)
                 End If
             Next
+            End SyncLock
 
             Dim OutOfDateRows As New List(Of DataRow)
             Dim newRows As New List(Of DataRow)
