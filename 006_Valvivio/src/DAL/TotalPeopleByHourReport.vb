@@ -128,12 +128,14 @@ Namespace DAL
                 ' ToArray takes a snapshot, because removing rows while the live query is being
                 ' enumerated would break the loop. Added rows exist only locally until saved, so
                 ' their absence on the server does not mean they were deleted.
+                SyncLock ds.Tables(tableName)
                 For Each row In Changes.ToArray
                     If dbTable.Rows.Find(row("Site_ID")) Is Nothing AndAlso row.RowState <> DataRowState.Added Then
                         'this row has been deleted from the database
                         ds.Tables(tableName).Rows.Remove(row)
                     End If
                 Next
+                End SyncLock
 
                 ' Changes is a deferred query, so it runs again here and sees only the rows kept
                 ' above. Only server rows whose RowVersion exceeds this maximum count as changed.
