@@ -539,7 +539,9 @@ Namespace DAL
                         ' ReportRemoved fires before the row leaves the cache and carries only the
                         ' ID. It is raised outside any lock, on the thread that called Populate.
                         RaiseEvent ReportRemoved(CType(row("ID"), Guid), New EventArgs)
+                        SyncLock ds.Tables(tableName)
                         ds.Tables(tableName).Rows.Remove(row)
+                        End SyncLock
                     End If
                 Next
 
