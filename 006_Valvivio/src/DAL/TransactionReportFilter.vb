@@ -139,7 +139,9 @@ Namespace DAL
 
                         RaiseEvent ReportFilterRemoved(locallyPresentrow("ID"), locallyPresentrow("TransactionReport_ID"))
 
+                        SyncLock Common.ds.Tables(tableName)
                         Common.ds.Tables(tableName).Rows.Remove(locallyPresentrow)
+                        End SyncLock
 
                     End If
 
