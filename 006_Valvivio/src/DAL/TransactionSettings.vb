@@ -139,7 +139,9 @@ Namespace DAL
                 ' them.
                 If tableRow Is Nothing And (row.RowState <> DataRowState.Added) Then
                     RaiseEvent RowDeletedEvent(row("ID"), New EventArgs)
+                    SyncLock ds.Tables(tableName)
                     ds.Tables(tableName).Rows.Remove(row)
+                    End SyncLock
                 End If
             Next
 
