@@ -363,7 +363,9 @@ Friend Class ValvivioPrincipal
 			Dim userRow As DataRow = table.Rows.Find(principalID)
 			If userRow IsNot Nothing Then
 				RaiseEvent PrincipalDeletedFromDatabase(principalID)
+				SyncLock ds.Tables(tableName)
 				table.Rows.Remove(userRow)
+				End SyncLock
 			End If
 			Return False
 		End If
