@@ -124,7 +124,9 @@ Friend Class ValvivioPrincipalRoles
                 ' Raised before the removal, so handlers get the row while it is still in the
                 ' cached table.
                 RaiseEvent RoleRemovedFromPrincipal(oldRow)
+                SyncLock ds.Tables(tableName)
                 ds.Tables(tableName).Rows.Remove(oldRow)
+                End SyncLock
             End If
         Next
 
