@@ -123,7 +123,9 @@ Friend Class VideoAction
             If bufferTable.Rows.Find(row("ID")) Is Nothing And row.RowState <> DataRowState.Added Then
                 '  Remove the deleted row from the main dataset
                 RaiseEvent RowDeletedEvent(CType(row("ID"), Guid), New EventArgs)
+                SyncLock Common.ds.Tables(tableName)
                 Common.ds.Tables(tableName).Rows.Remove(row)
+                End SyncLock
             End If
         Next
 
