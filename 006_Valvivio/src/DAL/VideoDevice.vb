@@ -185,7 +185,9 @@ Friend Class VideoDevice
         For Each row In commonRows.ToArray
           If tempTable.Rows.Find(row("ID")) Is Nothing Then
             RaiseEvent RowDeletedEvent(row("ID"), siteID)
+            SyncLock ds.Tables(tableName)
             ds.Tables(tableName).Rows.Remove(row)
+            End SyncLock
           End If
         Next
         ' This runs after the removals, because commonRows re-evaluates, so removed rows do not
