@@ -139,7 +139,9 @@ Friend Class ViewFilter
                 If fillTable.Rows.Find(rw.Item("ID")) Is Nothing And rw.RowState <> DataRowState.Added Then
                     RaiseEvent RowDeletedEvent(CType(rw.Item("ID"), Guid), transactionSettingsID)
 
+                    SyncLock ds.Tables(tableName)
                     ds.Tables(tableName).Rows.Remove(rw)
+                    End SyncLock
                 End If
             Next
 
