@@ -125,7 +125,7 @@ Friend Class ElevatorGroupAccessLevel
             End Using
         End Using
 
-        SyncLock Common.ds.Tables("ElevatorGroupAccessLevel").Rows
+        SyncLock Common.ds.Tables("ElevatorGroupAccessLevel")
             ' Every local row for the site is a candidate. Rows whose floor is missing from
             ' dtFloors are orphans.
             Dim floorsToRemove As EnumerableRowCollection(Of DataRow) = Common.ds.Tables("ElevatorGroupAccessLevel").AsEnumerable().Where(Function(egalRow As DataRow) Object.Equals(egalRow("Site_ID"), site.ID))
