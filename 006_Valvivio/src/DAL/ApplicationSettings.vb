@@ -187,9 +187,8 @@ Friend Class ApplicationSettings
                 End If
             Next
 
-            If dataRowsWeNeedToKeep.Count > 0 Then ds.Merge(dataRowsWeNeedToKeep.ToArray(), False, MissingSchemaAction.Ignore)
-
             SyncLock ds.Tables(tableName)
+                If dataRowsWeNeedToKeep.Count > 0 Then ds.Merge(dataRowsWeNeedToKeep.ToArray(), False, MissingSchemaAction.Ignore)
                 ds.Merge(tempDataRows.ToArray, KeepChanges, MissingSchemaAction.Ignore)
             End SyncLock
         End If
