@@ -97,6 +97,13 @@ Friend Class VideoDevice
 
   End Function
 
+  Private Shared Function LoadedVersion(row As DataRow) As DataRowVersion
+    If row.HasVersion(DataRowVersion.Original) Then
+      Return DataRowVersion.Original
+    End If
+    Return DataRowVersion.Current
+  End Function
+
   Public Shared Sub Populate(siteID As Guid, Optional keepChanges As Boolean = False, Optional modifiedIDs As List(Of Guid) = Nothing)
     If DatabaseState.CanConnect Then
       ' The schema is loaded on first use. If that fails, the table is left untouched.
@@ -130,7 +137,7 @@ Friend Class VideoDevice
         'An inner join for all the common rows
         Dim commonRows = From row In databaseTable
                          Join svdRow In linkTable
-                         On row("ID", DataRowVersion.Original) Equals svdRow("VideoDevice_ID", DataRowVersion.Original)
+                         On row("ID", LoadedVersion(row)) Equals svdRow("VideoDevice_ID", LoadedVersion(svdRow))
                          Where row.RowState <> DataRowState.Deleted AndAlso
                                svdRow.RowState <> DataRowState.Deleted AndAlso
                                Object.Equals(svdRow("Site_ID"), siteID)
@@ -183,7 +190,7 @@ Friend Class VideoDevice
 
         'Remove the common rows that are no longer on the server
         For Each row In commonRows.ToArray
-          If tempTable.Rows.Find(row("ID")) Is Nothing Then
+          If tempTable.Rows.Find(row("ID")) Is Nothing AndAlso row.RowState <> DataRowState.Added Then
             RaiseEvent RowDeletedEvent(row("ID"), siteID)
             SyncLock ds.Tables(tableName)
             ds.Tables(tableName).Rows.Remove(row)
@@ -259,7 +266,7 @@ Friend Class VideoDevice
     'An inner join for all the common rows
     Dim commonRows = From row In databaseTable
                      Join svdRow In linkTable
-                     On row("ID", DataRowVersion.Original) Equals svdRow("VideoDevice_ID", DataRowVersion.Original)
+                     On row("ID", LoadedVersion(row)) Equals svdRow("VideoDevice_ID", LoadedVersion(svdRow))
                      Where row.RowState <> DataRowState.Deleted AndAlso
                            svdRow.RowState <> DataRowState.Deleted AndAlso
                            Object.Equals(svdRow("Site_ID"), site.ID)
