@@ -186,6 +186,9 @@ Public Class EmailAction
   ''' </summary>
   Friend Sub AcceptChanges()
     _row.AcceptChanges()
+    If _row.RowState = DataRowState.Detached Then
+      RemoveHandler DAL.ViewFilter.ModifiedRowDeletedEvent, AddressOf ModifiedRowDeletedEventHandler
+    End If
     If _people IsNot Nothing Then _people.AcceptChanges()
 
     _propertyHistory.Clear()
@@ -246,10 +249,12 @@ Public Class EmailAction
   ''' </summary>
   Public Overrides Sub RejectChanges()
     If _row.RowState = DataRowState.Detached Then
+      RemoveHandler DAL.ViewFilter.ModifiedRowDeletedEvent, AddressOf ModifiedRowDeletedEventHandler
       RaiseEvent EmailActionRejectedEvent(Me)
     Else
       MyBase.RejectChanges()
       If _row.RowState = DataRowState.Detached Then
+        RemoveHandler DAL.ViewFilter.ModifiedRowDeletedEvent, AddressOf ModifiedRowDeletedEventHandler
         RaiseEvent EmailActionRejectedEvent(Me)
       Else
         RaisePropertyChangedEvents()
