@@ -196,6 +196,9 @@ Public Class MapAction
     ''' </summary>
     Friend Sub AcceptChanges()
         _row.AcceptChanges()
+        If _row.RowState = DataRowState.Detached Then
+            RemoveHandler DAL.MapAction.ModifiedRowDeletedEvent, AddressOf ModifiedRowDeletedEventHandler
+        End If
         ' History is cleared so the next Save doesn't audit the same edits again.
         _propertyHistory.Clear()
         If _savedSystemTransaction IsNot Nothing Then
@@ -254,11 +257,13 @@ Public Class MapAction
     Public Overrides Sub RejectChanges()
         ' A detached row was never stored, so rejecting discards the whole action.
         If _row.RowState = DataRowState.Detached Then
+            RemoveHandler DAL.MapAction.ModifiedRowDeletedEvent, AddressOf ModifiedRowDeletedEventHandler
             RaiseEvent MapActionRejectedEvent(Me)
         Else
             MyBase.RejectChanges()
             ' Rejecting a row that was only added detaches it.
             If _row.RowState = DataRowState.Detached Then
+                RemoveHandler DAL.MapAction.ModifiedRowDeletedEvent, AddressOf ModifiedRowDeletedEventHandler
                 RaiseEvent MapActionRejectedEvent(Me)
             Else
                 RaisePropertyChangedEvents()
