@@ -159,6 +159,9 @@ Public Class VideoAction
 
     Friend Overloads Sub AcceptChanges()
         _row.AcceptChanges()
+        If _row.RowState = DataRowState.Detached Then
+            RemoveHandler DAL.VideoAction.ModifiedRowDeletedEvent, AddressOf ModifiedRowDeletedEventHandler
+        End If
         _propertyHistory.Clear()
 
         If _savedSystemTransaction IsNot Nothing Then
@@ -177,11 +180,13 @@ Public Class VideoAction
         ' A Detached row was never stored and has nothing to roll back, so the owner is told
         ' to remove the item.
         If _row.RowState = DataRowState.Detached Then
+            RemoveHandler DAL.VideoAction.ModifiedRowDeletedEvent, AddressOf ModifiedRowDeletedEventHandler
             RaiseEvent VideoActionRejectedEvent(Me)
         Else
             MyBase.RejectChanges()
             ' Rejecting an Added row detaches it.
             If _row.RowState = DataRowState.Detached Then
+                RemoveHandler DAL.VideoAction.ModifiedRowDeletedEvent, AddressOf ModifiedRowDeletedEventHandler
                 RaiseEvent VideoActionRejectedEvent(Me)
             Else
                 RaisePropertyChangedEvents()
