@@ -84,13 +84,6 @@ Class ACU
 
     End Function
 
-    Private Shared Function LoadedVersion(row As DataRow) As DataRowVersion
-        If row.HasVersion(DataRowVersion.Original) Then
-            Return DataRowVersion.Original
-        End If
-        Return DataRowVersion.Current
-    End Function
-
     Public Shared Function GetACURow(panel As Valvivio.Panel) As DataRow
         ' Returns Nothing when the panel has no cached ACU row.
         Return Common.ds.Tables(tableName).Rows.Find(panel.ID)
@@ -140,13 +133,13 @@ Class ACU
         Dim acuRows = From r As DataRow In Common.ds.Tables(tableName)
                       Join panelRow As DataRow
                            In Common.ds.Tables("Panel")
-                          On r("Panel_ID", LoadedVersion(r)) Equals _
-                             panelRow("ID", LoadedVersion(panelRow))
+                          On r("Panel_ID", Common.LoadedVersion(r)) Equals _
+                             panelRow("ID", Common.LoadedVersion(panelRow))
                          Where _
                              r.RowState <> DataRowState.Deleted AndAlso _
                              Equals( _
                                  panelRow("Site_ID", _
-                                          LoadedVersion(panelRow)), _
+                                          Common.LoadedVersion(panelRow)), _
                                  siteID)
                          Select r
 

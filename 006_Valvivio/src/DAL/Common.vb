@@ -339,6 +339,16 @@ Friend Class Common
         Return maxBytesVersion
     End Function
 
+    ''' <summary>
+    ''' The version a row was loaded with: Original, or Current for a row added since the last load.
+    ''' </summary>
+    Friend Shared Function LoadedVersion(row As DataRow) As DataRowVersion
+        If row.HasVersion(DataRowVersion.Original) Then
+            Return DataRowVersion.Original
+        End If
+        Return DataRowVersion.Current
+    End Function
+
     Public Shared Function GetMaxRowVersion(rVersions As IEnumerable(Of DataRow)) As Long
         Return GetMaxRowVersion(rVersions.Where(AddressOf DefaultWhereClause).Select(AddressOf SelectClause))
     End Function

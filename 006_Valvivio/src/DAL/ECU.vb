@@ -126,7 +126,7 @@ Friend Class ECU
         ' it no longer yields the removed rows. The join uses Original values, so a row locally
         ' moved to another panel still matches what it was loaded as.
         Dim rowsToDelete = From row In ds.Tables(tableName).AsEnumerable
-                    Join panelRow In ds.Tables("Panel").AsEnumerable On row("Panel_ID", If(row.HasVersion(DataRowVersion.Original), DataRowVersion.Original, DataRowVersion.Current)) Equals panelRow("ID", If(panelRow.HasVersion(DataRowVersion.Original), DataRowVersion.Original, DataRowVersion.Current))
+                    Join panelRow In ds.Tables("Panel").AsEnumerable On row("Panel_ID", Common.LoadedVersion(row)) Equals panelRow("ID", Common.LoadedVersion(panelRow))
                     Where row.RowState <> DataRowState.Deleted AndAlso Object.Equals(panelRow("Site_ID"), siteID)
                     Select row
 

@@ -97,13 +97,6 @@ Friend Class VideoDevice
 
   End Function
 
-  Private Shared Function LoadedVersion(row As DataRow) As DataRowVersion
-    If row.HasVersion(DataRowVersion.Original) Then
-      Return DataRowVersion.Original
-    End If
-    Return DataRowVersion.Current
-  End Function
-
   Public Shared Sub Populate(siteID As Guid, Optional keepChanges As Boolean = False, Optional modifiedIDs As List(Of Guid) = Nothing)
     If DatabaseState.CanConnect Then
       ' The schema is loaded on first use. If that fails, the table is left untouched.
@@ -137,7 +130,7 @@ Friend Class VideoDevice
         'An inner join for all the common rows
         Dim commonRows = From row In databaseTable
                          Join svdRow In linkTable
-                         On row("ID", LoadedVersion(row)) Equals svdRow("VideoDevice_ID", LoadedVersion(svdRow))
+                         On row("ID", Common.LoadedVersion(row)) Equals svdRow("VideoDevice_ID", Common.LoadedVersion(svdRow))
                          Where row.RowState <> DataRowState.Deleted AndAlso
                                svdRow.RowState <> DataRowState.Deleted AndAlso
                                Object.Equals(svdRow("Site_ID"), siteID)
@@ -266,7 +259,7 @@ Friend Class VideoDevice
     'An inner join for all the common rows
     Dim commonRows = From row In databaseTable
                      Join svdRow In linkTable
-                     On row("ID", LoadedVersion(row)) Equals svdRow("VideoDevice_ID", LoadedVersion(svdRow))
+                     On row("ID", Common.LoadedVersion(row)) Equals svdRow("VideoDevice_ID", Common.LoadedVersion(svdRow))
                      Where row.RowState <> DataRowState.Deleted AndAlso
                            svdRow.RowState <> DataRowState.Deleted AndAlso
                            Object.Equals(svdRow("Site_ID"), site.ID)

@@ -75,13 +75,6 @@ Friend Class ViewFilter
         Return daTmp
     End Function
 
-    Private Shared Function LoadedVersion(row As DataRow) As DataRowVersion
-        If row.HasVersion(DataRowVersion.Original) Then
-            Return DataRowVersion.Original
-        End If
-        Return DataRowVersion.Current
-    End Function
-
     Public Shared Sub Populate(transactionSettingsID As Guid, Optional keepChanges As Boolean = False, Optional modifiedIDs As List(Of Guid) = Nothing)
         If DatabaseState.CanConnect Then
             If table.Columns.Count = 0 AndAlso Not FillSchema(table) Then 'if the table schema STILL has no columns then we have a potentially disastrous problme. 
@@ -114,8 +107,8 @@ Friend Class ViewFilter
 
             'read the IDs of the view filters not yet deleted that are joined on the Transaction Settings ID
             Dim currentRows = (From row In ds.Tables(tableName).AsEnumerable() Join tsRow In ds.Tables("TransactionSettingsViewFilters").AsEnumerable()
-                    On row("ID", LoadedVersion(row)) Equals tsRow("ViewFilter_ID", LoadedVersion(tsRow))
-                    Where Object.Equals(tsRow("TransactionSettings_ID", LoadedVersion(tsRow)), transactionSettingsID) AndAlso row.RowState <> DataRowState.Deleted
+                    On row("ID", Common.LoadedVersion(row)) Equals tsRow("ViewFilter_ID", Common.LoadedVersion(tsRow))
+                    Where Object.Equals(tsRow("TransactionSettings_ID", Common.LoadedVersion(tsRow)), transactionSettingsID) AndAlso row.RowState <> DataRowState.Deleted
                     Select row)
 
             If keepChanges AndAlso modifiedIDs IsNot Nothing AndAlso modifiedIDs.Count > 0 Then
@@ -228,8 +221,8 @@ Friend Class ViewFilter
 
     Public Shared Function GetMaxRowVersion(transactionsettingsID As Guid) As Long
         Dim theRows = (From row In ds.Tables(tableName).AsEnumerable() Join tsRow In ds.Tables("TransactionSettingsViewFilters").AsEnumerable()
-                    On row("ID", LoadedVersion(row)) Equals tsRow("ViewFilter_ID", LoadedVersion(tsRow))
-                    Where Object.Equals(tsRow("TransactionSettings_ID", LoadedVersion(tsRow)), transactionsettingsID)
+                    On row("ID", Common.LoadedVersion(row)) Equals tsRow("ViewFilter_ID", Common.LoadedVersion(tsRow))
+                    Where Object.Equals(tsRow("TransactionSettings_ID", Common.LoadedVersion(tsRow)), transactionsettingsID)
                     Select row)
 
         Return Common.GetMaxRowVersion(theRows)
