@@ -155,11 +155,7 @@ Namespace DAL
 
                 For Each grouping In credsWithDuplicatesQuery
                     For Each group In grouping
-                        For Each creds As DataRow In credentialsDt.Rows
-                            If CInt(creds("BestNumber")) = CInt(group("BestNumber")) Then
-                                duplicateCredentialNumbers.Add(CStr(creds("Number")))
-                            End If
-                        Next
+                        duplicateCredentialNumbers.Add(CStr(group("Number")))
                     Next
                 Next
 
@@ -208,8 +204,7 @@ Namespace DAL
             SiteName = sitePrefix
             Try
                 CreateBestDatabase()
-                ' ExecuteBestScript logs and swallows its own failures and never throws them to
-                ' this caller.
+                ' ExecuteBestScript logs its own failures and then throws them to this caller.
                 ExecuteBestScript(exportSite.Name)
                 Dim exportDataSet As DataSet = GetBestExport(exportSite, password)
                 If exportDataSet Is Nothing Then Return False
@@ -458,8 +453,8 @@ Namespace DAL
         End Sub
         ''' <summary>
         ''' Runs the embedded script as a single command inside one transaction with no command
-        ''' timeout. If the resource is missing, it returns without logging. Read or execution
-        ''' failures are logged and rolled back but never thrown.
+        ''' timeout. If the resource is missing, it throws. Read or execution failures are logged,
+        ''' rolled back and then thrown.
         ''' </summary>
         Private Shared Sub ExecuteBestScript(siteName As String)
             Dim bestScriptStream As Stream = Nothing
@@ -467,14 +462,15 @@ Namespace DAL
                 bestScriptStream = Assembly.GetExecutingAssembly().GetManifestResourceStream("Valvivio.BestScriptFile.vsql5")
             Catch ex As Exception
                 ErrorManagement.LogError("Error accessing embedded Best script file! Exception: " & ex.ToString)
-                Exit Sub
+                Throw
             End Try
 
             If bestScriptStream Is Nothing Then
-                Exit Sub
+                Throw New InvalidOperationException("Embedded Best script file not found.")
             End If
 
             Dim commandsInStream As String
+            Dim scriptError As Exception = Nothing
             Using myConnection As VistaDBConnection = GetBestConnection()
                 myConnection.Open()
                 Using scriptTransaction As VistaDBTransaction = myConnection.BeginTransaction
@@ -498,15 +494,20 @@ Namespace DAL
                                 Catch ex As Exception
                                     ErrorManagement.LogError("Error executing Best scripts! Exception: " & ex.ToString)
                                     scriptTransaction.Rollback()
+                                    scriptError = ex
                                 End Try
                             End If
                         Catch ex As Exception
                             ErrorManagement.LogError("Error reading Best script commands! Exception: " & ex.ToString)
                             scriptTransaction.Rollback()
+                            scriptError = ex
                         End Try
                     End Using
                 End Using
             End Using
+            If scriptError IsNot Nothing Then
+                Throw New Exception("Error running Best script.", scriptError)
+            End If
         End Sub
         ''' <summary>
         ''' Writes every table inside one transaction. Any failure rolls back all tables, is logged
