@@ -128,14 +128,14 @@ Partial Class CreateReport
         dtReport.Columns.Add(New DataColumn("SiteName", GetType(String)))
 
         'Sets the date range
-        startDate = New Date(Now.Year, Now.Month, Now.Day, 0, 1, 0)
+        startDate = New Date(Now.Year, Now.Month, Now.Day, 0, 0, 0)
         endDate = New Date(Now.Year, Now.Month, Now.Day, 23, 59, 59)
 
-        ' The range starts at 00:01, so entries in the first minute after midnight are not
+        ' The range starts at 00:00, so entries from midnight onwards are
         ' counted.
         Dim utcStartDate As DateTime = Utils.ConvertDateToUTCDate(startDate)
         ' Whole-hour UTC offset, added back in SQL to get local hours. For example, at UTC+2 the
-        ' UTC start is 22:01 and the local start is 00:01, giving 2. Today's offset is used for
+        ' UTC start is 22:00 and the local start is 00:00, giving 2. Today's offset is used for
         ' the whole day.
         Dim startHour As Integer = CInt(DateDiff(DateInterval.Hour, utcStartDate, startDate))
 
