@@ -783,8 +783,8 @@ Namespace DAL
 
                         End If
 
-                        cm.Parameters.Add(CreateParameterWithValue("@StartDate", Enums.DbDataType.DateTime, Utils.ConvertDateToUTCDate(startDate)))
-                        cm.Parameters.Add(CreateParameterWithValue("@EndDate", Enums.DbDataType.DateTime, Utils.ConvertDateToUTCDate(endDate)))
+                        cm.Parameters.Add(CreateParameterWithValue("@StartDate", Enums.DbDataType.DateTime, localStartDate))
+                        cm.Parameters.Add(CreateParameterWithValue("@EndDate", Enums.DbDataType.DateTime, localEndDate))
 
                         ' GROUP BY must come before the temp-table DROP statements appended below.
                         sql &=
@@ -874,7 +874,7 @@ Namespace DAL
 
                     Else
 
-                        Dim deviceName = From r In panelNamesDataTable Where r.Item("Guid") = row.Item("AccessType_ID") Select r("Name")
+                        Dim deviceName = From r In deviceNamesDataTable Where r.Item("Guid") = row.Item("AccessType_ID") Select r("Name")
                         newRow("Device") = deviceName(0)
 
                     End If
