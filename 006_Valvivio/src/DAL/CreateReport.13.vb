@@ -324,8 +324,8 @@ Namespace DAL
                                         "Person.IsActive, [Credential].Number AS CredentialNumber, [Credential].IsActive AS CredentialActive FROM Person " & _
                                         "JOIN #PeopleIDs p ON Person.ID = p.ID " & _
                                         "JOIN PersonType ON PersonType.ID = Person.PersonType_ID " & _
-                                        "LEFT OUTER JOIN PersonCredentials ON Person.ID = PersonCredentials.Person_ID " & _
-                                        "LEFT OUTER JOIN [Credential] ON PersonCredentials.Credential_ID = [Credential].ID " & _
+                                        "LEFT OUTER JOIN (PersonCredentials INNER JOIN [Credential] ON PersonCredentials.Credential_ID = [Credential].ID " & _
+                                        "AND ([Credential].Deleted = 0 OR [Credential].Deleted IS NULL)) ON Person.ID = PersonCredentials.Person_ID " & _
                                         "WHERE ([Credential].Deleted = 0 OR [Credential].Deleted IS NULL) ORDER BY Person.Surname, Person.GivenName, CredentialNumber; " & _
                                         "DROP TABLE #PeopleIDs;", GetPersonName(printMiddleName))
 
