@@ -184,8 +184,8 @@ Partial Class CreateReport
                         For by As Integer = 0 To loopCount
 
                             firstDayBy = firstDayOfStartMonth.AddMonths(by)
-                            ' Example: March gives 1 Mar 00:00 to 31 Mar 00:00.
-                            lastDayBy = firstDayBy.AddMonths(1).AddDays(-1)
+                            ' Example: March gives 1 Mar 00:00 to 31 Mar 23:59:59.
+                            lastDayBy = firstDayBy.AddMonths(1).AddSeconds(-1)
 
                             Using myCommand = Common.GetNewCommand(ReportTimeout)
 
@@ -275,7 +275,8 @@ Partial Class CreateReport
 
                             firstDayBy = firstDayOfStartWeek.AddDays(by * 7)
                             ' Only whole days are added, so each bucket keeps the time of day of
-                            ' the converted start date.
+                            ' the converted start date. The query runs to one second before the
+                            ' next bucket, so late Sunday visits are counted.
                             lastDayBy = firstDayBy.AddDays(6)
 
                             Using myCommand = Common.GetNewCommand(ReportTimeout)
@@ -306,7 +307,7 @@ Partial Class CreateReport
                                 End If
 
                                 myCommand.Parameters.Add(Common.CreateParameterWithValue("@StartDate", DbDataType.DateTime, firstDayBy))
-                                myCommand.Parameters.Add(Common.CreateParameterWithValue("@EndDate", DbDataType.DateTime, lastDayBy))
+                                myCommand.Parameters.Add(Common.CreateParameterWithValue("@EndDate", DbDataType.DateTime, firstDayBy.AddDays(7).AddSeconds(-1)))
                                 myCommand.CommandText = mySQL
                                 myCommand.Connection = myConnection
 
