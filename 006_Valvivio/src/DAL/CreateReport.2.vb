@@ -137,7 +137,7 @@ Namespace DAL
                                     ' On the first row only the person is taken; no totals are
                                     ' written yet.
                                     If currentPerson <> Guid.Empty Then
-                                        If currentDate.HasValue AndAlso currentDate < reader("AlarmDateTime").Date Then
+                                        If currentDate.HasValue AndAlso currentDate < reader("AlarmDateTime").Date AndAlso currentPerson = reader("PersonID") Then
                                             ' new day
                                             newRowP3 = dtP3.NewRow()
                                             newRowP3("CurrentDate") = currentDate
@@ -248,7 +248,7 @@ Namespace DAL
                                         ' This lookup runs on conn while the outer alarm reader is
                                         ' still open, which SQL Server permits only when the
                                         ' connection has multiple active result sets enabled.
-                                        Dim tempSQLMatching As String = String.Format("SELECT [DateTime] AS AlarmDateTime, Direction FROM Alarm WHERE ([DateTime] > @InTime AND [DateTime] < @EndDate) AND DeviceType = 1 AND TransType = 1 AND Direction IS NOT NULL AND Site_ID IN ({0}) AND Person_ID = @PersonID ", siteNames)
+                                        Dim tempSQLMatching As String = String.Format("SELECT [DateTime] AS AlarmDateTime, Direction FROM Alarm WHERE ([DateTime] > @InTime AND [DateTime] < @EndDate) AND DeviceType = 1 AND TransType IN (1, 61) AND Direction IS NOT NULL AND Site_ID IN ({0}) AND Person_ID = @PersonID ", siteNames)
 
                                         If readerIDs.Count > 0 Then
                                             tempSQLMatching &= String.Format("AND AccessType_ID IN ({0}) ", readerNames)
@@ -403,11 +403,11 @@ Namespace DAL
             ' The inner joins drop people lacking a PersonType or a LastUpdateBy principal. In SQL
             ' Server, a NULL surname or given name makes UserName NULL.
             sqlPeople &= String.Format("SELECT {0} AS PersonName, Person.ID AS PersonID, Person.LastUpdate, PersonType.Name AS PersonType, ValvivioPrincipal.Surname  + ' ' + ValvivioPrincipal.GivenName AS UserName, (SELECT COUNT(DISTINCT Credential.Number) " _
-                    & " FROM Person " _
-                    & " JOIN #PeopleIDs p ON Person.ID = p.ID " _
-                    & " INNER JOIN PersonCredentialsHistory ON Person.ID = PersonCredentialsHistory.Person_ID " _
+                    & " FROM Person pc " _
+                    & " JOIN #PeopleIDs p ON pc.ID = p.ID " _
+                    & " INNER JOIN PersonCredentialsHistory ON pc.ID = PersonCredentialsHistory.Person_ID " _
                     & " INNER JOIN Credential ON PersonCredentialsHistory.Credential_ID = Credential.ID " _
-                    & " WHERE Credential.Deleted = 1) AS CredCount FROM Person " _
+                    & " WHERE Credential.Deleted = 1 AND pc.ID = Person.ID) AS CredCount FROM Person " _
                     & "JOIN #PeopleIDs p ON Person.ID = p.ID " _
                     & "INNER JOIN PersonType ON Person.PersonType_ID = PersonType.ID INNER JOIN ValvivioPrincipal " _
                     & "ON Person.LastUpdateBy = ValvivioPrincipal.ID WHERE Person.Deleted = 1 ORDER BY Person.Surname, Person.GivenName; " _
