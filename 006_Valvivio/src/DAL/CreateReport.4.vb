@@ -23,6 +23,7 @@ Partial Friend Class CreateReport
         holidaysTable.Columns.Add(New DataColumn("DayObserved", GetType(String)))
         holidaysTable.Columns.Add(New DataColumn("RecurrenceMode", GetType(String)))
         holidaysTable.Columns.Add(New DataColumn("HolidayType", GetType(String)))
+        holidaysTable.Columns.Add(New DataColumn("SortDate", GetType(Date)))
 
         Dim sql As String = "SELECT Holiday.*, SiteHolidays.HolidayType, SiteHolidays.IncludeInBEST, SiteHolidays.IncludeInEPlex " _
                             & "FROM Holiday INNER JOIN SiteHolidays ON SiteHolidays.Holiday_ID = Holiday.ID " _
@@ -48,6 +49,7 @@ Partial Friend Class CreateReport
                                     row("SiteID") = siteID
                                     If upcomingDate <> Nothing Then
                                         row("HolidayDate") = upcomingDate.ToString("dd MMM yyyy")
+                                        row("SortDate") = upcomingDate
                                     End If
                                     row("Name") = dr("Name")
                                     Dim recurrenceMode As HolidayRecurrenceMode = CType(CInt(dr("RecurrenceMode")), HolidayRecurrenceMode)
@@ -98,8 +100,9 @@ Partial Friend Class CreateReport
                     End Using
                     ' A DataView sort does not reorder Rows, so ToTable copies the rows in sorted
                     ' order into the new table that is returned.
-                    holidaysTable.DefaultView.Sort = "HolidayDate ASC"
+                    holidaysTable.DefaultView.Sort = "SortDate ASC"
                     holidaysTable = holidaysTable.DefaultView.ToTable
+                    holidaysTable.Columns.Remove("SortDate")
                 End Using
             Else
                 Return Nothing
@@ -136,8 +139,7 @@ Partial Friend Class CreateReport
         Dim holidays As New DataTable("Holidays")
         holidays.Columns.Add(New DataColumn("HolidayID", GetType(Guid)))
         holidays.Columns.Add(New DataColumn("SiteID", GetType(Guid)))
-        ' Unlike the Holidays report, this column is a Date, so the sort before the table joins
-        ' the DataSet orders by date rather than by text.
+        ' This column is a Date, so the sort before the table joins the DataSet orders by date.
         holidays.Columns.Add(New DataColumn("HolidayDate", GetType(Date)))
         holidays.Columns.Add(New DataColumn("HolidayName", GetType(String)))
         holidays.Columns.Add(New DataColumn("Name", GetType(String)))
@@ -282,11 +284,11 @@ Partial Friend Class CreateReport
                 ' Schedules rows and GetSchedules use this stored value.
                 Dim holidayType As Integer = h("HolidayType")
                 Dim holidayID As Guid = h("HolidayID")
-                Dim eHolidayDate As Date
+                Dim eHolidayDate As Date = Nothing
 
                 ''find the holiday date
                 For Each holidayRow As DataRow In holidays.AsEnumerable.Where(Function(r) r("HolidayID") = holidayID).ToArray ' get the holiday date
-                    eHolidayDate = CDate(holidayRow("HolidayDate"))
+                    If Not IsDBNull(holidayRow("HolidayDate")) Then eHolidayDate = CDate(holidayRow("HolidayDate"))
                 Next
 
                 Dim newRow As DataRow = Nothing
@@ -321,7 +323,7 @@ Partial Friend Class CreateReport
                             ' The status in force before the holiday date decides how the day's
                             ' schedule starts. When it cannot be found, the door gets one
                             ' "Unknown" row instead of a timeline.
-                            Dim lastStatus As ScheduleStatus = GetPreviousScheduleStatus(cn, siteID, timeZoneID, holidays, eHolidayDate)
+                            Dim lastStatus As ScheduleStatus = If(eHolidayDate = Nothing, ScheduleStatus.Unknown, GetPreviousScheduleStatus(cn, siteID, timeZoneID, holidays, eHolidayDate))
                             If lastStatus = ScheduleStatus.Unknown Then ''unknown status
                                 newRow = dt.NewRow
                                 newRow(0) = GetResource("Unknown")
