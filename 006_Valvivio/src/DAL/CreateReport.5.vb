@@ -26,7 +26,7 @@ Partial Class CreateReport
         Do While previousDayCheck = False
             ' This is an exact Date comparison, so a HolidayDate only matches when its time of day
             ' equals holidayDate's.
-            Dim holidayRows = From r In holidaysTable.Rows Where CDate(r("HolidayDate")) = currentHolidayDate
+            Dim holidayRows = From r In holidaysTable.Rows Where Not IsDBNull(r("HolidayDate")) AndAlso CDate(r("HolidayDate")) = currentHolidayDate
 
             ' When several holiday rows share a date, the last row's type is used.
             For Each row In holidayRows
@@ -56,14 +56,14 @@ Partial Class CreateReport
                         ' times zero, which gives Unknown.
                         Select Case holidayTypeNumber
                             Case 1
-                                If readerTimeZon("Holiday1Start") IsNot Nothing Then start_time = New TimeSpan(CInt(readerTimeZon("Holiday1Start").hour), CInt(readerTimeZon("Holiday1Start").minute), 0)
-                                If readerTimeZon("Holiday1Stop") IsNot Nothing Then finish_time = New TimeSpan(CInt(readerTimeZon("Holiday1Stop").hour), CInt(readerTimeZon("Holiday1Stop").minute), 0)
+                                If readerTimeZon("Holiday1Start") IsNot Nothing AndAlso readerTimeZon("Holiday1Start") IsNot DBNull.Value Then start_time = New TimeSpan(CInt(readerTimeZon("Holiday1Start").hour), CInt(readerTimeZon("Holiday1Start").minute), 0)
+                                If readerTimeZon("Holiday1Stop") IsNot Nothing AndAlso readerTimeZon("Holiday1Stop") IsNot DBNull.Value Then finish_time = New TimeSpan(CInt(readerTimeZon("Holiday1Stop").hour), CInt(readerTimeZon("Holiday1Stop").minute), 0)
                             Case 2
-                                If readerTimeZon("Holiday2Start") IsNot Nothing Then start_time = New TimeSpan(CInt(readerTimeZon("Holiday2Start").hour), CInt(readerTimeZon("Holiday2Start").minute), 0)
-                                If readerTimeZon("Holiday2Stop") IsNot Nothing Then finish_time = New TimeSpan(CInt(readerTimeZon("Holiday2Stop").hour), CInt(readerTimeZon("Holiday2Stop").minute), 0)
+                                If readerTimeZon("Holiday2Start") IsNot Nothing AndAlso readerTimeZon("Holiday2Start") IsNot DBNull.Value Then start_time = New TimeSpan(CInt(readerTimeZon("Holiday2Start").hour), CInt(readerTimeZon("Holiday2Start").minute), 0)
+                                If readerTimeZon("Holiday2Stop") IsNot Nothing AndAlso readerTimeZon("Holiday2Stop") IsNot DBNull.Value Then finish_time = New TimeSpan(CInt(readerTimeZon("Holiday2Stop").hour), CInt(readerTimeZon("Holiday2Stop").minute), 0)
                             Case 3
-                                If readerTimeZon("Holiday3Start") IsNot Nothing Then start_time = New TimeSpan(CInt(readerTimeZon("Holiday3Start").hour), CInt(readerTimeZon("Holiday3Start").minute), 0)
-                                If readerTimeZon("Holiday3Stop") IsNot Nothing Then finish_time = New TimeSpan(CInt(readerTimeZon("Holiday3Stop").hour), CInt(readerTimeZon("Holiday3Stop").minute), 0)
+                                If readerTimeZon("Holiday3Start") IsNot Nothing AndAlso readerTimeZon("Holiday3Start") IsNot DBNull.Value Then start_time = New TimeSpan(CInt(readerTimeZon("Holiday3Start").hour), CInt(readerTimeZon("Holiday3Start").minute), 0)
+                                If readerTimeZon("Holiday3Stop") IsNot Nothing AndAlso readerTimeZon("Holiday3Stop") IsNot DBNull.Value Then finish_time = New TimeSpan(CInt(readerTimeZon("Holiday3Stop").hour), CInt(readerTimeZon("Holiday3Stop").minute), 0)
                         End Select
 
                         'CHECK IF ANY EMPTY VALUES AND POSSIBLY OVERVALIDATE
@@ -141,34 +141,34 @@ Partial Class CreateReport
                         ' Turns the loop counter h into a weekday column, counting back from the
                         ' holiday's DayOfWeek, where Sunday is 0. For a Wednesday holiday (3), h=0
                         ' gives 2 (Tuesday) and h=1 gives 1 (Monday).
-                        If (CInt(holidayDate.DayOfWeek) - 1) > h Then
+                        If (CInt(holidayDate.DayOfWeek) - 1) >= h Then
                             intHolidayCheck = CInt(holidayDate.DayOfWeek) - 1 - h
                         Else
-                            intHolidayCheck = 6 + (CInt(holidayDate.DayOfWeek) - 1) - h
+                            intHolidayCheck = 7 + (CInt(holidayDate.DayOfWeek) - 1) - h
                         End If
 
                         Select Case intHolidayCheck
                             Case 0  'SUNDAY
-                                If readerTimeZon("SundayStart") IsNot Nothing Then start_time = New TimeSpan(CInt(readerTimeZon("SundayStart").hour), CInt(readerTimeZon("SundayStart").minute), 0)
-                                If readerTimeZon("SundayStop") IsNot Nothing Then finish_time = New TimeSpan(CInt(readerTimeZon("SundayStop").hour), CInt(readerTimeZon("SundayStop").minute), 0)
+                                If readerTimeZon("SundayStart") IsNot Nothing AndAlso readerTimeZon("SundayStart") IsNot DBNull.Value Then start_time = New TimeSpan(CInt(readerTimeZon("SundayStart").hour), CInt(readerTimeZon("SundayStart").minute), 0)
+                                If readerTimeZon("SundayStop") IsNot Nothing AndAlso readerTimeZon("SundayStop") IsNot DBNull.Value Then finish_time = New TimeSpan(CInt(readerTimeZon("SundayStop").hour), CInt(readerTimeZon("SundayStop").minute), 0)
                             Case 1  'MONDAY
-                                If readerTimeZon("MondayStart") IsNot Nothing Then start_time = New TimeSpan(CInt(readerTimeZon("MondayStart").hour), CInt(readerTimeZon("MondayStart").minute), 0)
-                                If readerTimeZon("MondayStop") IsNot Nothing Then finish_time = New TimeSpan(CInt(readerTimeZon("MondayStop").hour), CInt(readerTimeZon("MondayStop").minute), 0)
+                                If readerTimeZon("MondayStart") IsNot Nothing AndAlso readerTimeZon("MondayStart") IsNot DBNull.Value Then start_time = New TimeSpan(CInt(readerTimeZon("MondayStart").hour), CInt(readerTimeZon("MondayStart").minute), 0)
+                                If readerTimeZon("MondayStop") IsNot Nothing AndAlso readerTimeZon("MondayStop") IsNot DBNull.Value Then finish_time = New TimeSpan(CInt(readerTimeZon("MondayStop").hour), CInt(readerTimeZon("MondayStop").minute), 0)
                             Case 2  'TUESDAY
-                                If readerTimeZon("TuesdayStart") IsNot Nothing Then start_time = New TimeSpan(CInt(readerTimeZon("TuesdayStart").hour), CInt(readerTimeZon("TuesdayStart").minute), 0)
-                                If readerTimeZon("TuesdayStop") IsNot Nothing Then finish_time = New TimeSpan(CInt(readerTimeZon("TuesdayStop").hour), CInt(readerTimeZon("TuesdayStop").minute), 0)
+                                If readerTimeZon("TuesdayStart") IsNot Nothing AndAlso readerTimeZon("TuesdayStart") IsNot DBNull.Value Then start_time = New TimeSpan(CInt(readerTimeZon("TuesdayStart").hour), CInt(readerTimeZon("TuesdayStart").minute), 0)
+                                If readerTimeZon("TuesdayStop") IsNot Nothing AndAlso readerTimeZon("TuesdayStop") IsNot DBNull.Value Then finish_time = New TimeSpan(CInt(readerTimeZon("TuesdayStop").hour), CInt(readerTimeZon("TuesdayStop").minute), 0)
                             Case 3  'WEDNESDAY
-                                If readerTimeZon("WednesdayStart") IsNot Nothing Then start_time = New TimeSpan(CInt(readerTimeZon("WednesdayStart").hour), CInt(readerTimeZon("WednesdayStart").minute), 0)
-                                If readerTimeZon("WednesdayStop") IsNot Nothing Then finish_time = New TimeSpan(CInt(readerTimeZon("WednesdayStop").hour), CInt(readerTimeZon("WednesdayStop").minute), 0)
+                                If readerTimeZon("WednesdayStart") IsNot Nothing AndAlso readerTimeZon("WednesdayStart") IsNot DBNull.Value Then start_time = New TimeSpan(CInt(readerTimeZon("WednesdayStart").hour), CInt(readerTimeZon("WednesdayStart").minute), 0)
+                                If readerTimeZon("WednesdayStop") IsNot Nothing AndAlso readerTimeZon("WednesdayStop") IsNot DBNull.Value Then finish_time = New TimeSpan(CInt(readerTimeZon("WednesdayStop").hour), CInt(readerTimeZon("WednesdayStop").minute), 0)
                             Case 4  'THURSDAY
-                                If readerTimeZon("ThursdayStart") IsNot Nothing Then start_time = New TimeSpan(CInt(readerTimeZon("ThursdayStart").hour), CInt(readerTimeZon("ThursdayStart").minute), 0)
-                                If readerTimeZon("ThursdayStop") IsNot Nothing Then finish_time = New TimeSpan(CInt(readerTimeZon("ThursdayStop").hour), CInt(readerTimeZon("ThursdayStop").minute), 0)
+                                If readerTimeZon("ThursdayStart") IsNot Nothing AndAlso readerTimeZon("ThursdayStart") IsNot DBNull.Value Then start_time = New TimeSpan(CInt(readerTimeZon("ThursdayStart").hour), CInt(readerTimeZon("ThursdayStart").minute), 0)
+                                If readerTimeZon("ThursdayStop") IsNot Nothing AndAlso readerTimeZon("ThursdayStop") IsNot DBNull.Value Then finish_time = New TimeSpan(CInt(readerTimeZon("ThursdayStop").hour), CInt(readerTimeZon("ThursdayStop").minute), 0)
                             Case 5  'FRIDAY
-                                If readerTimeZon("FridayStart") IsNot Nothing Then start_time = New TimeSpan(CInt(readerTimeZon("FridayStart").hour), CInt(readerTimeZon("FridayStart").minute), 0)
-                                If readerTimeZon("FridayStop") IsNot Nothing Then finish_time = New TimeSpan(CInt(readerTimeZon("FridayStop").hour), CInt(readerTimeZon("FridayStop").minute), 0)
+                                If readerTimeZon("FridayStart") IsNot Nothing AndAlso readerTimeZon("FridayStart") IsNot DBNull.Value Then start_time = New TimeSpan(CInt(readerTimeZon("FridayStart").hour), CInt(readerTimeZon("FridayStart").minute), 0)
+                                If readerTimeZon("FridayStop") IsNot Nothing AndAlso readerTimeZon("FridayStop") IsNot DBNull.Value Then finish_time = New TimeSpan(CInt(readerTimeZon("FridayStop").hour), CInt(readerTimeZon("FridayStop").minute), 0)
                             Case 6  'SATURDAY
-                                If readerTimeZon("SaturdayStart") IsNot Nothing Then start_time = New TimeSpan(CInt(readerTimeZon("SaturdayStart").hour), CInt(readerTimeZon("SaturdayStart").minute), 0)
-                                If readerTimeZon("SaturdayStop") IsNot Nothing Then finish_time = New TimeSpan(CInt(readerTimeZon("SaturdayStop").hour), CInt(readerTimeZon("SaturdayStop").minute), 0)
+                                If readerTimeZon("SaturdayStart") IsNot Nothing AndAlso readerTimeZon("SaturdayStart") IsNot DBNull.Value Then start_time = New TimeSpan(CInt(readerTimeZon("SaturdayStart").hour), CInt(readerTimeZon("SaturdayStart").minute), 0)
+                                If readerTimeZon("SaturdayStop") IsNot Nothing AndAlso readerTimeZon("SaturdayStop") IsNot DBNull.Value Then finish_time = New TimeSpan(CInt(readerTimeZon("SaturdayStop").hour), CInt(readerTimeZon("SaturdayStop").minute), 0)
                         End Select
 
                         'CHECK IF ANY EMPTY VALUES AND POSSIBLY OVERVALIDATE
