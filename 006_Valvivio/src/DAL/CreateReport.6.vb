@@ -192,7 +192,7 @@ Namespace DAL
             ' instead of [Site].ID.
             Dim MySiteID As String = "[Site].ID"
             If noSite Then
-                MySiteID = Guid.Empty.ToString()
+                MySiteID = "CAST('" & Guid.Empty.ToString() & "' AS uniqueidentifier)"
             End If
             Dim sbPeopleQuery As String =
                   String.Format("SELECT DISTINCT Person.Surname, Person.GivenName, {0} AS PersonName, Person.ID AS PersonID, PersonType.Name AS PersonType, Person.CustomID, Person.IsActive, [Site].Name AS SiteName, {1} AS SiteID " &
@@ -286,7 +286,7 @@ Namespace DAL
         Friend Shared Function PeopleList1000(peopleIDs As List(Of Guid), noSite As Boolean, siteID As Guid, principalID As Guid, sessionID As Guid, printMiddleName As Boolean) As DataSet
             Dim MySiteID As String = "[Site].ID"
             If noSite Then
-                MySiteID = Guid.Empty.ToString()
+                MySiteID = "CAST('" & Guid.Empty.ToString() & "' AS uniqueidentifier)"
             End If
 
             ' Each ID goes into its own INSERT as a quoted literal, and no per-ID parameters are
