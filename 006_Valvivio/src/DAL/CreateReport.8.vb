@@ -249,6 +249,7 @@ Namespace DAL
                         "JOIN PersonCredentials ON PersonCredentials.Credential_ID = [Credential].ID " &
                         "JOIN Person ON Person.ID = PersonCredentials.Person_ID " &
                         "{2}WHERE csg.Site_ID = @Site_ID " &
+                        "AND Person.Deleted = 0 AND [Credential].Deleted = 0 " &
                         "AND Person.IsActive = 1 AND [Credential].IsActive = 1 ", GetPersonName(printMiddleName), personTypeSQL, personTypeJoinSQL)
 
                     ' The name fields come before the credential number or after it.
