@@ -46,7 +46,7 @@ Partial Friend Class CreateReport
                             "JOIN Panel ON c.CommsLocation = Panel.CommsLocation " &
                             "JOIN CommunicationServers ON c.CommsLocation = CommunicationServers.ID " &
                             "JOIN [Site] ON Panel.Site_ID = [Site].ID " &
-                            "WHERE Panel.CommsType = c.CommsType AND Panel.CommsIPAddress = c.CommsIPAddress AND Panel.CommsPort = c.CommsPort " &
+                            "WHERE Panel.CommsType = c.CommsType AND (Panel.CommsIPAddress = c.CommsIPAddress OR (Panel.CommsIPAddress IS NULL AND c.CommsIPAddress IS NULL)) AND Panel.CommsPort = c.CommsPort " &
                             "ORDER BY [Site].Name, Panel.Name"
         Using connection As DbConnection = Common.GetNewConnection
             If Not Common.OpenConnection(connection) Then Return Nothing
@@ -74,9 +74,9 @@ Partial Friend Class CreateReport
             Next
         Next
 
-        ' If the user's sites hold none of these panels, the unfiltered list is returned and
-        ' notAllSitesAssigned stays False.
-        If currentComms.Rows.Count = 0 Then Return mostUsedComms
+        ' If the user's sites hold none of these panels, the empty filtered list is returned and
+        ' notAllSitesAssigned is set to True.
+        If currentComms.Rows.Count = 0 Then notAllSitesAssigned = True : Return currentComms
         ' Fewer rows after filtering means some panels on this setup sit on sites the user is not
         ' enrolled in.
         If mostUsedComms.Rows.Count <> currentComms.Rows.Count Then
