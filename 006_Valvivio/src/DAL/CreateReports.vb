@@ -131,7 +131,7 @@ Namespace DAL
                                             ' are taken from the stored values before
                                             ' ConvertDateFromUTCDate, so days are split on those
                                             ' stored dates.
-                                            If curDate.HasValue AndAlso curDate < dr("AlarmDateTime").Date Then
+                                            If curDate.HasValue AndAlso curDate < dr("AlarmDateTime").Date AndAlso curPersonID = CType(dr("PersonID"), Guid) Then
                                                 totalRow = dayTotalsTable.NewRow()
                                                 totalRow("CurrentDate") = curDate
                                                 totalRow("TotalTime") = String.Format("{0}:{1:00}", totalHours, totalMinutes)
@@ -235,11 +235,10 @@ Namespace DAL
                                     If inTime.HasValue Then
                                         'Get the out time for this record
                                         Using cmd1 As DbCommand = GetNewCommand(ReportTimeout)
-                                            ' Unlike the main query, this lookup uses only
-                                            ' TransType 1 and takes rows strictly after the entry
+                                            ' This lookup takes rows strictly after the entry
                                             ' and before the end date.
                                             Dim strSQL1 As String = String.Format("SELECT [DateTime] AS AlarmDateTime, Direction FROM Alarm WHERE " _
-                                                                                  & "([DateTime] > @InTime AND [DateTime] < @EndDate) AND DeviceType = 1 AND TransType = 1 " _
+                                                                                  & "([DateTime] > @InTime AND [DateTime] < @EndDate) AND DeviceType = 1 AND TransType IN (1, 61) " _
                                                                                   & "AND Direction IS NOT NULL AND Site_ID IN ({0}) AND Person_ID = @PersonID ", siteClause)
                                             If readerIDs.Count > 0 Then
                                                 strSQL1 = strSQL1 & String.Format("AND AccessType_ID IN ({0}) ", readerClause)
