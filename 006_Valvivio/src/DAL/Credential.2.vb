@@ -152,7 +152,7 @@ Namespace DAL
 			If String.IsNullOrEmpty(bestCardNumber) Then Return False
 
 			Dim row As DataRow = (From cr In ds.Tables(tableName)
-								  Where cr.Field(Of String)("BestNumber") = bestCardNumber).FirstOrDefault
+								  Where cr.Field(Of Guid)("ID") <> currentCredentialID AndAlso cr.Field(Of String)("BestNumber") = bestCardNumber).FirstOrDefault
 
 			If row IsNot Nothing Then
 				Return CBool(Not row("Deleted"))
@@ -474,7 +474,7 @@ Namespace DAL
 			' Rows marked for deletion in the loaded table are skipped, so the database is asked
 			' instead.
 			Dim matchingRows = From row In ds.Tables(tableName) _
-								Where (row.Field(Of Guid)("ID") = id) AndAlso (row.RowState <> DataRowState.Deleted)
+								Where (row.RowState <> DataRowState.Deleted) AndAlso (row.Field(Of Guid)("ID") = id)
 
 			credential = (From row In matchingRows Select New Valvivio.Credential(row)).ElementAtOrDefault(0)
 
