@@ -247,9 +247,11 @@ Namespace DAL
                             sqlCmd.Parameters.Add(CreateParameterWithValue("@GName", DbDataType.NVarChar, 52, "%" & psc.GroupName.ToLower() & "%"))
                         End If
                         If psc.Group IsNot Nothing Then
-                            sqlJoin &= "JOIN [CredentialSiteGroups] csg WITH (NOLOCK) ON pc.[Credential_ID] = csg.[Credential_ID] AND kps.[Site_ID] = csg.[Site_ID] " &
-                               "JOIN CredentialSettingsBySite CSBS WITH (NOLOCK) ON pc.[Credential_ID] = CSBS.[Credential_ID] AND kps.[Site_ID] = CSBS.[Site_ID] " &
-                               "JOIN [Group] g WITH (NOLOCK) ON csg.[Group_ID] = g.[ID] "
+                            If Not sqlJoin.Contains("[CredentialSiteGroups]") Then
+                                sqlJoin &= "JOIN [CredentialSiteGroups] csg WITH (NOLOCK) ON pc.[Credential_ID] = csg.[Credential_ID] AND kps.[Site_ID] = csg.[Site_ID] " &
+                                   "JOIN CredentialSettingsBySite CSBS WITH (NOLOCK) ON pc.[Credential_ID] = CSBS.[Credential_ID] AND kps.[Site_ID] = CSBS.[Site_ID] " &
+                                   "JOIN [Group] g WITH (NOLOCK) ON csg.[Group_ID] = g.[ID] "
+                            End If
                             sqlwhere &= "AND g.ID = @G_ID "
                             sqlCmd.Parameters.Add(CreateParameterWithValue("@G_ID", DbDataType.UniqueIdentifier, 16, psc.Group.ID))
                         End If
