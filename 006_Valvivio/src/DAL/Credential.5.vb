@@ -107,7 +107,7 @@ Namespace DAL
                     End If
 
                     If csc.LastUpdatedEndDate IsNot Nothing Then
-                        deletedConditional = String.Concat(deletedConditional, "AND [Credential].LastUpdate <= @LastUpdateEnd; ")
+                        deletedConditional = String.Concat(deletedConditional, "AND [Credential].LastUpdate <= @LastUpdateEnd ")
                         dbCommand.Parameters.Add(Common.CreateParameterWithValue("@LastUpdateEnd", Enums.DbDataType.DateTime, 8, Utils.ConvertDateToUTCDate(csc.LastUpdatedEndDate.Value)))
                     End If
 
