@@ -100,8 +100,8 @@ Namespace DAL
 
             ' This entry is written after the connection closes. With number 1234, PIN 5678 and
             ' description "Lobby", the text reads "Card Number: 1234 Description: Lobby", a line
-            ' break, " PIN: 5678", a line break, then " Type: " and the enum name. Unlike the
-            ' update path, the PIN value appears in this text.
+            ' break, " PIN: Undisclosed", a line break, then " Type: " and the enum name. As in
+            ' the update path, the PIN value is kept out of this text.
             SystemTransaction.InsertNew(SystemTransactionType.Created, _
                 ObjectType.Credential, _
                 Nothing, _
@@ -109,7 +109,7 @@ Namespace DAL
                 DateTime.UtcNow, _
                 CType(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).ID, _
                 Environment.MachineName, _
-                String.Format("Card Number: {0}{3}{4} PIN: {1}{4} Type: {2}", credentialNumber, PIN, credentialType.ToString(), If(credentialDescription = "", "", " Description: " & credentialDescription), Environment.NewLine), _
+                String.Format("Card Number: {0}{3}{4} PIN: {1}{4} Type: {2}", credentialNumber, "Undisclosed", credentialType.ToString(), If(credentialDescription = "", "", " Description: " & credentialDescription), Environment.NewLine), _
                 credentialNumber & If(credentialDescription = "", "", " - " & credentialDescription))
 
             Return id
@@ -144,7 +144,7 @@ Namespace DAL
                 'loop through the properties lookup
                 For Each key As String In properties.Keys
                     'Make sure there is a comma before each extra field
-                    If SQLString <> "UPDATE Credential SET " Then
+                    If SQLString <> "UPDATE Credential SET " AndAlso Array.IndexOf(New String() {"pin", "description", "isactive"}, key.ToLower()) >= 0 Then
                         SQLString &= ","
                     End If
 
@@ -156,7 +156,7 @@ Namespace DAL
                             strDescription &= " PIN: Undisclosed"
                         Case "description"
                             SQLString &= "Name=@Name"
-                            strDescription &= " Description: " & properties(key).ToString()
+                            strDescription &= " Description: " & Convert.ToString(properties(key))
                         Case "isactive"
                             SQLString &= "IsActive=@IsActive"
                             strDescription &= String.Format("IsActive: {0}{1}New Value:{2} ", Environment.NewLine, vbTab, properties(key))
