@@ -129,7 +129,7 @@ Namespace DAL
 					' These are rows the caller edited that no longer exist in the database. A
 					' detached copy is raised so the handler still sees the edited values after
 					' the row is removed below.
-					For Each row In (From row1 In newData Where modifiedIDs.Contains(row1("ID"))).ToArray
+					For Each row In (From row1 In newData Where row1.RowState <> DataRowState.Deleted AndAlso modifiedIDs.Contains(row1("ID"))).ToArray
 
 						If tempData.Rows.Find(row("ID")) Is Nothing Then
 
@@ -156,7 +156,9 @@ Namespace DAL
 			For Each row In newData.ToArray
 
 				' Rows missing from the database are dropped locally. Rows added locally but not
-				' yet saved are kept.
+				' yet saved, and rows deleted locally but not yet saved, are kept.
+				If row.RowState = DataRowState.Deleted Then Continue For
+
 				If tempData.Rows.Find(row("ID")) Is Nothing And row.RowState <> DataRowState.Added Then
 					RaiseEvent RowDeletedEvent(row("ID"), New EventArgs())
 					SyncLock ds.Tables(tableName)
@@ -180,7 +182,7 @@ Namespace DAL
 
 				Dim id As Guid = row("ID")
 
-				Dim o = (From row1 In newData Where Equals(row1("ID"), id)).FirstOrDefault
+				Dim o = (From row1 In newData Where Equals(row1("ID", Common.LoadedVersion(row1)), id)).FirstOrDefault
 
 				' Rows new to the local table raise RowAddedEvent before the merge. The row passed
 				' belongs to tempData, not to the shared table.
