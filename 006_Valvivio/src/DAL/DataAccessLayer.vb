@@ -129,9 +129,10 @@ Partial Friend Class JoinSiteGroups
         updateCommand.Parameters.Add(CreateParameter("@Original_Group_ID", DbDataType.UniqueIdentifier, 16, "Group_ID", DataRowVersion.Original, False, ParameterDirection.Input))
         theAdapter.UpdateCommand = updateCommand
 
-        ' Only the Site_ID original value is bound; Group_ID is not part of this delete.
-        deleteCommand.CommandText = "DELETE FROM SiteGroups WHERE Site_ID = @Original_Site_ID"
+        ' Both key columns are matched, so deleting one link leaves the site's other groups in place.
+        deleteCommand.CommandText = "DELETE FROM SiteGroups WHERE Site_ID = @Original_Site_ID AND Group_ID = @Original_Group_ID"
         deleteCommand.Parameters.Add(CreateParameter("@Original_Site_ID", DbDataType.UniqueIdentifier, 16, "Site_ID", DataRowVersion.Original, False, ParameterDirection.Input))
+        deleteCommand.Parameters.Add(CreateParameter("@Original_Group_ID", DbDataType.UniqueIdentifier, 16, "Group_ID", DataRowVersion.Original, False, ParameterDirection.Input))
         theAdapter.DeleteCommand = deleteCommand
 
         Return theAdapter
