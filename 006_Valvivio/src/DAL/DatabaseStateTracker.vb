@@ -17,6 +17,8 @@ Public Class DatabaseStateTracker
 
     Private _stillProcessingLastTick As Boolean = False
 
+    Private ReadOnly _stateLock As New Object()
+
     Public Event DatabaseStateChanged As DatabaseStateChangedEventHandler
 
     Public Property HasEverConnected As Boolean
@@ -42,13 +44,16 @@ Public Class DatabaseStateTracker
 
             ' Only a real change replaces the timer and raises the event. Repeated failures leave
             ' the running poll alone.
+            Dim dbState As DatabaseStateChangedEventArgs = Nothing
+
+            SyncLock Me._stateLock
             If Me._canConnect <> value Then
                 Me._canConnect = value
 
                 Me.DisposeTimer(Me._canConnectTimer)
                 Me._canConnectTimer = Nothing
 
-                Dim dbState As New DatabaseStateChangedEventArgs
+                dbState = New DatabaseStateChangedEventArgs
 
                 If value = False Then
                     dbState.CurrentState = DatabaseStateChangedEventArgs.DatabaseState.Unavailable
@@ -61,7 +66,10 @@ Public Class DatabaseStateTracker
 
                     Me._canConnectTimer.Start()
                 End If
+            End If
+            End SyncLock
 
+            If dbState IsNot Nothing Then
                 Me.OnDatabaseStateChanged(dbState)
             End If
 
@@ -100,10 +108,11 @@ Public Class DatabaseStateTracker
             Try
                 conn.Open()
 
+                Me.HasEverConnected = True
                 Me.CanConnect = True
             Catch ex As Exception
-                ' Unlike CheckConnection, every exception counts as unreachable, nothing is
-                ' logged, and HasEverConnected is not set.
+                ' Unlike CheckConnection, every exception counts as unreachable and nothing is
+                ' logged.
                 Me.CanConnect = False
             End Try
         End Using
