@@ -151,11 +151,13 @@ Namespace DAL
 
             ' Deleted rows must be filtered out before their fields are read, because reading a
             ' column of a deleted row throws DeletedRowInaccessibleException.
-            Dim rows = From dr As DataRow In ds.Tables(tableName) Where dr.RowState <> DataRowState.Deleted AndAlso DirectCast(dr("Device_ID"), Guid) = deviceID
-            If rows.Count > 0 Then
-                'Found
-                Return rows(0)
-            End If
+            SyncLock ds.Tables(tableName)
+                Dim rows = From dr As DataRow In ds.Tables(tableName) Where dr.RowState <> DataRowState.Deleted AndAlso DirectCast(dr("Device_ID"), Guid) = deviceID
+                If rows.Count > 0 Then
+                    'Found
+                    Return rows(0)
+                End If
+            End SyncLock
             'Not Found
             Return Nothing
         End Function
