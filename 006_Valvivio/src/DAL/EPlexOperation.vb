@@ -120,6 +120,7 @@ Friend Class EPlexOperation
 
     End SyncLock
 
+    SyncLock ds.Tables(tableName)
     'remove rows from ds if they don't exist in newTable.
     For Each row As DataRow In ds.Tables(tableName).AsEnumerable.ToArray
       ' Find relies on the primary key set in OperationsFillSchema, which Clone copies to
@@ -134,7 +135,6 @@ Friend Class EPlexOperation
     Next
 
     'merge updated values into ds.
-    SyncLock ds.Tables(tableName)
       ' With preserveChanges False, incoming values overwrite cached ones. Rows are matched on
       ' TransactionDeviceID, and unmatched rows are added.
       ds.Tables(tableName).Merge(newTable, False)
@@ -147,7 +147,7 @@ Friend Class EPlexOperation
 
   ''' <summary>
   ''' Refreshes first but ignores whether the refresh succeeded, so stale rows may be returned. The
-  ''' query is deferred and reads the table when the caller enumerates it.
+  ''' result is a snapshot taken under the table lock.
   ''' </summary>
   Public Shared Function GetOperations() As IEnumerable(Of Valvivio.EPlexOperation)
 
@@ -158,7 +158,9 @@ Friend Class EPlexOperation
     If table.Columns.Count = 0 Then Return Enumerable.Empty(Of Valvivio.EPlexOperation)()
 
     'if it does, return the proper values.
-    Return From row In ds.Tables(tableName).Rows Select New Valvivio.EPlexOperation(row)
+    SyncLock ds.Tables(tableName)
+      Return (From row In ds.Tables(tableName).Rows Select New Valvivio.EPlexOperation(row)).ToArray
+    End SyncLock
 
   End Function
 
