@@ -214,6 +214,7 @@ Namespace DAL
                     End Using
                 End If
             Catch ex As Exception
+                ErrorManagement.LogError(ex.ToString)
 
             End Try
         End Sub
