@@ -206,9 +206,11 @@ Friend Class Holiday
 
             holidayRows = From holidayRow In ds.Tables(tableName)
                           Join siteHolidaysRow In ds.Tables("SiteHolidays")
-                          On holidayRow("ID") Equals siteHolidaysRow("Holiday_ID")
-                          Where Equals(siteHolidaysRow("Site_ID"), site.ID) AndAlso
-                              siteHolidaysRow.RowState <> DataRowState.Deleted
+                          On holidayRow("ID") Equals If(siteHolidaysRow.HasVersion(DataRowVersion.Original),
+                              siteHolidaysRow("Holiday_ID", DataRowVersion.Original),
+                              siteHolidaysRow("Holiday_ID"))
+                          Where siteHolidaysRow.RowState <> DataRowState.Deleted AndAlso
+                              Equals(siteHolidaysRow("Site_ID"), site.ID)
                           Select holidayRow
 
         Else
@@ -617,7 +619,7 @@ Friend Class Holiday
 
                             If reader.Item("RecurrenceMode") = 0 Then
 
-                                If holidayDate <> Now Then
+                                If holidayDate.Date = Now.Date Then
 
                                     todaysDateAffected = True
 
