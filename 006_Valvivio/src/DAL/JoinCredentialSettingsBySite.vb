@@ -233,6 +233,7 @@ Friend Class JoinCredentialSettingsBySite
 
                                 Next
 
+                                SyncLock ds.Tables(tableName)
                                 actualRestoreRow.RejectChanges()
                                 actualRestoreRow.SetAdded()
 
@@ -241,6 +242,7 @@ Friend Class JoinCredentialSettingsBySite
                                     If Not col.ReadOnly Then actualRestoreRow(col.ColumnName) = newActionRow(col.ColumnName)
 
                                 Next
+                                End SyncLock
 
                             End If
 
@@ -249,7 +251,9 @@ Friend Class JoinCredentialSettingsBySite
                             RaiseEvent CredentialSettingDeleted(rowActionList("Credential_ID", DataRowVersion.Original), rowActionList("Site_ID", DataRowVersion.Original), New EventArgs())
 
                             SyncLock ds.Tables(tableName)
-                            ds.Tables(tableName).Rows.Remove(rowActionList)
+                            For Each mainRow As DataRow In ds.Tables(tableName).Select(String.Format("Credential_ID = '{0}' AND Site_ID = '{1}'", credentialID, rowActionList("Site_ID", DataRowVersion.Original)), Nothing, DataViewRowState.Deleted)
+                                ds.Tables(tableName).Rows.Remove(mainRow)
+                            Next
                             End SyncLock
 
                         End If
@@ -283,7 +287,9 @@ Friend Class JoinCredentialSettingsBySite
 
                         If rowOnFile IsNot Nothing Then
 
+                            SyncLock ds.Tables(tableName)
                             rowOnFile.SetAdded()
+                            End SyncLock
 
                         End If
 
@@ -464,7 +470,7 @@ Friend Class JoinCredentialSettingsBySite
 
                     ' These are the credentials cached at this site before the merge.
                     ' CredentialSettingAdded is raised only for fetched rows outside this list.
-                    Dim credentialIDs As New List(Of Guid)(From r As Object In table.Rows Where CType(r("Site_ID"), Guid) = siteID Select DirectCast(r("Credential_ID"), Guid))
+                    Dim credentialIDs As New List(Of Guid)(From r As Object In table.Rows Where CType(r("Site_ID", If(DirectCast(r, DataRow).RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Default)), Guid) = siteID Select DirectCast(r("Credential_ID", If(DirectCast(r, DataRow).RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Default)), Guid))
                     Dim finalTable As List(Of DataRow) = New List(Of DataRow)(From row As DataRow In fillTable Where Not credentialIDs.Contains(row("Credential_ID")) Select row)
 
                     'column count could have been zero before when table was created but still have schema info
