@@ -77,10 +77,12 @@ Friend Class JoinValvivioPrincipalWorkingSites
         Dim deleteStatement As String = "Delete From ValvivioPrincipalWorkingSites Where ValvivioPrincipal_ID = @ValvivioPrincipal_ID AND Session_ID = @Session_ID"
 
         Using Conn As Data.Common.DbConnection = GetNewConnectionNoSQLServerCheck()
+            If Not OpenConnection(Conn) Then Exit Sub
+            Using Tran As Data.Common.DbTransaction = Conn.BeginTransaction()
             Using Comm As Data.Common.DbCommand = GetNewCommand(deleteStatement, Conn)
+                Comm.Transaction = Tran
                 Comm.Parameters.Add(Common.CreateParameterWithValue("@ValvivioPrincipal_ID", Enums.DbDataType.UniqueIdentifier, 16, "ValvivioPrincipal_ID", principalID))
                 Comm.Parameters.Add(Common.CreateParameterWithValue("@Session_ID", Enums.DbDataType.UniqueIdentifier, 16, "Session_ID", sessionID))
-                If Not OpenConnection(Conn) Then Exit Sub
                 Try
                     Comm.ExecuteNonQuery()
                 Catch ex As Exception
@@ -89,7 +91,6 @@ Friend Class JoinValvivioPrincipalWorkingSites
                     Exit Sub
                 End Try
             End Using
-        End Using
         ' A Nothing or empty list only clears the session's working sites.
         If Not siteIDs Is Nothing AndAlso siteIDs.Count > 0 Then
             Dim insertStatement As New Text.StringBuilder
@@ -101,10 +102,10 @@ Friend Class JoinValvivioPrincipalWorkingSites
                 insertStatement.AppendLine(String.Format("INSERT INTO ValvivioPrincipalWorkingSites (ValvivioPrincipal_ID, Site_ID, Session_ID) VALUES (@ValvivioPrincipal_ID, @Site_ID{0}, @Session_ID)", siteIndex))
                 siteIndex += 1
             Next
-            ' The delete above ran on its own connection with no transaction. If this insert
-            ' fails, the session is left with no working sites.
-            Using Conn As Data.Common.DbConnection = GetNewConnectionNoSQLServerCheck()
+            ' The delete above runs in the same transaction. If this insert fails, the
+            ' transaction is rolled back and the session keeps its previous working sites.
                 Using Comm As Data.Common.DbCommand = GetNewCommand(insertStatement.ToString, Conn)
+                    Comm.Transaction = Tran
                     Comm.Parameters.Add(Common.CreateParameterWithValue("@ValvivioPrincipal_ID", Enums.DbDataType.UniqueIdentifier, 16, "ValvivioPrincipal_ID", principalID))
                     Comm.Parameters.Add(Common.CreateParameterWithValue("@Session_ID", Enums.DbDataType.UniqueIdentifier, 16, "Session_ID", sessionID))
                     ' Parameter suffixes must follow the same order as the loop that built the
@@ -112,15 +113,17 @@ Friend Class JoinValvivioPrincipalWorkingSites
                     For index As Integer = 0 To siteIDs.Count - 1
                         Comm.Parameters.Add(Common.CreateParameterWithValue("@Site_ID" & index.ToString, Enums.DbDataType.UniqueIdentifier, 16, "Site_ID", siteIDs(index)))
                     Next
-                    If Not OpenConnection(Conn) Then Exit Sub
                     Try
                         Comm.ExecuteNonQuery()
                     Catch ex As Exception
                         ErrorManagement.LogError(ex.ToString)
+                        Exit Sub
                     End Try
                 End Using
-            End Using
         End If
+            Tran.Commit()
+            End Using
+        End Using
     End Sub
 
     Public Shared Sub InitializeWorkingSitesTable(ByVal principalID As Guid, ByVal sessionID As Guid, ByVal siteIDs As List(Of Guid))
