@@ -164,8 +164,11 @@ Namespace DAL
                     Exit Sub
                 End Try
 
-                adapter.Fill(tempTable)
-                adapter.SelectCommand.Connection.Close()
+                Try
+                    adapter.Fill(tempTable)
+                Finally
+                    adapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             ' clean up working rows that have been deleted in the database
@@ -367,9 +370,10 @@ Namespace DAL
                         Using adapter As DataAdapter = CreatePersonOptionalFieldsDataAdapter()
                             Common.Save(row, DirectCast(adapter, DbDataAdapter), transaction)
                         End Using
-                    Catch ex_retry As SqlClient.SqlException
+                    Catch ex_retry As Exception
                         ' Puts the row back to Added before rethrowing, so it still reads as
                         ' unsaved.
+                        row.AcceptChanges()
                         row.SetAdded()
 
                         Throw ex_retry
@@ -398,8 +402,8 @@ Namespace DAL
 #Region "Find"
 
         Public Shared Function Find(personID As Guid, optionalFieldID As Guid, siteID As Guid) As DataRow
-            ' Key values must be given in the order of the table's primary key columns.
-            Return ds.Tables(tableName).Rows.Find(New Object() {personID, optionalFieldID, siteID})
+            ' Matches on person, field and site; the primary key is the ID column alone.
+            Return ds.Tables(tableName).AsEnumerable().FirstOrDefault(Function(r) r.RowState <> DataRowState.Deleted AndAlso Object.Equals(r("Person_ID"), personID) AndAlso Object.Equals(r("OptionalField_ID"), optionalFieldID) AndAlso Object.Equals(r("Site_ID"), siteID))
         End Function
 
 #End Region
@@ -440,9 +444,9 @@ Namespace DAL
 
         Private Shared Sub OptionalFieldDeleted(ByVal id As Guid, ByVal e As EventArgs)
 
-            ' Matches on the original field ID, so rows whose field was edited locally are still
-            ' removed.
-            Dim rows = ds.Tables(tableName).AsEnumerable().Where(Function(r) CType(r("OptionalField_ID", DataRowVersion.Original), Guid) = id).Select(Function(r) r)
+            ' Matches on the original field ID where one exists, so rows whose field was edited
+            ' locally are still removed.
+            Dim rows = ds.Tables(tableName).AsEnumerable().Where(Function(r) CType(r("OptionalField_ID", LoadedVersion(r)), Guid) = id).Select(Function(r) r)
 
             ' ToList snapshots the matches first, because removing rows while the query enumerates
             ' the table would modify the collection mid-enumeration.
@@ -611,15 +615,14 @@ Namespace DAL
                         ' Not editing, or a Nothing value, deletes the person's value for the
                         ' field.
                         If propertyUpdateSetting.EditValue And propertyUpdateSetting.FieldValue IsNot Nothing Then
-                            ' The existence check matches on person and field only, regardless of
-                            ' site. An existing value for the field is updated in place, and
-                            ' Site_ID is set only on insert.
+                            ' The existence check matches on person, field and site. An existing
+                            ' value for the field at this site is updated in place.
                             command.CommandText = "IF NOT EXISTS (SELECT 1 FROM PersonOptionalFields " & _
-                                                  "               WHERE Person_ID = @Person_ID AND OptionalField_ID = @OptionalField_ID)" & _
+                                                  "               WHERE Person_ID = @Person_ID AND OptionalField_ID = @OptionalField_ID AND Site_ID = @Site_ID)" & _
                                                   "    INSERT INTO PersonOptionalFields (ID, Person_ID, OptionalField_ID, Site_ID, Value)" & _
                                                   "    VALUES (NEWID(), @Person_ID, @OptionalField_ID, @Site_ID, @Value) ELSE" & _
                                                   "    UPDATE PersonOptionalFields SET Value = @Value" & _
-                                                  "    WHERE Person_ID = @Person_ID AND OptionalField_ID = @OptionalField_ID;"
+                                                  "    WHERE Person_ID = @Person_ID AND OptionalField_ID = @OptionalField_ID AND Site_ID = @Site_ID;"
                             command.Parameters.Item("@Value").Value = propertyUpdateSetting.FieldValue
 
                         Else
