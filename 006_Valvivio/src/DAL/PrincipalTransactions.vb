@@ -74,6 +74,7 @@ Namespace DAL
             If DbExtensions.DatabaseState.CanConnect Then
 
                 Dim theTable As DataTable
+                SyncLock PrincipalTables
                 If PrincipalTables.ContainsKey(principal.ID) Then
                     theTable = PrincipalTables(principal.ID)
                 Else
@@ -84,6 +85,7 @@ Namespace DAL
                     AddHandler theTable.RowChanged, AddressOf Row_Changed
                     AddHandler theTable.RowDeleted, AddressOf Row_Changed
                 End If
+                End SyncLock
 
                 ' The schema may have failed to load when the table was created. It is retried on
                 ' every refresh, and nothing is loaded until it succeeds.
@@ -149,7 +151,7 @@ Namespace DAL
                 ' This compares the cached status, including any local edit, with the database
                 ' status. It runs before the local edits are copied into dr and before the merge
                 ' overwrites the cache. The events themselves are raised only after the merge.
-                For Each changedRow In (From row In theTable.AsEnumerable Join DBTableRow In dr.AsEnumerable On row("ID") Equals DBTableRow("ID") Where row("Status") <> DBTableRow("Status") Select row)
+                For Each changedRow In (From row In theTable.AsEnumerable.Where(Function(r) r.RowState <> DataRowState.Deleted) Join DBTableRow In dr.AsEnumerable On row("ID") Equals DBTableRow("ID") Where row("Status") <> DBTableRow("Status") Select row)
                     changedRows.Add(changedRow)
                 Next
 
@@ -161,9 +163,10 @@ Namespace DAL
                                                                ' Therefore, calling AcceptChanges on a DataRow while an edit is in progress removes the proposed value.
                                                                ' The next AcceptChanges will promote the proposed value to the original value.
                                                                If row.RowState = DataRowState.Modified Or row.RowState = DataRowState.Deleted Then
+                                                                   SyncLock dr
                                                                    ' Find needs a primary key on dr, which Clone copied
                                                                    ' from theTable's schema.
-                                                                   Dim rowDB As DataRow = dr.Rows.Find(row.Item("ID"))
+                                                                   Dim rowDB As DataRow = dr.Rows.Find(row.Item("ID", DataRowVersion.Original))
                                                                    If rowDB IsNot Nothing Then
                                                                        ' Local edits are copied onto the fetched row, so
                                                                        ' the merge below, which lets incoming values win,
@@ -182,6 +185,7 @@ Namespace DAL
                                                                            dr.Rows.Remove(rowDB)
                                                                        End If
                                                                    End If
+                                                                   End SyncLock
                                                                End If
                                                            End Sub)
                 End If
@@ -196,13 +200,25 @@ Namespace DAL
         End Sub
 
         Friend Shared Function GetTransactions(ByVal principal As Global.Valvivio.ValvivioPrincipal) As IEnumerable(Of Transaction)
-            If Not PrincipalTables.ContainsKey(principal.ID) Then
+            Dim hasTable As Boolean
+            SyncLock PrincipalTables
+                hasTable = PrincipalTables.ContainsKey(principal.ID)
+            End SyncLock
+            If Not hasTable Then
                 Populate(principal, False)
                 ' The timer is created stopped. Automatic refresh begins only after ResumeRefresh.
-                PrincipalTimers.Add(principal, New PrincipalTimer(principal))
+                If Not PrincipalTimers.ContainsKey(principal) Then
+                    PrincipalTimers.Add(principal, New PrincipalTimer(principal))
+                End If
             End If
+            Dim table As DataTable = Nothing
+            SyncLock PrincipalTables
+                If Not PrincipalTables.TryGetValue(principal.ID, table) Then
+                    Return Enumerable.Empty(Of Transaction)()
+                End If
+            End SyncLock
             ' This query is deferred, so each enumeration reads the table as it is at that moment.
-            Return From row As DataRow In PrincipalTables(principal.ID) _
+            Return From row As DataRow In table _
                    Where row.RowState <> DataRowState.Deleted _
                    Select New Transaction(row)
         End Function
@@ -244,17 +260,25 @@ Namespace DAL
             End Sub
 
             Private stillRefreshing As Boolean = False
+            Private ReadOnly refreshLock As New Object
             Private Sub AutoRefresh(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
                 ' Ticks are skipped while a refresh is still running, so slow database calls do
                 ' not pile up.
-                If stillRefreshing Then
-                    Return
-                End If
-                stillRefreshing = True
-                PrincipalTransactions.Populate(Principal, True)
-                ' This is raised even when Populate left early without reloading anything.
-                RaiseEvent RefreshedEvent()
-                stillRefreshing = False
+                SyncLock refreshLock
+                    If stillRefreshing Then
+                        Return
+                    End If
+                    stillRefreshing = True
+                End SyncLock
+                Try
+                    PrincipalTransactions.Populate(Principal, True)
+                    ' This is raised even when Populate left early without reloading anything.
+                    RaiseEvent RefreshedEvent()
+                Finally
+                    SyncLock refreshLock
+                        stillRefreshing = False
+                    End SyncLock
+                End Try
             End Sub
 
             Public Sub PauseRefresh()
