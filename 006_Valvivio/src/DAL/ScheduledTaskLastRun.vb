@@ -33,7 +33,7 @@ Friend Class ScheduledTaskLastRun
                         If Object.Equals(dr("ScheduledTask_ID"), DatabaseMaintenance.ManualBackupID) Then
                             Return String.Format("{0}: {1} ({2})", Utils.GetResource("LastBackup"), Utils.ConvertDateFromUTCDate(CDate(lastRun)), Utils.GetResource("ManualDatabaseBackup"))
                         End If
-                        Return String.Format("{0}: {1}", Utils.GetResource("LastBackup"), lastRun)
+                        Return String.Format("{0}: {1}", Utils.GetResource("LastBackup"), Utils.ConvertDateFromUTCDate(CDate(lastRun)))
                     End While
                 End Using
             End Using
