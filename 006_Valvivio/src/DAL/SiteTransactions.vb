@@ -59,14 +59,26 @@ Friend Class SiteTransactions
         ''' A tick that fires while a refresh is still running is skipped rather than queued.
         ''' </summary>
         Private stillRefreshing As Boolean = False
+        Private ReadOnly refreshLock As New Object
         Private Sub AutoRefresh(ByVal sender As Object, ByVal e As Timers.ElapsedEventArgs)
-            If Not stillRefreshing Then
-                stillRefreshing = True
-                ' KeepChanges is True here so operator edits survive each refresh. The events that
-                ' follow are raised on the timer's thread-pool thread.
-                SiteTransPopulate(SiteID, True)
-                RaiseEvent RefreshedEvent()
-                stillRefreshing = False
+            Dim startRefresh As Boolean = False
+            SyncLock refreshLock
+                If Not stillRefreshing Then
+                    stillRefreshing = True
+                    startRefresh = True
+                End If
+            End SyncLock
+            If startRefresh Then
+                Try
+                    ' KeepChanges is True here so operator edits survive each refresh. The events that
+                    ' follow are raised on the timer's thread-pool thread.
+                    SiteTransPopulate(SiteID, True)
+                    RaiseEvent RefreshedEvent()
+                Finally
+                    SyncLock refreshLock
+                        stillRefreshing = False
+                    End SyncLock
+                End Try
             End If
         End Sub
 
@@ -150,6 +162,7 @@ Friend Class SiteTransactions
         If Not DatabaseState.CanConnect Then Exit Sub
 
         Dim siteTable As DataTable
+        SyncLock SiteTables
         If SiteTables.ContainsKey(SiteID) Then
             siteTable = SiteTables(SiteID)
         Else
@@ -159,6 +172,7 @@ Friend Class SiteTransactions
             AddHandler siteTable.RowChanged, AddressOf Row_Changed
             AddHandler siteTable.RowDeleted, AddressOf Row_Changed
         End If
+        End SyncLock
 
         ' If data columns are missing (i.e. a previously failed query) try to fill the schema
         If siteTable.Columns.Count = 0 AndAlso Not FillSchema(siteTable, "Alarm") Then Exit Sub
@@ -216,7 +230,7 @@ Friend Class SiteTransactions
         Dim changedStatusRows As List(Of DataRow) = New List(Of DataRow)
         ' Status differences are gathered before the merge, while cached rows still hold their old
         ' values. After the merge they would match the server and no change would be seen.
-        For Each changedRow As DataRow In (From row In siteTable.AsEnumerable()
+        For Each changedRow As DataRow In (From row In siteTable.AsEnumerable().Where(Function(r) r.RowState <> DataRowState.Deleted)
                                     Join DBTableRow In dbTable.AsEnumerable()
                                     On row("ID") Equals DBTableRow("ID")
                                     Where row("Status") <> DBTableRow("Status")
@@ -230,6 +244,7 @@ Friend Class SiteTransactions
         If KeepChanges And changes IsNot Nothing Then
             Parallel.ForEach(changes.AsEnumerable,
                              Sub(row As DataRow)
+                                 SyncLock dbTable
                                  If row.RowState = DataRowState.Modified Or row.RowState = DataRowState.Deleted Then
                                      ' Find needs the primary key that Clone copied from the
                                      ' cached table's schema.
@@ -248,6 +263,7 @@ Friend Class SiteTransactions
                                          End If
                                      End If
                                  End If
+                                 End SyncLock
                              End Sub)
         End If
 
@@ -307,9 +323,11 @@ Friend Class SiteTransactions
                         Catch ex As Exception
                             ErrorManagement.LogError(ex.ToString)
                         End Try
-                        transList = (From row In ds.Tables(0).Rows
-                                     Where CBool(row.Item("Site_ID") = siteID)
-                                     Select New Transaction(row)).ToList()
+                        If ds.Tables.Count > 0 Then
+                            transList = (From row In ds.Tables(0).Rows
+                                         Where CBool(row.Item("Site_ID") = siteID)
+                                         Select New Transaction(row)).ToList()
+                        End If
                     End If
                 End Using
             End Using
@@ -347,7 +365,7 @@ Friend Class SiteTransactions
                         Catch ex As Exception
                             ErrorManagement.LogError(ex.ToString)
                         End Try
-                        If ds.Tables(0).Rows.Count > 0 Then
+                        If ds.Tables.Count > 0 AndAlso ds.Tables(0).Rows.Count > 0 Then
                             ' The stored value is converted back from UTC before it is returned.
                             ' Date.MinValue is returned when there are no rows or no connection.
                             Rtn = Utils.ConvertDateFromUTCDate(CDate(ds.Tables(0).Rows(0).Item("DateTime")))
@@ -365,6 +383,7 @@ Friend Class SiteTransactions
     ''' started here.
     ''' </summary>
     Public Shared Function GetSiteTransactions(ByVal site As Global.Valvivio.Site) As IEnumerable(Of Transaction)
+        SyncLock SiteTables
         If Not SiteTables.ContainsKey(site.ID) Then SiteTransPopulate(site.ID)
         If Not SiteTimers.ContainsKey(site.ID) Then SiteTimers.Add(site.ID, New SiteTimer(site.ID))
         ' The table has no columns when the first fill never got its schema, so an empty sequence
@@ -377,6 +396,7 @@ Friend Class SiteTransactions
         Else
             Return Enumerable.Empty(Of Transaction)
         End If
+        End SyncLock
     End Function
 
     ''' <summary>
@@ -405,7 +425,7 @@ Friend Class SiteTransactions
                         Catch ex As Exception
                             ErrorManagement.LogError(ex.ToString)
                         End Try
-                        If ds.Tables(0).Rows.Count > 0 Then
+                        If ds.Tables.Count > 0 AndAlso ds.Tables(0).Rows.Count > 0 Then
                             trans = New Transaction(ds.Tables(0).Rows(0))
                         End If
                     End If
