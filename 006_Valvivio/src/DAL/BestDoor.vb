@@ -815,7 +815,7 @@ Namespace DAL
                 ' the server result lacks is dropped here, whatever its RowState.
                 If ds.Rows.Find(row("ID")) Is Nothing Then
                     ' The event is raised before the row is removed from the table.
-                    RaiseEvent RowDeletedEvent(row("ID", DataRowVersion.Original), doorGroupID, New EventArgs)
+                    RaiseEvent RowDeletedEvent(row("ID", Common.LoadedVersion(row)), doorGroupID, New EventArgs)
                     ' Rows.Remove detaches the row outright instead of marking it Deleted, so a
                     ' later save sends no delete for it.
                     SyncLock Common.ds.Tables(tableName)
@@ -895,7 +895,7 @@ Namespace DAL
                 ' Rows listed in modifiedIDs that arrived flagged as deleted have the flag
                 ' cleared, so the user's open edits survive the two-way sync.
                 For Each row As DataRow In From r As DataRow In Common.ds.Tables(tableName).Rows
-                                           Where r("Deleted") = True And modifiedIDs.Contains(r("ID"))
+                                           Where r.RowState <> DataRowState.Deleted AndAlso (r("Deleted") = True And modifiedIDs.Contains(r("ID")))
 
                     ' Set Deleted to false
                     row("Deleted") = False
@@ -918,7 +918,7 @@ Namespace DAL
             ' The query is deferred, so BestDoor objects are rebuilt on each enumeration. Rows
             ' added locally but not yet saved are included.
             Return From row As DataRow In Common.ds.Tables(tableName).Rows
-                   Where CType(row("BestDoorGroup_ID"), Guid) = doorGroup.ID
+                   Where row.RowState <> DataRowState.Deleted AndAlso CType(row("BestDoorGroup_ID"), Guid) = doorGroup.ID
                    Select door = New Valvivio.BestDoor(row, doorGroup)
                    Order By door.Number
         End Function
@@ -1047,23 +1047,25 @@ Namespace DAL
             ' contents.
             Dim lockOverCap As Boolean = False
 
-            Using comm As DbCommand = Common.GetNewCommand("CheckPushingBestDoorOverCap", Common.GetNewConnection())
-                comm.CommandType = CommandType.StoredProcedure
-                comm.Parameters.Add(Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, site.ID))
-                comm.Parameters.Add(Common.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, credentialID))
-                comm.Parameters.Add(Common.CreateParameterWithValue("@Group_ID", DbDataType.UniqueIdentifier, 16, groupID))
-                ' The 5000-credential limit is also passed in PushingBestDoorOverCapGroups, so
-                ' change both together.
-                comm.Parameters.Add(Common.CreateParameterWithValue("@MaxNumOfCreds", DbDataType.Int, 4, 5000))
+            Using conn As DbConnection = Common.GetNewConnection()
+                Using comm As DbCommand = Common.GetNewCommand("CheckPushingBestDoorOverCap", conn)
+                    comm.CommandType = CommandType.StoredProcedure
+                    comm.Parameters.Add(Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, site.ID))
+                    comm.Parameters.Add(Common.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, credentialID))
+                    comm.Parameters.Add(Common.CreateParameterWithValue("@Group_ID", DbDataType.UniqueIdentifier, 16, groupID))
+                    ' The 5000-credential limit is also passed in PushingBestDoorOverCapGroups, so
+                    ' change both together.
+                    comm.Parameters.Add(Common.CreateParameterWithValue("@MaxNumOfCreds", DbDataType.Int, 4, 5000))
 
-                comm.Connection.Open()
-                Using reader As DbDataReader = comm.ExecuteReader()
-                    'reader will only have rows if the lock will go over capacity
-                    If reader.HasRows Then
-                        lockOverCap = True
-                    End If
+                    comm.Connection.Open()
+                    Using reader As DbDataReader = comm.ExecuteReader()
+                        'reader will only have rows if the lock will go over capacity
+                        If reader.HasRows Then
+                            lockOverCap = True
+                        End If
+                    End Using
+                    comm.Connection.Close()
                 End Using
-                comm.Connection.Close()
             End Using
 
             Return lockOverCap
@@ -1121,18 +1123,20 @@ Namespace DAL
 
                 comm.Connection = GetNewConnection()
 
-                comm.Connection.Open()
-                Using reader As DbDataReader = comm.ExecuteReader()
-                    'reader will only have rows if certain groups will go over capacity
-                    If reader.HasRows Then
-                        While reader.Read
-                            ' Each entry reads like "(Floor 2) Room 201: 5003", giving the group,
-                            ' the lock and the credential count.
-                            groupsOverCap.Add(String.Format("({0}) {1}: {2}", reader("DoorGroupName"), reader("LockName"), reader("CredentialsInLock")))
-                        End While
-                    End If
+                Using conn As DbConnection = comm.Connection
+                    comm.Connection.Open()
+                    Using reader As DbDataReader = comm.ExecuteReader()
+                        'reader will only have rows if certain groups will go over capacity
+                        If reader.HasRows Then
+                            While reader.Read
+                                ' Each entry reads like "(Floor 2) Room 201: 5003", giving the group,
+                                ' the lock and the credential count.
+                                groupsOverCap.Add(String.Format("({0}) {1}: {2}", reader("DoorGroupName"), reader("LockName"), reader("CredentialsInLock")))
+                            End While
+                        End If
+                    End Using
+                    comm.Connection.Close()
                 End Using
-                comm.Connection.Close()
             End Using
 
 
@@ -1156,20 +1160,22 @@ Namespace DAL
 
             ' An exception from the procedure propagates. The default of 1 covers only an empty
             ' result.
-            Using comm As DbCommand = GetNewCommand("GetNextBESTCardStart", GetNewConnection())
-                comm.CommandType = CommandType.StoredProcedure
-                comm.Parameters.Add(Common.CreateParameterWithValue("@SiteID", DbDataType.UniqueIdentifier, 16, siteID))
+            Using conn As DbConnection = GetNewConnection()
+                Using comm As DbCommand = GetNewCommand("GetNextBESTCardStart", conn)
+                    comm.CommandType = CommandType.StoredProcedure
+                    comm.Parameters.Add(Common.CreateParameterWithValue("@SiteID", DbDataType.UniqueIdentifier, 16, siteID))
 
-                comm.Connection.Open()
-                Using reader As DbDataReader = comm.ExecuteReader()
-                    If reader.HasRows Then
-                        While reader.Read
-                            ' If several rows come back, the last one wins.
-                            nextBestCard = CInt(reader("NextCardRangeStart"))
-                        End While
-                    End If
+                    comm.Connection.Open()
+                    Using reader As DbDataReader = comm.ExecuteReader()
+                        If reader.HasRows Then
+                            While reader.Read
+                                ' If several rows come back, the last one wins.
+                                nextBestCard = CInt(reader("NextCardRangeStart"))
+                            End While
+                        End If
+                    End Using
+                    comm.Connection.Close()
                 End Using
-                comm.Connection.Close()
             End Using
 
             Return nextBestCard
@@ -1376,9 +1382,10 @@ Namespace DAL
                     comm.Parameters.Add(Common.CreateParameter("@bestCardNumber",
                                                               DbDataType.Int,
                                                               4))
-                    ' The card number is sent both as text and as an integer. Non-numeric text
-                    ' throws before the query runs, and CInt rounds decimal text.
-                    comm.Parameters("@bestCardNumber").Value = If(String.IsNullOrEmpty(dsc.CardNumber), DBNull.Value, CInt(dsc.CardNumber))
+                    ' The card number is sent both as text and as an integer. Text that is not a
+                    ' whole integer is sent as DBNull for the integer, leaving the text match.
+                    Dim bestCardNumber As Integer
+                    comm.Parameters("@bestCardNumber").Value = If(Not String.IsNullOrEmpty(dsc.CardNumber) AndAlso Integer.TryParse(dsc.CardNumber, bestCardNumber), CObj(bestCardNumber), DBNull.Value)
 
 
                     comm.Parameters.Add(Common.CreateParameter("@personName",
