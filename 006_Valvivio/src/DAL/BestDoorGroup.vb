@@ -207,7 +207,7 @@ Friend Class BestDoorGroup
                 ' These are the rows fetched above that the server marks Deleted. Clearing the
                 ' flag makes them Modified, so the local edit survives the next save.
                 If keepChanges AndAlso modifiedIDs IsNot Nothing AndAlso modifiedIDs.Count > 0 Then
-                    For Each modifiedRow As DataRow In (From row As DataRow In ds.Tables(tableName).Rows Where row("Deleted") = True And modifiedIDs.Contains(row("ID")))
+                    For Each modifiedRow As DataRow In (From row As DataRow In ds.Tables(tableName).Rows Where row.RowState <> DataRowState.Deleted AndAlso (row("Deleted") = True And modifiedIDs.Contains(row("ID"))))
                         modifiedRow.Item("Deleted") = False
                     Next
                 End If
@@ -302,7 +302,7 @@ Friend Class BestDoorGroup
 		' Retrieve latest changes for the site
 		Populate(site.ID)
 		Return From row As DataRow In ds.Tables(tableName).Rows
-			   Where CType(row("Site_ID"), Guid) = site.ID
+			   Where row.RowState <> DataRowState.Deleted AndAlso CType(row("Site_ID"), Guid) = site.ID
 			   Select New Valvivio.BestDoorGroup(row, site)
 	End Function
 #End Region
