@@ -279,12 +279,14 @@ Friend Class BestDoorGroupScheduleMode
 
                     ElseIf changedRow.RowState = DataRowState.Deleted Then
 
-                        RaiseEvent BestDoorGroupScheduleModeChanged(New DataRowChangeEventArgs(changedRow, DataRowAction.Delete), keepChanges)
+                        Dim liveRow As DataRow = rowsToDelete.First(Function(x) x.RowState = DataRowState.Deleted AndAlso
+                            Equals(x("TimeZone_ID", DataRowVersion.Original), changedRow("TimeZone_ID", DataRowVersion.Original)))
+                        RaiseEvent BestDoorGroupScheduleModeChanged(New DataRowChangeEventArgs(liveRow, DataRowAction.Delete), keepChanges)
                         SyncLock ds.Tables(tableName)
-                        ds.Tables(tableName).Rows.Remove(changedRow)
+                        ds.Tables(tableName).Rows.Remove(liveRow)
                         End SyncLock
                     End If
-                Else
+                ElseIf changedRow.RowState <> DataRowState.Deleted Then
                     ' its a modified record, reapply dirty changes
                     For Each changedColumn As DataColumn In ds.Tables(tableName).Columns
                         ' The user's values are written over the freshly read ones so that the
@@ -315,7 +317,7 @@ Friend Class BestDoorGroupScheduleMode
                 ' An unchanged row whose time zone the user marked as edited becomes Added, so
                 ' saving inserts it again. Any other such row is dropped and a Delete event is
                 ' raised.
-                If keepChanges = True AndAlso modifiedIDs.Contains(CType(d("TimeZone_ID", version), Guid)) AndAlso d.RowState = DataRowState.Unchanged Then
+                If keepChanges = True AndAlso modifiedIDs IsNot Nothing AndAlso modifiedIDs.Contains(CType(d("TimeZone_ID", version), Guid)) AndAlso d.RowState = DataRowState.Unchanged Then
                     Dim userChangesRow As DataRow = ds.Tables(tableName).Rows.Find(
                                                         New Object() {d("BestDoorGroup_ID", version), d("TimeZone_ID", version)})
                     If userChangesRow IsNot Nothing Then userChangesRow.SetAdded()
@@ -327,7 +329,7 @@ Friend Class BestDoorGroupScheduleMode
                 End If
             ElseIf tempRow IsNot Nothing Then
                 ' Reapply user modifications
-                If keepChanges = True AndAlso modifiedIDs.Contains(CType(d("TimeZone_ID", version), Guid)) Then
+                If keepChanges = True AndAlso modifiedIDs IsNot Nothing AndAlso modifiedIDs.Contains(CType(d("TimeZone_ID", version), Guid)) Then
                     For Each userChangedColumn As DataColumn In ds.Tables(tableName).Columns
                         If Not userChangedColumn.ReadOnly _
             AndAlso ColumnWasChanged(d, userChangedColumn) Then
@@ -381,7 +383,7 @@ Friend Class BestDoorGroupScheduleMode
         If table.Columns.Count = 0 Then Return Enumerable.Empty(Of Valvivio.BestDoorGroupScheduleMode)()
 
         Dim command = From row As DataRow In ds.Tables(tableName).AsEnumerable()
-                      Where Equals(row("BestDoorGroup_ID"), dg.ID)
+                      Where row.RowState <> DataRowState.Deleted AndAlso Equals(row("BestDoorGroup_ID"), dg.ID)
                       Select New Valvivio.BestDoorGroupScheduleMode(row, dg)
 
         Return command.OrderBy(Function(x) x.TimeZone.Name)
