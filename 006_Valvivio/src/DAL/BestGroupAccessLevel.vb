@@ -152,13 +152,13 @@ Class BestGroupAccessLevel
             ' This query is deferred, so it runs again at each use. The GetMaxRowVersion call
             ' below therefore sees the table after the rows dropped above are gone, and their
             ' versions do not count.
-            Dim filteredRows = From row As DataRow In ds.Tables(tableName) Where Equals(row.Item("Site_ID"), theSite.ID)
+            Dim filteredRows = From row As DataRow In ds.Tables(tableName) Where Equals(row.Item("Site_ID", Common.LoadedVersion(row)), theSite.ID)
             Dim deletedRows As New List(Of DataRow)
 
             ' The loop body only reads the tables. The shared list is written under a lock because
             ' List is not thread-safe.
             Parallel.ForEach(Of DataRow)(filteredRows, Sub(row)
-                                                           If BestDoorsTable.Rows.Find(row.Item("BestDoor_ID")) Is Nothing Then
+                                                           If BestDoorsTable.Rows.Find(row.Item("BestDoor_ID", Common.LoadedVersion(row))) Is Nothing Then
                                                                SyncLock deletedRows
                                                                    deletedRows.Add(row)
                                                                End SyncLock
@@ -201,9 +201,10 @@ Class BestGroupAccessLevel
             Dim changedRows As DataTable = ds.Tables(tableName).GetChanges()
             ' Fixes a subtle problem with deleted actions where the Modified rows need to be "reset" so deleted rows can be added.
             If preserveChanges And Not changedRows Is Nothing Then
-                Parallel.ForEach(Of DataRow)(changedRows.AsEnumerable(), Sub(row)
+                For Each row As DataRow In changedRows.Rows
                                                                              If row.RowState = DataRowState.Modified Or row.RowState = DataRowState.Deleted Then
-                                                                                 Dim rowFound = rowsTemp.Rows.Find(New Object() {row.Item("BestDoor_ID"), row.Item("Group_ID")})
+                                                                                 Dim keyVersion = If(row.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)
+                                                                                 Dim rowFound = rowsTemp.Rows.Find(New Object() {row.Item("BestDoor_ID", keyVersion), row.Item("Group_ID", keyVersion)})
 
                                                                                  If Not rowFound Is Nothing Then
 
@@ -224,7 +225,7 @@ Class BestGroupAccessLevel
                                                                                  End If
 
                                                                              End If
-                                                                         End Sub)
+                Next
             End If
 
             ' Add new rows to the table.
@@ -247,7 +248,7 @@ Class BestGroupAccessLevel
         ' When the schema never loaded, an empty sequence is returned. Otherwise the query is
         ' deferred: each enumeration rescans the table and builds new wrapper objects.
         Return If(table.Columns.Count = 0, Enumerable.Empty(Of Valvivio.BestGroupAccessLevel)(),
-                            From row As DataRow In table.Rows Where Equals(row.Item("Site_ID"), theSite.ID) Select New Valvivio.BestGroupAccessLevel(row, theSite))
+                            From row As DataRow In table.Rows Where row.RowState <> DataRowState.Deleted AndAlso Equals(row.Item("Site_ID"), theSite.ID) Select New Valvivio.BestGroupAccessLevel(row, theSite))
 
     End Function
 
@@ -313,13 +314,13 @@ Class BestGroupAccessLevel
     Public Shared Sub Save(ByVal siteID As Guid, ByVal transaction As DbTransaction)
 
         Dim theSiteID As Guid = siteID
-        Save((From row As DataRow In ds.Tables(tableName) Where Equals(row.Item("Site_ID"), theSiteID) And row.RowState <> DataRowState.Unchanged).ToArray(), transaction)
+        Save((From row As DataRow In ds.Tables(tableName) Where row.RowState <> DataRowState.Unchanged AndAlso Equals(row.Item("Site_ID", If(row.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)), theSiteID)).ToArray(), transaction)
 
     End Sub
 
     Public Shared Sub ResetModifiedRowsThatWereDeleted(ByVal BestDoors As BestDoorList)
-        Dim results = From row In ds.Tables(tableName) Join BestDoor In BestDoors On row("BestDoor_ID") Equals BestDoor.ID Select row
-        Parallel.ForEach(results, Sub(row)
+        Dim results = From row In ds.Tables(tableName) Join BestDoor In BestDoors On row("BestDoor_ID", Common.LoadedVersion(row)) Equals BestDoor.ID Select row
+        For Each row As DataRow In results
                                       Select Case row.RowState
                                           Case DataRowState.Unchanged
                                               ' SetAdded is accepted only on Unchanged rows, so
@@ -331,14 +332,14 @@ Class BestGroupAccessLevel
                                               row.AcceptChanges()
                                               row.SetAdded()
                                       End Select
-                                  End Sub)
+        Next
     End Sub
 #End Region
 
 #Region " Shared AcceptChanges "
     Public Shared Sub AcceptChanges(ByVal BestDoors As BestDoorList)
         Common.AcceptChanges(
-                        (From dataRow In ds.Tables(tableName) Join BestDoor In BestDoors On dataRow("BestDoor_ID") Equals BestDoor.ID Select dataRow).ToArray())
+                        (From dataRow In ds.Tables(tableName) Join BestDoor In BestDoors On dataRow("BestDoor_ID", Common.LoadedVersion(dataRow)) Equals BestDoor.ID Select dataRow).ToArray())
 
     End Sub
 
@@ -348,7 +349,7 @@ Class BestGroupAccessLevel
 
     Public Shared Sub AcceptChanges(ByVal siteID As Guid)
         Dim theSiteID As Guid = siteID
-        Common.AcceptChanges((From r In ds.Tables(tableName) Where Equals(r.Item("Site_ID"), theSiteID)).ToArray())
+        Common.AcceptChanges((From r In ds.Tables(tableName) Where Equals(r.Item("Site_ID", Common.LoadedVersion(r)), theSiteID)).ToArray())
     End Sub
 
 #End Region
@@ -438,6 +439,7 @@ Class BestGroupAccessLevel
                 command.CommandText = "PushingBestDoorOverCapGroupAccess"
                 command.CommandType = CommandType.StoredProcedure
                 command.Connection = GetNewConnection()
+                Try
                 command.Connection.Open()
                 Using reader As DbDataReader = command.ExecuteReader()
                     If reader.HasRows Then
@@ -448,7 +450,10 @@ Class BestGroupAccessLevel
                         Loop
                     End If
                 End Using
-                command.Connection.Close()
+                Finally
+                    command.Connection.Close()
+                    command.Connection.Dispose()
+                End Try
             End Using
         End If
         Return counts
@@ -492,11 +497,15 @@ Class BestGroupAccessLevel
                 command.CommandText = "CheckPushingBestDoorOverCapGroupAccess"
                 command.CommandType = CommandType.StoredProcedure
                 command.Connection = GetNewConnection()
+                Try
                 command.Connection.Open()
                 Using adapter As DbDataAdapter = GetNewDataAdapter(command)
                     adapter.Fill(dt)
                 End Using
-                command.Connection.Close()
+                Finally
+                    command.Connection.Close()
+                    command.Connection.Dispose()
+                End Try
             End Using
         End If
         Return dt
