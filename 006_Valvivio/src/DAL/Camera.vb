@@ -33,7 +33,7 @@ Friend Class Camera
         InsertCmd.Parameters.Add(CreateParameter("@VideoDevice_ID", DbDataType.UniqueIdentifier, 16, "VideoDevice_ID", DataRowVersion.Current, False, ParameterDirection.Input))
         insertCmd.Parameters.Add(CreateParameter("@Number", DbDataType.Int, 4, "Number", DataRowVersion.Current, False, ParameterDirection.Input))
         insertCmd.Parameters.Add(CreateParameter("@Name", DbDataType.NVarChar, 50, "Name", DataRowVersion.Current, False, ParameterDirection.Input))
-        insertCmd.Parameters.Add(CreateParameter("@Location", DbDataType.NVarChar, 50, "Name", DataRowVersion.Current, False, ParameterDirection.Input))
+        insertCmd.Parameters.Add(CreateParameter("@Location", DbDataType.NVarChar, 50, "Location", DataRowVersion.Current, False, ParameterDirection.Input))
         insertCmd.Parameters.Add(CreateParameter("@Type", DbDataType.Int, 4, "Type", DataRowVersion.Current, False, ParameterDirection.Input))
         insertCmd.Parameters.Add(CreateParameter("@SecurityLevel", DbDataType.Int, 4, "SecurityLevel", DataRowVersion.Current, False, ParameterDirection.Input))
         insertCmd.Parameters.Add(CreateParameter("@LastUpdate", DbDataType.DateTime, 8, "LastUpdate", DataRowVersion.Current, False, ParameterDirection.Input))
@@ -45,7 +45,7 @@ Friend Class Camera
         updateCmd.Parameters.Add(CreateParameter("@VideoDevice_ID", DbDataType.UniqueIdentifier, 16, "VideoDevice_ID", DataRowVersion.Current, False, ParameterDirection.Input))
         updateCMD.Parameters.Add(CreateParameter("@Number", DbDataType.Int, 4, "Number", DataRowVersion.Current, False, ParameterDirection.Input))
         updateCMD.Parameters.Add(CreateParameter("@Name", DbDataType.NVarChar, 50, "Name", DataRowVersion.Current, False, ParameterDirection.Input))
-        updateCMD.Parameters.Add(CreateParameter("@Location", DbDataType.NVarChar, 50, "Name", DataRowVersion.Current, False, ParameterDirection.Input))
+        updateCMD.Parameters.Add(CreateParameter("@Location", DbDataType.NVarChar, 50, "Location", DataRowVersion.Current, False, ParameterDirection.Input))
         updateCMD.Parameters.Add(CreateParameter("@Type", DbDataType.Int, 4, "Type", DataRowVersion.Current, False, ParameterDirection.Input))
         updateCMD.Parameters.Add(CreateParameter("@SecurityLevel", DbDataType.Int, 4, "SecurityLevel", DataRowVersion.Current, False, ParameterDirection.Input))
         updateCMD.Parameters.Add(CreateParameter("@LastUpdate", DbDataType.DateTime, 8, "LastUpdate", DataRowVersion.Current, False, ParameterDirection.Input))
@@ -103,7 +103,7 @@ Friend Class Camera
             End SyncLock
             ' This query is deferred and is re-evaluated on every use, so after rows are removed
             ' below, later uses see only the remaining rows.
-            Dim cameras As IEnumerable(Of DataRow) = (From row In ds.Tables(tableName) Where Equals(row("VideoDevice_ID"), videoDeviceId))
+            Dim cameras As IEnumerable(Of DataRow) = (From row In ds.Tables(tableName) Where row.RowState <> DataRowState.Deleted AndAlso Equals(row("VideoDevice_ID"), videoDeviceId))
             If keepChanges AndAlso modifiedIDs IsNot Nothing AndAlso modifiedIDs.Count > 0 Then
                 For Each row As DataRow In (From row1 In cameras Where modifiedIDs.Contains(CType(row1("ID"), Guid))).ToArray
                     ' The row is copied before it is raised because the loop below removes the
@@ -182,7 +182,7 @@ Friend Class Camera
         If table.Columns.Count = 0 Then Return Enumerable.Empty(Of Valvivio.Camera)()
         ' The result is deferred, so it reflects the cache at the time it is enumerated, not at
         ' the time of this call.
-        Return (From row In ds.Tables(tableName) Where CType(row("VideoDevice_ID"), Guid) = videodevice.ID Select New Valvivio.Camera(row, videoDevice))
+        Return (From row In ds.Tables(tableName) Where row.RowState <> DataRowState.Deleted AndAlso CType(row("VideoDevice_ID"), Guid) = videodevice.ID Select New Valvivio.Camera(row, videoDevice))
     End Function
 
 #End Region
