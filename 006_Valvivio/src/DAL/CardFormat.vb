@@ -188,7 +188,7 @@ Friend Class CardFormat
 
             'If the row doesn't exist in the server table it has been deleted since it was
             'last queried so delete it from our cached data.
-            If (serverTable.Rows.Find(Row("ID")) Is Nothing) And (Row.RowState <> DataRowState.Added) Then
+            If Row.RowState <> DataRowState.Deleted AndAlso ((serverTable.Rows.Find(Row("ID")) Is Nothing) And (Row.RowState <> DataRowState.Added)) Then
                 ' The event is raised before the removal, so handlers still find the row in the
                 ' cache.
                 RaiseEvent CardFormatRemoved(Row("ID"), New EventArgs())
@@ -251,6 +251,7 @@ Friend Class CardFormat
 
         ' The rows are read through Common.ds by table name rather than through the field table.
         Dim Result = From row As DataRow In Common.ds.Tables(tableName)
+                        Where row.RowState <> DataRowState.Deleted
                         Select New Valvivio.CardFormat(row)
 
         For Each format As Valvivio.CardFormat In Result
