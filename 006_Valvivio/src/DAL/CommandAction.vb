@@ -117,9 +117,10 @@ Namespace DAL
 
 				' join tables together
 				joinedRows = From row In ds.Tables(tableName) _
+					Where row.RowState <> DataRowState.Deleted _
 					Join tsRow In ds.Tables("TransactionSettingsCommandActions") _
-					On row("ID") Equals tsRow("CommandAction_ID") _
-					Where Equals(tsRow("TransactionSettings_ID"), transactionSettingsID) _
+					On row("ID") Equals tsRow("CommandAction_ID", Common.LoadedVersion(tsRow)) _
+					Where Equals(tsRow("TransactionSettings_ID", Common.LoadedVersion(tsRow)), transactionSettingsID) _
 					Select row
 
 				' if modifiedIds is set, then delete any rows in dataset matching modifiedIDs that don't exist in server table
@@ -262,8 +263,8 @@ Namespace DAL
 
 			Dim j = From row In ds.Tables("CommandAction") _
 				Join tsRow In ds.Tables("TransactionSettingsCommandActions") _
-					On row("ID") Equals tsRow("CommandAction_ID") _
-				Where CType(tsRow("TransactionSettings_ID"), Guid) = transactionsettingsID
+					On row("ID", Common.LoadedVersion(row)) Equals tsRow("CommandAction_ID", Common.LoadedVersion(tsRow)) _
+				Where CType(tsRow("TransactionSettings_ID", Common.LoadedVersion(tsRow)), Guid) = transactionsettingsID
 
 			Return Common.GetMaxRowVersion(From j1 In j Select j1.row)
 
@@ -279,7 +280,7 @@ Namespace DAL
 
 			Dim rowsToDelete() As DataRow = (From row As DataRow _
 				In ds.Tables(tableName) _
-				Where Equals(row!ID, commandActionID) _
+				Where row.RowState <> DataRowState.Deleted AndAlso Equals(row!ID, commandActionID) _
 				Select row).ToArray
 
 			For Each row As DataRow In rowsToDelete
