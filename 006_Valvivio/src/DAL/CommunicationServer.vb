@@ -137,7 +137,7 @@ Friend Class CommunicationServer
         'make sure that rows have not been removed from the database
         For Each row In rowList.ToArray
             ' Find uses the primary key that Clone copied from the dataset table.
-            If TempTable.Rows.Find(row.Item("ID")) Is Nothing Then
+            If TempTable.Rows.Find(row.Item("ID", Common.LoadedVersion(row))) Is Nothing Then
                 ' Added rows exist only locally until saved, so their absence from the database is
                 ' expected.
                 If row.RowState = DataRowState.Added Then Continue For
@@ -159,7 +159,7 @@ Friend Class CommunicationServer
 
         'if there are changed to be kept then it needs to modify the list of new changes to not overwrite the old
         For Each row In newList.ToArray
-            Dim result = rowList.FirstOrDefault(Function(x) Object.Equals(x.Item("ID"), row.Item("ID")))
+            Dim result = rowList.FirstOrDefault(Function(x) Object.Equals(x.Item("ID", Common.LoadedVersion(x)), row.Item("ID")))
             If result Is Nothing Then
                 ' Handlers get the row from the temporary table, not the dataset row that the
                 ' merge creates later.
@@ -190,7 +190,7 @@ Friend Class CommunicationServer
         ' If the schema could not be loaded, for example with no connection, no servers are
         ' returned.
         If table.Columns.Count = 0 Then Return Enumerable.Empty(Of Valvivio.CommunicationServer)
-        Return From row As DataRow In ds.Tables(tableName) Select New Valvivio.CommunicationServer(row)
+        Return From row As DataRow In ds.Tables(tableName) Where row.RowState <> DataRowState.Deleted Select New Valvivio.CommunicationServer(row)
     End Function
 
     Public Shared Function Create() As DataRow
