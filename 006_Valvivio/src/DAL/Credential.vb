@@ -292,10 +292,10 @@ Partial Class Credential
                         ' @Original_RowVersion.
                         ds.Tables(tableName).Merge(credentialTable, keepChanges, MissingSchemaAction.Ignore)
                         If Not keepChanges Then
-                            ' Selects Modified rows across the whole cache, not only this
-                            ' person's, and runs only when some row was merged. Added rows are not
-                            ' touched.
-                            Dim acceptChangesRows = From dr As DataRow In ds.Tables(tableName) Where dr.RowState = DataRowState.Modified Select dr
+                            ' Selects this person's Modified rows only, so other persons' pending
+                            ' edits stay, and runs only when some row was merged. Added rows are
+                            ' not touched.
+                            Dim acceptChangesRows = From dr As DataRow In credValues Where dr.RowState = DataRowState.Modified Select dr
                             For Each dr As DataRow In acceptChangesRows
                                 dr.RejectChanges()
                             Next
