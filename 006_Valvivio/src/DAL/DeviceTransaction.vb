@@ -399,7 +399,7 @@ Namespace DAL
         Public Shared Shadows Sub RejectChanges(ByVal row As DataRow)
 
             Dim rowsToRetain = (From deletedRow In deletedTransactionDevices
-                                Where deletedRow.RowState <> DataRowState.Deleted AndAlso deletedRow.RowState <> DataRowState.Detached AndAlso
+                                Where deletedRow.RowState <> DataRowState.Deleted AndAlso
                                      Object.Equals(row("Device_ID"), deletedRow("Device_ID")) AndAlso
                                      row("TransactionType") = deletedRow("TransactionType") AndAlso
                                      row("TransactionSettings_ID") = deletedRow("TransactionSettings_ID")
