@@ -118,10 +118,10 @@ Friend Class DoorGroupAccessLevel
       End Using
       ' Cached rows whose reader has no active-group rows left in the database are dropped here.
       ' The Merge below only adds and overwrites rows, so it would never remove them.
-      Dim rowsToRemove = (From r In ds.Tables(tableName) Where Equals(r("Site_ID"), site.ID))
+      Dim rowsToRemove = (From r In ds.Tables(tableName) Where r.RowState <> DataRowState.Deleted AndAlso Equals(r("Site_ID"), site.ID))
       Dim lstDeletables As List(Of DataRow) = New List(Of DataRow)
       Parallel.ForEach(rowsToRemove, Sub(row As DataRow)
-                                        If readersToKeep.Rows.Find(CObj(row("Reader_ID"))) Is Nothing Then
+                                        If Not (preserveChanges AndAlso row.RowState = DataRowState.Added) AndAlso readersToKeep.Rows.Find(CObj(row("Reader_ID"))) Is Nothing Then
                                            ' List(Of T) is not thread-safe, so adds from the
                                            ' parallel loop are serialised.
                                            SyncLock lstDeletables
@@ -172,7 +172,9 @@ Friend Class DoorGroupAccessLevel
                                       ' untouched.
                                       If row.RowState = DataRowState.Modified Or row.RowState = DataRowState.Deleted Then
                                          'set the original values for each table row
-                                         Dim newRow As DataRow = tmpTable.Rows.Find(New Object() {row("Reader_ID"), row("Group_ID")})
+                                         Dim version = If(row.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)
+                                         SyncLock tmpTable
+                                         Dim newRow As DataRow = tmpTable.Rows.Find(New Object() {row("Reader_ID", version), row("Group_ID", version)})
                                          If newRow IsNot Nothing Then
                                             If row.RowState = DataRowState.Modified Then
                                                For index = 0 To row.ItemArray.Count - 1
@@ -188,6 +190,7 @@ Friend Class DoorGroupAccessLevel
                                                tmpTable.Rows.Remove(newRow)
                                             End If
                                          End If
+                                         End SyncLock
                                       End If
                                    End Sub)
       End If
@@ -210,7 +213,7 @@ Friend Class DoorGroupAccessLevel
    Public Shared Function GetDoorGroupAccessLevels(ByVal site As Valvivio.Site) As IEnumerable(Of Valvivio.DoorGroupAccessLevel)
       Dim dalType = Function(row As DataRow) New Valvivio.DoorGroupAccessLevel(row, site)
 
-      Dim boolFunc = Function(row As DataRow) Equals(row.Item("Site_ID"), site.ID)
+      Dim boolFunc = Function(row As DataRow) row.RowState <> DataRowState.Deleted AndAlso Equals(row.Item("Site_ID"), site.ID)
 
       'populate the data table
       Populate(site, False)
@@ -298,7 +301,7 @@ Friend Class DoorGroupAccessLevel
    End Sub
 
    Public Shared Sub Save(ByVal siteID As Guid, ByVal transaction As Data.Common.DbTransaction)
-      Save((From dr As DataRow In ds.Tables(tableName) Where Equals(dr.Item("Site_ID"), siteID) And Not dr.RowState = DataRowState.Unchanged).ToArray, transaction)
+      Save((From dr As DataRow In ds.Tables(tableName) Where Equals(dr.Item("Site_ID", If(dr.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)), siteID) And Not dr.RowState = DataRowState.Unchanged).ToArray, transaction)
    End Sub
 
    ''' <summary>
@@ -309,6 +312,7 @@ Friend Class DoorGroupAccessLevel
    Public Shared Sub ResetModifiedRowsThatWereDeleted(ByVal readers As ReaderList)
       Parallel.ForEach((From row In ds.Tables(tableName) Join reader In readers On row.Item("Reader_ID") Equals reader.ID Select row),
                        Sub(row As DataRow)
+                          SyncLock ds.Tables(tableName)
                           Select Case row.RowState
                              Case DataRowState.Unchanged
                                 row.SetAdded()
@@ -316,6 +320,7 @@ Friend Class DoorGroupAccessLevel
                                 row.AcceptChanges()
                                 row.SetAdded()
                           End Select
+                          End SyncLock
                        End Sub)
    End Sub
 
