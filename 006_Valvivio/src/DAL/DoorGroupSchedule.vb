@@ -64,11 +64,12 @@ Friend Class DoorGroupSchedule
 
 		Dim deleteCommand As DbCommand = GetNewCommand()
 		' A deleted row matches only if its RowVersion is unchanged since load. In the same batch,
-		' access levels that used this time zone are set to the fixed ID passed as @NA_TimeZone.
+		' access levels of this door group's doors that used this time zone are set to the fixed ID
+		' passed as @NA_TimeZone.
 		deleteCommand.CommandText = "DELETE FROM DoorGroupSchedules WHERE DoorGroup_ID = @DoorGroup_ID AND TimeZone_ID = @TimeZone_ID AND [RowVersion] = @Original_RowVersion; " +
 		                            "UPDATE EPlexGroupAccessLevel SET TimeZone_ID = @NA_TimeZone " +
 		                            "FROM DoorGroup INNER JOIN EPlexDoor ON EPlexDoor.DoorGroup_ID = DoorGroup.ID " +
-		                            "WHERE EPlexGroupAccessLevel.EPlexDoor_ID = EPlexDoor.ID AND EPlexGroupAccessLevel.TimeZone_ID = @TimeZone_ID;"
+		                            "WHERE EPlexGroupAccessLevel.EPlexDoor_ID = EPlexDoor.ID AND EPlexDoor.DoorGroup_ID = @DoorGroup_ID AND EPlexGroupAccessLevel.TimeZone_ID = @TimeZone_ID;"
 
 		deleteCommand.Parameters.Add(CreateParameter("@DoorGroup_ID", DbDataType.UniqueIdentifier, 16, "DoorGroup_ID", DataRowVersion.Original, False, ParameterDirection.Input))
 		deleteCommand.Parameters.Add(CreateParameter("@TimeZone_ID", DbDataType.UniqueIdentifier, 16, "TimeZone_ID", DataRowVersion.Original, False, ParameterDirection.Input))
@@ -117,7 +118,7 @@ Friend Class DoorGroupSchedule
 
 		'Remove rows from the dataset table.
 		Dim staleRows As New List(Of DataRow)(ds.Tables(tableName).Select(String.Format("DoorGroup_ID='{0}'", doorGroup_ID), Nothing, DataViewRowState.CurrentRows))
-		staleRows.AddRange(ds.Tables(tableName).Select(String.Format(String.Format("DoorGroup_ID='{0}'", doorGroup_ID), Nothing, DataViewRowState.Deleted)))
+		staleRows.AddRange(ds.Tables(tableName).Select(String.Format("DoorGroup_ID='{0}'", doorGroup_ID), Nothing, DataViewRowState.Deleted))
 
 		If keepChanges AndAlso modifiedIDs IsNot Nothing AndAlso modifiedIDs.Count > 0 Then
 			Dim keepRows As New List(Of DataRow)
@@ -155,15 +156,18 @@ Friend Class DoorGroupSchedule
 					ElseIf keepRow.RowState = DataRowState.Deleted Then
 						' The event is raised before Remove, so handlers still see the row in the
 						' table.
-						RaiseEvent DoorGroupScheduleChanged(New DataRowChangeEventArgs(keepRow, DataRowAction.Delete), keepChanges)
-						SyncLock ds.Tables(tableName)
-						ds.Tables(tableName).Rows.Remove(keepRow)
-						End SyncLock
+						Dim deletedRow As DataRow = staleRows.FirstOrDefault(Function(x) x.RowState = DataRowState.Deleted AndAlso Equals(x("DoorGroup_ID", DataRowVersion.Original), keepRow("DoorGroup_ID", version)) AndAlso Equals(x("TimeZone_ID", DataRowVersion.Original), keepRow("TimeZone_ID", version)))
+						If deletedRow IsNot Nothing Then
+							RaiseEvent DoorGroupScheduleChanged(New DataRowChangeEventArgs(deletedRow, DataRowAction.Delete), keepChanges)
+							SyncLock ds.Tables(tableName)
+							ds.Tables(tableName).Rows.Remove(deletedRow)
+							End SyncLock
+						End If
 					End If 'else don't care about added rows
 				Else
 					For Each column As DataColumn In ds.Tables(tableName).Columns
 						' Local values are copied onto the fresh row, so the merge keeps them.
-						If Not column.ReadOnly Then row(column.ColumnName) = keepRow(column.ColumnName)
+						If Not column.ReadOnly AndAlso keepRow.RowState <> DataRowState.Deleted Then row(column.ColumnName) = keepRow(column.ColumnName)
 					Next
 				End If
 			Next
@@ -191,7 +195,7 @@ Friend Class DoorGroupSchedule
 			ElseIf freshRow IsNot Nothing Then
 				' Only modified IDs keep their edits. Other rows take the database values through
 				' the merge.
-				If Not keepChanges OrElse Not modifiedIDs.Contains(DirectCast(staleRow("TimeZone_ID", version), Guid)) Then Continue For
+				If staleRow.RowState = DataRowState.Deleted OrElse Not keepChanges OrElse Not modifiedIDs.Contains(DirectCast(staleRow("TimeZone_ID", version), Guid)) Then Continue For
 				For Each column As DataColumn In ds.Tables(tableName).Columns
 					If Not column.ReadOnly AndAlso ColumnWasChanged(staleRow, column) Then
 						freshRow(column.ColumnName) = staleRow(column.ColumnName)
@@ -233,7 +237,7 @@ Friend Class DoorGroupSchedule
 		If table.Columns.Count = 0 Then Return Enumerable.Empty(Of Valvivio.DoorGroupSchedule)()
 
 		Return From row As DataRow In ds.Tables(tableName)
-				Where Equals(row("DoorGroup_ID"), dg.ID)
+				Where row.RowState <> DataRowState.Deleted AndAlso Equals(row("DoorGroup_ID"), dg.ID)
 				Select x = New Valvivio.DoorGroupSchedule(row, dg)
 				Order By x.TimeZone.Name
 	End Function
