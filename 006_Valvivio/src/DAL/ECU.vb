@@ -214,7 +214,7 @@ Friend Class ECU
         ' Kept units that were reloaded as soft-deleted are made live again. This changes the
         ' current value, so the next save writes Deleted = 0.
         If keepChanges AndAlso modifiedIDs IsNot Nothing AndAlso modifiedIDs.Count > 0 Then
-            Dim ends = From row In ds.Tables(tableName).Rows Where modifiedIDs.Contains(row("Panel_ID")) And row("Deleted") = True
+            Dim ends = From row In ds.Tables(tableName).Rows Where row.RowState <> DataRowState.Deleted AndAlso (modifiedIDs.Contains(row("Panel_ID")) And row("Deleted") = True)
 
             For Each row As DataRow In ends
                 row("Deleted") = False
@@ -325,7 +325,7 @@ Friend Class ECU
         End SyncLock
 
         If keepChanges AndAlso modifiedIDs IsNot Nothing AndAlso modifiedIDs.Count > 0 Then
-            Dim ends = From row In ds.Tables(tableName).Rows Where modifiedIDs.Contains(row("Panel_ID")) And row("Deleted") = True
+            Dim ends = From row In ds.Tables(tableName).Rows Where row.RowState <> DataRowState.Deleted AndAlso (modifiedIDs.Contains(row("Panel_ID")) And row("Deleted") = True)
 
             For Each row As DataRow In ends
                 row("Deleted") = False
@@ -370,7 +370,7 @@ Friend Class ECU
         If row2 Is Nothing Then
             RaiseEvent RowDeletedEvent(panelID, New EventArgs())
             SyncLock ds.Tables(tableName)
-            ds.Tables(tableName).Rows.Remove(row)
+            If row IsNot Nothing Then ds.Tables(tableName).Rows.Remove(row)
             End SyncLock
         Else
             SyncLock ds.Tables(tableName)
@@ -383,7 +383,7 @@ Friend Class ECU
         ' Every call goes to the database, and the merge runs without keepChanges, so edits to
         ' rows that come back newer are overwritten.
         Populate(bank.Parent.ID, False, Nothing)
-        Return From row In ds.Tables(tableName) Where CType(row("Bank_ID"), Guid) = bank.ID Select New Valvivio.ECU(row, bank.Parent)
+        Return From row In ds.Tables(tableName) Where row.RowState <> DataRowState.Deleted AndAlso CType(row("Bank_ID"), Guid) = bank.ID Select New Valvivio.ECU(row, bank.Parent)
     End Function
 
     Public Shared Function GetECURow(panel As Valvivio.Panel) As DataRow
