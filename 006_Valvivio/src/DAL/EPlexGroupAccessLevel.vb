@@ -169,7 +169,7 @@ Namespace DAL
 
                 ' get all rows that are in this site
                 theDatasetRowsToKeep = (From row In Common.ds.Tables(tableName)
-                                  Where Equals(row("Site_ID"), site.ID))
+                                  Where row.RowState <> DataRowState.Deleted AndAlso Equals(row("Site_ID"), site.ID))
 
 
                 ' Rows are collected first and removed afterwards because the query reads the same
@@ -235,7 +235,7 @@ Namespace DAL
                 Dim changes As DataTable = Common.ds.Tables(tableName).GetChanges()
 
                 If preserveChanges And changes IsNot Nothing Then
-                    Parallel.ForEach(changes.AsEnumerable,
+                    Parallel.ForEach(changes.AsEnumerable, New ParallelOptions With {.MaxDegreeOfParallelism = 1},
                            Sub(row As DataRow)
 
                                ' Added rows are not in the database yet, so they can have no match
@@ -291,7 +291,7 @@ Namespace DAL
             Else
                 ' The query is lazy and is evaluated against the table each time it is enumerated.
                 Return (From row As DataRow In table.Rows
-                       Where Equals(row("Site_ID"), site.ID)
+                       Where row.RowState <> DataRowState.Deleted AndAlso Equals(row("Site_ID"), site.ID)
                        Select New Valvivio.EPlexGroupAccessLevel(row, site))
             End If
         End Function
@@ -334,7 +334,7 @@ Namespace DAL
 
         Public Shared Sub Save(siteID As Guid, transaction As DbTransaction)
             Dim rowsToSave = (From row In Common.ds.Tables(tableName)
-                          Where Equals(row("Site_ID"), siteID) _
+                          Where Equals(row("Site_ID", If(row.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)), siteID) _
                               And row.RowState <> DataRowState.Unchanged).ToArray
 
             Save(rowsToSave, transaction)
@@ -347,6 +347,7 @@ Namespace DAL
                 (From row In Common.ds.Tables(tableName)
                 Join doors In EPlexDoors On row("EPlexDoor_ID") Equals doors.ID
                 Select row),
+                New ParallelOptions With {.MaxDegreeOfParallelism = 1},
             Sub(row)
                 Select Case row.RowState
                     Case DataRowState.Modified
@@ -470,13 +471,17 @@ Namespace DAL
                     count.Connection = Common.GetNewConnection
                     count.Connection.Open()
 
-                    Using reader As DbDataReader = count.ExecuteReader
-                        If reader.HasRows Then
-                            reader.Read()
-                            result = CInt(reader("TotalCount"))
-                        End If
-                    End Using
-                    count.Connection.Close()
+                    Try
+                        Using reader As DbDataReader = count.ExecuteReader
+                            If reader.HasRows Then
+                                reader.Read()
+                                result = CInt(reader("TotalCount"))
+                            End If
+                        End Using
+                    Finally
+                        count.Connection.Close()
+                        count.Connection.Dispose()
+                    End Try
                 End Using
             End If
             Return result
