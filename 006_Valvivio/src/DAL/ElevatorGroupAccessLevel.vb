@@ -128,7 +128,7 @@ Friend Class ElevatorGroupAccessLevel
         SyncLock Common.ds.Tables("ElevatorGroupAccessLevel")
             ' Every local row for the site is a candidate. Rows whose floor is missing from
             ' dtFloors are orphans.
-            Dim floorsToRemove As EnumerableRowCollection(Of DataRow) = Common.ds.Tables("ElevatorGroupAccessLevel").AsEnumerable().Where(Function(egalRow As DataRow) Object.Equals(egalRow("Site_ID"), site.ID))
+            Dim floorsToRemove As EnumerableRowCollection(Of DataRow) = Common.ds.Tables("ElevatorGroupAccessLevel").AsEnumerable().Where(Function(egalRow As DataRow) egalRow.RowState <> DataRowState.Deleted AndAlso Object.Equals(egalRow("Site_ID"), site.ID))
             Dim orphanedFloors As New List(Of DataRow)
             Parallel.ForEach(floorsToRemove, Sub(row As DataRow)
                                                  If dtFloors.Rows.Find(row("Floor_ID")) Is Nothing Then
@@ -182,6 +182,7 @@ Friend Class ElevatorGroupAccessLevel
             Parallel.ForEach(modifiedEGALs.AsEnumerable, Sub(row As DataRow)
                                                              If row.RowState = DataRowState.Modified Or row.RowState = DataRowState.Deleted Then
                                                                  Dim version As DataRowVersion = If(row.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)
+                                                                 SyncLock dtEGAL
                                                                  Dim egalRow As DataRow = dtEGAL.Rows.Find(New Object() {row("Floor_ID", version), row("Group_ID", version)})
                                                                  If egalRow IsNot Nothing Then
                                                                      If row.RowState = DataRowState.Modified Then
@@ -195,6 +196,7 @@ Friend Class ElevatorGroupAccessLevel
                                                                          dtEGAL.Rows.Remove(egalRow)
                                                                      End If
                                                                  End If
+                                                                 End SyncLock
                                                              End If
                                                          End Sub)
         End If
@@ -215,7 +217,7 @@ Friend Class ElevatorGroupAccessLevel
         If table.Columns.Count = 0 Then Return Enumerable.Empty(Of Valvivio.ElevatorGroupAccessLevel)()
 
         ' The query is lazy, so rows are read and wrapped only when the caller enumerates it.
-        Return table.Rows.Cast(Of Object)().[Select](Function(egalRow As Object) DirectCast(egalRow, DataRow)).Where(Function(egalRow As DataRow) Object.Equals(egalRow("Site_ID"), site.ID)).[Select](Function(egalRow As DataRow) New Valvivio.ElevatorGroupAccessLevel(egalRow, site))
+        Return table.Rows.Cast(Of Object)().[Select](Function(egalRow As Object) DirectCast(egalRow, DataRow)).Where(Function(egalRow As DataRow) egalRow.RowState <> DataRowState.Deleted AndAlso Object.Equals(egalRow("Site_ID"), site.ID)).[Select](Function(egalRow As DataRow) New Valvivio.ElevatorGroupAccessLevel(egalRow, site))
 
     End Function
 
@@ -305,7 +307,7 @@ Friend Class ElevatorGroupAccessLevel
 
     Public Shared Sub Save(siteID As Guid, transaction As System.Data.Common.DbTransaction)
 
-        Save((From r As DataRow In Common.ds.Tables(tableName) Where Object.Equals(r("Site_ID"), siteID) And Not r.RowState = DataRowState.Unchanged).ToArray, transaction)
+        Save((From r As DataRow In Common.ds.Tables(tableName) Where Object.Equals(If(r.RowState = DataRowState.Deleted, r("Site_ID", DataRowVersion.Original), r("Site_ID")), siteID) And Not r.RowState = DataRowState.Unchanged).ToArray, transaction)
 
     End Sub
 
@@ -322,9 +324,10 @@ Friend Class ElevatorGroupAccessLevel
     Public Shared Sub ResetModifiedRowsThatWereDeleted(floors As FloorList)
 
         Parallel.ForEach((From row In Common.ds.Tables(tableName).AsEnumerable
-                          Join floor In floors On row("Floor_ID") Equals floor.ID
-                          Select row),
+                          Join floor In floors On If(row.RowState = DataRowState.Deleted, row("Floor_ID", DataRowVersion.Original), row("Floor_ID")) Equals floor.ID
+                          Select row).ToArray,
                          Sub(row As DataRow)
+                             SyncLock Common.ds.Tables(tableName)
                              Select Case row.RowState
                                  Case DataRowState.Unchanged
                                      ' The row was deleted but the parent bank was changed back
@@ -339,6 +342,7 @@ Friend Class ElevatorGroupAccessLevel
                                  Case Else
                                      Return
                              End Select
+                             End SyncLock
                          End Sub)
 
     End Sub
@@ -360,7 +364,7 @@ Friend Class ElevatorGroupAccessLevel
 
     Public Shared Sub AcceptChanges(siteID As Guid)
 
-        Common.AcceptChanges((From r As DataRow In Common.ds.Tables(tableName) Where Object.Equals(r("Site_ID"), siteID)).ToArray)
+        Common.AcceptChanges((From r As DataRow In Common.ds.Tables(tableName) Where Object.Equals(If(r.RowState = DataRowState.Deleted, r("Site_ID", DataRowVersion.Original), r("Site_ID")), siteID)).ToArray)
 
     End Sub
 
@@ -403,7 +407,7 @@ Friend Class ElevatorGroupAccessLevel
         ' This relies on BankFloors being loaded in the shared data set. It only sees rows held
         ' locally.
         maxRowVersion = Common.GetMaxRowVersion((From row In Common.ds.Tables(tableName).AsEnumerable
-                                                 Join jRow In Common.ds.Tables("BankFloors").AsEnumerable On row("Floor_ID") Equals jRow("Floor_ID")
+                                                 Join jRow In Common.ds.Tables("BankFloors").AsEnumerable On If(row.RowState = DataRowState.Deleted, row("Floor_ID", DataRowVersion.Original), row("Floor_ID")) Equals jRow("Floor_ID")
                                                  Where Object.Equals(jRow("Bank_ID"), bankID)
                                                  Select row))
         Return maxRowVersion
