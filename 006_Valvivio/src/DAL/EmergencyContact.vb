@@ -116,7 +116,7 @@ Friend Class EmergencyContact
         Dim currentRows As IEnumerable(Of DataRow) = ds.Tables(tableName).AsEnumerable().Where(Function(row)
                                                                                                    ' Equals compares the boxed column value, so a
                                                                                                    ' DBNull parent ID simply does not match.
-                                                                                                   Return Equals(row("ResponseInstruction_ID"), responseInstructionID)
+                                                                                                   Return row.RowState <> DataRowState.Deleted AndAlso Equals(row("ResponseInstruction_ID"), responseInstructionID)
                                                                                                End Function)
         ' Delete all modified rows that have been deleted from database. 
         If keepChanges AndAlso modifiedIDs IsNot Nothing AndAlso modifiedIDs.Count > 0 Then
@@ -199,6 +199,7 @@ Friend Class EmergencyContact
         If table.Columns.Count = 0 Then Return Enumerable.Empty(Of Valvivio.EmergencyContact)()
         ' Return all rows with the passed parent id.
         Return ds.Tables(tableName).AsEnumerable().Where(Function(row)
+                                                             If row.RowState = DataRowState.Deleted Then Return False
                                                              Dim rowParentID As Guid = CType(row("ResponseInstruction_ID"), Guid)
                                                              Return rowParentID = responseInstruction.ID
                                                          End Function).Select(Function(row)
