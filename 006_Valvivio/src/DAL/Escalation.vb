@@ -147,7 +147,7 @@ Friend Class Escalation
                 End SyncLock
 
                 'Get the Escalations in the dataset related to the transaction
-                Dim escalationRows As IEnumerable(Of DataRow) = From row In ds.Tables(tableName) Join tsRow In ds.Tables("TransactionSettingsEscalations") On row!ID Equals tsRow!Escalation_ID Where Object.Equals(tsRow!TransactionSettings_ID, transactionSettingsID) Select row
+                Dim escalationRows As IEnumerable(Of DataRow) = From row In ds.Tables(tableName).AsEnumerable().Where(Function(r) r.RowState <> DataRowState.Deleted) Join tsRow In ds.Tables("TransactionSettingsEscalations").AsEnumerable().Where(Function(r) r.RowState <> DataRowState.Deleted) On row!ID Equals tsRow!Escalation_ID Where Object.Equals(tsRow!TransactionSettings_ID, transactionSettingsID) Select row
 
                 'If we are keeping changes to modified rows 
                 If keepChanges AndAlso modifiedIDs IsNot Nothing AndAlso modifiedIDs.Count > 0 Then
@@ -191,7 +191,9 @@ Friend Class Escalation
                         RaiseEvent RowDeletedEvent(ordersRow("ID"), transactionSettingsID, New EventArgs)
 
                         'Remove the row from the dataset
+                        SyncLock ds.Tables("TransactionSettingsEscalations")
                         ds.Tables("TransactionSettingsEscalations").Rows.Remove(JoinTransactionSettingsEscalations.Find(transactionSettingsID, ordersRow("ID")))
+                        End SyncLock
                         ' Rows.Remove drops the row without marking it deleted, so no delete is
                         ' sent for a row the database no longer has. Rows in the Added state are
                         ' kept above because they have not been saved yet.
