@@ -99,8 +99,8 @@ Friend Class Floor
 
         ' A deleted DataRow has no Current version, so the ID must come from Original.
         deleteCommand.Parameters.Add(CreateParameter("@floorID", DbDataType.UniqueIdentifier, 16, "ID", DataRowVersion.Original, False, ParameterDirection.Input))
-        ' This parameter has no source column. Delete sets its value before each delete, and the
-        ' value stays on the shared command until the next Delete.
+        ' This parameter has no source column. Delete and Save set its value before each delete, and
+        ' the value stays on the shared command until the next of these calls.
         deleteCommand.Parameters.Add(CreateParameter("@principalID", DbDataType.UniqueIdentifier, 16))
 
         newAdapter.DeleteCommand = deleteCommand
@@ -221,7 +221,7 @@ Friend Class Floor
         For Each existingRow As DataRow In existingRows.ToArray
             ' Any local row of this bank that is not in newTable is dropped from the cache.
             ' Listeners get its ID first.
-            If newTable.Rows.Find(existingRow.Item("ID")) Is Nothing Then
+            If newTable.Rows.Find(existingRow.Item("ID", If(existingRow.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current))) Is Nothing Then
                 RaiseEvent RowDeletedEvent(CType(existingRow.Item("ID", If(existingRow.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)), Guid), bankID, New EventArgs)
 
                 SyncLock ds.Tables(tableName)
@@ -246,7 +246,7 @@ Friend Class Floor
 
             ' existingRows is a deferred query, so it is re-evaluated here and no longer includes
             ' the rows removed above.
-            Dim existingLocalRow = existingRows.FirstOrDefault(Function(x) Object.Equals(x("ID"), updatedRow("ID")))
+            Dim existingLocalRow = existingRows.FirstOrDefault(Function(x) Object.Equals(x("ID", If(x.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)), updatedRow("ID")))
             If existingLocalRow Is Nothing Then
 
                 ' This is a new row.
@@ -296,14 +296,16 @@ Friend Class Floor
             ' The rows are late-bound through Cast(Of Object), so the ID and Deleted lookups
             ' resolve at run time.
             Dim flaggedAsDeleted = From row In ds.Tables(tableName).Rows.Cast(Of Object)()
-                                   Where modifiedIDs.Contains(CType(row("ID"), Guid)) And row("Deleted") = True
+                                   Where row.RowState <> DataRowState.Deleted AndAlso modifiedIDs.Contains(CType(row("ID"), Guid)) AndAlso row("Deleted") = True
 
 
+            SyncLock ds.Tables(tableName)
             For Each deletedRow As DataRow In flaggedAsDeleted
                 ' This sets the row Modified, so the next Save writes Deleted = 0 for rows the
                 ' caller still edits.
                 deletedRow.Item("Deleted") = False
             Next
+            End SyncLock
 
         End If
     End Sub
@@ -343,18 +345,31 @@ Friend Class Floor
         DeleteRow(row)
     End Sub
 
+    Private Shared Sub SetPrincipal()
+        Dim principal As Valvivio.ValvivioPrincipal = TryCast(Threading.Thread.CurrentPrincipal, Valvivio.ValvivioPrincipal)
+        If principal IsNot Nothing Then
+            theAdapter.DeleteCommand.Parameters("@principalID").Value = principal.ID
+        End If
+    End Sub
+
     ''' <summary>
     ''' Saves the row to the data source.
     ''' </summary>
     Public Shared Sub Save(ByVal row As DataRow, ByVal transaction As DbTransaction)
-        Common.Save(row, theAdapter, transaction)
+        SyncLock theAdapter.DeleteCommand
+            SetPrincipal()
+            Common.Save(row, theAdapter, transaction)
+        End SyncLock
     End Sub
 
     ''' <summary>
     ''' Saves the array of rows to the data source.
     ''' </summary>
     Public Shared Sub Save(ByVal rows() As DataRow, ByVal transaction As DbTransaction)
-        Common.Save(rows, theAdapter, transaction)
+        SyncLock theAdapter.DeleteCommand
+            SetPrincipal()
+            Common.Save(rows, theAdapter, transaction)
+        End SyncLock
     End Sub
 
     ''' <summary>
