@@ -247,7 +247,7 @@ Friend Class Gateway
     End Function
 
     Public Shared Function Find(ByVal Name As String) As DataRow
-        Return ds.Tables(tableName).Rows.Find(Function(x) x.Equals(Name))
+        Return (From row In ds.Tables(tableName) Where row.RowState <> DataRowState.Deleted AndAlso Object.Equals(row("Name"), Name)).FirstOrDefault()
     End Function
 
     Public Shared Function IsAssigned(ByVal ID As Guid) As Boolean
