@@ -137,7 +137,7 @@ Friend Class IORule
             modifiedIDs.AddRange((From r As DataRow In rows _
                                    Where r.RowState = DataRowState.Modified _
                                      And Not modifiedIDs.Contains(r("ID"))).Select(Function(r)
-                                                                                       Return r("ID")
+                                                                                       Return DirectCast(r("ID"), Guid)
                                                                                    End Function))
         End If
 
