@@ -194,7 +194,7 @@ Friend Class IntrusionUser
 				Dim removingRows = Common.ds.Tables(tableName).AsEnumerable.Where(Function(r) r.RowState <> DataRowState.Deleted AndAlso Object.Equals(r("Panel_ID"), icuID))
 
 				' First work our if any of the rows removed in the database have
-				' been modified locally. And if they have put them back in.
+				' been modified locally. And if they have raise a copy of them, as the row itself is removed below.
 				If keepChanges AndAlso modifiedIDs IsNot Nothing AndAlso modifiedIDs.Count > 0 Then
 					For Each row As DataRow In removingRows.Where(Function(r) modifiedIDs.Contains(r("ID"))).ToArray
 						' Find needs the primary key that Clone copied from the filled schema.
@@ -203,6 +203,7 @@ Friend Class IntrusionUser
 							For Each col In Common.ds.Tables(tableName).Columns
 								newRow(col) = row(col)
 							Next
+							RaiseEvent ModifiedUserRemoved(newRow, New EventArgs)
 						End If
 					Next
 				End If
