@@ -92,7 +92,7 @@ Namespace DAL
       Dim results As New ObjectModel.ObservableCollection(Of Valvivio.IntrusionZone)
 
       ' The cached table can hold zones of other panels, so the rows are filtered by panel here.
-      For Each row As DataRow In ds.Tables(tableName).AsEnumerable.Where(Function(r) r.Field(Of System.Guid)("Panel_ID") = panel.ID)
+      For Each row As DataRow In ds.Tables(tableName).AsEnumerable.Where(Function(r) r.RowState <> DataRowState.Deleted AndAlso r.Field(Of System.Guid)("Panel_ID") = panel.ID)
 
         results.Add(New Valvivio.IntrusionZone(row, panel))
 
