@@ -99,7 +99,7 @@ Namespace DAL
             Dim qDataRows As EnumerableRowCollection(Of DataRow) =
                 Common.ds.Tables(tableName).
                     AsEnumerable.
-                    Where(Function(row) Equals(row("Site_ID"), siteID)).
+                    Where(Function(row) row.RowState <> DataRowState.Deleted AndAlso Equals(row("Site_ID"), siteID)).
                     Select(Function(row) row)
 
             ' qDataRows is deferred and would see its own removals, so it is snapshotted with
@@ -197,7 +197,7 @@ Namespace DAL
             Return (
                 Common.ds.Tables(tableName).
                     AsEnumerable.
-                    Where(Function(row) row.Field(Of Guid)("Site_ID") = site.ID).
+                    Where(Function(row) row.RowState <> DataRowState.Deleted AndAlso row.Field(Of Guid)("Site_ID") = site.ID).
                     Select(Function(row) New Valvivio.JalvaroSettingsBySite(row, site))).
                     FirstOrDefault
 
