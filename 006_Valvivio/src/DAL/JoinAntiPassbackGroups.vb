@@ -157,7 +157,7 @@ Friend Class JoinAntiPassbackGroups
     End Sub
     Public Shared Function GetAntiPassbackGroups(antiPassbackID As Guid, site As Global.Valvivio.Site) As IEnumerable(Of Global.Valvivio.Group)
         Populate(antiPassbackID)
-        Dim linkRows = From row As DataRow In ds.Tables(tableName).Rows Where CType(row(antiPassbackIDColumnName, DataRowVersion.Original), Guid) = antiPassbackID
+        Dim linkRows = From row As DataRow In ds.Tables(tableName).Rows Where row.RowState <> DataRowState.Deleted AndAlso CType(row(antiPassbackIDColumnName), Guid) = antiPassbackID
 
         Return From group In site.Groups
                Join linkRow In linkRows
