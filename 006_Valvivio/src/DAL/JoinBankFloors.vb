@@ -194,7 +194,13 @@ Friend Class JoinBankFloors
                                     CType(changedLocalRow("Bank_ID", DataRowVersion.Original), Guid),
                                     CType(changedLocalRow("Floor_ID", DataRowVersion.Original), Guid))
                                 SyncLock Common.ds.Tables(tableName)
-                                Common.ds.Tables(tableName).Rows.Remove(changedLocalRow)
+                                For Each deletedLocalRow As DataRow In Common.ds.Tables(tableName).Select(
+                                        String.Format("Bank_ID = '{0}' AND Floor_ID = '{1}'",
+                                                      changedLocalRow("Bank_ID", version),
+                                                      changedLocalRow("Floor_ID", version)),
+                                        Nothing, DataViewRowState.Deleted)
+                                    Common.ds.Tables(tableName).Rows.Remove(deletedLocalRow)
+                                Next
                                 End SyncLock
                             End If
                         End If
@@ -296,7 +302,8 @@ Friend Class JoinBankFloors
         Call Populate(bank.ID, True, False)
         'Next we use a query to join both tables so we have a record set of Floor and BankFloors.
         Dim FloorTable = Common.ds.Tables("Floor").AsEnumerable()
-        Dim BankFloorsTable = Common.ds.Tables(tableName).AsEnumerable()
+        Dim BankFloorsTable = Common.ds.Tables(tableName).AsEnumerable().Where(
+            Function(r) r.RowState <> DataRowState.Deleted)
         'Join the two tables together on the floor ID and keep the rows of the given bank
         Dim FinalResult = From floorRow In FloorTable
                           Join bankFloorRow In BankFloorsTable
@@ -389,11 +396,12 @@ Friend Class JoinBankFloors
 
     Public Shared Function Find(bankID As Guid) As IEnumerable(Of DataRow)
         Return From row As DataRow In Common.ds.Tables(tableName).Rows
-               Where CType(row("Bank_ID"), Guid) = bankID
+               Where row.RowState <> DataRowState.Deleted AndAlso CType(row("Bank_ID"), Guid) = bankID
     End Function
 
     Public Shared Function FindByFloor(floorID As Guid) As DataRow
-        Return Common.ds.Tables(tableName).Rows.Find(floorID)
+        Return Common.ds.Tables(tableName).AsEnumerable().FirstOrDefault(
+            Function(row) row.RowState <> DataRowState.Deleted AndAlso CType(row("Floor_ID"), Guid) = floorID)
     End Function
 
 #End Region
