@@ -148,7 +148,7 @@ Namespace DAL
             Populate(contactID)
 
             Dim joinRows = From row As DataRow In Common.ds.Tables(tableName).Rows
-                           Where CType(row("Contact_ID"), Guid) = contactID
+                           Where row.RowState <> DataRowState.Deleted AndAlso CType(row("Contact_ID"), Guid) = contactID
 
             Dim optionalFields = From [field] In Valvivio.ApplicationSettings.CommonOptionalFields
                                  Join joinRow In joinRows
@@ -254,7 +254,9 @@ Namespace DAL
         End Function
         Public Shared Function FindByOptionalField(optionalFieldID As Guid) As DataRow
 
-            Return Common.ds.Tables(tableName).Rows.Find(optionalFieldID)
+            Return (From r As DataRow In Common.ds.Tables(tableName).Rows
+                    Where r.RowState <> DataRowState.Deleted AndAlso Equals(r("OptionalField_ID"), optionalFieldID)
+                    Select r).FirstOrDefault()
 
         End Function
         Public Shared Sub RemoveRowFromMemory(ByVal contactID As Guid, optionalFieldID As Guid)
@@ -272,7 +274,7 @@ Namespace DAL
         Private Shared Sub SiteOptionalFieldRemoved(SiteID As Guid, OptID As Guid)
 
             Dim rows = From r As DataRow In Common.ds.Tables(tableName)
-                       Where CType(r("OptionalField_ID", DataRowVersion.Original), Guid) = OptID
+                       Where CType(r("OptionalField_ID", Common.LoadedVersion(r)), Guid) = OptID
                        Select r
 
             For Each row In rows.ToList
@@ -282,7 +284,7 @@ Namespace DAL
         Private Shared Sub SiteOptionalFieldAdded(SiteID As Guid, OptID As Guid)
 
             Dim rows = From r As DataRow In Common.ds.Tables(tableName)
-                       Where CType(r("OptionalField_ID", DataRowVersion.Original), Guid) = OptID
+                       Where CType(r("OptionalField_ID", Common.LoadedVersion(r)), Guid) = OptID
                        Select r
 
             For Each row In rows.ToList
