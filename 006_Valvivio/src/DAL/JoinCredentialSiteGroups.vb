@@ -219,7 +219,7 @@ Friend Class JoinCredentialSiteGroups
             theAdapter.Fill(tempTable)
         End SyncLock
 
-        SyncLock (theAdapter.SelectCommand)
+        SyncLock (theAdapter)
             theAdapter.SelectCommand.Parameters("@Credential_ID").Value = credentialID
             theAdapter.SelectCommand.Parameters("@Site_ID").Value = siteID
             Try
