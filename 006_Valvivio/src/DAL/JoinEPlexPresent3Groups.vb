@@ -36,7 +36,7 @@ Friend Class JoinEPlexPresent3Groups
         InsertCommand.Parameters.Add(Common.CreateParameter("@Group_ID", DbDataType.UniqueIdentifier, 16, "Group_ID", DataRowVersion.Current, False, ParameterDirection.Input))
         Adapter.InsertCommand = InsertCommand
 
-        UpdateCommand.CommandText = "EPlexPresent3Groups"
+        UpdateCommand.CommandText = "UpdateEPlexPresent3Groups"
         UpdateCommand.CommandType = CommandType.StoredProcedure
         UpdateCommand.Parameters.Add(Common.CreateParameter("@Door_ID", DbDataType.UniqueIdentifier, 16, "Door_ID", DataRowVersion.Current, False, ParameterDirection.Input))
         UpdateCommand.Parameters.Add(Common.CreateParameter("@Group_ID", DbDataType.UniqueIdentifier, 16, "Group_ID", DataRowVersion.Current, False, ParameterDirection.Input))
@@ -148,7 +148,7 @@ Friend Class JoinEPlexPresent3Groups
     Public Shared Function GetPresent3Groups(Door_ID As Guid, site As Global.Valvivio.Site) As IEnumerable(Of Valvivio.Group)
         Populate(Door_ID)
         Dim doorRows = From row As DataRow In ds.Tables(tableName).Rows
-                       Where CType(row(doorIDColumnName, DataRowVersion.Original), Guid) = Door_ID
+                       Where row.RowState <> DataRowState.Deleted AndAlso CType(row(doorIDColumnName), Guid) = Door_ID
         Return From group In site.Groups
                Join linkRow In doorRows
                On group.ID _
