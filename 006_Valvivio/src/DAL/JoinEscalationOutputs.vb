@@ -121,7 +121,7 @@ Friend Class JoinEscalationOutputs
       ' change the collection being read.
       For Each EscalationOutputRow As DataRow In currentRows.ToArray
 
-        If tempTable.Rows.Find(New Object() {EscalationOutputRow("Escalation_ID"), EscalationOutputRow("AuxiliaryOutput_ID")}) Is Nothing Then
+        If EscalationOutputRow.RowState <> DataRowState.Added AndAlso tempTable.Rows.Find(New Object() {EscalationOutputRow("Escalation_ID"), EscalationOutputRow("AuxiliaryOutput_ID")}) Is Nothing Then
           ' The event is raised before removal, while the row's values are still readable.
           RaiseEvent RowDeletedEvent(EscalationOutputRow("Escalation_ID"), EscalationOutputRow("AuxiliaryOutput_ID"))
           SyncLock ds.Tables(tableName)
@@ -163,7 +163,7 @@ Friend Class JoinEscalationOutputs
     Populate(escalationID)
 
     Dim theACUs As IEnumerable(Of Valvivio.ACU) = From panel As Valvivio.Panel In site.Panels Where TypeOf panel Is Valvivio.ACU Select DirectCast(panel, Valvivio.ACU)
-    Dim theJoinRows As IEnumerable(Of DataRow) = From row As DataRow In ds.Tables(tableName).Rows Where row("Escalation_ID") = escalationID
+    Dim theJoinRows As IEnumerable(Of DataRow) = From row As DataRow In ds.Tables(tableName).Rows Where row.RowState <> DataRowState.Deleted AndAlso row("Escalation_ID") = escalationID
 
     Dim outputList As New ObservableCollection(Of Valvivio.AuxiliaryOutput)
 
@@ -273,7 +273,7 @@ Friend Class JoinEscalationOutputs
 
   Public Shared Function Find(ByVal auxiliaryOutputID As Guid) As IEnumerable(Of DataRow)
 
-    Return From row As DataRow In ds.Tables(tableName).Rows Where row("AuxiliaryOutput_ID") = auxiliaryOutputID
+    Return From row As DataRow In ds.Tables(tableName).Rows Where row.RowState <> DataRowState.Deleted AndAlso row("AuxiliaryOutput_ID") = auxiliaryOutputID
 
   End Function
 
