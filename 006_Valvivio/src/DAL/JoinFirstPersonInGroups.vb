@@ -219,7 +219,7 @@ Friend Class JoinFirstPersonInGroups
 		Populate(Door_ID)
 		Return From [group] In site.Groups _
 			   Join linkRow In (From row As DataRow In ds.Tables(tableName).Rows _
-								Where row.Item(doorIDColumnName) = Door_ID) _
+								Where row.RowState <> DataRowState.Deleted AndAlso row.Item(doorIDColumnName) = Door_ID) _
 			   On [group].ID Equals _
 			   linkRow.Item(groupIDColumnName) _
 			   Select [group]
@@ -273,13 +273,14 @@ Friend Class JoinFirstPersonInGroups
 		If DatabaseState.CanConnect Then
 
 
-			Dim command As DbCommand = transaction.Connection.CreateCommand()
+			Using command As DbCommand = transaction.Connection.CreateCommand()
 			command.CommandText = "Delete From FirstPersonInGroups WHERE Door_ID = @Door_ID "
 
 			command.Parameters.Add(CreateParameterWithValue("@Door_ID", UniqueIdentifier, 16, "Door_ID", Door_ID))
 
 			command.Transaction = transaction
 			command.ExecuteNonQuery()
+			End Using
 		End If
 	End Sub
 
