@@ -231,7 +231,7 @@ Friend Class JoinImageLookup
 					' only if it is the default or its image has pending changes; otherwise it is
 					' reverted and dropped.
 					Dim valvivioImageRow As DataRow = ValvivioImage.Find(dRow("ValvivioImage_ID"), valvivioImageTable)
-					If dRow("Default") = True Or (valvivioImageRow.RowState <> DataRowState.Unchanged AndAlso valvivioImageRow.RowState <> DataRowState.Deleted) Then
+					If dRow("Default") = True OrElse (valvivioImageRow IsNot Nothing AndAlso valvivioImageRow.RowState <> DataRowState.Unchanged AndAlso valvivioImageRow.RowState <> DataRowState.Deleted) Then
 						Dim newRow As DataRow = workingTable.Clone().NewRow()
 						For Each col As DataColumn In workingTable.Columns
 							newRow(col.ColumnName) = dRow(col.ColumnName)
@@ -545,7 +545,7 @@ Friend Class JoinImageLookup
 
 		Dim Rows = From r As DataRow In workingTable.AsEnumerable Where Object.Equals(If(r.RowState = DataRowState.Deleted, r("ObjectID", DataRowVersion.Original), r("ObjectID")), objectID)
 
-		For Each row In Rows
+		For Each row In Rows.ToList()
 			' RejectChanges detaches rows that were added, and restores deleted or modified rows
 			' to their original values.
 			row.RejectChanges()
