@@ -179,9 +179,9 @@ Friend Class JoinPresent3IntrusionAreas
             Next
 
             SyncLock ds.Tables(tableName)
-                ' With preserveChanges False, database values override local values for rows with
+                ' Unless changes are kept, database values override local values for rows with
                 ' the same key. Columns the local table lacks are dropped.
-                ds.Tables(tableName).Merge(incomingData, False, MissingSchemaAction.Ignore)
+                ds.Tables(tableName).Merge(incomingData, keepChanges, MissingSchemaAction.Ignore)
             End SyncLock
 
             ' Events are raised after the merge so listeners find the rows already in the table.
@@ -200,6 +200,7 @@ Friend Class JoinPresent3IntrusionAreas
         ' Rows for other Present3 IDs, and rows whose panel or area is not in the site, add
         ' nothing to the result.
         For Each row As DataRow In ds.Tables(tableName).Rows
+            If row.RowState = DataRowState.Deleted Then Continue For
             Dim theCorrectPanel As ICU = thePanels.FirstOrDefault(Function(p) Object.Equals(p.ID, CType(row(panelIDColumnName), Guid)))
             If theCorrectPanel IsNot Nothing Then
                 Dim theArea As Global.Valvivio.IntrusionArea = theCorrectPanel.Areas.FirstOrDefault(Function(part) Object.Equals(part.ID, CType(row(areaIDColumnName), Guid)) AndAlso Object.Equals(present3.ID, CType(row(p3IDColumnName), Guid)))
