@@ -153,9 +153,9 @@ Friend Class JoinPresent3IntrusionPartitions
       Next
 
       SyncLock Common.ds.Tables(tableName)
-        ' With preserveChanges False, server values replace the current values of matching cached
+        ' Unless changes are kept, server values replace the current values of matching cached
         ' rows. Columns missing from the cache are dropped.
-        Common.ds.Tables(tableName).Merge(tableCopy, False, MissingSchemaAction.Ignore)
+        Common.ds.Tables(tableName).Merge(tableCopy, keepChanges, MissingSchemaAction.Ignore)
       End SyncLock
 
       For Each row As DataRow In newRows
@@ -178,6 +178,7 @@ Friend Class JoinPresent3IntrusionPartitions
     Dim partitions As New ObservableCollection(Of Global.Valvivio.IntrusionPartition)
 
     For Each row As DataRow In Common.ds.Tables(tableName).Rows
+      If row.RowState = DataRowState.Deleted Then Continue For
       Dim panelID, partitionID, p3id As Guid
       panelID = row.Item(panelIDColumnName)
       partitionID = row.Item(partitionIDColumnName)
