@@ -255,10 +255,10 @@ Friend Class JoinSiteHolidays
 
         If table.Columns.Count = 0 OrElse ds.Tables("Holiday").Columns.Count = 0 Then Return Enumerable.Empty(Of SiteHoliday)()
 
-        Dim joinResult = From joinTableRow In ds.Tables(tableName).AsEnumerable
-                         Join otherTableRow In ds.Tables("Holiday").AsEnumerable
+        Dim joinResult = From joinTableRow In ds.Tables(tableName).AsEnumerable.Where(Function(r) r.RowState <> DataRowState.Deleted)
+                         Join otherTableRow In ds.Tables("Holiday").AsEnumerable.Where(Function(r) r.RowState <> DataRowState.Deleted)
                          On joinTableRow("Holiday_ID") Equals otherTableRow("ID")
-                         Where otherTableRow.RowState <> DataRowState.Deleted AndAlso
+                         Where joinTableRow.RowState <> DataRowState.Deleted AndAlso
                          otherTableRow.RowState <> DataRowState.Deleted AndAlso
                          Equals(joinTableRow("Site_ID"), site.ID)
                          Select joinTableRow, otherTableRow
@@ -427,8 +427,8 @@ Friend Class JoinSiteHolidays
     Public Shared Function SiteContainsPattern(sID As Guid, hID As Guid, week As Integer, day As Integer, month As Integer, ByRef existingHolidayID As Guid) As Boolean
         If table.Columns.Count = 0 OrElse ds.Tables("Holiday").Columns.Count = 0 Then Return False
 
-        Dim joinResult = (From joinTableRow In ds.Tables(tableName).AsEnumerable
-                          Join otherTableRow In ds.Tables("Holiday").AsEnumerable
+        Dim joinResult = (From joinTableRow In ds.Tables(tableName).AsEnumerable.Where(Function(r) r.RowState <> DataRowState.Deleted)
+                          Join otherTableRow In ds.Tables("Holiday").AsEnumerable.Where(Function(r) r.RowState <> DataRowState.Deleted)
                           On joinTableRow("Holiday_ID") Equals otherTableRow("ID")
                           Where Equals(joinTableRow("Site_ID"), sID)
                           Select otherTableRow).Where(Function(sRow As DataRow) _
@@ -615,10 +615,9 @@ Friend Class JoinSiteHolidays
                             If Not IsDBNull(dbDataReader("HolidayDate")) Then
                                 Return CInt(dbDataReader("HolidayType"))
                             ElseIf dbDataReader("RecurrenceMode") = 2 Then
-                                ' The year comes from the current clock, not from checkDate. It is
-                                ' next year when the current month is already past
-                                ' RecurrenceMonth. The search starts on day 1 of that month.
-                                Dim currentDate As New Date(If(Now.Month > dbDataReader("RecurrenceMonth"), Now.Year + 1, Now.Year), dbDataReader("RecurrenceMonth"), 1)
+                                ' The year comes from checkDate. The search starts on day 1 of
+                                ' RecurrenceMonth in that year.
+                                Dim currentDate As New Date(checkDate.Year, dbDataReader("RecurrenceMonth"), 1)
                                 ' Steps forward to the first day whose DayOfWeek equals
                                 ' RecurrenceDay.
                                 If currentDate.DayOfWeek <> dbDataReader("RecurrenceDay") Then
