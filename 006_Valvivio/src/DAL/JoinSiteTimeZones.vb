@@ -115,7 +115,7 @@ Namespace DAL
                     ' Rows the cache held as loaded or as deleted for this site, skipping the
                     ' three built-in schedules. Merge never removes rows, so any of these missing
                     ' from the fresh load are reported as deletions here.
-                    Dim leftovers As New List(Of DataRow)(table.[Select](String.Format("Site_ID='{0}' AND TimeZone_ID<>'{1}' AND TimeZone_ID<>'{2}' AND TimeZone_ID<>'{3}'", siteID, TimeZone.AllDayTimeZoneID, TimeZone.NATimeZoneID, TimeZone.AlwaysTimeZoneID), Nothing, DataViewRowState.OriginalRows))
+                    Dim leftovers As New List(Of DataRow)(table.[Select](String.Format("Site_ID='{0}' AND TimeZone_ID<>'{1}' AND TimeZone_ID<>'{2}' AND TimeZone_ID<>'{3}'", siteID, TimeZone.AllDayTimeZoneID, TimeZone.NATimeZoneID, TimeZone.AlwaysTimeZoneID), Nothing, DataViewRowState.Unchanged Or DataViewRowState.ModifiedOriginal))
                     leftovers.AddRange(table.[Select](String.Format("Site_ID='{0}' AND TimeZone_ID<>'{1}' AND TimeZone_ID<>'{2}' AND TimeZone_ID<>'{3}'", siteID, TimeZone.AllDayTimeZoneID, TimeZone.NATimeZoneID, TimeZone.AlwaysTimeZoneID), Nothing, DataViewRowState.Deleted))
                     For Each theLeftover As DataRow In leftovers
                         If theLeftover.HasVersion(DataRowVersion.Original) Then
