@@ -182,7 +182,7 @@ Friend Class JoinTransactionSettingsCommandActions
   End Sub
 
   Friend Shared Sub AcceptChanges(transactionSettingsID As Guid)
-    For Each row In (From currentRow As DataRow In Common.ds.Tables(tableName) Where currentRow("TransactionSettings_ID").Equals(transactionSettingsID))
+    For Each row In (From currentRow As DataRow In Common.ds.Tables(tableName) Where currentRow("TransactionSettings_ID", If(currentRow.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)).Equals(transactionSettingsID)).ToArray
       Common.AcceptChanges(row)
     Next
   End Sub
@@ -193,7 +193,7 @@ Friend Class JoinTransactionSettingsCommandActions
 
   Public Shared Function Find(transactionSettingsID As Guid) As IEnumerable(Of DataRow)
     Return From row As DataRow In Common.ds.Tables(tableName).AsEnumerable()
-           Where CType(row("TransactionSettings_ID"), Guid) = transactionSettingsID
+           Where row.RowState <> DataRowState.Deleted AndAlso CType(row("TransactionSettings_ID"), Guid) = transactionSettingsID
   End Function
 
   ''' <summary>
