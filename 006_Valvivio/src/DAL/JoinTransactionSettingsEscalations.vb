@@ -101,7 +101,11 @@ Friend Class JoinTransactionSettingsEscalations
                 Dim toBeDeleted = From row As DataRow In ds.Tables(tableName).Rows Where row.RowState <> DataRowState.Deleted AndAlso Equals(row("TransactionSettings_ID"), transactionSettingsID) Select row
 
                 For Each row In toBeDeleted.ToArray
-                    dbTable.Rows.Find(New Object() {row("TransactionSettings_ID"), row("Escalation_ID")})
+                    If dbTable.Rows.Find(New Object() {row("TransactionSettings_ID"), row("Escalation_ID")}) Is Nothing AndAlso row.RowState = DataRowState.Unchanged Then
+                        SyncLock ds.Tables(tableName)
+                        ds.Tables(tableName).Rows.Remove(row)
+                        End SyncLock
+                    End If
                 Next
 
                 'Records that exists in the database but not in the local memory
@@ -207,7 +211,7 @@ Friend Class JoinTransactionSettingsEscalations
 
     Public Shared Function Find(ByVal transactionSettingsID As Guid) As IEnumerable(Of DataRow)
         Return From row As DataRow In ds.Tables(tableName).Rows
-               Where CType(row("TransactionSettings_ID"), Guid) = transactionSettingsID
+               Where row.RowState <> DataRowState.Deleted AndAlso CType(row("TransactionSettings_ID"), Guid) = transactionSettingsID
     End Function
 
     Public Shared Sub RemoveRowFromMemory(ByVal transactionSettingsID As Guid, ByVal escalationID As Guid)
