@@ -168,7 +168,7 @@ Friend Class JoinValvivioPrincipalSites
 
                 'Delete all the users that have been deleted elsewhere.
                 For Each row As DataRow In table.Select(String.Format("ValvivioPrincipal_ID = '{0}'", principalID))
-                    If dt.Rows.Find(New Object() {row("ValvivioPrincipal_ID"), row("Site_ID")}) Is Nothing Then
+                    If row.RowState <> DataRowState.Added AndAlso dt.Rows.Find(New Object() {row("ValvivioPrincipal_ID"), row("Site_ID")}) Is Nothing Then
                         ' The event is raised before removal so handlers can still read the row's
                         ' values.
                         RaiseEvent SiteRemovedFromUser(row)
@@ -389,6 +389,7 @@ Friend Class JoinValvivioPrincipalSites
 
         Dim cup As Global.Valvivio.ValvivioPrincipal = TryCast(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal)
         If cup IsNot Nothing Then
+            SyncLock theAdapter
             With theAdapter.UpdateCommand
                 .Parameters("@LastUpdate").Value = Utils.ConvertDateToUTCDate(Now)
                 .Parameters("@LastUpdateBy").Value = cup.ID
@@ -401,6 +402,7 @@ Friend Class JoinValvivioPrincipalSites
             End With
 
             Common.Save(row, theAdapter, transaction)
+            End SyncLock
         End If
     End Sub
 
@@ -414,6 +416,7 @@ Friend Class JoinValvivioPrincipalSites
 
         Dim cup As Global.Valvivio.ValvivioPrincipal = TryCast(Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal)
         If cup IsNot Nothing Then
+            SyncLock theAdapter
             With theAdapter.UpdateCommand
                 .Parameters("@LastUpdate").Value = Utils.ConvertDateToUTCDate(Now)
                 .Parameters("@LastUpdateBy").Value = cup.ID
@@ -425,6 +428,7 @@ Friend Class JoinValvivioPrincipalSites
             End With
 
             Common.Save(rows, theAdapter, transaction)
+            End SyncLock
         End If
     End Sub
 
