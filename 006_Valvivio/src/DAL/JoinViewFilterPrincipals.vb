@@ -219,7 +219,7 @@ Friend Class JoinViewFilterPrincipals
     End Function
 
     Shared Function Find(ByVal principalID As System.Guid) As Data.DataRow
-        Return ds.Tables(tableName).Rows.Find(principalID)
+        Return ds.Tables(tableName).AsEnumerable.FirstOrDefault(Function(r) r.RowState <> DataRowState.Deleted AndAlso Object.Equals(r("ValvivioPrincipal_ID"), principalID))
     End Function
 
     Shared Sub RemoveRowFromMemory(ByVal viewFilterID As System.Guid, ByVal principalID As System.Guid)
@@ -234,7 +234,7 @@ Friend Class JoinViewFilterPrincipals
     Friend Shared Sub ViewFilterRowDeletedHandler(ByVal viewFilterID As System.Guid,
                                                   ByVal transactionSettingsID As System.Guid)
         ' ToArray lets rows be removed inside the loop.
-        Dim rowsToDelete = (From row In ds.Tables(tableName) Where Object.Equals(row("ViewFilter_ID"), viewFilterID) Select row).ToArray
+        Dim rowsToDelete = (From row In ds.Tables(tableName) Where row.RowState <> DataRowState.Deleted AndAlso Object.Equals(row("ViewFilter_ID"), viewFilterID) Select row).ToArray
         For Each row In rowsToDelete
             RaiseEvent RowDeletedEvent(viewFilterID, row("ValvivioPrincipal_ID"))
             ds.Tables(tableName).Rows.Remove(row)
