@@ -118,7 +118,7 @@ Namespace DAL
                         ' ToArray takes a snapshot first, because rows are removed from the table
                         ' further down while this loop's source would still be enumerating it.
                         For Each row As DataRow In (From r In modifiedRows
-                                                        Where modifiedIDs.Contains(CType(r.Item("ID"), Guid))).ToArray
+                                                        Where r.RowState <> DataRowState.Deleted AndAlso modifiedIDs.Contains(CType(r.Item("ID"), Guid))).ToArray
                             If schemaTable.Rows.Find(row.Item("ID")) Is Nothing Then
                                 ' NewRow is never added to the table, so this detached copy keeps
                                 ' the values after the original row is removed below. Handlers get
@@ -135,10 +135,11 @@ Namespace DAL
 
                     For Each row As DataRow In modifiedRows.ToArray
 
+                        Dim idVersion As DataRowVersion = If(row.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)
                         ' A row missing from the database is dropped locally, even if it has
                         ' unsaved edits. Rows added locally and not yet saved are kept.
-                        If schemaTable.Rows.Find(row.Item("ID")) Is Nothing And row.RowState <> DataRowState.Added Then
-                            RaiseEvent RowDeletedEvent(CType(row.Item("ID"), Guid), New EventArgs)
+                        If schemaTable.Rows.Find(row.Item("ID", idVersion)) Is Nothing And row.RowState <> DataRowState.Added Then
+                            RaiseEvent RowDeletedEvent(CType(row.Item("ID", idVersion), Guid), New EventArgs)
                             SyncLock Common.ds.Tables(tableName)
                             Common.ds.Tables(tableName).Rows.Remove(row)
                             End SyncLock
@@ -159,7 +160,7 @@ Namespace DAL
                     For Each row As DataRow In modifiedRowsList.ToArray
                         Dim rowID As Guid = CType(row.Item("ID"), Guid)
                         Dim physicalRow As DataRow = modifiedRows.FirstOrDefault(Function(x) _
-                                                                                         Object.Equals(x.Item("ID"), rowID))
+                                                                                         Object.Equals(x.Item("ID", If(x.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)), rowID))
                         If physicalRow Is Nothing Then
                             ' This is raised before the merge, so the row passed belongs to the
                             ' fetched copy, not to the shared table.
