@@ -391,7 +391,7 @@ Friend Class Panel
                 ' For panels in modifiedIDs, a Deleted flag still True after the merge is reset to
                 ' False. Rows in Deleted state are skipped.
                 Dim deletedRows = From r In ds.Tables(tableName).Rows
-                                  Where r("Deleted") = True And modifiedIDs.Contains(CType(r("ID", If(r.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)), Guid))
+                                  Where r("Deleted", If(r.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)) = True And modifiedIDs.Contains(CType(r("ID", If(r.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)), Guid))
                 For Each r As DataRow In deletedRows
                     If r.RowState <> DataRowState.Deleted Then
                         r("Deleted") = False
@@ -634,7 +634,7 @@ Friend Class Panel
 
             If keepChanges Then
                 Dim _OriginalModifiedRows = From r In ds.Tables(tableName).Rows
-                                            Where r("Deleted") = True
+                                            Where r.RowState <> DataRowState.Deleted AndAlso r("Deleted") = True AndAlso Object.Equals(r("ID"), panelID)
                 For Each r In _OriginalModifiedRows
                     r("Deleted") = False
                 Next
@@ -672,7 +672,7 @@ Friend Class Panel
         ECU.Populate(site.ID, False, Nothing)
 
         Dim table1 = From row As DataRow In ds.Tables(tableName).Rows
-                     Where CType(row("Site_ID"), Guid) = site.ID
+                     Where row.RowState <> DataRowState.Deleted AndAlso CType(row("Site_ID"), Guid) = site.ID
 
         Dim panels As New List(Of Valvivio.Panel)
 
@@ -832,14 +832,16 @@ Friend Class Panel
                 Using command As DbCommand = GetNewCommand()
                     command.CommandText = "SELECT TOP 1 * FROM PanelJumperSettings WITH (NOLOCK) WHERE Panel_ID = @ID ORDER BY LastUpdate DESC"
                     command.Parameters.Add(CreateParameterWithValue("@ID", DbDataType.UniqueIdentifier, 16, panel.ID))
-                    command.Connection = GetNewConnection()
-                    command.Connection.Open()
+                    Using connection As DbConnection = GetNewConnection()
+                        command.Connection = connection
+                        command.Connection.Open()
 
-                    Using adapter As DbDataAdapter = GetNewDataAdapter(command)
-                        adapter.Fill(returnTable)
+                        Using adapter As DbDataAdapter = GetNewDataAdapter(command)
+                            adapter.Fill(returnTable)
+                        End Using
+
+                        command.Connection.Close()
                     End Using
-
-                    command.Connection.Close()
 
                 End Using
             Catch ex As SqlClient.SqlException
