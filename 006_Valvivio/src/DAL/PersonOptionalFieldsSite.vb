@@ -206,7 +206,7 @@ Friend Class PersonOptionalFieldsSite
             Dim optFieldIds As New List(Of Guid)(From sopt In site.OptionalFields Select sopt.ID)
 
             ' The query is deferred, so rows are read and wrapped when the caller enumerates them.
-            Return From row As DataRow In table Where row("Person_ID").Equals(personID) And _
+            Return From row As DataRow In table Where row.RowState <> DataRowState.Deleted Where row("Person_ID").Equals(personID) And _
                             Object.Equals(row("Site_ID"), siteID) And _
                             optFieldIds.Contains(CType(row("OptionalField_ID"), Guid)) Select New PersonOptionalField(row, person)
 
@@ -276,6 +276,7 @@ Friend Class PersonOptionalFieldsSite
         If conn Is Nothing Then
             Throw New ArgumentNullException(Nothing, "Please provide a connection")
         End If
+        If ids.Count = 0 Then Return
         Dim sb As New StringBuilder
         Using slctCmd As DbCommand = Common.GetNewCommand()
 
@@ -316,9 +317,10 @@ Friend Class PersonOptionalFieldsSite
                 row.SetModified()
                 Try
                     Common.Save(row, theAdapter, transaction)
-                Catch sqlEx2 As SqlException
+                Catch ex2 As Exception
+                    row.RejectChanges()
                     row.SetAdded()
-                    Throw sqlEx2
+                    Throw
                 End Try
             Else
                 Throw sqlEx
@@ -335,14 +337,17 @@ Friend Class PersonOptionalFieldsSite
     End Function
 
     Public Shared Function Find(ByVal personID As Guid, ByVal optionalFieldID As Guid, ByVal siteID As Guid) As DataRow
-        ' The array order must match the key columns of the shared table.
-        Return Common.ds.Tables(tableName).Rows.Find(New Object() {personID, optionalFieldID, siteID})
+        ' The shared table is keyed by ID alone, so the three columns are matched directly.
+        Return (From r As DataRow In Common.ds.Tables(tableName) Where r.RowState <> DataRowState.Deleted AndAlso _
+                Object.Equals(r("Person_ID"), personID) AndAlso _
+                Object.Equals(r("OptionalField_ID"), optionalFieldID) AndAlso _
+                Object.Equals(r("Site_ID"), siteID) Select r).FirstOrDefault
     End Function
     
     Private Shared Sub SiteOptionalFieldRemoved(ByVal SiteID As Guid, ByVal OptID As Guid)
         ' Rows are matched on their loaded values, so a local edit to the site or field does not
         ' change which rows are found.
-        For Each row As DataRow In (From r As DataRow In Common.ds.Tables(tableName) Where CType(r("Site_ID", DataRowVersion.Original), Guid) = SiteID _
+        For Each row As DataRow In (From r As DataRow In Common.ds.Tables(tableName) Where r.HasVersion(DataRowVersion.Original) AndAlso CType(r("Site_ID", DataRowVersion.Original), Guid) = SiteID _
                                     AndAlso CType(r("OptionalField_ID", DataRowVersion.Original), Guid) = OptID Select r).ToList
 
             RaiseEvent PersonOptionalFieldDeleted(row("ID", DataRowVersion.Original), New EventArgs)
@@ -351,7 +356,7 @@ Friend Class PersonOptionalFieldsSite
     End Sub
 
     Private Shared Sub SiteOptionalFieldAdded(ByVal SiteID As Guid, ByVal OptID As Guid)
-        For Each row As DataRow In (From r As DataRow In Common.ds.Tables(tableName) Where CType(r("Site_ID", DataRowVersion.Original), Guid) = SiteID _
+        For Each row As DataRow In (From r As DataRow In Common.ds.Tables(tableName) Where r.HasVersion(DataRowVersion.Original) AndAlso CType(r("Site_ID", DataRowVersion.Original), Guid) = SiteID _
                                     AndAlso CType(r("OptionalField_ID", DataRowVersion.Original), Guid) = OptID Select r).ToList
 
             RaiseEvent PersonOptionalFieldAdded(row, New EventArgs)
