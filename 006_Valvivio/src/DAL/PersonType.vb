@@ -116,7 +116,7 @@ Friend Class PersonType
             ' A locally modified row that has vanished from the database is reported as a detached
             ' copy, because the loop below removes the original row from the cache.
             If keepChanges AndAlso Not modifiedIDs Is Nothing AndAlso modifiedIDs.Count > 0 Then
-                For Each personType In existingRowsInDataset.Where(Function(r) modifiedIDs.Contains(r("ID"))).ToArray
+                For Each personType In existingRowsInDataset.Where(Function(r) r.RowState <> DataRowState.Deleted AndAlso modifiedIDs.Contains(r("ID"))).ToArray
                     If personTypeTable.Rows.Find(personType("ID")) Is Nothing Then
                         Dim newRow = ds.Tables(tableName).NewRow
                         For Each c In ds.Tables(tableName).Columns
@@ -128,9 +128,10 @@ Friend Class PersonType
             End If
 
             ' Rows missing from the database are dropped from the cache, except rows added locally
-            ' and not yet saved, which could not be in the database yet.
+            ' and not yet saved, which could not be in the database yet, and rows deleted locally
+            ' and not yet saved.
             For Each personType In existingRowsInDataset.ToArray
-                If personTypeTable.Rows.Find(personType("ID")) Is Nothing _
+                If personType.RowState <> DataRowState.Deleted AndAlso personTypeTable.Rows.Find(personType("ID")) Is Nothing _
                    And personType.RowState <> DataRowState.Added Then
 
                     RaiseEvent PersonTypeRemoved(personType("ID"), New EventArgs)
@@ -153,7 +154,7 @@ Friend Class PersonType
                 Dim id = row("ID")
 
                 ' has person type already been added?
-                Dim existingPersonType = existingRowsInDataset.FirstOrDefault(Function(x) Object.Equals(x("ID"), id))
+                Dim existingPersonType = existingRowsInDataset.FirstOrDefault(Function(x) Object.Equals(x("ID", If(x.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)), id))
 
                 ' A new kind is announced before it is merged, so handlers see the row while the
                 ' cache does not yet hold it.
