@@ -233,6 +233,7 @@ Friend Class Present3
                                      Where row.RowState <> DataRowState.Deleted AndAlso
                                            Object.Equals(row.Item("ID"), p3ID)
 
+        SyncLock ds.Tables(tableName)
         If keepChanges AndAlso Not modifiedIDs Is Nothing AndAlso modifiedIDs.Count > 0 Then
             Dim modifiedRows = (From row In theRowsInTableToInsert
                                 Where modifiedIDs.Contains(CType(row.Item("ID"), Guid))).ToArray()
@@ -267,6 +268,7 @@ Friend Class Present3
                 End If
             Next
         End If
+        End SyncLock
 
 
         ' ToArray takes a snapshot first, because rows are removed from the same table inside the
@@ -349,7 +351,7 @@ Friend Class Present3
         ' Bind row(s)       
         Dim result As Valvivio.Present3 = Nothing
         Dim p3Rows = From row In ds.Tables(tableName)
-                     Where row.Field(Of Guid)("ID") = p3ID
+                     Where row.RowState <> DataRowState.Deleted AndAlso row.Field(Of Guid)("ID") = p3ID
 
         ' Returns Nothing unless exactly one cached row has this ID.
         If p3Rows.Count = 1 Then
