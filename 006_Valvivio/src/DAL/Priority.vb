@@ -113,7 +113,7 @@ Friend Class Priority
 				' This query is deferred, so each later use re-reads the cache and no longer sees
 				' rows removed by the loop below.
 				Dim SelectRows As IEnumerable(Of DataRow) =
-					From row In Common.ds.Tables(tableName) Where Equals(row("Site_ID"), siteID)
+					From row In Common.ds.Tables(tableName) Where row.RowState <> DataRowState.Deleted AndAlso Equals(row("Site_ID"), siteID)
 					Select row
 
 				' The local row is copied into a detached row first because the next loop removes
@@ -178,7 +178,7 @@ Friend Class Priority
 		End If
 
 		' Deferred: each enumeration builds new Priority objects from the cache as it is then.
-		Dim priorities As IEnumerable(Of Valvivio.Priority) = From row As DataRow In Common.ds.Tables(tableName) Where row.Field(Of Guid)("Site_ID") = site.ID
+		Dim priorities As IEnumerable(Of Valvivio.Priority) = From row As DataRow In Common.ds.Tables(tableName) Where row.RowState <> DataRowState.Deleted AndAlso row.Field(Of Guid)("Site_ID") = site.ID
 													Select New Valvivio.Priority(row, site)
 
 		Return priorities
