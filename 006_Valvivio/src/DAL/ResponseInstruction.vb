@@ -170,14 +170,15 @@ Friend Class ResponseInstruction
         Populate(transactionSettings.ID, False, Nothing)
 
         ' An empty table yields a new, unsaved instance; if the table holds only other settings'
-        ' rows, the query below yields Nothing.
+        ' rows, the query below also yields a new, unsaved instance.
         If ds.Tables(tableName).Rows.Count = 0 Then
             Return New Valvivio.ResponseInstruction(transactionSettings)
         End If
 
-        Return (From row As DataRow In ds.Tables(tableName)
+        Return If((From row As DataRow In ds.Tables(tableName)
                 Where CType(row("TransactionSettings_ID"), Guid) = transactionSettings.ID
-                Select New Valvivio.ResponseInstruction(row, transactionSettings)).ElementAtOrDefault(0)
+                Select New Valvivio.ResponseInstruction(row, transactionSettings)).ElementAtOrDefault(0),
+                New Valvivio.ResponseInstruction(transactionSettings))
     End Function
 
     Public Shared Event RowAddedEvent(row As System.Data.DataRow, e As System.EventArgs)
