@@ -198,7 +198,7 @@ Namespace DAL
 		''' </summary>
 		Public Shared Function Find(ByVal Name As String) As DataRow
 
-			Return ds.Tables(tableName).Rows.Find(Function(ByVal x) x.Equals(Name))
+			Return ds.Tables(tableName).AsEnumerable.FirstOrDefault(Function(ByVal x) x.RowState <> DataRowState.Deleted AndAlso Object.Equals(x("Name"), Name))
 
 		End Function
 
