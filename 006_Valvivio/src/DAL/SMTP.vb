@@ -123,7 +123,7 @@ Namespace DAL
                     End SyncLock
 
                     ' dbData holds the rows already cached in ds, not the rows just fetched.
-                    dbData = ds.Tables(tableName).AsEnumerable.Select(Function(r) r)
+                    dbData = ds.Tables(tableName).AsEnumerable.Where(Function(r) r.RowState <> DataRowState.Deleted)
                     maxDbVersion = Common.GetMaxRowVersion(dbData)
                     ' Example: if the cached maximum is 1500, only fetched rows with a RowVersion
                     ' above 1500 are kept.
@@ -143,10 +143,10 @@ Namespace DAL
                             End If
                         End If
                     Next
-                    If rowsWithChanges.Count > 0 Then
-                        ds.Merge(rowsWithChanges.ToArray, False, MissingSchemaAction.Ignore)
-                    End If
                     SyncLock ds.Tables(tableName)
+                        If rowsWithChanges.Count > 0 Then
+                            ds.Merge(rowsWithChanges.ToArray, False, MissingSchemaAction.Ignore)
+                        End If
                         ds.Merge(dsRowsToMerge.ToArray, KeepChanges, MissingSchemaAction.Ignore)
                     End SyncLock
                 End If
