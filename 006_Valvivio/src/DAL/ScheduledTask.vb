@@ -151,7 +151,7 @@ Namespace DAL
             Dim rows As IEnumerable(Of DataRow) = Common.ds.Tables(tableName).AsEnumerable().Select(Function(row) row)
 
             If keepChanges AndAlso modifiedIDs IsNot Nothing AndAlso modifiedIDs.Count > 0 Then
-                For Each row As DataRow In rows.Where(Function(rw) modifiedIDs.Contains(CType(rw("ID"), Guid))).ToArray
+                For Each row As DataRow In rows.Where(Function(rw) rw.RowState <> DataRowState.Deleted AndAlso modifiedIDs.Contains(CType(rw("ID"), Guid))).ToArray
                     If tempDt.Rows.Find(row("ID")) Is Nothing Then
                         ' The live row is about to be removed from the table, and a removed row's
                         ' values can no longer be read, so the handler gets a detached copy
@@ -170,9 +170,10 @@ Namespace DAL
             For Each row As DataRow In rows.ToArray()
                 ' Rows still in the Added state have never been saved, so they are kept even
                 ' though the server does not have them.
-                If tempDt.Rows.Find(row("ID")) Is Nothing And Not row.RowState = DataRowState.Added Then
+                Dim idVersion As DataRowVersion = If(row.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Default)
+                If tempDt.Rows.Find(row("ID", idVersion)) Is Nothing And Not row.RowState = DataRowState.Added Then
                     ' Raised before the row is removed, so handlers can still look it up by ID.
-                    RaiseEvent RowDeletedEvent(CType(row("ID"), System.Guid), New System.EventArgs)
+                    RaiseEvent RowDeletedEvent(CType(row("ID", idVersion), System.Guid), New System.EventArgs)
                     SyncLock Common.ds.Tables(tableName)
                     Common.ds.Tables(tableName).Rows.Remove(row)
                     End SyncLock
@@ -188,7 +189,7 @@ Namespace DAL
             ' Iterates a copy because rows are removed from result inside the loop.
             For Each row As DataRow In result.ToArray()
                 Dim tempID As Guid = CType(row("ID"), Guid)
-                Dim matchingRow = rows.FirstOrDefault(Function(x) Equals(x("ID"), tempID))
+                Dim matchingRow = rows.FirstOrDefault(Function(x) Equals(x("ID", Common.LoadedVersion(x)), tempID))
 
                 If matchingRow Is Nothing Then
                     RaiseEvent RowAddedEvent(row, New System.EventArgs)
@@ -218,7 +219,7 @@ Namespace DAL
                 result = Enumerable.Empty(Of Global.Valvivio.ScheduledTask)()
             Else
                 ' Lazy: a new ScheduledTask is built from the live table on each enumeration.
-                result = Common.ds.Tables(tableName).AsEnumerable().[Select](Function(row) New Global.Valvivio.ScheduledTask(row))
+                result = Common.ds.Tables(tableName).AsEnumerable().Where(Function(row) row.RowState <> DataRowState.Deleted).[Select](Function(row) New Global.Valvivio.ScheduledTask(row))
             End If
 
             Return result
