@@ -145,24 +145,25 @@ Namespace DAL
             End SyncLock
 
             'Merge the changes 
-            Dim changes = table.GetChanges
-
-            ' Unsaved local edits are first merged with the fresh rows, and preserveChanges
-            ' decides whether the local current values or the database values win. The result is
-            ' then written back over the buffer, so the merge into the table below keeps those
-            ' edits instead of replacing them with database values.
-            If Not changes Is Nothing Then
-                changes.Merge(buffer, preserveChanges)
-                buffer.Merge(changes, False)
-            End If
-
-            ' This is a snapshot taken before the merge, so RowVersion before and after can be
-            ' compared. Only IDs present both locally and in the database can be reported. A row
-            ' with no local RowVersion counts as changed.
-            Dim existingData = table.Copy
-            ' Only the merge runs under the table lock. The snapshot copy and the change detection
-            ' run outside it.
+            Dim existingData As DataTable
             SyncLock table
+                Dim changes = table.GetChanges
+
+                ' Unsaved local edits are first merged with the fresh rows, and preserveChanges
+                ' decides whether the local current values or the database values win. The result is
+                ' then written back over the buffer, so the merge into the table below keeps those
+                ' edits instead of replacing them with database values.
+                If Not changes Is Nothing Then
+                    changes.Merge(buffer, preserveChanges)
+                    buffer.Merge(changes, False)
+                End If
+
+                ' This is a snapshot taken before the merge, so RowVersion before and after can be
+                ' compared. Only IDs present both locally and in the database can be reported. A row
+                ' with no local RowVersion counts as changed.
+                existingData = table.Copy
+                ' The change read, the snapshot copy and the merge run under the table lock. The
+                ' change detection runs outside it.
                 table.Merge(buffer, False, MissingSchemaAction.Ignore)
             End SyncLock
 
@@ -383,11 +384,12 @@ Namespace DAL
                 stringBuilder.Append("CREATE TABLE #SiteIDs(ID uniqueidentifier NOT NULL); ")
                 stringBuilder.Append("INSERT INTO #SiteIDs (ID) (SELECT Site_ID FROM CredentialSettingsBySite WHERE Credential_ID = @currentCredentialID); ")
 
-                ' Only the first 5 of the 8 zero-padded digits of the master PIN are compared. For
+                ' The first 5 of the 8 zero-padded digits of the master PIN are compared, or the
+                ' first 7 when ExtendedPin is set. For
                 ' example, master PIN 1234567 becomes '01234567' and then '01234', which matches
                 ' pin 1234 padded to '01234'. Only sites that have settings for the current
                 ' credential are searched.
-                stringBuilder.Append("SELECT TOP 1 [Site].ID FROM [Site] INNER JOIN #SiteIDs SiteIDs ON SiteIDs.ID = [Site].ID WHERE LEFT(RIGHT('00000000' + CONVERT(varchar(8), [Site].EPlexMasterPIN), 8), 5) = RIGHT('00000' + CONVERT(varchar(5), @Number), 5) AND [Deleted] = 0 ; ")
+                stringBuilder.Append("SELECT TOP 1 [Site].ID FROM [Site] INNER JOIN #SiteIDs SiteIDs ON SiteIDs.ID = [Site].ID CROSS JOIN (SELECT CASE (SELECT TOP 1 ExtendedPin FROM ApplicationSettings) WHEN 1 THEN 7 ELSE 5 END AS [PinLength]) PinSetting WHERE LEFT(RIGHT('00000000' + CONVERT(varchar(8), [Site].EPlexMasterPIN), 8), PinSetting.[PinLength]) = RIGHT('00000000' + CONVERT(varchar(8), @Number), PinSetting.[PinLength]) AND [Deleted] = 0 ; ")
 
                 stringBuilder.Append("DROP TABLE #SiteIDs;")
 
@@ -584,6 +586,7 @@ Namespace DAL
                     Try
                         adapter.Fill(dbTable)
                     Catch ex As Exception
+                        LogError(ex.ToString)
                         ' A fill error returns Nothing, the same as a failed open, so the caller
                         ' cannot tell the two apart.
                         Return Nothing
@@ -592,9 +595,10 @@ Namespace DAL
             End Using
 
             'merge the changes
-            Dim shallowCopy As DataTable = table.Copy
+            Dim shallowCopy As DataTable
 
             SyncLock table
+                shallowCopy = table.Copy
                 ' The database values replace the local values of matching rows. Unlike Populate,
                 ' pending local changes are not folded in first. Merge never removes rows, so
                 ' sites gone from the database stay in the table and show up in the removed list.
