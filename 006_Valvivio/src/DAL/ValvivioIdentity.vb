@@ -106,8 +106,11 @@ Friend Class ValvivioIdentity
                     DatabaseState.CanConnect = False
                     Return 0
                 End Try
-                fromDb = theAdapter.Fill(tempTable)
-                theAdapter.SelectCommand.Connection.Close()
+                Try
+                    fromDb = theAdapter.Fill(tempTable)
+                Finally
+                    theAdapter.SelectCommand.Connection.Close()
+                End Try
             End SyncLock
 
             'Merge changes
