@@ -112,7 +112,7 @@ Friend Class AlarmWatch
         ' This query is deferred and re-evaluated on every use, so after the removals below,
         ' GetMaxRowVersion and the KeepChanges lookup see only the surviving rows.
         Dim remainingRecords = (From row In ds.Tables(tableName)
-                                Where Object.Equals(row("Site_ID"), Site_ID)
+                                Where row.RowState <> DataRowState.Deleted AndAlso Object.Equals(row("Site_ID"), Site_ID)
                                 Select row)
 
         ' ToArray takes a snapshot first; removing rows while enumerating the live query would
@@ -180,7 +180,7 @@ Friend Class AlarmWatch
 
         ' Returns Nothing when the site has no row. Only the first match is used.
         Return (From row In ds.Tables(tableName)
-                Where Object.Equals(row("Site_ID"), alarmWatchSite.ID)
+                Where row.RowState <> DataRowState.Deleted AndAlso Object.Equals(row("Site_ID"), alarmWatchSite.ID)
                 Select New Global.Valvivio.AlarmWatch(row, alarmWatchSite)).ElementAtOrDefault(0)
 
     End Function
