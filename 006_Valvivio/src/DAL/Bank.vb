@@ -206,7 +206,7 @@ Namespace DAL
                     ' Clears Deleted on the cached copies of the edited rows. It runs after the
                     ' merge, so a Deleted = True taken from the server does not override the local
                     ' edit.
-                    Dim deleted = From row In ds.Tables(tableName).Rows.Cast(Of Object)() Where modifiedIDs.Contains(CType(row("ID"), Guid)) And row("Deleted") = True
+                    Dim deleted = From row In ds.Tables(tableName).Rows.Cast(Of Object)() Where row.RowState <> DataRowState.Deleted AndAlso (modifiedIDs.Contains(CType(row("ID"), Guid)) And row("Deleted") = True)
                     For Each row As DataRow In deleted
                         row("Deleted") = False
                     Next
@@ -225,7 +225,7 @@ Namespace DAL
             End If
             ' Deferred: rows are read from the cache when the result is enumerated, not when
             ' GetBanks returns.
-            Return From row In ds.Tables(tableName) Where CType(row("Site_ID"), Guid) = site.ID Select New Global.Valvivio.Bank(row, site)
+            Return From row In ds.Tables(tableName) Where row.RowState <> DataRowState.Deleted AndAlso CType(row("Site_ID"), Guid) = site.ID Select New Global.Valvivio.Bank(row, site)
 
         End Function
 
