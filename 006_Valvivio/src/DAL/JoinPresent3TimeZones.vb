@@ -81,6 +81,7 @@ Namespace DAL
                 ' The query is lazy, so it reads the table as it is when enumerated, not when this
                 ' returns.
                 Return From dr In ds.Tables(tableName) _
+                Where dr.RowState <> DataRowState.Deleted _
                 Join tz In Global.Valvivio.ApplicationSettings.TimeZones On dr("TimeZone_ID") Equals tz.ID _
                 Where CType(dr("Present3_ID"), Guid) = present3.ID _
                 Select tz
