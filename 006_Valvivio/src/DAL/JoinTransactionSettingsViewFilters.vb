@@ -153,9 +153,10 @@ Friend Class JoinTransactionSettingsViewFilters
 
         ' The join is lazy and reads the dataset when it is enumerated, not when it is returned.
         Return From viewfilterRow In Common.ds.Tables("ViewFilter")
+               Where viewfilterRow.RowState <> DataRowState.Deleted
                Join transactionSettingsViewFiltersRow In Common.ds.Tables(tableName)
-               On viewfilterRow("ID") Equals transactionSettingsViewFiltersRow("ViewFilter_ID")
-               Where Object.Equals(transactionSettingsViewFiltersRow("TransactionSettings_ID"), transactionSettings.ID)
+               On viewfilterRow("ID") Equals transactionSettingsViewFiltersRow("ViewFilter_ID", Common.LoadedVersion(transactionSettingsViewFiltersRow))
+               Where transactionSettingsViewFiltersRow.RowState <> DataRowState.Deleted AndAlso Object.Equals(transactionSettingsViewFiltersRow("TransactionSettings_ID"), transactionSettings.ID)
                Select New Valvivio.ViewFilter(viewfilterRow, transactionSettings)
 
     End Function
