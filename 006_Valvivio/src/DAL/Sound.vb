@@ -115,7 +115,7 @@ Friend Class Sound
         Dim rows As IEnumerable(Of DataRow)
         ' This query is lazy and runs again each time it is enumerated, so rows removed further
         ' down drop out of later passes.
-        rows = ds.Tables(tableName).AsEnumerable.Where(Function(row) Object.Equals(row("Site_ID"), siteID)).Select(Function(row) row)
+        rows = ds.Tables(tableName).AsEnumerable.Where(Function(row) row.RowState <> DataRowState.Deleted AndAlso Object.Equals(row("Site_ID"), siteID)).Select(Function(row) row)
 
 
         If keepChanges AndAlso modifiedIDs IsNot Nothing AndAlso modifiedIDs.Count > 0 Then
@@ -199,7 +199,7 @@ Friend Class Sound
         Else
             ' The result is lazy, so a new Sound object is built for each row every time it is
             ' enumerated.
-            Return ds.Tables(tableName).AsEnumerable.Where(Function(row) row.Field(Of Guid)("Site_ID") = site.ID).Select(Function(row) New Valvivio.Sound(row, site))
+            Return ds.Tables(tableName).AsEnumerable.Where(Function(row) row.RowState <> DataRowState.Deleted AndAlso row.Field(Of Guid)("Site_ID") = site.ID).Select(Function(row) New Valvivio.Sound(row, site))
         End If
     End Function
 
