@@ -355,14 +355,14 @@ Namespace DAL
                     ' refreshed row has any effect.
                     Dim changes As DataTable = ds.Tables(tableName).GetChanges()
                     If (keepChanges Or wasModified) And changes IsNot Nothing Then
-                        Parallel.ForEach(changes.AsEnumerable(),
+                        Parallel.ForEach(changes.AsEnumerable(), New ParallelOptions With {.MaxDegreeOfParallelism = 1},
                             Sub(row As DataRow)
                                 ' A local edit is copied over the fetched values, skipping
                                 ' read-only columns, so the merge does not discard it. A local
                                 ' delete drops the fetched row, so the merge does not bring it
                                 ' back.
                                 If row.RowState = DataRowState.Modified Or row.RowState = DataRowState.Deleted Then
-                                    Dim matchingRow As DataRow = refreshedTable.Rows.Find(row("ID"))
+                                    Dim matchingRow As DataRow = refreshedTable.Rows.Find(row("ID", Common.LoadedVersion(row)))
                                     If matchingRow IsNot Nothing Then
                                         If row.RowState = DataRowState.Modified Then
                                             For colIdx As Integer = 0 To row.ItemArray.Count - 1
