@@ -113,7 +113,7 @@ Namespace DAL
             ' This query is lazy and runs again on each enumeration, so later uses see the rows
             ' removed below. It matches on the Original Site_ID, so a row whose site was changed
             ' locally still belongs to the site it was loaded from.
-            Dim temprows As System.Collections.Generic.IEnumerable(Of DataRow) = From row In ds.Tables(tableName) Where row.RowState <> DataRowState.Deleted AndAlso Equals(row("Site_ID", System.Data.DataRowVersion.Original), siteID) Select row
+            Dim temprows As System.Collections.Generic.IEnumerable(Of DataRow) = From row In ds.Tables(tableName) Where row.RowState <> DataRowState.Deleted AndAlso Equals(row("Site_ID", Common.LoadedVersion(row)), siteID) Select row
 
             If keepChanges AndAlso modifiedIDs IsNot Nothing AndAlso modifiedIDs.Count > 0 Then
                 'Move any rows that have changes to the modified list that no longer exist on the server
