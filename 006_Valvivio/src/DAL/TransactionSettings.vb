@@ -216,7 +216,7 @@ Namespace DAL
 
             ' The query is lazy, so it reflects the cached table at the time it is enumerated, not
             ' at the time of return.
-            Return (From row As DataRow In ds.Tables(tableName) Where row.Field(Of Guid)("Site_ID") = site.ID Select New Valvivio.TransactionSettings(row, site))
+            Return (From row As DataRow In ds.Tables(tableName) Where row.RowState <> DataRowState.Deleted AndAlso row.Field(Of Guid)("Site_ID") = site.ID Select New Valvivio.TransactionSettings(row, site))
 
         End Function
 
@@ -225,7 +225,7 @@ Namespace DAL
 
             ' Returns Nothing if the ID is not cached. It throws if the current principal is not a
             ' ValvivioPrincipal or does not have the row's site.
-            Return (From row In ds.Tables(tableName) Where Equals(row("ID"), id) Select New Valvivio.TransactionSettings(row, CType(System.Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).Sites.First(Function(x) Equals(x.ID, row("Site_ID"))))).ElementAtOrDefault(0)
+            Return (From row In ds.Tables(tableName) Where row.RowState <> DataRowState.Deleted AndAlso Equals(row("ID"), id) Select New Valvivio.TransactionSettings(row, CType(System.Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).Sites.First(Function(x) Equals(x.ID, row("Site_ID"))))).ElementAtOrDefault(0)
 
         End Function
 
