@@ -96,8 +96,8 @@ Friend Class VideoAction
 
         ' This query is deferred and runs again on every enumeration. After the removals below,
         ' later uses see only the rows that are still in the shared table.
-        Dim newRows As IEnumerable(Of DataRow) = From row In Common.ds.Tables(tableName) Join tsRow In Common.ds.Tables("TransactionSettingsVideoActions")
-                                           On row("ID") Equals tsRow("VideoAction_ID") Where tsRow("TransactionSettings_ID").Equals(transactionSettingsID) Select row
+        Dim newRows As IEnumerable(Of DataRow) = From row In Common.ds.Tables(tableName) Where row.RowState <> DataRowState.Deleted Join tsRow In Common.ds.Tables("TransactionSettingsVideoActions")
+                                           On row("ID") Equals tsRow("VideoAction_ID", Common.LoadedVersion(tsRow)) Where tsRow("TransactionSettings_ID", Common.LoadedVersion(tsRow)).Equals(transactionSettingsID) Select row
 
         If keepChanges AndAlso modifiedIDs IsNot Nothing AndAlso modifiedIDs.Count > 0 Then
             'check for any rows that have been deleted if KeepChanges is true
@@ -207,14 +207,14 @@ Friend Class VideoAction
     End Function
 
     Public Shared Function GetMaxRowVersion(transactionsettingsID As Guid) As Long
-        Dim actionRows = From row In Common.ds.Tables(tableName) Join tsRow In Common.ds.Tables("TransactionSettingsVideoActions") On row("ID") Equals tsRow("VideoAction_ID") Where tsRow("TransactionSettings_ID").Equals(transactionsettingsID) Select row
+        Dim actionRows = From row In Common.ds.Tables(tableName) Join tsRow In Common.ds.Tables("TransactionSettingsVideoActions") On row("ID", Common.LoadedVersion(row)) Equals tsRow("VideoAction_ID", Common.LoadedVersion(tsRow)) Where tsRow("TransactionSettings_ID", Common.LoadedVersion(tsRow)).Equals(transactionsettingsID) Select row
 
         Return Common.GetMaxRowVersion(actionRows)
     End Function
 
     Friend Shared Sub ActionJoinRowDeletedHandler(transactionSettingsID As Guid, actionID As Guid)
         ' Every row with this ID is removed, whatever the value of transactionSettingsID.
-        For Each row As DataRow In (From r In Common.ds.Tables(tableName) Where r("ID").Equals(actionID) Select r).ToArray
+        For Each row As DataRow In (From r In Common.ds.Tables(tableName) Where r.RowState <> DataRowState.Deleted AndAlso r("ID").Equals(actionID) Select r).ToArray
             RaiseEvent RowDeletedEvent(CType(row("ID"), Guid), New EventArgs)
             Common.ds.Tables(tableName).Rows.Remove(row)
         Next
