@@ -131,7 +131,7 @@ Namespace DAL
 
             ' This query is lazy. Loops that remove rows go over a ToArray copy so the table is
             ' not changed while it is being enumerated.
-            Dim currentRows = ds.Tables(tableName).AsEnumerable.Where(Function(row) Equals(row("Site_ID"), siteID)).Select(Function(row) row)
+            Dim currentRows = ds.Tables(tableName).AsEnumerable.Where(Function(row) row.RowState <> DataRowState.Deleted AndAlso Equals(row("Site_ID"), siteID)).Select(Function(row) row)
 
             If keepChanges Then
                 If modifiedIDs IsNot Nothing AndAlso modifiedIDs.Count > 0 Then
@@ -204,7 +204,7 @@ Namespace DAL
             Populate(site.ID)
 
             Return (From row In ds.Tables(tableName).Rows
-                    Where CType(row("Site_ID"), Guid) = site.ID
+                    Where row.RowState <> DataRowState.Deleted AndAlso CType(row("Site_ID"), Guid) = site.ID
                     Select New Valvivio.JalvaroAccessTemplate(row, site))
         End Function
 
