@@ -130,7 +130,7 @@ Friend Class JoinEmailActionPeople
     Populate(emailAction.ID)
     ' This throws if the current principal is not a ValvivioPrincipal. Only people known to it can
     ' appear in the result.
-    Dim allPeople = CType(System.Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).People, emailActionPeople = From row In ds.Tables(tableName)
+    Dim allPeople = CType(System.Threading.Thread.CurrentPrincipal, Global.Valvivio.ValvivioPrincipal).People, emailActionPeople = From row In ds.Tables(tableName) Where row.RowState <> DataRowState.Deleted
 
     'get all the people who are members of the specified email
     Dim result = From people In allPeople
