@@ -244,7 +244,7 @@ Friend Class MapAction
 
     Friend Shared Sub ActionJoinRowDeletedHandler(ByVal transactionSettingsID As Guid, ByVal actionID As Guid)
         For Each deletedRow As DataRow _
-            In (From row As DataRow In ds.Tables(tableName) Where Equals(row("ID"), actionID) Select row).ToArray
+            In (From row As DataRow In ds.Tables(tableName) Where row.RowState <> DataRowState.Deleted AndAlso Equals(row("ID"), actionID) Select row).ToArray
             RaiseEvent RowDeletedEvent(CType(deletedRow("ID"), Guid), New EventArgs)
             ds.Tables(tableName).Rows.Remove(deletedRow)
         Next
