@@ -2015,7 +2015,7 @@ Friend Class Person
 
     Dim tempTable As New DataTable
 
-    Using comm As DbCommand = GetNewCommand(qry, GetNewConnection)
+    Using conn As DbConnection = GetNewConnection(), comm As DbCommand = GetNewCommand(qry, conn)
       comm.Parameters.Add(CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, site.ID))
       comm.Connection.Open()
       Using reader As DbDataReader = comm.ExecuteReader
