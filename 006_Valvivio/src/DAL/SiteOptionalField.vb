@@ -155,12 +155,13 @@ Friend Class SiteOptionalField
         '	find all rows that have been deleted since the last update.  
         For Each r As DataRow In oDataRows.ToArray
             ' Added rows exist only locally, so their absence from the fetch is expected.
-            If populateTable.Rows.Find(r("ID")) Is Nothing And r.RowState <> DataRowState.Added Then
+            ' A concurrent Populate may already have removed the row.
+            SyncLock ds.Tables(tableName)
+            If r.RowState <> DataRowState.Detached AndAlso populateTable.Rows.Find(r("ID")) Is Nothing And r.RowState <> DataRowState.Added Then
                 RaiseEvent SiteOptionalFieldDeleted(r("ID"), New EventArgs)
-                SyncLock ds.Tables(tableName)
                 ds.Tables(tableName).Rows.Remove(r)
-                End SyncLock
             End If
+            End SyncLock
         Next
 
         Dim maxRowVer As Long = Common.GetMaxRowVersion(oDataRows)
