@@ -134,11 +134,11 @@ Namespace DAL
                     End Try
                 End SyncLock
                 ' First get rid of all connections that don't belong anymore
+                SyncLock table
                 Dim rows As DataRow() = table.AsEnumerable().ToArray()
                 ' Iterates a snapshot array, because removing rows while enumerating table.Rows
                 ' would fail. Find needs a three-part primary key on temp, in PrincipalID,
                 ' MachineName, SoftwareName order.
-                SyncLock table
                 For Each row As DataRow In rows
                     If temp.Rows.Find(New Object() {row("PrincipalID"), row("MachineName"), row("SoftwareName")}) Is Nothing Then
                         table.Rows.Remove(row)
