@@ -196,7 +196,7 @@ Friend Class Template
 																						 AndAlso
 																						 Not IsDBNull(row.Item("RowVersion", DataRowVersion.Original)) _
 																						 AndAlso
-																						 IsDBNull(row.Item("Site_ID"))) _
+																						 IsDBNull(row.Item("Site_ID", DataRowVersion.Original))) _
 																		.Select(Function(row) CType(row.Item("RowVersion", DataRowVersion.Original),
 																																Object)))
 	End Function
@@ -205,17 +205,17 @@ Friend Class Template
 	''' Same as above, restricted to rows of one site. Shared rows never count here.
 	''' </summary>
 	Public Shared Function GetMaxRowVersion(ByVal siteID As Guid) As Long
-		Return Common.GetMaxRowVersion(Common.ds.Tables(tableName).AsEnumerable.Where(Function(row) row.HasVersion(DataRowVersion.Original) AndAlso Not IsDBNull(row.Item("RowVersion", DataRowVersion.Original)) AndAlso Not IsDBNull(row.Item("Site_ID")) AndAlso row.Item("Site_ID").Equals(siteID)).Select(Function(row) CType(row.Item("RowVersion", DataRowVersion.Original), Object)))
+		Return Common.GetMaxRowVersion(Common.ds.Tables(tableName).AsEnumerable.Where(Function(row) row.HasVersion(DataRowVersion.Original) AndAlso Not IsDBNull(row.Item("RowVersion", DataRowVersion.Original)) AndAlso Not IsDBNull(row.Item("Site_ID", DataRowVersion.Original)) AndAlso row.Item("Site_ID", DataRowVersion.Original).Equals(siteID)).Select(Function(row) CType(row.Item("RowVersion", DataRowVersion.Original), Object)))
 	End Function
 
 	Public Shared Function GetMaps(ByVal site As Global.Valvivio.Site) As IEnumerable(Of Map)
 		Populate(site.ID, GetType(Valvivio.Map))
-		Return If(table.Columns.Count = 0, Enumerable.Empty(Of Map), table.Rows.Cast(Of DataRow).Where(Function(r) r("Site_ID").Equals(site.ID)).Select(Function(r) New Map(r, site)))
+		Return If(table.Columns.Count = 0, Enumerable.Empty(Of Map), table.Rows.Cast(Of DataRow).Where(Function(r) r.RowState <> DataRowState.Deleted AndAlso r("Site_ID").Equals(site.ID)).Select(Function(r) New Map(r, site)))
 	End Function
 
 	Public Shared Function GetCommonCardTemplates() As IEnumerable(Of CardTemplate)
 		Populate(Guid.Empty, GetType(CardTemplate))
-		Return Common.ds.Tables(tableName).AsEnumerable.Where(Function(r) IsDBNull(r("Site_ID"))).Select(Function(r) New CardTemplate(r))
+		Return Common.ds.Tables(tableName).AsEnumerable.Where(Function(r) r.RowState <> DataRowState.Deleted AndAlso IsDBNull(r("Site_ID"))).Select(Function(r) New CardTemplate(r))
 	End Function
 
 	Public Shared Function Create() As DataRow
