@@ -191,7 +191,7 @@ Namespace DAL
             Return If(table.Columns.Count = 0,
                Nothing,
                (From row In ds.Tables(tableName) _
-               Where row("Site_ID").Equals(reportSite.ID) _
+               Where row.RowState <> DataRowState.Deleted AndAlso row("Site_ID").Equals(reportSite.ID) _
                Select New Valvivio.TotalPeopleByHourReport(row, reportSite))(0))
 
 		End Function
