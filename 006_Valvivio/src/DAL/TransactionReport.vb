@@ -535,10 +535,11 @@ Namespace DAL
                     ' A cached row that the fresh fill no longer contains is dropped, unless it is
                     ' still in the Added state. Such a row has not been saved yet, so its absence
                     ' on the server is expected and it must survive the refresh.
-                    If newTable.Rows.Find(row("ID")) Is Nothing And Not row.RowState = DataRowState.Added Then
+                    Dim idVersion As DataRowVersion = If(row.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)
+                    If newTable.Rows.Find(row("ID", idVersion)) Is Nothing And Not row.RowState = DataRowState.Added Then
                         ' ReportRemoved fires before the row leaves the cache and carries only the
                         ' ID. It is raised outside any lock, on the thread that called Populate.
-                        RaiseEvent ReportRemoved(CType(row("ID"), Guid), New EventArgs)
+                        RaiseEvent ReportRemoved(CType(row("ID", idVersion), Guid), New EventArgs)
                         SyncLock ds.Tables(tableName)
                         ds.Tables(tableName).Rows.Remove(row)
                         End SyncLock
@@ -558,7 +559,7 @@ Namespace DAL
                     Dim rowID As Object = newRow("ID")
                     ' currentRows is a lazy query over the cached table, so this lookup sees the
                     ' table after the removals above.
-                    Dim existingRow As DataRow = currentRows.FirstOrDefault(Function(x) Object.Equals(x("ID"), rowID))
+                    Dim existingRow As DataRow = currentRows.FirstOrDefault(Function(x) Object.Equals(x("ID", If(x.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)), rowID))
 
                     ' ReportAdded receives the row from the temporary fill table, not the cached
                     ' row. The merge that brings it into the cache happens later.
