@@ -217,7 +217,7 @@ Namespace DAL
                         ' The returned queries are deferred and read the shared table when
                         ' enumerated, not when this method returns.
                         Return From row In Common.ds.Tables(tableName)
-                               Where Object.Equals(row("TransactionReport_ID"), reportID) AndAlso row("FilterType") = filterType
+                               Where row.RowState <> DataRowState.Deleted AndAlso Object.Equals(row("TransactionReport_ID"), reportID) AndAlso row("FilterType") = filterType
                                Select New Valvivio.TransactionReportFilter(row)
 
                     Case Enums.ReportFilterType.Transaction
@@ -225,14 +225,14 @@ Namespace DAL
                         ' Transaction filters are identified by having no Filter_ID, whatever
                         ' their FilterType.
                         Return From row In Common.ds.Tables(tableName)
-                               Where Object.Equals(row("TransactionReport_ID"), reportID) AndAlso IsDBNull(row("Filter_ID"))
+                               Where row.RowState <> DataRowState.Deleted AndAlso Object.Equals(row("TransactionReport_ID"), reportID) AndAlso IsDBNull(row("Filter_ID"))
                                Select New Valvivio.TransactionReportFilter(row)
 
                     Case Else
 
                         ' Any other kind matches FilterType 3 through 11, 15, 17 or 18.
                         Return From row In Common.ds.Tables(tableName)
-                               Where Object.Equals(row("TransactionReport_ID"), reportID) AndAlso row("FilterType") > 2 AndAlso
+                               Where row.RowState <> DataRowState.Deleted AndAlso Object.Equals(row("TransactionReport_ID"), reportID) AndAlso row("FilterType") > 2 AndAlso
                                (row("FilterType") < 12 Or row("FilterType") = 15 Or row("FilterType") = 17 Or row("FilterType") = 18)
                                Select New Valvivio.TransactionReportFilter(row)
 
