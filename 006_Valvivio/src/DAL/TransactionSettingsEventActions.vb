@@ -44,9 +44,10 @@ Friend Class TransactionSettingsEventActions
             ' Equals compares the boxed Guid by value, and a DBNull link never matches. A
             ' duplicated link row yields a duplicate action.
             Dim commandActions = From commandRow In ds.Tables("CommandAction")
+                                 Where commandRow.RowState <> DataRowState.Deleted
                                  Join tsCommandRow In ds.Tables("TransactionSettingsCommandActions")
-                                 On commandRow("ID") Equals tsCommandRow("CommandAction_ID")
-                                 Where Equals(tsCommandRow("TransactionSettings_ID"), transactionSettings.ID)
+                                 On commandRow("ID") Equals tsCommandRow("CommandAction_ID", Common.LoadedVersion(tsCommandRow))
+                                 Where tsCommandRow.RowState <> DataRowState.Deleted AndAlso Equals(tsCommandRow("TransactionSettings_ID"), transactionSettings.ID)
                                  Select New Global.Valvivio.CommandAction(commandRow, transactionSettings)
 
             ' The query is deferred, so each match becomes a new CommandAction only when
@@ -62,9 +63,10 @@ Friend Class TransactionSettingsEventActions
         If ds.Tables("MapAction").Columns.Count <> 0 AndAlso ds.Tables("TransactionSettingsMapActions").Columns.Count <> 0 Then
 
             Dim mapActions = From mapRow In ds.Tables("MapAction")
+                             Where mapRow.RowState <> DataRowState.Deleted
                              Join tsMapRow In ds.Tables("TransactionSettingsMapActions")
-                             On mapRow("ID") Equals tsMapRow("MapAction_ID")
-                             Where Equals(tsMapRow("TransactionSettings_ID"), transactionSettings.ID)
+                             On mapRow("ID") Equals tsMapRow("MapAction_ID", Common.LoadedVersion(tsMapRow))
+                             Where tsMapRow.RowState <> DataRowState.Deleted AndAlso Equals(tsMapRow("TransactionSettings_ID"), transactionSettings.ID)
                              Select New Global.Valvivio.MapAction(mapRow, transactionSettings)
 
             For Each action In mapActions
@@ -78,9 +80,10 @@ Friend Class TransactionSettingsEventActions
         If ds.Tables("EmailAction").Columns.Count <> 0 AndAlso ds.Tables("TransactionSettingsEmailActions").Columns.Count <> 0 Then
 
             Dim emailActions = From emailRow In ds.Tables("EmailAction")
+                               Where emailRow.RowState <> DataRowState.Deleted
                                Join tsEmailRow In ds.Tables("TransactionSettingsEmailActions")
-                               On emailRow("ID") Equals tsEmailRow("EmailAction_ID")
-                               Where Equals(tsEmailRow("TransactionSettings_ID"), transactionSettings.ID)
+                               On emailRow("ID") Equals tsEmailRow("EmailAction_ID", Common.LoadedVersion(tsEmailRow))
+                               Where tsEmailRow.RowState <> DataRowState.Deleted AndAlso Equals(tsEmailRow("TransactionSettings_ID"), transactionSettings.ID)
                                Select New Global.Valvivio.EmailAction(emailRow, transactionSettings)
 
             For Each action In emailActions
@@ -93,9 +96,10 @@ Friend Class TransactionSettingsEventActions
         If ds.Tables("VideoAction").Columns.Count <> 0 AndAlso ds.Tables("TransactionSettingsVideoActions").Columns.Count <> 0 Then
 
             Dim videoActions = From videoRow In ds.Tables("VideoAction")
+                               Where videoRow.RowState <> DataRowState.Deleted
                                Join tsVideoRow In ds.Tables("TransactionSettingsVideoActions")
-                               On videoRow("ID") Equals tsVideoRow("VideoAction_ID")
-                               Where Equals(tsVideoRow("TransactionSettings_ID"), transactionSettings.ID)
+                               On videoRow("ID") Equals tsVideoRow("VideoAction_ID", Common.LoadedVersion(tsVideoRow))
+                               Where tsVideoRow.RowState <> DataRowState.Deleted AndAlso Equals(tsVideoRow("TransactionSettings_ID"), transactionSettings.ID)
                                Select New Global.Valvivio.VideoAction(videoRow, transactionSettings)
 
             For Each action In videoActions
