@@ -126,7 +126,7 @@ Friend Class ValvivioImage
         'Remove any that may not be linked to the object any more
         Dim imageLookupRowsForObject = From imageLookupRow In workingDataSet.Tables("ImageLookup") Where Object.Equals(DirectCast(imageLookupRow("ObjectID", If(imageLookupRow.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)), System.Guid), objectID)
         Dim valvivioImageIDsForImageLookupRows As New System.Collections.Generic.List(Of Guid)(From imageLookupRow In imageLookupRowsForObject
-                                                                               Select DirectCast(imageLookupRow("ValvivioImage_ID"), System.Guid))
+                                                                               Select DirectCast(imageLookupRow("ValvivioImage_ID", Common.LoadedVersion(imageLookupRow)), System.Guid))
 
         'Merge changes
         Dim tableChanges As System.Data.DataTable = workingTable.GetChanges
@@ -135,7 +135,7 @@ Friend Class ValvivioImage
         If (Not tableChanges Is Nothing) AndAlso (valvivioImageIDsForImageLookupRows.Count > 0) Then
             Dim rowsToBeRemoved As New List(Of DataRow)
             For Each iRow In tableChanges.Rows
-                If valvivioImageIDsForImageLookupRows.Contains(DirectCast(iRow("ID"), System.Guid)) = False Then
+                If valvivioImageIDsForImageLookupRows.Contains(DirectCast(iRow("ID", Common.LoadedVersion(iRow)), System.Guid)) = False Then
                     rowsToBeRemoved.Add(iRow)
                 End If
             Next
