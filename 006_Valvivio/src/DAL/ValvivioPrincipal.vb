@@ -278,8 +278,8 @@ Friend Class ValvivioPrincipal
 					' Locally changed rows that are outside the visible-site set are fetched by
 					' ID. Without this they would be missing from principalTable and wrongly
 					' reported as deleted below.
-					If principalTable.Rows.Find(changedRow("ID")) Is Nothing Then
-						changeBuilder.Append(String.Format("'{0}',", CType(changedRow("ID"), Guid).ToString()))
+					If principalTable.Rows.Find(changedRow("ID", Common.LoadedVersion(changedRow))) Is Nothing Then
+						changeBuilder.Append(String.Format("'{0}',", CType(changedRow("ID", Common.LoadedVersion(changedRow)), Guid).ToString()))
 					End If
 				Next
 
