@@ -233,7 +233,7 @@ Friend Class VideoDevice
 
         If keepChanges AndAlso modifiedIDs IsNot Nothing AndAlso modifiedIDs.Count > 0 Then
           'We always need to set deleted back to false as it can't be set to true from a different device and if it is changed here then it has come from here meaning we must push the change back to the database
-          Dim updatedRows = From row In ds.Tables(tableName).Rows Where modifiedIDs.Contains(row("ID")) And row("Deleted") = True
+          Dim updatedRows = From row In ds.Tables(tableName).Rows Where row.RowState <> DataRowState.Deleted AndAlso (modifiedIDs.Contains(row("ID")) And row("Deleted") = True)
           For Each row As DataRow In updatedRows
             row("Deleted") = False
           Next
