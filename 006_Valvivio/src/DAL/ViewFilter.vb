@@ -231,7 +231,7 @@ Friend Class ViewFilter
     Friend Shared Sub ViewFilterJoinRowDeletedHandler(transactionSettingsID As Guid, viewFilterID As Guid)
         ' Every cached row with this ID is removed and reported, whichever transaction settings it
         ' was loaded for.
-        Dim theRows() As DataRow = (From row In ds.Tables(tableName).AsEnumerable Where Object.Equals(row("ID"), viewFilterID) Select row).ToArray
+        Dim theRows() As DataRow = (From row In ds.Tables(tableName).AsEnumerable Where row.RowState <> DataRowState.Deleted AndAlso Object.Equals(row("ID"), viewFilterID) Select row).ToArray
 
         For Each rw As DataRow In theRows
             RaiseEvent RowDeletedEvent(CType(rw.Item("ID"), Guid), transactionSettingsID)
