@@ -283,7 +283,7 @@ Namespace DAL
             ' ID is read from the Original version because reading Current on a Deleted row
             ' throws.
             If keepChanges And changes IsNot Nothing Then
-                Parallel.ForEach(changes.AsEnumerable(), Sub(row)
+                Parallel.ForEach(changes.AsEnumerable(), New ParallelOptions With {.MaxDegreeOfParallelism = 1}, Sub(row)
                                                              If row.RowState = DataRowState.Modified Or row.RowState = DataRowState.Deleted Then
                                                                  'Delete the original row from the dataset, since the version in the table takes precedence
                                                                  'This accounts for those rows which have been modified using the primary key but still have pending local changes
@@ -400,7 +400,7 @@ Namespace DAL
                 ' the merge keeps the local edit. A Deleted local row drops the fetched copy, so
                 ' the deletion stands. Keys are read from the Original version because a Deleted
                 ' row has no Current version.
-                Parallel.ForEach(originalTable.AsEnumerable(), Sub(row)
+                Parallel.ForEach(originalTable.AsEnumerable(), New ParallelOptions With {.MaxDegreeOfParallelism = 1}, Sub(row)
                                                                    If row.RowState = DataRowState.Modified Or row.RowState = DataRowState.Deleted Then
                                                                        'Delete the original row from the dataset, since the version in the table takes precedence
                                                                        'This accounts for those rows which have been modified using the primary key but still have pending local changes
@@ -463,7 +463,7 @@ Namespace DAL
                 If KeepChanges And changes IsNot Nothing Then
                     'Remove any rows which have been modified - logically they correspond to rows which have been locally modified also
                     'The ones in the joinTable take precedence (eg addVisitor with modifying the RowVersion)
-                    Parallel.ForEach(changes.AsEnumerable(), Sub(row)
+                    Parallel.ForEach(changes.AsEnumerable(), New ParallelOptions With {.MaxDegreeOfParallelism = 1}, Sub(row)
                                                                  If row.RowState = DataRowState.Modified Or row.RowState = DataRowState.Deleted Then
                                                                      Dim originalRow = originalData.Rows.Find({row("Visit_ID", DataRowVersion.Original), row("Person_ID", DataRowVersion.Original)})
 
@@ -491,7 +491,7 @@ Namespace DAL
                                        Where row.RowState <> DataRowState.Deleted AndAlso CType(row("Visit_ID"), Guid) = visit.ID
                                        Select CType(row, DataRow)
 
-                Parallel.ForEach(rowsToBeDeleted2.ToList(), Sub(row)
+                Parallel.ForEach(rowsToBeDeleted2.ToList(), New ParallelOptions With {.MaxDegreeOfParallelism = 1}, Sub(row)
 
                                                                 ' A row is gathered when its key pair is missing
                                                                 ' from the fetched result. This includes rows for
