@@ -474,9 +474,9 @@ Namespace DAL
                                                                              Next
                                                                              Return
                                                                          End If
-                                                                         originalData.Rows.Remove(row)
-                                                                         RaiseEvent PeopleByVisitDeleted(CType(row("Person_ID"), Guid), visit.ID)
-                                                                         joinTable.Rows.Remove(row)
+                                                                         originalData.Rows.Remove(originalRow)
+                                                                         RaiseEvent PeopleByVisitDeleted(CType(row("Person_ID", DataRowVersion.Original), Guid), visit.ID)
+                                                                         joinTable.Rows.Remove(joinTable.AsEnumerable.First(Function(x) x.RowState = DataRowState.Deleted AndAlso Equals(x("Visit_ID", DataRowVersion.Original), row("Visit_ID", DataRowVersion.Original)) AndAlso Equals(x("Person_ID", DataRowVersion.Original), row("Person_ID", DataRowVersion.Original))))
                                                                      End If
                                                                  End If
                                                              End Sub)
