@@ -36,6 +36,7 @@ Public Class TransactionList
     ''' raises Elapsed on pool threads and ticks can overlap.
     ''' </summary>
     Private stillRefreshing As Boolean = False
+    Private ReadOnly refreshLock As New Object
     ''' <summary>
     ''' A person list has no timer subscription and no status-change handler. It is refreshed only
     ''' by Refresh or by the local timer.
@@ -200,12 +201,16 @@ Public Class TransactionList
     End Sub
 
     Private Sub AutoRefresh(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
-        If stillRefreshing = False Then
+        SyncLock refreshLock
+            If stillRefreshing Then Return
             stillRefreshing = True
+        End SyncLock
+        Try
             ' True is passed as keepChanges, so timer refreshes keep local changes.
             Refresh(True)
+        Finally
             stillRefreshing = False
-        End If
+        End Try
     End Sub
     ''' <summary>
     ''' Called after a DAL timer refresh; only the timestamp is set here.
