@@ -247,19 +247,25 @@ Public Class VisitList
         End Get
     End Property
     Private _stillRefreshing As Boolean = False
+    Private ReadOnly _refreshLock As New Object
     Private Sub AutoRefresh(sender As Object, e As Timers.ElapsedEventArgs)
         ' Elapsed runs on the thread pool and can fire again before the previous refresh ends, so
         ' that tick is skipped.
-        If _stillRefreshing Then
-            Exit Sub
-        Else
-            _stillRefreshing = True
-        End If
-        Refresh(True)
-        ' Reapplying the setting picks up changes to RefreshTime. Setting Interval also restarts
-        ' the countdown from the end of this refresh.
-        RefreshTimer.Interval = ApplicationSettings.RefreshTime
-        _stillRefreshing = False
+        SyncLock _refreshLock
+            If _stillRefreshing Then
+                Exit Sub
+            Else
+                _stillRefreshing = True
+            End If
+        End SyncLock
+        Try
+            Refresh(True)
+            ' Reapplying the setting picks up changes to RefreshTime. Setting Interval also restarts
+            ' the countdown from the end of this refresh.
+            RefreshTimer.Interval = ApplicationSettings.RefreshTime
+        Finally
+            _stillRefreshing = False
+        End Try
     End Sub
 #End Region
 
