@@ -32,6 +32,7 @@ Public Class SoftwareConnectionsList
 #Region "Private Members"
     Private _refreshTimer As Timer
     Private _stillRefreshing As Boolean = False
+    Private ReadOnly _refreshLock As New Object
 #End Region
 
 #Region "Properties"
@@ -61,10 +62,15 @@ Public Class SoftwareConnectionsList
     Private Sub AutoRefresh(ByVal sender As Object, ByVal e As ElapsedEventArgs)
         ' Ticks arrive every 500 ms whether or not the last refresh is done. A tick that finds
         ' a refresh running is dropped.
-        If _stillRefreshing = True Then Exit Sub
-        _stillRefreshing = True
-        Refresh()
-        _stillRefreshing = False
+        SyncLock _refreshLock
+            If _stillRefreshing = True Then Exit Sub
+            _stillRefreshing = True
+        End SyncLock
+        Try
+            Refresh()
+        Finally
+            _stillRefreshing = False
+        End Try
     End Sub
     ''' <summary>
     ''' Delete removes the matching entry. Add creates one only when none matches, so duplicate
