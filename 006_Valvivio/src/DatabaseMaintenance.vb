@@ -560,6 +560,7 @@ Public Class DatabaseMaintenance
 
             purgeCommand = DAL.Common.GetNewCommand(0)
 
+            Try
             Using purgeCommand
                 purgeCommand.Connection = connection
                 purgeCommand.CommandText = "sp_PurgeInChunks"
@@ -589,9 +590,11 @@ Public Class DatabaseMaintenance
                 End Using
             End If
 
+            Finally
             Using createForeignKeysCommand = DAL.Common.GetNewCommand(createForeignKeysSql, connection)
                 createForeignKeysCommand.ExecuteNonQuery()
             End Using
+            End Try
             ' Clears RunPurgeInChunks on every row of DatabaseMaintenance once the purge and key
             ' re-create have finished.
             Using setRunPurgeInChunksFalseCommand = DAL.Common.GetNewCommand(setRunPurgeInChunksFalseSQL, connection)
