@@ -111,6 +111,7 @@ Public Class DefaultDeviceImage
             Catch ex As System.Data.SqlClient.SqlException
                 ErrorManagement.LogError(ex.ToString)
                 DAL.DbExtensions.DatabaseState.CanConnect = False
+                _photos.RejectChanges()
                 Exit Sub
             End Try
         End If
