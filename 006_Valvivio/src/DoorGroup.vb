@@ -142,6 +142,7 @@ Public Class DoorGroup
         _wasModified = True
 
         AddHandler DAL.DoorGroup.RemovedFromDatabase, AddressOf ModifiedRowDeleted
+        AddHandler DAL.EPlexDoor.GatewayChanged, AddressOf GatewayChanged
     End Sub
 
 #End Region
@@ -297,7 +298,7 @@ Public Class DoorGroup
                             ' Only property history produces an audit entry; door or schedule
                             ' changes alone are not audited here.
                             If _propertyHistory.Count > 0 Then
-                                _savedSystemTransaction = PropertyHistory.CreateSystemTransaction(transactionType, New List(Of Object) From {Me}, _propertyHistory, Parent.Parent, "", "")
+                                _savedSystemTransaction = PropertyHistory.CreateSystemTransaction(transactionType, New List(Of Object) From {Me}, _propertyHistory, Parent, "", "")
                                 _savedSystemTransaction.Save(transaction)
                             End If
 
