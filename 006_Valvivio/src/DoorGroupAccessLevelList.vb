@@ -40,6 +40,8 @@ Public Class DoorGroupAccessLevelList
     Private _CommsDoorGroupAccessRows As New List(Of DataRow)
     Private _previousMaxRowVersion As Int64 = -1
     Private _modifiedPanels As New List(Of Guid)
+    Private _refreshThread As Threading.Thread
+    Private _editedDuringRefresh As Boolean = False
 #End Region ' Other Private Members
 
 #Region "Constructors"
@@ -165,7 +167,8 @@ Public Class DoorGroupAccessLevelList
             _DoorGroupAccessLevel.Save(transaction)
         Next
         If Not Equals(panel.Status, Enums.PanelStatus.Disabled) Then
-            _CommsDoorGroupAccessRows.Add(Comms.CreateGroupAccessLevelPackageRow(panel))
+            Dim packageRow As DataRow = Comms.CreateGroupAccessLevelPackageRow(panel)
+            If packageRow IsNot Nothing Then _CommsDoorGroupAccessRows.Add(packageRow)
         End If
 
         For Each row As DataRow In _CommsDoorGroupAccessRows
@@ -182,6 +185,8 @@ Public Class DoorGroupAccessLevelList
     Public Sub Refresh(Optional ByVal keepChanges As Boolean = False)
         ' Captured before repopulating so that keepChanges can restore the flag afterwards.
         ' Without keepChanges, both the flag and the modified-panel set are cleared.
+        _refreshThread = Threading.Thread.CurrentThread
+        _editedDuringRefresh = False
         Dim _wasModifed As Boolean = _wasModified
         Try
             DAL.DoorGroupAccessLevel.Populate(_parent, keepChanges, Nothing)
@@ -199,8 +204,9 @@ Public Class DoorGroupAccessLevelList
         OnCollectionChanged(New Specialized.NotifyCollectionChangedEventArgs(Specialized.NotifyCollectionChangedAction.Reset))
         OnPropertyChanged(New PropertyChangedEventArgs("Count"))
 
+        _refreshThread = Nothing
         If keepChanges Then
-            _wasModified = _wasModifed
+            _wasModified = _wasModifed OrElse _editedDuringRefresh
         Else
             _wasModified = False
             _modifiedPanels.Clear()
@@ -329,7 +335,7 @@ Public Class DoorGroupAccessLevelList
         Next
         _CommsDoorGroupAccessRows.Clear()
 
-        _modifiedPanels.Clear()
+        _modifiedPanels.Remove(panel.ID)
         _wasModified = _wasModifed
     End Sub
 #End Region ' Methods: Create / Accept / Reject
@@ -465,6 +471,7 @@ Public Class DoorGroupAccessLevelList
                     _modifiedPanels.Add(_DoorGroupAccessLevel.Reader.Parent.ID)
                 End If
             End If
+            If Not Threading.Thread.CurrentThread Is _refreshThread Then _editedDuringRefresh = True
             _wasModified = True
         End If
     End Sub
@@ -480,6 +487,10 @@ Public Class DoorGroupAccessLevelList
         If Not Me.disposedValue Then
             If disposing Then
                 RefreshTimer.Dispose()
+                RemoveHandler DAL.DoorGroupAccessLevel.DoorGroupAccessLevelRemoved,
+                    AddressOf DoorGroupAccessLevelRemovedHandler
+                RemoveHandler DAL.DoorGroupAccessLevel.DoorGroupAccessLevelAdded,
+                    AddressOf DoorGroupAccessLevelAddedHandler
 
             End If
         End If
