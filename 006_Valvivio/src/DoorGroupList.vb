@@ -97,6 +97,7 @@ Public Class DoorGroupList : Inherits HelperClasses.MTObservableCollection(Of Do
     For Each d As DoorGroup In _deletedItems
       d.AcceptChanges()
     Next
+    _deletedItems.Clear()
 
     For Each d As DoorGroup In Items
       d.AcceptChanges()
