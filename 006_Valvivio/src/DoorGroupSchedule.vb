@@ -39,7 +39,7 @@ Public Class DoorGroupSchedule
             ' entry and no row change.
             Validator.ValidateProperty(value, TimeZoneOnModeValidationContext)
 
-            _propertyHistory.Add("TimeZoneOnMode", DirectCast(_row.Item("TimeZoneOnMode"), Enums.TimeZoneMode).ToString)
+            _propertyHistory.Add("TimeZoneOnMode", DirectCast(_row.Item("TimeZoneOnMode"), Enums.EPlexTimeZoneMode).ToString)
 
             _timeZoneOnMode = value
             _row.Item("TimeZoneOnMode") = value
@@ -200,6 +200,7 @@ Public Class DoorGroupSchedule
             _passageMode = CType(_row.Item("PassageMode"), Enums.PassageMode)
 
             _timeZoneID = _row.Item("TimeZone_ID")
+            _timeZone = Nothing
 
             RaisePropertyChangedEvents()
         End If
@@ -212,6 +213,8 @@ Public Class DoorGroupSchedule
             If Not IsNew AndAlso OriginalRowVersion > maxRowVersion Then
                 MyBase.RaisePropertyChangedEvents()
                 OnPropertyChanged(TimeZoneOnModeEventArgs)
+                OnPropertyChanged(PassageModeEventArgs)
+                OnPropertyChanged(TimeZoneEventArgs)
             End If
             ' Only fields that differ from the row are copied back, and only those raise change
             ' events.
