@@ -92,6 +92,7 @@ Public Class DoorGroupScheduleList
         Dim dgs As DoorGroupSchedule = (From j In _removedItems Where j.TimeZone.ID = tz.ID).FirstOrDefault
         If dgs Is Nothing Then
             dgs = New DoorGroupSchedule(_parent, tz)
+            AddHandler dgs.PropertyChanged, AddressOf DoorGroupSchedulePropertyChanged
             _addedItems.Add(dgs) 'Record as a newly added item
         Else
             _removedItems.Remove(dgs)
@@ -186,6 +187,7 @@ Public Class DoorGroupScheduleList
                 dgSched.IsRefreshing = True
             Next
 
+            Try
             'Store list of modified timezones when keeping changes
             Dim modifiedTimezones As New List(Of Guid)
             ' The IDs of locally edited schedules are passed to Populate so their pending changes
@@ -209,6 +211,12 @@ Public Class DoorGroupScheduleList
                 dgSched.CheckForChanges(rowVersion)
                 dgSched.IsRefreshing = False
             Next
+            Catch
+                For Each dgSched In Items
+                    dgSched.IsRefreshing = False
+                Next
+                Throw
+            End Try
         End If
     End Sub
 
