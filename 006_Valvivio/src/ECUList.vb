@@ -245,6 +245,8 @@ Public Class ECUList
 
 		'Remove event handlers
 		RemoveHandler item.PropertyChanged, AddressOf Me.ItemHasChanged
+		RemoveHandler item.Communication.PropertyChanged, AddressOf Me.ItemHasChanged
+		RemoveHandler item.ItemChanged, AddressOf Me.ItemWasChanged
 
 		Dim returnValue = MyBase.Remove(item)
 		If item.PanelType = Enums.PanelType.EC1000 OrElse item.PanelType = Enums.PanelType.CA150EVTX Then
@@ -339,7 +341,7 @@ Public Class ECUList
 		'Clear out deleted and added items
 		For Each i In Me.addedItems.ToArray
 			i.RejectChanges()
-			Me.Remove(i)
+			MyBase.Remove(i)
 
 			If i.PanelType = Enums.PanelType.EC1000 OrElse i.PanelType = Enums.PanelType.CA150EVTX Then
 				If Me.Items.FirstOrDefault(Function(x) x.PanelType = Enums.PanelType.EC1000 OrElse x.PanelType = Enums.PanelType.CA150EVTX) Is Nothing Then
@@ -371,6 +373,7 @@ Public Class ECUList
 		Next
 		Me.addedItems.Clear()
 		Me.deletedItems.Clear()
+		Me.removedItems.Clear()
 
 	End Sub
 
