@@ -110,8 +110,8 @@ Public Class EPlexGroupAccessLevel
 
     Friend Sub SystemLogging(transaction As DbTransaction)
         Dim transactionType As Enums.SystemTransactionType = Nothing
-        ' A detached row has not yet been inserted into the table, so it is logged as Created.
-        If _row.RowState = DataRowState.Detached Then
+        ' A detached or newly added row has not yet been saved, so it is logged as Created.
+        If _row.RowState = DataRowState.Detached OrElse _row.RowState = DataRowState.Added Then
             transactionType = Enums.SystemTransactionType.Created
         ElseIf _row.RowState = DataRowState.Deleted Then
             transactionType = Enums.SystemTransactionType.Deleted
