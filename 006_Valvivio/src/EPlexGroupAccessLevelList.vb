@@ -262,6 +262,7 @@ Public Class EPlexGroupAccessLevelList
         End If
 
         For Each egal In Items
+            RemoveHandler egal.PropertyChanged, AddressOf Me.PropertyWasChanged
             AddHandler egal.PropertyChanged, AddressOf Me.PropertyWasChanged
         Next
     End Sub
@@ -417,17 +418,17 @@ Public Class EPlexGroupAccessLevelList
         ' the site is read from that version.
         If Equals(row.Item("Site_ID", DataRowVersion.Original), Me._parent.ID) Then
             'loop through the collection until we find the right item
-            Parallel.For(0, Items.Count, Sub(index As Integer, loop1 As ParallelLoopState)
+            For index As Integer = 0 To Items.Count - 1
                                              Try
                                                  If Me(index).Equals(row) Then
-                                                     loop1.Stop()
                                                      Items.RemoveAt(index)
+                                                     Exit For
                                                  End If
                                              Catch ex As ArgumentOutOfRangeException
                                                  ' Out-of-range indexes are logged, not rethrown.
                                                  ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, ex.ToString, ex.StackTrace))
                                              End Try
-                                         End Sub)
+            Next
         End If
     End Sub
 
@@ -514,6 +515,8 @@ Public Class EPlexGroupAccessLevelList
             If disposing Then
                 ' Stops the periodic refresh.
                 RefreshTimer.Dispose()
+                RemoveHandler DAL.EPlexGroupAccessLevel.EPlexGroupAccessLevelRemoved, AddressOf Me.EPlexGroupAccessLevelRemovedHandler
+                RemoveHandler DAL.EPlexGroupAccessLevel.EPlexGroupAccessLevelAdded, AddressOf Me.EPlexGroupAccessLevelAddedHandler
             End If
         End If
         Me.disposedValue = True
