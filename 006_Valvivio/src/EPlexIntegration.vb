@@ -213,7 +213,8 @@ Partial Public NotInheritable Class EPlexIntegration
         Try
             enRetCode = CType(objConfigurator.IsResetMasterUser(username, password, authenticationInfo), KIM.GEN.Tools.KIMTools.eMonRetCodes)
         Catch ex As Exception
-            Return enRetCode
+            ErrorManagement.LogError($"{"E-Plex Login Error"}{Environment.NewLine}{ex.ToString}{Environment.NewLine}{ex.StackTrace}")
+            Throw
         End Try
 
         Select Case enRetCode
@@ -1675,6 +1676,9 @@ Partial Public NotInheritable Class EPlexIntegration
                     If carDataSmart.Substring(0, 2).ToUpper.CompareTo("0X") = 0 Then
                         carDataSmart = carDataSmart.Substring(2)
                     End If
+                    While carDataSmart.Length < 22
+                        carDataSmart = carDataSmart + "0"
+                    End While
                 End If
 
                 For IC2 As Integer = 10 To 20
@@ -2222,7 +2226,8 @@ Partial Public NotInheritable Class EPlexIntegration
                         End If
 
                     Catch ex As Exception
-
+                        ErrorManagement.LogError($"{"Importing Audits Error"}{Environment.NewLine}{ex.ToString}{Environment.NewLine}{ex.StackTrace}")
+                        Throw
                     End Try
 
                 Next
@@ -2823,6 +2828,10 @@ Partial Public NotInheritable Class EPlexIntegration
 
             Try
                 iRetryCnt = 0
+                If usb IsNot Nothing Then
+                    RemoveHandler usb.OnDataRecieved, AddressOf usb_OnDataRecieved
+                    usb.Dispose()
+                End If
                 usb = New UsbLibrary.UsbHidPort()
                 bGatewayRouterIdentified = False
                 Dim sSN As String = String.Empty
