@@ -154,6 +154,7 @@ Public Class EPlexOperation
 
 	Public Overloads Function Equals(other As EPlexOperation) As Boolean Implements IEquatable(Of EPlexOperation).Equals
 		' Two operations are equal when their TransactionDeviceID matches, whatever their status.
+		If other Is Nothing Then Return False
 		Return Me.ID = other.ID
 	End Function
 
