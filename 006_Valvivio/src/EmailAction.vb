@@ -283,6 +283,7 @@ Public Class EmailAction
     If Object.Equals(row("ID"), ID) Then
       _row.Table.Rows.Remove(_row)
       _row = row
+      ModifiedRowDeleted = True
     End If
   End Sub
 
