@@ -76,7 +76,7 @@ Public Class EmailActionPeopleList
             Throw New ArgumentNullException(Nothing, "Please provide a person")
         ElseIf Me.Contains(item) Then
             Throw New ArgumentException("This person already exists")
-        ElseIf Me.Items.Count = MaxPeople Then
+        ElseIf Me.Items.Count >= MaxPeople Then
             Throw New ArgumentOutOfRangeException(Nothing, $"{Utils.GetResource("ReachedMaxPeople")} ({MaxPeople})")
         End If
 
@@ -107,8 +107,20 @@ Public Class EmailActionPeopleList
         End If
     End Sub
 
+    Protected Overrides Sub InsertItem(ByVal index As Integer, ByVal item As Person)
+        MyBase.InsertItem(index, item)
+        AddHandler item.PropertyChanged, AddressOf ItemHasChanged
+    End Sub
+
+    Protected Overrides Sub RemoveItem(ByVal index As Integer)
+        Dim item As Person = Me.Items(index)
+        RemoveHandler item.PropertyChanged, AddressOf ItemHasChanged
+        MyBase.RemoveItem(index)
+    End Sub
+
     Protected Overrides Sub ClearItems()
         For Each item As Person In Me.Items
+            RemoveHandler item.PropertyChanged, AddressOf ItemHasChanged
             If addedRows.ContainsKey(item) Then
                 addedRows.Remove(item)
             Else
@@ -287,7 +299,7 @@ Public Class EmailActionPeopleList
                     deletedRows.Remove(newPerson)
                 End If
 
-                MyBase.Add(newPerson)
+                If Not Me.Contains(newPerson) Then MyBase.Add(newPerson)
             End If
         End If
     End Sub
@@ -304,8 +316,9 @@ Public Class EmailActionPeopleList
                     deletedRows.Remove(deletedPerson)
                 End If
 
-                ' The person is expected to be a member, because IndexOf returns -1 otherwise.
-                MyBase.RemoveItem(MyBase.IndexOf(deletedPerson))
+                ' The person may already be gone after a pending delete, when IndexOf returns -1.
+                Dim index As Integer = MyBase.IndexOf(deletedPerson)
+                If index >= 0 Then RemoveItem(index)
             End If
         End If
     End Sub
