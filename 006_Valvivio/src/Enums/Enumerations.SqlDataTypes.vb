@@ -27,7 +27,7 @@ Namespace Enums
 		Structured = &H1E
 		Table = &H23
 		Text = &H12
-		Time = &H14
+		Time = &H20
 		Timestamp = &H13
 		TinyInt = &H14
 		Udt = &H1D
