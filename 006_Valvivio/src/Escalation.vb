@@ -70,7 +70,7 @@ Public Class Escalation : Inherits Base
     Set(ByVal value As Boolean)
       ' An all-day schedule can only be "during". This check runs before validation and history,
       ' so a rejected value leaves no history entry.
-      If value = False And _timeZone = TimeZone.AllDay Then Throw New ArgumentException(GetResource("DuringTimeZoneHasToBeChecked"))
+      If value = False And Me.TimeZone = TimeZone.AllDay Then Throw New ArgumentException(GetResource("DuringTimeZoneHasToBeChecked"))
       Validator.ValidateProperty(value, DuringTimeZoneValidationContext)
       _propertyHistory.Add("DuringTimeZone", DuringTimeZone, Me, False, "", True, Nothing)
       _row("DuringTimeZone") = value
@@ -420,6 +420,9 @@ Public Class Escalation : Inherits Base
     Else
       _wasModified = False
     End If
+    ' Property events are dispatched asynchronously, so the same value is applied again after them.
+    Dim finalWasModified As Boolean = _wasModified
+    MTDispatchHelper.BeginInvoke(Sub() _wasModified = finalWasModified)
   End Sub
 
   Friend Sub RefreshChildren(Optional ByVal keepChanges As Boolean = False)
@@ -478,6 +481,8 @@ Public Class Escalation : Inherits Base
       _deletedSystemTransaction = Nothing
     End If
     _wasModified = False
+    ' Property events are dispatched asynchronously, so the flag is cleared again after them.
+    MTDispatchHelper.BeginInvoke(Sub() _wasModified = False)
   End Sub
 
   Friend Sub SystemLoggingDeleteSave(ByVal transaction As DbTransaction)
