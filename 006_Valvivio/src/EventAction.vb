@@ -55,7 +55,7 @@ Public MustInherit Class EventAction
             ' When the schedule becomes all-day, DuringTimeZone is forced true first, because
             ' an all-day schedule must always apply. The DBNull test must come first, since
             ' reading DuringTimeZone on a null column would fail in CBool.
-            If Not IsDBNull(_row("DuringTimeZone")) AndAlso (value = TimeZone.AllDay And Not DuringTimeZone) Then _row("DuringTimeZone") = True
+            If value = TimeZone.AllDay AndAlso (IsDBNull(_row("DuringTimeZone")) OrElse Not DuringTimeZone) Then _row("DuringTimeZone") = True
             ' The old value is logged before _timeZone is overwritten; Me.TimeZone still
             ' returns the previous schedule here.
             _propertyHistory.Add("TimeZone", Me.TimeZone, Me, False, "", True, Nothing)
@@ -75,7 +75,7 @@ Public MustInherit Class EventAction
         Set(value As Boolean)
             ' An all-day schedule cannot be excluded, so clearing this flag is refused while
             ' the schedule is all-day.
-            If value = False And _timeZone = TimeZone.AllDay Then Throw New ArgumentException(Utils.GetResource("DuringTimeZoneHasToBeChecked"))
+            If value = False And Me.TimeZone = TimeZone.AllDay Then Throw New ArgumentException(Utils.GetResource("DuringTimeZoneHasToBeChecked"))
             Validator.ValidateProperty(value, CType(DuringTimeZoneValidationContext, ValidationContext))
             _propertyHistory.Add("DuringTimeZone", DuringTimeZone, Me, False, "", True, Nothing)
             _row("DuringTimeZone") = value
