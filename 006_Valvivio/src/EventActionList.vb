@@ -109,6 +109,7 @@ Public Class EventActionList : Inherits MTObservableCollection(Of EventAction)
                     addedRows.Add(item,
                               JoinTransactionSettingsEmailActions.Create(item.Parent.ID, item.ID))
                     AddHandler CType(item, EmailAction).PropertyChanged, AddressOf ItemHasChanged
+                    AddHandler CType(item, EmailAction).ItemChanged, AddressOf ItemHasChanged
                     AddHandler CType(item, EmailAction).EmailActionRejectedEvent, AddressOf EmailActionRejectedEventHandler
                 Case EventActionType.MapAction
                     addedRows.Add(item,
@@ -241,6 +242,11 @@ Public Class EventActionList : Inherits MTObservableCollection(Of EventAction)
         Dim itemArray As EventAction() = Items.ToArray()
 
         For Each item In itemArray
+            If addedRows.ContainsKey(item) Then
+                addedRows.Remove(item)
+                MyBase.Remove(item)
+                Continue For
+            End If
             Dim row As DataRow
             Select Case item.EventType
                 Case EventActionType.CommandAction
@@ -433,15 +439,20 @@ Public Class EventActionList : Inherits MTObservableCollection(Of EventAction)
             Select Case type
                 Case EventActionType.CommandAction
                     item = New CommandAction(row, parent)
+                    AddHandler CType(item, CommandAction).PropertyChanged, AddressOf ItemHasChanged
                     AddHandler CType(item, CommandAction).CommandActionRejectedEvent, AddressOf CommandActionRejectedEventHandler
                 Case EventActionType.EmailAction
                     item = New EmailAction(row, parent)
+                    AddHandler CType(item, EmailAction).PropertyChanged, AddressOf ItemHasChanged
+                    AddHandler CType(item, EmailAction).ItemChanged, AddressOf ItemHasChanged
                     AddHandler CType(item, EmailAction).EmailActionRejectedEvent, AddressOf EmailActionRejectedEventHandler
                 Case EventActionType.MapAction
                     item = New MapAction(row, parent)
+                    AddHandler CType(item, MapAction).PropertyChanged, AddressOf ItemHasChanged
                     AddHandler CType(item, MapAction).MapActionRejectedEvent, AddressOf MapActionRejectedEventHandler
                 Case EventActionType.VideoAction
                     item = New VideoAction(row, parent)
+                    AddHandler CType(item, VideoAction).PropertyChanged, AddressOf ItemHasChanged
                     AddHandler CType(item, VideoAction).VideoActionRejectedEvent, AddressOf VideoActionRejectedEventHandler
             End Select
 
