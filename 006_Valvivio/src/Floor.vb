@@ -268,7 +268,7 @@ Public Class Floor
                 End If
 
                 'Generate system transaction
-                Dim s As New SystemTransaction(SystemTransactionType.Armed, "Timed Unsecure Floor Attempted", New List(Of Object)({Me}), Me.Parent.Parent, "", Nothing)
+                Dim s As New SystemTransaction(SystemTransactionType.Disarmed, "Timed Unsecure Floor Attempted", New List(Of Object)({Me}), Me.Parent.Parent, "", Nothing)
                 s.Save()
             End If
         End If
