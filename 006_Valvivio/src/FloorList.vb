@@ -288,6 +288,7 @@ Public Class FloorList
                 ' A floor already in the list is not added a second time.
                 If (foundItem Is Nothing) Then
                     Dim newFloor As New Floor(floorRow, CType(parent, Bank))
+                    AddHandler newFloor.PropertyChanged, AddressOf ItemHasChanged
                     AddHandler newFloor.FloorRejectedEvent, AddressOf FloorRejectedEventHandler
                     DirectCast(Me, Collection(Of Floor)).Add(newFloor)
                 End If
