@@ -362,8 +362,7 @@ Public Class GroupList
                             End If
                         Next
 
-                        ' The same reuse rule applies here, but only AcceptChanges resets this
-                        ' entry.
+                        ' The same reuse rule applies here.
                         If _addedSystemTransaction Is Nothing Then
                             Dim additionalObjects As New List(Of Object)
                             additionalObjects.Add(credSettingsBySite.Credential)
@@ -467,14 +466,14 @@ Public Class GroupList
     ''' </summary>
     Public Sub RejectChanges()
         Select Case _parent.GetType
-            Case GetType(AntiPassback), GetType(CredentialSettingsBySite), GetType(EPlexDoor), GetType(Door)
+            Case GetType(AntiPassback), GetType(CredentialSettingsBySite), GetType(Present3), GetType(EPlexDoor), GetType(Door)
                 ' Remove reaches RemoveItem, which rejects the pending row and drops it from
                 ' addedItems.
                 For Each kvp In addedItems.ToArray
                     Remove(kvp.Key)
                 Next
                 For Each kvp In deletedItems.ToArray
-                    kvp.Value.RejectChanges()
+                    kvp.Value?.RejectChanges()
                     MyBase.Add(kvp.Key)
                 Next
             Case GetType(DualCustody)
@@ -502,12 +501,13 @@ Public Class GroupList
         addedItems.Clear()
         deletedItems.Clear()
 
-        ' Only the deletion audit entry is dropped here; the addition entries stay cached
-        ' until AcceptChanges.
+        ' The cached audit entries are dropped here, so the next Save builds fresh ones.
         If _deletedSystemTransaction IsNot Nothing Then
             _deletedSystemTransaction.RejectChanges()
             _deletedSystemTransaction = Nothing
         End If
+        _addedSystemTransaction = Nothing
+        _addedModifiedSystemTransaction = Nothing
 
         If _systemTransactions IsNot Nothing Then
             _systemTransactions.RejectChanges()
@@ -1339,10 +1339,12 @@ Public Class GroupList
                         RemoveHandler JoinFirstPersonInGroups.FirstPersonInGroupAdded, AddressOf FirstPersonInGroupAdded
                 End Select
 
-                ' Dispose managed resources
-                For Each mng In Items
-                    mng.Dispose() 'Dispose managed
-                Next
+                ' Dispose managed resources; only a site list owns its groups.
+                If TypeOf _parent Is Site Then
+                    For Each mng In Items
+                        mng.Dispose() 'Dispose managed
+                    Next
+                End If
                 ' Items.Clear empties the inner list directly, so ClearItems does not run and
                 ' no removals are recorded.
                 Items.Clear() 'Free memory
