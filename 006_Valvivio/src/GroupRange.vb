@@ -449,6 +449,8 @@ Public Class GroupRange
             ElseIf _groups.Count = 1 Then
                 _beginningGroup = _groups(0)
                 _endingGroup = _groups(0)
+                beginningGroupNumber = _groups(0).Number
+                endingGroupNumber = _groups(0).Number
 
             ElseIf _groups.Count = 0 Then
                 _beginningGroup = Nothing
