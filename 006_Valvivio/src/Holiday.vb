@@ -170,10 +170,10 @@ Public Class Holiday
             End If
 
             If value <> HolidayEndDate OrElse HolidayEndDate Is Nothing Then
-                _propertyHistory.Add("HolidayEndDate", If(HolidayDate IsNot Nothing, Format(HolidayEndDate, "dd/MM/yyyy"), " "), Me, False, "", True)
+                _propertyHistory.Add("HolidayEndDate", If(HolidayEndDate IsNot Nothing, Format(HolidayEndDate, "dd/MM/yyyy"), " "), Me, False, "", True)
             End If
 
-            _row("HolidayEndDate") = value
+            _row("HolidayEndDate") = If(value Is Nothing, DBNull.Value, value)
             OnPropertyChanged(HolidayEndDateEventArgs)
             ' Likewise HolidayDate, whose error text depends on the end date.
             OnPropertyChanged(HolidayDateEventArgs)
@@ -397,10 +397,11 @@ Public Class Holiday
                     Else
                         If IsBlock Then
                             Dim date2 = Date.Parse(HolidayEndDate)
+                            date2 = date2.AddYears(date1.Year - date2.Year)
                             If date2 >= dateToday Then
                                 Return date1
                             Else
-                                Return Nothing
+                                Return date1.AddYears(1)
                             End If
                         Else
                             ' A single annual day that has already passed this year moves to
@@ -933,10 +934,10 @@ Public Class Holiday
                 ' The single day has passed, so next year's date is shown.
                 Return date1.AddYears(1).ToString("dd MMM yyyy")
             Else
-                If endDate >= dateToday Then
+                If endDate.AddYears(date1.Year - endDate.Year) >= dateToday Then
                     Return date1.ToString("dd") & " - " & endDate.ToString("dd MMM") & date1.ToString(" yyyy")
                 Else
-                    Return Nothing
+                    Return date1.AddYears(1).ToString("dd") & " - " & endDate.ToString("dd MMM") & date1.AddYears(1).ToString(" yyyy")
                 End If
             End If
         End If
