@@ -166,7 +166,7 @@ Public Class IOCBRule
          ' NotUsed. That change is recorded in history as its own step.
          If Me.InputOperator <> Enums.InputOperator.NotUsed AndAlso _secondaryInput Is Nothing Then
             Me.InputOperator = Enums.InputOperator.NotUsed
-         ElseIf Me.InputOperator <> Enums.InputOperator.NotUsed AndAlso _secondaryInput Is _primaryInput Then
+         ElseIf Me.InputOperator <> Enums.InputOperator.NotUsed AndAlso _secondaryInput Is Me.PrimaryInput Then
             ' The row and field already hold the new value when this check runs. A rule whose
             ' operator pairs the primary input with itself is refused.
             Throw New ValidationException(Utils.GetResource("SelectSecondaryInputDifferentFromPrimary"))
