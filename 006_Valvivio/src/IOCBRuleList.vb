@@ -112,6 +112,7 @@ Public Class IOCBRuleList
     For Each deletedRule In _deletedItems
       MyBase.Add(deletedRule)
     Next
+    _deletedItems.Clear()
 
     For Each Item In MyBase.Items
       Item.RejectChanges()
