@@ -95,9 +95,9 @@ Public Class IORule
         Get
             ' Outputs are resolved against OutputPanel, not Parent, because the output can
             ' live on another controller.
-            If _output Is Nothing AndAlso Not IsDBNull(_row("Output_ID")) Then
+            If _output Is Nothing AndAlso Not IsDBNull(_row("Output_ID")) AndAlso OutputPanel IsNot Nothing Then
                 _output = OutputPanel.AuxiliaryOutputs.FirstOrDefault(Function(x) Equals(x.ID, _row("Output_ID")))
-                If _output Is Nothing And OutputPanel.IOCBInputs IsNot Nothing Then
+                If _output Is Nothing And OutputPanel.IOCBOutputs IsNot Nothing Then
                     _output = OutputPanel.IOCBOutputs.FirstOrDefault(Function(x) Equals(x.ID, _row("Output_ID")))
                 End If
             End If
@@ -212,7 +212,7 @@ Public Class IORule
                         Dim context As New ValidationContext(Me, Nothing, Nothing)
                         context.MemberName = propertyName
 
-                        Validator.TryValidateProperty(Me, context, results)
+                        Validator.TryValidateProperty(CallByName(Me, propertyName, CallType.Get), context, results)
                         If results.Count > 0 Then
                             Dim errorBuilder = New StringBuilder()
                             For Each errorResult In results
