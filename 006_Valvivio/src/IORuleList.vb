@@ -274,6 +274,7 @@ Public Class IORuleList
         Dim IORule As IORule = (From x In me.Items Where x.ID = CType(row.Item("ID"), Guid) Select x).FirstOrDefault
           If IORule is Nothing then
             IORule = New IORule(row, parent)
+            AddHandler IORule.PropertyChanged, AddressOf ItemWasChanged
             AddHandler IORule.IORuleRejected, AddressOf RuleRejected
             ' Added through the base class, so it is not counted as a pending add and is not
             ' checked against the limit.
@@ -313,7 +314,7 @@ Public Class IORuleList
         IORules.Remove(Item.ID)
       Next
     End If
-    Return IORules.Count + itemsAdded.Count
+    Return If(IORules Is Nothing, 0, IORules.Count) + itemsAdded.Count
   End Function
 
   ' This will happen when an item in the collection changes
