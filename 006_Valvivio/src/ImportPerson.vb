@@ -137,7 +137,7 @@ Public Class ImportCredential
             FullName = Number
         Else
             FullName = $"{Number} - {Name}"
-            Replace(FullName, "'", "''")
+            FullName = Replace(FullName, "'", "''")
         End If
 
         ' Sites and Groups
