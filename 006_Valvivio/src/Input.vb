@@ -317,6 +317,14 @@ Public Class IOCBList
         Throw New InvalidOperationException("Cannot add IOCB to an ACU")
     End Sub
 
+    Public Overloads Sub Add(item As IOCB)
+        Throw New InvalidOperationException("Cannot add IOCB to an ACU")
+    End Sub
+
+    Public Overloads Function Remove(item As IOCB) As Boolean
+        Throw New InvalidOperationException("Cannot remove IOCB from an ACU")
+    End Function
+
     Friend Overloads Sub Delete(item As Object)
         Throw New InvalidOperationException("Cannot remove IOCB from an ACU")
     End Sub
@@ -451,6 +459,9 @@ Public Class IOCBList
 
     Public Sub RejectChanges()
 
+        For Each deletedItem In deletedItems
+            CType(Me, Collection(Of IOCB)).Add(deletedItem)
+        Next
         deletedItems.Clear()
         For Each iocbItem In Items
             iocbItem.RejectChanges()
