@@ -57,11 +57,11 @@ Public Class IntrusionAreaList
             For Each item As Valvivio.IntrusionArea In Me.Items
                 AddHandler item.PropertyChanged, New System.ComponentModel.PropertyChangedEventHandler(AddressOf ItemWasChanged)
 
-                AddHandler DAL.JoinPresent3IntrusionAreas.P3AreaAssignmentAdded, New DAL.JoinPresent3IntrusionAreas.P3AreaAssignmentAddedEventHandler(AddressOf AreaAdded)
-                AddHandler DAL.JoinPresent3IntrusionAreas.P3AreaAssignmentRemoved, New DAL.JoinPresent3IntrusionAreas.P3AreaAssignmentRemovedEventHandler(AddressOf AreaRemoved)
             Next
 
         End If
+        AddHandler DAL.JoinPresent3IntrusionAreas.P3AreaAssignmentAdded, New DAL.JoinPresent3IntrusionAreas.P3AreaAssignmentAddedEventHandler(AddressOf AreaAdded)
+        AddHandler DAL.JoinPresent3IntrusionAreas.P3AreaAssignmentRemoved, New DAL.JoinPresent3IntrusionAreas.P3AreaAssignmentRemovedEventHandler(AddressOf AreaRemoved)
     End Sub
 #End Region
 
@@ -290,6 +290,11 @@ Public Class IntrusionAreaList
             For Each item As Valvivio.IntrusionArea In Me.Items
                 item.RejectChanges()
             Next
+            For Each area As IntrusionArea In _deletedRows.Keys
+                area.RejectChanges()
+                MyBase.InsertItem(MyBase.Items.Count, area)
+            Next
+            _deletedRows.Clear()
 
 
         ElseIf parentType = GetType(Present3) Then
