@@ -125,6 +125,7 @@ Public Class IntrusionUser
         End Get
         Set(ByVal value As Integer)
             Validator.ValidateProperty(value, NumberValidationContext)
+            _propertyHistory.Add("Number", Number, Me)
             _row("Number") = value
             OnPropertyChanged(NumberEventArgs)
         End Set
@@ -141,7 +142,7 @@ Public Class IntrusionUser
             ' -1 is exempt from the duplicate check, so any number of users can hold it. Any other
             ' value already used as a PIN by a user on the parent panel is rejected before the row
             ' changes.
-            If value <> -1 AndAlso ((Parent.Users.Where(Function(x) x.PIN = value)).Count() > 0) Then
+            If value <> -1 AndAlso ((Parent.Users.Where(Function(x) x.PIN = value AndAlso x IsNot Me)).Count() > 0) Then
                 Throw New ValidationException(Utils.GetDataValidationResource("PINAlreadyUsed"))
             End If
             ' The old PIN is logged before the row is overwritten, because the getter reads the
@@ -187,9 +188,6 @@ Public Class IntrusionUser
     End Sub
 
     Protected Friend Overloads Sub Save(ByVal transaction As DbTransaction)
-        ' Only added, modified or detached rows go through PreSave. Deleted and unchanged rows are
-        ' written without it.
-        If _row.RowState <> DataRowState.Deleted AndAlso _row.RowState <> DataRowState.Unchanged Then PreSave()
         Dim type As New Enums.SystemTransactionType
         ' The audit type comes from the row state at this point, before the DAL save changes it.
         If _row.RowState = DataRowState.Detached Then
@@ -199,6 +197,9 @@ Public Class IntrusionUser
         Else
             type = Enums.SystemTransactionType.Updated
         End If
+        ' Only added, modified or detached rows go through PreSave. Deleted and unchanged rows are
+        ' written without it.
+        If _row.RowState <> DataRowState.Deleted AndAlso _row.RowState <> DataRowState.Unchanged Then PreSave()
 
         DAL.IntrusionUser.Save(_row, transaction)
         ' An audit record is written only when the history has entries. It uses the same database
