@@ -161,11 +161,10 @@ Public Class Endpoints
         If person.EnrolledSites.FirstOrDefault(Function(s) s.Site.ID.Equals(site.ID)) = Nothing Then
             Throw New Exception(String.Format("Person isn't enrolled in site {0}", site.Name))
         End If
-        ' An inactive person is removed from the vendor instead of being posted. True is returned
-        ' whatever the delete reports.
+        ' An inactive person is removed from the vendor instead of being posted. The result of
+        ' the delete is returned.
         If Not person.IsActive Then
-            DeleteAccessUser(site.JalvaroSettings, person.ID)
-            Return True
+            Return DeleteAccessUser(site.JalvaroSettings, person.ID)
         End If
         Dim accessDTO As AccessDTO = New AccessDTO()
         accessDTO.userData = New UserDataDTO() With {
@@ -181,12 +180,13 @@ Public Class Endpoints
             .textId = person.Email,
             .type = Jalvaro.Enums.IdentityType.Email
         })
-        ' One identity is added per active credential, per site setting for this site, per
-        ' assigned group that has a template. A credential reached through two such groups is
-        ' added twice, because there is no Distinct here as there is for templates.
+        ' One identity is added per active credential that has a site setting for this site with
+        ' an assigned group that has a template. A credential reached through two such groups is
+        ' added once, because Distinct is applied here as it is for templates.
         For Each c In person.Credentials.Where(Function(cr) cr.IsActive) _
             .SelectMany(Function(cred) cred.SettingsBySite.Where(Function(s) s.Site.ID.Equals(site.ID)), Function(cred, sbs) New With {.cred = cred, sbs}) _
-            .SelectMany(Function(a) a.sbs.AssignedGroups.Where(Function(g) g.AccessTemplate IsNot Nothing), Function(a, group) a.cred)
+            .SelectMany(Function(a) a.sbs.AssignedGroups.Where(Function(g) g.AccessTemplate IsNot Nothing), Function(a, group) a.cred) _
+            .Distinct()
             Dim rawHexNumber As String = c.RawHexNumber
             If c.Type = CredentialType.Valvivio OrElse c.Type = CredentialType.ValvivioSmartMobile Then
                 ' Valvivio and ValvivioSmartMobile cards are sent as "384" plus the last six hex
@@ -383,14 +383,15 @@ Public Class Endpoints
     End Function
 
     ''' <summary>
-    ''' If the certificate data cannot be imported, the collection comes back empty. The request is
-    ''' then sent with no client certificate, and the failure shows up as the server's response.
+    ''' If the certificate data cannot be imported, the import error is logged and the collection
+    ''' comes back empty. The request is then sent with no client certificate.
     ''' </summary>
     Private Shared Function GetCertificates(settings As JalvaroSettingsBySite) As X509Certificate2Collection
         Dim certificates As X509Certificate2Collection = New X509Certificate2Collection()
         Try
             certificates.Import(settings.CertificateData)
         Catch ex As Exception
+            Call ErrorManagement.LogError(ex.ToString())
         End Try
         Return certificates
     End Function
