@@ -248,15 +248,15 @@ Public Class LoggingFilter
     End Sub
 
     ''' <summary>
-    ''' Both children must already be loaded, since their IDs are read directly. Versions are
+    ''' Versions are captured only for children that are already loaded. Versions are
     ''' captured before Populate reloads. For example, with a max of 100 captured and a reloaded
     ''' row at 105, notifications fire.
     ''' </summary>
     Public Sub Refresh(Optional ByVal keepChanges As Boolean = False, Optional ByVal modifiedGuids As List(Of Guid) = Nothing)
         Dim maxRowVersion As Long = DAL.LoggingFilter.GetMaxRowVersion(DirectCast(Parent, TransactionSettings).ID)
 
-        maxRowVersionOnMode = DAL.LoggingSettings.GetMaxRowVersion(_timeZoneOnMode.ID)
-        maxRowVersionOffMode = DAL.LoggingSettings.GetMaxRowVersion(_timeZoneOffMode.ID)
+        If _timeZoneOnMode IsNot Nothing Then maxRowVersionOnMode = DAL.LoggingSettings.GetMaxRowVersion(_timeZoneOnMode.ID)
+        If _timeZoneOffMode IsNot Nothing Then maxRowVersionOffMode = DAL.LoggingSettings.GetMaxRowVersion(_timeZoneOffMode.ID)
 
         DAL.LoggingFilter.Populate(DirectCast(Parent, TransactionSettings).ID, keepChanges, modifiedGuids)
 
