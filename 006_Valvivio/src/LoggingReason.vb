@@ -104,11 +104,19 @@ Public Class LoggingReason
         If _row.RowState <> DataRowState.Unchanged Then
             MyBase.RejectChanges()
             If _row.RowState = DataRowState.Detached Then
+                Release()
                 RaiseEvent LoggingReasonRejectedEvent(Me)
             Else
                 RaisePropertyChangedEvents()
             End If
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Stops listening to the data layer's shared event. Called for an object that is dropped.
+    ''' </summary>
+    Friend Sub Release()
+        RemoveHandler DAL.LoggingReason.ModifiedRowDeletedEvent, AddressOf ModifiedRowDeletedEventHandler
     End Sub
 
     Public Function IsAssigned() As Boolean
@@ -122,7 +130,7 @@ Public Class LoggingReason
     Friend Sub SystemLogging(transaction As DbTransaction)
         Dim type As Valvivio.Enums.SystemTransactionType = Nothing
 
-        If _row.RowState = DataRowState.Detached Then
+        If _row.RowState = DataRowState.Detached OrElse _row.RowState = DataRowState.Added Then
             type = Enums.SystemTransactionType.Created
         ElseIf _row.RowState = DataRowState.Deleted Then
             type = Enums.SystemTransactionType.Deleted
@@ -146,6 +154,7 @@ Public Class LoggingReason
     ''' </summary>
     Friend Sub SystemLoggingAccept()
         _propertyHistory.Clear()
+        If _row.RowState = DataRowState.Deleted OrElse _row.RowState = DataRowState.Detached Then Release()
         If _savedSystemTransaction IsNot Nothing Then
             _savedSystemTransaction.AcceptChanges()
             _savedSystemTransaction = Nothing
