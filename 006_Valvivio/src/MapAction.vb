@@ -426,6 +426,7 @@ Public Class MapList
             ' Restored before the reject loop, so restored maps are rejected too.
             Add(item)
         Next
+        _removedMaps.Clear()
 
         'Reject all the changes.
         For Each item In Items
@@ -437,6 +438,7 @@ Public Class MapList
         For Each item In Items
             item.AcceptChanges()
         Next
+        _removedMaps.Clear()
     End Sub
 
     Public Sub Refresh(Optional keepChanges As Boolean = False)
