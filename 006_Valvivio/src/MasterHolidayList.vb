@@ -415,9 +415,10 @@ Public Class MasterHolidayList
     ''' <returns>The created item.</returns>
     ''' <remarks></remarks>
     Public Function Create() As MasterHoliday
-        ' This goes through MyBase.Add, so it skips the role check and is not recorded in the
-        ' added list. WasModified still detects the new item through IsNew.
+        ' This goes through MyBase.Add, so it skips the role check, but it is recorded in the
+        ' added list. WasModified also detects the new item through IsNew.
         Dim masterHoliday As New MasterHoliday()
+        _addedMasterHolidays.Add(masterHoliday)
 
         'Add the day to the list
         MyBase.Add(masterHoliday)
