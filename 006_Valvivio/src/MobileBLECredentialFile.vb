@@ -121,8 +121,8 @@ Public Class MobileBLECredentialFile
         End Try
 
         Dim payload As String = Crypto.AESDecrypt(Crypto.RSADecrypt(encryptedAESKey), encryptedAESIV, encryptedText)
-        ' The JSON is read as ASCII. Any other character becomes '?' before parsing.
-        Dim orderBytes As Byte() = System.Text.Encoding.ASCII.GetBytes(payload)
+        ' The JSON is encoded as UTF-8 before parsing.
+        Dim orderBytes As Byte() = System.Text.Encoding.UTF8.GetBytes(payload)
 
         Dim credentialOrder As Order
         Using stream As New MemoryStream(orderBytes)
