@@ -351,6 +351,9 @@ Public Class OptionalFieldList
             _systemTransactions.Clear()
         End If
 
+        'Set to nothing so the next save creates a new assigned record
+        _addedSystemTransaction = Nothing
+
         ' Clearing both dictionaries makes WasModified false unless an item is still modified.
         addedOptFieldRows.Clear()
         deletedOptFieldRows.Clear()
@@ -443,6 +446,7 @@ Public Class OptionalFieldList
             _systemTransactions.RejectChanges()
             _systemTransactions.Clear()
         End If
+        _addedSystemTransaction = Nothing
 
         addedOptFieldRows.Clear()
         deletedOptFieldRows.Clear()
