@@ -61,7 +61,7 @@ Public Class PackageHistoryList : Inherits HelperClasses.MTObservableCollection(
 
     Private Sub PackageAdded(row As DataRow)
         'Create a package
-        Dim panelID As Guid = If(row.Item("Panel_ID"), Nothing)
+        Dim panelID As Guid = If(IsDBNull(row.Item("Panel_ID")), Nothing, CType(row.Item("Panel_ID"), Guid))
 
         ' Only packages for this panel are kept. Each is inserted at index 0 so the newest
         ' stays first.
@@ -75,7 +75,7 @@ Public Class PackageHistoryList : Inherits HelperClasses.MTObservableCollection(
 
         ' A deleted row only exposes its values through DataRowVersion.Original. Reading its
         ' current version throws.
-        Dim panelID As Guid = If(row.Item("Panel_ID", DataRowVersion.Original), Nothing)
+        Dim panelID As Guid = If(IsDBNull(row.Item("Panel_ID", DataRowVersion.Original)), Nothing, CType(row.Item("Panel_ID", DataRowVersion.Original), Guid))
         If Equals(CType(_parent, Base).ID, panelID) Then
             Dim index As Integer = Items.ToList.FindIndex(Function(x) Equals(x.ID, row.Item("ID", DataRowVersion.Original)))
 
