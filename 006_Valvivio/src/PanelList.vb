@@ -171,6 +171,7 @@ Public Class PanelList
         For Each item In _deletedItems
             item.AcceptChanges()
         Next
+        _deletedItems.Clear()
         For Each item As Panel In Me.Items
             item.AcceptChanges()
         Next
@@ -178,7 +179,7 @@ Public Class PanelList
 
     Public Sub RejectChanges()
 
-        For Each item As Panel In Me.Items
+        For Each item As Panel In Me.Items.ToArray()
             item.RejectChanges()
         Next
 
@@ -220,12 +221,12 @@ Public Class PanelList
         If CType(row("Site_ID"), Guid) <> parent.ID OrElse Items.FirstOrDefault(Function(x) x.ID = CType(row("ID"), Guid)) IsNot Nothing Then Return
 
         Select Case row("Type")
-            Case Enums.PanelType.CA100, Enums.PanelType.CA200, Enums.PanelType.CA4000, Enums.PanelType.CA8000, Enums.PanelType.CA8WLS, Enums.PanelType.CA150WLN
+            Case Enums.PanelType.CA100, Enums.PanelType.CA200, Enums.PanelType.CA4000, Enums.PanelType.CA8000, Enums.PanelType.CA8WLS, Enums.PanelType.CA150WLN, Enums.PanelType.KC2A, Enums.PanelType.KC4A, Enums.PanelType.KC8A
                 DAL.ACU.Populate(CType(row("Site_ID"), Guid), False, Nothing)
                 MyBase.Add(New ACU(row, parent))
 
 
-            Case Enums.PanelType.EC1000, Enums.PanelType.EC2000, Enums.PanelType.CA150EVKX
+            Case Enums.PanelType.EC1000, Enums.PanelType.EC2000, Enums.PanelType.CA150EVKX, Enums.PanelType.CA150EVTX, Enums.PanelType.Jalvaro
                 DAL.ECU.Populate(CType(row("Site_ID"), Guid), False, Nothing)
                 Dim ecu = New ECU(row, parent)
                 MyBase.Add(ecu)
