@@ -81,7 +81,7 @@ Public Class PendingPackage
             OnPropertyChanged(StatusEventArgs)
          End If
          If Not IsDBNull(_row("DateCompleted")) Then
-            If Not DateCompleted.HasValue OrElse DateCompleted.Value <> _row("DateCompleted") Then
+            If Not DateCompleted.HasValue OrElse DateCompleted.Value <> Utils.ConvertDateFromUTCDate(DirectCast(_row("DateCompleted"), Date)) Then
                OnPropertyChanged(New PropertyChangedEventArgs("DateCompleted"))
             End If
          End If
