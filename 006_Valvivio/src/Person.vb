@@ -181,7 +181,7 @@ Public Class Person
             If Not Thread.CurrentPrincipal.IsInRole("Edit-People") Then
                 ' Without Edit-People the photo list decides whether this change is allowed;
                 ' Guid.Empty stands for clearing the default.
-                If Not _photos.CheckChangePersonDefaultPhotoWithAddPermissions(If(value Is Nothing, Guid.Empty, value.ID)) Then
+                If Not Photos.CheckChangePersonDefaultPhotoWithAddPermissions(If(value Is Nothing, Guid.Empty, value.ID)) Then
                     Throw New ValidationException(String.Format(Utils.GetDataValidationResource("NoPermissionToEdit"), "EditPeople"))
                 End If
             End If
@@ -488,7 +488,7 @@ Public Class Person
             _propertyHistory.Add("Email", Me.Email, Me, False, "", True, Nothing)
             ' Blank or whitespace-only values clear the column, which the getter reads as empty.
             If value Is Nothing OrElse String.IsNullOrWhiteSpace(value) Then
-                _row!Email = Nothing
+                _row!Email = DBNull.Value
             Else
                 _row!Email = CStr(value)
             End If
@@ -1294,6 +1294,7 @@ Public Class Person
                 _propertyHistory.Clear()
                 If _savedSystemTransaction IsNot Nothing Then
                     _savedSystemTransaction.RejectChanges()
+                    _savedSystemTransaction.Dispose()
                     _savedSystemTransaction = Nothing
                 End If
                 _wasModified = False
