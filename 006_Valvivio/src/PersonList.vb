@@ -223,11 +223,10 @@ Public Class PersonList
         ' The visit event handlers are detached while this list writes its own attendee rows.
         ' Otherwise those rows would come back as events and change the list and the tracking
         ' lists while the loops below are iterating them.
-        RemoveHandler DAL.Visit.VisitAttendeesChanged, AddressOf VisitAttendeesListChanged
-        RemoveHandler DAL.Visit.PeopleByVisitDeleted, AddressOf PersonByVisitRemoved
-
-
         If TypeOf _parent Is Visit Then
+            RemoveHandler DAL.Visit.VisitAttendeesChanged, AddressOf VisitAttendeesListChanged
+            RemoveHandler DAL.Visit.PeopleByVisitDeleted, AddressOf PersonByVisitRemoved
+            Try
             ' Transactions left from an earlier Save on this list are rejected and dropped, so
             ' only this call's history records are written.
             _systemTransactions.RejectChanges()
@@ -291,10 +290,11 @@ Public Class PersonList
             End If
 
             _systemTransactions.Save(transaction)
+            Finally
+                AddHandler DAL.Visit.VisitAttendeesChanged, AddressOf VisitAttendeesListChanged
+                AddHandler DAL.Visit.PeopleByVisitDeleted, AddressOf PersonByVisitRemoved
+            End Try
         End If
-
-        AddHandler DAL.Visit.VisitAttendeesChanged, AddressOf VisitAttendeesListChanged
-        AddHandler DAL.Visit.PeopleByVisitDeleted, AddressOf PersonByVisitRemoved
     End Sub
 
 
@@ -400,6 +400,8 @@ Public Class PersonList
             _systemTransactions.RejectChanges()
             _systemTransactions.Clear()
         End If
+
+        _addedSystemTransaction = Nothing
     End Sub
 
     ''' <summary>
