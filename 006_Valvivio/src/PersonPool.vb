@@ -500,6 +500,7 @@ Public Class PersonPool
                 ' All collected messages are joined into one exception, one message per line.
                 For Each item In valSpecific : msg.AppendLine(item.Message) : Next
 
+                person.Dispose()
                 Throw New ComponentModel.DataAnnotations.ValidationException(msg.ToString)
             Else
                 Try
