@@ -712,12 +712,17 @@ Public Class PersonSearchCriteria
                         Case "OptionalField"
                             Me.OptionalField = criterion.SearchValue
                         Case "PersonType"
-                            ' The saved value must be a GUID string. An empty or badly formed
-                            ' value makes the Guid constructor throw FormatException, and the
-                            ' remaining defaults are not applied. An ID not found in
+                            ' The saved value must be a GUID string or empty. An empty value
+                            ' leaves PersonType as Nothing. A badly formed value makes the Guid
+                            ' constructor throw FormatException, and the remaining defaults are
+                            ' not applied. An ID not found in
                             ' ApplicationSettings.PersonTypes leaves PersonType as Nothing.
-                            Dim PersonTypeID As New Guid(criterion.SearchValue)
-                            Me.PersonType = ApplicationSettings.PersonTypes.FirstOrDefault(Function(x As PersonType) Object.Equals(x.ID, PersonTypeID))
+                            If String.IsNullOrEmpty(criterion.SearchValue) Then
+                                Me.PersonType = Nothing
+                            Else
+                                Dim PersonTypeID As New Guid(criterion.SearchValue)
+                                Me.PersonType = ApplicationSettings.PersonTypes.FirstOrDefault(Function(x As PersonType) Object.Equals(x.ID, PersonTypeID))
+                            End If
                         Case "VisitType"
                             Select Case criterion.SearchValue
                                 Case "Arrived"
@@ -799,8 +804,7 @@ Public Class PersonSearchCriteria
         Me.PINNumber = String.Empty
         Me.GroupName = String.Empty
         Me.OptionalField = String.Empty
-        ' The lists are emptied in place rather than replaced, so any clone sharing the same
-        ' list instance is emptied too.
+        ' The lists are emptied in place rather than replaced.
         If _siteIDs IsNot Nothing Then _siteIDs.Clear()
         Me.SiteName = String.Empty
         Me.PersonType = Nothing
@@ -833,7 +837,7 @@ Public Class PersonSearchCriteria
         ' The catch writes the field directly, so clearing still succeeds if the setter
         ' throws.
         Try : Me.CustomPersonIdentifier = String.Empty : Catch ex As Exception : _customPersonIdentifier = String.Empty : End Try
-        Try : Me.ExactMatchCustomPersonIdentifier = False : Catch ex As Exception : _exactMatchCustomPersonIdentifier = String.Empty : End Try
+        Try : Me.ExactMatchCustomPersonIdentifier = False : Catch ex As Exception : _exactMatchCustomPersonIdentifier = False : End Try
         'Reset flag
         _wasModified = False
     End Sub
@@ -853,10 +857,10 @@ Public Class PersonSearchCriteria
         criteria._pinNumber = _pinNumber
         criteria._groupName = _groupName
         criteria._optionalField = _optionalField
-        ' The list is assigned, not copied, so this object and the clone share one site-ID
-        ' list. Clear or Dispose on either one empties it for both. The same holds for
+        ' The list is copied, so this object and the clone each hold their own site-ID
+        ' list. Clear or Dispose on one leaves the other's IDs in place. The same holds for
         ' Person_IDs.
-        criteria._siteIDs = _siteIDs
+        criteria._siteIDs = If(_siteIDs IsNot Nothing, New List(Of Guid)(_siteIDs), Nothing)
         criteria._siteName = _siteName
         criteria._personType = _personType
         criteria._personTypeID = _personTypeID
@@ -868,9 +872,10 @@ Public Class PersonSearchCriteria
         criteria._workingSite = _workingSite
         criteria._noSite = _noSite
         criteria._includeDeletedPeople = _includeDeletedPeople
+        criteria._includeOnlyDeletedPeople = _includeOnlyDeletedPeople
         criteria._anyEmployeePersonType = _anyEmployeePersonType
         criteria._anyVisitorPersonType = _anyVisitorPersonType
-        criteria._person_IDs = _person_IDs
+        criteria._person_IDs = If(_person_IDs IsNot Nothing, New List(Of Guid)(_person_IDs), Nothing)
         criteria._selectedDates = _selectedDates
         criteria._startDate = _startDate
         criteria._endDate = _endDate
@@ -879,12 +884,12 @@ Public Class PersonSearchCriteria
         ' A clone always starts out flagged as modified, whatever the flag on the source.
         criteria._wasModified = True
         criteria._sortDirection = _sortDirection
-        criteria.LastUpdatedStartDate = _lastUpdatedStartDate
-        criteria.LastUpdatedEndDate = _lastUpdatedEndDate
-        criteria.AssignedStartDate = _assignedStartDate
-        criteria.AssignedEndDate = _assignedEndDate
-        criteria.RemovedStartDate = _removedStartDate
-        criteria.RemovedEndDate = _removedEndDate
+        criteria._lastUpdatedStartDate = _lastUpdatedStartDate
+        criteria._lastUpdatedEndDate = _lastUpdatedEndDate
+        criteria._assignedStartDate = _assignedStartDate
+        criteria._assignedEndDate = _assignedEndDate
+        criteria._removedStartDate = _removedStartDate
+        criteria._removedEndDate = _removedEndDate
         criteria._searchPeopleOnly = _searchPeopleOnly
         criteria._peopleWithoutCredentials = _peopleWithoutCredentials
         ' This setter throws when custom identifiers are disabled. The failure is swallowed so
@@ -941,8 +946,8 @@ Public Class PersonSearchCriteria
     Private disposedValue As Boolean
 
     ''' <summary>
-    ''' Lists are emptied in place before their references are dropped, so a clone sharing them
-    ''' loses its IDs as well. The disposed flag is set even when disposing is False.
+    ''' Lists are emptied in place before their references are dropped. The disposed flag is set
+    ''' even when disposing is False.
     ''' </summary>
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
         If Not Me.disposedValue Then

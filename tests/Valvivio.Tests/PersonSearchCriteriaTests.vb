@@ -69,4 +69,27 @@ Public Class PersonSearchCriteriaTests
                End Sub)
     End Sub
 
+    <Fact>
+    Public Sub ACloneSearchesOnlyDeletedPeopleToo()
+        AsUser(Sub(criteria)
+                   criteria.IncludeOnlyDeletedPeople = True
+                   Dim copy = CType(criteria.Clone(), PersonSearchCriteria)
+                   Assert.True(copy.IncludeOnlyDeletedPeople)
+               End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub DisposingACloneKeepsTheOriginalsSitesAndPeople()
+        AsUser(Sub(criteria)
+                   Dim siteID = Guid.NewGuid
+                   Dim personID = Guid.NewGuid
+                   criteria.SiteIDs.Add(siteID)
+                   criteria.Person_IDs.Add(personID)
+                   Dim copy = CType(criteria.Clone(), PersonSearchCriteria)
+                   copy.Dispose()
+                   Assert.Equal({siteID}, criteria.SiteIDs)
+                   Assert.Equal({personID}, criteria.Person_IDs)
+               End Sub)
+    End Sub
+
 End Class
