@@ -165,6 +165,9 @@ Public Class PersonSettingsBySiteList
             ' This is the base collection Add for the settings object, not the Site overload, so
             ' it does not look in _deletedItems again while that list is being iterated.
             Me.Add(settings)
+            AddHandler settings.ChildCollectionChanged, AddressOf ChildCollectionChangedHandler
+            AddHandler settings.ChildPropertyChanged, AddressOf ChildPropertyChangedHandler
+            AddHandler settings.PropertyChanged, AddressOf ChildPropertyChangedHandler
         Next
 
         For Each Item In MyBase.Items
