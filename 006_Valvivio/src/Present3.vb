@@ -92,6 +92,7 @@ Public Class Present3
 			Validator.ValidateProperty(value, NameValidationContext)
 			_propertyHistory.Add("Name", Name, Me, False, "Present 3 Name")
 			_row("Name") = value
+			_wasModified = True
 			OnPropertyChanged(NameEventArgs)
 			RaiseEvent ItemChanged(Me)
 		End Set
@@ -200,6 +201,7 @@ Public Class Present3
 	' Create Present 3 object
 	Protected Friend Sub New(ByVal reader As Reader, ByVal name As String, ByVal readerPropertyHistory As PropertyHistoryList)
 		MyBase.New(DAL.Present3.Create(name), reader)
+		_propertyHistory = readerPropertyHistory
 		' A new item starts modified so that the first Save writes it.
 		_wasModified = True
 		AddHandler DAL.Present3.ModifiedPresent3Removed, AddressOf ModifiedRowDeleted
