@@ -23,7 +23,11 @@ Public Class ResponseInstruction
         ' anything is saved.
         _row("TransactionSettings_ID") = parentTransactionSettings.ID
         _contacts = New ContactList(Me)
+        AddHandler _contacts.ContactsChanged, AddressOf ItemHasChanged
+        AddHandler _contacts.ItemChanged, AddressOf ItemHasChanged
         _emergencyContacts = New EmergencyContactList(Me)
+        AddHandler _emergencyContacts.ItemChanged, AddressOf ItemHasChanged
+        AddHandler _emergencyContacts.EmergencyContactsChanged, AddressOf ItemHasChanged
 
         AddHandler DAL.ResponseInstruction.ModifiedRowDeletedEvent, AddressOf ModifiedRowDeletedEventHandler
     End Sub
@@ -137,7 +141,7 @@ Public Class ResponseInstruction
 
 
     ''' <summary>
-    ''' The change handlers are attached only when this getter creates the list.
+    ''' The change handlers are attached wherever the list is created, here or in the constructor.
     ''' </summary>
     Public ReadOnly Property Contacts As ContactList
         Get
