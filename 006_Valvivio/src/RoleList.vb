@@ -188,6 +188,8 @@ Friend Class RoleList
             _systemTransactions.Clear()
         End If
 
+        _addedSystemTransaction = Nothing
+
         _addedRoles.Clear()
         _deletedRoles.Clear()
     End Sub
@@ -217,6 +219,8 @@ Friend Class RoleList
             _systemTransactions.RejectChanges()
             _systemTransactions.Clear()
         End If
+
+        _addedSystemTransaction = Nothing
 
         _addedRoles.Clear()
         _deletedRoles.Clear()
