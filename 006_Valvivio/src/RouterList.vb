@@ -11,6 +11,8 @@ Public Class RouterList
 
 	Private _removedItems As New List(Of Router)
 	Private _refreshTimer As Timers.Timer
+	Private _stillRefreshing As Boolean = False
+	Private ReadOnly _refreshLock As New Object
 
 	Private ReadOnly Property RefreshTimer As Timers.Timer
 		Get
@@ -84,11 +86,16 @@ Public Class RouterList
 	''' </summary>
 	Public Overloads Sub RejectChanges()
 		' Removed routers are re-added first, so the reject loop below also rolls them back.
+		' New routers are dropped from the list.
 		For Each rt As Router In _removedItems
 			Me.Add(rt)
 		Next
-		For Each rt As Router In Me.Items
+		For Each rt As Router In Me.Items.ToList
+			rt.RejectChanges()
 			rt.SystemLoggingReject()
+			If rt.IsNew Then
+				MyBase.Remove(rt)
+			End If
 		Next
 		_removedItems.Clear()
 	End Sub
@@ -100,14 +107,14 @@ Public Class RouterList
 	Public Sub Refresh(Optional keepChanges As Boolean = False)
 		' Does nothing while the database cannot be reached.
 		If DAL.DbExtensions.DatabaseState.CanConnect Then
-			For Each rt As Router In Me.Items
+			For Each rt As Router In Me.Items.ToList
 				rt.IsRefreshing = True
 			Next
 			Dim changedIDs As New List(Of Guid)
 			' With keepChanges, IDs of locally modified routers go to Populate so their edits
 			' are kept.
 			If keepChanges Then
-				For Each rt As Router In Me.Items
+				For Each rt As Router In Me.Items.ToList
 					If rt.WasModified Then
 						changedIDs.Add(rt.ID)
 					End If
@@ -118,7 +125,7 @@ Public Class RouterList
 
 			DAL.Router.Populate(_parent, keepChanges, changedIDs)
 
-			For Each rt As Router In Me.Items
+			For Each rt As Router In Me.Items.ToList
 				rt.RefreshStatus()
 				rt.CheckForChanges(maxRowVersion)
 				rt.IsRefreshing = False
@@ -160,9 +167,22 @@ Public Class RouterList
 	''' <param name="sender">The sender.</param>
 	''' <param name="e">The <see cref="ElapsedEventArgs"/> instance containing the event data.</param>
 	Private Sub AutoRefresh(sender As Object, e As ElapsedEventArgs)
-		Refresh(True)
-		' RefreshTime is reread on each tick, so a new setting applies from the next interval.
-		RefreshTimer.Interval = ApplicationSettings.RefreshTime
+		' Elapsed runs on the thread pool and can fire again before the previous refresh ends, so
+		' that tick is skipped.
+		SyncLock _refreshLock
+			If _stillRefreshing Then
+				Exit Sub
+			Else
+				_stillRefreshing = True
+			End If
+		End SyncLock
+		Try
+			Refresh(True)
+			' RefreshTime is reread on each tick, so a new setting applies from the next interval.
+			RefreshTimer.Interval = ApplicationSettings.RefreshTime
+		Finally
+			_stillRefreshing = False
+		End Try
 	End Sub
 
 	''' <summary>
