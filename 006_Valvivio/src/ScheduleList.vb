@@ -64,6 +64,7 @@ Public Class ScheduleList
         For Each item In Items
             _deletedSchedules.Add(item)
         Next
+        _wasModified = True
         MyBase.ClearItems()
     End Sub
 
@@ -508,7 +509,7 @@ Public Class ScheduleList
                     AddTimePeriodToSchedule(timePeriod)
                 Next
                 For Each holidayTimePeriod In addedSchedule.GetTimeZoneHolidayTimePeriods()
-                    AddTimePeriodToSchedule(holidayTimePeriod)
+                    AddHolidayTimePeriodToSchedule(holidayTimePeriod)
                 Next
                 Add(addedSchedule)
                 _wasModified = False 'We want to keep track of intercepted changes, so only set this flag to false here.
