@@ -163,8 +163,8 @@ Public Class ScheduledTask
             Return _transactionReport
         End Get
         Set(value As TransactionReport)
-            _transactionReport = value
             _propertyHistory.Add("TransactionReport", Me.TransactionReport, Me, False, "", True, Nothing)
+            _transactionReport = value
 
             If _transactionReport Is Nothing Then
                 _row("TransactionReport_ID") = DBNull.Value
@@ -180,6 +180,7 @@ Public Class ScheduledTask
             Return If(TypeOf _row("Email") Is DBNull, Nothing, CType(_row("Email"), String))
         End Get
         Set(value As String)
+            Dim oldEmail As String = Me.Email
             Validator.ValidateProperty(value, EmailValidationContext)
             ' Report tasks must have at least one address. A blank value for them throws instead
             ' of clearing the column.
@@ -200,7 +201,7 @@ Public Class ScheduledTask
                 End If
             End If
 
-            _propertyHistory.Add("Email", Me.Email, Me, False, "", True, Nothing)
+            _propertyHistory.Add("Email", oldEmail, Me, False, "", True, Nothing)
             OnPropertyChanged(EmailEventArgs)
         End Set
     End Property
@@ -478,7 +479,7 @@ Public Class ScheduledTask
 
                             ' ArgumentException from this call is caught below, and the property
                             ' is then reported as having no error.
-                            ComponentModel.DataAnnotations.Validator.TryValidateProperty(Me, ctx, validationResults)
+                            ComponentModel.DataAnnotations.Validator.TryValidateProperty(Me.GetType().GetProperty(propertyName).GetValue(Me, Nothing), ctx, validationResults)
 
                             If validationResults.Count > 0 Then
                                 Dim stringBuilder As New Text.StringBuilder
