@@ -284,7 +284,10 @@ Public Class SiteHoliday
         JoinSiteHolidays.AcceptChanges(_row)
         ' A row that is Detached after accepting was a deletion, so listeners are told to drop
         ' this item.
-        If _row.RowState = DataRowState.Detached Then RaiseEvent SiteHolidayDeleted(Me)
+        If _row.RowState = DataRowState.Detached Then
+            RaiseEvent SiteHolidayDeleted(Me)
+            DetachJoinHandlers()
+        End If
         _propertyHistory.Clear()
         _holiday._propertyHistory.Clear()
         If _savedSystemTransaction IsNot Nothing Then
@@ -308,6 +311,7 @@ Public Class SiteHoliday
             ' remove the item. Otherwise the property events refresh bound values.
             If _row.RowState = DataRowState.Detached Then
                 RaiseEvent SiteHolidayRejected(Me)
+                DetachJoinHandlers()
             Else
                 RaisePropertyChangedEvents()
             End If
@@ -519,6 +523,11 @@ Public Class SiteHoliday
         If Equals(_holiday.ID, id) Then
             RaiseEvent SiteHolidayDeleted(Me)
         End If
+    End Sub
+
+    Private Sub DetachJoinHandlers()
+        RemoveHandler JoinSiteHolidays.ModifiedSiteHolidayRemoved, AddressOf ModifiedSiteHolidayRowDeleted
+        RemoveHandler JoinSiteHolidays.HolidayDeleted, AddressOf HolidayDeletedHandler
     End Sub
 
 #Region "Interface Methods"
