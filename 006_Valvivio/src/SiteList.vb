@@ -379,6 +379,7 @@ Public Class SiteList
                 _parent.Preferences.PreferredSites.Remove(site)
                 ' Remove from the users site list
                 _parent.Sites.Remove(site)
+                success = True
 
             Catch ex As Exception
                 ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, ex.ToString, ex.StackTrace))
@@ -402,7 +403,7 @@ Public Class SiteList
             JoinValvivioPrincipalSites.AcceptChanges(pair.Value)
         Next
         For Each pair As KeyValuePair(Of Site, DataRow) In addedRows
-            If pair.Value.RowState <> DataRowState.Unchanged Then
+            If pair.Value IsNot Nothing AndAlso pair.Value.RowState <> DataRowState.Unchanged Then
                 JoinValvivioPrincipalSites.AcceptChanges(pair.Value)
             End If
         Next
@@ -523,7 +524,7 @@ Public Class SiteList
             ' RemoveAt.
             Dim searchFromIndex As Integer = Me.Count - 1
             While searchFromIndex <> -1
-                If Me(searchFromIndex).ID.Equals(row("Site_ID")) Then
+                If Me(searchFromIndex).ID.Equals(row("Site_ID", version)) Then
                     Exit While
                 Else
                     searchFromIndex -= 1
@@ -534,7 +535,7 @@ Public Class SiteList
 
                 ' In the event the site was removed and restored in the deleted list,
                 ' restore it
-                Dim deletedSite As Site = (From s As Site In deletedRows.Keys Where Object.Equals(s.ID, row("Site_ID"))).FirstOrDefault
+                Dim deletedSite As Site = (From s As Site In deletedRows.Keys Where Object.Equals(s.ID, row("Site_ID", version))).FirstOrDefault
                 If Not deletedSite Is Nothing Then
                     deletedRows(deletedSite).RejectChanges()
                     deletedRows.Remove(deletedSite)
@@ -588,6 +589,8 @@ Public Class SiteList
                 End If
                 addedRows.Remove(sender)
             End If
+        Else
+            addedRows.Remove(sender)
         End If
 
         ' The accepted site is also made available to the current principal before it joins this
