@@ -194,6 +194,7 @@ Public Class SoftwareConnection
                 LogInfo(String.Format("Software connection was already removed for '{0}', '{1}', '{2}'", _principalID, _machineName, _softwareName))
                 Exit Sub
             End If
+            Throw
         Catch ex As DBConcurrencyException
             LogInfo(String.Format("Software connection was already removed for '{0}', '{1}', '{2}'", _principalID, _machineName, _softwareName))
             Exit Sub
