@@ -161,13 +161,14 @@ Public Class SystemTransaction
         ' Insert code required on object creation below this point.
         _row = dr
         'Set Read-Only Fields
+        _ID = _row("ID")
         _descriptionFormat = _row("DescriptionFormat")
         _date = Utils.ConvertDateFromUTCDate(_row("TransactionDate"))
         _type = _row("Type")
         _workstation = _row("Workstation")
         Dim typeString As String = Utils.GetResource(If(IsDBNull(_row("ObjectType")), String.Empty, _row("ObjectType")))
         _objectTypeString = typeString
-        _objectType = _row("ObjectType")
+        _objectType = If(IsDBNull(_row("ObjectType")), String.Empty, _row("ObjectType"))
         _objectString = If(IsDBNull(_row("ObjectString")), String.Empty, _row("ObjectString"))
 
         _user = CType(Threading.Thread.CurrentPrincipal, ValvivioPrincipal).Principals.FirstOrDefault(Function(princ) Equals(princ.ID, _row("ValvivioPrincipal_ID")))
@@ -219,6 +220,7 @@ Public Class SystemTransaction
         End If
 
         _itemsInvolved = New ReadOnlyCollection(Of Object)(itemsInvolved)
+        _ID = _row("ID")
     End Sub
 #End Region
 
