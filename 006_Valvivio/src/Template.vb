@@ -89,7 +89,7 @@ Public MustInherit Class Template
             Validator.ValidateProperty(value, DirectCast(BackgroundValidationContext, ValidationContext))
 
             'Remove the previous background image
-            If Not _backgroundImage Is Nothing Then
+            If Not BackgroundImage Is Nothing Then
                 ' The old background is taken out of Images before the new one is added, so the
                 ' list does not keep a replaced background.
                 Images.Remove(_backgroundImage)
@@ -231,8 +231,7 @@ Public MustInherit Class Template
             ' Changes are accepted only after a commit, so a rolled-back save keeps its pending
             ' changes for another attempt.
             If saved Then
-                Call DAL.Template.AcceptChanges(_row)
-                Images.AcceptChanges()
+                Me.AcceptChanges()
                 Refresh()
             End If
         End If
