@@ -88,7 +88,7 @@ Public Class TimePeriod
             If _startTime.Days > 6 Then
                 _startTime = _startTime.Subtract(New TimeSpan(_startTime.Days, 0, 0, 0))
             ElseIf _startTime.Days < 0 Then
-                _startTime = _startTime.Add(New TimeSpan(6, 0, 0, 0))
+                _startTime = _startTime.Add(New TimeSpan(((6 - _startTime.Days) \ 7) * 7, 0, 0, 0))
             End If
             Return _startTime.Days
         End Get
@@ -119,7 +119,7 @@ Public Class TimePeriod
             If _endTime.Days > 6 Then
                 _endTime = _endTime.Subtract(New TimeSpan(_endTime.Days, 0, 0, 0))
             ElseIf _endTime.Days < 0 Then
-                _endTime = _endTime.Add(New TimeSpan(6, 0, 0, 0))
+                _endTime = _endTime.Add(New TimeSpan(((6 - _endTime.Days) \ 7) * 7, 0, 0, 0))
             End If
             Return _endTime.Days
         End Get
