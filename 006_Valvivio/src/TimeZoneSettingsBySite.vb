@@ -12,6 +12,7 @@ Public Class TimeZoneSettingsBySite : Inherits Base
     Private _tz As TimeZone
     Private _fpi As ReaderList
     Private _wasModified As Boolean
+    Private _rejecting As Boolean
 
     Private _deletedSystemTransaction As SystemTransaction = Nothing
     Private _savedSystemTransaction As SystemTransaction = Nothing
@@ -230,6 +231,7 @@ Public Class TimeZoneSettingsBySite : Inherits Base
     Public Overrides Sub RejectChanges()
         ' History is cleared and both pending audit records are rejected before any row state is
         ' examined.
+        _rejecting = True
         _propertyHistory.Clear()
         If _deletedSystemTransaction IsNot Nothing Then
             _deletedSystemTransaction.RejectChanges()
@@ -273,6 +275,7 @@ Public Class TimeZoneSettingsBySite : Inherits Base
             End If
         End If
         _wasModified = False
+        _rejecting = False
     End Sub
 
     Protected Friend Sub AcceptChanges()
@@ -447,6 +450,11 @@ Public Class TimeZoneSettingsBySite : Inherits Base
     Protected Sub OnPropertyChanged(ByVal e As ComponentModel.PropertyChangedEventArgs)
         ' Events are queued through MTDispatchHelper.BeginInvoke, so handlers may run after this
         ' method returns.
-        MTDispatchHelper.BeginInvoke(New Action(Sub() RaiseEvent PropertyChanged(Me, e)))
+        Dim raisedWhileResetting As Boolean = _rejecting OrElse IsRefreshing OrElse (_tz IsNot Nothing AndAlso _tz.IsRefreshing)
+        MTDispatchHelper.BeginInvoke(New Action(Sub()
+                                                    Dim oldWasModified As Boolean = _wasModified
+                                                    RaiseEvent PropertyChanged(Me, e)
+                                                    If raisedWhileResetting Then _wasModified = oldWasModified
+                                                End Sub))
     End Sub
 End Class
