@@ -417,6 +417,7 @@ Public Class TimeZoneSettingsBySiteList
             Dim index As Integer = MyBase.IndexOf(timeZoneSetting)
             ' A setting that is not in this list is ignored without error.
             If index >= 0 Then
+                Dim firstNewRow As Integer = _CommsTZRows.Count
                 If timeZoneSetting.TimeZone.IsReferenced AndAlso _parent.Panels IsNot Nothing Then
                     For Each panel As Panel In _parent.Panels
                         If TypeOf (panel) Is ACU Then
@@ -540,6 +541,7 @@ Public Class TimeZoneSettingsBySiteList
                         ' not recorded as newly added and its handlers are not attached a second
                         ' time.
                         MyBase.InsertItem(index, timeZoneSetting)
+                        DiscardCommsRows(firstNewRow, False)
 
                         ' This returns without throwing. The caller only sees that
                         ' DatabaseState.CanConnect is now False.
@@ -569,6 +571,7 @@ Public Class TimeZoneSettingsBySiteList
                             timeZoneSetting.RejectChanges()
 
                             MyBase.InsertItem(index, timeZoneSetting)
+                            DiscardCommsRows(firstNewRow, True)
 
                             Throw New ValvivioConcurrencyException
 
@@ -580,6 +583,7 @@ Public Class TimeZoneSettingsBySiteList
                             timeZoneSetting.RejectChanges()
 
                             MyBase.InsertItem(index, timeZoneSetting)
+                            DiscardCommsRows(firstNewRow, True)
 
                             Throw New Exception(Utils.GetResource("ErrorEncounteredSaving"), ex)
 
@@ -592,6 +596,7 @@ Public Class TimeZoneSettingsBySiteList
             End If
 
             If committed Then
+                If timeZoneSetting.TimeZone.Type = ScheduleTypes.ValvivioSchedule Then _numberOfSchedules -= timeZoneSetting.TimeZone.Schedules.Count
                 For Each packageRow In _CommsTZRows
                     ServerPackage.AcceptChanges(packageRow)
                 Next
@@ -826,7 +831,7 @@ Public Class TimeZoneSettingsBySiteList
 
                 If tImpl.TimeZone.ID <> TimeZone.NATimeZoneID AndAlso tImpl.TimeZone.ID <> TimeZone.AllDayTimeZoneID AndAlso tImpl.TimeZone.ID <> TimeZone.AlwaysTimeZoneID Then
                     ApplicationSettings.TimeZones.Remove(tImpl.TimeZone)
-                    If tImpl.TimeZone.Type = ScheduleTypes.ValvivioSchedule Then
+                    If index < MyBase.Items.Count AndAlso MyBase.Items(index) Is tImpl AndAlso tImpl.TimeZone.Type = ScheduleTypes.ValvivioSchedule Then
                         _numberOfSchedules -= tImpl.TimeZone.Schedules.Count
                     End If
                 End If
@@ -837,7 +842,7 @@ Public Class TimeZoneSettingsBySiteList
                 RemoveHandler tImpl.TimeZone.SchedulesChanged, AddressOf ScheduleCountChanged
                 RemoveHandler tImpl.PropertyChanged, AddressOf TimeZonePropertyChanged
                 RemoveHandler tImpl.TimeZoneSettingsBySiteRejected, AddressOf TimeZoneSettingsBySiteRejected
-                MyBase.RemoveItem(index)
+                If index < MyBase.Items.Count AndAlso MyBase.Items(index) Is tImpl Then MyBase.RemoveItem(index)
                 tImpl.RejectChanges()
             End If
         End If
@@ -896,6 +901,15 @@ Public Class TimeZoneSettingsBySiteList
                 End If
             End If
         End If
+    End Sub
+
+    Private Sub DiscardCommsRows(ByVal firstIndex As Integer, ByVal rejectRows As Boolean)
+        If rejectRows Then
+            For i As Integer = firstIndex To _CommsTZRows.Count - 1
+                ServerPackage.RejectChanges(_CommsTZRows(i))
+            Next
+        End If
+        _CommsTZRows.RemoveRange(firstIndex, _CommsTZRows.Count - firstIndex)
     End Sub
 
     Friend Sub AcceptChanges()
