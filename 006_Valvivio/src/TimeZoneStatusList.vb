@@ -109,19 +109,21 @@ Public Class TimeZoneStatusList
     End Sub
 
     ''' <summary>
-    ''' Items is changed directly, so the Add override's null and duplicate checks do not run
-    ''' here.
+    ''' Deleted items are restored through MyBase.Add, so the Add override's null and duplicate
+    ''' checks do not run here.
     ''' </summary>
     Friend Sub RejectChanges()
         For Each item In addedItems
-            Items.Remove(item)
+            Remove(item)
             item.RejectChanges()
         Next
         For Each TZStatusListItem In Items
             TZStatusListItem.RejectChanges()
         Next
         For Each deletedItem In deletedItems
-            Items.Add(deletedItem.Key)
+            ' An added item whose row left the table on delete (Detached) was never saved, so it
+            ' is not restored.
+            If Not (addedItems.Contains(deletedItem.Key) AndAlso deletedItem.Value.RowState = DataRowState.Detached) Then MyBase.Add(deletedItem.Key)
             deletedItem.Value.RejectChanges()
         Next
         deletedItems.Clear()
@@ -141,10 +143,8 @@ Public Class TimeZoneStatusList
     Public Overloads Sub Add(ByVal item As TimeZoneStatus)
         If item Is Nothing Then Throw New ArgumentNullException(paramName:=Nothing, message:="Please provide a schedule status")
         If Contains(item) Then Throw New System.ArgumentException("This schedule status type already exists")
-        ' An item that was added, removed and added again stops being tracked as added.
-        If addedItems.Contains(item) Then
-            addedItems.Remove(item)
-        Else
+        ' An item that was added, removed and added again stays tracked as added.
+        If Not addedItems.Contains(item) Then
             addedItems.Add(item)
         End If
         MyBase.Add(item)
