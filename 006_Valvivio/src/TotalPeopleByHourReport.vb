@@ -47,9 +47,6 @@ Public Class TotalPeopleByHourReport
         End Get
         Set(ByVal value As String)
             Validator.ValidateProperty(value, EmailValidationContext)
-            ' The previous value is read before the row is overwritten, so the history entry holds
-            ' the old value.
-            _propertyHistory.Add("Email", Email, Me, False, "", True, Nothing)
             If Active Then
                 'if active, value must be populated and have a proper format
                 If String.IsNullOrWhiteSpace(value) OrElse value Is Nothing Then
@@ -60,6 +57,9 @@ Public Class TotalPeopleByHourReport
             Else 'if inactive, value could be empty, but if populated...
                 If Not String.IsNullOrWhiteSpace(value) AndAlso value IsNot Nothing AndAlso Not Utils.ValidateEmailAddresses(value) Then Throw New ValidationException(Utils.GetResource("ProvideValidEmails")) 'validate
             End If
+            ' The previous value is read before the row is overwritten, so the history entry holds
+            ' the old value.
+            _propertyHistory.Add("Email", Email, Me, False, "", True, Nothing)
             _row.Item("Email") = value
             OnPropertyChanged(EmailEventArgs)
         End Set
@@ -114,7 +114,7 @@ Public Class TotalPeopleByHourReport
                         Dim results As New List(Of ValidationResult)
                         Dim context As New ValidationContext(Me, Nothing, Nothing)
                         context.MemberName = propertyName
-                        Validator.TryValidateProperty(Me, context, results)
+                        Validator.TryValidateProperty(If(propertyName = "Email", CObj(Email), CObj(Active)), context, results)
                         If results.Count > 0 Then
                             Dim builder As New StringBuilder()
                             For Each result As ValidationResult In results
