@@ -62,7 +62,7 @@ Public Class Transaction
          ' The Location column takes precedence over a name resolved from the device type. When
          ' neither is available, Nothing is returned and nothing is cached.
          If Me._device Is Nothing Then
-            If Not IsDBNull(Me._row.Item("Location")) Then
+            If Me._row.RowState <> DataRowState.Deleted AndAlso Not IsDBNull(Me._row.Item("Location")) Then
                Me._device = CStr(Me._row.Item("Location"))
             ElseIf Me._row.RowState <> DataRowState.Deleted AndAlso Not IsDBNull(Me._row.Item("AccessType_ID")) AndAlso Not IsDBNull(Me._row.Item("DeviceType")) AndAlso Not IsDBNull(Me._row.Item("Panel_ID")) Then
                Me._device = Transaction.GetDevice(CType(Me._row.Item("DeviceType"), Integer), CType(Me._row.Item("Panel_ID"), Guid), CType(Me._row.Item("AccessType_ID"), Guid))
@@ -90,7 +90,7 @@ Public Class Transaction
 
    Public ReadOnly Property Panel As String
       Get
-         If Me._panel Is Nothing AndAlso Me._row.RowState <> DataRowState.Deleted Then
+         If Me._panel Is Nothing AndAlso Me._row.RowState <> DataRowState.Deleted AndAlso Not IsDBNull(Me._row.Item("Panel_ID")) Then
             ' Device type 18 stores a door group ID in Panel_ID, so the name comes from the door
             ' group table rather than the panel table.
             If Not IsDBNull(Me._row.Item("DeviceType")) AndAlso Me._row.Item("DeviceType") = 18 Then
@@ -208,6 +208,8 @@ Public Class Transaction
                Me._row.Item("Status") = "H"
             Case TransactionStatus.Completed
                Me._row.Item("Status") = "C"
+            Case TransactionStatus.RecordOnly
+               Me._row.Item("Status") = "R"
          End Select
 
          Me.OnPropertyChanged(Transaction.StatusEventArgs)
@@ -471,7 +473,7 @@ Public Class Transaction
    Public Function GetFormattedCredentialNumber(ByVal credentialType As Enums.CredentialType, ByVal cardformat As CardFormat) As String
       ' Device type 18 uses the ePlex credential format, matching the door-group handling in
       ' Panel.
-      If Me._row.Item("DeviceType") = 18 Then
+      If Not IsDBNull(Me._row.Item("DeviceType")) AndAlso Me._row.Item("DeviceType") = 18 Then
          Return Credential.EplexHexToFormattedCredential(Me.Credential_Number, credentialType, cardformat)
       Else
          Return Credential.RawHexToFormattedCredential(Me.Credential_Number, credentialType, cardformat)
