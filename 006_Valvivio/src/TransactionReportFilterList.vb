@@ -8,6 +8,7 @@ Public Class TransactionReportFilterList
 #Region "Fields and Properties"
 
     Private parent As TransactionReport
+    Private listFilterType As Enums.ReportFilterType
     Private removedItems As New List(Of TransactionReportFilter)
 
     Public addedItems As New List(Of TransactionReportFilter)
@@ -23,6 +24,7 @@ Public Class TransactionReportFilterList
     Protected Friend Sub New(report As TransactionReport, filterType As Enums.ReportFilterType)
         MyBase.New(DAL.TransactionReportFilter.GetReportFilters(report.ID, filterType))
         parent = report
+        listFilterType = filterType
         AddHandler DAL.TransactionReportFilter.ReportFilterAdded, AddressOf ReportFilterAdded
         AddHandler DAL.TransactionReportFilter.ReportFilterRemoved, AddressOf ReportFilterRemoved
     End Sub
@@ -231,9 +233,20 @@ Public Class TransactionReportFilterList
     ''' </summary>
     Private Sub ReportFilterAdded(ByVal row As DataRow)
         If DirectCast(row("TransactionReport_ID"), Guid) = parent.ID Then
-            MyBase.Add(New TransactionReportFilter(row))
+            Dim filter = New TransactionReportFilter(row)
+            ' The device list holds every device kind, as GetReportFilters loads it.
+            If filter.FilterType = listFilterType OrElse (IsDeviceFilterType(listFilterType) AndAlso IsDeviceFilterType(filter.FilterType)) Then
+                MyBase.Add(filter)
+            End If
         End If
     End Sub
+
+    ''' <summary>
+    ''' FilterType 3 through 11, 15, 17 and 18: the kinds that GetReportFilters loads together.
+    ''' </summary>
+    Private Shared Function IsDeviceFilterType(ByVal type As Enums.ReportFilterType) As Boolean
+        Return type > Enums.ReportFilterType.Person AndAlso (type < Enums.ReportFilterType.Group OrElse type = Enums.ReportFilterType.Area OrElse type = Enums.ReportFilterType.EPlexDoor OrElse type = Enums.ReportFilterType.BestDoor)
+    End Function
 
     ''' <summary>
     ''' Only the ID is matched here. parent_ID is not checked.
