@@ -93,11 +93,11 @@ Public Class TransactionReportList
 
     Public Sub Refresh(Optional keepChanges As Boolean = False)
         ' Nothing is reloaded while the database cannot be reached. Each report's own filters
-        ' are reloaded without keeping changes.
+        ' are reloaded with the same keepChanges setting.
         If DAL.DbExtensions.DatabaseState.CanConnect Then
             DAL.TransactionReport.Populate(keepChanges)
             For Each report In Items
-                report.Refresh(False)
+                report.Refresh(keepChanges)
             Next
         End If
     End Sub
