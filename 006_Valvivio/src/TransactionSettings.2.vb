@@ -145,10 +145,10 @@ Partial Public Class TransactionSettings
             Throw New ValvivioValidationException(_validationErrors)
         End If
 
-        ' The audit type follows the row state: Detached is Created, Deleted is Deleted,
-        ' anything else is Updated.
+        ' The audit type follows the row state: Detached or Added (a retry after a failed
+        ' first save) is Created, Deleted is Deleted, anything else is Updated.
         Dim systemTransactionType As SystemTransactionType = Nothing
-        If _row.RowState = DataRowState.Detached Then
+        If _row.RowState = DataRowState.Detached OrElse _row.RowState = DataRowState.Added Then
             systemTransactionType = SystemTransactionType.Created
         ElseIf _row.RowState = DataRowState.Deleted Then
             systemTransactionType = SystemTransactionType.Deleted
@@ -541,16 +541,14 @@ Partial Public Class TransactionSettings
     Public Sub LoadAll()
         If DatabaseState.CanConnect Then
 
-            ' Reading the properties loads the logging filter and the response instruction
-            ' with their handlers attached.
+            ' Reading the properties loads the logging filter, the response instruction and
+            ' the lists with their handlers attached, once.
             _loggingFilter = LoggingFilter
             _responseInstruction = ResponseInstruction
-            If _actions Is Nothing Then _actions = New EventActionList(Me)
-            If _deviceTransactions Is Nothing Then _deviceTransactions = New DeviceTransactionList(Me)
-            If _escalations Is Nothing Then _escalations = New EscalationList(Me)
-            If _viewFilters Is Nothing Then _viewFilters = New ViewFilterList(Me)
-
-            AddHandler _actions.ItemChanged, AddressOf ItemHasChanged
+            _actions = Actions
+            _deviceTransactions = DeviceTransactions
+            _escalations = Escalations
+            _viewFilters = ViewFilters
         End If
     End Sub
 
