@@ -97,8 +97,16 @@ Partial Public Class TransactionSettings
             Return _loggingFilter
         End Get
         Set(ByVal value As LoggingFilter)
-            ' Assigning here attaches no change handlers to the new filter.
+            ' Assigning here moves the change handlers from the old filter to the new one.
+            If _loggingFilter IsNot Nothing Then
+                RemoveHandler _loggingFilter.PropertyChanged, AddressOf PropertyHasChanged
+                RemoveHandler _loggingFilter.ItemChanged, AddressOf ItemHasChanged
+            End If
             _loggingFilter = value
+            If _loggingFilter IsNot Nothing Then
+                AddHandler _loggingFilter.PropertyChanged, AddressOf PropertyHasChanged
+                AddHandler _loggingFilter.ItemChanged, AddressOf ItemHasChanged
+            End If
             OnPropertyChanged(LoggingFilterEventArgs)
         End Set
     End Property
