@@ -22,6 +22,7 @@ Public Class TransactionSettingsList
         Get
             If _refreshTimer Is Nothing Then
                 _refreshTimer = New Timers.Timer(ApplicationSettings.RefreshTime)
+                _refreshTimer.AutoReset = False
                 AddHandler _refreshTimer.Elapsed, AddressOf AutoRefresh
             End If
             Return _refreshTimer
@@ -164,8 +165,12 @@ Public Class TransactionSettingsList
     End Sub
 
     Private Sub AutoRefresh(ByVal sender As Object, ByVal e As ElapsedEventArgs)
-        Refresh(True)
-        RefreshTimer.Interval = ApplicationSettings.RefreshTime
+        Try
+            Refresh(True)
+        Finally
+            RefreshTimer.Interval = ApplicationSettings.RefreshTime
+            RefreshTimer.Start()
+        End Try
     End Sub
 
 #End Region
