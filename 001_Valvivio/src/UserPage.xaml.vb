@@ -238,6 +238,9 @@ Partial Public Class UserPage
             End Select
         Catch ex As Security.SecurityException
             MessageBox.Show(ex.Message, Title, MessageBoxButton.OK, MessageBoxImage.Error)
+        Catch ex As Exception
+            ' ResetPassword has already logged the failure.
+            MessageBox.Show(CStr(ResourceTools.GetResource("SaveError")), Title, MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
     End Sub
 

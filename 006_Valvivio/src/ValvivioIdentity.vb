@@ -236,6 +236,7 @@ Public Class ValvivioIdentity : Inherits Base : Implements System.Security.Princ
 
         Dim auditor As ValvivioIdentity = Create()
         auditor.UserName = userName
+        auditor.Password = password
         Return auditor
     End Function
 
@@ -305,6 +306,7 @@ Public Class ValvivioIdentity : Inherits Base : Implements System.Security.Princ
         End If
 
         Dim success As Boolean = False
+        Dim failure As Exception = Nothing
         If DAL.DbExtensions.DatabaseState.CanConnect Then
             Try
                 Using connection As DbConnection = DAL.Common.GetNewConnection()
@@ -334,6 +336,7 @@ Public Class ValvivioIdentity : Inherits Base : Implements System.Security.Princ
                         Catch ex As Exception
                             ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, ex.ToString, ex.StackTrace))
                             transaction.Rollback()
+                            failure = ex
                         End Try
                     End Using
                     If success Then
@@ -345,6 +348,9 @@ Public Class ValvivioIdentity : Inherits Base : Implements System.Security.Princ
                 ErrorManagement.LogError(String.Format("{1}{0}{2}{0}", Environment.NewLine, es.ToString, es.StackTrace))
                 DAL.DbExtensions.DatabaseState.CanConnect = False
             End Try
+            If failure IsNot Nothing Then
+                Throw failure
+            End If
         End If
     End Sub
 
