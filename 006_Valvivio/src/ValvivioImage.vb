@@ -184,7 +184,7 @@ Public Class ValvivioImage
         ' new rows are audited always.
         If _deletedSystemTransaction Is Nothing Then
 
-            If Me._propertyHistory.Count > 0 OrElse systemTransactionType = Enums.SystemTransactionType.Created Then
+            If systemTransactionType <> Enums.SystemTransactionType.Deleted AndAlso (Me._propertyHistory.Count > 0 OrElse systemTransactionType = Enums.SystemTransactionType.Created) Then
 
                 If Me.Type = Enums.ImageType.Device Or Me.Type = Enums.ImageType.Photo Then
 
@@ -240,8 +240,9 @@ Public Class ValvivioImage
 
     'raises all events for all properties (as though the object was being loaded)
     Protected Overrides Sub RaisePropertyChangedEvents()
-        ' Only Image is announced; Extension listeners get no event on reject.
+        ' Image and Extension are announced.
         OnPropertyChanged(ImageEventArgs)
+        OnPropertyChanged(ExtensionEventArgs)
     End Sub
 
     'refreshes the object without checking for local changes
@@ -552,17 +553,22 @@ Public Class ValvivioImage
 
 
     ''' <summary>
-    ''' Reads Length bytes from the current position, so the stream must support Length. Lengths
+    ''' Reads the bytes from the current position to the end, so the stream must support Length. Lengths
     ''' above Int32.MaxValue throw OverflowException. The caller's stream is closed and disposed
     ''' here.
     ''' </summary>
     Private Shared Function GetStreamAsByteArray(stream As Stream) As Byte()
 
-        Dim streamLength = Convert.ToInt32(stream.Length)
+        Dim streamLength = Convert.ToInt32(stream.Length - stream.Position)
         Dim fileData As Byte() = New Byte(streamLength - 1) {}
 
         ' Read the file into a byte array
-        stream.Read(fileData, 0, streamLength)
+        Dim offset As Integer = 0
+        While offset < streamLength
+            Dim bytesRead As Integer = stream.Read(fileData, offset, streamLength - offset)
+            If bytesRead <= 0 Then Exit While
+            offset += bytesRead
+        End While
         stream.Flush()
         stream.Close()
         stream.Dispose()
@@ -580,8 +586,9 @@ Public Class ValvivioImage
         Dim retVal = True
         Try
             Using ms As New MemoryStream(content)
-                System.Drawing.Image.FromStream(ms)
-                retVal = True
+                Using img = System.Drawing.Image.FromStream(ms)
+                    retVal = True
+                End Using
             End Using
         Catch ex As ArgumentException
             retVal = False
@@ -619,12 +626,12 @@ Public Class ValvivioImage
                     ' re-encoded at its own size.
                     If Not isMaintainingSettings AndAlso (maxHeight > 0 And maxWidth > 0) AndAlso Not imageExt Is ImageFormat.Gif Then
 
-                        If bmPixelWidth > maxHeight Or bmPixelHeight > maxWidth Then
+                        If bmPixelWidth > maxWidth Or bmPixelHeight > maxHeight Then
 
                             ' Each pass shrinks both sides by about 5%, keeping the aspect ratio
                             ' roughly the same. The Double result is rounded back into the
                             ' Integer.
-                            While imageWidth > maxHeight Or imageHeight > maxWidth
+                            While imageWidth > maxWidth Or imageHeight > maxHeight
                                 imageHeight = imageHeight - (imageHeight * 0.05)
                                 imageWidth = imageWidth - (imageWidth * 0.05)
                             End While
@@ -647,9 +654,7 @@ Public Class ValvivioImage
                         End Using
                     Else
                         retValue = New MemoryStream()
-                        Using orgBmp As Bitmap = New Bitmap(fil, True)
-                            orgBmp.Save(retValue, imageExt)
-                        End Using
+                        bmp.Save(retValue, imageExt)
                     End If
                 End Using
             End Using
