@@ -290,7 +290,7 @@ Public Class ValvivioImageList
         ' An empty array is rejected in the same way as a missing one.
         If objectImage Is Nothing OrElse objectImage.Length = 0 Then Throw New ArgumentNullException(Nothing, "Please provide an image")
         If Not ValvivioImage.IsContentValid(objectImage) Then Throw New ArgumentException(Utils.GetDataValidationResource("InvalidImage"), "objectImage")
-        If parentObject Is Nothing Then Throw New ArgumentNullException("Please provide the owner of the image", "parentObject")
+        If parentObject Is Nothing Then Throw New ArgumentNullException("parentObject", "Please provide the owner of the image")
 
         Dim image As ValvivioImage
 
@@ -524,7 +524,7 @@ Public Class ValvivioImageList
                     If _directTables Is Nothing Then
                         _currentDefaultImageID = GetDefault(CType(parent, Base).ID, Nothing)
                     Else
-                        _currentDefaultImageID = GetDefault(CType(parent, Base).ID, _directTables.Tables(tableName))
+                        _currentDefaultImageID = GetDefault(CType(parent, Base).ID, _directTables.Tables(joinTableName))
                     End If
 
                 End If
@@ -686,7 +686,7 @@ Public Class ValvivioImageList
         If _directTables Is Nothing Then
             tableDefaultImage = GetDefault(CType(parent, Base).ID, Nothing)
         Else
-            tableDefaultImage = GetDefault(CType(parent, Base).ID, _directTables.Tables(tableName))
+            tableDefaultImage = GetDefault(CType(parent, Base).ID, _directTables.Tables(joinTableName))
         End If
 
         If Not Equals(_currentDefaultImageID, tableDefaultImage) Then
@@ -721,6 +721,8 @@ Public Class ValvivioImageList
             End If
             ' Deleted images return to the list and their link rows are restored.
             MyBase.Add(deleted.Key)
+            RemoveHandler deleted.Key.PropertyChanged, AddressOf ChildPropertyChangedHandler
+            AddHandler deleted.Key.PropertyChanged, AddressOf ChildPropertyChangedHandler
         Next
 
         ' Reject changes to existing images
@@ -776,7 +778,9 @@ Public Class ValvivioImageList
                 If image IsNot Nothing Then
                     ' MyBase.Add skips the rights checks and addedRows tracking of Add, so the
                     ' image is treated as already linked.
-                    MyBase.Add(New ValvivioImage(image, parent))
+                    Dim newImage As New ValvivioImage(image, parent)
+                    MyBase.Add(newImage)
+                    AddHandler newImage.PropertyChanged, AddressOf ChildPropertyChangedHandler
                 End If
 
             End If
