@@ -1432,6 +1432,10 @@ Public Class ValvivioPrincipal : Inherits UniqueBase : Implements IPrincipal
                         End If
                     End If
 
+                    ' The account name is resolved on this thread so that the connection
+                    ' records the looked-up name rather than the searching text.
+                    adUserPrincipal.idName = adWindowsIdentity.User.ToString
+                    adUserPrincipal.LookUpUserName(Nothing, Nothing)
                     Dim newConnection = SoftwareConnections.CreateSoftwareConnection(adUserPrincipal.ID, adUserPrincipal.Name, My.Computer.Name)
                     ' The licence is disposed before failing, so a login that cannot open a
                     ' connection does not keep it.
