@@ -234,9 +234,11 @@ Public Class ValvivioPrincipalList
             ' dictionary inside it.
             For Each principal As ValvivioPrincipal In _addedPrincipals.Keys.ToList
                 Dim row As DataRow = _addedPrincipals(principal)
-                ' Only rows that are not in the Modified state are saved as new assignments.
-                ' Modified rows are rolled back and dropped from the pending set.
-                If row IsNot Nothing AndAlso row.RowState <> DataRowState.Modified Then
+                ' Only rows that are neither Modified nor Detached are saved as new
+                ' assignments. The others are dropped from the pending set, and Modified rows
+                ' are rolled back.
+                If row IsNot Nothing AndAlso row.RowState <> DataRowState.Modified _
+                AndAlso row.RowState <> DataRowState.Detached Then
                     ' The builder is cleared on every pass so each audit entry describes
                     ' exactly one principal.
                     changeMessages.Clear()
@@ -280,13 +282,15 @@ Public Class ValvivioPrincipalList
                             principal.GivenName, _
                             principal.Surname, _
                             _site.Name))
-                    PropertyHistory.CreateSystemTransaction( _
+                    Dim systemTransaction As SystemTransaction = PropertyHistory.CreateSystemTransaction( _
                         SystemTransactionType.Updated, _
                         New List(Of Object) From {principal, _site}, _
                         Nothing, _
                         _site, _
                         changeMessages.ToString, _
-                        String.Empty).Save(transaction)
+                        String.Empty)
+                    systemTransaction.Save(transaction)
+                    removedSystemTransactions.Add(systemTransaction)
                 Else
                     _removedPrincipals.Remove(principal)
                 End If
