@@ -281,7 +281,7 @@ Public Class ValvivioPrincipalPreferences
                 End If
             End If
             ' Upper-casing keeps one stored form, so "ab12" and "AB12" save the same.
-            value = value.ToUpper
+            If value IsNot Nothing Then value = value.ToUpper
             _corporateID = value
             OnPropertyChanged(CorporateIDEventArgs)
             _wasModified = True
@@ -376,6 +376,7 @@ Public Class ValvivioPrincipalPreferences
 
         'Defaults
         _preferredCulture = System.Threading.Thread.CurrentThread.CurrentUICulture
+        _preferredVideoDeviceType = Nothing
         _useAdvancedSearch = False
         _newPersonAddedToAllSites = True
         _videoDeviceUserName = String.Empty
@@ -403,7 +404,9 @@ Public Class ValvivioPrincipalPreferences
             _defaultSearchCriteria.Clear()
         End If
         If _previewOptionalFields IsNot Nothing Then
+            RemoveHandler _previewOptionalFields.CollectionChanged, AddressOf PreviewOptionalFields_CollectionChanged
             _previewOptionalFields.Clear()
+            AddHandler _previewOptionalFields.CollectionChanged, AddressOf PreviewOptionalFields_CollectionChanged
         End If
 
         Dim optFieldsNeedSave As Boolean
@@ -422,8 +425,8 @@ Public Class ValvivioPrincipalPreferences
             'Load properties from the serialized entity
             Dim videoDeviceType As VideoDeviceManufacturerEnum
             ' Enum.TryParse accepts names and numeric text; a number with no matching member, e.g.
-            ' "999", still parses. Text that does not parse leaves the field as it was before this
-            ' load, because the defaults above do not reset it.
+            ' "999", still parses. Text that does not parse leaves the field at the default set
+            ' above.
             If [Enum].TryParse(serializedPreferences.PreferredVideoDeviceType, videoDeviceType) Then
                 _preferredVideoDeviceType = videoDeviceType
             End If
@@ -794,6 +797,9 @@ Public Class ValvivioPrincipalPreferences
         OnPropertyChanged(CorporateIDEventArgs)
         OnPropertyChanged(BypassPasswordResetRequirementEventArgs)
         OnPropertyChanged(EnableManualPeopleSearchEventArgs)
+        OnPropertyChanged(MultiSyncTypeEventArgs)
+        OnPropertyChanged(MultiSyncTimeoutEventArgs)
+        OnPropertyChanged(PreferredVideoDeviceTypeEventArgs)
     End Sub
 
     ''' <summary>
