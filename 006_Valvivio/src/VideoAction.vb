@@ -43,7 +43,7 @@ Public Class VideoAction
             ' Nothing when Camera_ID is DBNull or the device is not found.
             If _camera Is Nothing AndAlso IsDBNull(_row("Camera_ID")) = False AndAlso VideoDevice IsNot Nothing Then
                 _camera = _videoDevice.Cameras.FirstOrDefault(Function(x As Camera) As Boolean
-                                                                  Return _row.RowState <> DataRowState.Deleted AndAlso Object.Equals(x.ID, _row("Camera_ID", DataRowVersion.Original))
+                                                                  Return _row.RowState <> DataRowState.Deleted AndAlso Object.Equals(x.ID, _row("Camera_ID"))
                                                               End Function)
             End If
             Return _camera
