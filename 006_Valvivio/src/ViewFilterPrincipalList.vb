@@ -64,6 +64,8 @@ Public Class ViewFilterPrincipalList
         End If
 
         MyBase.Add(item)
+        RemoveHandler item.PropertyChanged, AddressOf ItemHasChanged
+        AddHandler item.PropertyChanged, AddressOf ItemHasChanged
 
     End Sub
 
@@ -168,9 +170,8 @@ Public Class ViewFilterPrincipalList
 
                 valueList.AddRange(addedNodes)
                 _addedSystemTransaction = PropertyHistory.CreateSystemTransaction(Enums.SystemTransactionType.Updated, valueList, Nothing, parent.Parent.Parent, added.ToString, "")
+                _systemTransactions.Add(_addedSystemTransaction)
             End If
-
-            _systemTransactions.Add(_addedSystemTransaction)
         End If
 
         If _deletedSystemTransaction IsNot Nothing Then
@@ -302,7 +303,11 @@ Public Class ViewFilterPrincipalList
                 ElseIf deletedRows.ContainsKey(principal) Then
                     deletedRows.Remove(principal)
                 End If
-                MyBase.Add(principal)
+                If Not Me.Contains(principal) Then
+                    MyBase.Add(principal)
+                    RemoveHandler principal.PropertyChanged, AddressOf ItemHasChanged
+                    AddHandler principal.PropertyChanged, AddressOf ItemHasChanged
+                End If
             End If
         End If
     End Sub
@@ -315,7 +320,8 @@ Public Class ViewFilterPrincipalList
                 If addedRows.ContainsKey(principal) Then addedRows.Remove(principal)
                 If deletedRows.ContainsKey(principal) Then deletedRows.Remove(principal)
                 ' RemoveItem is not overridden here, so no deletion is queued.
-                Me.RemoveItem(Me.IndexOf(principal))
+                Dim index As Integer = Me.IndexOf(principal)
+                If index >= 0 Then Me.RemoveItem(index)
             End If
         End If
     End Sub
