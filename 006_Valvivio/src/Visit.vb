@@ -351,6 +351,8 @@ Public Class Visit
 
         If Me._attendees IsNot Nothing Then Me._attendees.RejectChanges()
 
+        Me._propertyHistory.Clear()
+
         If _savedSystemTransaction IsNot Nothing Then
             _savedSystemTransaction.RejectChanges()
             _savedSystemTransaction = Nothing
