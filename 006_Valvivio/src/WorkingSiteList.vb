@@ -157,6 +157,7 @@ Public Class WorkingSiteList
                         Try
                             Me.Add(s)
                         Catch ex As Exception
+                            Throw
                         End Try
                     End If
                 End If
@@ -171,7 +172,7 @@ Public Class WorkingSiteList
             JoinValvivioPrincipalWorkingSites.SetWorkingSites(_parent.ID, _parent.SessionID, _workingSiteIDs)
         End If
 
-        Dim success As Boolean = False
+        Dim success As Boolean = True
         ' When the last site was removed and it is still enrolled, it stays in the collection and
         ' the list is refilled around it. A site that is no longer enrolled is always taken out.
         If Not lastItemWasRemoved OrElse Not _parent.EnrolledSites.Contains(item) Then 'if the last item was removed, don't call the base.Remove() method, rather execute the sql code above and all we need to do is update the Listbox
