@@ -13,7 +13,7 @@ Public Class MainWindow
     Private dbMaintenance As DatabaseMaintenance
     Private appTitle As String
     ''' <summary>
-    ''' Filled by IsUserAdministrator through ByRef. While it is empty, Unloaded does not try to
+    ''' Set once the upgrade has added a database login. While it is empty, Unloaded does not try to
     ''' remove a database login.
     ''' </summary>
     Private currentUser As String = String.Empty
@@ -495,10 +495,12 @@ Public Class MainWindow
     End Sub
 
     Private Sub FullSQLButton_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles FullSQLButton.Click
+        Dim heartBeatStopped As Boolean = False
         Try
-            ' This check also fills currentUser through its ByRef argument, and AddDatabaseUser
+            ' This check also fills windowsUser through its ByRef argument, and AddDatabaseUser
             ' below depends on that value, so the check has to run first.
-            If Not IsUserAdministrator(currentUser) Then
+            Dim windowsUser As String = String.Empty
+            If Not IsUserAdministrator(windowsUser) Then
                 MessageBox.Show("You have to be a system administrator to run SQL Server upgrade", appTitle, MessageBoxButton.OK, MessageBoxImage.Error)
                 Exit Sub
             End If
@@ -521,14 +523,19 @@ Public Class MainWindow
                 ' The database login for the current Windows account is added before the installer
                 ' starts. It is removed when the process exits, or in Unloaded if the window
                 ' closes first. If adding it fails, nothing else changes.
-                If Not dbMaintenance.AddDatabaseUser(currentUser) Then
+                If Not dbMaintenance.AddDatabaseUser(windowsUser) Then
                     MessageBox.Show("Failed to create login", appTitle, MessageBoxButton.OK, MessageBoxImage.Error)
                     Exit Sub
                 End If
+                currentUser = windowsUser
 
                 CType(_user, ValvivioPrincipal).SoftwareConnection.StopHeartBeat()
+                heartBeatStopped = True
                 ' Setup's edition-upgrade action for the instance named AURORA.
                 Dim actionArgument As String = "/ACTION=editionupgrade /INSTANCENAME=AURORA"
+                ' The process of an earlier run has exited by now. It is disposed here, not in
+                ' Exited, which runs while the process holds its own lock.
+                If SQLUpgradeProcess IsNot Nothing Then SQLUpgradeProcess.Dispose()
                 SQLUpgradeProcess = New Process
                 ' Exited fires only when EnableRaisingEvents is True; without it the window would
                 ' stay disabled.
@@ -544,6 +551,9 @@ Public Class MainWindow
         Catch ex As Exception
             MessageBox.Show(ex.Message & Environment.NewLine & ex.StackTrace, appTitle, MessageBoxButton.OK, MessageBoxImage.Error)
             Me.IsEnabled = True
+            If heartBeatStopped Then
+                CType(_user, ValvivioPrincipal).SoftwareConnection.StartHeartBeat()
+            End If
         End Try
 
     End Sub
@@ -587,6 +597,8 @@ Public Class MainWindow
         Try
             If Not dbMaintenance.RemoveDatabaseUser(currentUser) Then
                 MessageBox.Show("Failed to remove login", appTitle, MessageBoxButton.OK, MessageBoxImage.Error)
+            Else
+                currentUser = String.Empty
             End If
             CType(_user, ValvivioPrincipal).SoftwareConnection.StartHeartBeat()
         Catch ex As Exception
@@ -682,7 +694,8 @@ Public Class MainWindow
     End Sub
 
     Private Sub DatabaseUserButton_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles DatabaseUserButton.Click
-        If Not IsUserAdministrator(currentUser) Then
+        Dim windowsUser As String = String.Empty
+        If Not IsUserAdministrator(windowsUser) Then
             MessageBox.Show("You have to be a system administrator to add the read-only database user", appTitle, MessageBoxButton.OK, MessageBoxImage.Error)
             Exit Sub
         End If
