@@ -158,7 +158,7 @@ Friend Class Template
 			If existingRow Is Nothing Then
 				'If it was not found then just add this row to the table.
 				If templateType Is GetType(Valvivio.Map) Then
-					If ID.Equals(Guid.Empty) Then RaiseEvent MapTemplateAdded(newRow, templateType, CType(siteID, Guid))
+					If Not ID.Equals(Guid.Empty) Then RaiseEvent MapTemplateAdded(newRow, templateType, CType(siteID, Guid))
 				Else
 					RaiseEvent TemplateAdded(newRow, templateType)
 				End If
