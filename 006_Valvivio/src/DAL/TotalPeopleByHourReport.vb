@@ -230,7 +230,7 @@ Namespace DAL
 		''' </summary>
 		Public Shared Function Find(ByVal Name As String) As DataRow
 
-			Return ds.Tables(tableName).Rows.Find(Function(ByVal x) x.Equals(Name))
+			Return ds.Tables(tableName).Rows.Find(New Guid(Name))
 
 		End Function
 #End Region
