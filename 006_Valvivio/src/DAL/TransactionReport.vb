@@ -535,13 +535,21 @@ Namespace DAL
                     ' A cached row that the fresh fill no longer contains is dropped, unless it is
                     ' still in the Added state. Such a row has not been saved yet, so its absence
                     ' on the server is expected and it must survive the refresh.
-                    Dim idVersion As DataRowVersion = If(row.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)
-                    If newTable.Rows.Find(row("ID", idVersion)) Is Nothing And Not row.RowState = DataRowState.Added Then
+                    Dim removedID As Object = Nothing
+                    SyncLock ds.Tables(tableName)
+                        ' A row that a concurrent Populate has already dropped is detached and
+                        ' skipped.
+                        If row.RowState <> DataRowState.Detached Then
+                            Dim idVersion As DataRowVersion = If(row.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)
+                            If newTable.Rows.Find(row("ID", idVersion)) Is Nothing And Not row.RowState = DataRowState.Added Then removedID = row("ID", idVersion)
+                        End If
+                    End SyncLock
+                    If removedID IsNot Nothing Then
                         ' ReportRemoved fires before the row leaves the cache and carries only the
                         ' ID. It is raised outside any lock, on the thread that called Populate.
-                        RaiseEvent ReportRemoved(CType(row("ID", idVersion), Guid), New EventArgs)
+                        RaiseEvent ReportRemoved(CType(removedID, Guid), New EventArgs)
                         SyncLock ds.Tables(tableName)
-                        ds.Tables(tableName).Rows.Remove(row)
+                        If row.RowState <> DataRowState.Detached Then ds.Tables(tableName).Rows.Remove(row)
                         End SyncLock
                     End If
                 Next
@@ -638,6 +646,8 @@ Namespace DAL
                 End Using
 
             End Using
+
+            If table.Rows.Count = 0 Then Return Nothing
 
             Return New Valvivio.TransactionReport(table.Rows(0))
 
