@@ -162,7 +162,8 @@ Friend Class ValvivioImage
 
         Populate(parentObject.id, workingDataset:=workingDataset)
 
-        Return New Valvivio.ValvivioImage(workingDataset.Tables(tableName).Rows.Find(imageID), parentObject)
+        Dim workingTable As DataTable = workingDataset.Tables(tableName)
+        Return New Valvivio.ValvivioImage(If(workingTable Is Nothing, Nothing, workingTable.Rows.Find(imageID)), parentObject)
 
     End Function
 
@@ -173,7 +174,7 @@ Friend Class ValvivioImage
 
         If contents Is Nothing Then Throw New ArgumentNullException(Nothing, "Please provide an image")
         If Valvivio.ValvivioImage.IsContentValid(contents) = False Then Throw New ArgumentException(GetDataValidationResource("InvalidImage"), "objectImage")
-        If parentObjectIsValid = False Then Throw New ArgumentNullException("Please provide the owner of the image", "parentObject")
+        If parentObjectIsValid = False Then Throw New ArgumentNullException("parentObject", "Please provide the owner of the image")
 
         Dim newImage As DataRow
 
