@@ -306,6 +306,7 @@ Friend Class ValvivioPrincipal
 			End If
 		End If
 
+		SyncLock ds.Tables(tableName)
 		For Each row As DataRow In ds.Tables(tableName).Rows
 			If row.RowState = DataRowState.Deleted Then Continue For
 
@@ -316,6 +317,7 @@ Friend Class ValvivioPrincipal
 				RaiseEvent PrincipalDeletedFromDatabase(CType(row("ID"), Guid))
 			End If
 		Next
+		End SyncLock
 
 		' Pending local edits are merged over the fresh data, keeping local values when
 		' preserveChanges is set. The combined result then replaces principalTable before the
