@@ -114,6 +114,7 @@ Friend Class ValvivioPrincipalRoles
             End Try
         End SyncLock
 
+        SyncLock ds.Tables(tableName)
         ' Select returns an array, so removing rows from the cached table inside this loop does
         ' not disturb the iteration.
         For Each oldRow As DataRow In ds.Tables(tableName).Select(
@@ -139,7 +140,6 @@ Friend Class ValvivioPrincipalRoles
             End If
         Next
 
-        SyncLock ds.Tables(tableName)
             ' Merge matches rows by primary key; with preserveChanges True, pending local edits on
             ' cached rows are kept over the fetched values.
             ds.Tables(tableName).Merge(tableCopy, preserveChanges)
