@@ -312,8 +312,9 @@ Friend Class VideoDevice
     'An inner join for all the common rows
     Dim commonRows = From row In databaseTable
                      Join svdRow In linkTable
-                     On row("ID") Equals svdRow("VideoDevice_ID")
+                     On row("ID", Common.LoadedVersion(row)) Equals svdRow("VideoDevice_ID", Common.LoadedVersion(svdRow))
                      Where row.RowState <> DataRowState.Deleted AndAlso
+                           svdRow.RowState <> DataRowState.Deleted AndAlso
                            Object.Equals(svdRow("Site_ID"), siteID)
                      Select row
 
