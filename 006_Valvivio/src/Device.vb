@@ -97,9 +97,9 @@ Public MustInherit Class Device
             If isDeleted Then
 
                 ' The row is marked deleted in the table before Save, so Save sees a deletion.
-                If _statusRow IsNot Nothing AndAlso _statusRow.RowState <> DataRowState.Deleted Then
+                If _statusRow IsNot Nothing Then
                     'Delete
-                    DAL.DeviceStatus.Delete(_statusRow)
+                    If _statusRow.RowState <> DataRowState.Deleted Then DAL.DeviceStatus.Delete(_statusRow)
                     DAL.DeviceStatus.Save(_statusRow, transaction)
                 End If
 
@@ -368,13 +368,13 @@ Public MustInherit Class Device
     Public Function CompareTo(other As Device) As Integer Implements IComparable(Of Device).CompareTo
 
         ' Equal devices return 0; otherwise the order follows Number. Two distinct devices
-        ' with the same Number each compare as 1 against the other.
+        ' with the same Number each compare as 0 against the other.
         If Me = other Then
             Return 0
         ElseIf Me.Number < other.Number Then
             Return -1
         Else
-            Return 1
+            Return Me.Number.CompareTo(other.Number)
         End If
 
     End Function
