@@ -332,6 +332,7 @@ Public Class ECU
             ' An EC1000 gets one reader, other types get two, and Jalvaro gets none at
             ' creation.
             _readers = ReaderList.Create(Me, If(PanelType = Enums.PanelType.EC1000, 1, 2))
+            AddHandler _readers.ItemChanged, AddressOf ItemWasChanged
         End If
 
         _rowECU("SubType") = Enums.ECUSubType.NotUsed
