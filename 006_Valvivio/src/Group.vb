@@ -41,7 +41,7 @@ Public Class Group : Inherits UniqueBase
             Return CBool(_row.Item("IsVisitor"))
         End Get
         Set(ByVal value As Boolean)
-            Validator.ValidateProperty(value, ActiveValidationContext) 'throws exception if invalid
+            Validator.ValidateProperty(value, IsVisitorValidationContext) 'throws exception if invalid
             _propertyHistory.Add("IsVisitor", IsVisitor, Me)
             _row.Item("IsVisitor") = value
             OnPropertyChanged(IsVisitorEventArgs)
@@ -129,6 +129,9 @@ Public Class Group : Inherits UniqueBase
             ' The template is looked up in the parent Site and then cached. If no template with
             ' that ID exists, Nothing is returned and not cached, so the next read searches again.
             ' Parent must be a Site or the cast throws.
+            If _accessTemplate IsNot Nothing AndAlso Not Object.Equals(_accessTemplate.ID, _row.Item("JalvaroAccessTemplate_ID")) Then
+                _accessTemplate = Nothing
+            End If
             If _accessTemplate Is Nothing AndAlso Not IsDBNull(_row.Item("JalvaroAccessTemplate_ID")) Then
                 _accessTemplate = (CType(Parent, Site)).JalvaroAccessTemplates.FirstOrDefault(Function(x) Object.Equals(x.ID, _row.Item("JalvaroAccessTemplate_ID")))
             End If
@@ -157,6 +160,9 @@ Public Class Group : Inherits UniqueBase
         Get
             ' Compares the value loaded from the database with the current value by hash code. A
             ' change between two DBNull values is not reported.
+            If Not _row.HasVersion(DataRowVersion.Original) Then
+                Return Not IsDBNull(_row.Item("JalvaroAccessTemplate_ID"))
+            End If
             Return _row.Item("JalvaroAccessTemplate_ID", DataRowVersion.Original).GetHashCode <> _row.Item("JalvaroAccessTemplate_ID").GetHashCode
         End Get
     End Property
@@ -363,6 +369,7 @@ Public Class Group : Inherits UniqueBase
 
     Public Overloads Function Equals(ByVal other As Group) As Boolean Implements IEquatable(Of Group).Equals
         ' Equality depends only on ID, not on any property value.
+        If other Is Nothing Then Return False
         If Me.ID = other.ID Then
             Return True
         Else
