@@ -341,6 +341,6 @@ Public Class OptionalField
     End Sub
 
     Public Function CompareTo(other As OptionalField) As Integer Implements IComparable(Of OptionalField).CompareTo
-        Return If(Equals(Me.ID, other.ID), 1, 0) * -1
+        Return If(Equals(Me.ID, other.ID), 0, System.Collections.Comparer.Default.Compare(Me.ID, other.ID))
     End Function
 End Class
