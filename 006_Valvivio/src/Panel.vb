@@ -1187,7 +1187,7 @@ Public MustInherit Class Panel
         Try
             Comms.DeleteServerPackages(Me)
             ' The transaction is recorded only if deletion succeeds. Any exception is logged and
-            ' swallowed, so the caller gets no error.
+            ' passed on to the caller.
             Dim newTransaction As New SystemTransaction(Enums.SystemTransactionType.Attempt,
                                                         "Delete Pending Packages",
                                                         New List(Of Object)({Me}),
@@ -1196,6 +1196,7 @@ Public MustInherit Class Panel
 
         Catch ex As Exception
             LogError((ex.ToString & Environment.NewLine & ex.StackTrace & Environment.NewLine))
+            Throw
         End Try
     End Sub
 
