@@ -278,7 +278,9 @@ Public Class PanelCommunication
                         Dim validationResults = New List(Of ValidationResult)
                         Dim context = New ValidationContext(Me, Nothing, Nothing) With {.MemberName = propertyName}
                         Dim prop As PropertyDescriptor = TypeDescriptor.GetProperties(Me)(propertyName)
-                        Validator.TryValidateProperty(If(prop IsNot Nothing, prop.GetValue(Me), Nothing), context, validationResults)
+                        ' A null baud rate is passed as Nothing, so the read neither fills in the default
+                        ' nor gives -1, which the enum check would refuse.
+                        Validator.TryValidateProperty(If(prop IsNot Nothing AndAlso Not (propertyName = "BaudRate" AndAlso _row.RowState <> DataRowState.Deleted AndAlso IsDBNull(_row("CommsBaudRate"))), prop.GetValue(Me), Nothing), context, validationResults)
                         If validationResults.Count > 0 Then
                             Dim sb As New Text.StringBuilder
                             For Each validationResult As ValidationResult In validationResults
@@ -424,6 +426,7 @@ Public Class PanelCommunication
         ' EncryptionKey is not in this class's list, so the base indexer answers for it.
         Dim propertyError7 = Item("EncryptionKey")
         Dim propertyError8 = Item("AccountNumber")
+        Dim propertyError9 = Item("CommsLocation")
 
         If Not String.IsNullOrEmpty(propertyError) Then validationErrors.Add(New ValvivioValidationError(Me, {"Type"}, propertyError))
         If Not String.IsNullOrEmpty(propertyError3) Then validationErrors.Add(New ValvivioValidationError(Me, {"Port"}, propertyError3))
@@ -434,6 +437,7 @@ Public Class PanelCommunication
         If Not String.IsNullOrEmpty(propertyError2) Then validationErrors.Add(New ValvivioValidationError(Me, {"IP"}, propertyError2))
         If Not String.IsNullOrEmpty(propertyError7) Then validationErrors.Add(New ValvivioValidationError(Me, {"EncryptionKey"}, propertyError7))
         If Not String.IsNullOrEmpty(propertyError8) Then validationErrors.Add(New ValvivioValidationError(Me, {"AccountNumber"}, propertyError8))
+        If Not String.IsNullOrEmpty(propertyError9) Then validationErrors.Add(New ValvivioValidationError(Me, {"CommsLocation"}, propertyError9))
 
         ' Returns True when the list holds any error, including errors that were already in
         ' the list before this call.
