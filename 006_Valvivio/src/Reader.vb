@@ -75,6 +75,8 @@ Public Class Reader
         _row("RTE") = False
 
         _name = _parentDoor.Name
+        AddHandler _parentDoor.PropertyChanged, AddressOf ParentDoorPropertyChanged
+        AddHandler JoinDoorReaders.ReaderAssignmentAdded, AddressOf ReaderAssignmentAdded
         'setup present3
         _present3 = New Present3(Me, "Present3 for Reader # (" & (CStr(Number)) & ")", _propertyHistory)
 
