@@ -304,10 +304,10 @@ Public Class SMTP
         If Not IsDBNull(_row("Port")) Then
             _smtpClient.Port = CType(_row("Port"), Integer)
         End If
-        ' Credentials are cleared first, so an anonymous type or a missing user or password sends
-        ' without credentials.
-        _smtpClient.Credentials = Nothing
-        If Not IsDBNull(_row("AuthenticationType")) AndAlso Not _row("AuthenticationType") = SMTPAuthenticationType.Anonymous Then
+        ' Unless default credentials are in use, credentials are cleared first, so an anonymous
+        ' type or a missing user or password sends without credentials.
+        If Not _smtpClient.UseDefaultCredentials Then _smtpClient.Credentials = Nothing
+        If Not _smtpClient.UseDefaultCredentials AndAlso Not IsDBNull(_row("AuthenticationType")) AndAlso Not _row("AuthenticationType") = SMTPAuthenticationType.Anonymous Then
             If Not IsDBNull(_row("MailUser")) AndAlso Not IsDBNull(_row("Password")) Then
                 Dim pwd As New SecureString
                 ' NetworkCredential takes a SecureString, which is filled one character at a time.
@@ -349,9 +349,8 @@ Public Class SMTP
     End Function
 
     Public Function SendEmail(toAddresses As String(), subject As String, body As String, attachment As Attachment, async As Boolean) As Boolean
-        ' Credentials are built from User and Password only when none are set yet. The constructor
-        ' already sets them when the row has a user, a password and a non-anonymous type.
-        If UseNonDefaultCredentials AndAlso AuthenticationType <> SMTPAuthenticationType.Anonymous AndAlso _smtpClient.Credentials Is Nothing Then
+        ' Credentials are rebuilt from the current User and Password before each send.
+        If UseNonDefaultCredentials AndAlso AuthenticationType <> SMTPAuthenticationType.Anonymous Then
             _smtpClient.Credentials = New NetworkCredential(User, Password)
         End If
         Dim message As New MailMessage
@@ -382,8 +381,12 @@ Public Class SMTP
                 client.SendAsync(message, message)
             Else
                 client.[Send](message)
+                client.Dispose()
+                message.Dispose()
             End If
         Catch ex As Exception
+            client.Dispose()
+            message.Dispose()
             ' A failure is logged and recorded as a system transaction, and the caller gets False
             ' instead of an exception.
             ErrorManagement.LogError($"{ex.ToString()}{Environment.NewLine}{ex.StackTrace}{Environment.NewLine}")
