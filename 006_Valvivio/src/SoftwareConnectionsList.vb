@@ -92,10 +92,11 @@ Public Class SoftwareConnectionsList
     Private disposedValue As Boolean
 
     ''' <summary>
-    ''' Only the refresh timer is released here.
+    ''' The refresh timer is released and the row event handler is detached here.
     ''' </summary>
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not disposedValue Then
+            RemoveHandler DAL.SoftwareConnections.SoftwareConnectionChanged, AddressOf OnSoftwareConnectionChanged
             If _refreshTimer IsNot Nothing Then
                 _refreshTimer.Dispose()
             End If
