@@ -140,7 +140,7 @@ Public Class Sound
 #Region " Methods "
     Public Sub LoadSound(path As String)
         Dim fs As New System.IO.FileStream(path, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
-        Dim woof(fs.Length()) As Byte
+        Dim woof(fs.Length() - 1) As Byte
         fs.Read(woof, 0, fs.Length)
         Sound = woof
         fs.Close()
