@@ -561,11 +561,24 @@ Public Class TimeZone
                 Dim combined As New TimePeriod(CType(combinedStart.Days, DayOfWeek), combinedStart, combinedEnd, CType(combinedEnd.Days, DayOfWeek))
                 resolved = ResolveOverlap(item, combined)
             End If
-            ' BEST schedules allow at most 6 distinct start/end time pairs. This check runs
-            ' while the overlapped periods are still stored, so they still count toward the
-            ' limit.
-            If Me.Type = ScheduleTypes.BestSchedule AndAlso GetBestTimeIntervals(resolved).Count > 6 Then
-                Throw New ValidationException(Utils.GetDataValidationResource("BESTIntervalLimitation"))
+            ' BEST schedules allow at most 6 distinct start/end time pairs. The overlapped
+            ' periods are set aside while counting, so they do not count toward the limit,
+            ' and are put back before the outcome is acted on.
+            If Me.Type = ScheduleTypes.BestSchedule Then
+                Dim setAside As New List(Of KeyValuePair(Of TimeSpan, TimePeriod))
+                For Each key In overlappingKeys
+                    If _timeZoneTimePeriods.ContainsKey(key) Then
+                        setAside.Add(New KeyValuePair(Of TimeSpan, TimePeriod)(key, _timeZoneTimePeriods(key)))
+                        _timeZoneTimePeriods.Remove(key)
+                    End If
+                Next
+                Dim intervalCount As Integer = GetBestTimeIntervals(resolved).Count
+                For Each pair In setAside
+                    _timeZoneTimePeriods.Add(pair.Key, pair.Value)
+                Next
+                If intervalCount > 6 Then
+                    Throw New ValidationException(Utils.GetDataValidationResource("BESTIntervalLimitation"))
+                End If
             End If
             ' The overlapped periods are dropped here. The merged period is stored under its
             ' own start key further down.
@@ -758,7 +771,7 @@ Public Class TimeZone
         ' StartTime has Days 0 on every day; only EndTime carries the day.
         offTime = New TimePeriod(dow, New TimeSpan(0, 0, 0), ts, dow)
         If Not TimePeriod.IsZero(offTime) Then
-            For Each existing In _defaultOffTimes
+            For Each existing In DefaultOffTimes
                 If existing.EndTime = ts Then
                     Return
                 End If
@@ -784,7 +797,7 @@ Public Class TimeZone
         ' A second off time at the same hour and minute is ignored. Seconds are left out of
         ' the comparison.
         Dim compareTime As New TimeSpan(holidayNumber - 1, ts.Hours, ts.Minutes, 0)
-        For Each existing In _defaultHolidayOffTimes
+        For Each existing In DefaultHolidayOffTimes
             If existing.EndTime = compareTime Then
                 Return
             End If
@@ -851,7 +864,7 @@ Public Class TimeZone
         If Equals(AllDay) Or Equals(NotApplicable) OrElse Equals(Always) Then
             Throw New InvalidOperationException("Cannot edit No-Access or 24-Hours schedules")
         End If
-        If holidayNumber > HolidayTimePeriods.Count Then
+        If holidayNumber >= HolidayTimePeriods.Count Then
             Throw New ArgumentException("You have provided an invalid holiday number")
         End If
         _wasModified = True
@@ -1544,7 +1557,13 @@ Public Class TimeZone
                 End If
             End If
             RemoveTimePeriod(item, True)
-            AddTimePeriod(e.NewValue, True, True)
+            Try
+                AddTimePeriod(e.NewValue, True, True)
+            Catch ex As ValidationException
+                _timeZoneTimePeriods.Add(item.StartTime, item)
+                Me.RefreshSchedules()
+                Throw
+            End Try
             Me.RefreshSchedules()
         End If
     End Sub
@@ -1937,6 +1956,7 @@ Public Class TimeZone
         Else
             _defaultHolidayOffTimes = New ObjectModel.ObservableCollection(Of TimePeriod)
         End If
+        _originalDefaultHolidayOffTimes.Clear()
         For i As Integer = 0 To 2
             _hTimePeriods.Add(New SortedList(Of TimeSpan, TimePeriod))
             _originalHTimePeriods.Add(New SortedList(Of TimeSpan, TimePeriod))
@@ -1995,6 +2015,8 @@ Public Class TimeZone
         End If
         _timePeriods.Clear()
         _originalTimePeriods.Clear()
+        _originalDefaultOffTimes.Clear()
+        _originalDefaultHolidayOffTimes.Clear()
         _holidayTimePeriods.Clear()
         _originalHTimePeriods.Clear()
         For i As Integer = 0 To 2
@@ -2014,7 +2036,7 @@ Public Class TimeZone
                     If Not TimePeriod.IsZero(tp) Then
                         _holidayTimePeriods(CInt(tp.Day)).Add(tp.StartTime, tp)
                         AddHandler tp.TimePeriodReset, AddressOf HolidayTimePeriodReset
-                        _originalHTimePeriods(CInt(tp.Day)).Add(tp.StartTime, tp)
+                        _originalHTimePeriods(CInt(tp.Day)).Add(tp.StartTime, New TimePeriod(tp.Day, New TimeSpan(tp.StartTime.Days, tp.StartTime.Hours, tp.StartTime.Minutes, tp.StartTime.Seconds, 0), New TimeSpan(tp.EndTime.Days, tp.EndTime.Hours, tp.EndTime.Minutes, tp.EndTime.Seconds, 0), tp.EndDay))
                     End If
                 Next
             Else
@@ -2070,7 +2092,7 @@ Public Class TimeZone
                 Next
                 details.Append(String.Format(" ]{0}", Environment.NewLine))
             Next
-            For holidayIndex As Integer = 0 To _hTimePeriods.Count - 1
+            For holidayIndex As Integer = 0 To _holidayTimePeriods.Count - 1
                 details.Append(String.Format("From Holiday {0} [", (holidayIndex + 1).ToString))
                 For Each period In _originalHTimePeriods(holidayIndex).Values
                     details.Append(String.Format(" {0}:{1}-{2}:{3} ", period.StartTime.Hours.ToString.PadLeft(2, "0"c), period.StartTime.Minutes.ToString.PadLeft(2, "0"c), period.EndTime.Hours.ToString.PadLeft(2, "0"c), period.EndTime.Minutes.ToString.PadLeft(2, "0"c)))
