@@ -145,10 +145,15 @@ Public Class TransactionList
     Private Sub TransactionStatusChanged(ByVal row As DataRow)
         Select Case _parent.GetType
             Case GetType(ValvivioPrincipal), GetType(Site)
-                Dim index As Integer = Items.ToList.FindIndex(Function(x) Object.Equals(x.ID, row("ID")))
+                Dim Trans As Transaction = Nothing
+                SyncLock listSyncObject
+                    Dim index As Integer = Items.ToList.FindIndex(Function(x) Object.Equals(x.ID, row("ID")))
+                    If index >= 0 And index < Items.Count Then
+                        Trans = Items(index)
+                    End If
+                End SyncLock
 
-                If index >= 0 And index < Items.Count Then
-                    Dim Trans As Transaction = Items(index)
+                If Trans IsNot Nothing Then
                     Trans.StatusChanged()
 
                     RaiseEvent StatusChanged(Trans)
