@@ -314,6 +314,8 @@ Public Class VideoDevice
         _row("Port") = vdPort
         _type = type
         _cameras = CameraList.Create(Me, cameraCount)
+        AddHandler _cameras.CollectionChanged, AddressOf CollectionHasChanged
+        AddHandler _cameras.ItemChanged, AddressOf ItemHasChanged
 
         ' The handler is attached only after the defaults are set, so the Name assignment above
         ' does not mark the device modified; _wasModified is set explicitly below instead.
@@ -331,7 +333,7 @@ Public Class VideoDevice
         ' 20. Shrinking from 16 to 10 removes the last six, from the end, so the remaining numbers
         ' stay 1 to 10.
         If number > MaxNumberOfCameras Or number <= 0 Then Throw New ArgumentOutOfRangeException(Nothing, String.Format(Utils.GetResource("ReachedMaxCameras"), MaxNumberOfCameras))
-        If number >= _cameras.Count Then
+        If number >= Cameras.Count Then
             For idx = _cameras.Count + 1 To number
                 _cameras.Add(New Camera(Me, idx))
             Next
@@ -429,6 +431,7 @@ Public Class VideoDevice
             ' used.
             If saveComplete Then
                 AcceptChanges()
+                Me.ModifiedRowDeleted = False
                 Me.Refresh(False, Nothing)
                 If _camerasResized Then CType(Parent, Site).RefreshTransactionSettings()
             End If
