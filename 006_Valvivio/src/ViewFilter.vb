@@ -192,6 +192,8 @@ Public Class ViewFilter
             .MemberName = "TimeZone"
             }
         _users = New ViewFilterPrincipalList(Me)
+        AddHandler _users.CollectionChanged, AddressOf CollectionHasChanged
+        AddHandler _users.ItemChanged, AddressOf ItemHasChanged
         ' The default satisfies the eight-digit pattern on TextColor.
         _row("TextColor") = "#FFFF0000"
         _timeZone = TimeZone.AllDay
@@ -237,10 +239,10 @@ Public Class ViewFilter
         If _deletedSystemTransaction Is Nothing Then
             ' The audit text is built before the row goes to the DAL delete, while its values can
             ' still be read. It is built only once, so calling Delete again keeps the first text.
-            ' TimeZone must not be Nothing here.
+            ' A schedule of Nothing is left out of the text.
             Dim sb As New Text.StringBuilder
             If Priority IsNot Nothing Then sb.Append("Priority: " & Priority.Name & Environment.NewLine)
-            sb.AppendLine("Schedule: " & TimeZone.Name)
+            If TimeZone IsNot Nothing Then sb.AppendLine("Schedule: " & TimeZone.Name)
             If Sound IsNot Nothing Then sb.AppendLine("Sound: " & Sound.Name & Environment.NewLine)
             _deletedSystemTransaction = PropertyHistory.CreateSystemTransaction(Enums.SystemTransactionType.Deleted, New List(Of Object)({Me}), Nothing, Parent.Parent, sb.ToString(), Parent.Name)
         End If
@@ -284,6 +286,8 @@ Public Class ViewFilter
         If _savedSystemTransaction IsNot Nothing Then _savedSystemTransaction.RejectChanges() : _savedSystemTransaction = Nothing
         If _deletedSystemTransaction IsNot Nothing Then _deletedSystemTransaction.RejectChanges() : _deletedSystemTransaction = Nothing
         _wasModified = False
+        ' Handlers for the events raised above run later on the dispatcher, so the reset is queued after them.
+        MTDispatchHelper.BeginInvoke(New Action(Sub() _wasModified = False))
     End Sub
     Public Sub Refresh(Optional keepChanges As Boolean = False, Optional modifiedIDs As List(Of Guid) = Nothing)
         ' Taken before repopulating, so CheckForChanges can tell which rows were changed
@@ -311,6 +315,9 @@ Public Class ViewFilter
         Else
             _wasModified = False
         End If
+        ' Handlers for the events raised above run later on the dispatcher, so the final value is queued after them.
+        Dim refreshedModified As Boolean = _wasModified
+        MTDispatchHelper.BeginInvoke(New Action(Sub() _wasModified = refreshedModified))
     End Sub
     Public Sub RefreshChildren(Optional keepChanges As Boolean = False)
         ' When this filter's row was replaced and no users are tracked yet, every current user is
