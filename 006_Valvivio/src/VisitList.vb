@@ -112,6 +112,8 @@ Public Class VisitList
         Next
         For Each item In _removedVisits
             DirectCast(Me, Collections.ObjectModel.Collection(Of Visit)).Add(item)
+            AddHandler item.ChildCollectionChanged, AddressOf ChildCollectionChangedHandler
+            AddHandler item.PropertyChanged, AddressOf ChildPropertyChangedHandler
         Next
         For Each item In Me.Items
             item.RejectChanges()
@@ -159,7 +161,7 @@ Public Class VisitList
             Case DataRowAction.Commit, DataRowAction.Add
                 ' The visit is added only for this person, for a row still attached to the table,
                 ' and only when it is not already listed.
-                If e.Row.RowState <> DataRowState.Detached AndAlso TypeOf Parent Is Person AndAlso Equals(_parent.ID, e.Row("Person_ID")) AndAlso Not Items.ToList.FindIndex(Function(x) Equals(x.ID, e.Row("Visit_ID", DataRowVersion.Original))) >= 0 Then
+                If e.Row.RowState <> DataRowState.Detached AndAlso TypeOf Parent Is Person AndAlso Equals(_parent.ID, e.Row("Person_ID")) AndAlso Not Items.ToList.FindIndex(Function(x) Equals(x.ID, e.Row("Visit_ID"))) >= 0 Then
                     Dim VisitRow = DAL.Common.ds.Tables("Visit").Rows.Find(e.Row("Visit_ID"))
                     If VisitRow IsNot Nothing Then
                         CType(Parent, Person).IsRefreshing = True
