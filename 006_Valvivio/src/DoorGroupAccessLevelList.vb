@@ -257,6 +257,8 @@ Public Class DoorGroupAccessLevelList
         End If
 
         For Each item In MyBase.Items
+            RemoveHandler item.PropertyChanged,
+                    AddressOf PropertyWasChanged
             AddHandler item.PropertyChanged,
                     AddressOf PropertyWasChanged
         Next
@@ -415,12 +417,11 @@ Public Class DoorGroupAccessLevelList
         ' The Original version is read because a deleted DataRow throws when its Current values
         ' are accessed.
         If Equals(row("Site_ID", DataRowVersion.Original), _parent.ID) Then
-            Parallel.For(0, Items.Count,
-                         Sub(index, loop_state)
+            For index As Integer = 0 To Items.Count - 1
                              Try
                                  If Me(index).Equals(row) Then
-                                     loop_state.Stop()
                                      Items.RemoveAt(index)
+                                     Exit For
                                  End If
                              Catch ex As ArgumentOutOfRangeException
                                  ErrorManagement.LogError(String.Format("{1}{0}{2}{0}",
@@ -428,7 +429,7 @@ Public Class DoorGroupAccessLevelList
                                                                         ex.ToString(),
                                                                         ex.StackTrace))
                              End Try
-                         End Sub)
+            Next
         End If
     End Sub
 #End Region ' Methods: Remove/AddItem Handlers
