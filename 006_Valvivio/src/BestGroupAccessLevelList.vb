@@ -205,6 +205,7 @@ Public Class BestGroupAccessLevelList
         End If
 
         For Each egal As BestGroupAccessLevel In MyBase.Items
+            RemoveHandler egal.PropertyChanged, AddressOf PropertyWasChanged
             AddHandler egal.PropertyChanged, AddressOf PropertyWasChanged
         Next
     End Sub
@@ -313,16 +314,16 @@ Public Class BestGroupAccessLevelList
         ' A deleted row's current values cannot be read, so the site comes from the Original
         ' version.
         If _parent.ID.Equals(row("Site_ID", DataRowVersion.Original)) Then
-            Parallel.For(0, MyBase.Count, Sub(index, [loop])
+            For index As Integer = 0 To MyBase.Count - 1
                                               Try
                                                   If Me(index).Equals(row) Then
-                                                      [loop].Stop()
                                                       MyBase.Items.RemoveAt(index)
+                                                      Exit For
                                                   End If
                                               Catch ex As ArgumentOutOfRangeException
                                                   ErrorManagement.LogError($"{ex.ToString}{Environment.NewLine}{ex.StackTrace}{Environment.NewLine}")
                                               End Try
-                                          End Sub)
+            Next
         End If
     End Sub
 
