@@ -105,8 +105,9 @@ Public Class DoorGroupAccessLevel
 
   Friend Sub SystemLogging(transaction As DbTransaction)
     Dim operation As SystemTransactionType = Nothing
-    ' A detached row was never added to a table, so logging it records a creation.
-    If _row.RowState = DataRowState.Detached Then
+    ' A detached row was never added to a table, and an added row was never saved, so logging
+    ' either records a creation.
+    If _row.RowState = DataRowState.Detached OrElse _row.RowState = DataRowState.Added Then
       operation = SystemTransactionType.Created
     ElseIf _row.RowState = DataRowState.Deleted Then
       operation = SystemTransactionType.Deleted
