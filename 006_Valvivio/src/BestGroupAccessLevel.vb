@@ -113,8 +113,9 @@ Public Class BestGroupAccessLevel
     Dim type As Enums.SystemTransactionType = New Enums.SystemTransactionType()
 
     ' The row state picks the log type, so this must run before the row changes are accepted. A
-    ' row not yet in a table is logged as Created, and an unchanged row as Updated.
-    If (_row.RowState = DataRowState.Detached) Then
+    ' row not yet in a table or not yet saved is logged as Created, and an unchanged row as
+    ' Updated.
+    If (_row.RowState = DataRowState.Detached OrElse _row.RowState = DataRowState.Added) Then
       type = Enums.SystemTransactionType.Created
     ElseIf (_row.RowState = DataRowState.Deleted) Then
       type = Enums.SystemTransactionType.Deleted
