@@ -457,7 +457,8 @@ Public Class PersonOptionalField
     ''' <param name="other">The PersonOptionalField object to compare with this one.</param>
     ''' <remarks></remarks>
     Public Overloads Function Equals(ByVal other As PersonOptionalField) As Boolean Implements IEquatable(Of PersonOptionalField).Equals
-        ' Equality depends only on ID, which matches GetHashCode. other must not be Nothing.
+        ' Equality depends only on ID, which matches GetHashCode.
+        If other Is Nothing Then Return False
         Return (ID = other.ID)
     End Function
 
