@@ -96,6 +96,9 @@ Public Class LoggingReasonList
         DAL.LoggingReason.AcceptChanges(rowsToSave.ToArray)
         rowsToSave.Clear()
         addedItems.Clear()
+        For Each item In deletedItems
+            item.Release()
+        Next
         deletedItems.Clear()
     End Sub
 
@@ -120,11 +123,20 @@ Public Class LoggingReasonList
         Dim maxRowVersion As Long = DAL.LoggingReason.GetMaxRowVersion()
         DAL.LoggingReason.Populate(keepChanges, modifiedItems)
         Dim current = DAL.LoggingReason.GetLoggingReasons().ToList
+        ' Objects that are dropped here, or that were read only to compare, stop listening to the
+        ' data layer.
         For Each item In Items.ToList
-            If Not addedItems.Contains(item) AndAlso Not current.Contains(item) Then MyBase.Remove(item)
+            If Not addedItems.Contains(item) AndAlso Not current.Contains(item) Then
+                MyBase.Remove(item)
+                item.Release()
+            End If
         Next
         For Each item In current
-            If Not Items.Contains(item) AndAlso Not deletedItems.Contains(item) Then MyBase.Add(item)
+            If Not Items.Contains(item) AndAlso Not deletedItems.Contains(item) Then
+                MyBase.Add(item)
+            Else
+                item.Release()
+            End If
         Next
         For Each item In Items
             item.CheckForChanges(maxRowVersion)
