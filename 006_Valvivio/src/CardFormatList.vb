@@ -337,6 +337,7 @@ Public Class CardFormatList
       _systemTransactions.RejectChanges()
       _systemTransactions.Clear()
     End If
+    _addedSystemTransaction = Nothing
 
     addedCardFormatRows.Clear()
     deletedCardFormatRows.Clear()
