@@ -337,6 +337,8 @@ Public Class CardTemplateSiteList : Inherits HelperClasses.MTObservableCollectio
             _systemTransactions.Clear()
         End If
 
+        _addedSystemTransaction = Nothing
+
         addedRows.Clear()
         deletedRows.Clear()
 
