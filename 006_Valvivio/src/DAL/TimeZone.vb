@@ -280,10 +280,10 @@ Namespace DAL
             For Each row As Object In oldRows
                 ' Rows.Find needs a primary key on the table and throws MissingPrimaryKeyException
                 ' without one, so the schema must define ID as the key.
-                If (Not keepChanges OrElse (keepChanges And row.RowState <> DataRowState.Added)) AndAlso newTable.Rows.Find(row("ID")) Is Nothing Then
-                    Dim existingRow As DataRow = table.Rows.Find(row("ID"))
+                If (Not keepChanges OrElse (keepChanges And row.RowState <> DataRowState.Added)) AndAlso newTable.Rows.Find(row("ID", Common.LoadedVersion(row))) Is Nothing Then
+                    Dim existingRow As DataRow = table.Rows.Find(row("ID", Common.LoadedVersion(row)))
                     If existingRow IsNot Nothing Then
-                        RaiseEvent TimeZoneDeleted(CType(row("ID"), Guid))
+                        RaiseEvent TimeZoneDeleted(CType(row("ID", Common.LoadedVersion(row)), Guid))
                         SyncLock table
                         table.Rows.Remove(existingRow)
                         End SyncLock
