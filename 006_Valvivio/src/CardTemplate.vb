@@ -227,13 +227,12 @@ Partial Public Class CardTemplate
             If success Then
                 ' Changes are accepted only after a commit, so a failed save leaves them pending
                 ' for another try.
-                DAL.Template.AcceptChanges(_row)
+                MyBase.AcceptChanges()
 
                 If _assignedSites IsNot Nothing Then
                     _assignedSites.AcceptChanges()
                 End If
 
-                Images.AcceptChanges()
                 Refresh(False)
 
                 If _assignedSites IsNot Nothing Then
