@@ -350,7 +350,7 @@ Namespace DAL
             ' A visit counts as modified when it was already in the table and either had no
             ' RowVersion before the merge or now has a different RowVersion. Visits that were new
             ' to the table are not reported, because the join is an inner join.
-            Dim modifiedRows = From currentRow As DataRow In table.Rows Join originalRow As DataRow In originalTable.Rows
+            Dim modifiedRows = From currentRow As DataRow In table.AsEnumerable().Where(Function(r) r.RowState <> DataRowState.Deleted) Join originalRow As DataRow In originalTable.AsEnumerable().Where(Function(r) r.RowState <> DataRowState.Deleted)
                                On currentRow("ID") Equals originalRow("ID")
                                Where IsDBNull(originalRow("RowVersion")) OrElse TimestampOperators.Compare(currentRow("RowVersion"), originalRow("RowVersion")) <> 0
                                Select currentRow
