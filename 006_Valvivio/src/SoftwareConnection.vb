@@ -263,9 +263,10 @@ Public Class SoftwareConnection
 
 #Region "IEquitable"
     ''' <summary>
-    ''' other must not be Nothing. Version and row contents are not compared.
+    ''' Version and row contents are not compared.
     ''' </summary>
     Public Overloads Function Equals(other As SoftwareConnection) As Boolean Implements IEquatable(Of SoftwareConnection).Equals
+        If other Is Nothing Then Return False
         Return _principalID = other._principalID AndAlso _softwareName = other._softwareName AndAlso _machineName = other._machineName
     End Function
 #End Region
