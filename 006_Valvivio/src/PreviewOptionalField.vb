@@ -42,6 +42,7 @@ Public Class PreviewOptionalField
 	''' site matches only a Nothing site.
 	''' </summary>
 	Public Overloads Function Equals(other As PreviewOptionalField) As Boolean Implements IEquatable(Of PreviewOptionalField).Equals
+		If other Is Nothing Then Return False
 		If Not _optionalField.Equals(other.OptionalField) OrElse
 			Not Object.Equals(_site, other.Site) Then
 			Return False
