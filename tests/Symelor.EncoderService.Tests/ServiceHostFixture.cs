@@ -136,7 +136,7 @@ namespace Symelor.EncoderService.Tests
                 root = Path.GetDirectoryName(root);
             }
 
-            var output = Path.Combine(root ?? ".", "007_SymelorLodgingDeviceClientServic", "src", "bin", configuration, "net48");
+            var output = Path.Combine(root ?? ".", "Symelor.Lodging.Device.ClientService", "src", "bin", configuration, "net48");
             if (!File.Exists(Path.Combine(output, "Symelor.Lodging.Device.ClientService.exe")))
             {
                 throw new FileNotFoundException("The encoder client service is not built at " + output);
