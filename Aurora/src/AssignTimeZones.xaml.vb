@@ -157,7 +157,7 @@ Public Class AssignTimeZones
         Dim assignmentVM = CType(FindResource("CurrentTimeZoneAssignmentVM"), TimeZoneAssignmentVM)
 
         If assignmentVM IsNot Nothing AndAlso UntilDetailsContent.SelectedItem IsNot Nothing Then
-            Select Case (CType(UntilDetailsContent.SelectedItem, Object)).Name
+            Select Case UntilDetailsContent.SelectedItem.Name
                 Case "DoorsTab"
                     DoorTimeZoneAssignmentGrid.ItemsSource = assignmentVM.DoorTZAssignments
                 Case "ReadersTab"

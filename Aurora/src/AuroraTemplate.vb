@@ -1541,8 +1541,8 @@ Public MustInherit Class AuroraTemplate
                 Dim sp_x As Double = Math.Round(pt.X / GridAdorner.GridIntervalValue) * GridAdorner.GridIntervalValue
                 Dim sp_y As Double = Math.Round(pt.Y / GridAdorner.GridIntervalValue) * GridAdorner.GridIntervalValue
 
-                Dim delta_x As Double = Math.Round(CType(delta.X, Double) / GridAdorner.GridIntervalValue) * GridAdorner.GridIntervalValue
-                Dim delta_y As Double = Math.Round(CType(delta.Y, Double) / GridAdorner.GridIntervalValue) * GridAdorner.GridIntervalValue
+                Dim delta_x As Double = Math.Round(delta.X / GridAdorner.GridIntervalValue) * GridAdorner.GridIntervalValue
+                Dim delta_y As Double = Math.Round(delta.Y / GridAdorner.GridIntervalValue) * GridAdorner.GridIntervalValue
 
                 Dim sa() As StylusPoint = st.StylusPoints.ToArray
 

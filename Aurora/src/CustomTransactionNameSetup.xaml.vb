@@ -65,7 +65,7 @@ Partial Public Class CustomTransactionNameSetup
 
     Private Sub AddToggleButton_Click(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles AddToggleButton.Click
         If Not DbExtensions.DatabaseState.CanConnect Then
-            MessageBox.Show(CStr(GetResource("DatabaseConnectionAddFail", Nothing)), CStr(GetResource("DatabaseConnectionLost", Nothing)), MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(GetResource("DatabaseConnectionAddFail", Nothing), GetResource("DatabaseConnectionLost", Nothing), MessageBoxButton.OK, MessageBoxImage.Error)
             Return
         End If
 
@@ -78,7 +78,7 @@ Partial Public Class CustomTransactionNameSetup
 
     Private Sub DeleteButton_Click(sender As Object, e As RoutedEventArgs)
         If Not DbExtensions.DatabaseState.CanConnect Then
-            MessageBox.Show(CStr(GetResource("DatabaseConnectionDeleteFail", Nothing)), CStr(GetResource("DatabaseConnectionLost", Nothing)), MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(GetResource("DatabaseConnectionDeleteFail", Nothing), GetResource("DatabaseConnectionLost", Nothing), MessageBoxButton.OK, MessageBoxImage.Error)
             Return
         End If
 
@@ -105,7 +105,7 @@ Partial Public Class CustomTransactionNameSetup
     '            should be cancelled based on success of the save operation
     Public Function Save() As Boolean
         If Not DbExtensions.DatabaseState.CanConnect Then
-            MessageBox.Show(CStr(GetResource("DatabaseConnectionSaveFail", Nothing)), CStr(GetResource("DatabaseConnectionLost", Nothing)), MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(GetResource("DatabaseConnectionSaveFail", Nothing), GetResource("DatabaseConnectionLost", Nothing), MessageBoxButton.OK, MessageBoxImage.Error)
             Return False
         End If
 
@@ -146,8 +146,8 @@ Partial Public Class CustomTransactionNameSetup
                 ValidationHelper.RevalidateBindings(Me.TransactionListing, ex.InvalidPropertyErrors)
                 MessageBox.Show(ex.Message, Me.Title, MessageBoxButton.OK, MessageBoxImage.Error)
             Catch ex As ValvivioConcurrencyException
-                Dim caption = CStr(GetResource("ConcurrencyExceptionTitle", Nothing))
-                Dim message = CStr(GetResource("ConcurrencyExceptionMessage", Nothing))
+                Dim caption = GetResource("ConcurrencyExceptionTitle", Nothing)
+                Dim message = GetResource("ConcurrencyExceptionMessage", Nothing)
 
                 Dim mbResult = MessageBox.Show(message, caption, MessageBoxButton.YesNo, MessageBoxImage.Warning)
 
@@ -162,9 +162,9 @@ Partial Public Class CustomTransactionNameSetup
                     result = Save()
                 End If
             Catch ex As ValvivioDatabaseConnectionLostException
-                MessageBox.Show(CStr(GetResource("DatabaseConnectionSaveFail", Nothing)), CStr(GetResource("DatabaseConnectionLost", Nothing)), MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show(GetResource("DatabaseConnectionSaveFail", Nothing), GetResource("DatabaseConnectionLost", Nothing), MessageBoxButton.OK, MessageBoxImage.Error)
             Catch ex As Exception
-                Dim message = CStr(GetResource("SaveError", Nothing))
+                Dim message = GetResource("SaveError", Nothing)
                 ErrorManagement.LogError(String.Format("{0}{1}{2}{1}{3}", "Save Error", Environment.NewLine, ex.ToString(), ex.StackTrace))
                 MessageBox.Show(message, Me.Title, MessageBoxButton.OK, MessageBoxImage.Error)
             End Try
@@ -187,7 +187,7 @@ Partial Public Class CustomTransactionNameSetup
 
         Dim canExit As Boolean = True
 
-        Select Case MessageBox.Show(CStr(GetResource("SaveChangesQuestion", Nothing)), CStr(GetResource("ConfirmExit", Nothing)), MessageBoxButton.YesNoCancel, MessageBoxImage.Warning)
+        Select Case MessageBox.Show(GetResource("SaveChangesQuestion", Nothing), GetResource("ConfirmExit", Nothing), MessageBoxButton.YesNoCancel, MessageBoxImage.Warning)
             Case MessageBoxResult.Yes
                 Using New WaitCursor()
                     ' Leaving is allowed only if the save succeeded.
@@ -261,7 +261,7 @@ Partial Public Class CustomTransactionNameSetup
         Dim selectedDeviceType As DeviceType = CType(DeviceComboBox.SelectedItem, DeviceType)
 
         If selectedDeviceType = DeviceType.None Then ' Selected the null item, so inform the user to select a device to add.
-            MessageBox.Show(CStr(GetResource("SelectDevice", Nothing)), Me.Title, MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(GetResource("SelectDevice", Nothing), Me.Title, MessageBoxButton.OK, MessageBoxImage.Error)
             Return
         End If
 

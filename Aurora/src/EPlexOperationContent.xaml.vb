@@ -130,7 +130,7 @@ Public Class EPlexOperationContent
     ''' </summary>
     Private Sub DeleteOperationsCommand_Executed(sender As Object, e As ExecutedRoutedEventArgs)
         Try
-            Dim vm = TryCast(CType(sender, Object).datacontext, EPlexOperationViewModel)
+            Dim vm = TryCast(sender.datacontext, EPlexOperationViewModel)
             If vm IsNot Nothing Then
                 Dim door = TryCast(vm.SelectedEPlexDoor, EPlexDoor)
                 If door IsNot Nothing Then

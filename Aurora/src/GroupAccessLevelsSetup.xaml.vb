@@ -250,11 +250,11 @@ Partial Public Class GroupAccessLevelsSetup
                 ' The log text is the heading, a newline, the exception text, a newline, then
                 ' the stack trace.
                 ErrorManagement.LogError(String.Format("{0}{1}{2}{1}{3}", "Set Door Group Access Levels Error", Environment.NewLine, vex.ToString, vex.StackTrace))
-                MessageBox.Show(vex.Message, CStr(ResourceTools.GetResource("GroupAccessLevels")), MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show(vex.Message, ResourceTools.GetResource("GroupAccessLevels"), MessageBoxButton.OK, MessageBoxImage.Error)
             Catch ex As Exception
                 Dim err As String = ResourceTools.GetResource("SaveError")
                 ErrorManagement.LogError(String.Format("{0}{1}{2}{1}{3}", "Set Door Group Access Levels Error", Environment.NewLine, ex.ToString, ex.StackTrace))
-                MessageBox.Show(err, CStr(ResourceTools.GetResource("GroupAccessLevels")), MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show(err, ResourceTools.GetResource("GroupAccessLevels"), MessageBoxButton.OK, MessageBoxImage.Error)
             End Try
         End Using
 
@@ -294,11 +294,11 @@ Partial Public Class GroupAccessLevelsSetup
                 End If
             Catch vex As ValidationException
                 ErrorManagement.LogError(String.Format("{0}{1}{2}{1}{3}", "Set Elevator Group Access Levels Error", Environment.NewLine, vex.ToString, vex.StackTrace))
-                MessageBox.Show(vex.Message, CStr(ResourceTools.GetResource("GroupAccessLevels")), MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show(vex.Message, ResourceTools.GetResource("GroupAccessLevels"), MessageBoxButton.OK, MessageBoxImage.Error)
             Catch ex As Exception
                 Dim err As String = ResourceTools.GetResource("SaveError")
                 ErrorManagement.LogError(String.Format("{0}{1}{2}{1}{3}", "Set Elevator Group Access Levels Error", Environment.NewLine, ex.ToString, ex.StackTrace))
-                MessageBox.Show(err, CStr(ResourceTools.GetResource("GroupAccessLevels")), MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show(err, ResourceTools.GetResource("GroupAccessLevels"), MessageBoxButton.OK, MessageBoxImage.Error)
             End Try
         End Using
     End Sub
@@ -336,11 +336,11 @@ Partial Public Class GroupAccessLevelsSetup
                 End If
             Catch vex As ValidationException
                 ErrorManagement.LogError(String.Format("{0}{1}{2}{1}{3}", "Set E-Plex Door Group Access Levels Error", Environment.NewLine, vex.ToString, vex.StackTrace))
-                MessageBox.Show(vex.Message, CStr(ResourceTools.GetResource("GroupAccessLevels")), MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show(vex.Message, ResourceTools.GetResource("GroupAccessLevels"), MessageBoxButton.OK, MessageBoxImage.Error)
             Catch ex As Exception
                 Dim err As String = ResourceTools.GetResource("SaveError")
                 ErrorManagement.LogError(String.Format("{0}{1}{2}{1}{3}", "Set E-Plex Door Group Access Levels Error", Environment.NewLine, ex.ToString, ex.StackTrace))
-                MessageBox.Show(err, CStr(ResourceTools.GetResource("GroupAccessLevels")), MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show(err, ResourceTools.GetResource("GroupAccessLevels"), MessageBoxButton.OK, MessageBoxImage.Error)
             End Try
         End Using
 
@@ -380,11 +380,11 @@ Partial Public Class GroupAccessLevelsSetup
                 End If
             Catch vex As ValidationException
                 ErrorManagement.LogError(String.Format("{0}{1}{2}{1}{3}", "Set Best Door Group Access Levels Error", Environment.NewLine, vex.ToString, vex.StackTrace))
-                MessageBox.Show(vex.Message, CStr(ResourceTools.GetResource("GroupAccessLevels")), MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show(vex.Message, ResourceTools.GetResource("GroupAccessLevels"), MessageBoxButton.OK, MessageBoxImage.Error)
             Catch ex As Exception
                 Dim err As String = ResourceTools.GetResource("SaveError")
                 ErrorManagement.LogError(String.Format("{0}{1}{2}{1}{3}", "Set Best Door Group Access Levels Error", Environment.NewLine, ex.ToString, ex.StackTrace))
-                MessageBox.Show(err, CStr(ResourceTools.GetResource("GroupAccessLevels")), MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show(err, ResourceTools.GetResource("GroupAccessLevels"), MessageBoxButton.OK, MessageBoxImage.Error)
             End Try
         End Using
 
@@ -551,7 +551,7 @@ Partial Public Class GroupAccessLevelsSetup
             If vm.Site.Groups IsNot Nothing And vm.Site.DoorGroupAccessLevels IsNot Nothing And vm.Site.ElevatorGroupAccessLevels IsNot Nothing AndAlso vm.Site.EPlexGroupAccessLevels IsNot Nothing AndAlso vm.Site.BestGroupAccessLevels IsNot Nothing Then
                 Dim HasChanges As Boolean = vm.Site.DoorGroupAccessLevels.WasModified Or vm.Site.ElevatorGroupAccessLevels.WasModified Or vm.Site.EPlexGroupAccessLevels.WasModified Or vm.Site.BestGroupAccessLevels.WasModified
                 If HasChanges Then
-                    Select Case MessageBox.Show(CStr(ResourceTools.GetResource("SaveChangesQuestion")), CStr(ResourceTools.GetResource("ConfirmExit")), MessageBoxButton.YesNoCancel, MessageBoxImage.Warning)
+                    Select Case MessageBox.Show(ResourceTools.GetResource("SaveChangesQuestion"), ResourceTools.GetResource("ConfirmExit"), MessageBoxButton.YesNoCancel, MessageBoxImage.Warning)
                         Case MessageBoxResult.Yes
                             Using New WaitCursor
                                 canProceed = Save()
@@ -582,13 +582,13 @@ Partial Public Class GroupAccessLevelsSetup
         ' The connection is checked first, then the role, then the save. Every failure path
         ' returns False.
         If Not DatabaseState.CanConnect Then
-            MessageBox.Show(CStr(ResourceTools.GetResource("DatabaseConnectionSaveFail")), CStr(ResourceTools.GetResource("DatabaseConnectionLost")), MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(ResourceTools.GetResource("DatabaseConnectionSaveFail"), ResourceTools.GetResource("DatabaseConnectionLost"), MessageBoxButton.OK, MessageBoxImage.Error)
             Return ret
         End If
 
         ' Editing needs the Edit-GroupAccessLevels role on the current principal.
         If Not TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("Edit-GroupAccessLevels") Then
-            Dim Caption As String = CStr(ResourceTools.GetResource("GroupAccessLevels"))
+            Dim Caption As String = ResourceTools.GetResource("GroupAccessLevels")
             Dim Message As String = String.Format(ResourceTools.GetResource("NoPermissionToEdit"), Caption)
             MessageBox.Show(Message, Caption, MessageBoxButton.OK, MessageBoxImage.Error)
             Return ret
@@ -601,14 +601,14 @@ Partial Public Class GroupAccessLevelsSetup
                 vm.Site.SaveGroupAccessLevels()
                 ret = True
             Catch sx As SecurityException
-                Dim Caption As String = CStr(ResourceTools.GetResource("GroupAccessLevels"))
+                Dim Caption As String = ResourceTools.GetResource("GroupAccessLevels")
                 Dim Message As String = String.Format(ResourceTools.GetResource("NoPermissionToEdit"), Caption)
                 MessageBox.Show(sx.Message, CStr(Caption), MessageBoxButton.OK, MessageBoxImage.Error)
             Catch ex As ValvivioConcurrencyException
 
 
-                Dim Caption As String = CStr(ResourceTools.GetResource("ConcurrencyExceptionTitle"))
-                Dim Message As String = CStr(ResourceTools.GetResource("ConcurrencyExceptionMessage"))
+                Dim Caption As String = ResourceTools.GetResource("ConcurrencyExceptionTitle")
+                Dim Message As String = ResourceTools.GetResource("ConcurrencyExceptionMessage")
                 ' Yes refreshes with True and calls Save again, and the result of that retry
                 ' is returned. The retry repeats the connection and role checks and can ask
                 ' again on another conflict. Only the door and elevator collections are
@@ -623,13 +623,13 @@ Partial Public Class GroupAccessLevelsSetup
                 End If
             Catch dbEx As ValvivioDatabaseConnectionLostException
                 ' A connection lost during the save leaves the method returning False.
-                MessageBox.Show(ResourceTools.GetResource("DatabaseConnectionSaveFail"), CStr(ResourceTools.GetResource("DatabaseConnectionLost")), MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show(ResourceTools.GetResource("DatabaseConnectionSaveFail"), ResourceTools.GetResource("DatabaseConnectionLost"), MessageBoxButton.OK, MessageBoxImage.Error)
             Catch ex As ValvivioValidationException
-                MessageBox.Show(ex.Message, CStr(ResourceTools.GetResource("GroupAccessLevels")), MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show(ex.Message, ResourceTools.GetResource("GroupAccessLevels"), MessageBoxButton.OK, MessageBoxImage.Error)
             Catch ex As Exception
                 Dim err As String = ResourceTools.GetResource("SaveError")
                 ErrorManagement.LogError(String.Format("{0}{1}{2}{1}{3}", "Save Error", Environment.NewLine, ex.ToString, ex.StackTrace))
-                MessageBox.Show(err, CStr(ResourceTools.GetResource("GroupAccessLevels")), MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show(err, ResourceTools.GetResource("GroupAccessLevels"), MessageBoxButton.OK, MessageBoxImage.Error)
             End Try
         End If
 

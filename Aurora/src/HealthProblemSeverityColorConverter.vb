@@ -10,7 +10,7 @@ Public Class HealthProblemSeverityColorConverter
         ' severity is read late-bound, so any object with that member works. 1 gives Yellow,
         ' 10 gives Red, and anything else, including 0, gives Blue. The results are colour
         ' names, not brushes.
-        Select Case CType(value, Object).severity
+        Select Case value.severity
             Case 1
                 Return "Yellow" 'warning
             Case 10
