@@ -39,7 +39,7 @@ Public Class DisplayDVRHelper
             Try
                 Process.Start(exePath, programArguments)
             Catch ex As Win32Exception
-                MessageBox.Show(CStr(GetResource("CannotFindAvigilonDVR")), CStr(GetResource("ViewVideo")), MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show(GetResource("CannotFindAvigilonDVR"), GetResource("ViewVideo"), MessageBoxButton.OK, MessageBoxImage.Error)
 
             End Try
 
@@ -80,7 +80,7 @@ Public Class DisplayDVRHelper
             Try
                 Process.Start(exePath, programArguments)
             Catch ex As Win32Exception
-                MessageBox.Show(CStr(GetResource("CannotFindAvigilonDVR")), CStr(GetResource("ViewVideo")), MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show(GetResource("CannotFindAvigilonDVR"), GetResource("ViewVideo"), MessageBoxButton.OK, MessageBoxImage.Error)
 
             End Try
 
@@ -143,11 +143,11 @@ Public Class DisplayDVRHelper
                         AddHandler exacqVisionProcess.Exited, AddressOf ExacqVision_Exited
                     End If
                 Catch ex As Win32Exception
-                    MessageBox.Show($"{GetResource("CannotFindExacqDVR")} {Environment.NewLine} {ex.Message}", CStr(GetResource("ViewVideo")), MessageBoxButton.OK, MessageBoxImage.Error)
+                    MessageBox.Show($"{GetResource("CannotFindExacqDVR")} {Environment.NewLine} {ex.Message}", GetResource("ViewVideo"), MessageBoxButton.OK, MessageBoxImage.Error)
                 End Try
             Else
                 ' Display message that dvr is invalid for playback
-                MessageBox.Show(CStr(GetResource("CannotFindExacqDVR")), CStr(GetResource("ViewVideo")), MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show(GetResource("CannotFindExacqDVR"), GetResource("ViewVideo"), MessageBoxButton.OK, MessageBoxImage.Error)
             End If
 
             videoDeviceToDisplay.Show()
@@ -199,11 +199,11 @@ Public Class DisplayDVRHelper
                         AddHandler exacqVisionProcess.Exited, AddressOf ExacqVision_Exited
                     End If
                 Catch ex As Win32Exception
-                    MessageBox.Show($"{GetResource("CannotFindExacqDVR")} {Environment.NewLine} {ex.Message}", CStr(GetResource("ViewVideo")), MessageBoxButton.OK, MessageBoxImage.Error)
+                    MessageBox.Show($"{GetResource("CannotFindExacqDVR")} {Environment.NewLine} {ex.Message}", GetResource("ViewVideo"), MessageBoxButton.OK, MessageBoxImage.Error)
                 End Try
             Else
                 ' Display message that dvr is invalid for playback
-                MessageBox.Show(CStr(GetResource("CannotFindExacqDVR")), CStr(GetResource("ViewVideo")), MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show(GetResource("CannotFindExacqDVR"), GetResource("ViewVideo"), MessageBoxButton.OK, MessageBoxImage.Error)
             End If
 
             videoDeviceToDisplay.Show()
@@ -397,7 +397,7 @@ Public Class DisplayDVRHelper
 #Region "Milestone"
     Friend Shared Sub ShowMilestone(videoDevice As VideoDevice, Optional cameraShortcut As Integer = 1, Optional playbackTime As DateTime = Nothing)
         If videoDevice.Type <> VideoDeviceManufacturerEnum.Milestone Then
-            MessageBox.Show(CStr(GetResource("VideoDeviceTypeNotValid")), CStr(GetResource("ViewVideo")), MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(GetResource("VideoDeviceTypeNotValid"), GetResource("ViewVideo"), MessageBoxButton.OK, MessageBoxImage.Error)
             Exit Sub
         End If
 
@@ -422,7 +422,7 @@ Public Class DisplayDVRHelper
         Try
             Process.Start(exePath, programArguments)
         Catch ex As Win32Exception
-            MessageBox.Show(CStr(GetResource("CannotFindMilestone")), CStr(GetResource("ViewVideo")), MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(GetResource("CannotFindMilestone"), GetResource("ViewVideo"), MessageBoxButton.OK, MessageBoxImage.Error)
 
         End Try
 
@@ -434,7 +434,7 @@ Public Class DisplayDVRHelper
 #Region "OpenEye"
     Friend Shared Sub ShowOpenEye(videoDevice As VideoDevice, Optional cameraNumber As Integer = 1, Optional playbackTime As DateTime = Nothing)
         If Not (videoDevice.Type = VideoDeviceManufacturerEnum.OpenEye Or videoDevice.Type = VideoDeviceManufacturerEnum.OpenEyeESeries Or videoDevice.Type = VideoDeviceManufacturerEnum.OpenEye_HD_DVR Or videoDevice.Type = VideoDeviceManufacturerEnum.OpenEye_HD_NVR) Then
-            MessageBox.Show(CStr(GetResource("VideoDeviceTypeNotValid")), CStr(GetResource("ViewVideo")), MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(GetResource("VideoDeviceTypeNotValid"), GetResource("ViewVideo"), MessageBoxButton.OK, MessageBoxImage.Error)
             Exit Sub
         End If
 
@@ -463,7 +463,7 @@ Public Class DisplayDVRHelper
             Process.Start(exePath, programArguments)
 
         Catch ex As Win32Exception
-            MessageBox.Show(CStr(GetResource("CannotFindOpenEye")), CStr(GetResource("ViewVideo")), MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(GetResource("CannotFindOpenEye"), GetResource("ViewVideo"), MessageBoxButton.OK, MessageBoxImage.Error)
 
         End Try
 
@@ -497,12 +497,12 @@ Public Class DisplayDVRHelper
             programArguments = $"-s {device.Host}:{device.Port}/{device.Name} -m {"live"} -u {userName} -p {password}"
 
             If exePath Is Nothing Then
-                MessageBox.Show(CStr(GetResource("CannotFindi3InternationalNVR")), CStr(GetResource("ViewVideo")), MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show(GetResource("CannotFindi3InternationalNVR"), GetResource("ViewVideo"), MessageBoxButton.OK, MessageBoxImage.Error)
             Else
                 Try
                     Process.Start(exePath, programArguments)
                 Catch ex As Win32Exception
-                    MessageBox.Show($"{GetResource("CannotFindi3InternationalNVR")} {Environment.NewLine} {ex.Message}", CStr(GetResource("ViewVideo")), MessageBoxButton.OK, MessageBoxImage.Error)
+                    MessageBox.Show($"{GetResource("CannotFindi3InternationalNVR")} {Environment.NewLine} {ex.Message}", GetResource("ViewVideo"), MessageBoxButton.OK, MessageBoxImage.Error)
                 End Try
             End If
 
@@ -534,12 +534,12 @@ Public Class DisplayDVRHelper
             programArguments = $"-s {device.Host}:{device.Port}/{device.Name} -m {"playback"} -u {userName} -p {password} -c {CType(channel, String)}"
 
             If exePath Is Nothing Then
-                MessageBox.Show(CStr(GetResource("CannotFindi3InternationalNVR")), CStr(GetResource("ViewVideo")), MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show(GetResource("CannotFindi3InternationalNVR"), GetResource("ViewVideo"), MessageBoxButton.OK, MessageBoxImage.Error)
             Else
                 Try
                     Process.Start(exePath, programArguments)
                 Catch ex As Win32Exception
-                    MessageBox.Show($"{GetResource("CannotFindi3InternationalNVR")} {Environment.NewLine} {ex.Message}", CStr(GetResource("ViewVideo")), MessageBoxButton.OK, MessageBoxImage.Error)
+                    MessageBox.Show($"{GetResource("CannotFindi3InternationalNVR")} {Environment.NewLine} {ex.Message}", GetResource("ViewVideo"), MessageBoxButton.OK, MessageBoxImage.Error)
                 End Try
             End If
 
@@ -577,13 +577,13 @@ Public Class DisplayDVRHelper
             programArguments = $"-s {device.Host}:{device.Port}/{device.Name} -m {"playback"} -u {userName} -p {password} -c {CType(channel, String)} -d {playbackTime.Date.ToString("MMddyyyy")} -b {playbackTime.TimeOfDay.ToString} -e {endTime.ToString}"
 
             If exePath Is Nothing Then
-                MessageBox.Show(CStr(GetResource("CannotFindi3InternationalNVR")), CStr(GetResource("ViewVideo")), MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show(GetResource("CannotFindi3InternationalNVR"), GetResource("ViewVideo"), MessageBoxButton.OK, MessageBoxImage.Error)
             Else
                 Try
                     Process.Start(exePath, programArguments)
 
                 Catch ex As Win32Exception
-                    MessageBox.Show($"{GetResource("CannotFindi3InternationalNVR")} {Environment.NewLine} {ex.Message}", CStr(GetResource("ViewVideo")), MessageBoxButton.OK, MessageBoxImage.Error)
+                    MessageBox.Show($"{GetResource("CannotFindi3InternationalNVR")} {Environment.NewLine} {ex.Message}", GetResource("ViewVideo"), MessageBoxButton.OK, MessageBoxImage.Error)
 
                 End Try
             End If
@@ -643,7 +643,7 @@ Public Class DisplayDVRHelper
             Try
                 Process.Start(exePath, programArguments)
             Catch ex As Win32Exception
-                DisplayErrorMessage(String.Format(GetResource("CannotFindVideoDevice"), videoDeviceToDisplay.Name), CStr(GetResource("ViewVideo")))
+                DisplayErrorMessage(String.Format(GetResource("CannotFindVideoDevice"), videoDeviceToDisplay.Name), GetResource("ViewVideo"))
             End Try
 
             videoDeviceToDisplay.Show()
@@ -710,7 +710,7 @@ Public Class DisplayDVRHelper
                 Process.Start(exePath, programArguments)
 
             Catch ex As Win32Exception
-                DisplayErrorMessage(String.Format(GetResource("CannotFindVideoDevice"), videoDeviceToDisplay.Name), CStr(GetResource("ViewVideo")))
+                DisplayErrorMessage(String.Format(GetResource("CannotFindVideoDevice"), videoDeviceToDisplay.Name), GetResource("ViewVideo"))
             End Try
 
             videoDeviceToDisplay.Show()
@@ -777,7 +777,7 @@ Public Class DisplayDVRHelper
                 Process.Start(exePath, programArguments)
 
             Catch ex As Win32Exception
-                DisplayErrorMessage(String.Format(GetResource("CannotFindVideoDevice"), videoDeviceToDisplay.Name), CStr(GetResource("ViewVideo")))
+                DisplayErrorMessage(String.Format(GetResource("CannotFindVideoDevice"), videoDeviceToDisplay.Name), GetResource("ViewVideo"))
             End Try
 
             videoDeviceToDisplay.Show()
@@ -848,7 +848,7 @@ Public Class DisplayDVRHelper
 
         Dim exePath = executable
         If exePath Is Nothing Then
-            DisplayErrorMessage(String.Format(GetResource("CannotFindVideoDevice"), videoDeviceToDisplay.Name), CStr(GetResource("ViewVideo")))
+            DisplayErrorMessage(String.Format(GetResource("CannotFindVideoDevice"), videoDeviceToDisplay.Name), GetResource("ViewVideo"))
             Exit Sub
         End If
 
@@ -866,7 +866,7 @@ Public Class DisplayDVRHelper
             Process.Start(exePath, programArguments)
 
         Catch ex As Win32Exception
-            DisplayErrorMessage(String.Format(GetResource("CannotFindVideoDevice"), videoDeviceToDisplay.Name), CStr(GetResource("ViewVideo")))
+            DisplayErrorMessage(String.Format(GetResource("CannotFindVideoDevice"), videoDeviceToDisplay.Name), GetResource("ViewVideo"))
         End Try
 
         videoDeviceToDisplay.Show()
@@ -935,7 +935,7 @@ Public Class DisplayDVRHelper
         End If
 
         If exePath Is Nothing Then
-            DisplayErrorMessage(String.Format(GetResource("CannotFindVideoDevice"), videoDeviceToDisplay.Name), CStr(GetResource("ViewVideo")))
+            DisplayErrorMessage(String.Format(GetResource("CannotFindVideoDevice"), videoDeviceToDisplay.Name), GetResource("ViewVideo"))
             Exit Sub
         End If
 
@@ -953,7 +953,7 @@ Public Class DisplayDVRHelper
             Process.Start(exePath, programArguments)
 
         Catch ex As Win32Exception
-            DisplayErrorMessage(String.Format(GetResource("CannotFindVideoDevice"), videoDeviceToDisplay.Name), CStr(GetResource("ViewVideo")))
+            DisplayErrorMessage(String.Format(GetResource("CannotFindVideoDevice"), videoDeviceToDisplay.Name), GetResource("ViewVideo"))
         End Try
 
         videoDeviceToDisplay.Show()
@@ -1020,7 +1020,7 @@ Public Class DisplayDVRHelper
             Try
                 Process.Start(exePath, programArguments)
             Catch ex As Win32Exception
-                DisplayErrorMessage(String.Format(GetResource("CannotFindVideoDevice"), videoDeviceToDisplay.Name), CStr(GetResource("ViewVideo")))
+                DisplayErrorMessage(String.Format(GetResource("CannotFindVideoDevice"), videoDeviceToDisplay.Name), GetResource("ViewVideo"))
             End Try
 
             videoDeviceToDisplay.Show()
@@ -1093,7 +1093,7 @@ Public Class DisplayDVRHelper
                 Process.Start(exePath, programArguments)
 
             Catch ex As Win32Exception
-                DisplayErrorMessage(String.Format(GetResource("CannotFindVideoDevice"), videoDeviceToDisplay.Name), CStr(GetResource("ViewVideo")))
+                DisplayErrorMessage(String.Format(GetResource("CannotFindVideoDevice"), videoDeviceToDisplay.Name), GetResource("ViewVideo"))
             End Try
 
             videoDeviceToDisplay.Show()
@@ -1179,7 +1179,7 @@ Public Class DisplayDVRHelper
             Try
                 Process.Start(exePath, programArguments)
             Catch ex As Win32Exception
-                DisplayErrorMessage(String.Format(GetResource("CannotFindVideoDevice"), videoDeviceToDisplay.Name), CStr(GetResource("ViewVideo")))
+                DisplayErrorMessage(String.Format(GetResource("CannotFindVideoDevice"), videoDeviceToDisplay.Name), GetResource("ViewVideo"))
             End Try
 
             videoDeviceToDisplay.Show()
