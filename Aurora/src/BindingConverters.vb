@@ -425,11 +425,9 @@ Public Class InactiveColorConverter : Implements IValueConverter
         End If
         ' True gives opaque light grey and False gives opaque red.
         If CBool(value) Then
-            Dim brush = New SolidColorBrush(CType(ColorConverter.ConvertFromString("#FFDDDDDD"), Color))
-            Return brush
+            Return New SolidColorBrush(CType(ColorConverter.ConvertFromString("#FFDDDDDD"), Color))
         Else
-            Dim brush = New SolidColorBrush(CType(ColorConverter.ConvertFromString("#FFF90101"), Color))
-            Return brush
+            Return New SolidColorBrush(CType(ColorConverter.ConvertFromString("#FFF90101"), Color))
         End If
 
     End Function

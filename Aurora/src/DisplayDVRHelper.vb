@@ -1003,8 +1003,7 @@ Public Class DisplayDVRHelper
                 password = currentPrincipal.Preferences.VideoDevicePassword.ToUnsecureString()
             End If
 
-            Dim executable = "exampleviewer.exe"
-            exePath = executable
+            exePath = "exampleviewer.exe"
             programArguments = $"-s{videoDeviceToDisplay.Host} -u{userName} -p{password}"
 
             If playbackStartTime = Nothing Then

@@ -40,7 +40,6 @@ Partial Friend Class GroupViewModel
 
 
     Public Overrides Function Validate(propertyName As String) As Boolean
-        Dim IsValid As Boolean = True
-        Return IsValid
+        Return True
     End Function
 End Class
