@@ -225,9 +225,9 @@ Public Class ACUECUObjectTypeConverter : Implements IValueConverter
         If (parameter Is Nothing) OrElse (String.IsNullOrWhiteSpace(parameter)) Then
             Throw New ArgumentException("Please provided the name of the type to compare against", "parameter")
         Else
-            ' An ECU whose PanelType is 50 is excluded even though the name check below would
+            ' A Jalvaro ECU (PanelType 50) is excluded even though the name check below would
             ' accept it. GetType Is matches ECU exactly, not subclasses.
-            If (value Is Nothing) OrElse (value.GetType Is GetType(ECU) AndAlso DirectCast(value, ECU).PanelType = 50) Then Return False
+            If (value Is Nothing) OrElse (value.GetType Is GetType(ECU) AndAlso DirectCast(value, ECU).PanelType = Enums.PanelType.Jalvaro) Then Return False
 
             Select Case value.GetType.Name
                 ' Matching is by exact type name, so subclasses of ACU or ECU give False.
