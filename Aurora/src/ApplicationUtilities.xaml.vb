@@ -426,7 +426,7 @@ Partial Public Class ApplicationUtilities
         ' assigned.
         If ReducePhotosOverSize Is Nothing OrElse ReducePhotosToSize Is Nothing Then Return
         ' A value of 0 on either side skips the check.
-        If ReducePhotosToSize.SelectedValue = 0 OrElse ReducePhotosOverSize.SelectedValue = 0 Then Return
+        If ReducePhotosToSize.SelectedValue = Enums.ReducePhotos.NotUsed OrElse ReducePhotosOverSize.SelectedValue = Enums.ReducePhotos.NotUsed Then Return
         ' The over-size threshold must be at least the target size. Over 200 to 100 passes, equal
         ' values pass, and over 50 to 100 shows the error. The selection is not reverted.
         ' SelectedValue is Object, so the comparison is late-bound.

@@ -11,7 +11,7 @@ Public Class DirectionConverter
 
 
         ' Any value other than 1, including 0, displays as In1.
-        If value = 1 Then
+        If value = Enums.Direction.Out Then
             Return Utils.GetEnumResource("Out")
         End If
 
