@@ -62,8 +62,8 @@ Class AlarmWatchReadersViewModel
             ' False removes all of them.
             _selectAll = value
 
-            For Each fdav In ReaderAssignments
-                fdav.IsInAlarmWatch = value
+            For Each assignment In ReaderAssignments
+                assignment.IsInAlarmWatch = value
             Next
         End Set
     End Property
