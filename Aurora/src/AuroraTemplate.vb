@@ -989,7 +989,7 @@ Public MustInherit Class AuroraTemplate
 
         Dim curDa As New Ink.DrawingAttributes
 
-        With CType(curDa, Ink.DrawingAttributes)
+        With curDa
 
             .Color = curTemplate.Color1
             .IsHighlighter = False
@@ -1336,7 +1336,7 @@ Public MustInherit Class AuroraTemplate
 
             Dim curDa As New Ink.DrawingAttributes
 
-            With CType(curDa, Ink.DrawingAttributes)
+            With curDa
 
                 .Color = e.Color1.Color
                 .IsHighlighter = False
