@@ -366,7 +366,7 @@ Partial Public Class GroupAccessLevelsSetup
                         Dim Selectedgroup As Group = BasicViewBestGroups.SelectedItem
                         If Selectedgroup IsNot Nothing Then
                             'bottom grid
-                            For Each GAL As GroupAccessLevel In CType(BasicViewBestDoors, RadGridView).SelectedItems
+                            For Each GAL As GroupAccessLevel In BasicViewBestDoors.SelectedItems
                                 If GAL IsNot Nothing Then GAL.TimeZone = BestDoorGroupAccessLevelOptions.SelectedValue
                             Next
                         End If
@@ -375,7 +375,7 @@ Partial Public Class GroupAccessLevelsSetup
 
 
                         'Clear the selection after applying the selected value
-                        CType(BasicViewBestDoors, RadGridView).SelectedItems.Clear()
+                        BasicViewBestDoors.SelectedItems.Clear()
                     End If
                 End If
             Catch vex As ValidationException
