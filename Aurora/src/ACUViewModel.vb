@@ -127,8 +127,6 @@ Friend Class ACUViewModel
     End Sub
 
     Public Overrides Function Validate(PropertyName As String) As Boolean
-        Dim IsValid As Boolean = True
-
-        Return IsValid
+        Return True
     End Function
 End Class

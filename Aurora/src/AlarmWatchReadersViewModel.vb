@@ -172,9 +172,7 @@ Class AlarmWatchReadersViewModel
     ''' Always passes.
     ''' </summary>
     Public Overrides Function Validate(propertyName As String) As Boolean
-        Dim ok = True
-
-        Return ok
+        Return True
     End Function
 
 End Class
@@ -249,8 +247,6 @@ Class AlarmWatchAssignmentViewModel
     End Sub
 
     Public Overrides Function Validate(propertyName As String) As Boolean
-        Dim ok = True
-
-        Return ok
+        Return True
     End Function
 End Class

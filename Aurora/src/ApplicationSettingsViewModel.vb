@@ -173,10 +173,7 @@ Friend Class ApplicationSettingsViewModel
     End Property
 
     Public Overrides Function Validate(propertyName As String) As Boolean
-        Dim IsValid As Boolean = True
-
-
-        Return IsValid
+        Return True
     End Function
 
 End Class

@@ -27,9 +27,7 @@ Friend Class IOCBViewModel
     End Property
 
     Public Overrides Function Validate(propertyName As String) As Boolean
-        Dim IsValid As Boolean = True
-
-        Return IsValid
+        Return True
     End Function
 
 End Class
