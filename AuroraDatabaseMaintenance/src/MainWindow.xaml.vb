@@ -850,23 +850,23 @@ Public Class MainWindow
 
         If MessageBox.Show(Utils.GetResource("DatabaseMoveQuestion"), appTitle, MessageBoxButton.YesNo, MessageBoxImage.Exclamation, MessageBoxResult.No) = MessageBoxResult.Yes Then
             Try
-                Dim DBSize As String = Nothing
-                Dim DBLogSize As String = Nothing
+                Dim dbStatus As String = Nothing
+                Dim dbLogStatus As String = Nothing
                 Dim physicalPath As String = Nothing
                 Dim physicalLogPath As String = Nothing
                 Dim newDBLocation As String = Nothing
 
                 'Get the database location
-                dbMaintenance.GetDatabaseLocation(DBSize, DBLogSize, physicalPath, physicalLogPath)
+                dbMaintenance.GetDatabaseLocation(dbStatus, dbLogStatus, physicalPath, physicalLogPath)
 
                 'Ensure the database is online
-                If DBSize <> "ONLINE" OrElse DBLogSize <> "ONLINE" Then
+                If dbStatus <> "ONLINE" OrElse dbLogStatus <> "ONLINE" Then
                     MessageBox.Show("Please ensure that AURORA database is online before attempting again.", appTitle, MessageBoxButton.OK, MessageBoxImage.Warning)
                     Exit Sub
                 End If
 
                 'Confirm the move with the user
-                If MessageBox.Show(String.Format(Utils.GetResource("ConfirmDatabaseMoveQuestion"), physicalPath, DBSize), appTitle, MessageBoxButton.YesNo, MessageBoxImage.Exclamation, MessageBoxResult.No) <> MessageBoxResult.Yes Then
+                If MessageBox.Show(String.Format(Utils.GetResource("ConfirmDatabaseMoveQuestion"), physicalPath, dbStatus), appTitle, MessageBoxButton.YesNo, MessageBoxImage.Exclamation, MessageBoxResult.No) <> MessageBoxResult.Yes Then
                     Exit Sub
                 End If
 
@@ -890,12 +890,12 @@ Public Class MainWindow
                     MessageBox.Show(Utils.GetResource("MoveDatabaseMessage"), appTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
 
                     'Confirm the database was moved
-                    dbMaintenance.GetDatabaseLocation(DBSize, DBLogSize, physicalPath, physicalLogPath)
+                    dbMaintenance.GetDatabaseLocation(dbStatus, dbLogStatus, physicalPath, physicalLogPath)
 
                     ' The move counts as done only when the data file is now reported as the
                     ' chosen folder plus \AURORA.mdf, for example D:\Data\AURORA.mdf.
                     If physicalPath = $"{newDBLocation}\AURORA.mdf" Then
-                        MessageBox.Show(String.Format(Utils.GetResource("DatabaseMovedMessage"), physicalPath, DBSize), appTitle, MessageBoxButton.OK, MessageBoxImage.Information)
+                        MessageBox.Show(String.Format(Utils.GetResource("DatabaseMovedMessage"), physicalPath, dbStatus), appTitle, MessageBoxButton.OK, MessageBoxImage.Information)
                     Else
                         MessageBox.Show(Utils.GetResource("DatabaseNotMovedMessage"), appTitle, MessageBoxButton.OK, MessageBoxImage.Exclamation)
                     End If
