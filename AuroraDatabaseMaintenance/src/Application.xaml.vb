@@ -6,7 +6,7 @@ Class Application
     Private Sub Application_Exit(sender As Object, e As System.Windows.ExitEventArgs) Handles Me.Exit
 
         ' Any other principal type yields Nothing, and no session is released.
-        Dim ValvivioPrincipal As ValvivioPrincipal = TryCast(CType(Thread.CurrentPrincipal, Object), ValvivioPrincipal)
+        Dim ValvivioPrincipal As ValvivioPrincipal = TryCast(Thread.CurrentPrincipal, ValvivioPrincipal)
 
         If ValvivioPrincipal IsNot Nothing Then
             ValvivioPrincipal.Dispose()
