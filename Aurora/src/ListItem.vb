@@ -55,9 +55,7 @@ Friend MustInherit Class ValvivioListItem
     ''' </summary>
     Public Overrides Function Validate(propertyName As String) As Boolean
 
-        Dim isValid = True
-
-        Return isValid
+        Return True
 
     End Function
 

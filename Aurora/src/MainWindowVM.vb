@@ -140,8 +140,6 @@ Friend Class MainWindowVM
     End Property
 
     Public Overrides Function Validate(propertyName As String) As Boolean
-        Dim IsValid As Boolean = True
-
-        Return IsValid
+        Return True
     End Function
 End Class

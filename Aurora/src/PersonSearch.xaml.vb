@@ -305,9 +305,7 @@ Public Class PersonSearch
         Else
             ' A Person appears only if the last lookup returned its ID. Items that are not Person
             ' objects are always hidden.
-            Dim foundRow As Object = foundItems.Rows.Find(p.ID)
-            Dim isFound As Boolean = foundRow IsNot Nothing
-            Return isFound
+            Return foundItems.Rows.Find(p.ID) IsNot Nothing
         End If
     End Function
 

@@ -281,9 +281,7 @@ Friend Class TemplateEditorViewModel
     ''' Always valid; this is the CanExecute check for ChangeTemplateMode.
     ''' </summary>
     Public Overrides Function Validate(ByVal propertyName As String) As Boolean
-        Dim Valid As Boolean = True
-
-        Return Valid
+        Return True
     End Function
 
 #Region "EventArgs"

@@ -36,8 +36,7 @@ Friend Class TimeZoneViewModel
     ''' No rule is checked, so every property name validates.
     ''' </summary>
     Public Overrides Function Validate(propertyName As String) As Boolean
-        Dim result As Boolean = True
-        Return result
+        Return True
     End Function
     Private Sub SynchronizeTimePeriodsAndAppointments(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
         'We are going to be reloading all events objects. We need to do a check here to see whether we have any appointments created from 

@@ -96,8 +96,7 @@ Friend Class SiteOptionalFieldAssignmentViewModel
     End Sub
 
     Public Overrides Function Validate(propertyName As String) As Boolean
-        Dim isValid As Boolean = True
-        Return isValid
+        Return True
     End Function
 
     Private Sub ChildPropertyChangedHandler(sender As Object, e As ComponentModel.PropertyChangedEventArgs)
@@ -172,8 +171,7 @@ Friend Class OptionalFieldAssignmentViewModel
     End Sub
 
     Public Overrides Function Validate(propertyName As String) As Boolean
-        Dim isValid As Boolean = True
-        Return isValid
+        Return True
     End Function
 End Class
 #End Region
@@ -219,8 +217,7 @@ Friend Class TypeListItem
     End Sub
 
     Public Overrides Function Validate(propertyName As String) As Boolean
-        Dim isValid As Boolean = True
-        Return isValid
+        Return True
     End Function
 
     Private Sub CultureChanged()
@@ -354,8 +351,7 @@ Friend Class PanelViewModel
 
 #Region "Overrides"
     Public Overrides Function Validate(propertyName As String) As Boolean
-        Dim isValid As Boolean = True
-        Return isValid
+        Return True
     End Function
 #End Region
 End Class

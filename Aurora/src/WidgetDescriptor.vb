@@ -16,8 +16,7 @@ Public Class WidgetDescriptor
     Public Function GetWidget() As Widget
         ' WidgetType needs a public constructor taking one argument; Description is passed to it
         ' as the title.
-        Dim w As Widget = Activator.CreateInstance(_WidgetType, _Description)
-        Return w
+        Return Activator.CreateInstance(_WidgetType, _Description)
     End Function
 
     Private _visibility As Visibility = Visibility.Visible
