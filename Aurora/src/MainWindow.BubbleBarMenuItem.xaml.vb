@@ -102,7 +102,7 @@ Partial Public Class MainWindow
                                     personPage.SetPagingSource(Nothing)
                                     personPage.DataContext = DirectCast(Thread.CurrentPrincipal, ValvivioPrincipal).People.Create()
                                 Catch ex As ValvivioDatabaseConnectionLostException
-                                    MessageBox.Show(CStr(GetResource("DatabaseConnectionAddFail")), CStr(GetResource("DatabaseConnectionLost")), MessageBoxButton.OK, MessageBoxImage.Error)
+                                    MessageBox.Show(GetResource("DatabaseConnectionAddFail"), GetResource("DatabaseConnectionLost"), MessageBoxButton.OK, MessageBoxImage.Error)
                                 End Try
                             End If
 
@@ -285,7 +285,7 @@ Partial Public Class MainWindow
 
                                 'Clear the existing profile, and display an error message
                                 kp.Preferences.SerializedStatusLayout = Nothing
-                                MessageBox.Show(CStr(GetResource("InvalidStatusLayoutMessage")), FileAttributes.AssemblyTitle, MessageBoxButton.OK, MessageBoxImage.Information)
+                                MessageBox.Show(GetResource("InvalidStatusLayoutMessage"), FileAttributes.AssemblyTitle, MessageBoxButton.OK, MessageBoxImage.Information)
 
                                 'Create the status dock
                                 statusWindow.Content = New StatusDock(statusWindow)

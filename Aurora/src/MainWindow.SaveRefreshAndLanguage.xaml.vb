@@ -244,7 +244,7 @@ Partial Public Class MainWindow
 		' When the database cannot be reached, no page is refreshed and the user is told the
 		' connection was lost.
 		If Not (DAL.DbExtensions.DatabaseState.CanConnect) Then
-			MessageBox.Show(CStr(GetResource("DatabaseConnectionRefreshFail", Nothing)), CStr(GetResource("DatabaseConnectionLost", Nothing)), MessageBoxButton.OK, MessageBoxImage.Stop)
+			MessageBox.Show(GetResource("DatabaseConnectionRefreshFail", Nothing), GetResource("DatabaseConnectionLost", Nothing), MessageBoxButton.OK, MessageBoxImage.Stop)
 		Else
 			Using New WaitCursor()
 				Select Case ContentFrame.Content.GetType()
@@ -420,7 +420,7 @@ Partial Public Class MainWindow
 			'Trying to open the .chm help file
 			Process.Start("AuroraClient.chm")
 		Catch exc As Exception
-			MessageBox.Show(CStr(GetResource("HelpFileNotFound", Nothing)), FileAttributes.AssemblyTitle, MessageBoxButton.OK, MessageBoxImage.Stop)
+			MessageBox.Show(GetResource("HelpFileNotFound", Nothing), FileAttributes.AssemblyTitle, MessageBoxButton.OK, MessageBoxImage.Stop)
 		End Try
 	End Sub
 
@@ -436,7 +436,7 @@ Partial Public Class MainWindow
 			' having no internet connection.
 			Process.Start("https://videos.example/demonstrations")
 		Catch exc As Exception
-			MessageBox.Show(CStr(GetResource("NoInternetMsg", Nothing)), CStr(GetResource("NoInternet", Nothing)), MessageBoxButton.OK, MessageBoxImage.Stop)
+			MessageBox.Show(GetResource("NoInternetMsg", Nothing), GetResource("NoInternet", Nothing), MessageBoxButton.OK, MessageBoxImage.Stop)
 		End Try
 	End Sub
 
@@ -449,7 +449,7 @@ Partial Public Class MainWindow
 	Private Sub AboutItem_Click(sender As Object, e As RoutedEventArgs)
 		Dim about As New ValvivioDialogWindow()
 		about.Content = New AboutPage()
-		about.Title = CStr(GetResource("About", Nothing))
+		about.Title = GetResource("About", Nothing)
 		about.WindowStartupLocation = WindowStartupLocation.CenterScreen
 		about.ResizeMode = ResizeMode.NoResize
 		' Any exception from the about dialog is discarded, and the main window carries on.

@@ -128,7 +128,7 @@ Friend Class MainWindowVM
                 ' is used.
                 Dim cultureArray As String() = currentUICulture.ToString.Split("-"c)
                 If cultureArray.Length > 0 Then
-                    Dim cult As System.Globalization.CultureInfo = New System.Globalization.CultureInfo(CStr(cultureArray(0)))
+                    Dim cult As System.Globalization.CultureInfo = New System.Globalization.CultureInfo(cultureArray(0))
                     If SupportedCultures.Any(Function(x) Object.Equals(x.Culture, cult)) Then culture = cult
                 End If
                 Thread.CurrentThread.CurrentUICulture = culture

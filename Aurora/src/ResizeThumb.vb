@@ -112,7 +112,7 @@ Public Class ResizeThumb
                     ' from AuroraDeviceStatus, or it is a PersonImage. IsSubclassOf excludes
                     ' AuroraDeviceStatus itself. itemRatio is height over width from the size
                     ' before this step.
-                    Dim itemRatio As Double = CType(itemToResize.ActualHeight, Double) / CType(itemToResize.ActualWidth, Double)
+                    Dim itemRatio As Double = itemToResize.ActualHeight / itemToResize.ActualWidth
                     Dim changeRatio As Double = newHeight / newWidth
                     'Only Scale on one change of width or height
 
@@ -284,11 +284,11 @@ Public Class ResizeThumb
 
             'maintain ratio between height and width if ctrl key is down or if item being resized is an AuroraDeviceStatus or a PersonImage
             If (Keyboard.IsKeyDown(Key.RightCtrl) Or Keyboard.IsKeyDown(Key.LeftCtrl)) OrElse
-            (TypeOf itemToResize2 Is PlaceableMapItem AndAlso CType(itemToResize2, PlaceableMapItem).SelectedItem IsNot Nothing AndAlso CType(itemToResize2, PlaceableMapItem).SelectedItem.GetType.IsSubclassOf(GetType(AuroraDeviceStatus))) _
-            OrElse TypeOf (CType(itemToResize2, PlaceableMapItem).SelectedItem) Is PersonImage Then
+            (TypeOf itemToResize2 Is PlaceableMapItem AndAlso itemToResize2.SelectedItem IsNot Nothing AndAlso itemToResize2.SelectedItem.GetType.IsSubclassOf(GetType(AuroraDeviceStatus))) _
+            OrElse TypeOf (itemToResize2.SelectedItem) Is PersonImage Then
                 ' The wrapper is always a PlaceableMapItem, so the type tests above act on the
                 ' element, and the ratio comes from the element's size.
-                Dim itemRatio As Double = CType(itemToResize.ActualHeight, Double) / CType(itemToResize.ActualWidth, Double)
+                Dim itemRatio As Double = itemToResize.ActualHeight / itemToResize.ActualWidth
                 Dim changeRatio As Double = newHeight / newWidth
                 'Only Scale on one change of width or height
 
@@ -311,8 +311,8 @@ Public Class ResizeThumb
             End If
 
 
-            If itemToResize2.GetType Is GetType(PlaceableMapItem) AndAlso CType(itemToResize2, PlaceableMapItem).SelectedItem IsNot Nothing Then
-                Dim element = CType(CType(itemToResize2, PlaceableMapItem).SelectedItem, FrameworkElement)
+            If itemToResize2.GetType Is GetType(PlaceableMapItem) AndAlso itemToResize2.SelectedItem IsNot Nothing Then
+                Dim element = CType(itemToResize2.SelectedItem, FrameworkElement)
 
                 Dim renderTransformOrigin2 = element.RenderTransformOrigin
 

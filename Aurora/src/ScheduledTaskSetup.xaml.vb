@@ -251,7 +251,7 @@ Partial Public Class ScheduledTaskSetup
             End If
 
         Catch ex As Exception
-            HelperFunctions.DisplayExceptionMessage(CType(GetResource("AddError"), String), Me.Title, ex)
+            HelperFunctions.DisplayExceptionMessage(GetResource("AddError"), Me.Title, ex)
         End Try
 
     End Sub
@@ -290,7 +290,7 @@ Partial Public Class ScheduledTaskSetup
             HelperFunctions.DisplayDatabaseConnectionDeleteFailMessage()
 
         Catch ex As Exception
-            Dim message As String = CType(GetResource("DeleteError"), String)
+            Dim message As String = GetResource("DeleteError")
             ErrorManagement.LogError(String.Format("{0}{1}{2}{1}{3}", "Delete Error", Environment.NewLine, ex.ToString(), ex.StackTrace))
             HelperFunctions.DisplayErrorMessage(message, Me.Title)
         End Try
@@ -334,8 +334,8 @@ Partial Public Class ScheduledTaskSetup
                 HelperFunctions.DisplayErrorMessage(ex.Message, Me.Title)
 
             Catch ex As ValvivioConcurrencyException
-                Dim ExceptionTitle As String = CType(GetResource("ConcurrencyExceptionTitle"), String)
-                Dim ExceptionMessage As String = CType(GetResource("ConcurrencyExceptionMessage"), String)
+                Dim ExceptionTitle As String = GetResource("ConcurrencyExceptionTitle")
+                Dim ExceptionMessage As String = GetResource("ConcurrencyExceptionMessage")
                 ' Yes refreshes and calls Save again, so each further conflict asks again; this
                 ' call still returns False.
                 Dim ApplicationSettingsMsgBoxResult As MessageBoxResult = MessageBox.Show(ExceptionMessage, ExceptionTitle, MessageBoxButton.YesNo, MessageBoxImage.Exclamation)
@@ -350,7 +350,7 @@ Partial Public Class ScheduledTaskSetup
                 HelperFunctions.DisplayDatabaseConnectionSaveFailMessage()
 
             Catch ex As Exception
-                Dim Message As String = CType(GetResource("SaveError"), String)
+                Dim Message As String = GetResource("SaveError")
                 ErrorManagement.LogError(String.Format("{0}{1}{2}{1}{3}", "Save Error", Environment.NewLine, ex.ToString(), ex.StackTrace))
                 HelperFunctions.DisplayErrorMessage(Message, Me.Title)
             End Try
@@ -407,7 +407,7 @@ Partial Public Class ScheduledTaskSetup
 
         If Me.CurrentTask.WasModified Then
 
-            Select Case MessageBox.Show(CType(GetResource("SaveChangesQuestion"), String), CType(GetResource("ConfirmExit"), String), MessageBoxButton.YesNo, MessageBoxImage.Exclamation)
+            Select Case MessageBox.Show(GetResource("SaveChangesQuestion"), GetResource("ConfirmExit"), MessageBoxButton.YesNo, MessageBoxImage.Exclamation)
 
                 Case MessageBoxResult.Yes
 
@@ -493,11 +493,11 @@ Partial Public Class ScheduledTaskSetup
     ''' The Contains checks make a change that the list already holds harmless.
     ''' </summary>
     Private Sub AddItem(task As ScheduledTask, list As ObservableCollection(Of ScheduledTask))
-        If Not list.Contains(task) Then list.Add(CType(task, ScheduledTask))
+        If Not list.Contains(task) Then list.Add(task)
     End Sub
 
     Private Sub RemoveItem(task As ScheduledTask, list As ObservableCollection(Of ScheduledTask))
-        If list.Contains(task) Then list.Remove(CType(task, ScheduledTask))
+        If list.Contains(task) Then list.Remove(task)
     End Sub
 
     Private Sub BrowseButton_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles BrowseButton.Click
@@ -508,7 +508,7 @@ Partial Public Class ScheduledTaskSetup
                 CurrentTask.Location = dialog.SelectedPath
             End If
         Catch ex As Exception
-            HelperFunctions.DisplayExceptionMessageLogError("Scheduled Task Save File Path", CType(Utils.GetResource("ErrorSettingPath"), String), Me.Title, ex)
+            HelperFunctions.DisplayExceptionMessageLogError("Scheduled Task Save File Path", Utils.GetResource("ErrorSettingPath"), Me.Title, ex)
         End Try
     End Sub
     Private Sub DeletePathButton_Click(sender As Object, e As RoutedEventArgs) Handles DeletePathButton.Click

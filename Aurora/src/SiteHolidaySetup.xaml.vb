@@ -279,7 +279,7 @@ Public Class SiteHolidaySetup
       Dim viewMdl = TryCast(DataContext, SiteViewModel)
 
       ' Get the item holiday being deleted.
-      Dim item = TryCast(CType(sender, Object).DataContext, SiteHoliday)
+      Dim item = TryCast(sender.DataContext, SiteHoliday)
       ' When the clicked button's context is not a SiteHoliday, nothing is deleted and no
       ' message is shown.
       If item Is Nothing Then Exit Try
@@ -577,7 +577,7 @@ Public Class SiteHolidaySetup
                   ' example, proposing week 2, day 1, month 5 against a stored 2, 1, 5 changes
                   ' nothing.
                   If (isNewPattern) Then
-                    master.SetRecurrencePattern(CInt(proposedWeek), CInt(proposedDay), CInt(proposedMonth))
+                    master.SetRecurrencePattern(proposedWeek, CInt(proposedDay), proposedMonth)
                   End If
                 Catch ex As ValueUnavailableException
                   ' This catch purposely does nothing as a value unavailable has been detected.

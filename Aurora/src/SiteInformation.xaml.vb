@@ -322,7 +322,7 @@ Partial Public Class SiteInformation
 
                 Else
 
-                    message = String.Format("{0}: {1}", CStr(error_.Instance.GetType().Name), error_.ErrorMessage)
+                    message = String.Format("{0}: {1}", error_.Instance.GetType().Name, error_.ErrorMessage)
 
                 End If
 

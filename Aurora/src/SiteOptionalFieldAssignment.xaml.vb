@@ -77,7 +77,7 @@ Public Class SiteOptionalFieldAssignment
 
         Dim principle = TryCast(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
         If Not (principle.IsInRole("Master") OrElse principle.IsInRole("Administrator")) OrElse Not principle.IsInRole("Edit-OptionalFields") Then
-            Dim caption = CStr(GetResource("SiteOptionalFields", Nothing))
+            Dim caption = GetResource("SiteOptionalFields", Nothing)
             Dim message As String = String.Format(GetResource("NoPermissionToEdit", Nothing), caption)
             MessageBox.Show(message, caption, MessageBoxButton.OK, MessageBoxImage.Error)
             Return False
@@ -99,12 +99,12 @@ Public Class SiteOptionalFieldAssignment
                 saveSuccessful = True
             End If
         Catch ex As SecurityException
-            Dim caption = CStr(GetResource("SiteOptionalFields", Nothing))
+            Dim caption = GetResource("SiteOptionalFields", Nothing)
             Dim message As String = String.Format(GetResource("NoPermissionToEdit", Nothing), caption)
             MessageBox.Show(message, caption, MessageBoxButton.OK, MessageBoxImage.Error)
         Catch ex As ValvivioConcurrencyException
-            Dim caption As String = CStr(GetResource("ConcurrencyExceptionTitle", Nothing))
-            Dim message As String = CStr(GetResource("ConcurrencyExceptionMessage", Nothing))
+            Dim caption As String = GetResource("ConcurrencyExceptionTitle", Nothing)
+            Dim message As String = GetResource("ConcurrencyExceptionMessage", Nothing)
 
             If MessageBox.Show(message, caption, MessageBoxButton.YesNo, MessageBoxImage.Warning) = MessageBoxResult.No Then
                 'User chooses not to overwrite, reload the data.
@@ -118,7 +118,7 @@ Public Class SiteOptionalFieldAssignment
             MessageBox.Show(GetResource("DatabaseConnectionSaveFail", Nothing), GetResource("DatabaseConnectionLost", Nothing),
                             MessageBoxButton.OK, MessageBoxImage.Error)
         Catch ex As Exception
-            Dim message As String = CStr(GetResource("SaveError", Nothing))
+            Dim message As String = GetResource("SaveError", Nothing)
             ErrorManagement.LogError($"Save Error{Environment.NewLine}{ex.ToString}{Environment.NewLine}{ex.StackTrace}")
 
             MessageBox.Show(message, GetResource("SiteOptionalFields", Nothing), MessageBoxButton.OK, MessageBoxImage.Error)
@@ -146,8 +146,8 @@ Public Class SiteOptionalFieldAssignment
         If siteVM IsNot Nothing Then
             If siteVM.Site.OptionalFields IsNot Nothing Then
                 If siteVM.Site.OptionalFields.WasModified Then
-                    Dim caption = CStr(GetResource("ConfirmExit", Nothing))
-                    Dim message = CStr(GetResource("SaveChangesQuestion", Nothing))
+                    Dim caption = GetResource("ConfirmExit", Nothing)
+                    Dim message = GetResource("SaveChangesQuestion", Nothing)
 
                     Select Case MessageBox.Show(message, caption, MessageBoxButton.YesNoCancel, MessageBoxImage.Warning)
                         Case MessageBoxResult.Yes

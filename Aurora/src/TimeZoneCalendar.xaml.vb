@@ -258,7 +258,7 @@ Partial Public Class TimeZoneCalendar
                 appt.TimePeriod.ResetTimePeriod(tp)
             Else
                 CType(Me.schv.AppointmentsSource, TimeZoneAppointmentsList).Remove(appt)
-                CType(Me.schv.AppointmentsSource, TimeZoneAppointmentsList).Add(New TimeZoneAppointment(CType(appt.TimePeriod, TimePeriod), CType(appt.ValvivioTimeZone, TimeZone), appt.IsHolidayTimeZoneAppointment))
+                CType(Me.schv.AppointmentsSource, TimeZoneAppointmentsList).Add(New TimeZoneAppointment(appt.TimePeriod, appt.ValvivioTimeZone, appt.IsHolidayTimeZoneAppointment))
             End If
 
 
@@ -549,7 +549,7 @@ Partial Public Class TimeZoneCalendar
                     ' weekly view, which matches on day of week and time.
                     itemToDelete = avm.Appointments.FirstOrDefault(Function(appt) appt.Start = CType(item, Occurrence).Start)
                     If Not itemToDelete Is Nothing Then
-                        DeleteHolidayAppointment(CType(itemToDelete, TimeZoneAppointment))
+                        DeleteHolidayAppointment(itemToDelete)
 
                     End If
 
@@ -1067,9 +1067,9 @@ Partial Public Class TimeZoneCalendar
                             ' eg 3pm-5pm over Wednesday to Friday becomes Wednesday 3pm to Friday 5pm (a multiday setting).
                             ' For all cases, keep the "crossing saturday" rule in mind
                             If Not tp.CrossesOverSaturday Then
-                                If CInt(tp.EndDay - tp.Day) > 1 Then
+                                If tp.EndDay - tp.Day > 1 Then
                                     badlyCrosses = True
-                                ElseIf CInt(tp.EndDay - tp.Day) > 0 Then
+                                ElseIf tp.EndDay - tp.Day > 0 Then
 
                                     Dim fStart As New TimeSpan(tp.StartTime.Hours, tp.StartTime.Minutes, 0)
                                     Dim fEnd As New TimeSpan(tp.EndTime.Hours, tp.EndTime.Minutes, 0)
@@ -1082,9 +1082,9 @@ Partial Public Class TimeZoneCalendar
                             Else
                                 ' The same two limits are applied here, with the end day
                                 ' counted in the next week (end day plus 7).
-                                If CInt((tp.EndDay + 7) - tp.Day) > 1 Then
+                                If (tp.EndDay + 7) - tp.Day > 1 Then
                                     badlyCrosses = True
-                                ElseIf CInt((tp.EndDay + 7) - tp.Day) > 0 Then
+                                ElseIf (tp.EndDay + 7) - tp.Day > 0 Then
 
                                     Dim fStart As New TimeSpan(tp.StartTime.Hours, tp.StartTime.Minutes, 0)
                                     Dim fEnd As New TimeSpan(tp.EndTime.Hours, tp.EndTime.Minutes, 0)

@@ -76,7 +76,7 @@ Partial Public Class UserPage
         ' If Principal was deleted while we are viewing it we need to navigate back
         If e.PropertyName = "IsDeleted" Then
             If Me.NavigationService IsNot Nothing Then
-                MessageBox.Show(CStr(ResourceTools.GetResource("PrincipalDeletedMessage")), AssemblyTitle, MessageBoxButton.OK, MessageBoxImage.Information)
+                MessageBox.Show(ResourceTools.GetResource("PrincipalDeletedMessage"), AssemblyTitle, MessageBoxButton.OK, MessageBoxImage.Information)
                 Me.DataContext = Nothing
                 NavigationService.GoBack()
             End If
@@ -198,7 +198,7 @@ Partial Public Class UserPage
         Dim img As New ImageEditorUI
         img.DataContext = _principal
         Dim window As New ValvivioDialogWindow With {.Content = img, .ResizeMode = ResizeMode.NoResize}
-        window.Title = CStr(ResourceTools.GetResource("ImageEditor"))
+        window.Title = ResourceTools.GetResource("ImageEditor")
         window.WindowStartupLocation = WindowStartupLocation.CenterScreen
         window.ShowDialog()
     End Sub
@@ -215,10 +215,10 @@ Partial Public Class UserPage
             Try
                 _principal.Photo = Nothing
             Catch er As Security.SecurityException
-                MessageBox.Show(String.Format(CStr(ResourceTools.GetResource("NoPermissionToEdit")), If(_principal IsNot Nothing, String.Format("{0} {1}", _principal.GivenName, _principal.Surname), CStr(ResourceTools.GetResource("Users")))), Title, MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show(String.Format(ResourceTools.GetResource("NoPermissionToEdit"), If(_principal IsNot Nothing, String.Format("{0} {1}", _principal.GivenName, _principal.Surname), ResourceTools.GetResource("Users"))), Title, MessageBoxButton.OK, MessageBoxImage.Error)
             Catch ex As Exception
                 ErrorManagement.LogError(String.Format("Delete Photo Error{1}{0}{1}{2}", ex.ToString, Environment.NewLine, ex.StackTrace))
-                Dim caption As String = CStr(ResourceTools.GetResource("NoPermissionToEdit"))
+                Dim caption As String = ResourceTools.GetResource("NoPermissionToEdit")
                 MessageBox.Show(caption, Title, MessageBoxButton.OK, MessageBoxImage.Error)
             End Try
         End If
@@ -228,8 +228,8 @@ Partial Public Class UserPage
         Try
             CType(_principal.Identity, ValvivioIdentity).ResetPassword()
         Catch ex As ValvivioConcurrencyException
-            Dim caption As String = CStr(ResourceTools.GetResource("ConcurrencyExceptionTitle"))
-            Dim message As String = CStr(ResourceTools.GetResource("ConcurrencyExceptionMessage"))
+            Dim caption As String = ResourceTools.GetResource("ConcurrencyExceptionTitle")
+            Dim message As String = ResourceTools.GetResource("ConcurrencyExceptionMessage")
             Select Case MessageBox.Show(message, caption, MessageBoxButton.YesNo, MessageBoxImage.Warning)
                 Case MessageBoxResult.No ' update model with values from DB
                     _principal.Refresh()
@@ -240,7 +240,7 @@ Partial Public Class UserPage
             MessageBox.Show(ex.Message, Title, MessageBoxButton.OK, MessageBoxImage.Error)
         Catch ex As Exception
             ' ResetPassword has already logged the failure.
-            MessageBox.Show(CStr(ResourceTools.GetResource("SaveError")), Title, MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(ResourceTools.GetResource("SaveError"), Title, MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
     End Sub
 
@@ -365,8 +365,8 @@ Partial Public Class UserPage
                     MessageBox.Show(xSecurity.Message, Title, MessageBoxButton.OK, MessageBoxImage.Error)
                     Return False
                 Catch ex As ValvivioConcurrencyException
-                    Dim caption As String = CStr(ResourceTools.GetResource("ConcurrencyExceptionTitle"))
-                    Dim message As String = CStr(ResourceTools.GetResource("ConcurrencyExceptionMessage"))
+                    Dim caption As String = ResourceTools.GetResource("ConcurrencyExceptionTitle")
+                    Dim message As String = ResourceTools.GetResource("ConcurrencyExceptionMessage")
                     Select Case MessageBox.Show(message, caption, MessageBoxButton.YesNo, MessageBoxImage.Warning)
                         Case MessageBoxResult.No ' update model with values from DB
                             _principal.Refresh()
@@ -377,12 +377,12 @@ Partial Public Class UserPage
                     End Select
 
                 Catch ex As ValvivioDatabaseConnectionLostException
-                    MessageBox.Show(CStr(ResourceTools.GetResource("DatabaseConnectionSaveFail")),
-                                CStr(ResourceTools.GetResource("DatabaseConnectionLost")),
+                    MessageBox.Show(ResourceTools.GetResource("DatabaseConnectionSaveFail"),
+                                ResourceTools.GetResource("DatabaseConnectionLost"),
                                 MessageBoxButton.OK,
                                 MessageBoxImage.Error)
                 Catch ex As Exception
-                    Dim caption As String = CStr(ResourceTools.GetResource("SaveError"))
+                    Dim caption As String = ResourceTools.GetResource("SaveError")
                     ErrorManagement.LogError(String.Format("Save Error{1}{0}{1}{2}", ex.ToString, Environment.NewLine, ex.StackTrace))
                     MessageBox.Show(caption, Title, MessageBoxButton.OK, MessageBoxImage.Error)
                 End Try
@@ -450,10 +450,10 @@ Partial Public Class UserPage
 
         If _principal IsNot Nothing AndAlso ((_principal.WasModified OrElse _principal.IsNew) OrElse Not ValidationHelper.IsValid(Me, New List(Of String)())) Then
             displayedMessage = True
-            Dim caption As String = CStr(ResourceTools.GetResource("ConfirmExit"))
+            Dim caption As String = ResourceTools.GetResource("ConfirmExit")
             Dim message As String
             If String.IsNullOrWhiteSpace(_principal.Name) Then
-                message = CStr(ResourceTools.GetResource("SaveChangesQuestion"))
+                message = ResourceTools.GetResource("SaveChangesQuestion")
             Else
                 message = String.Format(ResourceTools.GetResource("SaveChangesToQuestion"), _principal.Name)
             End If
@@ -465,7 +465,7 @@ Partial Public Class UserPage
                             Return Save()
                         End Using
                     Catch ex As Exception
-                        Dim captionError As String = CStr(ResourceTools.GetResource("SaveError"))
+                        Dim captionError As String = ResourceTools.GetResource("SaveError")
                         ErrorManagement.LogError(String.Format("Save Error{1}{0}{1}{2}", ex.ToString, Environment.NewLine, ex.StackTrace))
                         MessageBox.Show(captionError, Title, MessageBoxButton.OK, MessageBoxImage.Error)
                         Return False
@@ -1115,7 +1115,7 @@ Partial Public Class UserPage
             End With
 
         Catch ex As Security.SecurityException
-            MessageBox.Show(ex.Message, CStr(ResourceTools.GetResource("User")), MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(ex.Message, ResourceTools.GetResource("User"), MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
 
     End Sub
@@ -1276,7 +1276,7 @@ Partial Public Class UserPage
             RecursePermissionsXML(DirectCast(item, XmlElement))
 
         Catch ex As Security.SecurityException
-            MessageBox.Show(ex.Message, CStr(ResourceTools.GetResource("User")), MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(ex.Message, ResourceTools.GetResource("User"), MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
     End Sub
 
@@ -1362,7 +1362,7 @@ Partial Public Class UserPage
             End If
 
         Catch ex As Security.SecurityException
-            MessageBox.Show(ex.Message, CStr(ResourceTools.GetResource("User")), MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(ex.Message, ResourceTools.GetResource("User"), MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
     End Sub
 
@@ -1472,7 +1472,7 @@ Partial Public Class UserPage
                 RecursePermissionsXML(DirectCast(item, XmlElement))
             End If
         Catch ex As Security.SecurityException
-            MessageBox.Show(ex.Message, CStr(ResourceTools.GetResource("User")), MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(ex.Message, ResourceTools.GetResource("User"), MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
 
     End Sub
@@ -1505,7 +1505,7 @@ Partial Public Class UserPage
                 RecursePermissionsXML(DirectCast(item, XmlElement))
             End If
         Catch ex As Security.SecurityException
-            MessageBox.Show(ex.Message, CStr(ResourceTools.GetResource("User")), MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(ex.Message, ResourceTools.GetResource("User"), MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
     End Sub
     Private Sub AddAllButton_Click(sender As Object, e As RoutedEventArgs) Handles AddAllButton.Click
@@ -1537,7 +1537,7 @@ Partial Public Class UserPage
             RecursePermissionsXML(DirectCast(item, XmlElement))
 
         Catch ex As Security.SecurityException
-            MessageBox.Show(ex.Message, CStr(ResourceTools.GetResource("User")), MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(ex.Message, ResourceTools.GetResource("User"), MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
 
     End Sub
@@ -1655,9 +1655,9 @@ Partial Public Class UserPage
             Me.DataContext = clone
             UpdatePermissionBindings()
         Catch sEx As Security.SecurityException
-            MessageBox.Show(sEx.Message, CStr(ResourceTools.GetResource("ErrorPrompt")), MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(sEx.Message, ResourceTools.GetResource("ErrorPrompt"), MessageBoxButton.OK, MessageBoxImage.Error)
         Catch ex As Exception
-            Dim msg As String = CStr(ResourceTools.GetResource("AddError"))
+            Dim msg As String = ResourceTools.GetResource("AddError")
             ErrorManagement.LogError(String.Format("Clone User Error{1}{0}{1}{2}", ex.ToString, Environment.NewLine, ex.StackTrace))
             MessageBox.Show(msg, Title, MessageBoxButton.OK, MessageBoxImage.Error)
         End Try

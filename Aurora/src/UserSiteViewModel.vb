@@ -75,7 +75,7 @@ Public Class UserSiteViewModel
         ' Only changes to this principal's own list count. Only Add or Remove actions that involve
         ' this row's site raise IsAssignedSite, so Reset and Replace raise nothing.
         If CType(CType(sender, SiteList).Parent, Base).Equals(CType(_principal, Base)) Then
-            If CType(e.Action, System.Collections.Specialized.NotifyCollectionChangedAction) = NotifyCollectionChangedAction.Add AndAlso e.NewItems.Contains(_site) OrElse CType(e.Action, System.Collections.Specialized.NotifyCollectionChangedAction) = NotifyCollectionChangedAction.Remove AndAlso e.OldItems.Contains(_site) Then
+            If e.Action = NotifyCollectionChangedAction.Add AndAlso e.NewItems.Contains(_site) OrElse e.Action = NotifyCollectionChangedAction.Remove AndAlso e.OldItems.Contains(_site) Then
                 RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("IsAssignedSite"))
             End If
         End If
