@@ -380,12 +380,12 @@ Partial Public Class OptionalFieldSetup
 			Catch se As Security.SecurityException
 				MessageBox.Show(String.Format(GetResource("NoPermissionToEdit"), GetResource("OptionalField")), GetResource("OptionalField"), MessageBoxButton.OK, MessageBoxImage.Error)
 			Catch ex As ValvivioConcurrencyException
-				Dim concurrentMessage = GetResource("ConcurrencyExceptionTitle")
-				Dim concurrentMessage2 = GetResource("ConcurrencyExceptionMessage")
+				Dim concurrencyTitle = GetResource("ConcurrencyExceptionTitle")
+				Dim concurrencyMessage = GetResource("ConcurrencyExceptionMessage")
 				' Answering No refreshes both lists with False and returns False. Answering
 				' Yes refreshes with True and runs Save again with all its checks, so another
 				' conflict asks again.
-				Dim result = MessageBox.Show(concurrentMessage2, concurrentMessage, MessageBoxButton.YesNo, MessageBoxImage.Exclamation)
+				Dim result = MessageBox.Show(concurrencyMessage, concurrencyTitle, MessageBoxButton.YesNo, MessageBoxImage.Exclamation)
 				If result = MessageBoxResult.No Then
 					ApplicationSettings.CommonOptionalFields.Refresh(False)
 					ApplicationSettings.SiteOptionalFields.Refresh(False)

@@ -246,13 +246,13 @@ Friend Class TemplateEditorViewModel
         ' that is not this one. Example: Maps = {this map} gives False; {other map} or {this map,
         ' other map} gives True.
         If TypeOf Template Is AuroraMap Then
-            Dim tmp = CType(Template, AuroraMap)
-            If Template Is Nothing OrElse tmp.Site Is Nothing Then
+            Dim mapTemplate = CType(Template, AuroraMap)
+            If Template Is Nothing OrElse mapTemplate.Site Is Nothing Then
                 Return False
             Else
-                If tmp.Site.Maps.Count = 0 Then
+                If mapTemplate.Site.Maps.Count = 0 Then
                     Return False
-                ElseIf tmp.Site.Maps.Count = 1 And tmp.Site.Maps.Contains(tmp.Map) Then
+                ElseIf mapTemplate.Site.Maps.Count = 1 And mapTemplate.Site.Maps.Contains(mapTemplate.Map) Then
                     Return False
                 Else
                     Return True

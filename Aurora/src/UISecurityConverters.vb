@@ -12,10 +12,10 @@ Public Class AddSiteVisibilityConverter
     ''' </summary>
     Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
 
-        Dim adder As New RoleToVisibilityConverter
+        Dim roleConverter As New RoleToVisibilityConverter
         ' The result goes through CByte into the Visibility enumeration, where Visible is 0,
         ' Hidden 1 and Collapsed 2.
-        Dim vis As Visibility = CByte(adder.Convert(Nothing, GetType(System.Windows.Visibility), "Master", Nothing))
+        Dim vis As Visibility = CByte(roleConverter.Convert(Nothing, GetType(System.Windows.Visibility), "Master", Nothing))
         If vis = Visibility.Visible Then
             ' CBool of Nothing is False, so a null value collapses the element.
             If Not CBool(value) Then

@@ -24,10 +24,10 @@ Friend NotInheritable Class ValidationHelperOld
 
         ' Every error is checked against every collected element, so cost grows with errors times
         ' elements.
-        Dim tmp As New List(Of DependencyObject)
-        GetTree(elementDisplayingObject, tmp)
+        Dim treeNodes As New List(Of DependencyObject)
+        GetTree(elementDisplayingObject, treeNodes)
         For Each e As ValvivioValidationError In propertiesInError
-            For Each thing As DependencyObject In tmp
+            For Each thing As DependencyObject In treeNodes
                 ShowValidationError(thing, e)
             Next
         Next
@@ -82,9 +82,9 @@ Friend NotInheritable Class ValidationHelperOld
 
         ' errorMessages is appended to, never cleared, so a list that already holds messages makes
         ' this return False.
-        Dim tmp As New List(Of DependencyObject)
-        GetTree(element, tmp)
-        CheckValidityOfBindings(tmp, AddressOf RetrieveBindingError, errorMessages)
+        Dim treeNodes As New List(Of DependencyObject)
+        GetTree(element, treeNodes)
+        CheckValidityOfBindings(treeNodes, AddressOf RetrieveBindingError, errorMessages)
         Return errorMessages.Count = 0
 
     End Function
@@ -184,11 +184,11 @@ Friend NotInheritable Class ValidationHelperOld
         If be.HasError Then
 
             ' Reads BindingExpression's non-public SourcePropertyName by reflection.
-            Dim tmp As String = DirectCast(GetType(BindingExpression).GetProperty("SourcePropertyName", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic).GetValue(be, Nothing), String)
+            Dim propertyName As String = DirectCast(GetType(BindingExpression).GetProperty("SourcePropertyName", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic).GetValue(be, Nothing), String)
             Dim TypeOfDataContext As Type
             ' Without a source property name, the label is the DataContext's Name when its type
             ' has one, else the type name. Name is accessed late-bound.
-            If tmp Is Nothing Then
+            If propertyName Is Nothing Then
                 TypeOfDataContext = element.DataContext.GetType()
                 Dim validProperties() As System.Reflection.PropertyInfo = TypeOfDataContext.GetProperties()
                 If Array.Find(validProperties, Function(pInfo) pInfo.Name = "Name") IsNot Nothing Then
@@ -197,14 +197,14 @@ Friend NotInheritable Class ValidationHelperOld
                     errorMessage.Add(String.Format("{0}: {1}", TypeOfDataContext.Name, be.ValidationError.ErrorContent.ToString()))
                 End If
             Else
-                Dim strScreenName As Object = Valvivio.ResourceTools.LocalizationExtension.GetResource(tmp, Nothing)
+                Dim strScreenName As Object = Valvivio.ResourceTools.LocalizationExtension.GetResource(propertyName, Nothing)
                 If String.IsNullOrEmpty(CStr(strScreenName)) Then
                     TypeOfDataContext = element.DataContext.GetType()
                     Dim validProperties() As System.Reflection.PropertyInfo = TypeOfDataContext.GetProperties()
                     If Array.Find(validProperties, Function(pInfo) pInfo.Name = "Name") IsNot Nothing AndAlso Not String.IsNullOrEmpty(element.DataContext.Name) Then
                         strScreenName = element.DataContext.Name
                     Else
-                        strScreenName = tmp
+                        strScreenName = propertyName
                     End If
                 End If
                 errorMessage.Add(String.Format("{0}: {1}", strScreenName, be.ValidationError.ErrorContent.ToString()))
