@@ -56,9 +56,9 @@ Friend NotInheritable Class ValidationHelperOld
                 Dim binding As Binding = BindingOperations.GetBinding(element, dp)
                 If binding IsNot Nothing Then
                     If TypeOf element Is FrameworkElement Then
-                        Dim elemAstfw As FrameworkElement = CType(element, FrameworkElement)
-                        If elemAstfw.DataContext IsNot Nothing AndAlso Object.Equals(elemAstfw.DataContext, validationError.Instance) AndAlso validationError.PropertyNames.Contains(binding.Path.Path) Then
-                            Dim be As BindingExpression = elemAstfw.GetBindingExpression(dp)
+                        Dim frameworkElement As FrameworkElement = CType(element, FrameworkElement)
+                        If frameworkElement.DataContext IsNot Nothing AndAlso Object.Equals(frameworkElement.DataContext, validationError.Instance) AndAlso validationError.PropertyNames.Contains(binding.Path.Path) Then
+                            Dim be As BindingExpression = frameworkElement.GetBindingExpression(dp)
                             Dim ve As ValidationError = New ValidationError(New ExceptionValidationRule(), be, validationError.ErrorMessage, Nothing)
                             Validation.MarkInvalid(be, ve)
                         End If
