@@ -716,7 +716,7 @@ SetUploadACUPassword_Error:
         CancelPackage()
 
         ' 155 equals TRIGGER_CARDCOUNT (&H9B).
-        svrpackage = GsAssembleDataPackage(155, tmpserialnumber, tmpacupass)
+        svrpackage = GsAssembleDataPackage(TRIGGER_CARDCOUNT, tmpserialnumber, tmpacupass)
 
         succup = 0
         counter = 0
@@ -794,7 +794,7 @@ nocommserialnumber:
         Dim Succ As Integer
 
         ' 156 equals TOGGLE_LD (&H9C).
-        tmpsvrpackage = gsAssembleDataPackageToggleLD(156, tmpsvrpackageserial, LDState)
+        tmpsvrpackage = gsAssembleDataPackageToggleLD(TOGGLE_LD, tmpsvrpackageserial, LDState)
         Succ = 0
 
         Dim cnt As Integer = 0

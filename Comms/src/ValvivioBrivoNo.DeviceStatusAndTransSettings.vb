@@ -279,11 +279,11 @@ fin:
 
             ' Contents and line are passed in their initial state for every request in this
             ' method.
-            CreatePackage(5, 769, 0, 8, contents, line, Panel_ID, Site_ID) 'door locked/unlocked
+            CreatePackage(DOOR_STATUS, 769, 0, 8, contents, line, Panel_ID, Site_ID) 'door locked/unlocked
             CreatePackage(READERACCESS_STATUS, 4624, 0, 8, contents, line, Panel_ID, Site_ID) 'Reader Access Modes
             CreatePackage(AI_STATUS, 160, 0, 4, contents, line, Panel_ID, Site_ID)  'AI STATUS
 
-            CreatePackage(6, 1712, 0, 2, contents, line, Panel_ID, Site_ID)     'ECU Output change
+            CreatePackage(AUXOUTPUT_STATUS, 1712, 0, 2, contents, line, Panel_ID, Site_ID)     'ECU Output change
 
             If ACUType <= 1 Then
 
@@ -326,7 +326,7 @@ fin:
                 End Using
             End Using
 
-            CreatePackage(6, 918, 0, 5, contents, line, Panel_ID, Site_ID)     'ECU Output change
+            CreatePackage(AUXOUTPUT_STATUS, 918, 0, 5, contents, line, Panel_ID, Site_ID)     'ECU Output change
         ElseIf ACUType = SETPANEL_ACUNAME OrElse ACUType = SETPANEL_DOORNAMES Then
 
             'clear door statuses
@@ -345,7 +345,7 @@ fin:
                 End Using
             End Using
 
-            CreatePackage(5, 769, 0, 8, contents, line, Panel_ID, Site_ID)     'Door locked/unlocked
+            CreatePackage(DOOR_STATUS, 769, 0, 8, contents, line, Panel_ID, Site_ID)     'Door locked/unlocked
 
         End If
 

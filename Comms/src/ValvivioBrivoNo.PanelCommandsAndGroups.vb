@@ -520,7 +520,7 @@ ErrorHandler:
         ' cases use raw numbers. Any type not listed sends nothing and raises no error.
         Select Case ACUType
             Case 0, 1, 2, 3, 10
-                CreatePackage(56, "0", 2, 0, EmptyStr, blankbuffer, Panel_ID, Site_ID)
+                CreatePackage(SETPANEL_TZALL, "0", 2, 0, EmptyStr, blankbuffer, Panel_ID, Site_ID)
                 ' These are reset before the second call so the group upload starts from the same
                 ' empty values as the first, whatever the first call left in them.
                 EmptyStr = ""

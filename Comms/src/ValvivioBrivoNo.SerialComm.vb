@@ -236,7 +236,7 @@ Partial Class ValvivioBrivoNo
         Dim Package As String
         Dim Datafound As Integer
         If Alarms Then
-            Package = GsAssembleDataPackage(&H51, SNum)
+            Package = GsAssembleDataPackage(ALARM_ACK, SNum)
         Else
             Package = GsAssembleDataPackage(TRANS_ACK, SNum)
         End If
