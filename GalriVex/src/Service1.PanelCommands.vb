@@ -184,7 +184,7 @@ toperror:
         Dim strReturnCodes As String = Nothing
         Dim PanelCommand As String = ""
         ' Synchronise Panel Time to service time
-        CreatePackage(9, 32865, 0, 0, PanelCommand, strReturnCodes, thisunitid, thissiteid)
+        CreatePackage(SETPANEL_TIME, 32865, 0, 0, PanelCommand, strReturnCodes, thisunitid, thissiteid)
 
 toperror:
 
@@ -225,7 +225,7 @@ toperror:
             ' Types 0 to 3 and 10 send 56; types 4 and 5 send SETPANEL_ELVTZALL. Any other
             ' type sends nothing.
             Case 0 To 3, SETPANEL_ACUNAME
-                CreatePackage(56, CStr(0), 2, 0, PanelCommand, strReturnCodes, Panel_ID, Site_ID)
+                CreatePackage(SETPANEL_TZALL, CStr(0), 2, 0, PanelCommand, strReturnCodes, Panel_ID, Site_ID)
                 ' Cleared so the second package does not start with the first call's output.
                 PanelCommand = ""
                 strReturnCodes = Nothing

@@ -278,7 +278,7 @@ Partial Class ValvivioBrivoNo
             If (Status <> 0) Then
 
                 Select Case ActionID
-                    Case 86
+                    Case GETCARD_COUNT
                         ' The count is read from SerialNumber after TriggerCardCount returns.
                         ' Its bytes are reversed into hex text, so &H10 then &H27 give "2710".
                         ' Extended-memory panels give two 3-byte counts, and others two 2-byte
@@ -294,7 +294,7 @@ Partial Class ValvivioBrivoNo
                             Call UpdatePanelCardCount(PanelID, Answer)
                         End If
 
-                    Case 49
+                    Case SETPANEL_UPLOADCHANGEDCARDS
                         Select Case Package
                             Case "D", "U", "N"
                                 Dim Del As Boolean = False
@@ -410,7 +410,7 @@ Partial Class ValvivioBrivoNo
 
                         End Select
 
-                    Case 48
+                    Case SETPANEL_UPLOADALLCARDS
                         ' Update all Cards
 
                         Call UpdateServerPackageStatus(ID, PackageStatus.Processing)
@@ -527,7 +527,7 @@ Partial Class ValvivioBrivoNo
                             FirstScan = False
                         End If
 
-                    Case 39
+                    Case SETPANEL_GROUPUPDATE
                         Call UpdateServerPackageStatus(ID, PackageStatus.Processing)
 
                         ' Elevator panels (1000, 2000, 4, 5) get floor groups. ArraySizeFloor
@@ -656,7 +656,7 @@ Partial Class ValvivioBrivoNo
                             DLLResponse = 0
                         End If
 
-                    Case 40, 46, 56, 57, 74, 75
+                    Case SETPANEL_TZ, SETPANEL_ELVTZ, SETPANEL_TZALL, SETPANEL_ELVTZALL, SETPANEL_TZALLDELETE, SETPANEL_ELVTZALLDELETE
                         ' Time Zones
                         Call UpdateServerPackageStatus(ID, PackageStatus.Processing)
 
@@ -1506,7 +1506,7 @@ Partial Class ValvivioBrivoNo
                             End If
                         End If
 
-                    Case 41, 42, 43, 44, 45, 47
+                    Case SETPANEL_TZAI, SETPANEL_TZAO, SETPANEL_TZDOORS, SETPANEL_TZSI, SETPANEL_TZREADERS, SETPANEL_ELVTZFLOORS
                         CreateUploadPackage(SerialNumber, Package, CLng(Location), CInt(Bank))
                         Call SendPackage(ComPort, DLLResponse, Package)
 
@@ -1658,11 +1658,11 @@ Partial Class ValvivioBrivoNo
                             End Select
                         End If
 
-                    Case 19, 20, 21, 58, 59
+                    Case SETPANEL_DOORTIMER1, SETPANEL_DOORTIMER2, SETPANEL_DOORTIMER3, SETPANEL_DOORTIMER4, SETPANEL_DOORTIMER5
                         CreateUploadPackage(SerialNumber, Package, CLng(Location), CInt(Bank))
                         Call SendPackage(ComPort, DLLResponse, Package)
 
-                    Case 34
+                    Case SETPANEL_NEWPASSWORD
                         CreateUploadPackage(SerialNumber, Package, CLng(Location), CInt(Bank))
                         Call SendPackage(ComPort, DLLResponse, Package)
                         ' A successful write to 1288 is followed by the same source text
@@ -1678,16 +1678,16 @@ Partial Class ValvivioBrivoNo
                             Call SendPackage(ComPort, DLLResponse, Package)
                         End If
 
-                    Case 5
+                    Case DOOR_STATUS
                         DLLResponse = PollDoorStatus(SerialNumber, Package, CLng(Location), TotalNumber, CInt(Bank), ComPort, Answer)
                         UpdateDoorStatus(PanelID, Answer)
 
-                    Case 61
+                    Case READERACCESS_STATUS
                         Answer = Nothing
                         DLLResponse = PollreaderaccessStatus(SerialNumber, Package, CLng(Location), TotalNumber, CInt(Bank), ComPort, Answer)
                         UpdateReaderMode(PanelID, Answer)
 
-                    Case 6
+                    Case AUXOUTPUT_STATUS
                         ' Address 918 is floor status. Any other address polls aux outputs
                         ' there and also at 1716, and the two answers are joined. Only the
                         ' second poll's result decides the outcome.
@@ -1702,15 +1702,15 @@ Partial Class ValvivioBrivoNo
                             UpdateAuxOutputStatus(PanelID, Answer)
                         End If
 
-                    Case 68
+                    Case IOCBOUTPUT_STATUS
                         DLLResponse = PollIOCBOutputStatus(SerialNumber, Package, CLng(Location), TotalNumber, CInt(Bank), ComPort, Answer, PanelType)
                         UpdateIOCBStatus(PanelID, Answer, 0, Nothing)
 
-                    Case 36
+                    Case AI_STATUS
                         DLLResponse = PollAIStatus(SerialNumber, Package, CLng(Location), TotalNumber, CInt(Bank), ComPort, Answer, PanelType)
                         UpdateInputStatus(PanelID, Answer)
 
-                    Case 69
+                    Case IOCBINPUT_STATUS
                         Dim SIPackage As String = Nothing
                         Dim SIAnswer As String = Nothing
                         ' The SI status from 9552 is passed along with the IOCB inputs. Only
@@ -1719,17 +1719,17 @@ Partial Class ValvivioBrivoNo
                         DLLResponse = PollIOCBInputStatus(SerialNumber, Package, CLng(Location), TotalNumber, CInt(Bank), ComPort, Answer, PanelType)
                         UpdateIOCBStatus(PanelID, Answer, 1, SIAnswer)
 
-                    Case 37
+                    Case SI_STATUS
                         DLLResponse = PollSIStatus(SerialNumber, Package, CLng(Location), TotalNumber, CInt(Bank), ComPort, Answer, PanelType, False)
 
-                    Case 38
+                    Case TZ_STATUS
                         DLLResponse = PollTZStatus(SerialNumber, Package, CLng(Location), TotalNumber, CInt(Bank), ComPort, Answer, PanelType)
                         UpdateTZStatus(PanelID, Answer)
 
-                    Case 55
+                    Case RESETAP_STATUS
                         DLLResponse = ResetAnitPass(SerialNumber, Package, CLng(Location), TotalNumber, CInt(Bank), ComPort, Answer, PanelType)
 
-                    Case 73
+                    Case PULSE_IOCBOUTPUT
                         ' Pulse and floor commands have only a lower age bound: anything older
                         ' than a minute is failed.
                         If DateCreated > Now.AddMinutes(-1) Then
@@ -1738,27 +1738,27 @@ Partial Class ValvivioBrivoNo
                             DLLResponse = 0
                         End If
 
-                    Case 84
+                    Case ELV_FLOOR_SECURE
                         If DateCreated > Now.AddMinutes(-1) Then
                             DLLResponse = ElevatorFloorControl(SerialNumber, Package, TotalNumber, True)
                         Else
                             DLLResponse = 0
                         End If
 
-                    Case 85
+                    Case ELV_FLOOR_UNSECURE
                         If DateCreated > Now.AddMinutes(-1) Then
                             DLLResponse = ElevatorFloorControl(SerialNumber, Package, TotalNumber, False)
                         Else
                             DLLResponse = 0
                         End If
 
-                    Case 78
+                    Case TOGGLE_TZON
                         DLLResponse = ToggleTZ(SerialNumber, Package, CLng(Location), TotalNumber, CInt(Bank), ComPort, Answer, PanelType, True)
 
-                    Case 79
+                    Case TOGGLE_TZOFF
                         DLLResponse = ToggleTZ(SerialNumber, Package, CLng(Location), TotalNumber, CInt(Bank), ComPort, Answer, PanelType, False)
 
-                    Case 90
+                    Case TOGGLE_LDON
                         DLLResponse = ToggleLD(SerialNumber, Package, True)
                         If DLLResponse = -1 Or DLLResponse = MemoryViewer Then
                             ' ArmedStatus is written only after the panel acknowledged. It is
@@ -1771,7 +1771,7 @@ Partial Class ValvivioBrivoNo
                             End Using
                         End If
 
-                    Case 91
+                    Case TOGGLE_LDOFF
                         DLLResponse = ToggleLD(SerialNumber, Package, False)
                         If DLLResponse = -1 Or DLLResponse = MemoryViewer Then
                             Using SQLConnection As DbConnection = GetNewConnection(), SQLCommand As DbCommand = GetNewCommand("UPDATE DeviceStatus SET ArmedStatus = 3 WHERE Device_ID = @Panel_ID ", SQLConnection)
@@ -1782,7 +1782,7 @@ Partial Class ValvivioBrivoNo
                             End Using
                         End If
 
-                    Case 9
+                    Case SETPANEL_TIME
                         Dim PanelNow As DateTime = Now
                         Dim DaylightStart As DateTime
                         Dim DaylightEnd As DateTime
@@ -1856,7 +1856,7 @@ Partial Class ValvivioBrivoNo
                             Call SendPackage(ComPort, DLLResponse, Package)
                         End If
 
-                    Case 89
+                    Case MemoryViewer
                         Call UnlockUnit(SerialNumber, Password, DLLResponse)
                         If (DLLResponse <> -1) And (Password <> OldPassword) Then
                             Call UnlockUnit(SerialNumber, OldPassword, DLLResponse)
@@ -2015,7 +2015,7 @@ Partial Class ValvivioBrivoNo
                             End If
                         End If
 
-                    Case 63
+                    Case RESET_TRANSACTION_POINTERS
                         Answer = String.Empty
                         If PollEpromStatus(SerialNumber, String.Empty, 10, 3, 0, ComPort, Answer) Then
                             ' The 16-bit counter at 10 is low byte first, plus 500. For
@@ -2040,7 +2040,7 @@ Partial Class ValvivioBrivoNo
                             Call SendPackage(ComPort, DLLResponse, Package)
                         End If
 
-                    Case 87
+                    Case WatchDog
                         Dim LogText As String = "Serial Number: " & SerialNumber
                         If PollEpromStatus(SerialNumber, Package, 255, 1, 0, 0, Answer) Then
                             If Len(Answer) > 0 Then
@@ -2056,11 +2056,11 @@ Partial Class ValvivioBrivoNo
                             WriteSystemLog(SiteID, SETPANEL_DAYLIGHT, LogText)
                         End If
 
-                    Case 92
+                    Case SetAntiPassBackResetTimer
                         CreateUploadPackage(SerialNumber, Package, CLng(Location), CInt(Bank))
                         Call SendPackage(ComPort, DLLResponse, Package)
 
-                    Case 131
+                    Case CallbackTime
                         ' A numeric package becomes one character with that code. For example,
                         ' "65" sends a single byte 65. Non-numeric text sends nothing, and the
                         ' row fails.
@@ -2070,7 +2070,7 @@ Partial Class ValvivioBrivoNo
                             Call SendPackage(ComPort, DLLResponse, Package)
                         End If
 
-                    Case 88
+                    Case JumperSettings
                         Dim J18 As String = String.Empty
                         Dim J16 As String = String.Empty
                         Dim J3 As String = String.Empty
@@ -2411,7 +2411,7 @@ Partial Class ValvivioBrivoNo
                         ' failed, with their fields left empty.
                         DLLResponse = -1
 
-                    Case 100
+                    Case SETPANEL_Version
                         Call PollEpromStatus(SerialNumber, Package, 65513, 4, 0, 0, Answer)
                         If Len(Answer) > 3 Then
                             Using SQLConnection As DbConnection = GetNewConnection(), SQLCommand As DbCommand = GetNewCommand("UPDATE Panel SET FirmwareVersion = @FirmwareVersion WHERE ID = @Panel_ID ", SQLConnection)
@@ -2424,7 +2424,7 @@ Partial Class ValvivioBrivoNo
                             DLLResponse = -1
                         End If
 
-                    Case 93
+                    Case InputAccessDenied
                         ' Only type 3 panels receive this upload. For others the row fails.
                         If CDbl(PanelType) = 3 Then
                             CreateUploadPackage(SerialNumber, Package, CLng(Location), CInt(Bank))

@@ -81,11 +81,11 @@ Partial Class Service1
 
             concheck.Close()
 
-            CreatePackage(5, 769, 0, 8, LogKey, laststatustext, thisunitid, thissiteid)
-            CreatePackage(61, 4624, 0, 8, LogKey, laststatustext, thisunitid, thissiteid)
-            CreatePackage(36, 160, 0, 4, LogKey, laststatustext, thisunitid, thissiteid)
+            CreatePackage(DOOR_STATUS, 769, 0, 8, LogKey, laststatustext, thisunitid, thissiteid)
+            CreatePackage(READERACCESS_STATUS, 4624, 0, 8, LogKey, laststatustext, thisunitid, thissiteid)
+            CreatePackage(AI_STATUS, 160, 0, 4, LogKey, laststatustext, thisunitid, thissiteid)
 
-            CreatePackage(6, 1712, 0, 2, LogKey, laststatustext, thisunitid, thissiteid)
+            CreatePackage(AUXOUTPUT_STATUS, 1712, 0, 2, LogKey, laststatustext, thisunitid, thissiteid)
 
             If ACUType <= 1 Then
                 command = DAL.Common.GetNewCommand("UPDATE DeviceStatus SET ArmedStatusReason = 5 FROM DeviceStatus " & _
@@ -96,8 +96,8 @@ Partial Class Service1
                 command.ExecuteNonQuery()
                 command.Connection.Close()
 
-                CreatePackage(68, 9632, 0, 64, LogKey, laststatustext, thisunitid, thissiteid)
-                CreatePackage(69, 6848, 0, 8, LogKey, laststatustext, thisunitid, thissiteid)
+                CreatePackage(IOCBOUTPUT_STATUS, 9632, 0, 64, LogKey, laststatustext, thisunitid, thissiteid)
+                CreatePackage(IOCBINPUT_STATUS, 6848, 0, 8, LogKey, laststatustext, thisunitid, thissiteid)
             End If
 
         ElseIf ACUType = 4 Or ACUType = 5 Then
@@ -111,7 +111,7 @@ Partial Class Service1
             command.ExecuteNonQuery()
             command.Connection.Close()
 
-            CreatePackage(6, 918, 0, 5, LogKey, laststatustext, thisunitid, thissiteid)
+            CreatePackage(AUXOUTPUT_STATUS, 918, 0, 5, LogKey, laststatustext, thisunitid, thissiteid)
         ElseIf ACUType = SETPANEL_ACUNAME OrElse ACUType = SETPANEL_DOORNAMES Then
             Dim concheck As DbConnection = DAL.Common.GetNewConnection()
             concheck.Open()
@@ -123,10 +123,10 @@ Partial Class Service1
             command.ExecuteNonQuery()
             concheck.Close()
 
-            CreatePackage(5, 769, 0, 8, LogKey, laststatustext, thisunitid, thissiteid)
+            CreatePackage(DOOR_STATUS, 769, 0, 8, LogKey, laststatustext, thisunitid, thissiteid)
         End If
         If ACUType <= 5 OrElse ACUType = SETPANEL_ACUNAME OrElse ACUType = SETPANEL_DOORNAMES Then
-            CreatePackage(38, 512, 2, 32, LogKey, laststatustext, thisunitid, thissiteid)
+            CreatePackage(TZ_STATUS, 512, 2, 32, LogKey, laststatustext, thisunitid, thissiteid)
         End If
     End Sub
 

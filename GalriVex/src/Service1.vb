@@ -234,7 +234,7 @@ Partial Friend Class Service1
         Dim DontWaitForAck As Boolean
         Dim PkgSent As Integer
 
-        PkgData = GsAssembleDataPackage(CShort(If(Alarms, &H51, TRANS_ACK)), SNum, "")
+        PkgData = GsAssembleDataPackage(CShort(If(Alarms, ALARM_ACK, TRANS_ACK)), SNum, "")
         PkgSent = 0
         DontWaitForAck = (PkgSent <> 0)
         Senddata(PkgData, DontWaitForAck)
