@@ -1165,8 +1165,8 @@ Partial Friend Class Service1
                             SQL = "UPDATE IOCB Set Timer = '" & (ZPad(AscB(Mid(ArrayData, J, 1)), 3)) & "' " _
                                 & "WHERE " _
                                 & "Panel_ID =  '" & Panel_ID.ToString() & "' AND " _
-                                & "Number = '" & (CType(If(J <= READERDIAG_ENTRY, J, J - READERDIAG_ENTRY), Integer)) & "' AND " _
-                                & "Type = '" & (CType(If(J <= READERDIAG_ENTRY, 0, 1), Integer)) & "' "
+                                & "Number = '" & (If(J <= READERDIAG_ENTRY, J, J - READERDIAG_ENTRY)) & "' AND " _
+                                & "Type = '" & (If(J <= READERDIAG_ENTRY, 0, 1)) & "' "
 
                             command = DAL.Common.GetNewCommand(SQL, DAL.Common.GetNewConnection())
                             command.Connection.Open()
