@@ -371,7 +371,6 @@ fin:
 
     Public Shared Function GetTransactionSettings(ByVal Device_ID As Guid, ByVal TransType As Integer) As Guid
 
-        Dim TransactionSettings_ID As Guid
         Using thiscn As DbConnection = DAL.Common.GetNewConnection
             Dim comm As String = Nothing
             ' For the transaction types listed here the Device_ID passed in is a reader, and the
@@ -418,8 +417,7 @@ fin:
                     ' gives Guid.Empty, which is what callers see when no active setting exists.
                     If thisdr.HasRows Then
                         thisdr.Read()
-                        TransactionSettings_ID = thisdr("TransactionSettings_ID")
-                        Return TransactionSettings_ID
+                        Return thisdr("TransactionSettings_ID")
                     End If
                 End Using
 

@@ -391,24 +391,18 @@ Partial Class ValvivioBrivoNo
     Public Function Comminput(ByVal plToGet As Integer) As String
         If plToGet <= 0 Then Return ""
 
-        Dim address As String
-        address = Socket.ReceiveStringMaxN(plToGet)
-        Return address
+        Return Socket.ReceiveStringMaxN(plToGet)
 
 
     End Function
     Public Function commloc() As Integer
-        Dim commchar As Integer
-
-        commchar = Socket.ReceivedCount
-        Return commchar
+        Return Socket.ReceivedCount
     End Function
 
     Public Function GsAssembleDataPackage(piOpCode As Short, psSNum As String, Optional psPWord As String = "") As String
 
         ' 10hex+stx+id code+opcode+optional password+10hex+etx+number of data bytes (low byte+high byte)+checksum (low byte+high byte)
 
-        Dim Result As String
         Dim psSNumtemp As String
 
         Dim liDataLen As Short
@@ -491,8 +485,7 @@ Partial Class ValvivioBrivoNo
 
             'assemble parts:
 
-        Result = Chr(&H10) & Chr(2) & psSNumtemp & ChrW(piOpCode) & psPWord & Chr(&H10) & Chr(3) + retVal
-        Return Result
+        Return Chr(&H10) & Chr(2) & psSNumtemp & ChrW(piOpCode) & psPWord & Chr(&H10) & Chr(3) + retVal
     End Function
 
     Public Function gsAssembleDataPackageToggleLD(piOpCode As Integer, psSiteNum As String, ByRef LockDownState As Boolean) As String
@@ -580,7 +573,6 @@ Partial Class ValvivioBrivoNo
 
 
     Public Function gsAssembleDataPackageSyncClock(piOpCode As Integer, psSiteNum As String, SyncDateTime As String) As String
-        Dim Package As String
         Dim psSiteNumtemp As String
 
         Dim liCtr As Integer
@@ -663,10 +655,9 @@ Partial Class ValvivioBrivoNo
 
         End If
 
-        Package = Chr(&H10) & Chr(2) + psSiteNumtemp & ChrW(piOpCode) & SyncDateTime & lizeroop & Chr(&H10) & Chr(3) + retVal
 
 
-        Return Package
+        Return Chr(&H10) & Chr(2) + psSiteNumtemp & ChrW(piOpCode) & SyncDateTime & lizeroop & Chr(&H10) & Chr(3) + retVal
 
 
     End Function

@@ -264,7 +264,6 @@ Partial Friend Class ValvivioBrivoNo
 
     Private Function CheckIfCommsExists() As Guid
 
-        Dim result As Guid
         Dim commandText As String = "DECLARE @ID uniqueidentifier; " &
                                     "SET @ID = (SELECT TOP 1 ID FROM CommunicationServers WHERE Name IN ({0})); " &
                                     "SELECT @ID AS ID "
@@ -302,8 +301,7 @@ Partial Friend Class ValvivioBrivoNo
                         ' SELECT @ID always returns one row. It is NULL when nothing matched, and
                         ' that case falls through to Guid.Empty.
                         If Not IsDBNull(reader("ID")) Then
-                            result = CType(reader("ID"), Guid)
-                            Return result
+                            Return CType(reader("ID"), Guid)
                         End If
                     End If
                 End Using
