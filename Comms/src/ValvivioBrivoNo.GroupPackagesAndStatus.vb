@@ -133,7 +133,7 @@ Partial Friend Class ValvivioBrivoNo
     ''' Writes a Comms entry to SystemTransaction. Any failure goes to the event log and is not
     ''' rethrown.
     ''' </summary>
-    ' ProcessPackage, shared with 003, logs with the site's Guid.
+    ' ProcessPackage, shared with GalriVex, logs with the site's Guid.
     Private Sub WriteSystemLog(ByVal Site_ID As Guid, ByVal SysTransType As Integer, ByVal Description As String)
         WriteSystemLog(Site_ID.ToString, SysTransType, Description)
     End Sub

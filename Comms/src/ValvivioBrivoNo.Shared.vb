@@ -1,5 +1,5 @@
 ' The panel protocol's constants and link routines, shared by both comms services: this file is
-' compiled into ValvivioBrivoNo here and, with REVERSE_NETWORKING set, into 003's Service1.
+' compiled into ValvivioBrivoNo here and, with REVERSE_NETWORKING set, into GalriVex's Service1.
 #If REVERSE_NETWORKING Then
 Partial Friend Class Service1
 #Else
