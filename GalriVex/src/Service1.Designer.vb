@@ -10,7 +10,7 @@ Partial Friend Class Service1
     End Sub
 
     Protected Overrides Sub OnStart(ByVal args() As String)
-        ' As in 002: a numeric first start argument sets SendRecWaitTimer in milliseconds;
+        ' As in Comms: a numeric first start argument sets SendRecWaitTimer in milliseconds;
         ' otherwise 175 is used.
         If args.Length > 0 AndAlso IsNumeric(args(0)) Then
             SendRecWaitTimer = args(0)

@@ -103,7 +103,7 @@ Partial Class ValvivioBrivoNo
         SQL = Nothing
         SerialNumber = Nothing
 
-        ' Only the panel filter differs: 003's master panel and the panels it masters, or 002's
+        ' Only the panel filter differs: GalriVex's master panel and the panels it masters, or Comms'
         ' panels (see below). With neither, SQL stays Nothing.
         Dim PanelFilter As String = Nothing
         If (Not Master_ID.Equals(Guid.Empty) And Not Site_ID.Equals(Guid.Empty)) Then
@@ -112,7 +112,7 @@ Partial Class ValvivioBrivoNo
                   "AND (Panel.ID = @Master_ID OR Panel.CommsMasterPanel_ID = @Master_ID) " &
                   "AND Panel.CommsType = 2  "
         ElseIf Master_ID.Equals(Guid.Empty) Then
-            ' 002 passes no master panel: its panels at the IP address the thread serves
+            ' Comms passes no master panel: its panels at the IP address the thread serves
             ' (CommsType 1) or, with no address, on the serial port (CommsType 0), of the site
             ' given or, with no site, of every site.
             PanelFilter = If(Site_ID.Equals(Guid.Empty), "", "AND Panel.Site_ID = @Site_ID ") &
