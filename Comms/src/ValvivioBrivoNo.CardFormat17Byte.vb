@@ -274,39 +274,39 @@ End_dates:
             b500_Group_32_47 = 0
             b500_Group_48_63 = 0
             b500_Group_LSB = 0
-            Dim Goo As Integer = 0
+            Dim GroupSlot As Integer = 0
             ' The temporary group takes the first group slot, so groups from the table start at
             ' slot 2.
             If Group_number Then
                 If (Group_number \ 256) Mod 256 > 0 Then
-                    b500_Group_16_31 = b500_Group_16_31 Xor 2 ^ Goo
+                    b500_Group_16_31 = b500_Group_16_31 Xor 2 ^ GroupSlot
                 End If
-                Goo += 1
+                GroupSlot += 1
             End If
             For Each r_Group As DataRow In Groups_table.Rows
                 ' The temporary group is skipped here so it is not listed twice.
                 If r_Group("Number") <> Group_number Then
-                    Goo += 1 'this count goes up at the end - so if user number is in group 0 the count is already setup
+                    GroupSlot += 1 'this count goes up at the end - so if user number is in group 0 the count is already setup
                     ' For groups numbered 256 or more, a bit is set in the mask byte for that
                     ' slot. For example, number 300 in slot 3 sets bit 2 (value 4) of the first
                     ' mask byte, and 300 Mod 256 = 44 is written in the list.
                     Dim HighByte As Long = (r_Group("Number") \ 256) Mod 256
-                    Select Case Goo
+                    Select Case GroupSlot
                         Case 1 To 8
                             If HighByte >= 1 Then
-                                b500_Group_16_31 = b500_Group_16_31 Xor 2 ^ (Goo - 1)
+                                b500_Group_16_31 = b500_Group_16_31 Xor 2 ^ (GroupSlot - 1)
                             End If
                         Case 9 To 16
                             If HighByte >= 1 Then
-                                b500_Group_32_47 = b500_Group_32_47 Xor 2 ^ (Goo - 9)
+                                b500_Group_32_47 = b500_Group_32_47 Xor 2 ^ (GroupSlot - 9)
                             End If
                         Case 17 To 24
                             If HighByte >= 1 Then
-                                b500_Group_48_63 = b500_Group_48_63 Xor 2 ^ (Goo - 17)
+                                b500_Group_48_63 = b500_Group_48_63 Xor 2 ^ (GroupSlot - 17)
                             End If
                         Case 25 To 32
                             If HighByte >= 1 Then
-                                b500_Group_LSB = b500_Group_LSB Xor 2 ^ (Goo - 25)
+                                b500_Group_LSB = b500_Group_LSB Xor 2 ^ (GroupSlot - 25)
                             End If
                     End Select
                 End If
