@@ -318,7 +318,7 @@ Partial Class ValvivioBrivoNo
                 End If
             Else
                 Select Case requestedaction
-                    Case 0 To 7, &H35, &H41
+                    Case 0 To 7, CLIENTTEST_PANELS, DOOR_TIMEDUNLOCK
                         Answer = "-P"
                     Case Else
                         Answer = "+P"
