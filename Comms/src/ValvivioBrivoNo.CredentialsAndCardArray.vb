@@ -305,7 +305,7 @@ Partial Friend Class ValvivioBrivoNo
             Catch ex As Exception
                 ' A failing row is logged and skipped without advancing CardCount, and the loop
                 ' goes on with the next row.
-                WriteSystemLog(Site_ID.ToString, 7, "Error gathering Credential Info " & Environment.NewLine & ex.ToString & Environment.NewLine & ex.Message)
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Error, "Error gathering Credential Info " & Environment.NewLine & ex.ToString & Environment.NewLine & ex.Message)
             End Try
         Next
         Return HasCards

@@ -37,7 +37,7 @@ Partial Class ValvivioBrivoNo
 
         ' This entry is written before the type check, so an unrecognised Panel_Type leaves a
         ' start entry with no finish entry.
-        WriteSystemLog(Site_ID.ToString, SETPANEL_READERNAMES, "Disaster Recovery Process Starting")
+        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Started, "Disaster Recovery Process Starting")
 
         Dim No_of_Readers As Integer        'No of readers in database
 
@@ -104,7 +104,7 @@ Partial Class ValvivioBrivoNo
         End Select
         '------------------------------------------------------------------------------
 
-        WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Access Control Unit Name")
+        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Access Control Unit Name")
 
         ' Retrieve the name of the ECU or ACU
         outputhex = PollEpromStatus(SerialNumber, outputhexstring, 192, 15, 0, 0, outputstring)
@@ -136,9 +136,9 @@ Partial Class ValvivioBrivoNo
             ' Every section logs the same way: SETPANEL_DOORNAMES when it starts,
             ' SETPANEL_DOORTIMER2 when the read succeeded, and SETPANEL_MASTERPIN when the read
             ' failed or returned nothing.
-            WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Access Control Unit Name")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Access Control Unit Name")
         Else
-            WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Access Control Unit Name")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Access Control Unit Name")
         End If
 
         ' Types 0 to 3 take the door branch. Every other accepted type, including 4 and 5, takes
@@ -156,7 +156,7 @@ Partial Class ValvivioBrivoNo
             ' between them. Sections that count with it depend on that reset.
             Dim _clock As Integer = 1
 
-            WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Door Name")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Name")
 
 
             ' There are eight slots whatever the door count. The door update calls TrimEnd on each
@@ -178,12 +178,12 @@ Partial Class ValvivioBrivoNo
                         End If
                         _clock += 1
                     Next
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Door Name")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Name")
                 Else
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Door Name")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Name")
                 End If
             Else
-                WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Door Name")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Name")
             End If
             outputstring = Nothing
             outputhexstring = Nothing
@@ -195,7 +195,7 @@ Partial Class ValvivioBrivoNo
             ' *************************************************************************************
             Dim DoorRelayUnlockTimer As String = Nothing  'Saves the door relay unlock timer
 
-            WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Door Relay Unlock Timer")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Relay Unlock Timer")
 
             outputhex = PollEpromStatus(SerialNumber, outputhexstring, 785, _NoDoors, 0, 0, outputstring)
 
@@ -207,12 +207,12 @@ Partial Class ValvivioBrivoNo
                         ' after the last.
                         DoorRelayUnlockTimer = DoorRelayUnlockTimer & ZPad(AscB(Mid(outputstring, i, 1)), 2) & IIf(i = Len(outputstring), "", ",")
                     Next
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Door Relay Unlock Timer")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Relay Unlock Timer")
                 Else
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Door Relay Unlock Timer")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Relay Unlock Timer")
                 End If
             Else
-                WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Door Relay Unlock Timer")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Relay Unlock Timer")
             End If
 
             outputstring = Nothing
@@ -223,7 +223,7 @@ Partial Class ValvivioBrivoNo
             ' *************************************************************************************
             Dim DoorHeldOpenTimer(7) As Long      'Saves the Door Held Open Timer
 
-            WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Door Held Open Timer")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Held Open Timer")
 
             outputhex = PollEpromStatus(SerialNumber, outputhexstring, 1025, 16, 0, 0, outputstring)
 
@@ -253,12 +253,12 @@ Partial Class ValvivioBrivoNo
 
                         _clock += 1
                     Next
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Door Held Open Timer")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Held Open Timer")
                 Else
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Door Held Open Timer")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Held Open Timer")
                 End If
             Else
-                WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Door Held Open Timer")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Held Open Timer")
             End If
 
             outputstring = Nothing
@@ -269,7 +269,7 @@ Partial Class ValvivioBrivoNo
             ' Retrieve Door Mode 
             ' *************************************************************************************
             Dim DoorMode(7) As String             'Saves the door mode
-            WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Door Mode")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Mode")
             outputhex = PollEpromStatus(SerialNumber, outputhexstring, 1041, _NoDoors, 0, 0, outputstring)
             If outputhex = True Then
                 If outputstring <> Nothing Then
@@ -292,12 +292,12 @@ Partial Class ValvivioBrivoNo
                                 DoorMode(DoorModeTempcounter - 1) = "5"
                         End Select
                     Next
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Door Mode")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Mode")
                 Else
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Door Mode")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Mode")
                 End If
             Else
-                WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Door Mode")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Mode")
             End If
             outputstring = Nothing
             outputhexstring = Nothing
@@ -307,7 +307,7 @@ Partial Class ValvivioBrivoNo
             ' Extended Entry Timer 
             ' *************************************************************************************
             Dim ExtendedEntryTimer As String = Nothing            'Saves the door extended entry timer
-            WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Door Extended Entry Timer")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Extended Entry Timer")
             outputhex = PollEpromStatus(SerialNumber, outputhexstring, 1760, _NoDoors, 0, 0, outputstring)
             If outputhex = True Then
                 If outputstring <> Nothing Then
@@ -315,12 +315,12 @@ Partial Class ValvivioBrivoNo
                         ExtendedEntryTimer = ExtendedEntryTimer & ZPad(AscB(Mid(outputstring, ExtendedEntryTimerCounter, 1)), 2) & _
                                             IIf(ExtendedEntryTimerCounter = Len(outputstring), "", ",")
                     Next
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Door Extended Entry Timer")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Extended Entry Timer")
                 Else
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Door Extended Entry Timer")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Extended Entry Timer")
                 End If
             Else
-                WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Door Extended Entry Timer")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Extended Entry Timer")
             End If
 
             outputstring = Nothing
@@ -330,7 +330,7 @@ Partial Class ValvivioBrivoNo
             ' Extended Door Held Open Timer 
             ' *************************************************************************************
             Dim ExtendedDoorHeldOpen As String = Nothing          'Saves the door extended held open 
-            WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Door Extended Door Held Open")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Extended Door Held Open")
             outputhex = PollEpromStatus(SerialNumber, outputhexstring, 1768, _NoDoors, 0, 0, outputstring)
             If outputhex = True Then
                 If outputstring <> Nothing Then
@@ -339,12 +339,12 @@ Partial Class ValvivioBrivoNo
                                         IIf(ExtendedDoorHeldOpenCounter = Len(outputstring), "", ",")
                     Next
 
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Door Extended Door Held Open")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Extended Door Held Open")
                 Else
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Door Extended Door Held Open")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Extended Door Held Open")
                 End If
             Else
-                WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Door Extended Door Held Open")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Extended Door Held Open")
             End If
             outputstring = Nothing
             outputhexstring = Nothing
@@ -357,7 +357,7 @@ Partial Class ValvivioBrivoNo
             Dim DoorAlarmForce(7) As String       'Saves the door alarm forces
             Dim DoorAlarmHeldOpen(7) As String    'Saves the door alarm held open
 
-            WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Door Alarm Forces/Held Open")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Alarm Forces/Held Open")
 
             ' Integer (2 Bytes) per Door
             ' Polling Equivalent (16 (8 * 2) registers)
@@ -376,14 +376,14 @@ Partial Class ValvivioBrivoNo
 
                     Next
 
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Door Alarm Forces/Held Open")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Alarm Forces/Held Open")
 
                 Else
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Door Alarm Forces/Held Open")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Alarm Forces/Held Open")
                 End If
 
             Else
-                WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Door Alarm Forces/Held Open")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Alarm Forces/Held Open")
             End If
 
             outputstring = Nothing
@@ -433,7 +433,7 @@ Partial Class ValvivioBrivoNo
             ' *************************************************************************************
             ' Dual Custody and Assigned Time Zone
             ' *************************************************************************************
-            WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Door Dual Custody")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Dual Custody")
 
             ' The 80-byte block holds, per door k, byte k of each range: 1 to 8 timeout, 9 to 16
             ' on mode, 17 to 24 time zone number, 25 to 32 off mode. The group tables follow,
@@ -708,13 +708,13 @@ Partial Class ValvivioBrivoNo
 
                     Next
 
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Door Dual Custody")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Dual Custody")
 
                 Else
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Door Dual Custody")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Dual Custody")
                 End If
             Else
-                WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Door Dual Custody")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Dual Custody")
             End If
 
             ' *************************************************************************************
@@ -725,7 +725,7 @@ Partial Class ValvivioBrivoNo
             ' Polling Equivalent (3 and then 1)
             ' *************************************************************************************
 
-            WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Anti-Pass Back")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Anti-Pass Back")
             Dim AntiPassBackType As String = "0"  ' Anti-Passback
             Dim AntiPassBackTimedMinutes As String = Nothing  'Door Held open Alarm
             Dim AntiPassBackGroup As String = Nothing ' matrix for door selected
@@ -821,12 +821,12 @@ Partial Class ValvivioBrivoNo
 
                     End If
 
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Anti-Pass Back")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Anti-Pass Back")
                 Else
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Anti-Pass Back")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Anti-Pass Back")
                 End If
             Else
-                WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Anti-Pass Back")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Anti-Pass Back")
             End If
 
             '-------------------------------------------------------------------------------------------------------------
@@ -835,7 +835,7 @@ Partial Class ValvivioBrivoNo
             ' Polling Equivalent (16 (16 * 1) registers)
             '-------------------------------------------------------------------------------------------------------------
             If Panel_Type <> 10 AndAlso Panel_Type <> 12 Then
-                WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Input Names")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Input Names")
 
 
                 ' This read uses the same layout as the door names, with _clock as the input
@@ -869,12 +869,12 @@ Partial Class ValvivioBrivoNo
                             End If
                             _clock += 1
                         Next
-                        WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Input Names")
+                        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Input Names")
                     Else
-                        WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Input Names")
+                        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Input Names")
                     End If
                 Else
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Input Names")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Input Names")
                 End If
             End If
 
@@ -886,7 +886,7 @@ Partial Class ValvivioBrivoNo
             ' Aux Output Names 
             '-------------------------------------------------------------------------------------------------------------
             If Panel_Type <> 10 AndAlso Panel_Type <> 12 Then
-                WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Auxiliary Output Names")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Auxiliary Output Names")
                 Dim loop_cnt As Integer = 0
                 ' At most 8 output names are read, even on panels with 16 auxiliary outputs, so
                 ' outputs 9 to 16 keep their current names.
@@ -923,12 +923,12 @@ Partial Class ValvivioBrivoNo
                             End If
                             _clock += 1
                         Next
-                        WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Auxiliary Output Names")
+                        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Auxiliary Output Names")
                     Else
-                        WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Auxiliary Output Names")
+                        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Auxiliary Output Names")
                     End If
                 Else
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Auxiliary Output Names")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Auxiliary Output Names")
                 End If
             End If
 
@@ -941,7 +941,7 @@ Partial Class ValvivioBrivoNo
             ' Auxiliary Output Assigned to Input 
             '-------------------------------------------------------------------------------------------------------------
             If Panel_Type <> 10 AndAlso Panel_Type <> 12 Then
-                WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Auxiliary Output Assigned to Input ")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Auxiliary Output Assigned to Input ")
                 outputhex = PollEpromStatus(SerialNumber, outputhexstring, 1152, 16, 0, 0, outputstring)
                 If outputhex = True Then
                     If outputstring <> Nothing Then
@@ -973,12 +973,12 @@ Partial Class ValvivioBrivoNo
                                 _clock += 1
                             Next
                         End If
-                        WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Auxiliary Output Assigned to Input ")
+                        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Auxiliary Output Assigned to Input ")
                     Else
-                        WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Auxiliary Output Assigned to Input ")
+                        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Auxiliary Output Assigned to Input ")
                     End If
                 Else
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Auxiliary Output Assigned to Input ")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Auxiliary Output Assigned to Input ")
                 End If
             End If
             outputstring = Nothing
@@ -990,7 +990,7 @@ Partial Class ValvivioBrivoNo
             ' Polling Equivalent (1 (1 * 1) registers)
             '-------------------------------------------------------------------------------------------------------------
 
-            WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Reader RTE ")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Reader RTE ")
             ' Eight '0' characters mean that when the RTE read fails every reader is still written
             ' with RTE 0. A shorter string would make Mid return an empty value.
             Dim _read_rte As String = New String("0"c, 8)
@@ -998,12 +998,12 @@ Partial Class ValvivioBrivoNo
             If outputhex = True Then
                 If outputstring <> Nothing Then
                     _read_rte = calcdec2bin(AscB(outputstring))
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Reader RTE ")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Reader RTE ")
                 Else
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Reader RTE ")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Reader RTE ")
                 End If
             Else
-                WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Reader RTE ")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Reader RTE ")
             End If
 
             outputstring = Nothing
@@ -1017,7 +1017,7 @@ Partial Class ValvivioBrivoNo
             ' Polling Equivalent (8 (8 * 1) registers)
 
             '-------------------------------------------------------------------------------------------------------------
-            WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Reader Direction, Anti-Pass Back, and Door Assignment")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Reader Direction, Anti-Pass Back, and Door Assignment")
 
             outputhex = PollEpromStatus(SerialNumber, outputhexstring, 929, 8, 0, 0, outputstring)
             If outputhex = True Then
@@ -1073,17 +1073,17 @@ Partial Class ValvivioBrivoNo
 
                         _clock += 1
                     Next
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Reader Direction, Anti-Pass Back, and Door Assignment")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Reader Direction, Anti-Pass Back, and Door Assignment")
                 Else
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Reader Direction, Anti-Pass Back, and Door Assignment")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Reader Direction, Anti-Pass Back, and Door Assignment")
                 End If
             Else
-                WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Reader Direction, Anti-Pass Back, and Door Assignment")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Reader Direction, Anti-Pass Back, and Door Assignment")
             End If
 
             '------------------------------------------------------------------------------
 
-            WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve First Person In Group Range")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve First Person In Group Range")
             ' ----------------------------------------------------------------
             ' First Person In 
             ' ----------------------------------------------------------------
@@ -1159,12 +1159,12 @@ Partial Class ValvivioBrivoNo
                         End If
 
                     Next
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve First Person In Group Range")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve First Person In Group Range")
                 Else
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve First Person In Group Range")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve First Person In Group Range")
                 End If
             Else
-                WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve First Person In Group Range")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve First Person In Group Range")
             End If
             outputstring = Nothing
             outputhexstring = Nothing
@@ -1176,7 +1176,7 @@ Partial Class ValvivioBrivoNo
             ' Polling Equivalent (128 (128 * 1) registers)
             ' *************************************************************************************
             If _NoDoors > 2 AndAlso Panel_Type <> 10 AndAlso Panel_Type <> 12 Then
-                WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve IOCB Timer")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve IOCB Timer")
                 outputhex = PollEpromStatus(SerialNumber, outputhexstring, 6912, 128, 0, 0, outputstring)
                 If outputhex = True Then
                     If outputstring <> Nothing Then
@@ -1195,12 +1195,12 @@ Partial Class ValvivioBrivoNo
                             command.ExecuteNonQuery()
                             command.Connection.Close()
                         Next
-                        WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve IOCB Timer")
+                        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve IOCB Timer")
                     Else
-                        WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve IOCB Timer")
+                        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve IOCB Timer")
                     End If
                 Else
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve IOCB Timer")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve IOCB Timer")
                 End If
                 outputstring = Nothing
                 outputhexstring = Nothing
@@ -1211,7 +1211,7 @@ Partial Class ValvivioBrivoNo
                 ' Retrieve IOCB Rule - Output And Secondary Input
                 ' Polling Equivalent (128 (128 * 1) registers)
                 ' *************************************************************************************
-                WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve IOCB Rule - Output And Secondary Input")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve IOCB Rule - Output And Secondary Input")
 
                 ' The result is kept in its own variable because outputhex is overwritten by the
                 ' mode-and-operator read below. The rule update at the end needs both reads to
@@ -1230,9 +1230,9 @@ Partial Class ValvivioBrivoNo
                             iocb_2(i - DOOR_TIMEDUNLOCK) = AscB(Mid(outputstring, i, 1))
                         End If
                     Next
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve IOCB Rule - Output And Secondary Input")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve IOCB Rule - Output And Secondary Input")
                 Else
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve IOCB Rule - Output And Secondary Input")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve IOCB Rule - Output And Secondary Input")
                 End If
 
                 outputstring = Nothing
@@ -1245,7 +1245,7 @@ Partial Class ValvivioBrivoNo
                 ' Polling Equivalent (128 (128 * 1) registers)
                 ' *************************************************************************************
 
-                WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve IOCB Rule - Mode And Operater")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve IOCB Rule - Mode And Operater")
 
                 outputhex = PollEpromStatus(SerialNumber, outputhexstring, 8448, 128, 0, 0, outputstring)
                 Dim iocb_3(DOOR_TIMEDUNLOCK - 1) As String
@@ -1292,12 +1292,12 @@ Partial Class ValvivioBrivoNo
                             End If
                         Next
 
-                        WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve IOCB Rule - Mode And Operater")
+                        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve IOCB Rule - Mode And Operater")
                     Else
-                        WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve IOCB Rule - Mode And Operater")
+                        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve IOCB Rule - Mode And Operater")
                     End If
                 Else
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve IOCB Rule - Mode And Operater")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve IOCB Rule - Mode And Operater")
                 End If
 
                 outputstring = Nothing
@@ -1388,7 +1388,7 @@ Partial Class ValvivioBrivoNo
                 returnstr = Nothing
                 _clock = 1
 
-                WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Global I/O")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Global I/O")
                 'Collects the data
                 outputhex = PollEpromStatus(SerialNumber, outputhexstring, 11008, 80, 0, 0, outputstring)
 
@@ -1513,9 +1513,9 @@ Partial Class ValvivioBrivoNo
 
                     Next
 
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Global I/O")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Global I/O")
                 Else
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Global I/O")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Global I/O")
                 End If
 
                 outputstring = Nothing
@@ -1525,7 +1525,7 @@ Partial Class ValvivioBrivoNo
             End If
 
             If Panel_Type <> 10 AndAlso Panel_Type <> 12 Then
-                WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Access Control Unit Default Outputs")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Access Control Unit Default Outputs")
                 outputhex = PollEpromStatus(SerialNumber, outputhexstring, 1168, 4, 0, 0, outputstring)
                 If outputhex = True Then
                     If outputstring <> Nothing Then
@@ -1568,12 +1568,12 @@ Partial Class ValvivioBrivoNo
                         command.ExecuteNonQuery()
                         command.Connection.Close()
 
-                        WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Access Control Unit Default Outputs")
+                        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Access Control Unit Default Outputs")
                     Else
-                        WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Access Control Unit Default Outputs")
+                        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Access Control Unit Default Outputs")
                     End If
                 Else
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Access Control Unit Default Outputs")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Access Control Unit Default Outputs")
                 End If
             End If
 
@@ -1588,7 +1588,7 @@ Partial Class ValvivioBrivoNo
             ' *************************************************************************************
             If _NoDoors > 1 AndAlso Panel_Type <> 10 AndAlso Panel_Type <> 12 Then
 
-                WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve DIP Switch Settings")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve DIP Switch Settings")
 
                 'Poll for 2 status
                 outputhex = PollEpromStatus(SerialNumber, outputhexstring, 246, 2, 0, 0, outputstring)
@@ -1653,13 +1653,13 @@ Partial Class ValvivioBrivoNo
                         command.ExecuteNonQuery()
                         command.Connection.Close()
 
-                        WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve DIP Switch Settings")
+                        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve DIP Switch Settings")
 
                     Else
-                        WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve DIP Switch Settings")
+                        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve DIP Switch Settings")
                     End If
                 Else
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve DIP Switch Settings")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve DIP Switch Settings")
                 End If
             End If
 
@@ -1708,7 +1708,7 @@ Partial Class ValvivioBrivoNo
             DRDoorGroupAccess(Panel_ID, Site_ID, SerialNumber, _NoReader, DefaultTimeZone)
         Else
             ' Function for reading the ECU Floor hold timers
-            WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Floor Button Hold Timers")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Floor Button Hold Timers")
 
             If PollEpromStatus(SerialNumber, outputhexstring, 785, 2, 0, 0, outputstring) Then
                 ' The format arguments are {0} panel, {1} first byte, {2} second byte, and the SQL
@@ -1724,9 +1724,9 @@ Partial Class ValvivioBrivoNo
                 command.ExecuteNonQuery()
                 command.Connection.Close()
 
-                WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Floor Button Hold Timers")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Floor Button Hold Timers")
             Else
-                WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Floor Button Hold Timers")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Floor Button Hold Timers")
             End If
 
             Dim DefaultTimeZone As Guid = New Guid("846E966E-0000-0000-0000-0000846E966E")
@@ -1752,7 +1752,7 @@ Partial Class ValvivioBrivoNo
 
             ' The floor branch repeats the door branch's DIP switch handling, so keep the two in
             ' step when the bit layout changes.
-            WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve DIP Switch Settings")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve DIP Switch Settings")
 
 
             'Poll for 2 status
@@ -1809,17 +1809,17 @@ Partial Class ValvivioBrivoNo
                     command.ExecuteNonQuery()
                     command.Connection.Close()
 
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve DIP Switch Settings")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve DIP Switch Settings")
 
                 Else
-                    WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve DIP Switch Settings")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve DIP Switch Settings")
                 End If
             Else
-                WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve DIP Switch Settings")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve DIP Switch Settings")
             End If
         End If
         ' Every path reaches this line except the early exit for an unrecognised Panel_Type.
-        WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery Process Finished")
+        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery Process Finished")
     End Sub
 
 End Class

@@ -57,7 +57,7 @@ Partial Friend Class ValvivioBrivoNo
         GroupNumber = 4
         PreviousSetting = 512
 
-        WriteSystemLog(Site_ID.ToString(), SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Credentials")
+        WriteSystemLog(Site_ID.ToString(), SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Credentials")
 
         ' One connection serves the whole scan and statements run without a transaction. An
         ' exception partway through leaves the records already processed in the database.
@@ -544,7 +544,7 @@ Partial Friend Class ValvivioBrivoNo
             End While
 
             ' Logs the end of the credential scan before groups are activated.
-            WriteSystemLog(Site_ID.ToString(), SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Credentials")
+            WriteSystemLog(Site_ID.ToString(), SystemTransactionType.Finished, "Disaster Recovery: Retrieve Credentials")
 
             ' Every group seen in any processed record is set active on this site. Groups are
             ' never deactivated here.

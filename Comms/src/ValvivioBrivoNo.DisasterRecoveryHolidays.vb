@@ -32,7 +32,7 @@ Partial Class ValvivioBrivoNo
         Dim RecordCounter As Integer
         Dim RecurrenceMode As Integer
 
-        WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Holidays")
+        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Holidays")
         ' Reads the single-day holiday table from panel memory at 7936. A failed read skips both
         ' the delete and the block recovery, and only the MASTERPIN log code is written.
         If PollEpromStatus(SerialNumber, sPanelNumberString, 7936, 256, 2, 0, sDataReceived) = True Then
@@ -154,12 +154,12 @@ Partial Class ValvivioBrivoNo
             Next
 
             ' Part 2 is to determine if the holidays entered are set to be blocks
-            WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Holidays")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Holidays")
             ' Block recovery runs only after a successful single-holiday read. A failure there
             ' does not undo the rows already written.
             DRBlockHolidays(Site_ID, SerialNumber, RecordCounter)
         Else
-            WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Holidays")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Holidays")
         End If
     End Sub
 
@@ -181,7 +181,7 @@ Partial Class ValvivioBrivoNo
         Dim RecurrenceMode As Integer
         Dim HolidayType As Integer
 
-        WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Block Holidays")
+        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Block Holidays")
         If PollEpromStatus(SerialNumber, sPanelNumberString, 7680, 256, 2, 0, sDataReceived) = True Then
 
             ' Each record is 8 bytes: start day, end day, month, year, type. Bytes 5 to 7 are not
@@ -271,10 +271,10 @@ Partial Class ValvivioBrivoNo
                 NumberOfHolidays = NumberOfHolidays + 1
 
             Next
-            WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Block Holidays")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Block Holidays")
 
         Else
-            WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Block Holidays")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Block Holidays")
         End If
     End Sub
 #End Region

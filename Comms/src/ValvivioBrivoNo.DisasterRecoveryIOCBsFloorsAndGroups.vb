@@ -28,7 +28,7 @@ Partial Class ValvivioBrivoNo
     sReplyString = vbNullString
 
     '################################  IOCB Input Schedule Assignments ##############################
-    WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve IOCB Input Schedule Assignment")
+    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve IOCB Input Schedule Assignment")
 
     ' The input block is 64 bytes read from 9488, one byte per IOCB number 1 to 64. A failed read
     ' updates nothing and is logged.
@@ -66,14 +66,14 @@ Partial Class ValvivioBrivoNo
 
       ' DOORTIMER2 marks a completed pass and MASTERPIN a failed read. Both are used here only as
       ' log codes.
-      WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve IOCB Input Schedule Assignment")
+      WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve IOCB Input Schedule Assignment")
 
     Else
-      WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve IOCB Input Schedule Assignment")
+      WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve IOCB Input Schedule Assignment")
     End If
 
     '################################  IOCB Output Schedule Assignments ##############################
-    WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve IOCB Output Schedule Assignment")
+    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve IOCB Output Schedule Assignment")
 
     ' Outputs have their own 64-byte block at 9728.
     If PollEpromStatus(SerialNumber, sReplyString, 9728, 64, 0, 0, sTempString) Then
@@ -106,10 +106,10 @@ Partial Class ValvivioBrivoNo
       objConn.Close()
       End Try
 
-      WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve IOCB Output Schedule Assignment")
+      WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve IOCB Output Schedule Assignment")
 
     Else
-      WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve IOCB Output Schedule Assignment")
+      WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve IOCB Output Schedule Assignment")
     End If
 
   End Sub
@@ -126,7 +126,7 @@ Partial Class ValvivioBrivoNo
 
     sReplyString = vbNullString
 
-    WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Floor Schedule Assignment")
+    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Floor Schedule Assignment")
 
     If PollEpromStatus(SerialNumber, sReplyString, 924, 40, 0, 0, sTempString) Then
 
@@ -158,9 +158,9 @@ Partial Class ValvivioBrivoNo
       End Try
 
 
-      WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Floor Schedule Assignment")
+      WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Floor Schedule Assignment")
     Else
-      WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Floor Schedule Assignment")
+      WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Floor Schedule Assignment")
     End If
 
   End Sub
@@ -179,7 +179,7 @@ Partial Class ValvivioBrivoNo
     Dim objConn As DbConnection
     objConn = DAL.Common.GetNewConnection()
 
-    WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Door Group Access Levels")
+    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Group Access Levels")
 
     ' One connection stays open for all 511 reads and their updates.
     objConn.Open()
@@ -219,7 +219,7 @@ Partial Class ValvivioBrivoNo
     objConn.Close()
     End Try
 
-    WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Door Group Access Levels")
+    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Group Access Levels")
 
   End Sub
 
@@ -237,7 +237,7 @@ Partial Class ValvivioBrivoNo
     Dim objConn As DbConnection
     objConn = DAL.Common.GetNewConnection()
 
-    WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Elevator Group Access Levels")
+    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Elevator Group Access Levels")
 
     objConn.Open()
     Try
@@ -279,7 +279,7 @@ Partial Class ValvivioBrivoNo
     objConn.Close()
     End Try
 
-    WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Elevator Group Access Levels")
+    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Elevator Group Access Levels")
 
   End Sub
 

@@ -28,7 +28,7 @@ Partial Class ValvivioBrivoNo
         Dim BitString4 As String = New String(ChrW("0"), SETPANEL_ASSIGNOUTPUTREADERKEYPAD)       'Group Assignments
 
         'Tags the Panel data as potentially invalid.
-        WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Present3")
+        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Present3")
 
         Dim Result As Boolean = PollEpromStatus(SerialNumber, HolidayGroups, 1077, 1, 0, 0, Extended) 'Reader Mode
         Dim ReaderModeValue As Long = AscB(Extended)
@@ -288,17 +288,17 @@ Partial Class ValvivioBrivoNo
                     End Using
                 End If
             Next
-            WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Present3")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Present3")
 
         Else
-            WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Present3")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Present3")
         End If
     End Sub
 
     Public Sub DRFPI(ByVal Panel_ID As Guid, ByVal Site_ID As Guid, ByVal SerialNumber As String)
 
         'Tags the Panel data as potentially invalid.
-        WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve First Person In")
+        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve First Person In")
 
         'Stores values from CP during poll.
         Dim FPI_Bitstring As String = Nothing
@@ -359,9 +359,9 @@ Partial Class ValvivioBrivoNo
                 End Using
             End Using
 
-            WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve First Person In")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve First Person In")
         Else
-            WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve First Person In")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve First Person In")
         End If
     End Sub
 
@@ -373,7 +373,7 @@ Partial Class ValvivioBrivoNo
         Dim Holiday_Groups As String = Nothing
 
         'Tags the Panel data as potentially invalid.
-        WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Input Schedule Assignment")
+        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Input Schedule Assignment")
 
         'get timezones
         Dim Timezones_Result As Boolean = PollEpromStatus(SerialNumber, Holiday_Groups, 1056, Inputs, 0, 0, Timezones)
@@ -420,9 +420,9 @@ Partial Class ValvivioBrivoNo
             Next
             objConnection.Close()
 
-            WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Input Schedule Assignment")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Input Schedule Assignment")
         Else
-            WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Input Schedule Assignment")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Input Schedule Assignment")
         End If
     End Sub
 
@@ -432,7 +432,7 @@ Partial Class ValvivioBrivoNo
         Dim Holiday_Groups As String = Nothing
 
         'Tags the Panel data as potentially invalid.
-        WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Auxiliary Output Schedule Assignment")
+        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Auxiliary Output Schedule Assignment")
 
         'AuxList Polling, get timezones
         Dim Timezones_Result As Boolean = PollEpromStatus(SerialNumber, Holiday_Groups, 1361, 16, 0, 0, Timezones)
@@ -469,9 +469,9 @@ Partial Class ValvivioBrivoNo
             Next
             objConnection.Close()
 
-            WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Auxiliary Output Schedule Assignment")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Auxiliary Output Schedule Assignment")
         Else
-            WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Auxiliary Output Schedule Assignment")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Auxiliary Output Schedule Assignment")
         End If
     End Sub
 
@@ -483,7 +483,7 @@ Partial Class ValvivioBrivoNo
         Dim Timezones_Result As Boolean = PollEpromStatus(SerialNumber, Holiday_Groups, 912, 9, 0, 0, Timezones)
 
         'Tags the Panel data as potentially invalid.
-        WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Door Schedule Assignment")
+        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Schedule Assignment")
 
         If Timezones_Result = True Then
 
@@ -524,9 +524,9 @@ Partial Class ValvivioBrivoNo
             Next
             objConnection.Close()
 
-            WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Door Schedule Assignment")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Schedule Assignment")
         Else
-            WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Door Schedule Assignment")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Schedule Assignment")
         End If
     End Sub
 
@@ -537,7 +537,7 @@ Partial Class ValvivioBrivoNo
         Dim Holiday_Groups As String = Nothing
 
         'Tags the Panel data as potentially invalid.
-        WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Reader Schedule Assignment")
+        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Reader Schedule Assignment")
 
         'on and off timezones are stored together as one thing, and it's kind of a mess.
         'available modes are 1 (present 1), 2 (present 3), 3 (supervised), 4 (5 state 1),
@@ -582,9 +582,9 @@ Partial Class ValvivioBrivoNo
             Next
             objConnection.Close()
 
-            WriteSystemLog(Site_ID.ToString, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Reader Schedule Assignment")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Reader Schedule Assignment")
         Else
-            WriteSystemLog(Site_ID.ToString, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Reader Schedule Assignment")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Reader Schedule Assignment")
         End If
     End Sub
 

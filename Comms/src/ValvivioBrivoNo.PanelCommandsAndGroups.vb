@@ -147,14 +147,14 @@ Partial Class ValvivioBrivoNo
             ' taken from the argument. A non-numeric value there raises and skips the log.
             PartitionNumber = CInt(CommandNumberStr)
 
-            WriteSystemLog(DSCSite_ID.ToString, SETPANEL_DOORNAMES, "Partition # " & PartitionNumber & " Attempted Armed via P3")
+            WriteSystemLog(DSCSite_ID.ToString, SystemTransactionType.Attempt, "Partition # " & PartitionNumber & " Attempted Armed via P3")
         Else
             PinCommand = 204
             CommandNumberStr = CStr(PartitionNumber)
             CreatePackage(PinCommand, CommandNumberStr, UserCode, DSCUserCode, username, buffer, DSCPanel_ID, DSCSite_ID)
             PartitionNumber = CInt(CommandNumberStr)
 
-            WriteSystemLog(DSCSite_ID.ToString, SETPANEL_DOORNAMES, "Partition # " & PartitionNumber & " Attempted Disarmed via P3")
+            WriteSystemLog(DSCSite_ID.ToString, SystemTransactionType.Attempt, "Partition # " & PartitionNumber & " Attempted Disarmed via P3")
         End If
 
 ErrorHandler:
@@ -190,14 +190,14 @@ ErrorHandler:
             ' UserCode is 0 here rather than 1.
             CreatePackage(CommandNumber, CommandNumberStr, UserCode, PIN, username, buffer, Panel_ID, Site_ID)
             AreaNumber = CInt(CommandNumberStr)
-            WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Area # " & AreaNumber & " Attempted Armed via P3")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Area # " & AreaNumber & " Attempted Armed via P3")
         Else
             CommandNumber = 402
             CommandNumberStr = CStr(AreaNumber)
             UserCode = 0
             CreatePackage(CommandNumber, CommandNumberStr, UserCode, PIN, username, buffer, Panel_ID, Site_ID)
             AreaNumber = CInt(CommandNumberStr)
-            WriteSystemLog(Site_ID.ToString, SETPANEL_DOORNAMES, "Area # " & AreaNumber & " Attempted Disarmed via P3")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Area # " & AreaNumber & " Attempted Disarmed via P3")
         End If
 
 ErrorHandler:

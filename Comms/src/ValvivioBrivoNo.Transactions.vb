@@ -1401,7 +1401,7 @@ SkipHereForSystemEvents:
                 ' TransactionData constructor threw, MyTransaction still holds the previous
                 ' record, or the empty one from its declaration, so the logged device and
                 ' transaction fields belong to that.
-                WriteSystemLog(Site_ID.ToString, 7, "Error Processing New Transactions: '" & Panel.Name & "' " & Err.Number & " " & Err.Description & Environment.NewLine &
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Error, "Error Processing New Transactions: '" & Panel.Name & "' " & Err.Number & " " & Err.Description & Environment.NewLine &
                                "Device Type: " & MyTransaction.DeviceType & Environment.NewLine &
                                "Device Number: " & MyTransaction.DeviceNumber & Environment.NewLine &
                                "Transaction: " & MyTransaction.TransactionType)
