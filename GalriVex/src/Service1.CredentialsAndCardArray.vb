@@ -375,7 +375,7 @@ Partial Class Service1
 
             Catch ex As Exception
                 ' Errors are logged per row and the loop moves on to the next credential.
-                WriteSystemLog(Site_ID, 7, "Error gathering Credential Info " & Environment.NewLine & ex.ToString & Environment.NewLine & ex.Message)
+                WriteSystemLog(Site_ID, SystemTransactionType.Error, "Error gathering Credential Info " & Environment.NewLine & ex.ToString & Environment.NewLine & ex.Message)
             End Try
 
         Next

@@ -28,7 +28,7 @@ Partial Friend Class Service1
         Dim counter As Integer
 
 
-        WriteSystemLog(Site_ID, SETPANEL_READERNAMES, "Disaster Recovery Process Starting")
+        WriteSystemLog(Site_ID, SystemTransactionType.Started, "Disaster Recovery Process Starting")
 
         'Setting up the number in arrays
         Select Case Panel_Type
@@ -110,7 +110,7 @@ Partial Friend Class Service1
 
         ' Each block logs SETPANEL_DOORNAMES when it starts, then SETPANEL_DOORTIMER2 on success
         ' or SETPANEL_MASTERPIN on failure.
-        WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Access Control Unit Name")
+        WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Access Control Unit Name")
 
         'ACU Name
         EpromData = PollEpromStatus(SerialNumber, ArrayCommand, 192, 15, 0, 0, ArrayData)
@@ -135,9 +135,9 @@ Partial Friend Class Service1
                 End Using
             End If
 
-            WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Access Control Unit Name")
+            WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Access Control Unit Name")
         Else
-            WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Access Control Unit Name")
+            WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Access Control Unit Name")
         End If
 
         'Doors/Readers name
@@ -152,7 +152,7 @@ Partial Friend Class Service1
             Index = 1
 
             'Door/Reader Name
-            WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Door Name")
+            WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Name")
 
             ' There are eight slots, matching the largest door count. The poll length of
             ' NumOfDoors × SETPANEL_READERNAMES gives one fixed-width record per door.
@@ -172,9 +172,9 @@ Partial Friend Class Service1
                     Index = Index + 1
                 Next
 
-                WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Door Name")
+                WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Name")
             Else
-                WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Door Name")
+                WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Name")
             End If
 
 
@@ -184,7 +184,7 @@ Partial Friend Class Service1
             Index = 1
 
             'Door Relay Unlock Timer
-            WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Door Relay Unlock Timer")
+            WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Relay Unlock Timer")
 
             Dim ArrayDoorRelayTimer As String = Nothing
 
@@ -198,9 +198,9 @@ Partial Friend Class Service1
                     ArrayDoorRelayTimer = ArrayDoorRelayTimer + ZPad(AscB(Mid(ArrayData, J, 1)), 2) + IIf(J = Len(ArrayData), "", ",")
                 Next
 
-                WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Door Relay Unlock Timer")
+                WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Relay Unlock Timer")
             Else
-                WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Door Relay Unlock Timer")
+                WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Relay Unlock Timer")
 
             End If
 
@@ -210,7 +210,7 @@ Partial Friend Class Service1
             Index = 1
 
             'Door Held Open  Timer 
-            WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Door Held Open Timer")
+            WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Held Open Timer")
 
             Dim ArrayDoorHOTimer(7) As Long
 
@@ -237,9 +237,9 @@ Partial Friend Class Service1
                 Next
 
 
-                WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Door Held Open Timer")
+                WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Held Open Timer")
             Else
-                WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Door Held Open Timer")
+                WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Held Open Timer")
 
             End If
 
@@ -250,7 +250,7 @@ Partial Friend Class Service1
             Index = 1
 
             'Operation Mode
-            WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Door Mode")
+            WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Mode")
 
             Dim ArrayDoorMode(7) As String
 
@@ -278,9 +278,9 @@ Partial Friend Class Service1
                     End Select
                 Next
 
-                WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Door Mode")
+                WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Mode")
             Else
-                WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Door Mode")
+                WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Mode")
 
             End If
 
@@ -291,7 +291,7 @@ Partial Friend Class Service1
             Index = 1
 
             'Extended Entry Timer
-            WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Door Extended Entry Timer")
+            WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Extended Entry Timer")
 
             Dim ArrayDoorRelayExtendedTimer As String = Nothing
 
@@ -303,9 +303,9 @@ Partial Friend Class Service1
                     ArrayDoorRelayExtendedTimer = ArrayDoorRelayExtendedTimer + ZPad(AscB(Mid(ArrayData, J, 1)), 2) + IIf(J = Len(ArrayData), "", ",")
                 Next
 
-                WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Door Extended Entry Timer")
+                WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Extended Entry Timer")
             Else
-                WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Door Extended Entry Timer")
+                WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Extended Entry Timer")
 
             End If
 
@@ -315,7 +315,7 @@ Partial Friend Class Service1
             Index = 1
 
             'Extended Held Open Timer
-            WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Door Extended Door Held Open")
+            WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Extended Door Held Open")
 
             Dim ArrayDoorHOExtendedTimer As String = Nothing
 
@@ -327,9 +327,9 @@ Partial Friend Class Service1
                     ArrayDoorHOExtendedTimer = ArrayDoorHOExtendedTimer + ZPad(AscB(Mid(ArrayData, I, 1)), 2) + IIf(I = Len(ArrayData), "", ",")
                 Next
 
-                WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Door Extended Door Held Open")
+                WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Extended Door Held Open")
             Else
-                WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Door Extended Door Held Open")
+                WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Extended Door Held Open")
 
             End If
 
@@ -339,7 +339,7 @@ Partial Friend Class Service1
             Index = 1
 
             'Alarm Forces Held Open Timer
-            WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Door Alarm Forces/Held Open")
+            WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Alarm Forces/Held Open")
 
             Dim ArrayForced(7) As String
             Dim ArrayHeldOpen(7) As String
@@ -357,9 +357,9 @@ Partial Friend Class Service1
 
                 Next
 
-                WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Door Alarm Forces/Held Open")
+                WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Alarm Forces/Held Open")
             Else
-                WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Door Alarm Forces/Held Open")
+                WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Alarm Forces/Held Open")
 
             End If
 
@@ -408,7 +408,7 @@ Partial Friend Class Service1
 
             'Dual Custody
             Index = 1
-            WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Door Dual Custody")
+            WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Dual Custody")
 
             ' The dual custody block is read per door J. Byte J is the timeout, J + 8 is the on
             ' mode, J + 16 is the time zone number and J + 24 is the off mode. The group pairs are
@@ -671,16 +671,16 @@ Partial Friend Class Service1
 
                 Next
 
-                WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Door Dual Custody")
+                WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Dual Custody")
 
             Else
-                WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Door Dual Custody")
+                WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Dual Custody")
 
             End If
 
             'Anti-Passback
 
-            WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Anti-Pass Back")
+            WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Anti-Pass Back")
 
             Dim AntiPassbackMode As String = "0"
             Dim AntiPassbackKeyTimed As String = Nothing
@@ -804,14 +804,14 @@ Partial Friend Class Service1
                     End If
                 End If
 
-                WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Anti-Pass Back")
+                WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Anti-Pass Back")
             Else
-                WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Anti-Pass Back")
+                WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Anti-Pass Back")
             End If
 
             If (Panel_Type <> 10 AndAlso Panel_Type <> 12) Then
                 'Input Name
-                WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Input Names")
+                WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Input Names")
 
                 ' Index is still 1 from the reset before dual custody, so inputs are numbered from
                 ' 1. Any code that moves Index between that reset and here would shift every input
@@ -846,10 +846,10 @@ Partial Friend Class Service1
                         Index = Index + 1
                     Next
 
-                    WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Input Names")
+                    WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Input Names")
 
                 Else
-                    WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Input Names")
+                    WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Input Names")
                 End If
 
             End If
@@ -862,7 +862,7 @@ Partial Friend Class Service1
 
             If (Panel_Type <> 10 AndAlso Panel_Type <> 12) Then
                 'Aux Name
-                WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Auxiliary Output Names")
+                WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Auxiliary Output Names")
 
                 ' At most eight auxiliary output names are read, even on models with 16 outputs.
                 Dim AuxOutputToRetrieve As Integer = 0
@@ -901,10 +901,10 @@ Partial Friend Class Service1
                         Index = Index + 1
                     Next
 
-                    WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Auxiliary Output Names")
+                    WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Auxiliary Output Names")
 
                 Else
-                    WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Auxiliary Output Names")
+                    WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Auxiliary Output Names")
 
                 End If
             End If
@@ -916,7 +916,7 @@ Partial Friend Class Service1
             Index = 1
             'Io Link
             If (Panel_Type <> 10 AndAlso Panel_Type <> 12) Then
-                WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Auxiliary Output Assigned to Input ")
+                WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Auxiliary Output Assigned to Input ")
 
                 ' The input-assignment block holds one byte per input, each an auxiliary output
                 ' number. All 16 entries are processed whatever the model's input count; updates
@@ -958,9 +958,9 @@ Partial Friend Class Service1
                         Next
                     End If
 
-                    WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Auxiliary Output Assigned to Input ")
+                    WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Auxiliary Output Assigned to Input ")
                 Else
-                    WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Auxiliary Output Assigned to Input ")
+                    WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Auxiliary Output Assigned to Input ")
                 End If
             End If
 
@@ -969,7 +969,7 @@ Partial Friend Class Service1
             Data = Nothing
 
             'Reader RTE (Status)
-            WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Reader RTE ")
+            WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Reader RTE ")
 
             Dim ReaderRTE As String = New String("0", 8)
 
@@ -979,10 +979,10 @@ Partial Friend Class Service1
                 Dim TempDecToBin As Long = AscB(ArrayData)
                 ReaderRTE = CalcDec2Bin(TempDecToBin)
 
-                WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Reader RTE ")
+                WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Reader RTE ")
 
             Else
-                WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Reader RTE ")
+                WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Reader RTE ")
             End If
 
 
@@ -992,7 +992,7 @@ Partial Friend Class Service1
             Index = 1
 
             'Reader Direction/Antipassback (Settings)
-            WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Reader Direction, Anti-Pass Back, and Door Assignment")
+            WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Reader Direction, Anti-Pass Back, and Door Assignment")
 
             EpromData = PollEpromStatus(SerialNumber, ArrayCommand, 929, 8, 0, 0, ArrayData)
 
@@ -1058,13 +1058,13 @@ Partial Friend Class Service1
                     Index = Index + 1
 
                 Next
-                WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Reader Direction, Anti-Pass Back, and Door Assignment")
+                WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Reader Direction, Anti-Pass Back, and Door Assignment")
 
             Else
-                WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Reader Direction, Anti-Pass Back, and Door Assignment")
+                WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Reader Direction, Anti-Pass Back, and Door Assignment")
             End If
 
-            WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve First Person In Group Range")
+            WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve First Person In Group Range")
 
             ArrayCommand = String.Empty
             ArrayData = String.Empty
@@ -1132,9 +1132,9 @@ Partial Friend Class Service1
                     End If
                 Next
 
-                WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve First Person In Group Range")
+                WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve First Person In Group Range")
             Else
-                WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve First Person In Group Range")
+                WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve First Person In Group Range")
             End If
 
             '--------------------------------------------------------------------------------------
@@ -1150,7 +1150,7 @@ Partial Friend Class Service1
             If NumOfDoors > 2 Then
                 If (Panel_Type <> 10 AndAlso Panel_Type <> 12) Then
                     'IOCB Timer
-                    WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve IOCB Timer")
+                    WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve IOCB Timer")
 
                     ' In the IOCB timer block, the first READERDIAG_ENTRY bytes are outputs (Type
                     ' 0) and the rest are inputs (Type 1), numbered from 1 again. Example: byte
@@ -1175,9 +1175,9 @@ Partial Friend Class Service1
 
                         Next
 
-                        WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve IOCB Timer")
+                        WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve IOCB Timer")
                     Else
-                        WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve IOCB Timer")
+                        WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve IOCB Timer")
                     End If
 
 
@@ -1187,7 +1187,7 @@ Partial Friend Class Service1
                     Index = 1
 
                     'IOCB Rule Sec Input
-                    WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve IOCB Rule - Output And Secondary Input")
+                    WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve IOCB Rule - Output And Secondary Input")
 
                     Dim ArrayOkay As Boolean = False
                     ' The result of this poll is kept in its own variable because EpromData is
@@ -1211,9 +1211,9 @@ Partial Friend Class Service1
 
                         Next
 
-                        WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve IOCB Rule - Output And Secondary Input")
+                        WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve IOCB Rule - Output And Secondary Input")
                     Else
-                        WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve IOCB Rule - Output And Secondary Input")
+                        WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve IOCB Rule - Output And Secondary Input")
                     End If
 
                     ArrayData = Nothing
@@ -1222,7 +1222,7 @@ Partial Friend Class Service1
                     Index = 1
 
                     'IOCB Rule mode
-                    WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve IOCB Rule - Mode And Operater")
+                    WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve IOCB Rule - Mode And Operater")
 
                     EpromData = PollEpromStatus(SerialNumber, ArrayCommand, 8448, 128, 0, 0, ArrayData)
 
@@ -1267,10 +1267,10 @@ Partial Friend Class Service1
                             End If
                         Next
 
-                        WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve IOCB Rule - Mode And Operater")
+                        WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve IOCB Rule - Mode And Operater")
 
                     Else
-                        WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve IOCB Rule - Mode And Operater")
+                        WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve IOCB Rule - Mode And Operater")
 
                     End If
 
@@ -1369,7 +1369,7 @@ Partial Friend Class Service1
                     Data = Nothing
                     Index = 1
 
-                    WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Global I/O")
+                    WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Global I/O")
 
                     EpromData = PollEpromStatus(SerialNumber, ArrayCommand, 11008, 80, 0, 0, ArrayData)
 
@@ -1469,9 +1469,9 @@ Partial Friend Class Service1
 
                         Next
 
-                        WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Global I/O")
+                        WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Global I/O")
                     Else
-                        WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Global I/O")
+                        WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Global I/O")
                     End If
 
                     ArrayData = Nothing
@@ -1487,7 +1487,7 @@ Partial Friend Class Service1
 
             If (Panel_Type <> 10 AndAlso Panel_Type <> 12) Then
                 'ACU Default Outputs
-                WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Access Control Unit Default Outputs")
+                WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Access Control Unit Default Outputs")
 
                 ' The four bytes are three output numbers (power failure, keypad duress, invalid
                 ' credential) and the power failure delay. An output number of 0 sets its column
@@ -1525,9 +1525,9 @@ Partial Friend Class Service1
                     command.Connection.Close()
 
 
-                    WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Access Control Unit Default Outputs")
+                    WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Access Control Unit Default Outputs")
                 Else
-                    WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Access Control Unit Default Outputs")
+                    WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Access Control Unit Default Outputs")
                 End If
             End If
 
@@ -1540,7 +1540,7 @@ Partial Friend Class Service1
                 If (Panel_Type <> 10 AndAlso Panel_Type <> 12) Then
                     'Dip Switch
                     'Aurora Custom
-                    WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve DIP Switch Settings")
+                    WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve DIP Switch Settings")
 
                     EpromData = PollEpromStatus(SerialNumber, ArrayCommand, 246, 2, 0, 0, ArrayData)
 
@@ -1602,10 +1602,10 @@ Partial Friend Class Service1
                         command.ExecuteNonQuery()
                         command.Connection.Close()
 
-                        WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve DIP Switch Settings")
+                        WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve DIP Switch Settings")
 
                     Else
-                        WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve DIP Switch Settings")
+                        WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve DIP Switch Settings")
                     End If
                 End If
             End If
@@ -1658,7 +1658,7 @@ Partial Friend Class Service1
 
             'Floor Button Hold Timers
 
-            WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Floor Button Hold Timers")
+            WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Floor Button Hold Timers")
 
             ' Elevator panels read two bytes from address 785, which is the same address the door
             ' branch uses for relay unlock timers.
@@ -1670,9 +1670,9 @@ Partial Friend Class Service1
                 UpdateCommand.ExecuteNonQuery()
                 UpdateCommand.Connection.Close()
 
-                WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Floor Button Hold Timers")
+                WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Floor Button Hold Timers")
             Else
-                WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Floor Button Hold Timers")
+                WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Floor Button Hold Timers")
             End If
 
             Dim DefaultTimeZone As Guid = New Guid("846E966E-0000-0000-0000-0000846E966E")
@@ -1701,7 +1701,7 @@ Partial Friend Class Service1
             'Dip switch
             'Aurora Custom
 
-            WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve DIP Switch Settings")
+            WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve DIP Switch Settings")
 
             ' On elevator panels the DIP switches are read without the door-count check, since
             ' NumOfDoors is 0 in this branch.
@@ -1760,16 +1760,16 @@ Partial Friend Class Service1
                 command.ExecuteNonQuery()
                 command.Connection.Close()
 
-                WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve DIP Switch Settings")
+                WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve DIP Switch Settings")
 
             Else
-                WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve DIP Switch Settings")
+                WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve DIP Switch Settings")
             End If
 
         End If
 
         ' The finish entry uses the success code even when individual blocks logged a failure.
-        WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery Process Finished")
+        WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery Process Finished")
 
     End Sub
 

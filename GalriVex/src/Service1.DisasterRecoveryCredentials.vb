@@ -51,7 +51,7 @@ Partial Friend Class Service1
 
         Dim LocBlock As Integer = 4
         Dim LocAddress As Integer = 512
-        WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Credentials")
+        WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Credentials")
         Using cn As DbConnection = GetNewConnection()
             cn.Open()
             'Walk the blocks and addresses
@@ -499,7 +499,7 @@ Partial Friend Class Service1
                     LocBlock += 1
                 End If
             Loop
-            WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Credentials")
+            WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Credentials")
             ' Active is set on every group number seen on any record, limited to groups linked to
             ' this site.
             For Each jRec In DRGroups

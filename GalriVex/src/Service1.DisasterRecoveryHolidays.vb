@@ -21,7 +21,7 @@ Partial Class Service1
         Dim Recurring As Integer
         Dim Holidaytype As Integer
 
-        WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Holidays")
+        WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Holidays")
 
         If PollEpromStatus(SerialNumber, ChkSum, &H1F00, &H100, 2, 0, RxData) = True Then
 
@@ -135,14 +135,14 @@ Partial Class Service1
 
             Next
 
-            WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Holidays")
+            WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Holidays")
 
             ' Block holidays are read only when the single-day read succeeded. They continue the
             ' name numbering from there.
             DRBlockHolidays(Site_ID, SerialNumber, HolidayNumber)
 
         Else
-            WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Holidays")
+            WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Holidays")
         End If
     End Sub
 
@@ -157,7 +157,7 @@ Partial Class Service1
         Dim HEYear As Integer
         Dim RM, HT As Integer
 
-        WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Block Holidays")
+        WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Block Holidays")
 
         If PollEpromStatus(SerialNumber, ChkSum, &H1E00, &H100, 2, 0, RxData) = True Then
             For HCnt As Integer = 1 To Len(RxData) Step 8
@@ -245,10 +245,10 @@ Partial Class Service1
                 NumberOfHolidays += 1
             Next
 
-            WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Block Holidays")
+            WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Block Holidays")
 
         Else
-            WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Block Holidays")
+            WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Block Holidays")
         End If
     End Sub
 

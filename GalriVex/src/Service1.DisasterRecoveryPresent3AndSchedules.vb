@@ -26,7 +26,7 @@ Partial Class Service1
         Dim Mode As Integer
         Dim Retval As Boolean
 
-        WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Present3")
+        WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Present3")
 
 
         Retval = PollEpromStatus(SerialNumber, SecondaryBank, &H435, &H1, 0, 0, WorkingBank)
@@ -227,9 +227,9 @@ Partial Class Service1
                 End If
             Next
 
-            WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Present3")
+            WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Present3")
         Else
-            WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Present3")
+            WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Present3")
         End If
     End Sub
 
@@ -242,7 +242,7 @@ Partial Class Service1
         Dim FPIBlock1 As String = Nothing
         Dim RetVal As Boolean
 
-        WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve First Person In")
+        WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve First Person In")
 
         RetVal = PollEpromStatus(SerialNumber, SecondaryBank, &H400, &HFF, 2, 0, FPIBlock1)
 
@@ -288,9 +288,9 @@ Partial Class Service1
                 End Using
             End Using
 
-            WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve First Person In")
+            WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve First Person In")
         Else
-            WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve First Person In")
+            WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve First Person In")
         End If
     End Sub
 
@@ -304,7 +304,7 @@ Partial Class Service1
         Dim Mode As Integer
         Dim Retval As Boolean
 
-        WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Input Schedule Assignment")
+        WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Input Schedule Assignment")
 
         Retval = PollEpromStatus(SerialNumber, SecondaryBank, &H420, Inputs, 0, 0, WorkingBank) 'get all TimeZone_ID's block incase they get stuffed up while we work
         Dim ModeRet As Boolean = PollEpromStatus(SerialNumber, SecondaryBank, &H4A0, Inputs, 0, 0, DefaultBank) 'get all Mode's 
@@ -338,9 +338,9 @@ Partial Class Service1
             Next
             C.Close()
 
-            WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Input Schedule Assignment")
+            WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Input Schedule Assignment")
         Else
-            WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Input Schedule Assignment")
+            WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Input Schedule Assignment")
         End If
     End Sub
 
@@ -350,7 +350,7 @@ Partial Class Service1
         Dim Retval As Boolean
 
 
-        WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Auxiliary Output Schedule Assignment")
+        WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Auxiliary Output Schedule Assignment")
 
         Retval = PollEpromStatus(SerialNumber, SecondaryBank, &H551, &H10, 0, 0, WorkingBank) 'get all TimeZone_ID's block incase they get stuffed up while we work 
         If Retval Then
@@ -369,9 +369,9 @@ Partial Class Service1
             Next
             C.Close()
 
-            WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Auxiliary Output Schedule Assignment")
+            WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Auxiliary Output Schedule Assignment")
         Else
-            WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Auxiliary Output Schedule Assignment")
+            WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Auxiliary Output Schedule Assignment")
         End If
     End Sub
 
@@ -386,7 +386,7 @@ Partial Class Service1
 
         Retval = PollEpromStatus(SerialNumber, SecondaryBank, &H390, &H9, 0, 0, WorkingBank) 'get all TimeZone_ID's block incase they get stuffed up while we work 
 
-        WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Door Schedule Assignment")
+        WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Schedule Assignment")
 
         If Retval Then
             ' Byte 1 of the door block is a bit mask of shunt-only doors.
@@ -412,9 +412,9 @@ Partial Class Service1
                 Counter2 -= 1
             Next
             C.Close()
-            WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Door Schedule Assignment")
+            WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Schedule Assignment")
         Else
-            WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Door Schedule Assignment")
+            WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Schedule Assignment")
         End If
     End Sub
 
@@ -427,7 +427,7 @@ Partial Class Service1
         Dim DefaultBank As String = Nothing
         Dim SecondaryBank As String = Nothing
 
-        WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Disaster Recovery: Retrieve Reader Schedule Assignment")
+        WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Reader Schedule Assignment")
 
         Dim Retval As Boolean = PollEpromStatus(SerialNumber, SecondaryBank, &H1230, &H8, 0, 0, WorkingBank) 'get all TimeZone_ID's block incase they get stuffed up while we work
         Dim ModeRet As Boolean = PollEpromStatus(SerialNumber, SecondaryBank, &H1200, &H10, 0, 0, DefaultBank) 'get all Mode's 
@@ -449,9 +449,9 @@ Partial Class Service1
             Next
             C.Close()
 
-            WriteSystemLog(Site_ID, SETPANEL_DOORTIMER2, "Disaster Recovery: Retrieve Reader Schedule Assignment")
+            WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Reader Schedule Assignment")
         Else
-            WriteSystemLog(Site_ID, SETPANEL_MASTERPIN, "Disaster Recovery: Retrieve Reader Schedule Assignment")
+            WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Reader Schedule Assignment")
         End If
     End Sub
 

@@ -142,10 +142,10 @@ Partial Class Service1
             CreatePackage(203, PartitionNumber, tmplng, DSCUserCode, strReturnCodes, tmpcommand, DSCPanel_ID, DSCSite_ID)
             ' The log entry says "Attempted" because it is written whatever the panel did with
             ' the command.
-            WriteSystemLog(DSCSite_ID, SETPANEL_DOORNAMES, "Partition # " & PartitionNumber & " Attempted Armed via P3")
+            WriteSystemLog(DSCSite_ID, SystemTransactionType.Attempt, "Partition # " & PartitionNumber & " Attempted Armed via P3")
         Else ' disarm
             CreatePackage(204, PartitionNumber, tmplng, DSCUserCode, strReturnCodes, tmpcommand, DSCPanel_ID, DSCSite_ID)
-            WriteSystemLog(DSCSite_ID, SETPANEL_DOORNAMES, "Partition # " & PartitionNumber & " Attempted Disarmed via P3")
+            WriteSystemLog(DSCSite_ID, SystemTransactionType.Attempt, "Partition # " & PartitionNumber & " Attempted Disarmed via P3")
         End If
 
 toperror:
@@ -163,10 +163,10 @@ toperror:
 
         If ArmArea = True Then ' arm
             CreatePackage(401, AreaNumber, 0, PIN, strReturnCodes, tmpcommand, Panel_ID, Site_ID)
-            WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Area # " & AreaNumber & " Attempted Armed via P3")
+            WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Area # " & AreaNumber & " Attempted Armed via P3")
         Else ' disarm
             CreatePackage(402, AreaNumber, 0, PIN, strReturnCodes, tmpcommand, Panel_ID, Site_ID)
-            WriteSystemLog(Site_ID, SETPANEL_DOORNAMES, "Area # " & AreaNumber & " Attempted Disarmed via P3")
+            WriteSystemLog(Site_ID, SystemTransactionType.Attempt, "Area # " & AreaNumber & " Attempted Disarmed via P3")
         End If
 
 toperror:

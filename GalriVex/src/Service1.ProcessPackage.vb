@@ -2047,13 +2047,13 @@ Partial Class ValvivioBrivoNo
                                 ' Only the first byte of the reply is logged. The action
                                 ' counts as successful even when the reply is empty.
                                 LogText = LogText & Environment.NewLine & "WDT Reset Value: " & AscB(Answer)
-                                WriteSystemLog(SiteID, SETPANEL_DAYLIGHT, LogText)
+                                WriteSystemLog(SiteID, SystemTransactionType.WatchDog, LogText)
                             End If
                             DLLResponse = -1
                         Else
                             DLLResponse = 0
                             LogText = LogText & Environment.NewLine & "Error Retrieving WDT Reset Value"
-                            WriteSystemLog(SiteID, SETPANEL_DAYLIGHT, LogText)
+                            WriteSystemLog(SiteID, SystemTransactionType.WatchDog, LogText)
                         End If
 
                     Case SetAntiPassBackResetTimer
@@ -2452,7 +2452,7 @@ Partial Class ValvivioBrivoNo
                 End If
                 ' Failures are logged with the serial number and the package type for this
                 ' action and address.
-                WriteSystemLog(SiteID, 7, CStr("Error Processing Package: " & Environment.NewLine & "Serial Number: " & SerialNumber & Environment.NewLine & "Action: " & GetPackageType(ActionID, Location)))
+                WriteSystemLog(SiteID, SystemTransactionType.Error, CStr("Error Processing Package: " & Environment.NewLine & "Serial Number: " & SerialNumber & Environment.NewLine & "Action: " & GetPackageType(ActionID, Location)))
             End If
 
             ' Every row except action 86 ends with LockUnit. This also happens after failures,

@@ -54,7 +54,7 @@ Partial Friend Class Service1
                 AddHandler ConnectionStatusTimer.Elapsed, AddressOf UpdateLastSeen
                 ConnectionStatusTimer.Start()
 
-                WriteSystemLog(Nothing, SETPANEL_READERNAMES, Nothing)
+                WriteSystemLog(Nothing, SystemTransactionType.Started, Nothing)
 
                 CommsID = CheckIfCommsExists()
                 ' Register this machine on first run with listen port 3001. Later runs find the
@@ -284,14 +284,14 @@ Partial Friend Class Service1
                         PackChar = Asc(Mid(ReturnedACUSerialNumber, PackNum, 1))
                         If PackChar < 65 OrElse PackChar > 90 Then
                             ReturnedACUSerialNumber = ""
-                            WriteSystemLog(Nothing, DOOR_UNLOCK_ALL_PANELS, "Remote Connection Rejected Invalid Data Characters - " & Socket.RemoteIpAddress & ":" & Socket.RemotePort)
+                            WriteSystemLog(Nothing, SystemTransactionType.Rejected, "Remote Connection Rejected Invalid Data Characters - " & Socket.RemoteIpAddress & ":" & Socket.RemotePort)
                         End If
                     Next
                     For PackNum = 4 To 7
                         PackChar = Asc(Mid(ReturnedACUSerialNumber, PackNum, 1))
                         If PackChar < 48 OrElse PackChar > 57 Then
                             ReturnedACUSerialNumber = ""
-                            WriteSystemLog(Nothing, DOOR_UNLOCK_ALL_PANELS, "Remote Connection Rejected Invalid Data Characters (4-7) - " & Socket.RemoteIpAddress & ":" & Socket.RemotePort)
+                            WriteSystemLog(Nothing, SystemTransactionType.Rejected, "Remote Connection Rejected Invalid Data Characters (4-7) - " & Socket.RemoteIpAddress & ":" & Socket.RemotePort)
                         End If
                     Next
                 Else

@@ -1438,7 +1438,7 @@ skipdeviceNum:
                 ' threw, User still holds the previous record, so the logged device and
                 ' transaction values are that record's. A failure of the panel query above escapes
                 ' the method and leaves DataPkg partly consumed.
-                WriteSystemLog(Site_ID, 7, "Error Processing New Transactions: '" & Panel.Name & "' " & CStr(Err.Number) & " " & Err.Description & Environment.NewLine & "Device Type: " & CStr(User.DeviceType) & Environment.NewLine & "Device Number: " & CStr(User.DeviceNumber) & Environment.NewLine & "Transaction: " & CStr(User.TransactionType))
+                WriteSystemLog(Site_ID, SystemTransactionType.Error, "Error Processing New Transactions: '" & Panel.Name & "' " & CStr(Err.Number) & " " & Err.Description & Environment.NewLine & "Device Type: " & CStr(User.DeviceType) & Environment.NewLine & "Device Number: " & CStr(User.DeviceNumber) & Environment.NewLine & "Transaction: " & CStr(User.TransactionType))
             End Try
             ' The record is added even when it failed, so the returned text holds every record
             ' consumed. A record gets no timestamp text if it failed before logging or had DbLog
