@@ -4,7 +4,7 @@ Imports JallaTra.Enums
 ''' <summary>
 ''' Commands to the older panels over the port PackagesComm uses (SharedValues.Socket or the
 ''' serial port): each builds its package, sends it up to three times and waits for the ACK.
-''' Also the system log every job writes to (Commands.2).
+''' Also the system log every job writes to (Commands.GroupsAndSystemLog).
 ''' </summary>
 Partial Friend Class Commands
 

@@ -2,7 +2,7 @@ Imports System.Data.Common
 
 ''' <summary>
 ''' The card records of a site for the older panels (CreateUpdateCardArray) on this library's
-''' port; the packages that carry them are built in Credential.4.
+''' port; the packages that carry them are built in Credential.CardPackages.
 ''' </summary>
 Partial Friend Class Credential
 

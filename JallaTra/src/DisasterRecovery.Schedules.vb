@@ -2,7 +2,7 @@ Imports System.Data.Common
 
 ''' <summary>
 ''' Disaster recovery of the site's schedules, for this library and the communication services,
-''' each reading the panel over its own link (DisasterRecovery.6's PanelPoll).
+''' each reading the panel over its own link (DisasterRecovery.IOCBsFloorsAndGroupAccess's PanelPoll).
 ''' </summary>
 Partial Friend Class DisasterRecovery
 
