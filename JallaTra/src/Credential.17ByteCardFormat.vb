@@ -45,59 +45,59 @@ Partial Friend Class Credential
             ' most significant first. The constants below are used only as character positions 11
             ' to 33.
             Dim temp As String = Mid(HexNumber, 1, 2)
-            Dim ByteOne As Long = CType(HexToDecimal(temp), Long)
+            Dim ByteOne As Long = HexToDecimal(temp)
 
             temp = Mid(HexNumber, 3, 2)
-            Dim ByteTwo As Long = CType(HexToDecimal(temp), Long)
+            Dim ByteTwo As Long = HexToDecimal(temp)
 
             temp = Mid(HexNumber, 5, 2)
-            Dim ByteThree As Long = CType(HexToDecimal(temp), Long)
+            Dim ByteThree As Long = HexToDecimal(temp)
 
 
             temp = Mid(HexNumber, 7, 2)
-            Dim ByteFour As Long = CType(HexToDecimal(temp), Long)
+            Dim ByteFour As Long = HexToDecimal(temp)
 
             temp = Mid(HexNumber, 9, 2)
-            Dim ByteFive As Long = CType(HexToDecimal(temp), Long)
+            Dim ByteFive As Long = HexToDecimal(temp)
 
             temp = Mid(HexNumber, SETPANEL_MASTERPIN, 2)
-            Dim ByteSix As Long = CType(HexToDecimal(temp), Long)
+            Dim ByteSix As Long = HexToDecimal(temp)
 
 
             temp = Mid(HexNumber, SETPANEL_AUXINPUTNAMES, 2)
-            Dim ByteSeven As Long = CType(HexToDecimal(temp), Long)
+            Dim ByteSeven As Long = HexToDecimal(temp)
 
             temp = Mid(HexNumber, SETPANEL_READERNAMES, 2)
-            Dim ByteEight As Long = CType(HexToDecimal(temp), Long)
+            Dim ByteEight As Long = HexToDecimal(temp)
 
 
             temp = Mid(HexNumber, DOOR_UNLOCK_ALL_PANELS, 2)
-            Dim ByteNine As Long = CType(HexToDecimal(temp), Long)
+            Dim ByteNine As Long = HexToDecimal(temp)
 
             temp = Mid(HexNumber, SETPANEL_DOORTIMER1, 2)
-            Dim ByteTen As Long = CType(HexToDecimal(temp), Long)
+            Dim ByteTen As Long = HexToDecimal(temp)
 
             temp = Mid(HexNumber, SETPANEL_DOORTIMER3, 2)
-            Dim ByteEleven As Long = CType(HexToDecimal(temp), Long)
+            Dim ByteEleven As Long = HexToDecimal(temp)
 
             temp = Mid(HexNumber, SETPANEL_AUXOUTPUTAUXINPUT, 2)
-            Dim ByteTwelve As Long = CType(HexToDecimal(temp), Long)
+            Dim ByteTwelve As Long = HexToDecimal(temp)
 
             temp = Mid(HexNumber, SETPANEL_AUXOUTPUTDOORALARMS, 2)
-            Dim ByteThirteen As Long = CType(HexToDecimal(temp), Long)
+            Dim ByteThirteen As Long = HexToDecimal(temp)
 
 
             temp = Mid(HexNumber, SETPANEL_DAYLIGHT, 2)
-            Dim ByteFourteen As Long = CType(HexToDecimal(temp), Long)
+            Dim ByteFourteen As Long = HexToDecimal(temp)
 
             temp = Mid(HexNumber, SETPANEL_AUTOCOLLECTACTIVITIES, 2)
-            Dim ByteFifteen As Long = CType(HexToDecimal(temp), Long)
+            Dim ByteFifteen As Long = HexToDecimal(temp)
 
             temp = Mid(HexNumber, SETPANEL_AUXOUTPUTPOWERFAILURE, 2)
-            Dim ByteSixteen As Long = CType(HexToDecimal(temp), Long)
+            Dim ByteSixteen As Long = HexToDecimal(temp)
 
             temp = Mid(HexNumber, SETPANEL_SETREADERACCESSMODES, 2)
-            Dim ByteSeventeen As Long = CType(HexToDecimal(temp), Long)
+            Dim ByteSeventeen As Long = HexToDecimal(temp)
 
             CreatedString = ChrW(ByteOne) & ChrW(ByteTwo) & ChrW(ByteThree) & ChrW(ByteFour) & ChrW(ByteFive) & ChrW(ByteSix) & ChrW(ByteSeven) & ChrW(ByteEight) & ChrW(ByteNine) & ChrW(ByteTen) & ChrW(ByteEleven) & ChrW(ByteTwelve) & ChrW(ByteThirteen) & ChrW(ByteFourteen) & ChrW(ByteFifteen) & ChrW(ByteSixteen) & ChrW(ByteSeventeen)
 
@@ -276,13 +276,13 @@ Partial Friend Class Credential
                 ' giving 0, 4 and &HD2.
                 Dim PinString As String = Hex(r("Pin")).PadLeft(6, "0")
                 temp = Mid(PinString, 1, 2)
-                Dim PinByteOne As Long = CType(HexToDecimal(temp), Long)
+                Dim PinByteOne As Long = HexToDecimal(temp)
 
                 temp = Mid(PinString, 3, 2)
-                Dim PinByteTwo As Long = CType(HexToDecimal(temp), Long)
+                Dim PinByteTwo As Long = HexToDecimal(temp)
 
                 temp = Mid(PinString, 5, 2)
-                Dim PinByteThree As Long = CType(HexToDecimal(temp), Long)
+                Dim PinByteThree As Long = HexToDecimal(temp)
 
                 CreatedString &= ChrW(PinByteOne) & ChrW(PinByteTwo) & ChrW(PinByteThree)
 

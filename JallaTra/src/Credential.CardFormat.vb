@@ -358,7 +358,7 @@ ClearGroupArray:
                 ' The bytes follow the printed Guid text, which for the first three groups differs
                 ' from the Guid.ToByteArray order.
                 If Not IsDBNull(r("ID")) Then
-                    Dim Serial As String = CType(r("ID").ToString.Replace("-", ""), String)
+                    Dim Serial As String = r("ID").ToString.Replace("-", "")
 
                     data += ChrW(HexToDecimal(Mid(Serial, 1, 2)))
                     data += ChrW(HexToDecimal(Mid(Serial, 3, 2)))

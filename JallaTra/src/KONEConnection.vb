@@ -52,7 +52,7 @@ Friend Class KONEConnection
                     tmpALO = KONE.Global_Mask(SiteID, Enums.MaskType.COP, Enums.[State].Disconnected)
                     Sock.Send(tmpALO)
 
-                    Dim panels As List(Of Panel) = KONE.GetAllKONEPanels(CType(Parent, Comms))
+                    Dim panels As List(Of Panel) = KONE.GetAllKONEPanels(Parent)
                     For Each p In panels
                         Threading.Thread.Sleep(1000)
                         tmpALO = KONE.Specific_Mask(p, Enums.[State].Connected)

@@ -1334,7 +1334,7 @@ Partial Friend Class PackageProcessing
                             ' For action 7 at address 512, a package longer than MemoryAmount is
                             ' read as 256 characters of 0/1 flags. It is packed into 32 bytes,
                             ' eight per byte, the same way as the &H950 upload.
-                            If lngActionID = 7 AndAlso CStr(strMemoryLocation) = "512" AndAlso strPackage.Length > lngMemoryAmount Then
+                            If lngActionID = 7 AndAlso strMemoryLocation = "512" AndAlso strPackage.Length > lngMemoryAmount Then
                                 Dim CompiledString As String = String.Empty
                                 For i = 1 To 256 Step 8
                                     CompiledString &= ChrW(Utils.calcbin2den(StrReverse(Mid(strPackage, i, 8))))
@@ -1407,7 +1407,7 @@ Partial Friend Class PackageProcessing
                                                 Using sqlConnection1 = GetNewConnection()
                                                     Using sqlCommand1 = GetNewCommand(sqlSearch, sqlConnection1)
                                                         sqlCommand1.Parameters.Add(CreateParameterWithValue("@UnlockTime", DbDataType.DateTime, 8, unlockDateTime))
-                                                        sqlCommand1.Parameters.Add(CreateParameterWithValue("@Door_Number", DbDataType.Int, 4, CInt(doorNumber)))
+                                                        sqlCommand1.Parameters.Add(CreateParameterWithValue("@Door_Number", DbDataType.Int, 4, doorNumber))
                                                         sqlCommand1.Parameters.Add(CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, objPanel.ID))
                                                         sqlConnection1.Open()
                                                         sqlCommand1.ExecuteNonQuery()
@@ -1663,7 +1663,7 @@ Partial Friend Class PackageProcessing
                                     Using SQLCon = GetNewConnection()
                                         Using SQLInsert = GetNewCommand("INSERT INTO MemoryViewer VALUES (NEWID(), @Principal_ID, @MemoryLocation, @MemoryData) ", SQLCon)
                                             SQLInsert.Parameters.Add(CreateParameterWithValue("@Principal_ID", DbDataType.NVarChar, 50, strPackage.ToString))
-                                            SQLInsert.Parameters.Add(CreateParameterWithValue("@MemoryLocation", DbDataType.NVarChar, 50, CStr(strMemoryLocation)))
+                                            SQLInsert.Parameters.Add(CreateParameterWithValue("@MemoryLocation", DbDataType.NVarChar, 50, strMemoryLocation))
                                             SQLInsert.Parameters.Add(CreateParameterWithValue("@MemoryData", DbDataType.NVarChar, 4000, strFullStr))
                                             SQLCon.Open()
                                             SQLInsert.ExecuteNonQuery()
@@ -1709,7 +1709,7 @@ Partial Friend Class PackageProcessing
                                 ' &HFF the result is simply whether the panel answered.
                                 Dim boolPanelResponded = Status.PollEpromStatus(objPanel.Serial, strTemp, &HB4, 1, lngMemoryBury, strFullStr)
                                 If boolPanelResponded And Utils.AscB(CChar(Mid(strFullStr, 1, 1))) = &HFF Then
-                                    TmpByte = Status.PollEpromStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), CLng(lngMemoryAmount), lngMemoryBury, strFullStr)
+                                    TmpByte = Status.PollEpromStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBury, strFullStr)
                                     If TmpByte Then
                                         Utils.ConvertPanelDataToAscValue(strFullStr)
                                         Dim jumperSettings = Commands.GetReaderJumperSettings(objPanel.ID)
