@@ -138,7 +138,7 @@ procerr:
         If Socket.RemoteIpAddress = ICU.IP AndAlso Socket.RemotePort = ICU.Port Then
             If Not Socket.IsConnected Then
                 Socket.StringCharset = "ASCII"
-                success = Socket.Connect(ICU.IP, CType(ICU.Port, Integer), bAutoReconnect, maxWaitMillisec)
+                success = Socket.Connect(ICU.IP, ICU.Port, bAutoReconnect, maxWaitMillisec)
                 If ICU.Type = ICU_ENUM.ETHERNET_NET232_UDM Then
                     If success = True Then
                         ' This panel type expects this string straight after connecting. It is
@@ -164,7 +164,7 @@ procerr:
             End If
 
             Socket.StringCharset = "ASCII"
-            success = Socket.Connect(ICU.IP, CType(ICU.Port, Integer), bAutoReconnect, maxWaitMillisec)
+            success = Socket.Connect(ICU.IP, ICU.Port, bAutoReconnect, maxWaitMillisec)
             If ICU.Type = ICU_ENUM.ETHERNET_NET232_UDM Then
                 If success = True Then
                     Socket.SendString("@" & ICU.AccountNumber & "!V2        " & vbCr)

@@ -244,7 +244,7 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
                     Dim Hour24Format As Integer
                     ' Hours 0 to 11 are sent unchanged. From 12 on, 68 is added, so 13 goes out as
                     ' 81 and 23 as 91.
-                    If Time.Hour >= 12 Then Hour24Format = CInt(Time.Hour) + 68 Else Hour24Format = Time.Hour
+                    If Time.Hour >= 12 Then Hour24Format = Time.Hour + 68 Else Hour24Format = Time.Hour
                     Dim SendCommand As String
                     ' The year field is characters 3 and 4 of the year text, which are the last
                     ' two digits of a four-digit year. DayOfWeek is 0 for Sunday, so the day field
