@@ -59,7 +59,7 @@ Partial Friend Class Credential
                     PackagesComm.ReceiveDataPkg(reply, checksum)
                 End If
             Catch ex As Exception
-                WriteSystemLog(p.Site_ID.ToString, 7, "Error gathering Credential Info " & Environment.NewLine & ex.ToString & Environment.NewLine & ex.Message)
+                WriteSystemLog(p.Site_ID.ToString, SystemTransactionType.Error, "Error gathering Credential Info " & Environment.NewLine & ex.ToString & Environment.NewLine & ex.Message)
             End Try
         Next
         Return cards.ToArray()

@@ -49,7 +49,7 @@ Partial Friend Class DisasterRecovery
         Jumper1 = &H4
         Jumper2 = &H200
 
-        Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Credentials")
+        Commands.WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Credentials")
 
         Using DB As DbConnection = DAL.Common.GetNewConnection()
             DB.Open()
@@ -450,7 +450,7 @@ Partial Friend Class DisasterRecovery
                 End If
             End While
 
-            Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Credentials")
+            Commands.WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Credentials")
 
             ' This runs only after the scan, so a group used by any card on this site is activated
             ' once.

@@ -18,7 +18,7 @@ Partial Class DisasterRecovery
         Dim Location As String = Nothing
         Dim sReceive As String = Nothing
 
-        Call WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Holidays")
+        Call WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Holidays")
 
         If PollEpromStatus(SerialNumber, Location, 7936, 256, 2, sReceive) = True Then
 
@@ -140,9 +140,9 @@ Partial Class DisasterRecovery
 
             Next i
 
-            Call WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Holidays")
+            Call WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Holidays")
 
-        Else : Call WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Holidays") : Exit Sub
+        Else : Call WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Holidays") : Exit Sub
 
         End If
 
@@ -163,7 +163,7 @@ Partial Class DisasterRecovery
         Dim Location As String = String.Empty
         Dim sReceive As String = String.Empty
 
-        Call WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Block Holidays")
+        Call WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Block Holidays")
 
         If PollEpromStatus(SerialNumber, Location, 7680, 256, 2, sReceive) = True Then
 
@@ -252,9 +252,9 @@ Partial Class DisasterRecovery
             Next i
 
 
-            Call WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Block Holidays")
+            Call WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Block Holidays")
 
-        Else : Call WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Block Holidays") : Exit Sub
+        Else : Call WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Block Holidays") : Exit Sub
 
         End If
 

@@ -32,7 +32,7 @@ Partial Friend Class DisasterRecovery
 
         ' Each recovery step logs 12 when it starts, 20 when it completes and 11 when the
         ' panel poll fails.
-        Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Present3")
+        Commands.WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Present3")
 
         Dim blnRetrieveP3Mode As Boolean = Status.PollEpromStatus(SerialNumber, PresentValues_Addr, 1077, 1, 0, StartofDay_Addr)
         ' Only the first character of the returned string is used. It is one byte with one bit
@@ -272,9 +272,9 @@ Partial Friend Class DisasterRecovery
                 End If
             Next
 
-            Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Present3")
+            Commands.WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Present3")
         Else
-            Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Present3")
+            Commands.WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Present3")
         End If
     End Sub
 
@@ -290,7 +290,7 @@ Partial Friend Class DisasterRecovery
         Dim StartofDay_Addr As String = Nothing
         Dim PresentValues_Addr As String = Nothing
 
-        Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve First Person In")
+        Commands.WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve First Person In")
         If Status.PollEpromStatus(SerialNumber, PresentValues_Addr, 1024, 255, 2, StartofDay_Addr) Then
             Using DBConn As DbConnection = DAL.Common.GetNewConnection
                 ' Existing First Person In rows for the panel's readers are removed only after
@@ -339,9 +339,9 @@ Partial Friend Class DisasterRecovery
                 End Using
             End Using
 
-            Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve First Person In")
+            Commands.WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve First Person In")
         Else
-            Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve First Person In")
+            Commands.WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve First Person In")
         End If
     End Sub
 
@@ -362,7 +362,7 @@ Partial Friend Class DisasterRecovery
         Dim StartofDay_Addr As String = Nothing
         Dim PresentValues_Addr As String = Nothing
         Dim Mode As Integer
-        Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Input Schedule Assignment")
+        Commands.WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Input Schedule Assignment")
         ' And, not AndAlso, so both polls always run. Both must succeed before any input is
         ' updated.
         If Status.PollEpromStatus(SerialNumber, PresentValues_Addr, 1056, Inputs, 0, InputBankrt_Addr) = True And Status.PollEpromStatus(SerialNumber, PresentValues_Addr, 1184, Inputs, 0, StartofDay_Addr) = True Then
@@ -403,9 +403,9 @@ Partial Friend Class DisasterRecovery
                 End With
             Next
             tmpDBConnection.Close()
-            Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Input Schedule Assignment")
+            Commands.WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Input Schedule Assignment")
         Else
-            Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Input Schedule Assignment")
+            Commands.WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Input Schedule Assignment")
         End If
     End Sub
 
@@ -422,7 +422,7 @@ Partial Friend Class DisasterRecovery
     Private Shared Sub DRScheduleAssignmentAuxOutputs(ByVal Panel_ID As Guid, ByVal Site_ID As Guid, ByVal SerialNumber As String, ByVal AuxOutputs As Integer, ByVal Default_TimeZone_ID As Guid)
         Dim AuxOutputBankrt_Addr As String = Nothing
         Dim PresentValues_Addr As String = Nothing
-        Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Auxiliary Output Schedule Assignment")
+        Commands.WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Auxiliary Output Schedule Assignment")
         ' At most 16 bytes are read, one per auxiliary output in number order.
         If Status.PollEpromStatus(SerialNumber, PresentValues_Addr, 1361, 16, 0, AuxOutputBankrt_Addr) = True Then
             Dim tmpDBConnection As DbConnection = DAL.Common.GetNewConnection
@@ -446,9 +446,9 @@ Partial Friend Class DisasterRecovery
                 End With
             Next
             tmpDBConnection.Close()
-            Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Auxiliary Output Schedule Assignment")
+            Commands.WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Auxiliary Output Schedule Assignment")
         Else
-            Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Auxiliary Output Schedule Assignment")
+            Commands.WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Auxiliary Output Schedule Assignment")
         End If
     End Sub
 
@@ -468,7 +468,7 @@ Partial Friend Class DisasterRecovery
         ' Byte 1 is a shunt bit mask for the doors, and bytes 2 to 9 are the timezone numbers
         ' of doors 1 to 8. This explains the i + 1 offsets below.
         Dim blnRetrieveDoors As Boolean = Status.PollEpromStatus(SerialNumber, PresentValues_Addr, 912, 9, 0, DoorBankrt_Addr)
-        Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Door Schedule Assignment")
+        Commands.WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Schedule Assignment")
         If blnRetrieveDoors Then
             Dim ShuntModes As String
             Dim tmpDBConnection As DbConnection
@@ -500,9 +500,9 @@ Partial Friend Class DisasterRecovery
                 ShuntBit = ShuntBit - 1
             Next
             tmpDBConnection.Close()
-            Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Door Schedule Assignment")
+            Commands.WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Schedule Assignment")
         Else
-            Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Door Schedule Assignment")
+            Commands.WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Schedule Assignment")
         End If
     End Sub
 
@@ -521,7 +521,7 @@ Partial Friend Class DisasterRecovery
         Dim StartofDay_Addr As String = Nothing
         Dim PresentValues_Addr As String = Nothing
 
-        Commands.WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Reader Schedule Assignment")
+        Commands.WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Reader Schedule Assignment")
         ' Both polls must succeed. The 8 bytes at 4656 are the reader timezone numbers. The 16
         ' bytes at 4608 hold the on-modes of readers 1-8 followed by their off-modes.
         If Status.PollEpromStatus(SerialNumber, PresentValues_Addr, 4656, 8, 0, ReaderBankrt_Addr) = True And Status.PollEpromStatus(SerialNumber, PresentValues_Addr, 4608, 16, 0, StartofDay_Addr) = True Then
@@ -552,9 +552,9 @@ Partial Friend Class DisasterRecovery
                 End With
             Next
             tmpDBConnection.Close()
-            Commands.WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Reader Schedule Assignment")
+            Commands.WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Reader Schedule Assignment")
         Else
-            Commands.WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Reader Schedule Assignment")
+            Commands.WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Reader Schedule Assignment")
         End If
     End Sub
 

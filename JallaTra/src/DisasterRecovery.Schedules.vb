@@ -16,14 +16,14 @@ Partial Friend Class DisasterRecovery
         Dim days() As String = {"Monday", "Tuesday", "Wednesday", "Thursday", "Friday", "Saturday", "Sunday", "Holiday1", "Holiday2", "Holiday3"}
         Dim location As Long = 8192
         Dim block As String = Nothing
-        WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Schedules")
+        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Schedules")
         For blockIndex As Integer = 1 To 16
             If Not PollEpromStatus(SerialNumber, Nothing, location, 672, 2, 0, block) OrElse Len(block) < 672 Then Exit For
             For r As Integer = 0 To 15
                 Dim record As String = Mid(block, r * 42 + 1, 42)
                 Dim zoneNumber As Integer = AscB(Mid(record, 41, 1))
                 If zoneNumber = 0 Then
-                    WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Schedules")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Schedules")
                     Return
                 End If
                 Dim sql As String = "UPDATE Schedule SET " & String.Join(", ", days.Select(Function(d) $"{d}Start = @{d}Start, {d}Stop = @{d}Stop")) &
@@ -44,7 +44,7 @@ Partial Friend Class DisasterRecovery
             location += 672
             If location = 18944 Then location += 512
         Next
-        WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Schedules")
+        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Schedules")
     End Sub
 
 End Class

@@ -23,7 +23,7 @@ Partial Friend Class DisasterRecovery
         Dim doordatapartonne As String
         Dim FloorCount As Integer
 
-        WriteSystemLog(Site_ID.ToString, 15, "Disaster Recovery Process Starting")
+        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Started, "Disaster Recovery Process Starting")
 
         ' Sets the sizes used for every read below. The elevator types 4 and 5 set only readers
         ' and floors, so their door, input and output counts stay 0.
@@ -82,7 +82,7 @@ Partial Friend Class DisasterRecovery
                 Call DRCredentials(Panel_ID, Site_ID, SerialNumber)
         End Select
 
-        WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Access Control Unit Name")
+        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Access Control Unit Name")
         commsOK = PollEpromStatus(SerialNumber, strStatus, &HC0L, 15, 0, timedata)
         If commsOK Then
             ' The unit name is 14 bytes. Carriage returns and NUL characters are removed, and
@@ -101,9 +101,9 @@ Partial Friend Class DisasterRecovery
                     End Using
                 End Using
             End If
-            WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Access Control Unit Name")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Access Control Unit Name")
         Else
-            WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Access Control Unit Name")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Access Control Unit Name")
         End If
 
         ' Types 0 to 3 take the door branch. Types 4, 5 and 10 take the floor branch below.
@@ -114,7 +114,7 @@ Partial Friend Class DisasterRecovery
             Dim counter As Integer = 1
 
             'Door Names
-            WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Door Name")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Name")
             Dim DoorName(7) As String
             ' Names are 15-byte slots, one for each door. The array holds eight, which is the
             ' largest MaxDoors.
@@ -128,9 +128,9 @@ Partial Friend Class DisasterRecovery
                     End If
                     counter += 1
                 Next
-                WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Door Name")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Name")
             Else
-                WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Door Name")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Name")
             End If
             timedata = Nothing
             strStatus = Nothing
@@ -138,7 +138,7 @@ Partial Friend Class DisasterRecovery
             counter = 1
 
             'Door Timer
-            WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Door Relay Unlock Timer")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Relay Unlock Timer")
             Dim DoorTimer As String = Nothing
             commsOK = PollEpromStatus(SerialNumber, strStatus, &H311L, MaxDoors, 0, timedata)
             If commsOK AndAlso timedata <> Nothing Then
@@ -148,16 +148,16 @@ Partial Friend Class DisasterRecovery
                 For i As Integer = 1 To Len(timedata)
                     DoorTimer = DoorTimer & ZPad(AscB(Mid(timedata, i, 1)), 2) & IIf(i = Len(timedata), "", ",")
                 Next
-                WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Door Relay Unlock Timer")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Relay Unlock Timer")
             Else
-                WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Door Relay Unlock Timer")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Relay Unlock Timer")
             End If
             timedata = Nothing
             strStatus = Nothing
             counter = 1
 
             'Door Held Timer
-            WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Door Held Open Timer")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Held Open Timer")
             Dim DoorHeldTimer(7) As Long
             commsOK = PollEpromStatus(SerialNumber, strStatus, &H401L, 16, 0, timedata)
             If commsOK AndAlso timedata <> Nothing Then
@@ -169,9 +169,9 @@ Partial Friend Class DisasterRecovery
                     DoorHeldTimer(counter - 1) = Convert.ToInt64(HexToDecimal(CStr(Hex(Mid(dBank, (i * 4) + 28, 4).Replace(",", ""))) & CStr(Hex(Mid(dBank, If(i = 1, i, ((i * 4) - 4)), 4).Replace(",", "")))))
                     counter += 1
                 Next
-                WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Door Held Open Timer")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Held Open Timer")
             Else
-                WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Door Held Open Timer")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Held Open Timer")
             End If
             timedata = Nothing
             strStatus = Nothing
@@ -179,7 +179,7 @@ Partial Friend Class DisasterRecovery
             counter = 1
 
             'Door Mode
-            WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Door Mode")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Mode")
             Dim DoorMode(7) As String
             commsOK = PollEpromStatus(SerialNumber, strStatus, &H411L, MaxDoors, 0, timedata)
             If commsOK AndAlso timedata <> Nothing Then
@@ -201,9 +201,9 @@ Partial Friend Class DisasterRecovery
                             DoorMode(i - 1) = "5"
                     End Select
                 Next
-                WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Door Mode")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Mode")
             Else
-                WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Door Mode")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Mode")
             End If
             timedata = Nothing
             strStatus = Nothing
@@ -211,39 +211,39 @@ Partial Friend Class DisasterRecovery
             counter = 1
 
             'Door Accessibility Timer
-            WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Door Extended Entry Timer")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Extended Entry Timer")
             Dim DoorAccessibilityTimer As String = Nothing
             commsOK = PollEpromStatus(SerialNumber, strStatus, &H6E0L, MaxDoors, 0, timedata)
             If commsOK AndAlso timedata <> Nothing Then
                 For i As Integer = 1 To Len(timedata)
                     DoorAccessibilityTimer = DoorAccessibilityTimer & ZPad(AscB(Mid(timedata, i, 1)), 2) & IIf(i = Len(timedata), "", ",")
                 Next
-                WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Door Extended Entry Timer")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Extended Entry Timer")
             Else
-                WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Door Extended Entry Timer")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Extended Entry Timer")
             End If
             timedata = Nothing
             strStatus = Nothing
             counter = 1
 
             'Door Accessibility Held Open Timer
-            WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Door Extended Door Held Open")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Extended Door Held Open")
             Dim DoorAccessibilityHeldOpenTimer As String = Nothing
             commsOK = PollEpromStatus(SerialNumber, strStatus, &H6E8L, MaxDoors, 0, timedata)
             If commsOK AndAlso timedata <> Nothing Then
                 For i As Integer = 1 To Len(timedata)
                     DoorAccessibilityHeldOpenTimer = DoorAccessibilityHeldOpenTimer & ZPad(AscB(Mid(timedata, i, 1)), 2) & IIf(i = Len(timedata), "", ",")
                 Next
-                WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Door Extended Door Held Open")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Extended Door Held Open")
             Else
-                WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Door Extended Door Held Open")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Extended Door Held Open")
             End If
             timedata = Nothing
             strStatus = Nothing
             counter = 1
 
             'Force and Held Timers
-            WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Door Alarm Forces/Held Open")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Alarm Forces/Held Open")
             ' Eight forced entry outputs are followed by eight held-open outputs. All eight are
             ' read whatever MaxDoors is.
             Dim DoorAlarmForcesOutput As String() = New String(7) {}
@@ -254,9 +254,9 @@ Partial Friend Class DisasterRecovery
                     DoorAlarmForcesOutput(i - 1) = AscB(Mid(timedata, i, 1))
                     DoorAlarmHeldOpenOutput(i - 1) = AscB(Mid(timedata, i + 8, 1))
                 Next
-                WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Door Alarm Forces/Held Open")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Alarm Forces/Held Open")
             Else
-                WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Door Alarm Forces/Held Open")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Alarm Forces/Held Open")
             End If
             timedata = Nothing
             strStatus = Nothing
@@ -296,7 +296,7 @@ Partial Friend Class DisasterRecovery
             counter = 1
 
             'Door Dual Custody
-            WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Door Dual Custody")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Dual Custody")
             commsOK = PollEpromStatus(SerialNumber, strStatus, &H2DC0L, 80, 0, timedata)
             If commsOK AndAlso timedata <> Nothing Then
                 Dim j As Integer = -1
@@ -548,13 +548,13 @@ Partial Friend Class DisasterRecovery
 
                 Next i
 
-                WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Door Dual Custody")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Door Dual Custody")
             Else
-                WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Door Dual Custody")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Door Dual Custody")
             End If
 
             'Anti-Pass Back
-            WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Anti-Pass Back")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Anti-Pass Back")
             Dim Mode As String = "0"
             Dim AntiPassbackTimer As String = Nothing
             Dim APB_Groups As String = Nothing
@@ -653,15 +653,15 @@ Partial Friend Class DisasterRecovery
                     End If
                 End If
 
-                WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Anti-Pass Back")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Anti-Pass Back")
             Else
-                WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Anti-Pass Back")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Anti-Pass Back")
             End If
 
             Select Case Panel_Type
                 Case 10, 12
                 Case Else
-                    WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Input Names")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Input Names")
                     commsOK = PollEpromStatus(SerialNumber, strStatus, &HA78L, MaxInputs * 15, 0, timedata)
                     If commsOK AndAlso timedata <> Nothing Then
                         ' Each name is a 15-byte slot. counter is still 1 here, so the first slot
@@ -686,9 +686,9 @@ Partial Friend Class DisasterRecovery
 
                             counter += 1
                         Next
-                        WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Input Names")
+                        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Input Names")
                     Else
-                        WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Input Names")
+                        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Input Names")
                     End If
             End Select
             timedata = Nothing
@@ -700,7 +700,7 @@ Partial Friend Class DisasterRecovery
                 Case 10, 12
                 Case Else
                     'Aux Output Names
-                    WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Auxiliary Output Names")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Auxiliary Output Names")
                     ' At most 8 names are read, even on panels with 16 auxiliary outputs.
                     Dim dBank_ As Integer = 0
                     If MaxAuxOutputs > 8 Then
@@ -729,9 +729,9 @@ Partial Friend Class DisasterRecovery
                             End If
                             counter += 1
                         Next
-                        WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Auxiliary Output Names")
+                        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Auxiliary Output Names")
                     Else
-                        WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Auxiliary Output Names")
+                        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Auxiliary Output Names")
                     End If
             End Select
 
@@ -744,7 +744,7 @@ Partial Friend Class DisasterRecovery
                 Case 10, 12
                 Case Else
                     'Aux Output Assigned To Input
-                    WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Auxiliary Output Assigned to Input ")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Auxiliary Output Assigned to Input ")
                     commsOK = PollEpromStatus(SerialNumber, strStatus, &H480L, 16, 0, timedata)
                     If commsOK AndAlso timedata <> Nothing Then
                         For i As Integer = 1 To Len(timedata)
@@ -771,9 +771,9 @@ Partial Friend Class DisasterRecovery
                                 counter += 1
                             Next
                         End If
-                        WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Auxiliary Output Assigned to Input ")
+                        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Auxiliary Output Assigned to Input ")
                     Else
-                        WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Auxiliary Output Assigned to Input ")
+                        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Auxiliary Output Assigned to Input ")
                     End If
             End Select
 
@@ -782,15 +782,15 @@ Partial Friend Class DisasterRecovery
             dBank = Nothing
 
             'Reader RTE
-            WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Reader RTE ")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Reader RTE ")
             ' Eight "0" characters, so every reader is written with RTE 0 when the read fails.
             Dim rtedata As String = New String("0"c, 8)
             commsOK = PollEpromStatus(SerialNumber, strStatus, &H9F1L, 1, 0, timedata)
             If commsOK AndAlso timedata <> Nothing Then
                 rtedata = calcdec2bin(AscB(timedata))
-                WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Reader RTE ")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Reader RTE ")
             Else
-                WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Reader RTE ")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Reader RTE ")
             End If
 
             timedata = Nothing
@@ -799,7 +799,7 @@ Partial Friend Class DisasterRecovery
             counter = 1
 
             'Reader Direction, APB, and Door Assignment
-            WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Reader Direction, Anti-Pass Back, and Door Assignment")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Reader Direction, Anti-Pass Back, and Door Assignment")
             commsOK = PollEpromStatus(SerialNumber, strStatus, &H3A1L, 8, 0, timedata)
             If commsOK AndAlso timedata <> Nothing Then
                 For i As Integer = 1 To Len(timedata)
@@ -856,13 +856,13 @@ Partial Friend Class DisasterRecovery
                     End Using
                     counter += 1
                 Next
-                WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Reader Direction, Anti-Pass Back, and Door Assignment")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Reader Direction, Anti-Pass Back, and Door Assignment")
             Else
-                WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Reader Direction, Anti-Pass Back, and Door Assignment")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Reader Direction, Anti-Pass Back, and Door Assignment")
             End If
 
             'First Person In Group Range
-            WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve First Person In Group Range")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve First Person In Group Range")
             strStatus = String.Empty
             timedata = String.Empty
             commsOK = PollEpromStatus(SerialNumber, strStatus, &H500L, 16, 2, timedata) ' 0x500L First person in group range (8 doors x 2 = 16 bytes)
@@ -928,9 +928,9 @@ Partial Friend Class DisasterRecovery
                         End If
                     End If
                 Next
-                WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve First Person In Group Range")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve First Person In Group Range")
             Else
-                WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve First Person In Group Range")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve First Person In Group Range")
             End If
 
             timedata = Nothing
@@ -943,7 +943,7 @@ Partial Friend Class DisasterRecovery
             If MaxDoors > 2 AndAlso Panel_Type <> 10 AndAlso Panel_Type <> 12 Then
 
                 'IOCB Timer
-                WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve IOCB Timer")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve IOCB Timer")
 
                 commsOK = PollEpromStatus(SerialNumber, strStatus, &H1B00L, 128, 0, timedata)
                 If commsOK AndAlso timedata <> Nothing Then
@@ -961,9 +961,9 @@ Partial Friend Class DisasterRecovery
                             cn.Connection.Close()
                         End Using
                     Next
-                    WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve IOCB Timer")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve IOCB Timer")
                 Else
-                    WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve IOCB Timer")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve IOCB Timer")
                 End If
 
                 timedata = Nothing
@@ -972,7 +972,7 @@ Partial Friend Class DisasterRecovery
                 counter = 1
 
                 'OUT and Secondary Input
-                WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve IOCB Rule - Output And Secondary Input")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve IOCB Rule - Output And Secondary Input")
                 ' This keeps its own flag because commsOK is overwritten by the next read. The
                 ' rules below are written only when both reads succeed.
                 Dim OutputsOK As Boolean = False
@@ -989,9 +989,9 @@ Partial Friend Class DisasterRecovery
                             SecondaryInput(i - 65) = AscB(Mid(timedata, i, 1))
                         End If
                     Next
-                    WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve IOCB Rule - Output And Secondary Input")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve IOCB Rule - Output And Secondary Input")
                 Else
-                    WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve IOCB Rule - Output And Secondary Input")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve IOCB Rule - Output And Secondary Input")
                 End If
 
                 timedata = Nothing
@@ -1000,7 +1000,7 @@ Partial Friend Class DisasterRecovery
                 counter = 1
 
                 'Mode And Operater
-                WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve IOCB Rule - Mode And Operater")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve IOCB Rule - Mode And Operater")
                 commsOK = PollEpromStatus(SerialNumber, strStatus, &H2100L, 128, 0, timedata)
                 Dim Mode_(64) As String
                 Dim InputOperator(64) As String
@@ -1039,9 +1039,9 @@ Partial Friend Class DisasterRecovery
                             End Select
                         End If
                     Next
-                    WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve IOCB Rule - Mode And Operater")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve IOCB Rule - Mode And Operater")
                 Else
-                    WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve IOCB Rule - Mode And Operater")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve IOCB Rule - Mode And Operater")
                 End If
 
                 timedata = Nothing
@@ -1115,7 +1115,7 @@ Partial Friend Class DisasterRecovery
                 counter = 1
 
                 'Global I/O Rules
-                WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Global I/O")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Global I/O")
                 commsOK = PollEpromStatus(SerialNumber, strStatus, &H2B00L, 80, 0, timedata)
                 If commsOK Then
                     ' All IO rules for the panel are removed once the read succeeds, so the
@@ -1220,9 +1220,9 @@ Partial Friend Class DisasterRecovery
                         Output_ID = Nothing
                         OutPanelSerialNum = Nothing
                     Next i
-                    WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Global I/O")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Global I/O")
                 Else
-                    WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Global I/O")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Global I/O")
                 End If
                 timedata = Nothing
                 strStatus = Nothing
@@ -1234,7 +1234,7 @@ Partial Friend Class DisasterRecovery
                 Case 10, 12
                 Case Else
                     'Access Control Unit Default Outputs
-                    WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Access Control Unit Default Outputs")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Access Control Unit Default Outputs")
                     commsOK = PollEpromStatus(SerialNumber, strStatus, &H490L, 4, 0, timedata)
                     If commsOK AndAlso timedata <> Nothing Then
                         ' Four bytes: the power failure, keypad duress and invalid credential
@@ -1273,9 +1273,9 @@ Partial Friend Class DisasterRecovery
                             cn.ExecuteNonQuery()
                             cn.Connection.Close()
                         End Using
-                        WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Access Control Unit Default Outputs")
+                        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Access Control Unit Default Outputs")
                     Else
-                        WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Access Control Unit Default Outputs")
+                        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Access Control Unit Default Outputs")
                     End If
             End Select
 
@@ -1285,7 +1285,7 @@ Partial Friend Class DisasterRecovery
             counter = 1
 
             If MaxDoors > 1 AndAlso Panel_Type <> 10 AndAlso Panel_Type <> 12 Then
-                WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve DIP Switch Settings")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve DIP Switch Settings")
                 commsOK = PollEpromStatus(SerialNumber, strStatus, &HF6L, 2, 0, timedata)
                 If commsOK AndAlso timedata <> Nothing Then
                     Dim F6 As String = calcdec2bin(AscB(Mid(timedata, 1, 1)))
@@ -1331,9 +1331,9 @@ Partial Friend Class DisasterRecovery
                         cn.ExecuteNonQuery()
                         cn.Connection.Close()
                     End Using
-                    WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve DIP Switch Settings")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve DIP Switch Settings")
                 Else
-                    WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve DIP Switch Settings")
+                    WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve DIP Switch Settings")
                 End If
             End If
 
@@ -1383,7 +1383,7 @@ Partial Friend Class DisasterRecovery
             Call DRDoorGroupAccess(Panel_ID, Site_ID, SerialNumber, NumReaders, DefaultTimeZone_ID)
         Else
             'Floor Button Hold Timers
-            WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve Floor Button Hold Timers")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Floor Button Hold Timers")
             ' Two bytes are read. The first byte goes to TelephoneSelectionTime and the second to
             ' FloorSelectionTime, following the format indexes {1} and {2}.
             If PollEpromStatus(SerialNumber, strStatus, &H311L, 2, 0, timedata) Then '&H311 Floor Button Hold Timers
@@ -1393,9 +1393,9 @@ Partial Friend Class DisasterRecovery
                 ftbcmd.Connection.Open()
                 ftbcmd.ExecuteNonQuery()
                 ftbcmd.Connection.Close()
-                WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve Floor Button Hold Timers")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Floor Button Hold Timers")
             Else
-                WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve Floor Button Hold Timers")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Floor Button Hold Timers")
             End If
 
             ' This value is kept when the site row is not found.
@@ -1425,7 +1425,7 @@ Partial Friend Class DisasterRecovery
             Call DRElevatorGroupAccess(Panel_ID, Site_ID, SerialNumber, FloorCount, DefaultTimeZone_ID)
 
             'DipSwitches
-            WriteSystemLog(Site_ID.ToString, 12, "Disaster Recovery: Retrieve DIP Switch Settings")
+            WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve DIP Switch Settings")
             commsOK = PollEpromStatus(SerialNumber, strStatus, &HF6L, 2, 0, timedata)
             If commsOK AndAlso timedata <> Nothing Then
                 ' The same decoding as in the door branch: F6 positions 1 to 6 are stored
@@ -1468,13 +1468,13 @@ Partial Friend Class DisasterRecovery
                     cn.ExecuteNonQuery()
                     cn.Connection.Close()
                 End Using
-                WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery: Retrieve DIP Switch Settings")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve DIP Switch Settings")
             Else
-                WriteSystemLog(Site_ID.ToString, 11, "Disaster Recovery: Retrieve DIP Switch Settings")
+                WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve DIP Switch Settings")
             End If
         End If
 
-        WriteSystemLog(Site_ID.ToString, 20, "Disaster Recovery Process Finished")
+        WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery Process Finished")
 
     End Sub
 
