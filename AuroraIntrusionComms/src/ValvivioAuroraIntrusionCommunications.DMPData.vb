@@ -227,15 +227,15 @@ Partial Class ValvivioAuroraIntrusionCommunications
                                                 ' and name. Characters 46-50 and 52-67 hold the
                                                 ' acting user's number and name. Short lines give
                                                 ' shorter or empty fields rather than an error.
-                                                WriteSystemLog(tmpSiteID, 2, String.Format("User: {0}-{1} Added by user: {2}-{3}", Mid(strLine, 21, 5), Mid(strLine, 27, 16), Mid(strLine, 46, 5), Mid(strLine, 52, 16)))
+                                                WriteSystemLog(tmpSiteID, Valvivio.Enums.SystemTransactionType.Created, String.Format("User: {0}-{1} Added by user: {2}-{3}", Mid(strLine, 21, 5), Mid(strLine, 27, 16), Mid(strLine, 46, 5), Mid(strLine, 52, 16)))
                                             Case """CH"
-                                                WriteSystemLog(tmpSiteID, 3, String.Format("User: {0}-{1} Changed by user: {2}-{3}", Mid(strLine, 21, 5), Mid(strLine, 27, 16), Mid(strLine, 46, 5), Mid(strLine, 52, 16)))
+                                                WriteSystemLog(tmpSiteID, Valvivio.Enums.SystemTransactionType.Updated, String.Format("User: {0}-{1} Changed by user: {2}-{3}", Mid(strLine, 21, 5), Mid(strLine, 27, 16), Mid(strLine, 46, 5), Mid(strLine, 52, 16)))
                                             Case """DE"
-                                                WriteSystemLog(tmpSiteID, 1, String.Format("User: {0}-{1} Deleted by user: {2}-{3}", Mid(strLine, 21, 5), Mid(strLine, 27, 16), Mid(strLine, 46, 5), Mid(strLine, 52, 16)))
+                                                WriteSystemLog(tmpSiteID, Valvivio.Enums.SystemTransactionType.Deleted, String.Format("User: {0}-{1} Deleted by user: {2}-{3}", Mid(strLine, 21, 5), Mid(strLine, 27, 16), Mid(strLine, 46, 5), Mid(strLine, 52, 16)))
                                             Case """IN"
                                                 ' An inactive message carries only the affected
                                                 ' user, so only the first pair of columns is read.
-                                                WriteSystemLog(tmpSiteID, 3, String.Format("User: {0}-{1} Inactive", Mid(strLine, 21, 5), Mid(strLine, 27, 16)))
+                                                WriteSystemLog(tmpSiteID, Valvivio.Enums.SystemTransactionType.Updated, String.Format("User: {0}-{1} Inactive", Mid(strLine, 21, 5), Mid(strLine, 27, 16)))
                                             Case """DA"
                                             Case """AA"
                                             Case """IA"

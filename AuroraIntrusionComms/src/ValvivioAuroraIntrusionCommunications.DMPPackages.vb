@@ -545,7 +545,7 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
                 UpdateServerPackageStatus(ID, 20)
                 ' Failures are logged against the package's Site_ID with the panel name and action
                 ' number.
-                WriteSystemLog(Site_ID.ToString, 7, "Error Processing Package: " & Environment.NewLine & "Panel Name: " & ICUL(0).Name & Environment.NewLine & "Action: " & RequestedAction)
+                WriteSystemLog(Site_ID.ToString, Valvivio.Enums.SystemTransactionType.Error, "Error Processing Package: " & Environment.NewLine & "Panel Name: " & ICUL(0).Name & Environment.NewLine & "Action: " & RequestedAction)
             End If
         Next
     End Sub

@@ -555,7 +555,7 @@ Partial Class ValvivioAuroraIntrusionCommunications
                 UpdateServerPackageStatus(ID, 10)
             Else
                 UpdateServerPackageStatus(ID, 20)
-                WriteSystemLog(Site_ID.ToString(), 7, "Error Processing Package: " & Environment.NewLine & _
+                WriteSystemLog(Site_ID.ToString(), Valvivio.Enums.SystemTransactionType.Error, "Error Processing Package: " & Environment.NewLine & _
                                     "Panel Name: " & ICUL(0).Name & Environment.NewLine & _
                                     "Action: " & RequestedAction)
             End If

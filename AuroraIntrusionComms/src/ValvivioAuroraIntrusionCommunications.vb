@@ -293,7 +293,7 @@ Partial Class ValvivioAuroraIntrusionCommunications
             EventLog1.WriteEntry("Valvivio Aurora Intrusion Communications Stopped")
             ' ConnectionStatusTimer is Nothing if a stop arrives before MainThread has created it.
             ' The empty Catch makes sure exitloop is still set in that case.
-            WriteSystemLog(Nothing, 16, Nothing)
+            WriteSystemLog(Nothing, Valvivio.Enums.SystemTransactionType.Stopped, Nothing)
             ConnectionStatusTimer.Stop()
             UpdateConnectionStatus(False, False)
         Catch ex As Exception
