@@ -376,10 +376,10 @@ Public Class MainLoop
                             End If
                             ' Type 14 always reads floor and kiosk. Type 13 reads both for subtype
                             ' 1, only kiosk for subtype 2, and neither otherwise.
-                            If myPanel.Type = 14 Then
+                            If myPanel.Type = Types.KE Then
                                 myPanel.Floor_Number = reader("Floor_Number")
                                 myPanel.Kiosk = reader("Kiosk")
-                            ElseIf myPanel.Type = 13 Then
+                            ElseIf myPanel.Type = Types.KF Then
                                 Select Case myPanel.SubType
                                     Case 1
                                         myPanel.Kiosk = reader("Kiosk")

@@ -2357,9 +2357,9 @@ Partial Friend Class PackageProcessing
                             ' as the destination. TKE type 14 panels read MemoryLocation as user
                             ' id, MemoryAmount as landing and MemoryBank as side. Success means
                             ' the request was queued.
-                            If objPanel.Type = 13 AndAlso objPanel.SubType = 1 Then
+                            If objPanel.Type = Types.KF AndAlso objPanel.SubType = 1 Then
                                 objPanel.Parent.AddToKONEMsgQueue(KONE.Open_DOP_Destination(New Guid(strMemoryLocation), objPanel, CShort(lngMemoryAmount)))
-                            ElseIf objPanel.Type = 14 Then
+                            ElseIf objPanel.Type = Types.KE Then
                                 Dim tkeRequest As New TKERegisterCallCommand(objPanel)
                                 tkeRequest.UserID = strMemoryLocation
                                 tkeRequest.DestinationLanding = lngMemoryAmount
