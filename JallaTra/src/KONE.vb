@@ -1361,7 +1361,7 @@ Friend Class KONE
                                 Else
                                     p.PortSpeed = 0
                                 End If
-                                p.ConnectionType = 1
+                                p.ConnectionType = Enums.ConnectionType.Network
                                 p.Port = CType(r.Item("CommsPort"), Integer)
                                 If Not IsDBNull(r.Item("CommsIPAddress")) Then
                                     p.IP = CType(r.Item("CommsIPAddress"), String)

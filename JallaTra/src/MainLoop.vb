@@ -367,7 +367,7 @@ Public Class MainLoop
                             End If
                             ' Every panel loaded here is given ConnectionType 1, including serial
                             ' panels.
-                            myPanel.ConnectionType = 1
+                            myPanel.ConnectionType = Enums.ConnectionType.Network
                             myPanel.Port = reader("CommsPort")
                             If Not IsDBNull(reader("CommsIPAddress")) Then
                                 myPanel.IP = reader("CommsIPAddress")
