@@ -144,7 +144,7 @@ Friend Class Status
                 'Change the panel status to "Not communicating" if necessary
                 If P.Status <> JallaTra.Enums.Status.NoApplicationReady AndAlso P.ErrorCount >= 20 Then
                     sqlSetString = ", Status = 2"
-                    P.Status = 2
+                    P.Status = JallaTra.Enums.Status.NoApplicationReady
                     P.ErrorCount = 20
                 End If
 
