@@ -25,9 +25,9 @@ Partial Friend Class PackageProcessing
         Dim dtmActionCreated As DateTime
         Dim strInfo As String
         Dim strMemoryLocation As String = Nothing
-        Dim lngMemoryBury As Long = Nothing
+        Dim lngMemoryBank As Long = Nothing
         Dim lngMemoryAmount As Long = Nothing
-        Dim intOriginalBuryAmount As Integer
+        Dim intOriginalBankAmount As Integer
         Dim intOriginalAmount As Integer
         Dim strPackage As String
 
@@ -160,7 +160,7 @@ Partial Friend Class PackageProcessing
                     ' checks below compare it with local Now.
                     dtmActionCreated = Valvivio.Utils.ConvertDateFromUTCDate(dRow("DateCreated"))
                     strMemoryLocation = If(IsDBNull(dRow("MemoryLocation")), Nothing, dRow("MemoryLocation"))
-                    lngMemoryBury = CLng(If(IsDBNull(dRow("MemoryBank")), 0, dRow("MemoryBank")))
+                    lngMemoryBank = CLng(If(IsDBNull(dRow("MemoryBank")), 0, dRow("MemoryBank")))
                     lngMemoryAmount = CLng(If(IsDBNull(dRow("MemoryAmount")), 0, dRow("MemoryAmount")))
 
                     ' When Unlock returns False no action runs, but the status update and LockUnit
@@ -210,19 +210,19 @@ Partial Friend Class PackageProcessing
                                         strPackage = Nothing
                                         ' The Create calls fill these values in, so they are
                                         ' cleared before every index.
-                                        lngMemoryBury = 0
+                                        lngMemoryBank = 0
                                         lngMemoryAmount = 0
-                                        intOriginalBuryAmount = 0
+                                        intOriginalBankAmount = 0
                                         TmpByte = False
                                         If CreateDelCard Then
-                                            Credential.CreateDelCardPackage(arrCards, k, strPackage, lngMemoryBury, lngMemoryAmount, intOriginalBuryAmount)
+                                            Credential.CreateDelCardPackage(arrCards, k, strPackage, lngMemoryBank, lngMemoryAmount, intOriginalBankAmount)
                                         Else
-                                            Credential.CreateUpdateCardPackage(arrCards, k, strPackage, lngMemoryBury, lngMemoryAmount, intOriginalBuryAmount, False, CommsObj.In17ByteMode)
+                                            Credential.CreateUpdateCardPackage(arrCards, k, strPackage, lngMemoryBank, lngMemoryAmount, intOriginalBankAmount, False, CommsObj.In17ByteMode)
                                         End If
                                         If Len(strPackage) > 0 Then
                                             ' The first argument is 1 in delete mode and 0 in
                                             ' update mode.
-                                            Credential.MakeCardPackage(IIf(CreateDelCard, 1, 0), strPackage, lngMemoryBury, lngMemoryAmount, intOriginalBuryAmount, objPanel.Serial, False) ' --- make up the full header and calc the check sum ---
+                                            Credential.MakeCardPackage(IIf(CreateDelCard, 1, 0), strPackage, lngMemoryBank, lngMemoryAmount, intOriginalBankAmount, objPanel.Serial, False) ' --- make up the full header and calc the check sum ---
                                             TmpByte = PackagesComm.SendPackage(strPackage)   ' --- send the data package ---
                                             If TmpByte = False Then Exit For
                                         End If
@@ -254,10 +254,10 @@ Partial Friend Class PackageProcessing
                                         ' status, so it is selected again. From 6 the code falls
                                         ' through and the row ends as a failure with status 20.
                                         ' Starting from 0 that allows six deferred passes.
-                                        If lngMemoryBury <= 5 Then
+                                        If lngMemoryBank <= 5 Then
                                             Using sqlCmd = GetNewCommand("UPDATE ServerPackage SET MemoryBank = @TryCount WHERE ID = @Package_ID", GetNewConnection)
                                                 sqlCmd.Parameters.Add(CreateParameterWithValue("@Package_ID", DbDataType.UniqueIdentifier, 16, PackageID))
-                                                sqlCmd.Parameters.Add(CreateParameterWithValue("@TryCount", DbDataType.Int, 4, lngMemoryBury + 1))
+                                                sqlCmd.Parameters.Add(CreateParameterWithValue("@TryCount", DbDataType.Int, 4, lngMemoryBank + 1))
                                                 sqlCmd.Connection.Open()
                                                 sqlCmd.ExecuteNonQuery()
                                                 sqlCmd.Connection.Close()
@@ -286,18 +286,18 @@ Partial Friend Class PackageProcessing
                                 For i = 0 To arrCardArray.Count
                                     ' --- Create the packagex ---
                                     strPackage = Nothing
-                                    lngMemoryBury = 0
+                                    lngMemoryBank = 0
                                     lngMemoryAmount = 0
-                                    intOriginalBuryAmount = 0
+                                    intOriginalBankAmount = 0
                                     If boolHaveData = True Then
-                                        Credential.CreateUpdateCardPackage(arrCardArray, i, strPackage, lngMemoryBury, lngMemoryAmount, intOriginalBuryAmount, True, CommsObj.In17ByteMode)
+                                        Credential.CreateUpdateCardPackage(arrCardArray, i, strPackage, lngMemoryBank, lngMemoryAmount, intOriginalBankAmount, True, CommsObj.In17ByteMode)
                                     Else
                                         Dim u As Integer = -1
-                                        Credential.CreateUpdateCardPackage(arrCardArray, u, strPackage, lngMemoryBury, lngMemoryAmount, intOriginalBuryAmount, True, CommsObj.In17ByteMode)
+                                        Credential.CreateUpdateCardPackage(arrCardArray, u, strPackage, lngMemoryBank, lngMemoryAmount, intOriginalBankAmount, True, CommsObj.In17ByteMode)
                                         boolHaveData = True
                                     End If
                                     If Len(strPackage) > 0 Then
-                                        Credential.MakeCardPackage(0, strPackage, lngMemoryBury, lngMemoryAmount, intOriginalBuryAmount, objPanel.Serial, True)    ' --- make up the full header and calc the check sum ---
+                                        Credential.MakeCardPackage(0, strPackage, lngMemoryBank, lngMemoryAmount, intOriginalBankAmount, objPanel.Serial, True)    ' --- make up the full header and calc the check sum ---
                                         TmpByte = PackagesComm.SendPackage(strPackage)   ' --- send the data package ---
                                         If TmpByte = False Then
                                             Exit For
@@ -311,17 +311,17 @@ Partial Friend Class PackageProcessing
                                 Dim intUnnumOfWrites As Integer
                                 For intUnnumOfWrites = 1 To 2
                                     strPackage = Nothing
-                                    lngMemoryBury = 0
+                                    lngMemoryBank = 0
                                     lngMemoryAmount = 0
-                                    intOriginalBuryAmount = 0
+                                    intOriginalBankAmount = 0
                                     If intUnnumOfWrites = 1 Then
                                         Dim intUnnum As Integer = -1
-                                        Credential.CreateDeleteAllCardPackage(intUnnum, strPackage, lngMemoryBury, lngMemoryAmount, intOriginalBuryAmount)
+                                        Credential.CreateDeleteAllCardPackage(intUnnum, strPackage, lngMemoryBank, lngMemoryAmount, intOriginalBankAmount)
                                     Else
-                                        Credential.CreateDeleteAllCardPackage(i, strPackage, lngMemoryBury, lngMemoryAmount, intOriginalBuryAmount)
+                                        Credential.CreateDeleteAllCardPackage(i, strPackage, lngMemoryBank, lngMemoryAmount, intOriginalBankAmount)
                                     End If
                                     If Len(strPackage) > 0 Then
-                                        Credential.MakeCardPackage(0, strPackage, lngMemoryBury, lngMemoryAmount, intOriginalBuryAmount, objPanel.Serial, True)    ' --- make up the full header and calc the check sum ---
+                                        Credential.MakeCardPackage(0, strPackage, lngMemoryBank, lngMemoryAmount, intOriginalBankAmount, objPanel.Serial, True)    ' --- make up the full header and calc the check sum ---
                                         TmpByte = PackagesComm.SendPackage(strPackage)   ' --- send the data package ---
                                         If TmpByte = False Then
                                             Exit For
@@ -361,10 +361,10 @@ Partial Friend Class PackageProcessing
                                             Exit For
                                         Else
                                             strPackage = Nothing
-                                            lngMemoryBury = 0
+                                            lngMemoryBank = 0
                                             lngMemoryAmount = 0
-                                            Commands.CreateElevGroupPackage(groupData, strPackage, lngMemoryBury, lngMemoryAmount, j)
-                                            PackagesComm.MakeGroupPackage(objPanel.Serial, strPackage, lngMemoryBury, lngMemoryAmount, 8192)
+                                            Commands.CreateElevGroupPackage(groupData, strPackage, lngMemoryBank, lngMemoryAmount, j)
+                                            PackagesComm.MakeGroupPackage(objPanel.Serial, strPackage, lngMemoryBank, lngMemoryAmount, 8192)
                                             k = 0
                                             TmpByte = False
                                             ' Each block gets up to four tries, and only the
@@ -395,10 +395,10 @@ Partial Friend Class PackageProcessing
                                             Exit For
                                         Else
                                             strPackage = Nothing
-                                            lngMemoryBury = 0
+                                            lngMemoryBank = 0
                                             lngMemoryAmount = 0
-                                            Commands.CreateGroupPackage(groupData, strPackage, lngMemoryBury, lngMemoryAmount, j)
-                                            PackagesComm.MakeGroupPackage(objPanel.Serial, strPackage, lngMemoryBury, lngMemoryAmount, 8192 + (j * 512))
+                                            Commands.CreateGroupPackage(groupData, strPackage, lngMemoryBank, lngMemoryAmount, j)
+                                            PackagesComm.MakeGroupPackage(objPanel.Serial, strPackage, lngMemoryBank, lngMemoryAmount, 8192 + (j * 512))
                                             k = 0
                                             TmpByte = False
                                             ' Same four-try rule as for elevator blocks.
@@ -880,7 +880,7 @@ Partial Friend Class PackageProcessing
                                     ' weekday are used, which is the panel's local day. Start hour
                                     ' and minute go to intLastGroupStart and
                                     ' intLastMemoryLocation, stop hour and minute to
-                                    ' intOriginalBuryAmount and intOriginalAmount, and NULL gives
+                                    ' intOriginalBankAmount and intOriginalAmount, and NULL gives
                                     ' 0. These are plain numbers, not BCD.
                                     If blnIsHoliday = True Then
                                         Select Case intHolidayType
@@ -893,10 +893,10 @@ Partial Friend Class PackageProcessing
                                                     intLastMemoryLocation = Nothing
                                                 End If
                                                 If Not IsDBNull(FTZRow("Holiday1Stop")) Then
-                                                    intOriginalBuryAmount = DatePart("h", FTZRow("Holiday1Stop"))
+                                                    intOriginalBankAmount = DatePart("h", FTZRow("Holiday1Stop"))
                                                     intOriginalAmount = DatePart("n", FTZRow("Holiday1Stop"))
                                                 Else
-                                                    intOriginalBuryAmount = Nothing
+                                                    intOriginalBankAmount = Nothing
                                                     intOriginalAmount = Nothing
                                                 End If
                                             Case 1 'Holiday 2
@@ -908,10 +908,10 @@ Partial Friend Class PackageProcessing
                                                     intLastMemoryLocation = Nothing
                                                 End If
                                                 If Not IsDBNull(FTZRow("Holiday2Stop")) Then
-                                                    intOriginalBuryAmount = DatePart("h", FTZRow("Holiday2Stop"))
+                                                    intOriginalBankAmount = DatePart("h", FTZRow("Holiday2Stop"))
                                                     intOriginalAmount = DatePart("n", FTZRow("Holiday2Stop"))
                                                 Else
-                                                    intOriginalBuryAmount = Nothing
+                                                    intOriginalBankAmount = Nothing
                                                     intOriginalAmount = Nothing
                                                 End If
                                             Case 2 'Holiday 3
@@ -923,10 +923,10 @@ Partial Friend Class PackageProcessing
                                                     intLastMemoryLocation = Nothing
                                                 End If
                                                 If Not IsDBNull(FTZRow("Holiday3Stop")) Then
-                                                    intOriginalBuryAmount = DatePart("h", FTZRow("Holiday3Stop"))
+                                                    intOriginalBankAmount = DatePart("h", FTZRow("Holiday3Stop"))
                                                     intOriginalAmount = DatePart("n", FTZRow("Holiday3Stop"))
                                                 Else
-                                                    intOriginalBuryAmount = Nothing
+                                                    intOriginalBankAmount = Nothing
                                                     intOriginalAmount = Nothing
                                                 End If
                                         End Select
@@ -941,10 +941,10 @@ Partial Friend Class PackageProcessing
                                                     intLastMemoryLocation = Nothing
                                                 End If
                                                 If Not IsDBNull(FTZRow("SundayStop")) Then
-                                                    intOriginalBuryAmount = DatePart("h", FTZRow("SundayStop"))
+                                                    intOriginalBankAmount = DatePart("h", FTZRow("SundayStop"))
                                                     intOriginalAmount = DatePart("n", FTZRow("SundayStop"))
                                                 Else
-                                                    intOriginalBuryAmount = Nothing
+                                                    intOriginalBankAmount = Nothing
                                                     intOriginalAmount = Nothing
                                                 End If
                                             Case DayOfWeek.Monday
@@ -956,10 +956,10 @@ Partial Friend Class PackageProcessing
                                                     intLastMemoryLocation = Nothing
                                                 End If
                                                 If Not IsDBNull(FTZRow("MondayStop")) Then
-                                                    intOriginalBuryAmount = DatePart("h", FTZRow("MondayStop"))
+                                                    intOriginalBankAmount = DatePart("h", FTZRow("MondayStop"))
                                                     intOriginalAmount = DatePart("n", FTZRow("MondayStop"))
                                                 Else
-                                                    intOriginalBuryAmount = Nothing
+                                                    intOriginalBankAmount = Nothing
                                                     intOriginalAmount = Nothing
                                                 End If
                                             Case DayOfWeek.Tuesday
@@ -971,10 +971,10 @@ Partial Friend Class PackageProcessing
                                                     intLastMemoryLocation = Nothing
                                                 End If
                                                 If Not IsDBNull(FTZRow("TuesdayStop")) Then
-                                                    intOriginalBuryAmount = DatePart("h", FTZRow("TuesdayStop"))
+                                                    intOriginalBankAmount = DatePart("h", FTZRow("TuesdayStop"))
                                                     intOriginalAmount = DatePart("n", FTZRow("TuesdayStop"))
                                                 Else
-                                                    intOriginalBuryAmount = Nothing
+                                                    intOriginalBankAmount = Nothing
                                                     intOriginalAmount = Nothing
                                                 End If
                                             Case DayOfWeek.Wednesday
@@ -986,10 +986,10 @@ Partial Friend Class PackageProcessing
                                                     intLastMemoryLocation = Nothing
                                                 End If
                                                 If Not IsDBNull(FTZRow("WednesdayStop")) Then
-                                                    intOriginalBuryAmount = DatePart("h", FTZRow("WednesdayStop"))
+                                                    intOriginalBankAmount = DatePart("h", FTZRow("WednesdayStop"))
                                                     intOriginalAmount = DatePart("n", FTZRow("WednesdayStop"))
                                                 Else
-                                                    intOriginalBuryAmount = Nothing
+                                                    intOriginalBankAmount = Nothing
                                                     intOriginalAmount = Nothing
                                                 End If
                                             Case DayOfWeek.Thursday
@@ -1001,10 +1001,10 @@ Partial Friend Class PackageProcessing
                                                     intLastMemoryLocation = Nothing
                                                 End If
                                                 If Not IsDBNull(FTZRow("ThursdayStop")) Then
-                                                    intOriginalBuryAmount = DatePart("h", FTZRow("ThursdayStop"))
+                                                    intOriginalBankAmount = DatePart("h", FTZRow("ThursdayStop"))
                                                     intOriginalAmount = DatePart("n", FTZRow("ThursdayStop"))
                                                 Else
-                                                    intOriginalBuryAmount = Nothing
+                                                    intOriginalBankAmount = Nothing
                                                     intOriginalAmount = Nothing
                                                 End If
                                             Case DayOfWeek.Friday
@@ -1016,10 +1016,10 @@ Partial Friend Class PackageProcessing
                                                     intLastMemoryLocation = Nothing
                                                 End If
                                                 If Not IsDBNull(FTZRow("FridayStop")) Then
-                                                    intOriginalBuryAmount = DatePart("h", FTZRow("FridayStop"))
+                                                    intOriginalBankAmount = DatePart("h", FTZRow("FridayStop"))
                                                     intOriginalAmount = DatePart("n", FTZRow("FridayStop"))
                                                 Else
-                                                    intOriginalBuryAmount = Nothing
+                                                    intOriginalBankAmount = Nothing
                                                     intOriginalAmount = Nothing
                                                 End If
                                             Case DayOfWeek.Saturday
@@ -1031,10 +1031,10 @@ Partial Friend Class PackageProcessing
                                                     intLastMemoryLocation = Nothing
                                                 End If
                                                 If Not IsDBNull(FTZRow("SaturdayStop")) Then
-                                                    intOriginalBuryAmount = DatePart("h", FTZRow("SaturdayStop"))
+                                                    intOriginalBankAmount = DatePart("h", FTZRow("SaturdayStop"))
                                                     intOriginalAmount = DatePart("n", FTZRow("SaturdayStop"))
                                                 Else
-                                                    intOriginalBuryAmount = Nothing
+                                                    intOriginalBankAmount = Nothing
                                                     intOriginalAmount = Nothing
                                                 End If
                                         End Select
@@ -1044,12 +1044,12 @@ Partial Friend Class PackageProcessing
                                     ' All four values zero means no window for this timezone, and
                                     ' its flag stays "0". A schedule from 00:00 to 00:00 therefore
                                     ' counts as none.
-                                    If intLastGroupStart <> 0 Or intLastMemoryLocation <> 0 Or intOriginalBuryAmount <> 0 Or intOriginalAmount <> 0 Then
+                                    If intLastGroupStart <> 0 Or intLastMemoryLocation <> 0 Or intOriginalBankAmount <> 0 Or intOriginalAmount <> 0 Then
                                         ' A start later than the stop means the window crosses
                                         ' midnight. It is open from the start time, inclusive, up
                                         ' to the stop time, exclusive. With 22:00 to 06:00, both
                                         ' 23:30 and 05:00 are inside and 12:00 is not.
-                                        If (intLastGroupStart > intOriginalBuryAmount) Or ((intLastGroupStart = intOriginalBuryAmount) And (intLastMemoryLocation > intOriginalAmount)) Then
+                                        If (intLastGroupStart > intOriginalBankAmount) Or ((intLastGroupStart = intOriginalBankAmount) And (intLastMemoryLocation > intOriginalAmount)) Then
                                             If (k > intLastGroupStart) Or ((k = intLastGroupStart) And (j >= intLastMemoryLocation)) Then
                                                 ' TimeZoneNumber is a 1-based position in the
                                                 ' 256-character flag string.
@@ -1078,7 +1078,7 @@ Partial Friend Class PackageProcessing
 
                                                 tmpTbl.Clear()
 
-                                            ElseIf (k < intOriginalBuryAmount) Or ((k = intOriginalBuryAmount) And (j < intOriginalAmount)) Then
+                                            ElseIf (k < intOriginalBankAmount) Or ((k = intOriginalBankAmount) And (j < intOriginalAmount)) Then
                                                 Mid(strPackage, FTZRow("TimeZoneNumber"), 1) = "1"
                                                 SQL = "SELECT Count(DISTINCT FirstPersonIn.Reader_ID) AS FoundCount " &
                                                       "FROM FirstPersonIn " &
@@ -1105,7 +1105,7 @@ Partial Friend Class PackageProcessing
                                             ' 08:00 to 17:00, 08:00 is inside and 17:00 outside.
                                             ' Equal start and stop never opens.
                                             If (k > intLastGroupStart) Or ((k = intLastGroupStart) And (j >= intLastMemoryLocation)) Then
-                                                If (k < intOriginalBuryAmount) Or ((k = intOriginalBuryAmount) And (j < intOriginalAmount)) Then
+                                                If (k < intOriginalBankAmount) Or ((k = intOriginalBankAmount) And (j < intOriginalAmount)) Then
                                                     Mid(strPackage, FTZRow("TimeZoneNumber"), 1) = "1"
                                                     SQL = "SELECT Count(DISTINCT FirstPersonIn.Reader_ID) AS FoundCount " &
                                                           "FROM FirstPersonIn " &
@@ -1324,7 +1324,7 @@ Partial Friend Class PackageProcessing
                                 objPanel.Parent.AddToTKEMsgQueue(New TKEESConfigurationCommand(objPanel).XSerialize())
                             End If
 
-                            PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryBury) ' --- make up the full header and calc the check sum ---
+                            PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryBank) ' --- make up the full header and calc the check sum ---
                             TmpByte = PackagesComm.SendPackage(strPackage)
 
                         Case 0 To 4, 7, 10 To 15, 18, 22 To 33, 24, 23, 60
@@ -1349,7 +1349,7 @@ Partial Friend Class PackageProcessing
                                         ' within one minute either side of now. An older row is
                                         ' not sent.
                                         If dtmActionCreated > Now.AddMinutes(-1) AndAlso dtmActionCreated < Now.AddMinutes(1) Then
-                                            PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryBury) ' --- make up the full header and calc the check sum ---
+                                            PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryBank) ' --- make up the full header and calc the check sum ---
                                             TmpByte = PackagesComm.SendPackage(strPackage)   ' --- send the data package ---
                                             'elevator unlock feedback to database
                                             If TmpByte Then
@@ -1371,7 +1371,7 @@ Partial Friend Class PackageProcessing
                                                 Using sqlConnection1 = GetNewConnection()
                                                     Using sqlCommand1 = GetNewCommand(sqlSearch, sqlConnection1)
                                                         sqlCommand1.Parameters.Add(CreateParameterWithValue("@UnlockTime", DbDataType.DateTime, 8, unlockDateTime))
-                                                        sqlCommand1.Parameters.Add(CreateParameterWithValue("@Floor_Number", DbDataType.Int, 4, CInt(lngMemoryBury)))
+                                                        sqlCommand1.Parameters.Add(CreateParameterWithValue("@Floor_Number", DbDataType.Int, 4, CInt(lngMemoryBank)))
                                                         sqlCommand1.Parameters.Add(CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, objPanel.ID))
                                                         sqlConnection1.Open()
                                                         sqlCommand1.ExecuteNonQuery()
@@ -1383,7 +1383,7 @@ Partial Friend Class PackageProcessing
                                             TmpByte = False
                                         End If
                                     Case Else
-                                        PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryBury) ' --- make up the full header and calc the check sum ---
+                                        PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryBank) ' --- make up the full header and calc the check sum ---
                                         TmpByte = PackagesComm.SendPackage(strPackage)   ' --- send the data package ---
                                 End Select
                             Else
@@ -1393,7 +1393,7 @@ Partial Friend Class PackageProcessing
                                         ' covers action 7. Here a row outside the window sets
                                         ' TmpByte False, so it is marked 20 and logged.
                                         If dtmActionCreated > Now.AddMinutes(-1) AndAlso dtmActionCreated < Now.AddMinutes(1) Then
-                                            PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryBury) ' --- make up the full header and calc the check sum ---
+                                            PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryBank) ' --- make up the full header and calc the check sum ---
                                             TmpByte = PackagesComm.SendPackage(strPackage)   ' --- send the data package ---
                                             'door unlock feedback to database
                                             If TmpByte AndAlso lngActionID = 1 AndAlso CLng(strMemoryLocation) >= 1776 AndAlso CLng(strMemoryLocation) <= (1776 + 14) Then
@@ -1419,15 +1419,15 @@ Partial Friend Class PackageProcessing
                                             TmpByte = False
                                         End If
                                     Case Else
-                                        PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryBury) ' --- make up the full header and calc the check sum ---
+                                        PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryBank) ' --- make up the full header and calc the check sum ---
                                         TmpByte = PackagesComm.SendPackage(strPackage)   ' --- send the data package ---
                                 End Select
                             End If
                         Case 19, 20, 21, 58, 59
-                            PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryBury) ' --- make up the full header and calc the check sum ---
+                            PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryBank) ' --- make up the full header and calc the check sum ---
                             TmpByte = PackagesComm.SendPackage(strPackage)   ' --- send the data package ---
                         Case 34
-                            PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryBury) ' --- make up the full header and calc the check sum ---
+                            PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryBank) ' --- make up the full header and calc the check sum ---
                             TmpByte = PackagesComm.SendPackage(strPackage)
                             ' After a successful upload at 1288, the row's original Package is
                             ' reloaded and sent again to 1280.
@@ -1437,18 +1437,18 @@ Partial Friend Class PackageProcessing
                                 Else
                                     strPackage = ""
                                 End If
-                                PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, 1280, lngMemoryBury) ' --- make up the full header and calc the check sum ---
+                                PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, 1280, lngMemoryBank) ' --- make up the full header and calc the check sum ---
                                 TmpByte = PackagesComm.SendPackage(strPackage)   ' --- send the data package ---
                             End If  'OK, we've uploaded the schedule. Now specify the system default (base) timezone.
 #End Region
                         Case 5 ' --- Poll door status ---
-                            TmpByte = Status.PollDoorStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBury, strFullStr)
+                            TmpByte = Status.PollDoorStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBank, strFullStr)
                             If TmpByte Then
                                 Status.UpdateDoorStatus(objPanel.ID, strFullStr)
                             End If
                         Case 61
                             strFullStr = Nothing
-                            TmpByte = Status.PollreaderaccessStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBury, strFullStr)
+                            TmpByte = Status.PollreaderaccessStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBank, strFullStr)
                             ' Reader mode is updated whether or not the poll succeeded; the status
                             ' calls for actions 6, 36, 38, 68 and 69 behave the same way.
                             Status.UpdateReaderMode(objPanel.ID, strFullStr)
@@ -1457,18 +1457,18 @@ Partial Friend Class PackageProcessing
                             ' address is polled together with &H6B4, and the two results are
                             ' joined for the aux output status.
                             If CDbl(strMemoryLocation) = 918 Then
-                                TmpByte = Status.PollAuxOutputStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBury, strFullStr, objPanel.Type)
+                                TmpByte = Status.PollAuxOutputStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBank, strFullStr, objPanel.Type)
                                 Status.UpdateFloorStatus(objPanel.ID, strFullStr)
                             Else
                                 Dim strAuxOut2 As String = Nothing
-                                TmpByte = Status.PollAuxOutputStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBury, strFullStr, objPanel.Type)
+                                TmpByte = Status.PollAuxOutputStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBank, strFullStr, objPanel.Type)
                                 ' TmpByte reflects only the second poll.
-                                TmpByte = Status.PollAuxOutputStatus(objPanel.Serial, strPackage, &H6B4, lngMemoryAmount, lngMemoryBury, strAuxOut2, objPanel.Type)
+                                TmpByte = Status.PollAuxOutputStatus(objPanel.Serial, strPackage, &H6B4, lngMemoryAmount, lngMemoryBank, strAuxOut2, objPanel.Type)
                                 strFullStr &= strAuxOut2
                                 Status.UpdateAuxOutputStatus(objPanel.ID, strFullStr)
                             End If
                         Case 68 ' --- Poll output status ---
-                            TmpByte = Status.PollIOCBOutputStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBury, strFullStr)
+                            TmpByte = Status.PollIOCBOutputStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBank, strFullStr)
                             Status.UpdateIOCBStatus(objPanel.ID, strFullStr, 0, Nothing)
 
                         Case 50, 76
@@ -1485,7 +1485,7 @@ Partial Friend Class PackageProcessing
                             End If
 
                         Case 36 '--- poll analogue status ---
-                            TmpByte = Status.PollAIStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBury, strFullStr, objPanel.Type)
+                            TmpByte = Status.PollAIStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBank, strFullStr, objPanel.Type)
                             Status.UpdateInputStatus(objPanel.ID, strFullStr)
                         Case 69   '--- poll Solenoid package that contains panel time and IOCB inputs
                             Dim strSInformaticon As String = Nothing
@@ -1495,13 +1495,13 @@ Partial Friend Class PackageProcessing
                             ' UpdateIOCBStatus together with the IOCB input data. TmpByte reflects
                             ' only the IOCB poll.
                             TmpByte = Status.PollSIStatus(objPanel.Serial, strSInformaticon, &H2550, 64, 0, strSIStatus, strSIunused)
-                            TmpByte = Status.PollIOCBInputStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBury, strFullStr)
+                            TmpByte = Status.PollIOCBInputStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBank, strFullStr)
                             Status.UpdateIOCBStatus(objPanel.ID, strFullStr, 1, strSIStatus)
                         Case 37
                             Dim strSIunused As Boolean
-                            TmpByte = Status.PollSIStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBury, strFullStr, strSIunused)
+                            TmpByte = Status.PollSIStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBank, strFullStr, strSIunused)
                         Case 38
-                            TmpByte = Status.PollTZStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBury, strFullStr)
+                            TmpByte = Status.PollTZStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBank, strFullStr)
                             Status.UpdateTZStatus(objPanel.ID, strFullStr)
 #Region "Anti-PassBack"
                         Case 55
@@ -1535,11 +1535,11 @@ Partial Friend Class PackageProcessing
 #End Region
 #Region "Toggle Output ON"
                         Case 78
-                            TmpByte = Commands.ToggleTZ(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBury, strFullStr, objPanel.Type, True)
+                            TmpByte = Commands.ToggleTZ(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBank, strFullStr, objPanel.Type, True)
 #End Region
 #Region "Toggle Output OFF"
                         Case 79
-                            TmpByte = Commands.ToggleTZ(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBury, strFullStr, objPanel.Type, False)
+                            TmpByte = Commands.ToggleTZ(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBank, strFullStr, objPanel.Type, False)
 #End Region
 #Region "Arm/Disarm LD"
                         ' ArmedStatus becomes 2 for action 90 and 3 for action 91, and only when
@@ -1633,7 +1633,7 @@ Partial Friend Class PackageProcessing
                             ' If the sync command fails, the same ten bytes are written as a plain
                             ' upload to the row's MemoryLocation.
                             If Not TmpByte Then
-                                PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryBury)
+                                PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryBank)
                                 TmpByte = PackagesComm.SendPackage(strPackage)
                             End If
 
@@ -1657,7 +1657,7 @@ Partial Friend Class PackageProcessing
                             ' starting at 0, the reads begin at 0, 16, ... 240. A failed read
                             ' skips its insert but still moves the address on.
                             For i = 0 To 15
-                                TmpByte = Status.PollEpromStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBury, strFullStr)
+                                TmpByte = Status.PollEpromStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBank, strFullStr)
                                 If TmpByte = True Then
                                     Utils.ConvertPanelDataToHexValue(strFullStr)
                                     Using SQLCon = GetNewConnection()
@@ -1693,7 +1693,7 @@ Partial Friend Class PackageProcessing
                                 'Get Fire Inputs
                                 'Get PZ1 Inputs
 
-                                TmpByte = Status.PollEpromStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBury, strFullStr)
+                                TmpByte = Status.PollEpromStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBank, strFullStr)
                                 If TmpByte Then
                                     'result is simply "Unlocked" or "Locked Down"
                                     Utils.ConvertPanelDataToAscValue(strFullStr)
@@ -1707,9 +1707,9 @@ Partial Friend Class PackageProcessing
                                 ' The diagnostic record is read only when the byte at &HB4 reads
                                 ' &HFF. After decoding, a zero is written back to &HB4. Without
                                 ' &HFF the result is simply whether the panel answered.
-                                Dim boolPanelResponded = Status.PollEpromStatus(objPanel.Serial, strTemp, &HB4, 1, lngMemoryBury, strFullStr)
+                                Dim boolPanelResponded = Status.PollEpromStatus(objPanel.Serial, strTemp, &HB4, 1, lngMemoryBank, strFullStr)
                                 If boolPanelResponded And Utils.AscB(CChar(Mid(strFullStr, 1, 1))) = &HFF Then
-                                    TmpByte = Status.PollEpromStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBury, strFullStr)
+                                    TmpByte = Status.PollEpromStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBank, strFullStr)
                                     If TmpByte Then
                                         Utils.ConvertPanelDataToAscValue(strFullStr)
                                         Dim jumperSettings = Commands.GetReaderJumperSettings(objPanel.ID)
@@ -1881,17 +1881,17 @@ Partial Friend Class PackageProcessing
                                 Commands.WriteSystemLog(objPanel.Site_ID.ToString, CInt(SystemTransactionType.Error), strOut)
                             End If
                         Case 92
-                            PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryBury) ' --- make up the full header and calc the check sum ---
+                            PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryBank) ' --- make up the full header and calc the check sum ---
                             TmpByte = PackagesComm.SendPackage(strPackage)   ' --- send the data package ---
                         Case 28
-                            PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryBury) ' --- make up the full header and calc the check sum ---
+                            PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryBank) ' --- make up the full header and calc the check sum ---
                             TmpByte = PackagesComm.SendPackage(strPackage)   ' --- send the data package ---
                         Case 131
                             ' A numeric package is sent as the single character with that code.
                             ' Non-numeric text sends nothing and leaves TmpByte as it was.
                             If IsNumeric(strPackage) Then
                                 strPackage = ChrW(CInt(strPackage))
-                                PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryBury)
+                                PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryBank)
                                 TmpByte = PackagesComm.SendPackage(strPackage)   ' --- send the data package ---
                             End If
 
@@ -2363,7 +2363,7 @@ Partial Friend Class PackageProcessing
                                 Dim tkeRequest As New TKERegisterCallCommand(objPanel)
                                 tkeRequest.UserID = strMemoryLocation
                                 tkeRequest.DestinationLanding = lngMemoryAmount
-                                tkeRequest.DestinationSide = lngMemoryBury
+                                tkeRequest.DestinationSide = lngMemoryBank
                                 objPanel.Parent.AddToTKEMsgQueue(tkeRequest.XSerialize())
                             End If
                             TmpByte = True
@@ -2372,7 +2372,7 @@ Partial Friend Class PackageProcessing
                             ' Only type 3 panels get this upload; all other types leave TmpByte as
                             ' it was.
                             If objPanel.Type = 3 Then
-                                PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryBury) ' --- make up the full header and calc the check sum ---
+                                PackagesComm.CreateUploadPackage(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryBank) ' --- make up the full header and calc the check sum ---
                                 TmpByte = PackagesComm.SendPackage(strPackage)   ' --- send the data package ---
                             End If
 
