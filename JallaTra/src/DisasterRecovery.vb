@@ -20,7 +20,7 @@ Partial Friend Class DisasterRecovery
         Dim sql As String = Nothing
         Dim tmp As String
         Dim doordatapartone As String
-        Dim doordatapartonne As String
+        Dim doordataparttwo As String
         Dim FloorCount As Integer
 
         WriteSystemLog(Site_ID.ToString, SystemTransactionType.Started, "Disaster Recovery Process Starting")
@@ -324,7 +324,7 @@ Partial Friend Class DisasterRecovery
 
                     Timezone = "5"
                     doordatapartone = "0"
-                    doordatapartonne = "0"
+                    doordataparttwo = "0"
                     first = Nothing
                     second = Nothing
                     CheckFirst_ID = Nothing
@@ -375,12 +375,12 @@ Partial Friend Class DisasterRecovery
                     If Timezone_ID <> "846E966E-0000-0000-0000-0000846E966E" Then
                         Timezone = AscB(Mid(timedata, i, 1))
                         doordatapartone = AscB(Mid(timedata, i + 8, 1))
-                        doordatapartonne = AscB(Mid(timedata, i + 24, 1))
+                        doordataparttwo = AscB(Mid(timedata, i + 24, 1))
 
                         ' Groups are only read when either the on mode or the off mode is
                         ' non-zero. Both bytes of a pair must be non-zero for any row to be
                         ' written.
-                        If doordatapartone <> "0" Or doordatapartonne <> "0" Then
+                        If doordatapartone <> "0" Or doordataparttwo <> "0" Then
                             first = AscB(Mid(timedata, 32 + j, 1))
                             second = AscB(Mid(timedata, 33 + j, 1))
                             ' The pair at 32+j/33+j is stored as Type 2. When both bytes name the
@@ -539,7 +539,7 @@ Partial Friend Class DisasterRecovery
                     sql = String.Format("UPDATE Door " & _
                                         "SET DualCustodyTimeZone_ID = '{0}', DualCustodyTimeOut = '{1}', DualCustodyOnMode = '{2}', DualCustodyOffMode = '{3}' " & _
                                         "WHERE Number = '" & i & "' AND Panel_ID = '" & Panel_ID.ToString & "' ", _
-                                        Timezone_ID, Timezone, doordatapartone, doordatapartonne)
+                                        Timezone_ID, Timezone, doordatapartone, doordataparttwo)
                     Using cmd As DbCommand = GetNewCommand(sql, GetNewConnection)
                         cmd.Connection.Open()
                         cmd.ExecuteNonQuery()

@@ -157,7 +157,7 @@ Friend Class KONE
                 Dim MessageType As Enums.MessageType = BitConverter.ToUInt16(rxData, 7)
                 ' Timestamps are counts of 100-ns ticks from 1 January 1601, the same epoch
                 ' SinceJanuary1601Stamp uses when sending.
-                Dim SinceJan16171Time As New Date(1601, 1, 1)
+                Dim SinceJan1601Time As New Date(1601, 1, 1)
 
                 Select Case MessageType
                     Case Is = Enums.MessageType.MSG_UNDEFINED
@@ -227,7 +227,7 @@ Friend Class KONE
                                 ' that Cred_ID.ToByteArray produces when sending.
                                 Dim Cred_ID As Guid = New Guid((From Raw_Data In rxData Skip 37 Take 16).ToArray) 'Credential ID
                                 Dim Int_Date As Long = BitConverter.ToUInt64(rxData, 53) 'Date
-                                Dim Transaction_Time As Date = SinceJan16171Time.AddTicks(Int_Date) 'Transaction Time
+                                Dim Transaction_Time As Date = SinceJan1601Time.AddTicks(Int_Date) 'Transaction Time
                                 ' A global flag of 1 records nothing. A flag of 2 becomes
                                 ' TransType 2, and any other value becomes TransType 200.
                                 If [Global] = 1 Then Exit Select
@@ -277,7 +277,7 @@ Friend Class KONE
                                 ' The time comes from the sub-header timestamp at offset 21,
                                 ' which was already reversed above for big-endian senders.
                                 Dim Int_Date As Long = BitConverter.ToUInt64(rxData, 21) 'Date
-                                Dim Transaction_Time As Date = SinceJan16171Time.AddTicks(Int_Date) 'Transaction Time
+                                Dim Transaction_Time As Date = SinceJan1601Time.AddTicks(Int_Date) 'Transaction Time
                                 ' An event code of 1 records nothing. A code of 2 becomes
                                 ' TransType 2, and any other value becomes TransType 200.
                                 If EventCode = 1 Then Exit Select
@@ -308,7 +308,7 @@ Friend Class KONE
                                     Array.Reverse(rxData, 29, 2) 'change the order of 2 bytes Event Code
                                 End If
                                 Dim Int_Date As Long = BitConverter.ToUInt64(rxData, 21) 'Date
-                                Dim Transaction_Time As Date = SinceJan16171Time.AddTicks(Int_Date) 'Transaction Time
+                                Dim Transaction_Time As Date = SinceJan1601Time.AddTicks(Int_Date) 'Transaction Time
                                 Dim i As UInt16 = BitConverter.ToUInt16(rxData, 29)
                         End Select
                     Case Is = Enums.MessageType.MSG_KMP

@@ -308,15 +308,15 @@ Partial Friend Class PackageProcessing
                                 ' With no cards, the panel gets two delete-all writes: one built
                                 ' with index -1, then one with index 0 taken from i.
                                 i = 0
-                                Dim intUnnumOfWrites As Integer
-                                For intUnnumOfWrites = 1 To 2
+                                Dim intNumOfWrites As Integer
+                                For intNumOfWrites = 1 To 2
                                     strPackage = Nothing
                                     lngMemoryBank = 0
                                     lngMemoryAmount = 0
                                     intOriginalBankAmount = 0
-                                    If intUnnumOfWrites = 1 Then
-                                        Dim intUnnum As Integer = -1
-                                        Credential.CreateDeleteAllCardPackage(intUnnum, strPackage, lngMemoryBank, lngMemoryAmount, intOriginalBankAmount)
+                                    If intNumOfWrites = 1 Then
+                                        Dim intIndex As Integer = -1
+                                        Credential.CreateDeleteAllCardPackage(intIndex, strPackage, lngMemoryBank, lngMemoryAmount, intOriginalBankAmount)
                                     Else
                                         Credential.CreateDeleteAllCardPackage(i, strPackage, lngMemoryBank, lngMemoryAmount, intOriginalBankAmount)
                                     End If
@@ -1488,13 +1488,13 @@ Partial Friend Class PackageProcessing
                             TmpByte = Status.PollAIStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBank, strFullStr, objPanel.Type)
                             Status.UpdateInputStatus(objPanel.ID, strFullStr)
                         Case 69   '--- poll Solenoid package that contains panel time and IOCB inputs
-                            Dim strSInformaticon As String = Nothing
+                            Dim strSIPackage As String = Nothing
                             Dim strSIStatus As String = Nothing
                             Dim strSIunused As Boolean
                             ' The SI poll at &H2550 supplies strSIStatus, which goes to
                             ' UpdateIOCBStatus together with the IOCB input data. TmpByte reflects
                             ' only the IOCB poll.
-                            TmpByte = Status.PollSIStatus(objPanel.Serial, strSInformaticon, &H2550, 64, 0, strSIStatus, strSIunused)
+                            TmpByte = Status.PollSIStatus(objPanel.Serial, strSIPackage, &H2550, 64, 0, strSIStatus, strSIunused)
                             TmpByte = Status.PollIOCBInputStatus(objPanel.Serial, strPackage, CLng(strMemoryLocation), lngMemoryAmount, lngMemoryBank, strFullStr)
                             Status.UpdateIOCBStatus(objPanel.ID, strFullStr, 1, strSIStatus)
                         Case 37
@@ -1573,27 +1573,27 @@ Partial Friend Class PackageProcessing
 #Region "Sync Panel Clock"
                         Case 9
                             Dim targetTime As DateTime = Now
-                            Dim strSion As String = Nothing
+                            Dim strDstStart As String = Nothing
                             Dim strNew As New String(Chr(0), 6)
                             Dim targetZone = TimeZoneInfo.FindSystemTimeZoneById(objPanel.TimeZone)
                             If Not targetZone Is Nothing Then
                                 targetTime = TimeZoneInfo.ConvertTime(Now, targetZone)
                                 If targetZone.SupportsDaylightSavingTime Then
-                                    Dim adxt = targetZone.GetAdjustmentRules.FirstOrDefault(Function(x) x.DateStart <= targetTime AndAlso x.DateEnd >= targetTime)
-                                    If Not adxt Is Nothing Then
+                                    Dim adjustmentRule = targetZone.GetAdjustmentRules.FirstOrDefault(Function(x) x.DateStart <= targetTime AndAlso x.DateEnd >= targetTime)
+                                    If Not adjustmentRule Is Nothing Then
                                         ' The adjustment rule in force at targetTime is used. Each
                                         ' transition is taken in targetTime's year, or in the next
                                         ' year once that transition's month has passed: in
                                         ' November a March transition gives next year's March
                                         ' date.
-                                        Dim dst1 = GetAdjustmentDate(adxt.DaylightTransitionStart, If(targetTime.Month > adxt.DaylightTransitionStart.Month, targetTime.Year + 1, targetTime.Year))
+                                        Dim dst1 = GetAdjustmentDate(adjustmentRule.DaylightTransitionStart, If(targetTime.Month > adjustmentRule.DaylightTransitionStart.Month, targetTime.Year + 1, targetTime.Year))
                                         ' Dates go out as BCD: the two decimal digits of dd, MM
                                         ' and yy are read as hex, so day 25 becomes &H25 (37).
-                                        strSion &= ChrW(Utils.HexToDec(Format(dst1, "dd"))) & ChrW(Utils.HexToDec(Format(dst1, "MM"))) & ChrW(Utils.HexToDec(Format(dst1, "yy")))
-                                        Dim dst2 = GetAdjustmentDate(adxt.DaylightTransitionEnd, If(targetTime.Month > adxt.DaylightTransitionEnd.Month, targetTime.Year + 1, targetTime.Year))
+                                        strDstStart &= ChrW(Utils.HexToDec(Format(dst1, "dd"))) & ChrW(Utils.HexToDec(Format(dst1, "MM"))) & ChrW(Utils.HexToDec(Format(dst1, "yy")))
+                                        Dim dst2 = GetAdjustmentDate(adjustmentRule.DaylightTransitionEnd, If(targetTime.Month > adjustmentRule.DaylightTransitionEnd.Month, targetTime.Year + 1, targetTime.Year))
                                         ' strNew is six bytes, end date first and then start date.
                                         ' Without a daylight-saving rule it stays six zero bytes.
-                                        strNew = ChrW(Utils.HexToDec(Format(dst2, "dd"))) & ChrW(Utils.HexToDec(Format(dst2, "MM"))) & ChrW(Utils.HexToDec(Format(dst2, "yy"))) & strSion
+                                        strNew = ChrW(Utils.HexToDec(Format(dst2, "dd"))) & ChrW(Utils.HexToDec(Format(dst2, "MM"))) & ChrW(Utils.HexToDec(Format(dst2, "yy"))) & strDstStart
                                     End If
                                 End If
                             End If
