@@ -316,7 +316,7 @@ Class AuroraAgent
 
         Catch ex As Exception
 
-            InsertNew(11, Enums.ObjectType.AgentAction, Nothing, Nothing, Nothing, Nothing, Nothing, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, ex.ToString))
+            InsertNew(SystemTransactionType.Failed, Enums.ObjectType.AgentAction, Nothing, Nothing, Nothing, Nothing, Nothing, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, ex.ToString))
 
         End Try
 
