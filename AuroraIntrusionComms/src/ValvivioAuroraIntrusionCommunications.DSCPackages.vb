@@ -202,7 +202,7 @@ Partial Class ValvivioAuroraIntrusionCommunications
                         success = True
                     End If
 
-                Case 209
+                Case DSC_SETDATETIME
                     Dim zoneId As String
                     Using conn = DAL.Common.GetNewConnection
                         Using cmd = DAL.Common.GetNewCommand("SELECT RegionalTimeZone FROM Panel WHERE ID = @ID ", conn)
