@@ -158,7 +158,7 @@ Friend Class Template
 			If existingRow Is Nothing Then
 				'If it was not found then just add this row to the table.
 				If templateType Is GetType(Valvivio.Map) Then
-					If Not ID.Equals(Guid.Empty) Then RaiseEvent MapTemplateAdded(newRow, templateType, CType(siteID, Guid))
+					If Not ID.Equals(Guid.Empty) Then RaiseEvent MapTemplateAdded(newRow, templateType, siteID)
 				Else
 					RaiseEvent TemplateAdded(newRow, templateType)
 				End If
@@ -205,7 +205,7 @@ Friend Class Template
 	''' Same as above, restricted to rows of one site. Shared rows never count here.
 	''' </summary>
 	Public Shared Function GetMaxRowVersion(ByVal siteID As Guid) As Long
-		Return Common.GetMaxRowVersion(Common.ds.Tables(tableName).AsEnumerable.Where(Function(row) row.HasVersion(DataRowVersion.Original) AndAlso Not IsDBNull(row.Item("RowVersion", DataRowVersion.Original)) AndAlso Not IsDBNull(row.Item("Site_ID", DataRowVersion.Original)) AndAlso row.Item("Site_ID", DataRowVersion.Original).Equals(siteID)).Select(Function(row) CType(row.Item("RowVersion", DataRowVersion.Original), Object)))
+		Return Common.GetMaxRowVersion(Common.ds.Tables(tableName).AsEnumerable.Where(Function(row) row.HasVersion(DataRowVersion.Original) AndAlso Not IsDBNull(row.Item("RowVersion", DataRowVersion.Original)) AndAlso Not IsDBNull(row.Item("Site_ID", DataRowVersion.Original)) AndAlso row.Item("Site_ID", DataRowVersion.Original).Equals(siteID)).Select(Function(row) row.Item("RowVersion", DataRowVersion.Original)))
 	End Function
 
 	Public Shared Function GetMaps(ByVal site As Global.Valvivio.Site) As IEnumerable(Of Map)

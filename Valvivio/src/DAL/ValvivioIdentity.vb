@@ -220,7 +220,7 @@ Friend Class ValvivioIdentity
         ' The name is the PK so there can only be 1 or 0
         Dim rowList As List(Of DataRow)
         SyncLock table
-            rowList = (From row In table.Rows Where DirectCast(DirectCast(row, DataRow).Field(Of String)("Name").ToLower, String) = userName.ToLower Select DirectCast(row, DataRow)).ToList()
+            rowList = (From row In table.Rows Where DirectCast(row, DataRow).Field(Of String)("Name").ToLower = userName.ToLower Select DirectCast(row, DataRow)).ToList()
         End SyncLock
         ' If two cached names differ only by case, Count is 2 and Nothing is returned.
         Return If(rowList.Count = 1, rowList(0), Nothing)
