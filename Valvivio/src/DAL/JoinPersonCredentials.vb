@@ -87,8 +87,7 @@ Namespace DAL
             ' The cache holds links for every person loaded so far, so the join must still be
             ' filtered to this person. The query is lazy and reads the DataSet only when
             ' enumerated.
-            Dim credentials = (From row In ds.Tables("Credential") Join row2 In ds.Tables(tableName).AsEnumerable.Where(Function(r) r.RowState <> DataRowState.Deleted) On row("ID") Equals row2("Credential_ID") Select row, row2).Where(Function(row2) row2.row2("Person_ID").Equals(person.ID)).Select(Function(a) New Global.Valvivio.Credential(a.row, person))
-            Return credentials
+            Return (From row In ds.Tables("Credential") Join row2 In ds.Tables(tableName).AsEnumerable.Where(Function(r) r.RowState <> DataRowState.Deleted) On row("ID") Equals row2("Credential_ID") Select row, row2).Where(Function(row2) row2.row2("Person_ID").Equals(person.ID)).Select(Function(a) New Global.Valvivio.Credential(a.row, person))
         End Function
 
         Public Shared Function Create(ByVal personID As Guid, ByVal credentialID As Guid) As DataRow

@@ -130,8 +130,7 @@ Partial Friend Class JoinResponseInstructionContacts
     ''' Key values go in primary-key order. The result is Nothing when no row matches.
     ''' </summary>
     Public Shared Function Find(responseInstructionID As Guid, contactID As Guid) As DataRow
-        Dim row As DataRow = ds.Tables(tableName).Rows.Find(New Object() {responseInstructionID, contactID})
-        Return row
+        Return ds.Tables(tableName).Rows.Find(New Object() {responseInstructionID, contactID})
     End Function
 
     Public Shared Function Find(responseInstructionID As Guid) As IEnumerable(Of DataRow)

@@ -67,8 +67,7 @@ Partial Friend Class JoinSiteGroups
     End Function
 
     Public Shared Function Find(siteID As Guid, groupID As Guid) As DataRow
-        Dim row As DataRow = ds.Tables(tableName).Rows.Find(New Object() {siteID, groupID})
-        Return row
+        Return ds.Tables(tableName).Rows.Find(New Object() {siteID, groupID})
     End Function
 
 

@@ -128,8 +128,7 @@ Friend Class JoinSiteVideoDevices
     End Sub
 
     Public Shared Function Create(siteID As Guid, videoDeviceID As Guid) As DataRow
-        Dim row As DataRow = CreateRow(tableName, "Site_ID", siteID, "VideoDevice_ID", videoDeviceID)
-        Return row
+        Return CreateRow(tableName, "Site_ID", siteID, "VideoDevice_ID", videoDeviceID)
     End Function
 
     Public Shared Sub Add(ByVal row As DataRow)
