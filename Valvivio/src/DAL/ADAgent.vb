@@ -628,8 +628,8 @@ Namespace DAL
 
             ' These fixed caps are repeated in both UpdateIntegratedPerson overloads; keep all
             ' three calls in step.
-            command.Parameters.Add(Common.CreateParameterWithValue("@MaxNumOfCreds", DbDataType.Int, 4, 2998))
-            command.Parameters.Add(Common.CreateParameterWithValue("@7900MaxNumOfCreds", DbDataType.Int, 4, 9998))
+            command.Parameters.Add(Common.CreateParameterWithValue("@MaxNumOfCreds", DbDataType.Int, 4, Global.Valvivio.EPlexDoor.MaxCredentialsPerLock))
+            command.Parameters.Add(Common.CreateParameterWithValue("@7900MaxNumOfCreds", DbDataType.Int, 4, Global.Valvivio.EPlexDoor.MaxCredntialsPer7900Lock))
             command.Parameters.Add(Common.CreateParameterWithValue("@MaxGroups", DbDataType.Int, 4, agent.MaxGroups))
             Dim param As SqlParameter = command.CreateParameter
             param.ParameterName = "@GroupNames"
@@ -1299,8 +1299,8 @@ Namespace DAL
                         param.Value = siteTbl
                         dbCmd.Parameters.Add(param)
 
-                        dbCmd.Parameters.Add(Common.CreateParameterWithValue("@MaxNumOfCreds", DbDataType.Int, 4, 2998))
-                        dbCmd.Parameters.Add(Common.CreateParameterWithValue("@7900MaxNumOfCreds", DbDataType.Int, 4, 9998))
+                        dbCmd.Parameters.Add(Common.CreateParameterWithValue("@MaxNumOfCreds", DbDataType.Int, 4, Global.Valvivio.EPlexDoor.MaxCredentialsPerLock))
+                        dbCmd.Parameters.Add(Common.CreateParameterWithValue("@7900MaxNumOfCreds", DbDataType.Int, 4, Global.Valvivio.EPlexDoor.MaxCredntialsPer7900Lock))
                         dbCmd.Parameters.Add(Common.CreateParameterWithValue("@MaxGroups", DbDataType.Int, 4, agent.MaxGroups))
                         Try
                             dbCmd.ExecuteNonQuery()
@@ -1375,8 +1375,8 @@ Namespace DAL
                         param.Value = siteTbl
                         dbCmd.Parameters.Add(param)
 
-                        dbCmd.Parameters.Add(Common.CreateParameterWithValue("@MaxNumOfCreds", DbDataType.Int, 4, 2998))
-                        dbCmd.Parameters.Add(Common.CreateParameterWithValue("@7900MaxNumOfCreds", DbDataType.Int, 4, 9998))
+                        dbCmd.Parameters.Add(Common.CreateParameterWithValue("@MaxNumOfCreds", DbDataType.Int, 4, Global.Valvivio.EPlexDoor.MaxCredentialsPerLock))
+                        dbCmd.Parameters.Add(Common.CreateParameterWithValue("@7900MaxNumOfCreds", DbDataType.Int, 4, Global.Valvivio.EPlexDoor.MaxCredntialsPer7900Lock))
                         dbCmd.Parameters.Add(Common.CreateParameterWithValue("@MaxGroups", DbDataType.Int, 4, agent.MaxGroups))
                         Try
                             dbCmd.ExecuteNonQuery()

@@ -1055,7 +1055,7 @@ Namespace DAL
                     comm.Parameters.Add(Common.CreateParameterWithValue("@Group_ID", DbDataType.UniqueIdentifier, 16, groupID))
                     ' The 5000-credential limit is also passed in PushingBestDoorOverCapGroups, so
                     ' change both together.
-                    comm.Parameters.Add(Common.CreateParameterWithValue("@MaxNumOfCreds", DbDataType.Int, 4, 5000))
+                    comm.Parameters.Add(Common.CreateParameterWithValue("@MaxNumOfCreds", DbDataType.Int, 4, Global.Valvivio.BestDoor.MaxCredentialsPerLock))
 
                     comm.Connection.Open()
                     Using reader As DbDataReader = comm.ExecuteReader()
@@ -1117,7 +1117,7 @@ Namespace DAL
                 comm.Parameters.Add(Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, site.ID))
                 comm.Parameters.Add(Common.CreateParameterWithValue("@Credential_ID", DbDataType.UniqueIdentifier, 16, credentialID))
                 ' This is the same 5000 limit as in PushingBestDoorOverCap.
-                comm.Parameters.Add(Common.CreateParameterWithValue("@MaxNumOfCreds", DbDataType.Int, 4, 5000))
+                comm.Parameters.Add(Common.CreateParameterWithValue("@MaxNumOfCreds", DbDataType.Int, 4, Global.Valvivio.BestDoor.MaxCredentialsPerLock))
                 ' An empty groups list sends an empty table, which yields an empty result list.
                 comm.Parameters.Add(Common.CreateParameterWithValue("@GroupIDs", DbDataType.Table, groupIDs))
 

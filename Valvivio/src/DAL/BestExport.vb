@@ -132,7 +132,7 @@ Namespace DAL
                         myCommand.Parameters.Add(Common.CreateParameterWithValue("@NATimeZone_ID", Valvivio.Enums.DbDataType.UniqueIdentifier, TimeZone.NATimeZoneID))
                         ' Per-lock limit. A door is reported when its credential count plus guest
                         ' range exceeds 5000.
-                        myCommand.Parameters.Add(Common.CreateParameterWithValue("@MaxCredentialsPerLock", Valvivio.Enums.DbDataType.Int, 5000))
+                        myCommand.Parameters.Add(Common.CreateParameterWithValue("@MaxCredentialsPerLock", Valvivio.Enums.DbDataType.Int, Global.Valvivio.BestDoor.MaxCredentialsPerLock))
                         adapter.Fill(readersDt)
                     End Using
                 End Using
@@ -162,7 +162,7 @@ Namespace DAL
                 ' PINs above 9999, meaning five digits or more, are reported by credential Number.
                 Dim query =
                     From row As DataRow In credentialsDt
-                    Where row.Field(Of Integer)("PIN") > 9999
+                    Where row.Field(Of Integer)("PIN") > Global.Valvivio.ApplicationSettings.BestMaxPIN
                     Select row("Number")
                 For Each pin As Object In query
                     largePINs.Add(CStr(pin))

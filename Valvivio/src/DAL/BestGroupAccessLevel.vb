@@ -434,7 +434,7 @@ Class BestGroupAccessLevel
             doorIDTable = BestDoor.GetGroupIDsTable(grps)
             Using command As DbCommand = GetNewCommand()
                 command.Parameters.Add(CreateParameterWithValue("@Site_ID", Enums.DbDataType.UniqueIdentifier, 16, Site.ID))
-                command.Parameters.Add(CreateParameterWithValue("@MaxNumOfCreds", Enums.DbDataType.Int, 4, 5000))
+                command.Parameters.Add(CreateParameterWithValue("@MaxNumOfCreds", Enums.DbDataType.Int, 4, Global.Valvivio.BestDoor.MaxCredentialsPerLock))
                 command.Parameters.Add(CreateParameterWithValue("@GroupIDs", Enums.DbDataType.Table, doorIDTable))
                 command.CommandText = "PushingBestDoorOverCapGroupAccess"
                 command.CommandType = CommandType.StoredProcedure
@@ -492,7 +492,7 @@ Class BestGroupAccessLevel
             doorIDTable = GetDualIDsTable(changedBGALS)
             Using command As DbCommand = GetNewCommand()
                 command.Parameters.Add(CreateParameterWithValue("@Site_ID", Enums.DbDataType.UniqueIdentifier, 16, Site.ID))
-                command.Parameters.Add(CreateParameterWithValue("@MaxNumOfCreds", Enums.DbDataType.Int, 4, 5000))
+                command.Parameters.Add(CreateParameterWithValue("@MaxNumOfCreds", Enums.DbDataType.Int, 4, Global.Valvivio.BestDoor.MaxCredentialsPerLock))
                 command.Parameters.Add(CreateParameterWithValue("@GroupIDs", Enums.DbDataType.Table, doorIDTable))
                 command.CommandText = "CheckPushingBestDoorOverCapGroupAccess"
                 command.CommandType = CommandType.StoredProcedure
