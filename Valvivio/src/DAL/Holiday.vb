@@ -617,7 +617,7 @@ Friend Class Holiday
 
                             Dim yearCharacter As String
 
-                            If reader.Item("RecurrenceMode") = 0 Then
+                            If reader.Item("RecurrenceMode") = HolidayRecurrenceMode.Once Then
 
                                 If holidayDate.Date = Now.Date Then
 

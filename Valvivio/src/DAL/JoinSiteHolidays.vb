@@ -614,7 +614,7 @@ Friend Class JoinSiteHolidays
                             ' match, which HolidayType is returned is not fixed.
                             If Not IsDBNull(dbDataReader("HolidayDate")) Then
                                 Return CInt(dbDataReader("HolidayType"))
-                            ElseIf dbDataReader("RecurrenceMode") = 2 Then
+                            ElseIf dbDataReader("RecurrenceMode") = HolidayRecurrenceMode.AnnuallyBasedOnPattern Then
                                 ' The year comes from checkDate. The search starts on day 1 of
                                 ' RecurrenceMonth in that year.
                                 Dim currentDate As New Date(checkDate.Year, dbDataReader("RecurrenceMonth"), 1)

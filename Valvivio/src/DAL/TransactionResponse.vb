@@ -149,7 +149,7 @@ Friend Class TransactionResponse
                     sql.Append(" AND Panel_ID = @Panel_ID")
                     parameters.Add(CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, panelID))
                 End If
-                If CInt(deviceType) <> -1 Then
+                If deviceType <> Enums.DeviceType.None Then
                     sql.Append(" AND DeviceType = @DeviceType")
                     parameters.Add(CreateParameterWithValue("@DeviceType", DbDataType.Int, CInt(deviceType)))
                 End If
