@@ -476,7 +476,7 @@ Friend Class JoinImageLookup
 			End If
 
 			' There should only be one:
-			Return DirectCast(defaultImage.Field(Of Guid)("ValvivioImage_ID"), Guid)
+			Return defaultImage.Field(Of Guid)("ValvivioImage_ID")
 		Else
 			Return Guid.Empty
 		End If

@@ -246,7 +246,7 @@ Namespace DAL
                         End Using
                     End Using
                 End Using
-                Return CInt(toReturn)
+                Return toReturn
             End If
             Return 0
         End Function
