@@ -19,9 +19,9 @@ Namespace DAL
         End Sub
 
         Private Shared Function CreateReportFilterDataAdapter() As DbDataAdapter
-            Dim expr2 As DbDataAdapter
+            Dim adapter As DbDataAdapter
 
-            expr2 = Common.GetNewDataAdapter
+            adapter = Common.GetNewDataAdapter
 
             Dim spCmd As DbCommand
 
@@ -33,7 +33,7 @@ Namespace DAL
             spCmd.Connection = Common.GetNewConnection
             spCmd.Parameters.Add(Common.CreateParameter("@TransactionReport_ID", Enums.DbDataType.UniqueIdentifier, 16, "TransactionReport_ID", DataRowVersion.Current, False, ParameterDirection.Input))
 
-            expr2.SelectCommand = spCmd
+            adapter.SelectCommand = spCmd
 
 
             'INSERT cmd
@@ -50,7 +50,7 @@ Namespace DAL
             spCmd.Parameters.Add(Common.CreateParameter("@LastUpdate", Enums.DbDataType.DateTime, 8, "LastUpdate", DataRowVersion.Current, False, ParameterDirection.Input))
             spCmd.Parameters.Add(Common.CreateParameter("@LastUpdateBy", Enums.DbDataType.UniqueIdentifier, 16, "LastUpdateBy", DataRowVersion.Current, False, ParameterDirection.Input))
 
-            expr2.InsertCommand = spCmd
+            adapter.InsertCommand = spCmd
 
 
             'UPDATE cmd
@@ -69,7 +69,7 @@ Namespace DAL
             ' stored row.
             spCmd.Parameters.Add(Common.CreateParameter("@Original_ID", Enums.DbDataType.UniqueIdentifier, 16, "ID", DataRowVersion.Original, False, ParameterDirection.Input))
 
-            expr2.UpdateCommand = spCmd
+            adapter.UpdateCommand = spCmd
 
             spCmd = Common.GetNewCommand
 
@@ -77,8 +77,8 @@ Namespace DAL
             ' Deleted rows expose only their Original version, so the key is read from it.
             spCmd.Parameters.Add(Common.CreateParameter("@Original_ID", Enums.DbDataType.UniqueIdentifier, 16, "ID", DataRowVersion.Original, False, ParameterDirection.Input))
 
-            expr2.DeleteCommand = spCmd
-            Return expr2
+            adapter.DeleteCommand = spCmd
+            Return adapter
         End Function
 
         Friend Shared Sub Populate(ByVal reportID As Guid, Optional ByVal keepChanges As Boolean = False)
