@@ -151,7 +151,7 @@ Friend Class JoinFirstPersonInGroups
 			End SyncLock
 
 			' A deleted row is picked up again by the second Select below. After the first pass
-			' removes it, the row is Detached, so the check at 154 skips the duplicate.
+			' removes it, the row is Detached, so the Detached check in the loop skips the duplicate.
 			Dim allRows As New List(Of DataRow)(ds.Tables(tableName).Select(String.Format("Door_ID = '{0}' ", Door_ID), Nothing, DataViewRowState.OriginalRows))
 
 			'UPDATE THE ROWS JUST RETRIEVED

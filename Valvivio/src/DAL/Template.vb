@@ -152,8 +152,8 @@ Friend Class Template
 		For Each newRow In rowsToMerge.ToArray()
 			'Find in the local table a row with the same ID.
 			Dim ID = newRow("ID")
-			' rows is a deferred query over the live table, so here and at 121 it no longer
-			' includes the rows removed above.
+			' rows is a deferred query over the live table, so here it no longer includes the
+			' rows removed above.
 			Dim existingRow = rows.FirstOrDefault(Function(x) x("ID").Equals(ID))
 			If existingRow Is Nothing Then
 				'If it was not found then just add this row to the table.
@@ -167,7 +167,7 @@ Friend Class Template
 				rowsToMerge.Remove(newRow)
 			Else
 				' With keepChanges, untouched local rows are simply overwritten, while locally
-				' edited rows go through the merge at 149 so their pending edits survive.
+				' edited rows go through the preserving merge below so their pending edits survive.
 				If keepChanges AndAlso existingRow.RowState = DataRowState.Unchanged Then
 					unmodifiedTable.ImportRow(newRow)
 				Else

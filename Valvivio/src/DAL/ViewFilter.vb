@@ -117,7 +117,7 @@ Friend Class ViewFilter
                 Dim deletedRows() As DataRow = (From row In currentRows
                     Where modifiedIDs.Contains(CType(row.Item("ID"), Guid))).ToArray
 
-                ' The copy is taken before the loop at 118 removes this row from the cache.
+                ' The copy is taken before the removal loop below drops this row from the cache.
                 ' Handlers therefore still receive the edited values.
                 For Each ro As DataRow In deletedRows
                     If fillTable.Rows.Find(ro.Item("ID")) Is Nothing Then
