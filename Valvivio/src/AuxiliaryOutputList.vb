@@ -412,9 +412,9 @@ Public Class AuxiliaryOutputList
         ' ID, and the first match wins. An ID that no ACU holds is ignored.
         If TypeOf Me.parent Is Escalation AndAlso Equals(DirectCast(Me.parent, Escalation).ID, escalationID) Then
             Dim mostLikelyItem As AuxiliaryOutput = Nothing
-            For Each owae As Panel In DirectCast(DirectCast(DirectCast(Me.parent, Escalation).Parent, TransactionSettings).Parent, Site).Panels
-                If owae.GetType Is GetType(ACU) AndAlso DirectCast(owae, ACU).AuxiliaryOutputs.FirstOrDefault(Function(x) Equals(x.ID, auxiliaryOutputID)) IsNot Nothing Then
-                    mostLikelyItem = DirectCast(owae, ACU).AuxiliaryOutputs.FirstOrDefault(Function(x) Equals(x.ID, auxiliaryOutputID))
+            For Each sitePanel As Panel In DirectCast(DirectCast(DirectCast(Me.parent, Escalation).Parent, TransactionSettings).Parent, Site).Panels
+                If sitePanel.GetType Is GetType(ACU) AndAlso DirectCast(sitePanel, ACU).AuxiliaryOutputs.FirstOrDefault(Function(x) Equals(x.ID, auxiliaryOutputID)) IsNot Nothing Then
+                    mostLikelyItem = DirectCast(sitePanel, ACU).AuxiliaryOutputs.FirstOrDefault(Function(x) Equals(x.ID, auxiliaryOutputID))
                     Exit For
                 End If
             Next

@@ -140,9 +140,9 @@ Public Class Sound
 #Region " Methods "
     Public Sub LoadSound(path As String)
         Dim fs As New System.IO.FileStream(path, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
-        Dim woof(fs.Length() - 1) As Byte
-        fs.Read(woof, 0, fs.Length)
-        Sound = woof
+        Dim soundBytes(fs.Length() - 1) As Byte
+        fs.Read(soundBytes, 0, fs.Length)
+        Sound = soundBytes
         fs.Close()
     End Sub
 
@@ -182,13 +182,13 @@ Public Class Sound
     End Sub
 
     Friend Shadows Sub Save(ByVal transaction As DbTransaction)
-        Dim saveceTransactionType As SystemTransactionType = Nothing
+        Dim saveTransactionType As SystemTransactionType = Nothing
         If _row.RowState = DataRowState.Detached Then
-            saveceTransactionType = SystemTransactionType.Created
+            saveTransactionType = SystemTransactionType.Created
         ElseIf _row.RowState = DataRowState.Deleted Then
-            saveceTransactionType = SystemTransactionType.Deleted
+            saveTransactionType = SystemTransactionType.Deleted
         Else
-            saveceTransactionType = SystemTransactionType.Updated
+            saveTransactionType = SystemTransactionType.Updated
         End If
 
         If _row.RowState <> DataRowState.Deleted Then
@@ -204,7 +204,7 @@ Public Class Sound
 
         If _deletedSystemTransaction Is Nothing AndAlso _propertyHistory.Count > 0 Then
             ' Create a new system transaction
-            _savedSystemTransaction = PropertyHistory.CreateSystemTransaction(saveceTransactionType, New List(Of Object) From {Me}, _propertyHistory, CType(Parent, Site), "", "")
+            _savedSystemTransaction = PropertyHistory.CreateSystemTransaction(saveTransactionType, New List(Of Object) From {Me}, _propertyHistory, CType(Parent, Site), "", "")
 
             ' Save the System Transaction
             _savedSystemTransaction.Save(transaction)
