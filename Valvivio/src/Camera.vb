@@ -140,9 +140,7 @@ Public Class Camera
 #Region "Functions"
 
     Public Overrides Function Validate(ByVal validationErrors As List(Of ValvivioValidationError)) As Boolean
-        Dim result = MyBase.Validate(validationErrors)
-
-        Return result
+        Return MyBase.Validate(validationErrors)
     End Function
 
     Friend Overrides Sub PreSave()

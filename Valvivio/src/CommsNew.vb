@@ -18,8 +18,7 @@ Partial Public Class Comms
             Return Nothing
         End If
 
-        Dim NewServerPackageID As Guid = ServerPackage.NewPackage(p.Parent.ID, p.ID, 0, Nothing, "", PackageType.IOCBOutputStatus, 9632, 0, 64, Nothing, PackagePriority.Normal)
-        Return NewServerPackageID
+        Return ServerPackage.NewPackage(p.Parent.ID, p.ID, 0, Nothing, "", PackageType.IOCBOutputStatus, 9632, 0, 64, Nothing, PackagePriority.Normal)
 
     End Function
 
@@ -30,24 +29,21 @@ Partial Public Class Comms
             Return Nothing
         End If
 
-        Dim NewServerPackageID As Guid = ServerPackage.NewPackage(p.Parent.ID, p.ID, 0, Nothing, "", PackageType.IOCBInputStatus, 6848, 0, 8, Nothing, PackagePriority.Normal)
-        Return NewServerPackageID
+        Return ServerPackage.NewPackage(p.Parent.ID, p.ID, 0, Nothing, "", PackageType.IOCBInputStatus, 6848, 0, 8, Nothing, PackagePriority.Normal)
     End Function
 
     ''' <summary>
     ''' A card count package is queued for every panel type, with no type check.
     ''' </summary>
     Public Shared Function CreatePanelCardCountPackage(ByVal p As Panel) As Guid
-        Dim NewServerPackageID As Guid = ServerPackage.NewPackage(p.Parent.ID, p.ID, 0, Nothing, Nothing, PackageType.CardCount, 0, 0, 0, Nothing, PackagePriority.Normal)
-        Return NewServerPackageID
+        Return ServerPackage.NewPackage(p.Parent.ID, p.ID, 0, Nothing, Nothing, PackageType.CardCount, 0, 0, 0, Nothing, PackagePriority.Normal)
     End Function
 
     ''' <summary>
     ''' A jumper settings package is queued for every panel type, with no type check.
     ''' </summary>
     Public Shared Function CreateJumperSettingsPackage(ByVal p As Panel) As Guid
-        Dim NewServerPackageID As Guid = ServerPackage.NewPackage(p.Parent.ID, p.ID, 0, Nothing, Nothing, PackageType.RetrieveJumpers, 0, 0, 0, Nothing, PackagePriority.Normal)
-        Return NewServerPackageID
+        Return ServerPackage.NewPackage(p.Parent.ID, p.ID, 0, Nothing, Nothing, PackageType.RetrieveJumpers, 0, 0, 0, Nothing, PackagePriority.Normal)
     End Function
 
     Public Shared Function CreateDSCUpdateAllUsersPackage(ByVal intru As ICU) As Guid
@@ -94,9 +90,7 @@ Partial Public Class Comms
         ' The raw package type codes are chosen by panel: DMPXR550 gets 403 and every other panel
         ' gets 209. Keep this in step with the Row version below.
         Dim PT As PackageType = If(intru.PanelType = PanelType.DMPXR550, 403, 209)
-        Dim NewServerPackageID As Guid = ServerPackage.NewPackage(intru.Parent.ID, intru.ID, 0, Nothing, Nothing, PT, 1, 1, MasterPIN, Nothing, PackagePriority.Normal)
-
-        Return NewServerPackageID
+        Return ServerPackage.NewPackage(intru.Parent.ID, intru.ID, 0, Nothing, Nothing, PT, 1, 1, MasterPIN, Nothing, PackagePriority.Normal)
     End Function
     Public Shared Function CreateDSCClockSyncPackageRow(ByVal intru As ICU) As DataRow
         Dim MasterPIN As Integer = intru.Users.ToList.Find(Function(x) x.Number = 40).PIN
@@ -124,16 +118,14 @@ Partial Public Class Comms
         End If
         ' The first two arguments are the unit's parent ID followed by the unit ID, the same order
         ' as intru.Parent.ID, intru.ID elsewhere.
-        Dim NewServerPackageID As Guid = ServerPackage.NewPackage(partition.Parent.Parent.ID, partition.Parent.ID, 0, Nothing, Nothing, PT, partition.Number, 1, MasterPIN, Nothing, PackagePriority.Normal)
-        Return NewServerPackageID
+        Return ServerPackage.NewPackage(partition.Parent.Parent.ID, partition.Parent.ID, 0, Nothing, Nothing, PT, partition.Number, 1, MasterPIN, Nothing, PackagePriority.Normal)
     End Function
 
     '  Create The proper package (at the server) to tell a DSC panel / partition
     '  to disarm itself
     Public Shared Function CreateDisarmPartitionPackage(ByVal partition As IntrusionPartition) As Guid
         Dim MasterPIN As Integer = partition.Parent.Users.ToList.Find(Function(x) x.Number = 40).PIN
-        Dim NewServerPackageID As Guid = ServerPackage.NewPackage(partition.Parent.Parent.ID, partition.Parent.ID, 0, Nothing, Nothing, PackageType.DisarmPartition, partition.Number, 1, MasterPIN, Nothing, PackagePriority.Normal)
-        Return NewServerPackageID
+        Return ServerPackage.NewPackage(partition.Parent.Parent.ID, partition.Parent.ID, 0, Nothing, Nothing, PackageType.DisarmPartition, partition.Number, 1, MasterPIN, Nothing, PackagePriority.Normal)
     End Function
 
     '  Create The proper package (at the server) to tell a DSC panel that
@@ -149,8 +141,7 @@ Partial Public Class Comms
         ElseIf zone.Parent.PanelType = PanelType.DMPXR550 Then
             PT = PackageType.DMPZoneBypass
         End If
-        Dim NewServerPackageID As Guid = ServerPackage.NewPackage(zone.Parent.Parent.ID, zone.Parent.ID, 0, Nothing, Nothing, PT, zone.Number, 1, MasterPIN, Nothing, PackagePriority.Normal)
-        Return NewServerPackageID
+        Return ServerPackage.NewPackage(zone.Parent.Parent.ID, zone.Parent.ID, 0, Nothing, Nothing, PT, zone.Number, 1, MasterPIN, Nothing, PackagePriority.Normal)
     End Function
 
     '  Create The proper package (at the server) to tell a DSC panel that
@@ -166,9 +157,7 @@ Partial Public Class Comms
         ElseIf zone.Parent.PanelType = PanelType.DMPXR550 Then
             PT = PackageType.DMPZoneUnbypass
         End If
-        Dim NewServerPackageID As Guid = ServerPackage.NewPackage(zone.Parent.Parent.ID, zone.Parent.ID, 0, Nothing, Nothing, PT, zone.Number, 1, MasterPIN, Nothing, PackagePriority.Normal)
-
-        Return NewServerPackageID
+        Return ServerPackage.NewPackage(zone.Parent.Parent.ID, zone.Parent.ID, 0, Nothing, Nothing, PT, zone.Number, 1, MasterPIN, Nothing, PackagePriority.Normal)
     End Function
 
     '  Create The proper package (at the server) to tell a DSC panel that
@@ -176,8 +165,7 @@ Partial Public Class Comms
     Public Shared Function CreateDSCStatusRequestPackage(ByVal intru As ICU) As Guid
         ' for DMP Panel , subsitue 2 byte form of  "User" from pg 64  to bytes 2 +3  in the cneter , bytes 4 + 5 are the pin
         Dim MasterPIN As Integer = intru.Users.ToList.Find(Function(x) x.Number = 40).PIN
-        Dim NewServerPackageID As Guid = ServerPackage.NewPackage(intru.Parent.ID, intru.ID, 0, Nothing, Nothing, PackageType.IntrusionTest, 1, 1, MasterPIN, Nothing, PackagePriority.Normal)
-        Return NewServerPackageID
+        Return ServerPackage.NewPackage(intru.Parent.ID, intru.ID, 0, Nothing, Nothing, PackageType.IntrusionTest, 1, 1, MasterPIN, Nothing, PackagePriority.Normal)
     End Function
     Public Shared Function CreateDSCStatusRequestPackageRow(ByVal intru As ICU) As DataRow
         ' for DMP Panel , subsitue 2 byte form of  "User" from pg 64  to bytes 2 +3  in the cneter , bytes 4 + 5 are the pin
@@ -199,29 +187,23 @@ Partial Public Class Comms
             End If
 
             ' Area number 0 is passed where single-area packages pass area.Number.
-            Dim NewServerPackageID As Guid = ServerPackage.NewPackage(intru.Parent.ID, intru.ID, 0, Nothing, Nothing, PT, 0, 1, 0, Nothing, PackagePriority.Normal)
-            Return NewServerPackageID
+            Return ServerPackage.NewPackage(intru.Parent.ID, intru.ID, 0, Nothing, Nothing, PT, 0, 1, 0, Nothing, PackagePriority.Normal)
         End If
         Return Nothing
     End Function
 
     Public Shared Function CreateArmAreaPackage(ByVal area As IntrusionArea) As Guid
 
-        Dim NewServerPackageID As Guid = ServerPackage.NewPackage(area.Parent.Parent.ID, area.Parent.ID, 0, Nothing, Nothing, PackageType.ArmArea, area.Number, 1, 0, Nothing, PackagePriority.Normal)
-
-        Return NewServerPackageID
+        Return ServerPackage.NewPackage(area.Parent.Parent.ID, area.Parent.ID, 0, Nothing, Nothing, PackageType.ArmArea, area.Number, 1, 0, Nothing, PackagePriority.Normal)
     End Function
     Public Shared Function CreateDisarmAreaPackage(ByVal area As IntrusionArea) As Guid
-        Dim NewServerPackageID As Guid = ServerPackage.NewPackage(area.Parent.Parent.ID, area.Parent.ID, 0, Nothing, Nothing, PackageType.DisarmArea, area.Number, 1, 0, Nothing, PackagePriority.Normal)
-
-        Return NewServerPackageID
+        Return ServerPackage.NewPackage(area.Parent.Parent.ID, area.Parent.ID, 0, Nothing, Nothing, PackageType.DisarmArea, area.Number, 1, 0, Nothing, PackagePriority.Normal)
     End Function
 
     '  Create The proper package (at the server) to tell a DSC panel that
     '  we want partiotn to arm or disarm is current status
     Public Shared Function CreateAreaStatusPackage(ByVal Area As IntrusionArea) As Guid
-        Dim NewServerPackageID As Guid = ServerPackage.NewPackage(Area.Parent.Parent.ID, Area.Parent.ID, 0, Nothing, Nothing, PackageType.AreaStatus, Area.Number, 1, 0, Nothing, PackagePriority.Normal)
-        Return NewServerPackageID
+        Return ServerPackage.NewPackage(Area.Parent.Parent.ID, Area.Parent.ID, 0, Nothing, Nothing, PackageType.AreaStatus, Area.Number, 1, 0, Nothing, PackagePriority.Normal)
     End Function
 
     '  Create The proper package (at the server) to tell a DSC panel that
@@ -229,8 +211,7 @@ Partial Public Class Comms
     Public Shared Function CreateSystemStatusPackage(ByVal intru As ICU) As Guid
         ' Only DMPXR550 panels get a system status package. Other panels get Guid.Empty.
         If intru.PanelType = PanelType.DMPXR550 Then
-            Dim NewServerPackageID As Guid = ServerPackage.NewPackage(intru.Parent.ID, intru.ID, 0, Nothing, Nothing, PackageType.SystemStatus, 0, 1, 0, Nothing, PackagePriority.Normal)
-            Return NewServerPackageID
+            Return ServerPackage.NewPackage(intru.Parent.ID, intru.ID, 0, Nothing, Nothing, PackageType.SystemStatus, 0, 1, 0, Nothing, PackagePriority.Normal)
         End If
         Return Nothing
     End Function
@@ -238,8 +219,7 @@ Partial Public Class Comms
     '  Create The proper package (at the server) to tell a DSC panel that
     '  we want partiotn to arm or disarm is current status
     Public Shared Function CreateZonetatusPackage(ByVal Zone As IntrusionZone) As Guid
-        Dim NewServerPackageID As Guid = ServerPackage.NewPackage(Zone.Parent.Parent.ID, Zone.Parent.ID, 0, Nothing, Nothing, PackageType.ZoneStatus, Zone.Number, 1, 0, Nothing, PackagePriority.Normal)
-        Return NewServerPackageID
+        Return ServerPackage.NewPackage(Zone.Parent.Parent.ID, Zone.Parent.ID, 0, Nothing, Nothing, PackageType.ZoneStatus, Zone.Number, 1, 0, Nothing, PackagePriority.Normal)
     End Function
 
     '  Create The proper package (at the server) to tell a DSC panel 
@@ -247,8 +227,7 @@ Partial Public Class Comms
 
     Public Shared Function CreateSensorResetPackage(ByVal intru As ICU) As Guid
 
-        Dim NewServerPackageID As Guid = ServerPackage.NewPackage(intru.Parent.ID, intru.ID, 0, Nothing, Nothing, PackageType.SensorReset, Nothing, 1, 0, Nothing, PackagePriority.Normal)
-        Return NewServerPackageID
+        Return ServerPackage.NewPackage(intru.Parent.ID, intru.ID, 0, Nothing, Nothing, PackageType.SensorReset, Nothing, 1, 0, Nothing, PackagePriority.Normal)
     End Function
     Public Shared Function CreateConnectedMaskPackageRow(ByVal p As Panel) As DataRow
         ' Only CA150EVKX gets a connected-mask row. Other panels get Nothing.
@@ -265,8 +244,7 @@ Partial Public Class Comms
             Return Nothing
         End If
 
-        Dim ret As Guid = ServerPackage.NewPackage(p.Parent.id, p.ID, 0, Nothing, String.Empty, PackageType.KONESpecificConnectedMask, 0, 0, 0, Nothing, PackagePriority.Normal)
-        Return ret
+        Return ServerPackage.NewPackage(p.Parent.id, p.ID, 0, Nothing, String.Empty, PackageType.KONESpecificConnectedMask, 0, 0, 0, Nothing, PackagePriority.Normal)
     End Function
 
     Public Shared Function CreateDisconnectedMaskPackageRow(ByVal p As Panel) As DataRow
@@ -284,8 +262,7 @@ Partial Public Class Comms
             Return Nothing
         End If
 
-        Dim ret As Guid = ServerPackage.NewPackage(p.Parent.id, p.ID, 0, Nothing, String.Empty, PackageType.KONESpecificDisconnectedMask, 0, 0, 0, Nothing, PackagePriority.Normal)
-        Return ret
+        Return ServerPackage.NewPackage(p.Parent.id, p.ID, 0, Nothing, String.Empty, PackageType.KONESpecificDisconnectedMask, 0, 0, 0, Nothing, PackagePriority.Normal)
     End Function
 
     Public Shared Function ZPad(iVal As String, newLen As Integer) As String

@@ -143,8 +143,7 @@ Public Class CredentialSettingsBySite
     Public ReadOnly Property Credential() As Credential
         Get
             ' Nothing when Parent is not a Credential.
-            Dim tmpCredential As Credential = TryCast(Me.Parent, Credential)
-            Return tmpCredential
+            Return TryCast(Me.Parent, Credential)
         End Get
     End Property
 

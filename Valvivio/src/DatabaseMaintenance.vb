@@ -178,9 +178,7 @@ Public Class DatabaseMaintenance
         ' An empty site list is rejected here too, before the data layer is queried.
         If siteIDs.Count = 0 Then Throw New ArgumentNullException(Nothing, GetResource("PleaseSelectSite"))
 
-        Dim dailyCountsDS As DataSet = DAL.DatabaseMaintenance.DailyCounts(siteIDs)
-
-        Return dailyCountsDS
+        Return DAL.DatabaseMaintenance.DailyCounts(siteIDs)
 
     End Function
 

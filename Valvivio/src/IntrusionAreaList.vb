@@ -451,8 +451,7 @@ Public Class IntrusionAreaList
 #End Region
 
     Public Function AllAreaDisarmed() As Boolean
-        Dim result As Boolean = DAL.IntrusionArea.AllDisarmed(_parent.id)
-        Return result
+        Return DAL.IntrusionArea.AllDisarmed(_parent.id)
     End Function
 
     ''' <summary>

@@ -798,9 +798,7 @@ Public Class PersonList
         End If
         searchCriteria.ReturnOnlyIDs = True
 
-        Dim results As DataTable = DAL.Person.GetPeople(principal, searchCriteria)
-
-        Return results
+        Return DAL.Person.GetPeople(principal, searchCriteria)
     End Function
 
 
