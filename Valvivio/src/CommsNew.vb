@@ -51,7 +51,7 @@ Partial Public Class Comms
         ' For DSCMaxsys nothing is queued, and Nothing returns Guid.Empty to the caller.
         If intru.PanelType <> PanelType.DSCMaxsys Then
             ' for DMP Panel , subsitue 2 byte form of  "User" from pg 64  to bytes 2 +3  in the cneter , bytes 4 + 5 are the pin
-            Dim MasterPIN As Integer = intru.Users.ToList.Find(Function(x) x.Number = 40).PIN
+            Dim MasterPIN As Integer = intru.Users.ToList.Find(Function(x) x.Number = ICU.MasterUserNumber).PIN
             NewServerPackageID = ServerPackage.NewPackage(intru.Parent.ID, intru.ID, 0, Nothing, Nothing, PackageType.UpdateAllUsers, 1, 1, MasterPIN, Nothing, PackagePriority.Normal)
         End If
 
@@ -61,7 +61,7 @@ Partial Public Class Comms
     Public Shared Function CreateDSCUpdateAllUsersPackageRow(ByVal intru As ICU) As DataRow
 
         ' for DMP Panel , subsitue 2 byte form of  "User" from pg 64  to bytes 2 +3  in the cneter , bytes 4 + 5 are the pin
-        Dim MasterPIN As Integer = intru.Users.ToList.Find(Function(x) x.Number = 40).PIN
+        Dim MasterPIN As Integer = intru.Users.ToList.Find(Function(x) x.Number = ICU.MasterUserNumber).PIN
         Return ServerPackage.NewPackageRow(intru.Parent.ID, intru.ID, 0, Nothing, Nothing, PackageType.UpdateAllUsers, 1, 1, MasterPIN, Nothing, PackagePriority.Normal)
 
     End Function
@@ -69,7 +69,7 @@ Partial Public Class Comms
     Public Shared Function CreateDSCUpdateUserPackageRow(ByVal intru As ICU, UserNumber As Integer) As DataRow
 
         ' for DMP Panel , subsitue 2 byte form of  "User" from pg 64  to bytes 2 +3  in the cneter , bytes 4 + 5 are the pin
-        Dim MasterPIN As Integer = intru.Users.ToList.Find(Function(x) x.Number = 40).PIN
+        Dim MasterPIN As Integer = intru.Users.ToList.Find(Function(x) x.Number = ICU.MasterUserNumber).PIN
         Return ServerPackage.NewPackageRow(intru.Parent.ID, intru.ID, Nothing, Nothing, Nothing, PackageType.UpdateUser, UserNumber, 1, MasterPIN, Nothing, PackagePriority.Normal)
 
     End Function
@@ -77,7 +77,7 @@ Partial Public Class Comms
     Public Shared Function CreateDSCDeleteUserPackageRow(ByVal intru As ICU, UserNumber As Integer) As DataRow
 
         ' for DMP Panel , subsitue 2 byte form of  "User" from pg 64  to bytes 2 +3  in the cneter , bytes 4 + 5 are the pin
-        Dim MasterPIN As Integer = intru.Users.ToList.Find(Function(x) x.Number = 40).PIN
+        Dim MasterPIN As Integer = intru.Users.ToList.Find(Function(x) x.Number = ICU.MasterUserNumber).PIN
         Return ServerPackage.NewPackageRow(intru.Parent.ID, intru.ID, Nothing, Nothing, Nothing, PackageType.DeleteUser, UserNumber, 1, MasterPIN, Nothing, PackagePriority.Normal)
 
     End Function
@@ -86,15 +86,15 @@ Partial Public Class Comms
     '  Create The proper package (at the server) to tell a DSC panel that
     '  we want the time from it's internal clock / calender
     Public Shared Function CreateDSCClockSyncPackage(ByVal intru As ICU) As Guid
-        Dim MasterPIN As Integer = intru.Users.ToList.Find(Function(x) x.Number = 40).PIN
-        ' The raw package type codes are chosen by panel: DMPXR550 gets 403 and every other panel
-        ' gets 209. Keep this in step with the Row version below.
-        Dim PT As PackageType = If(intru.PanelType = PanelType.DMPXR550, 403, 209)
+        Dim MasterPIN As Integer = intru.Users.ToList.Find(Function(x) x.Number = ICU.MasterUserNumber).PIN
+        ' The package type is chosen by panel: DMPXR550 gets DMPClockSync (403) and every other
+        ' panel gets ClockSync (209). Keep this in step with the Row version below.
+        Dim PT As PackageType = If(intru.PanelType = PanelType.DMPXR550, PackageType.DMPClockSync, PackageType.ClockSync)
         Return ServerPackage.NewPackage(intru.Parent.ID, intru.ID, 0, Nothing, Nothing, PT, 1, 1, MasterPIN, Nothing, PackagePriority.Normal)
     End Function
     Public Shared Function CreateDSCClockSyncPackageRow(ByVal intru As ICU) As DataRow
-        Dim MasterPIN As Integer = intru.Users.ToList.Find(Function(x) x.Number = 40).PIN
-        Dim PT As Integer = If(intru.PanelType = PanelType.DMPXR550, 403, 209)
+        Dim MasterPIN As Integer = intru.Users.ToList.Find(Function(x) x.Number = ICU.MasterUserNumber).PIN
+        Dim PT As Integer = If(intru.PanelType = PanelType.DMPXR550, PackageType.DMPClockSync, PackageType.ClockSync)
         Return ServerPackage.NewPackageRow(intru.Parent.ID, intru.ID, 0, Nothing, Nothing, PT, 1, 1, MasterPIN, Nothing, PackagePriority.Normal)
 
     End Function
@@ -106,7 +106,7 @@ Partial Public Class Comms
         ' The master PIN comes from user 40 of the partition's parent unit. List.Find returns the
         ' first match, so if several users carry number 40, the earliest in the list supplies the
         ' PIN.
-        Dim MasterPIN As Integer = partition.Parent.Users.ToList.Find(Function(x) x.Number = 40).PIN
+        Dim MasterPIN As Integer = partition.Parent.Users.ToList.Find(Function(x) x.Number = ICU.MasterUserNumber).PIN
         Dim PT As PackageType
 
         ' The PIN variant is used only when the flag is set. DMPXR550 and DSCMaxsys always get
@@ -124,7 +124,7 @@ Partial Public Class Comms
     '  Create The proper package (at the server) to tell a DSC panel / partition
     '  to disarm itself
     Public Shared Function CreateDisarmPartitionPackage(ByVal partition As IntrusionPartition) As Guid
-        Dim MasterPIN As Integer = partition.Parent.Users.ToList.Find(Function(x) x.Number = 40).PIN
+        Dim MasterPIN As Integer = partition.Parent.Users.ToList.Find(Function(x) x.Number = ICU.MasterUserNumber).PIN
         Return ServerPackage.NewPackage(partition.Parent.Parent.ID, partition.Parent.ID, 0, Nothing, Nothing, PackageType.DisarmPartition, partition.Number, 1, MasterPIN, Nothing, PackagePriority.Normal)
     End Function
 
@@ -164,12 +164,12 @@ Partial Public Class Comms
     '  we want the intrusion System Status Package
     Public Shared Function CreateDSCStatusRequestPackage(ByVal intru As ICU) As Guid
         ' for DMP Panel , subsitue 2 byte form of  "User" from pg 64  to bytes 2 +3  in the cneter , bytes 4 + 5 are the pin
-        Dim MasterPIN As Integer = intru.Users.ToList.Find(Function(x) x.Number = 40).PIN
+        Dim MasterPIN As Integer = intru.Users.ToList.Find(Function(x) x.Number = ICU.MasterUserNumber).PIN
         Return ServerPackage.NewPackage(intru.Parent.ID, intru.ID, 0, Nothing, Nothing, PackageType.IntrusionTest, 1, 1, MasterPIN, Nothing, PackagePriority.Normal)
     End Function
     Public Shared Function CreateDSCStatusRequestPackageRow(ByVal intru As ICU) As DataRow
         ' for DMP Panel , subsitue 2 byte form of  "User" from pg 64  to bytes 2 +3  in the cneter , bytes 4 + 5 are the pin
-        Dim MasterPIN As Integer = intru.Users.ToList.Find(Function(x) x.Number = 40).PIN
+        Dim MasterPIN As Integer = intru.Users.ToList.Find(Function(x) x.Number = ICU.MasterUserNumber).PIN
         ' This passes a raw code rather than a PackageType member. Keep it in step with any change
         ' to the Guid version above.
         Dim PT As Integer = 205

@@ -448,7 +448,7 @@ Public Class EPlexGroupAccessLevelList
                 ' The limit is per door: count the credentials reachable through the groups on
                 ' that door whose time zone is not NotApplicable. More than 9998 on an
                 ' EPlex7900, or more than 2998 on any other model, adds an error.
-                If DAL.EPlexGroupAccessLevel.CredentialsWithEPlexGroupAccess(_parent, (From x In Items Where x.EPlexDoor.Equals(epd) AndAlso Not x.TimeZone.Equals(TimeZone.NotApplicable) Select x.Group).ToList) > If(epd.LockModel = Enums.EPlexLocks.EPlex7900, 9998, 2998) Then
+                If DAL.EPlexGroupAccessLevel.CredentialsWithEPlexGroupAccess(_parent, (From x In Items Where x.EPlexDoor.Equals(epd) AndAlso Not x.TimeZone.Equals(TimeZone.NotApplicable) Select x.Group).ToList) > If(epd.LockModel = Enums.EPlexLocks.EPlex7900, EPlexDoor.MaxCredntialsPer7900Lock, EPlexDoor.MaxCredentialsPerLock) Then
                     validationErrors.Add(New ValvivioValidationError(epd, New String() {"EPlexDoor"}, If(epd.LockModel = Enums.EPlexLocks.EPlex7900, GetDataValidationResource("EPlex10000Max"), GetDataValidationResource("EPlex3000Max"))))
                 End If
 

@@ -62,7 +62,7 @@ Public Class IntrusionUser
         _row("Description") = description
 
         'Mark the "Master Code" as active by default
-        If (number = 40 AndAlso parent.PanelType <> Enums.PanelType.DSCMaxsys) Or (number = 1 AndAlso parent.PanelType = Enums.PanelType.DSCMaxsys) Then
+        If (number = ICU.MasterUserNumber AndAlso parent.PanelType <> Enums.PanelType.DSCMaxsys) Or (number = 1 AndAlso parent.PanelType = Enums.PanelType.DSCMaxsys) Then
             _row("IsActive") = True
         Else
             _row("IsActive") = False

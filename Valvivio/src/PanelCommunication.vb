@@ -127,7 +127,7 @@ Public Class PanelCommunication
                 ' through 65535. A rejected value leaves the row and the history untouched.
                 If value < 1 Or value > 256 Then Throw New ArgumentException(GetResource("SelectValueForCommPort"))
             End If
-            If value < 1 Or value > 65535 Then Throw New ArgumentException(GetResource("SelectValidPortNumber"))
+            If value < 1 Or value > ApplicationSettings.MaxPortNumber Then Throw New ArgumentException(GetResource("SelectValidPortNumber"))
             _propertyHistory.Add("Port", Port, Me)
             _row("CommsPort") = value
             OnPropertyChanged(PortEventArgs)
@@ -309,7 +309,7 @@ Public Class PanelCommunication
                                 ' reads as 0, which is reported here.
                                 If Type = Enums.PanelCommunicationType.Serial AndAlso (Port < 1 Or Port > 256) Then
                                     result = GetResource("SelectValueForCommPort")
-                                ElseIf Port < 1 Or Port > 65535 Then
+                                ElseIf Port < 1 Or Port > ApplicationSettings.MaxPortNumber Then
                                     result = GetResource("SelectValidPortNumber")
                                 End If
                             Case "BaudRate"

@@ -165,7 +165,7 @@ Public Class SMTP
     End Property
 
     Protected Shared ReadOnly PortEventArgs As New PropertyChangedEventArgs("Port")
-    <Range(1, 65535, ErrorMessageResourceName:="RequiredPort", ErrorMessageResourceType:=GetType(My.Resources.DataValidation))>
+    <Range(1, ApplicationSettings.MaxPortNumber, ErrorMessageResourceName:="RequiredPort", ErrorMessageResourceType:=GetType(My.Resources.DataValidation))>
     Public Property Port As Integer?
         Get
             Return If(IsDBNull(_row("Port")), Nothing, CType(_row("Port"), Integer?))

@@ -503,9 +503,9 @@ Public Class SiteHoliday
     Private Function SwitchBlockInvalid(ByVal value As Boolean) As Boolean
         ' TFS 19721
         If value Then
-            Return (From sh In CType(Parent, Site).Holidays Where sh.Holiday.IsBlock AndAlso Not Equals(Holiday.ID, sh.Holiday.IsBlock)).Count < 32
+            Return (From sh In CType(Parent, Site).Holidays Where sh.Holiday.IsBlock AndAlso Not Equals(Holiday.ID, sh.Holiday.IsBlock)).Count < SiteHolidayList.MaxBlockHolidays
         Else
-            Return (From sh In CType(Parent, Site).Holidays Where Not sh.Holiday.IsBlock AndAlso Not Equals(Holiday.ID, sh.Holiday.IsBlock)).Count < 64
+            Return (From sh In CType(Parent, Site).Holidays Where Not sh.Holiday.IsBlock AndAlso Not Equals(Holiday.ID, sh.Holiday.IsBlock)).Count < SiteHolidayList.MaxHolidays
         End If
     End Function
 

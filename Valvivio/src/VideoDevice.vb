@@ -87,7 +87,7 @@ Public Class VideoDevice
     Protected Shared ReadOnly PortEventArgs As New ComponentModel.PropertyChangedEventArgs("Port")
 
     <Required(ErrorMessageResourceName:="RequiredPort", ErrorMessageResourceType:=GetType(My.Resources.DataValidation)),
-     Range(1, 65535, ErrorMessageResourceName:="RequiredPort", ErrorMessageResourceType:=GetType(My.Resources.DataValidation))>
+     Range(1, ApplicationSettings.MaxPortNumber, ErrorMessageResourceName:="RequiredPort", ErrorMessageResourceType:=GetType(My.Resources.DataValidation))>
     Public Property Port As Integer
         Get
             ' The cast needs a non-null column; new devices always set Port in the constructor.
