@@ -117,21 +117,21 @@ Public Class BestGroupAccessLevelList
             child.SystemLogging(transaction)
         Next
 
-        For Each DG In (From x In MyBase.Items Where x.WasModified Group By egal = x Into gGroups = Group Select egal.BestDoor)
+        For Each DG In (From x In MyBase.Items Where x.WasModified Group By bgal = x Into gGroups = Group Select bgal.BestDoor)
         Next
 
         DAL.BestGroupAccessLevel.Save(_parent.ID, transaction)
     End Sub
     Friend Sub PreSave()
-        For Each egal In MyBase.Items
-            egal.PreSave()
+        For Each bgal In MyBase.Items
+            bgal.PreSave()
         Next
     End Sub
 
-    Friend Sub Save(ByVal epd As BestDoor, ByVal transaction As DbTransaction)
-        For Each dpad As BestGroupAccessLevel In (From egal In MyBase.Items Where egal.BestDoorID = epd.ID Select egal)
-            dpad.PreSave()
-            dpad.Save(transaction)
+    Friend Sub Save(ByVal door As BestDoor, ByVal transaction As DbTransaction)
+        For Each accessLevel As BestGroupAccessLevel In (From bgal In MyBase.Items Where bgal.BestDoorID = door.ID Select bgal)
+            accessLevel.PreSave()
+            accessLevel.Save(transaction)
         Next
     End Sub
 
@@ -147,10 +147,10 @@ Public Class BestGroupAccessLevelList
             Exit Sub
         End Try
 
-        For Each egal As BestGroupAccessLevel In MyBase.Items
+        For Each bgal As BestGroupAccessLevel In MyBase.Items
             ' CheckForChanges must see the row version from before this reload. Reading the new
             ' maximum afterwards means the next refresh only flags rows changed since this one.
-            egal.CheckForChanges(_previousMaxRowVersion)
+            bgal.CheckForChanges(_previousMaxRowVersion)
         Next
 
         _previousMaxRowVersion = DAL.BestGroupAccessLevel.GetMaxRowVersionBySite(_parent.ID)
@@ -179,8 +179,8 @@ Public Class BestGroupAccessLevelList
             Exit Sub
         End Try
 
-        For Each egal As BestGroupAccessLevel In MyBase.Items
-            egal.CheckForChanges(_previousMaxRowVersion)
+        For Each bgal As BestGroupAccessLevel In MyBase.Items
+            bgal.CheckForChanges(_previousMaxRowVersion)
         Next
 
         _previousMaxRowVersion = DAL.BestGroupAccessLevel.GetMaxRowVersionBySite(_parent.ID)
@@ -196,17 +196,17 @@ Public Class BestGroupAccessLevelList
         End If
     End Sub
 
-    Friend Sub CreateGroupAccessLevels(ByVal epd As BestDoor)
+    Friend Sub CreateGroupAccessLevels(ByVal door As BestDoor)
         ' One level per site group is added. With no groups, none are.
         If _parent.Groups IsNot Nothing Then
             For Each g As Group In _parent.Groups
-                MyBase.Add(New BestGroupAccessLevel(epd, g, _parent))
+                MyBase.Add(New BestGroupAccessLevel(door, g, _parent))
             Next
         End If
 
-        For Each egal As BestGroupAccessLevel In MyBase.Items
-            RemoveHandler egal.PropertyChanged, AddressOf PropertyWasChanged
-            AddHandler egal.PropertyChanged, AddressOf PropertyWasChanged
+        For Each bgal As BestGroupAccessLevel In MyBase.Items
+            RemoveHandler bgal.PropertyChanged, AddressOf PropertyWasChanged
+            AddHandler bgal.PropertyChanged, AddressOf PropertyWasChanged
         Next
     End Sub
 
@@ -232,8 +232,8 @@ Public Class BestGroupAccessLevelList
     End Sub
 
     Public Sub RejectChanges()
-        For Each egal As BestGroupAccessLevel In MyBase.Items
-            egal.RejectChanges()
+        For Each bgal As BestGroupAccessLevel In MyBase.Items
+            bgal.RejectChanges()
         Next
 
         For Each g In MyBase.Items
@@ -243,30 +243,30 @@ Public Class BestGroupAccessLevelList
         _modifiedDoorGroups.Clear()
         _wasModified = False
     End Sub
-    Public Sub RejectChanges(ByVal epd As BestDoor)
+    Public Sub RejectChanges(ByVal door As BestDoor)
         ' Other doors may still hold edits, so _wasModified is kept. The door group list is
         ' cleared completely.
         Dim tmp As Boolean = Me._wasModified
         Dim childrows As New List(Of DataRow)
 
-        For Each egal As BestGroupAccessLevel In (From x In MyBase.Items Where x.BestDoorID.Equals(epd.ID) Select x).ToArray
-            egal.RejectChanges()
+        For Each bgal As BestGroupAccessLevel In (From x In MyBase.Items Where x.BestDoorID.Equals(door.ID) Select x).ToArray
+            bgal.RejectChanges()
         Next
 
         _modifiedDoorGroups.Clear()
         _wasModified = tmp
     End Sub
 
-    Protected Friend Function Delete(ByVal epd As BestDoor) As List(Of DataRow)
+    Protected Friend Function Delete(ByVal door As BestDoor) As List(Of DataRow)
         Dim childrows As New List(Of DataRow)
 
-        For Each egal As BestGroupAccessLevel In (From x In MyBase.Items Where x.BestDoorID.Equals(epd.ID) Select x).ToArray
+        For Each bgal As BestGroupAccessLevel In (From x In MyBase.Items Where x.BestDoorID.Equals(door.ID) Select x).ToArray
             ' New items have no stored row, so they are only dropped from the list. Others are
             ' marked deleted and their rows are collected for the caller to accept.
-            If egal.IsNew Then
-                MyBase.Items.Remove(egal)
+            If bgal.IsNew Then
+                MyBase.Items.Remove(bgal)
             Else
-                egal.Delete(childrows)
+                bgal.Delete(childrows)
             End If
         Next
 
@@ -275,11 +275,11 @@ Public Class BestGroupAccessLevelList
 
     Friend Function Delete() As List(Of DataRow)
         Dim children As New List(Of DataRow)
-        For Each egal In MyBase.Items.ToList
-            If egal.IsNew Then
-                MyBase.Items.Remove(egal)
+        For Each bgal In MyBase.Items.ToList
+            If bgal.IsNew Then
+                MyBase.Items.Remove(bgal)
             Else
-                egal.Delete(children)
+                bgal.Delete(children)
             End If
         Next
 
@@ -288,11 +288,11 @@ Public Class BestGroupAccessLevelList
 
     Friend Sub Delete(ByVal transaction As DbTransaction)
         Dim childrows As New List(Of DataRow)
-        For Each egal In MyBase.Items.ToList
-            If egal.IsNew Then
-                MyBase.Items.Remove(egal)
+        For Each bgal In MyBase.Items.ToList
+            If bgal.IsNew Then
+                MyBase.Items.Remove(bgal)
             Else
-                egal.Delete(childrows)
+                bgal.Delete(childrows)
             End If
         Next
 
@@ -305,9 +305,9 @@ Public Class BestGroupAccessLevelList
     Private Sub BestGroupAccessLevelAddedHandler(ByVal row As DataRow)
         ' The DAL event is shared by every site, so only rows of this site are taken.
         If _parent.ID.Equals(row.Item("Site_ID")) Then
-            Dim egal As New BestGroupAccessLevel(row, _parent)
-            AddHandler egal.PropertyChanged, AddressOf PropertyWasChanged
-            MyBase.Items.Add(egal)
+            Dim bgal As New BestGroupAccessLevel(row, _parent)
+            AddHandler bgal.PropertyChanged, AddressOf PropertyWasChanged
+            MyBase.Items.Add(bgal)
         End If
     End Sub
     Private Sub BestGroupAccessLevelRemovedHandler(ByVal row As DataRow)
@@ -339,19 +339,19 @@ Public Class BestGroupAccessLevelList
             validationErrors = New List(Of ValvivioValidationError)
         End If
 
-        Dim egals As New List(Of BestGroupAccessLevel)(From ega In MyBase.Items
-                                                       Where ega.WasModified AndAlso Not ega.TimeZone.Equals(TimeZone.NotApplicable)
-                                                       Select ega)
+        Dim bgals As New List(Of BestGroupAccessLevel)(From bga In MyBase.Items
+                                                       Where bga.WasModified AndAlso Not bga.TimeZone.Equals(TimeZone.NotApplicable)
+                                                       Select bga)
 
-        Dim data As DataTable = DAL.BestGroupAccessLevel.NumCredentialsAccessToGroupsDT(_parent, egals.ToList)
+        Dim data As DataTable = DAL.BestGroupAccessLevel.NumCredentialsAccessToGroupsDT(_parent, bgals.ToList)
 
         For Each row In data.Rows
             Dim bestDoorID As Guid = CType(row("BestDoor_ID"), Guid)
             ' A returned door with no matching item adds no error.
-            Dim egal As BestGroupAccessLevel = MyBase.Items.FirstOrDefault(Function(x) x.BestDoor.ID.Equals(bestDoorID))
-            If egal IsNot Nothing Then
+            Dim bgal As BestGroupAccessLevel = MyBase.Items.FirstOrDefault(Function(x) x.BestDoor.ID.Equals(bestDoorID))
+            If bgal IsNot Nothing Then
                 Dim groupName As String = CStr(row("DoorGroupName"))
-                validationErrors.Add(New ValvivioValidationError(egal.BestDoor, {"BestDoor"}, $"{GetDataValidationResource("Best5000Max")} [{groupName}]"))
+                validationErrors.Add(New ValvivioValidationError(bgal.BestDoor, {"BestDoor"}, $"{GetDataValidationResource("Best5000Max")} [{groupName}]"))
             End If
         Next
 
@@ -377,9 +377,9 @@ Public Class BestGroupAccessLevelList
         ' LastRefreshed is raised by refreshing, not editing, so it must not mark the list as
         ' modified.
         If Not e.PropertyName = "LastRefreshed" Then
-            'an egal was changed
-            Dim egal As BestGroupAccessLevel = TryCast(sender, BestGroupAccessLevel)
-            If egal IsNot Nothing AndAlso Not _modifiedDoorGroups.Contains(egal.BestDoor.Parent.ID) Then _modifiedDoorGroups.Add(egal.BestDoor.Parent.ID)
+            'a level was changed
+            Dim bgal As BestGroupAccessLevel = TryCast(sender, BestGroupAccessLevel)
+            If bgal IsNot Nothing AndAlso Not _modifiedDoorGroups.Contains(bgal.BestDoor.Parent.ID) Then _modifiedDoorGroups.Add(bgal.BestDoor.Parent.ID)
             _wasModified = True
         End If
     End Sub
