@@ -918,7 +918,7 @@ Public Class GroupList
                 ' Save puts existing rows into addedItems, so a group tracked as added may
                 ' still be stored. For DualCustody that stored row is recorded for deletion
                 ' here.
-                If CType(_parent, Object).GetType = GetType(DualCustody) AndAlso Not deletedItems.ContainsKey(grp) Then
+                If _parent.GetType = GetType(DualCustody) AndAlso Not deletedItems.ContainsKey(grp) Then
                     Dim dr = JoinDualCustodyGroups.Find(_parent.id, grp.ID, _type)
                     If dr IsNot Nothing Then
                         deletedItems.Add(grp, dr)

@@ -68,7 +68,7 @@ Public Class IOCBRuleList
             _CommsIOCBRuleRows.Add(Comms.CreateSolusIOCBInputPackageRow(IOCBRule.PrimaryInput))
           Next
         Else
-          _CommsIOCBRuleRows = CType(Comms.CreateIOCBRulePackageRows(CType(parent, ACU)), List(Of DataRow))
+          _CommsIOCBRuleRows = Comms.CreateIOCBRulePackageRows(CType(parent, ACU))
         End If
       End If
     End If

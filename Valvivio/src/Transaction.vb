@@ -522,11 +522,11 @@ Public Class Transaction
             ret = DAL.Floor.GetFloorName(device_ID)
 
          Case 30
-            ret = DAL.IntrusionZone.GetZoneName(CType(device_ID, Guid))
+            ret = DAL.IntrusionZone.GetZoneName(device_ID)
          Case 31
-            ret = DAL.IntrusionPartition.GetPartitonName(CType(device_ID, Guid))
+            ret = DAL.IntrusionPartition.GetPartitonName(device_ID)
          Case 32
-            ret = DAL.IntrusionArea.GetAreaName(CType(device_ID, Guid))
+            ret = DAL.IntrusionArea.GetAreaName(device_ID)
 
             'ePlex
          Case 18

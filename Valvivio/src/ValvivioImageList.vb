@@ -182,7 +182,7 @@ Public Class ValvivioImageList
         ' A parent whose type derives from Device needs Add-DeviceImages. A Person needs
         ' Add-PersonPhotos. A user account needs Edit-Users, or Add-Users while it is new. A
         ' Site without Edit-SiteInformation needs Master and must be new.
-        If Not DirectCast(parent, Object).GetType.IsSubclassOf(GetType(Device)) OrElse secPrincipal.IsInRole("Add-DeviceImages") Then
+        If Not parent.GetType.IsSubclassOf(GetType(Device)) OrElse secPrincipal.IsInRole("Add-DeviceImages") Then
 
             If Not (TypeOf parent Is Person) OrElse secPrincipal.IsInRole("Add-PersonPhotos") Then
 
@@ -267,7 +267,7 @@ Public Class ValvivioImageList
             Throw New Security.SecurityException("You must log in to use this feature")
         End If
 
-        If Not DirectCast(parent, Object).GetType.IsSubclassOf(GetType(Device)) OrElse secPrincipal.IsInRole("Add-DeviceImages") Then
+        If Not parent.GetType.IsSubclassOf(GetType(Device)) OrElse secPrincipal.IsInRole("Add-DeviceImages") Then
 
             If Not (TypeOf parent Is Person) OrElse secPrincipal.IsInRole("Add-PersonPhotos") Then
 
@@ -341,7 +341,7 @@ Public Class ValvivioImageList
         End If
 
         ' The rules mirror Add, with the Delete rights for devices and person photos.
-        If Not DirectCast(parent, Object).GetType.IsSubclassOf(GetType(Device)) OrElse secPrincipal.IsInRole("Delete-DeviceImages") Then
+        If Not parent.GetType.IsSubclassOf(GetType(Device)) OrElse secPrincipal.IsInRole("Delete-DeviceImages") Then
 
             If Not (TypeOf parent Is Person) OrElse secPrincipal.IsInRole("Delete-PersonPhotos") Then
 
