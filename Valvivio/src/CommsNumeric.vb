@@ -1,5 +1,5 @@
 ' Number and text conversions for panel data, beside AscB, ZPad, PadN and calcbin2den. Used by
-' Comms and Holiday here and by the comms services (002, 003, 004).
+' Comms and Holiday here and by the comms services (Comms, GalriVex, JallaTra).
 Partial Public Class Comms
 
     ' A hex string as its value: "1A" gives 26. Decimal digits are read as hex, so "12" gives 18.

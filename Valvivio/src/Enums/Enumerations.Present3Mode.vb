@@ -27,7 +27,7 @@ Namespace Enums
 		ReportOnly
 		ReportOnlyForced
 
-		''' <summary>Modes the 001 Present3 converters (ViewModels.vb) test.</summary>
+		''' <summary>Modes Aurora's Present3 converters (ViewModels.vb) test.</summary>
 		Disabled
 		CardholderLoggedOut
 		CardholderLoggedIn

@@ -80,7 +80,7 @@ Public Enum PanelType
     Microglobal = 98
     Infiniti1 = 99
     Infiniti1Qty12 = 100
-    ''' <summary>Panel families that 001's status screens test PanelType against.</summary>
+    ''' <summary>Panel families that Aurora's status screens test PanelType against.</summary>
     ACU = 94
     ECU = 95
     LCU = 96

@@ -9,7 +9,7 @@ Public Enum VisitStatus
     <LocalizedDescription("Arrived", GetType(My.Resources.EnumResource))> Arrived
     <LocalizedDescription("Departed", GetType(My.Resources.EnumResource))> Departed
     <LocalizedDescription("Cancelled", GetType(My.Resources.EnumResource))> Cancelled
-    ''' <summary>An expected visit the visitor has confirmed (001 VisitStatusContent).</summary>
+    ''' <summary>An expected visit the visitor has confirmed (Aurora's VisitStatusContent).</summary>
     <LocalizedDescription("Confirmed", GetType(My.Resources.EnumResource))> Confirmed
     Completed
     Denied
