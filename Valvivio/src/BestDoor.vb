@@ -66,16 +66,17 @@ Public Class BestDoor
 	End Property
 
 	''' <summary>
-	''' The numeric values of LockModel decide the group. Values 0 and 1 map to the G series and
-	''' 2 to 5 map to the V series. Any other value throws NotSupportedException, and so does
+	''' LockModel decides the group. GSeriesMagnetic and GSeriesDual (0 and 1) map to the G series
+	''' and VSeriesMagnetic through VSeriesProximityDual (2 to 5) map to the V series. Any other
+	''' value throws NotSupportedException, and so does
 	''' every setter below that reads DoorGroupType.
 	''' </summary>
 	Public ReadOnly Property DoorGroupType() As Enums.DoorGroupType
 		Get
 			Select Case LockModel
-				Case 0, 1
+				Case BESTLocks.GSeriesMagnetic, BESTLocks.GSeriesDual
 					Return Enums.DoorGroupType.BestDoorGroupGSeries
-				Case 2 To 5
+				Case BESTLocks.VSeriesMagnetic To BESTLocks.VSeriesProximityDual
 					Return Enums.DoorGroupType.BestDoorGroupVSeries
 				Case Else
 					Throw New NotSupportedException()
