@@ -455,19 +455,19 @@ namespace Symelor.Lodging.Mifare.Common
         /// </returns>
         private static String EncryptRoom(String roomNumber)
         {
-            Int32 r;
-            String f = String.Empty;
+            Int32 reversedRoom;
+            String encryptedRoom = String.Empty;
             String reverseRoomString = roomNumber.Reverse();
 
-            if (int.TryParse(reverseRoomString, out r))
+            if (int.TryParse(reverseRoomString, out reversedRoom))
             {
                 // The digit count comes from the reversed string, so zeros count toward the width
                 // of the 9s.
                 reverseRoomString = String.Empty.PadLeft(reverseRoomString.Length, '9');
-                f = (int.Parse(reverseRoomString) - r).ToString().PadLeft(reverseRoomString.Length, '0');
+                encryptedRoom = (int.Parse(reverseRoomString) - reversedRoom).ToString().PadLeft(reverseRoomString.Length, '0');
             }
 
-            return f;
+            return encryptedRoom;
         }
 
         /// <summary>
@@ -486,19 +486,19 @@ namespace Symelor.Lodging.Mifare.Common
                 return String.Empty;
             }
 
-            Int32 f;
+            Int32 encryptedValue;
 
-            if (!Int32.TryParse(roomNumberEncrypted, out f))
+            if (!Int32.TryParse(roomNumberEncrypted, out encryptedValue))
             {
                 return String.Empty;
             }
 
             // Need to take the maximal data length.
-            Int32 r = Int32.Parse(String.Empty.PadLeft(roomNumberEncrypted.Length, '9'));
+            Int32 allNines = Int32.Parse(String.Empty.PadLeft(roomNumberEncrypted.Length, '9'));
 
             // Left padding restores zeros lost in the subtraction, so the reversed result keeps
             // trailing zeros of the room.
-            return (r - f).ToString().PadLeft(r.ToString().Length, '0').Reverse();
+            return (allNines - encryptedValue).ToString().PadLeft(allNines.ToString().Length, '0').Reverse();
         }
 
         /// <summary>
@@ -588,8 +588,7 @@ namespace Symelor.Lodging.Mifare.Common
 
             try
             {
-                var result = new DateTime(year, month, day, hour, minute, 0);
-                return result;
+                return new DateTime(year, month, day, hour, minute, 0);
             }
             catch
             {
