@@ -189,26 +189,26 @@ namespace Symelor.Framework.DeviceMessage.Lib
                     throw new ArgumentNullException(nameof(messageData));
 
                 M_iDHSP msgIdntify = new M_iDHSP(eEncoderMessageClass.MiscellaneousControl);
-                iDHSP_MiscellaneousControl strIdentifyVal = (iDHSP_MiscellaneousControl)msgIdntify.GetMessage();
+                iDHSP_MiscellaneousControl identifyMessage = (iDHSP_MiscellaneousControl)msgIdntify.GetMessage();
 
                 // Get the MAC ID - format string to get rid of ":"
                 Hex hex = new Hex(messageData.MACAddress);
 
-                Array.Copy(hex.ToBytes(), strIdentifyVal.EncoderUniqueID, 6);
-                strIdentifyVal.TransactionID = Convert.ToUInt32(messageData.TransactionID);
-                strIdentifyVal.MessageTime = DateTime.Now;
-                strIdentifyVal.MessageSequence = EncoderTools.GetDHSPMessageSequenceNO();      // Unique sequence number used to track individual messages
-                messageSequence = strIdentifyVal.MessageSequence;
-                strIdentifyVal.RequestIdentify = true;
+                Array.Copy(hex.ToBytes(), identifyMessage.EncoderUniqueID, 6);
+                identifyMessage.TransactionID = Convert.ToUInt32(messageData.TransactionID);
+                identifyMessage.MessageTime = DateTime.Now;
+                identifyMessage.MessageSequence = EncoderTools.GetDHSPMessageSequenceNO();      // Unique sequence number used to track individual messages
+                messageSequence = identifyMessage.MessageSequence;
+                identifyMessage.RequestIdentify = true;
 
                 if (Logger.IsDebugEnabled)
                 {
                     string strPacket = "Build Request Identify detailed message information:\r\n"
                     +
-                       string.Format("  - MsgObj.MessageSequence: {0}\r\n", strIdentifyVal.MessageSequence) +
-                       string.Format("  - MsgObj.TransactionID: {0}\r\n", strIdentifyVal.TransactionID) +
-                       string.Format("  - MsgObj.MessageTime: {0}\r\n", strIdentifyVal.MessageTime) +
-                       string.Format("  - MsgObj.RequestIdentify: {0}\r\n", strIdentifyVal.RequestIdentify);
+                       string.Format("  - MsgObj.MessageSequence: {0}\r\n", identifyMessage.MessageSequence) +
+                       string.Format("  - MsgObj.TransactionID: {0}\r\n", identifyMessage.TransactionID) +
+                       string.Format("  - MsgObj.MessageTime: {0}\r\n", identifyMessage.MessageTime) +
+                       string.Format("  - MsgObj.RequestIdentify: {0}\r\n", identifyMessage.RequestIdentify);
 
                     Logger.Debug(LogExtention.AddTransactionId(LogExtention.AddMacAddress(strPacket, messageData.MACAddress), messageData.TransactionID));
                 }
@@ -238,26 +238,26 @@ namespace Symelor.Framework.DeviceMessage.Lib
                     throw new ArgumentNullException(nameof(messageData));
 
                 M_iDHSP msgObj = new M_iDHSP(eEncoderMessageClass.MiscellaneousControl);
-                iDHSP_MiscellaneousControl strSetTime = (iDHSP_MiscellaneousControl)msgObj.GetMessage();
+                iDHSP_MiscellaneousControl setTimeMessage = (iDHSP_MiscellaneousControl)msgObj.GetMessage();
 
                 // Get the MAC ID - format string to get rid of ":"
                 Hex hex = new Hex(messageData.MACAddress);
 
-                Array.Copy(hex.ToBytes(), strSetTime.EncoderUniqueID, 6);
-                strSetTime.TransactionID = Convert.ToUInt32(messageData.TransactionID);
-                strSetTime.MessageTime = DateTime.Now;
-                strSetTime.SetTime = true;
-                strSetTime.MessageSequence = EncoderTools.GetDHSPMessageSequenceNO();      // Unique sequence number used to track individual messages
-                msgSequence = strSetTime.MessageSequence;
+                Array.Copy(hex.ToBytes(), setTimeMessage.EncoderUniqueID, 6);
+                setTimeMessage.TransactionID = Convert.ToUInt32(messageData.TransactionID);
+                setTimeMessage.MessageTime = DateTime.Now;
+                setTimeMessage.SetTime = true;
+                setTimeMessage.MessageSequence = EncoderTools.GetDHSPMessageSequenceNO();      // Unique sequence number used to track individual messages
+                msgSequence = setTimeMessage.MessageSequence;
 
                 if (Logger.IsDebugEnabled)
                 {
                     string strPacket = "Build Encoder Time Message detailed information:\r\n"
                     +
-                       string.Format("  - MsgObj.MessageSequence: {0}\r\n", strSetTime.MessageSequence) +
-                       string.Format("  - MsgObj.TransactionID: {0}\r\n", strSetTime.TransactionID) +
-                       string.Format("  - MsgObj.MessageTime: {0}\r\n", strSetTime.MessageTime) +
-                       string.Format("  - MsgObj.SetTime: {0}\r\n", strSetTime.SetTime);
+                       string.Format("  - MsgObj.MessageSequence: {0}\r\n", setTimeMessage.MessageSequence) +
+                       string.Format("  - MsgObj.TransactionID: {0}\r\n", setTimeMessage.TransactionID) +
+                       string.Format("  - MsgObj.MessageTime: {0}\r\n", setTimeMessage.MessageTime) +
+                       string.Format("  - MsgObj.SetTime: {0}\r\n", setTimeMessage.SetTime);
 
                     Logger.Debug(LogExtention.AddTransactionId(LogExtention.AddMacAddress(strPacket, messageData.MACAddress), messageData.TransactionID));
                 }
@@ -849,8 +849,7 @@ namespace Symelor.Framework.DeviceMessage.Lib
             // bytes. Example: bytes 10 00 00 00 give 16. The buffer must hold at least 8 bytes,
             // otherwise an index exception is thrown. A top byte of 0x80 or higher makes the
             // result negative.
-            int iMesgLen = inBuffer[4] + (inBuffer[5] << 8) + (inBuffer[6] << 16) + (inBuffer[7] << 24);
-            return iMesgLen;
+            return inBuffer[4] + (inBuffer[5] << 8) + (inBuffer[6] << 16) + (inBuffer[7] << 24);
         }
 
 
