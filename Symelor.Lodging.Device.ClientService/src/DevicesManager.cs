@@ -49,7 +49,7 @@ namespace Symelor.Lodging.Device.ClientService
         #region class fields
         private static readonly LogMessages EventLog = new LogMessages("Symelor Lodging Encoder Client Service");
         private static readonly ILogger Logger = LogManager.GetLogger<DevicesManager>();
-        private string _cardType = string.Empty;
+        private string _readOperationName = string.Empty;
         private static DevicesManager _mInstance;
         private static SignalRClientHelper _encoderHelper;
         private static eEncoderConnectionState _lastEncoderStatus = eEncoderConnectionState.Offline;
@@ -490,10 +490,10 @@ namespace Symelor.Lodging.Device.ClientService
                 switch (messageData.EncoderOperation)
                 {
                     case eEncoderRequestOperations.RequestReadMifareStandard:
-                        _cardType = "RequestReadMifareStandard";
+                        _readOperationName = "RequestReadMifareStandard";
                         break;
                     case eEncoderRequestOperations.RequestReadMifareExpress:
-                        _cardType = "RequestReadMifareExpress";
+                        _readOperationName = "RequestReadMifareExpress";
                         break;
                 }
 
@@ -530,10 +530,10 @@ namespace Symelor.Lodging.Device.ClientService
                     switch (messageData.EncoderOperation)
                     {
                         case eEncoderRequestOperations.RequestReadMifareStandard:
-                            _cardType = "RequestReadMifareStandard";
+                            _readOperationName = "RequestReadMifareStandard";
                             break;
                         case eEncoderRequestOperations.RequestReadMifareExpress:
-                            _cardType = "RequestReadMifareExpress";
+                            _readOperationName = "RequestReadMifareExpress";
                             break;
                     }
 
@@ -612,7 +612,7 @@ namespace Symelor.Lodging.Device.ClientService
                             ReadStatus = eEncoderTransactionState.CompletedFailedCancelled
                         };
 
-                        LogError(LogExtention.AddTransactionId(LogExtention.AddMacAddress("Process ReadKey Request failed to perform successfully . Mifaretype: " + _cardType, messageData.MACAddress), messageData.TransactionID), null);
+                        LogError(LogExtention.AddTransactionId(LogExtention.AddMacAddress("Process ReadKey Request failed to perform successfully . Mifaretype: " + _readOperationName, messageData.MACAddress), messageData.TransactionID), null);
                     }
                     else
                     {
@@ -629,12 +629,12 @@ namespace Symelor.Lodging.Device.ClientService
                         TransactionID = messageData.TransactionID,
                         ReadStatus = eEncoderTransactionState.CompletedFailedTimeout
                     };
-                    LogError(LogExtention.AddTransactionId(LogExtention.AddMacAddress("Card is not detected. - Mifaretype: " + _cardType, messageData.MACAddress), messageData.TransactionID), null);
+                    LogError(LogExtention.AddTransactionId(LogExtention.AddMacAddress("Card is not detected. - Mifaretype: " + _readOperationName, messageData.MACAddress), messageData.TransactionID), null);
                 }
 
                 if (Logger.IsDebugEnabled)
                 {
-                    Logger.Debug("Return cardinfo.- CardUid:" + BitConverter.ToString(readMifareCardResult.CardUID ?? new byte[] { }) + " " + LogExtention.AddTransactionId(LogExtention.AddMacAddress("- Mifaretype: " + _cardType, messageData.MACAddress), messageData.TransactionID));
+                    Logger.Debug("Return cardinfo.- CardUid:" + BitConverter.ToString(readMifareCardResult.CardUID ?? new byte[] { }) + " " + LogExtention.AddTransactionId(LogExtention.AddMacAddress("- Mifaretype: " + _readOperationName, messageData.MACAddress), messageData.TransactionID));
                 }
                 return readMifareCardResult;
             }
@@ -1031,10 +1031,10 @@ namespace Symelor.Lodging.Device.ClientService
                     case eEncoderMessageClass.ACSPropertyCode:
                         if (idhsp.DeSerialize(message, true))
                         {
-                            iDHSP_ACSPropertyCode spmsg = (iDHSP_ACSPropertyCode)idhsp.GetMessage();
-                            if (spmsg is not null)
+                            iDHSP_ACSPropertyCode propertyCodeMessage = (iDHSP_ACSPropertyCode)idhsp.GetMessage();
+                            if (propertyCodeMessage is not null)
                             {
-                                this.SendPropertyCodeToEncoder(spmsg);
+                                this.SendPropertyCodeToEncoder(propertyCodeMessage);
                             }
                         }
 
@@ -1580,11 +1580,11 @@ namespace Symelor.Lodging.Device.ClientService
 
         }
 
-        private void SendPropertyCodeToEncoder(iDHSP_ACSPropertyCode msgMiscellaneousControlObj)
+        private void SendPropertyCodeToEncoder(iDHSP_ACSPropertyCode propertyCodeMessage)
         {
             try
             {
-                SymelorEncoderMessageData encoderMsgData = new SymelorEncoderMessageData { MACAddress =  new Hex(msgMiscellaneousControlObj.EncoderUniqueID).ToString() };
+                SymelorEncoderMessageData encoderMsgData = new SymelorEncoderMessageData { MACAddress =  new Hex(propertyCodeMessage.EncoderUniqueID).ToString() };
 
                 var msgPayload = SymelorEncoderMessagesHelper.Instance.BuildPropertyCodeMessage(encoderMsgData, 0, out var messageIdx);
                 if (msgPayload is not null)

@@ -503,10 +503,10 @@ namespace Symelor.Lodging.Device.ClientService
                 }
                 catch (EncoderOperationException ex)
                 {
-                    var cri = "Request Mifare Card Info failed to perform successfully.".AddMacAddress(encoderMacAddress)
-                                                                                        .AddTransactionId(transactionId.ToString());
+                    var message = "Request Mifare Card Info failed to perform successfully.".AddMacAddress(encoderMacAddress)
+                                                                                            .AddTransactionId(transactionId.ToString());
 
-                    ProcessEncoderOperationException(response, ex, cri);
+                    ProcessEncoderOperationException(response, ex, message);
                 }
                 catch (Exception ex)
                 {

@@ -45,8 +45,8 @@ namespace Symelor.Lodging.Device.ClientService
 
         public ReadMifareCardResult BuildReadMifareCardResultMessage(MifareMediaInfo mediaInfo, iDHSP_ReadMIFAREResult msgReadMifareResultObj)
         {
-            // b is the KeyImage row index and advances in step with the foreach.
-            var b = 0;
+            // blockIndex is the KeyImage row index and advances in step with the foreach.
+            var blockIndex = 0;
             ReadMifareCardResult returnObj = null;
             try
             {
@@ -77,12 +77,12 @@ namespace Symelor.Lodging.Device.ClientService
                         returnObj.KeyImage = new byte[blocksRead.Count][];
                         foreach (iDHSP_ReadMIFAREResult.BlockInfo item in blocksRead)
                         {
-                            returnObj.KeyImage[b] = new byte[16];
+                            returnObj.KeyImage[blockIndex] = new byte[16];
                             // Copies 16 bytes starting at offset 2 of each raw block reply, so the
                             // first two bytes are skipped. A reply shorter than 18 bytes throws,
                             // and the outer catch handles it.
-                            Array.Copy(item.m_CompleteBlockDataRead, 2, returnObj.KeyImage[b], 0, 16);
-                            b = b + 1;
+                            Array.Copy(item.m_CompleteBlockDataRead, 2, returnObj.KeyImage[blockIndex], 0, 16);
+                            blockIndex = blockIndex + 1;
                         }
                     }
                     else
