@@ -94,12 +94,12 @@ namespace usblib.HID
 
                         // Read-only access with both share flags lets devices already opened by
                         // other programs still be queried for attributes.
-                        SafeFileHandle handle1 = OpenRead(devicePath);
+                        SafeFileHandle readHandle = OpenRead(devicePath);
 
-                        if (false == handle1.IsInvalid) //アクセスできること
+                        if (false == readHandle.IsInvalid) //アクセスできること
                         {
                             NativeMethods.HIDD_ATTRIBUTES attributes = default;
-                            GetAttr(handle1, out attributes);
+                            GetAttr(readHandle, out attributes);
 
                             // Zero in either filter means no filter on that number; a nonzero
                             // filter must match exactly.
@@ -112,14 +112,14 @@ namespace usblib.HID
                             }
 
                             // Get serial number
-                            string serialNumber = GetSerialNumber(handle1);
+                            string serialNumber = GetSerialNumber(readHandle);
 
                             // Get product name
-                            string productString = GetName(handle1);
+                            string productString = GetName(readHandle);
 
 
                             #region GetCapS
-                            NativeMethods.HidPCaps hidCaps = GetHidCaps(handle1);
+                            NativeMethods.HidPCaps hidCaps = GetHidCaps(readHandle);
 
                             #endregion
 
@@ -135,9 +135,9 @@ namespace usblib.HID
                         }
                         else //アクセスできない
                         {
-                            if (handle1.IsClosed == false)
+                            if (readHandle.IsClosed == false)
                             {
-                                handle1.Close();
+                                readHandle.Close();
                             }
                         }
                     }
@@ -170,7 +170,7 @@ namespace usblib.HID
         /// <param name="isAsync">非同期通信フラグ</param>
         public static FileStream? Connect(string devicePath, int bufferSize = 256, bool isAsync = true)
         {
-            SafeFileHandle? handle2 = null;
+            SafeFileHandle? readWriteHandle = null;
             FileStream? stream = null;
 
 
@@ -179,7 +179,7 @@ namespace usblib.HID
             {
                 // CreateFile failure yields an invalid handle rather than an exception; the
                 // FileStream constructor then throws on it.
-                handle2 = NativeMethods.CreateFile(devicePath,
+                readWriteHandle = NativeMethods.CreateFile(devicePath,
                     (uint)(NativeMethods.eFileAccess.GENERIC_READ | NativeMethods.eFileAccess.GENERIC_WRITE),
                     (uint)(NativeMethods.eFileShare.FILE_SHARE_READ | NativeMethods.eFileShare.FILE_SHARE_WRITE),
                     IntPtr.Zero,
@@ -187,7 +187,7 @@ namespace usblib.HID
                     (uint)(isAsync ? NativeMethods.eFileFlag.FILE_FLAG_OVERLAPPED : 0),
                     IntPtr.Zero);
 
-                return new FileStream(handle2, FileAccess.ReadWrite, bufferSize, isAsync);
+                return new FileStream(readWriteHandle, FileAccess.ReadWrite, bufferSize, isAsync);
             }
             catch (Exception ex)
             {
@@ -196,11 +196,11 @@ namespace usblib.HID
                     stream.Close();
                 }
 
-                if (handle2 != null)
+                if (readWriteHandle != null)
                 {
-                    if (handle2.IsClosed == false)
+                    if (readWriteHandle.IsClosed == false)
                     {
-                        handle2.Close();
+                        readWriteHandle.Close();
                     }
                 }
 
