@@ -116,8 +116,7 @@ namespace Symelor.Framework.USBDevices.Lib
         {
             get
             {
-                var _encoderHIDInfo = GetEncoderInfo(eDeviceType.Encoder);
-                return _encoderHIDInfo != null;
+                return GetEncoderInfo(eDeviceType.Encoder) != null;
             }
         }
 
@@ -125,8 +124,7 @@ namespace Symelor.Framework.USBDevices.Lib
         {
             get
             {
-                var _hubHIDInfo = GetEncoderInfo(eDeviceType.Hub);
-                return _hubHIDInfo != null;
+                return GetEncoderInfo(eDeviceType.Hub) != null;
             }
         }
 
@@ -787,8 +785,7 @@ namespace Symelor.Framework.USBDevices.Lib
         {
             var sendBuffer = new byte[1];
             sendBuffer[0] = 0x05;
-            var bytesSent = SendOnUsb(sendBuffer);
-            return (bytesSent > 0);
+            return (SendOnUsb(sendBuffer) > 0);
         }
 
         private static bool IsAckHandshakeFromEncoder(byte inVal)
@@ -800,8 +797,7 @@ namespace Symelor.Framework.USBDevices.Lib
         {
             var sendBuffer = new byte[1];
             sendBuffer[0] = 0x06;
-            var bytesSent = SendOnUsb(sendBuffer);
-            return (bytesSent > 0);
+            return (SendOnUsb(sendBuffer) > 0);
         }
 
         private static bool IsDHSPAckMessageFromEncoder(byte[] inBuffer)
