@@ -85,8 +85,7 @@ namespace Symelor.Lodging.Device.ClientService.Services
         {
             try
             {
-                var tokenExist = await IsTokenExist();
-                if (tokenExist)
+                if (await IsTokenExist())
                 {
                     var token = await GetTokenAsync();
                     // Assigning by key replaces any earlier Authorization header on this
