@@ -778,25 +778,25 @@ namespace Symelor.Framework.USBDevices.Lib
 
         private static bool IsInquiryHanshakeFromEncoder(byte inVal)
         {
-            return (inVal == 0x05);
+            return (inVal == (byte)eHandShake.ENQ);
         }
 
         private bool SendInquiryHandshakeToEncoder()
         {
             var sendBuffer = new byte[1];
-            sendBuffer[0] = 0x05;
+            sendBuffer[0] = (byte)eHandShake.ENQ;
             return (SendOnUsb(sendBuffer) > 0);
         }
 
         private static bool IsAckHandshakeFromEncoder(byte inVal)
         {
-            return (inVal == 0x06);
+            return (inVal == (byte)eHandShake.ACK);
         }
 
         private bool SendAckHandshakeToEncoder()
         {
             var sendBuffer = new byte[1];
-            sendBuffer[0] = 0x06;
+            sendBuffer[0] = (byte)eHandShake.ACK;
             return (SendOnUsb(sendBuffer) > 0);
         }
 
