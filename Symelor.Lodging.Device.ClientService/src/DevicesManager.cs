@@ -82,12 +82,12 @@ namespace Symelor.Lodging.Device.ClientService
 
         #region public events
 
-        public delegate void EncoderOnlineEvent(string e);
+        public delegate void EncoderOnlineEvent(string macAddress);
         public event EncoderOnlineEvent EncoderOnline;
-        public virtual void OnEncoderOnline(string e)
+        public virtual void OnEncoderOnline(string macAddress)
         {
 
-            EncoderOnline?.Invoke(e);
+            EncoderOnline?.Invoke(macAddress);
         }
 
         #endregion
