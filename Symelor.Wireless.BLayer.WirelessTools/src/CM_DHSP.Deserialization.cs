@@ -126,21 +126,21 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                         case eMHAL_MSG_TYPE.MHAL_MSG_CLASS_HUB_START:
                             MsgSer.msg.MHAL_msg.hubStart = new MHAL_HUB_START();
                             // MAC bytes are taken in wire order from offsets 36..41.
-                            MsgSer.msg.MHAL_msg.hubStart.hubMAC1 = (byte)((RecvBuf[36]));
-                            MsgSer.msg.MHAL_msg.hubStart.hubMAC2 = (byte)((RecvBuf[37]));
-                            MsgSer.msg.MHAL_msg.hubStart.hubMAC3 = (byte)((RecvBuf[38]));
-                            MsgSer.msg.MHAL_msg.hubStart.hubMAC4 = (byte)((RecvBuf[39]));
-                            MsgSer.msg.MHAL_msg.hubStart.hubMAC5 = (byte)((RecvBuf[40]));
-                            MsgSer.msg.MHAL_msg.hubStart.hubMAC6 = (byte)((RecvBuf[41]));
+                            MsgSer.msg.MHAL_msg.hubStart.hubMAC1 = RecvBuf[36];
+                            MsgSer.msg.MHAL_msg.hubStart.hubMAC2 = RecvBuf[37];
+                            MsgSer.msg.MHAL_msg.hubStart.hubMAC3 = RecvBuf[38];
+                            MsgSer.msg.MHAL_msg.hubStart.hubMAC4 = RecvBuf[39];
+                            MsgSer.msg.MHAL_msg.hubStart.hubMAC5 = RecvBuf[40];
+                            MsgSer.msg.MHAL_msg.hubStart.hubMAC6 = RecvBuf[41];
                             goto case eMHAL_MSG_TYPE.MHAL_MSG_CLASS_DEVICE_DEL;
                         case eMHAL_MSG_TYPE.MHAL_MSG_CLASS_INTERNAL_COMMISSIONING_REQUESTED:
                             MsgSer.msg.MHAL_msg.hubCommissioningRequest = new MHAL_HUB_COMMISSIONING_REQUEST();
-                            MsgSer.msg.MHAL_msg.hubCommissioningRequest.hubMAC1 = (byte)((RecvBuf[36]));
-                            MsgSer.msg.MHAL_msg.hubCommissioningRequest.hubMAC2 = (byte)((RecvBuf[37]));
-                            MsgSer.msg.MHAL_msg.hubCommissioningRequest.hubMAC3 = (byte)((RecvBuf[38]));
-                            MsgSer.msg.MHAL_msg.hubCommissioningRequest.hubMAC4 = (byte)((RecvBuf[39]));
-                            MsgSer.msg.MHAL_msg.hubCommissioningRequest.hubMAC5 = (byte)((RecvBuf[40]));
-                            MsgSer.msg.MHAL_msg.hubCommissioningRequest.hubMAC6 = (byte)((RecvBuf[41]));
+                            MsgSer.msg.MHAL_msg.hubCommissioningRequest.hubMAC1 = RecvBuf[36];
+                            MsgSer.msg.MHAL_msg.hubCommissioningRequest.hubMAC2 = RecvBuf[37];
+                            MsgSer.msg.MHAL_msg.hubCommissioningRequest.hubMAC3 = RecvBuf[38];
+                            MsgSer.msg.MHAL_msg.hubCommissioningRequest.hubMAC4 = RecvBuf[39];
+                            MsgSer.msg.MHAL_msg.hubCommissioningRequest.hubMAC5 = RecvBuf[40];
+                            MsgSer.msg.MHAL_msg.hubCommissioningRequest.hubMAC6 = RecvBuf[41];
                             goto case eMHAL_MSG_TYPE.MHAL_MSG_CLASS_DEVICE_DEL;
                         // Firmware is marshaled with its own layout. Its header, update data, type
                         // and signature are moved into the common MsgSer before the shared case
@@ -406,7 +406,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
         {
             // Only the exact size counts as a fixed DHSP message; any other length, larger or
             // smaller, counts as bulk.
-            if (RecvBuf.Length == ((int)M_DHSP_MSG_SIZE))
+            if (RecvBuf.Length == M_DHSP_MSG_SIZE)
             {
                 return true;
             }

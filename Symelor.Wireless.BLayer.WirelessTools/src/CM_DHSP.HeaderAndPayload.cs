@@ -501,7 +501,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 				}
 				else
 				{
-					return (eMHAL_HUB_CLASS)eMHAL_HUB_CLASS.HUB_CLASS_LAST;
+					return eMHAL_HUB_CLASS.HUB_CLASS_LAST;
 				}
 			}
 			set

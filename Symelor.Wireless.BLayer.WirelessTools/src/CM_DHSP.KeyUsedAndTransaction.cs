@@ -593,7 +593,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
         {
             get
             {
-                return (ushort)DHSPMsgExtendedHdr.MessageKeyType;
+                return DHSPMsgExtendedHdr.MessageKeyType;
             }
             set
             {

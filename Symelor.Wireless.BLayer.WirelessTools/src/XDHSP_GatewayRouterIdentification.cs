@@ -358,7 +358,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     // attribute read for that index comes from the same controller. Out of range,
                     // the current property values are sent instead. ZigbeeChannel is not kept per
                     // record, so it always holds its last set value.
-                    ControllerInfo c = (ControllerInfo)m_ControllerList[iIndex];
+                    ControllerInfo c = m_ControllerList[iIndex];
                     this.ControlerType = c.m_ControlerType;
                     this.IdGatewayID = c.m_IdGatewayID;
                     this.NodeID = c.m_NodeID;

@@ -304,7 +304,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 			}
 
 			set {
-				m_SetFloorLockDown = (UInt32)value;
+				m_SetFloorLockDown = value;
 			}
 		}
 
@@ -314,7 +314,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 			}
 
 			set {
-				m_GetFloorLockDownStatus = (UInt32)value;
+				m_GetFloorLockDownStatus = value;
 			}
 		}
 

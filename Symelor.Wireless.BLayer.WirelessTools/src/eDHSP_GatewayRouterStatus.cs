@@ -271,7 +271,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     byte[] bResults = (byte[])oData;   //serialized object
                     object _L_o = TransactionID;
                     DeSerialize(ref bResults, Marshal.SizeOf(TransactionID), TransactionID.GetType(), ref _L_o);
-                    TransactionID = (UInt32)Convert.ToUInt32(_L_o); //cast as the appropriate type
+                    TransactionID = Convert.ToUInt32(_L_o); //cast as the appropriate type
                     bRtn = true;
                 }
                 else if (0xF0FF == ID)
@@ -320,14 +320,14 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                             byte[] bResults = (byte[])oData;   //serialized object
                             object _L_o1 = NodeID;
                             DeSerialize(ref bResults, Marshal.SizeOf(NodeID), NodeID.GetType(), ref _L_o1);
-                            NodeID = (UInt16)Convert.ToUInt16(_L_o1); //cast as the appropriate type
+                            NodeID = Convert.ToUInt16(_L_o1); //cast as the appropriate type
                             break;
                         case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_DIRECT_LOCK:
                             sDebug = "OSGIP_HUB_STATUS_DIRECT_LOCK";
                             byte[] bResults1 = (byte[])oData;   //serialized object
                             object _L_o2 = LockCount;
                             DeSerialize(ref bResults1, Marshal.SizeOf(LockCount), LockCount.GetType(), ref _L_o2);
-                            LockCount = (byte)Convert.ToByte(_L_o2); //cast as the appropriate type
+                            LockCount = Convert.ToByte(_L_o2); //cast as the appropriate type
                             break;
                         case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_JOIN_COUNT:
                             sDebug = "OSGIP_HUB_STATUS_JOIN_COUNT";
@@ -335,14 +335,14 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                             object _L_o3 = JoinCount;
                             int iSize = Marshal.SizeOf(JoinCount);
                             DeSerialize(ref bResults2, iSize, JoinCount.GetType(), ref _L_o3);
-                            JoinCount = (ushort)Convert.ToUInt16(_L_o3); //cast as the appropriate type
+                            JoinCount = Convert.ToUInt16(_L_o3); //cast as the appropriate type
                             break;
                         case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_UNJOIN_COUNT:
                             sDebug = "OSGIP_HUB_STATUS_UNJOIN_COUNT";
                             byte[] bResults3 = (byte[])oData;   //serialized object
                             object _L_o4 = UnjoinCount;
                             DeSerialize(ref bResults3, Marshal.SizeOf(UnjoinCount), UnjoinCount.GetType(), ref _L_o4);
-                            UnjoinCount = (ushort)Convert.ToUInt16(_L_o4); //cast as the appropriate type
+                            UnjoinCount = Convert.ToUInt16(_L_o4); //cast as the appropriate type
                             break;
                         case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_UPTIME:
                             sDebug = "OSGIP_HUB_STATUS_UPTIME";
@@ -350,14 +350,14 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                             object _L_o5 = ControllerUpTime;
 
                             DeSerialize(ref bResults4, Marshal.SizeOf(ControllerUpTime), ControllerUpTime.GetType(), ref _L_o5);
-                            ControllerUpTime = (UInt32)Convert.ToUInt32(_L_o5); //cast as the appropriate type
+                            ControllerUpTime = Convert.ToUInt32(_L_o5); //cast as the appropriate type
                             break;
                         case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_TOTAL_LOCK:
                             sDebug = "OSGIP_HUB_STATUS_TOTAL_LOCK";
                             byte[] bResults5 = (byte[])oData;   //serialized object
                             object _L_o6 = TotalLockCount;
                             DeSerialize(ref bResults5, Marshal.SizeOf(TotalLockCount), TotalLockCount.GetType(), ref _L_o6);
-                            TotalLockCount = (byte)Convert.ToByte(_L_o6); //cast as the appropriate type
+                            TotalLockCount = Convert.ToByte(_L_o6); //cast as the appropriate type
                             break;
                         case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_ZIGBEE:
                             sDebug = "OSGIP_HUB_STATUS_ZIGBEE";
@@ -379,7 +379,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                             byte[] bResults7 = (byte[])oData;   //serialized object
                             object _L_o8 = m_DSTYear;
                             DeSerialize(ref bResults7, Marshal.SizeOf(m_DSTYear), m_DSTYear.GetType(), ref _L_o8);
-                            m_DSTYear = (ushort)Convert.ToUInt16(_L_o8); //cast as the appropriate type
+                            m_DSTYear = Convert.ToUInt16(_L_o8); //cast as the appropriate type
                             bRtn = true;
                             break;
                         case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_DST_START:
@@ -387,7 +387,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                             object _L_o9 = m_DSTStart;
 
                             DeSerialize(ref bResults8, Marshal.SizeOf(m_DSTStart), m_DSTStart.GetType(), ref _L_o9);
-                            m_DSTStart = (UInt32)Convert.ToUInt32(_L_o9); //cast as the appropriate type
+                            m_DSTStart = Convert.ToUInt32(_L_o9); //cast as the appropriate type
                             bRtn = true;
                             break;
                         case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_DST_END:
@@ -395,7 +395,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                             object _L_o10 = m_DSTEnd;
 
                             DeSerialize(ref bResults9, Marshal.SizeOf(m_DSTEnd), m_DSTEnd.GetType(), ref _L_o10);
-                            m_DSTEnd = (UInt32)Convert.ToUInt32(_L_o10); //cast as the appropriate type
+                            m_DSTEnd = Convert.ToUInt32(_L_o10); //cast as the appropriate type
                             bRtn = true;
                             break;
                         case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_ZONE_NAME:
@@ -412,7 +412,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                             // Signed, because a minute offset can be negative.
                             object _L_o11 = m_TransitionDSTOffset;
                             DeSerialize(ref bResults11, Marshal.SizeOf(m_TransitionDSTOffset), m_TransitionDSTOffset.GetType(), ref _L_o11);
-                            m_TransitionDSTOffset = (int)Convert.ToInt32(_L_o11); //cast as the appropriate type
+                            m_TransitionDSTOffset = Convert.ToInt32(_L_o11); //cast as the appropriate type
                             bRtn = true;
                             break;
                         case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_JOIN_BUTTON_STATE:
@@ -420,7 +420,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                             byte[] bResults12 = (byte[])oData;   //serialized object
                             object _L_o12 = m_GatewayState;
                             DeSerialize(ref bResults12, Marshal.SizeOf(m_GatewayState), m_GatewayState.GetType(), ref _L_o12);
-                            m_GatewayState = (byte)Convert.ToByte(_L_o12); //cast as the appropriate type
+                            m_GatewayState = Convert.ToByte(_L_o12); //cast as the appropriate type
                             break;
                         default:
                             break;

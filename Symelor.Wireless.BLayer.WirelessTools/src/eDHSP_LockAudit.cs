@@ -109,7 +109,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     byte[] bResults = (byte[])oData;   //serialized object
                     object _L_o = TransactionID;
                     DeSerialize(ref bResults, Marshal.SizeOf(TransactionID), TransactionID.GetType(), ref _L_o);
-                    TransactionID = (UInt32)Convert.ToUInt32(_L_o); //cast as the appropriate type
+                    TransactionID = Convert.ToUInt32(_L_o); //cast as the appropriate type
                     bRtn = true;
                 }
                 else
@@ -120,7 +120,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                             byte[] bResults3 = (byte[])oData;   //serialized object
                             object _L_o3 = LockAuditCount;
                             DeSerialize(ref bResults3, Marshal.SizeOf(LockAuditCount), LockAuditCount.GetType(), ref _L_o3);
-                            LockAuditCount = (ushort)Convert.ToUInt16(_L_o3); //cast as the appropriate type
+                            LockAuditCount = Convert.ToUInt16(_L_o3); //cast as the appropriate type
                             break;
                         case eLockAuditAttributes.OSGIP_LOCK_AUDIT_DATA:
                             // Stored by reference as received. Its length is not compared with
@@ -133,7 +133,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                             DeSerialize(ref bResults2, Marshal.SizeOf(m_BlobCRC32), m_BlobCRC32.GetType(), ref _L_o2);
                             // Stored as received. Nothing in this class computes it from
                             // LockAuditData or compares the two.
-                            m_BlobCRC32 = (UInt32)Convert.ToUInt32(_L_o2); //cast as the appropriate type
+                            m_BlobCRC32 = Convert.ToUInt32(_L_o2); //cast as the appropriate type
                             break;
                         default:
                             // Unknown IDs are ignored and still return true, whereas

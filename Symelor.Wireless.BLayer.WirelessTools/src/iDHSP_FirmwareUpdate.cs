@@ -178,7 +178,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                             // Only the raw byte is stored; UpdateActions keeps its earlier value
                             // after receive.
                             DeSerialize(ref btUpdateAction, Marshal.SizeOf(this.btUpdateAction), this.btUpdateAction.GetType(), ref oTemp);
-                            this.m_btUpdateAction = (byte)Convert.ToByte(oTemp);
+                            this.m_btUpdateAction = Convert.ToByte(oTemp);
                             result = true;
                      
                             break;

@@ -371,7 +371,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                 {
                     if (m_BlockList.Count > iIndex)
                     {
-                        StoredItem = (BlockInfo)m_BlockList[iIndex];
+                        StoredItem = m_BlockList[iIndex];
 
                         m_CompleteBlockDataRead = new byte[StoredItem.m_CompleteBlockDataRead.Length];
                         StoredItem.m_CompleteBlockDataRead.CopyTo(m_CompleteBlockDataRead, 0);

@@ -423,7 +423,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                 // switch below emits those instead.
                 if (m_BlockList != null && m_BlockList.Count > iIndex)
                 {
-                    BlockInfo blockInfo = (BlockInfo)m_BlockList[iIndex];
+                    BlockInfo blockInfo = m_BlockList[iIndex];
 
                     m_WriteBlockData = null;
                     if (null != blockInfo.m_WriteBlockData)

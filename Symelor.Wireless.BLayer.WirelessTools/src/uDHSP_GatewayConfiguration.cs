@@ -399,7 +399,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 					// The byte count to read comes from the size of the target's type: 4 for uint,
 					// 2 for ushort, 1 for byte. The same pattern repeats in every case below.
 					DeSerialize(ref bData, System.Runtime.InteropServices.Marshal.SizeOf(TransactionID), TransactionID.GetType(), ref oclone);
-					TransactionID = (UInt32)Convert.ToUInt32(oclone);
+					TransactionID = Convert.ToUInt32(oclone);
 				}
 				else
 					switch((eGatewayConfigurationAttributes)ID)
@@ -414,49 +414,49 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 							byte[] bIP = (byte[])oData;
 							object oclone1 = ServerStaticIP;
 							DeSerialize(ref bIP, System.Runtime.InteropServices.Marshal.SizeOf(ServerStaticIP), ServerStaticIP.GetType(), ref oclone1);
-							ServerStaticIP = (UInt32)Convert.ToUInt32(oclone1);
+							ServerStaticIP = Convert.ToUInt32(oclone1);
 							break;
 						case eGatewayConfigurationAttributes.ESGIP_CONFIG_SERVER_PORT:
 							byte[] bPort = (byte[])oData;
 							object oclone2 = ServerPort;
 							DeSerialize(ref bPort, System.Runtime.InteropServices.Marshal.SizeOf(ServerPort), ServerPort.GetType(), ref oclone2);
-							ServerPort = (UInt32)Convert.ToUInt32(oclone2);
+							ServerPort = Convert.ToUInt32(oclone2);
 							break;
 						case eGatewayConfigurationAttributes.ESGIP_CONFIG_DEVICE_STATIC_IP:
 							byte[] bDevStatIp = (byte[])oData;
 							object oclone3 = DeviceStaticIP;
 							DeSerialize(ref bDevStatIp, System.Runtime.InteropServices.Marshal.SizeOf(DeviceStaticIP), DeviceStaticIP.GetType(), ref oclone3);
-							DeviceStaticIP = (UInt32)Convert.ToUInt32(oclone3);
+							DeviceStaticIP = Convert.ToUInt32(oclone3);
 							break;
 						case eGatewayConfigurationAttributes.ESGIP_CONFIG_DEFAULT_GATEWAY_IP:
 							byte[] bDefGatewayIp = (byte[])oData;
 							object oclone4 = DefaultGatewayIP;
 							DeSerialize(ref bDefGatewayIp, System.Runtime.InteropServices.Marshal.SizeOf(DefaultGatewayIP), DefaultGatewayIP.GetType(), ref oclone4);
-							DefaultGatewayIP = (UInt32)Convert.ToUInt32(oclone4);
+							DefaultGatewayIP = Convert.ToUInt32(oclone4);
 							break;
 						case eGatewayConfigurationAttributes.ESGIP_CONFIG_SUBNET_MASK:
 							byte[] bmask = (byte[])oData;
 							object oclone5 = SubNetMask;
 							DeSerialize(ref bmask, System.Runtime.InteropServices.Marshal.SizeOf(SubNetMask), SubNetMask.GetType(), ref oclone5);
-							SubNetMask = (UInt32)Convert.ToUInt32(oclone5);
+							SubNetMask = Convert.ToUInt32(oclone5);
 							break;
 						case eGatewayConfigurationAttributes.ESGIP_CONFIG_LOCAL_DNS_IP:
 							byte[] bDnsIp = (byte[])oData;
 							object oclone6 = LocalDNSIP;
 							DeSerialize(ref bDnsIp, System.Runtime.InteropServices.Marshal.SizeOf(LocalDNSIP), LocalDNSIP.GetType(), ref oclone6);
-							LocalDNSIP = (UInt32)Convert.ToUInt32(oclone6);
+							LocalDNSIP = Convert.ToUInt32(oclone6);
 							break;
 						case eGatewayConfigurationAttributes.ESGIP_CONFIG_MESSAGE_ACK_TIMEOUT:
 							byte[] bmsgAckTo = (byte[])oData;
 							object oclone7 = MessageAckTimeout;
 							DeSerialize(ref bmsgAckTo, System.Runtime.InteropServices.Marshal.SizeOf(MessageAckTimeout), MessageAckTimeout.GetType(), ref oclone7);
-							MessageAckTimeout = (Byte)Convert.ToByte(oclone7);
+							MessageAckTimeout = Convert.ToByte(oclone7);
 							break;
 						case eGatewayConfigurationAttributes.ESGIP_CONFIG_MESSAGE_RETRY:
 							byte[] bmsgRetry = (byte[])oData;
 							object oclone8 = MessageRetry;
 							DeSerialize(ref bmsgRetry, System.Runtime.InteropServices.Marshal.SizeOf(MessageRetry), MessageRetry.GetType(), ref oclone8);
-							MessageRetry = (Byte)Convert.ToByte(oclone8);
+							MessageRetry = Convert.ToByte(oclone8);
 							break;
 						case eGatewayConfigurationAttributes.ESGIP_CONFIG_LOCAL_DOMAIN_NAME:
 							byte[] bLocalDomain = (byte[])oData;
@@ -466,7 +466,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 							byte[] chanmask = (byte[])oData;
 							object oclone11 = ChannelMask;
 							DeSerialize(ref chanmask, System.Runtime.InteropServices.Marshal.SizeOf(ChannelMask), ChannelMask.GetType(), ref oclone11);
-							ChannelMask = (UInt32)Convert.ToUInt32(oclone11);
+							ChannelMask = Convert.ToUInt32(oclone11);
 							break;
 						case eGatewayConfigurationAttributes.ESGIP_CONFIG_EXTENDED_PANID:
 							// The array is stored as received, so the caller's buffer and this
@@ -477,25 +477,25 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 							byte[] gatmod = (byte[])oData;
 							object oclone13 = GatewayMode;
 							DeSerialize(ref gatmod, System.Runtime.InteropServices.Marshal.SizeOf(GatewayMode), GatewayMode.GetType(), ref oclone13);
-							GatewayMode = (Byte)Convert.ToByte(oclone13);
+							GatewayMode = Convert.ToByte(oclone13);
 							break;
 						case eGatewayConfigurationAttributes.ESGIP_CONFIG_STATUS_REPORT_INTERVAL:
 							byte[] bsattmod = (byte[])oData;
 							object oclone14 = StatusReportInterval;
 							DeSerialize(ref bsattmod, System.Runtime.InteropServices.Marshal.SizeOf(StatusReportInterval), StatusReportInterval.GetType(), ref oclone14);
-							StatusReportInterval = (Byte)Convert.ToByte(oclone14);
+							StatusReportInterval = Convert.ToByte(oclone14);
 							break;
 						case eGatewayConfigurationAttributes.ESGIP_CONFIG_LINK_STATUS_INTERVAL:
 							byte[] blattmod = (byte[])oData;
 							object oclone15 = LinkStatusInterval;
 							DeSerialize(ref blattmod, System.Runtime.InteropServices.Marshal.SizeOf(LinkStatusInterval), LinkStatusInterval.GetType(), ref oclone15);
-							LinkStatusInterval = (Byte)Convert.ToByte(oclone15);
+							LinkStatusInterval = Convert.ToByte(oclone15);
 							break;
 						case eGatewayConfigurationAttributes.ESGIP_CONFIG_TIME_BASE_EPOCH:
 							byte[] basemod = (byte[])oData;
 							object oclone16 = TimeBaseEpoch;
 							DeSerialize(ref basemod, System.Runtime.InteropServices.Marshal.SizeOf(TimeBaseEpoch), TimeBaseEpoch.GetType(), ref oclone16);
-							TimeBaseEpoch = (UInt32)Convert.ToUInt32(oclone16);
+							TimeBaseEpoch = Convert.ToUInt32(oclone16);
 							// Sets the epoch a second time through the DateTime conversion, so the
 							// stored value is the result of that round trip.
 							TimeBaseEpochTime = Symelor.Wireless.BLayer.WirelessTools.DHSP.ConvertToDateTime(TimeBaseEpoch);
@@ -504,25 +504,25 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 							byte[] rsmod = (byte[])oData;
 							object oclone17 = ReconnectShort;
 							DeSerialize(ref rsmod, System.Runtime.InteropServices.Marshal.SizeOf(ReconnectShort), ReconnectShort.GetType(), ref oclone17);
-							ReconnectShort = (UInt16)Convert.ToUInt16(oclone17);
+							ReconnectShort = Convert.ToUInt16(oclone17);
 							break;
 						case eGatewayConfigurationAttributes.ESGIP_CONFIG_RECONNECT_ATTEMPTS:
 							byte[] ratmod = (byte[])oData;
 							object oclone18 = ReconnectAttempts;
 							DeSerialize(ref ratmod, System.Runtime.InteropServices.Marshal.SizeOf(ReconnectAttempts), ReconnectAttempts.GetType(), ref oclone18);
-							ReconnectAttempts = (UInt16)Convert.ToUInt16(oclone18);
+							ReconnectAttempts = Convert.ToUInt16(oclone18);
 							break;
 						case eGatewayConfigurationAttributes.ESGIP_CONFIG_RECONNECT_LONG:
 							byte[] rlmod = (byte[])oData;
 							object oclone19 = ReconnectLong;
 							DeSerialize(ref rlmod, System.Runtime.InteropServices.Marshal.SizeOf(ReconnectLong), ReconnectLong.GetType(), ref oclone19);
-							ReconnectLong = (UInt16)Convert.ToUInt16(oclone19);
+							ReconnectLong = Convert.ToUInt16(oclone19);
 							break;
 						case eGatewayConfigurationAttributes.ESGIP_CONFIG_RECONNECT_DELTA:
 							byte[] rdmod = (byte[])oData;
 							object oclone20 = ReconnectDelta;
 							DeSerialize(ref rdmod, System.Runtime.InteropServices.Marshal.SizeOf(ReconnectDelta), ReconnectDelta.GetType(), ref oclone20);
-							ReconnectDelta = (UInt16)Convert.ToUInt16(oclone20);
+							ReconnectDelta = Convert.ToUInt16(oclone20);
 							break;
 						// A received gateway ID goes to the base GatewayID. MapToAttributs sends
 						// NewGatewayId for the same attribute instead.
@@ -530,19 +530,19 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 							byte[] gidmod = (byte[])oData;
 							object oclone21 = GatewayID;
 							DeSerialize(ref gidmod, System.Runtime.InteropServices.Marshal.SizeOf(GatewayID), GatewayID.GetType(), ref oclone21);
-							GatewayID = (UInt16)Convert.ToUInt16(oclone21);
+							GatewayID = Convert.ToUInt16(oclone21);
 							break;
 						case eGatewayConfigurationAttributes.ESGIP_CONFIG_ZIGBEE_KEY_ROTATE:
 							byte[] zkratemod = (byte[])oData;
 							object oclone22 = ZigBeeKeyRotate;
 							DeSerialize(ref zkratemod, System.Runtime.InteropServices.Marshal.SizeOf(ZigBeeKeyRotate), ZigBeeKeyRotate.GetType(), ref oclone22);
-							ZigBeeKeyRotate = (Byte)Convert.ToByte(oclone22);
+							ZigBeeKeyRotate = Convert.ToByte(oclone22);
 							break;
 						case eGatewayConfigurationAttributes.ESGIP_CONFIG_TLS_OPTIONS:
 							byte[] tlsoptmod = (byte[])oData;
 							object oclone23 = TLSOption;
 							DeSerialize(ref tlsoptmod, System.Runtime.InteropServices.Marshal.SizeOf(TLSOption), TLSOption.GetType(), ref oclone23);
-							TLSOption = (Byte)Convert.ToByte(oclone23);
+							TLSOption = Convert.ToByte(oclone23);
 							break;
 
 						default:

@@ -536,7 +536,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             {
                 if ((this.m_ControllerList != null) && (iIndex < this.m_ControllerList.Count))
                 {
-                    ControllerInfo theItem = (ControllerInfo)this.m_ControllerList[iIndex];
+                    ControllerInfo theItem = this.m_ControllerList[iIndex];
                     this.ControllerType = theItem.m_ControllerType;
                     this.ControllerType = theItem.m_ControllerType;
                     this.GatewayFWFamilyID = theItem.m_GatewayFWFamilyID;

@@ -426,7 +426,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
         {
             // Reports one attribute item for this message class, whatever the number of attributes
             // in the enum.
-            return (int)1;
+            return 1;
         }
 
         /// <summary>
