@@ -582,9 +582,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     // only base64 text. Any change in element order or count returns null.
                     if (node != null && node.MoveToFirstChild() && node.MoveToNext() && node.MoveToFirstChild() && node.MoveToFirstChild() && node.MoveToNext() && node.MoveToFirstChild() && node.MoveToFirstChild() && node.MoveToNext() && node.MoveToFirstChild() && node.MoveToFirstChild())
                     {
-                        string base64Data = node.OuterXml;
-
-                        return Convert.FromBase64String(base64Data);
+                        return Convert.FromBase64String(node.OuterXml);
                     }
                 }
                 return (null);

@@ -366,8 +366,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 			}
 			set
 			{
-				Hex objHex = new Hex(value);
-				this.Payload = objHex.ToBytes();
+				this.Payload = new Hex(value).ToBytes();
 			}
 		}
 

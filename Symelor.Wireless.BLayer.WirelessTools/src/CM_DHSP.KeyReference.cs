@@ -411,8 +411,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
         {
             try
             {
-                string sRefKEY = String.Format("{0:d}{1:d}{2:d}{3:d}{4:d}{5:d}", bKeyLevel, bKeyID, usPropertyID, bKeyType, usKeyIndex, dtNewKeyTime.Ticks);
-                return sRefKEY;
+                return String.Format("{0:d}{1:d}{2:d}{3:d}{4:d}{5:d}", bKeyLevel, bKeyID, usPropertyID, bKeyType, usKeyIndex, dtNewKeyTime.Ticks);
             }
             catch { }
             return null;

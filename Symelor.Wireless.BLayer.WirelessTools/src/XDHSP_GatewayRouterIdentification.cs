@@ -208,8 +208,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
         protected override Array ClassAttributeEnumType()
         {
             eGatewayRouterIdentificationAttributes eEnum = new eGatewayRouterIdentificationAttributes();
-            Array a = Enum.GetValues(eEnum.GetType());
-            return a;
+            return Enum.GetValues(eEnum.GetType());
         }
 
         /// <summary>

@@ -126,8 +126,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     // Sent as an unsigned 8-bit attribute, matching the single byte decoded in
                     // MapFromAttributs.
                     AType = eAttributeTypes.ZCL_INT8U_ATTRIBUTE_TYPE;
-                    Byte Tmp = UpdateProgress;
-                    oData = Tmp;
+                    oData = UpdateProgress;
                 }
                 else
                 {

@@ -147,13 +147,11 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                         // The status goes out as an 8-bit bitmap holding the enum's number; for
                         // example, UNDEFINED is sent as 99.
                         AType = eAttributeTypes.ZCL_BITMAP8_ATTRIBUTE_TYPE;
-                        byte t = (byte)DeliveryStatus;
-                        oData = t;
+                        oData = (byte)DeliveryStatus;
                         break;
                     case eMessageDeliveryStatus.ESGIP_MSGTRANSID:
                         AType = eAttributeTypes.ZCL_INT32U_ATTRIBUTE_TYPE;
-                        uint d = TransactionID;
-                        oData = d;
+                        oData = TransactionID;
                         break;
                     default:
                         // Unknown IDs, including ESGIP_GWYCONNNONE, produce no data and return

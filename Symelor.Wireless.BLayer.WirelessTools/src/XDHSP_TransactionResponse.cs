@@ -137,8 +137,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     // Sent as an 8-bit bitmap, and the byte cast keeps only the low byte of the
                     // enum value.
                     AType = eAttributeTypes.ZCL_BITMAP8_ATTRIBUTE_TYPE;
-                    byte Tmp = (byte)this.TransactionStatus;
-                    oData = Tmp;
+                    oData = (byte)this.TransactionStatus;
                 }
                 else
                 {

@@ -182,8 +182,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     case eGatewayConnectionStatus.ESGIP_GWYCONNSTATUS:
                         // Status goes out as an 8-bit bitmap. UNDEFINED is sent as 99.
                         AType = eAttributeTypes.ZCL_BITMAP8_ATTRIBUTE_TYPE;
-                        byte myB = (byte)ConnectionStatus;
-                        oData = myB;
+                        oData = (byte)ConnectionStatus;
 
                         break;
                     case eGatewayConnectionStatus.ESGIP_GWYCONNIP:

@@ -520,8 +520,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_ZIGBEE:
                         // The enum is written as its byte value. For example, OSGIP_ZIGBEE_UP
                         // combined with OSGIP_ZIGBEE_JOIN_ON gives 0x05.
-                        byte bZigBeeVal = Convert.ToByte(ZigBeeState);
-                        oData = bZigBeeVal;
+                        oData = Convert.ToByte(ZigBeeState);
                         AType = eAttributeTypes.ZCL_BITMAP8_ATTRIBUTE_TYPE;
                         break;
                     case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_DST_YEAR:

@@ -129,8 +129,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
         /// </summary>
         protected override Array ClassAttributeEnumType()
         {
-            Array B_EnumArray = Enum.GetValues(typeof(eLockControlAttributes));
-            return B_EnumArray;
+            return Enum.GetValues(typeof(eLockControlAttributes));
         }
         #endregion
 

@@ -113,8 +113,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     case eLockUpdateProgressAttributes.OSGIP_LOCK_UPDATE_PERCENT_DONE:
                         {
                             AType = eAttributeTypes.ZCL_INT8U_ATTRIBUTE_TYPE;
-                            byte oValue = UpdateProgress;
-                            oData = oValue;
+                            oData = UpdateProgress;
                         } break;
                 }
             }

@@ -163,15 +163,13 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     case eMessageDeliveryStatus.ESGIP_MSGDELIVSTATUS:
                         // Delivery status goes out as an 8-bit bitmap. UNDEFINED is sent as 99.
                         AType = eAttributeTypes.ZCL_BITMAP8_ATTRIBUTE_TYPE;
-                        byte myB = (byte)DeliveryStatus;
-                        oData = myB;
+                        oData = (byte)DeliveryStatus;
 
                         break;
                     case eMessageDeliveryStatus.ESGIP_MSGTRANSID:
                         // The transaction ID is always sent as unsigned 32-bit.
                         AType = eAttributeTypes.ZCL_INT32U_ATTRIBUTE_TYPE;
-                        UInt32 my32B = this.TransactionID;
-                        oData = my32B;
+                        oData = this.TransactionID;
                         break;
                     default:
                         bSt = false;

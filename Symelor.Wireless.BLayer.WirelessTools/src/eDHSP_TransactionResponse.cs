@@ -134,8 +134,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                 {
                     AType = eAttributeTypes.ZCL_BITMAP8_ATTRIBUTE_TYPE;
                     // All listed statuses fit in a byte, and UNDEFINED goes out as 0x99.
-                    byte oValue = (byte)TransactionStatus;
-                    oData = oValue;
+                    oData = (byte)TransactionStatus;
                 }
                 else
                 {

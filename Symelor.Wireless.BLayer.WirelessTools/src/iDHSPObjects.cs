@@ -359,8 +359,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
         /// </summary>
         protected override int GetMessageItemCT()
         {
-            int ct = 1;
-            return ct;
+            return 1;
         }
 
         /// <summary>
@@ -623,8 +622,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 
         protected override int GetMessageItemCT()
         {
-            int ct = 1;
-            return ct;
+            return 1;
         }
 
         /// <summary>

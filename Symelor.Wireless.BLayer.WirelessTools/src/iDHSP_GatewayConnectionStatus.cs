@@ -212,8 +212,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     case eGatewayConnectionStatus.ESGIP_GWYCONNSTATUS:
                         {
                             AType = eAttributeTypes.ZCL_BITMAP8_ATTRIBUTE_TYPE;
-                            byte nCS = (byte)ConnectionStatus;
-                            oData = nCS;
+                            oData = (byte)ConnectionStatus;
                             break;
                         }
                     case eGatewayConnectionStatus.ESGIP_GWYCONNIP:

@@ -166,15 +166,13 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     case eMessageDeliveryStatus.ESGIP_MSGDELIVSTATUS:
                         {
                             AType = eAttributeTypes.ZCL_BITMAP8_ATTRIBUTE_TYPE;
-                            byte nMDS = (byte)DeliveryStatus;
-                            oData = nMDS;
+                            oData = (byte)DeliveryStatus;
                             break;
                         }
                     case eMessageDeliveryStatus.ESGIP_MSGTRANSID:
                         {
                             AType = eAttributeTypes.ZCL_INT32U_ATTRIBUTE_TYPE;
-                            uint value = TransactionID;
-                            oData = value;
+                            oData = TransactionID;
                             break;
                         }
                 } // switch
