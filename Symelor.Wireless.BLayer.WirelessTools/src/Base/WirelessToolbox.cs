@@ -1,11 +1,11 @@
-// Types of the wireless toolbox that the library's files use and no file holds.
+// Types of the wireless toolbox that the library's messages use.
 using System;
 using System.Runtime.Serialization;
 
 namespace Symelor.Wireless.BLayer.WirelessTools
 {
     /// <summary>
-    /// How an RFID key was encoded; no caller names a member.
+    /// How an RFID key was encoded; it has no members.
     /// </summary>
     public enum eRFIDEncodingTypes
     {
@@ -79,7 +79,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 
     /// <summary>
     /// The 17-byte key card image: GetCard reads the card from its characters (one a byte),
-    /// SetCard gives the bytes to write back. No caller tells the card cipher, so the image is
+    /// SetCard gives the bytes to write back. Neither applies a card cipher, so the image is
     /// kept as it is read.
     /// </summary>
     public class NorravioCryptoServices

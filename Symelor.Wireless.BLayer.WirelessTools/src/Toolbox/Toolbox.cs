@@ -1,5 +1,6 @@
-// The toolbox types that the wireless library, 011 and 007 use under Symelor.Framework.Toolbox:
-// the enum text attribute, the event log, and the hex helpers. One copy, here.
+// The toolbox types that the wireless library, the device message library and the lodging
+// device client service use under Symelor.Framework.Toolbox: the enum text attribute, the event
+// log, and the hex helpers.
 using System;
 using System.Diagnostics;
 using System.Reflection;
