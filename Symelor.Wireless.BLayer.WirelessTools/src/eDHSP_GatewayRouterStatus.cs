@@ -269,9 +269,9 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     //Handle Transaction ID
                     sDebug = "ESGIP_TRANS_ID";
                     byte[] bResults = (byte[])oData;   //serialized object
-                    object _L_o = TransactionID;
-                    DeSerialize(ref bResults, Marshal.SizeOf(TransactionID), TransactionID.GetType(), ref _L_o);
-                    TransactionID = Convert.ToUInt32(_L_o); //cast as the appropriate type
+                    object oTransactionID = TransactionID;
+                    DeSerialize(ref bResults, Marshal.SizeOf(TransactionID), TransactionID.GetType(), ref oTransactionID);
+                    TransactionID = Convert.ToUInt32(oTransactionID); //cast as the appropriate type
                     bRtn = true;
                 }
                 else if (0xF0FF == ID)
@@ -318,46 +318,46 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                         case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_NODE_ID:
                             sDebug = "OSGIP_HUB_STATUS_NODE_ID";
                             byte[] bResults = (byte[])oData;   //serialized object
-                            object _L_o1 = NodeID;
-                            DeSerialize(ref bResults, Marshal.SizeOf(NodeID), NodeID.GetType(), ref _L_o1);
-                            NodeID = Convert.ToUInt16(_L_o1); //cast as the appropriate type
+                            object oNodeID = NodeID;
+                            DeSerialize(ref bResults, Marshal.SizeOf(NodeID), NodeID.GetType(), ref oNodeID);
+                            NodeID = Convert.ToUInt16(oNodeID); //cast as the appropriate type
                             break;
                         case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_DIRECT_LOCK:
                             sDebug = "OSGIP_HUB_STATUS_DIRECT_LOCK";
                             byte[] bResults1 = (byte[])oData;   //serialized object
-                            object _L_o2 = LockCount;
-                            DeSerialize(ref bResults1, Marshal.SizeOf(LockCount), LockCount.GetType(), ref _L_o2);
-                            LockCount = Convert.ToByte(_L_o2); //cast as the appropriate type
+                            object oLockCount = LockCount;
+                            DeSerialize(ref bResults1, Marshal.SizeOf(LockCount), LockCount.GetType(), ref oLockCount);
+                            LockCount = Convert.ToByte(oLockCount); //cast as the appropriate type
                             break;
                         case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_JOIN_COUNT:
                             sDebug = "OSGIP_HUB_STATUS_JOIN_COUNT";
                             byte[] bResults2 = (byte[])oData;   //serialized object
-                            object _L_o3 = JoinCount;
+                            object oJoinCount = JoinCount;
                             int iSize = Marshal.SizeOf(JoinCount);
-                            DeSerialize(ref bResults2, iSize, JoinCount.GetType(), ref _L_o3);
-                            JoinCount = Convert.ToUInt16(_L_o3); //cast as the appropriate type
+                            DeSerialize(ref bResults2, iSize, JoinCount.GetType(), ref oJoinCount);
+                            JoinCount = Convert.ToUInt16(oJoinCount); //cast as the appropriate type
                             break;
                         case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_UNJOIN_COUNT:
                             sDebug = "OSGIP_HUB_STATUS_UNJOIN_COUNT";
                             byte[] bResults3 = (byte[])oData;   //serialized object
-                            object _L_o4 = UnjoinCount;
-                            DeSerialize(ref bResults3, Marshal.SizeOf(UnjoinCount), UnjoinCount.GetType(), ref _L_o4);
-                            UnjoinCount = Convert.ToUInt16(_L_o4); //cast as the appropriate type
+                            object oUnjoinCount = UnjoinCount;
+                            DeSerialize(ref bResults3, Marshal.SizeOf(UnjoinCount), UnjoinCount.GetType(), ref oUnjoinCount);
+                            UnjoinCount = Convert.ToUInt16(oUnjoinCount); //cast as the appropriate type
                             break;
                         case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_UPTIME:
                             sDebug = "OSGIP_HUB_STATUS_UPTIME";
                             byte[] bResults4 = (byte[])oData;   //serialized object
-                            object _L_o5 = ControllerUpTime;
+                            object oControllerUpTime = ControllerUpTime;
 
-                            DeSerialize(ref bResults4, Marshal.SizeOf(ControllerUpTime), ControllerUpTime.GetType(), ref _L_o5);
-                            ControllerUpTime = Convert.ToUInt32(_L_o5); //cast as the appropriate type
+                            DeSerialize(ref bResults4, Marshal.SizeOf(ControllerUpTime), ControllerUpTime.GetType(), ref oControllerUpTime);
+                            ControllerUpTime = Convert.ToUInt32(oControllerUpTime); //cast as the appropriate type
                             break;
                         case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_TOTAL_LOCK:
                             sDebug = "OSGIP_HUB_STATUS_TOTAL_LOCK";
                             byte[] bResults5 = (byte[])oData;   //serialized object
-                            object _L_o6 = TotalLockCount;
-                            DeSerialize(ref bResults5, Marshal.SizeOf(TotalLockCount), TotalLockCount.GetType(), ref _L_o6);
-                            TotalLockCount = Convert.ToByte(_L_o6); //cast as the appropriate type
+                            object oTotalLockCount = TotalLockCount;
+                            DeSerialize(ref bResults5, Marshal.SizeOf(TotalLockCount), TotalLockCount.GetType(), ref oTotalLockCount);
+                            TotalLockCount = Convert.ToByte(oTotalLockCount); //cast as the appropriate type
                             break;
                         case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_ZIGBEE:
                             sDebug = "OSGIP_HUB_STATUS_ZIGBEE";
@@ -371,31 +371,31 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                             // The state is decoded as a one-byte value (the size of
                             // TotalLockCount) and cast to the enum. Bits outside the named values
                             // pass through unchanged.
-                            object _L_o7 = TotalLockCount;
-                            DeSerialize(ref bResults6, Marshal.SizeOf(TotalLockCount), TotalLockCount.GetType(), ref _L_o7);
-                            ZigBeeState = (eZigbeeNetworkStatus)Convert.ToByte(_L_o7); //cast as the appropriate type
+                            object oZigBeeState = TotalLockCount;
+                            DeSerialize(ref bResults6, Marshal.SizeOf(TotalLockCount), TotalLockCount.GetType(), ref oZigBeeState);
+                            ZigBeeState = (eZigbeeNetworkStatus)Convert.ToByte(oZigBeeState); //cast as the appropriate type
                             break;
                         case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_DST_YEAR:
                             byte[] bResults7 = (byte[])oData;   //serialized object
-                            object _L_o8 = m_DSTYear;
-                            DeSerialize(ref bResults7, Marshal.SizeOf(m_DSTYear), m_DSTYear.GetType(), ref _L_o8);
-                            m_DSTYear = Convert.ToUInt16(_L_o8); //cast as the appropriate type
+                            object oDSTYear = m_DSTYear;
+                            DeSerialize(ref bResults7, Marshal.SizeOf(m_DSTYear), m_DSTYear.GetType(), ref oDSTYear);
+                            m_DSTYear = Convert.ToUInt16(oDSTYear); //cast as the appropriate type
                             bRtn = true;
                             break;
                         case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_DST_START:
                             byte[] bResults8 = (byte[])oData;   //serialized object
-                            object _L_o9 = m_DSTStart;
+                            object oDSTStart = m_DSTStart;
 
-                            DeSerialize(ref bResults8, Marshal.SizeOf(m_DSTStart), m_DSTStart.GetType(), ref _L_o9);
-                            m_DSTStart = Convert.ToUInt32(_L_o9); //cast as the appropriate type
+                            DeSerialize(ref bResults8, Marshal.SizeOf(m_DSTStart), m_DSTStart.GetType(), ref oDSTStart);
+                            m_DSTStart = Convert.ToUInt32(oDSTStart); //cast as the appropriate type
                             bRtn = true;
                             break;
                         case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_DST_END:
                             byte[] bResults9 = (byte[])oData;   //serialized object
-                            object _L_o10 = m_DSTEnd;
+                            object oDSTEnd = m_DSTEnd;
 
-                            DeSerialize(ref bResults9, Marshal.SizeOf(m_DSTEnd), m_DSTEnd.GetType(), ref _L_o10);
-                            m_DSTEnd = Convert.ToUInt32(_L_o10); //cast as the appropriate type
+                            DeSerialize(ref bResults9, Marshal.SizeOf(m_DSTEnd), m_DSTEnd.GetType(), ref oDSTEnd);
+                            m_DSTEnd = Convert.ToUInt32(oDSTEnd); //cast as the appropriate type
                             bRtn = true;
                             break;
                         case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_ZONE_NAME:
@@ -410,17 +410,17 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                         case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_DST_DSTOFFSET:
                             byte[] bResults11 = (byte[])oData;   //serialized object
                             // Signed, because a minute offset can be negative.
-                            object _L_o11 = m_TransitionDSTOffset;
-                            DeSerialize(ref bResults11, Marshal.SizeOf(m_TransitionDSTOffset), m_TransitionDSTOffset.GetType(), ref _L_o11);
-                            m_TransitionDSTOffset = Convert.ToInt32(_L_o11); //cast as the appropriate type
+                            object oTransitionDSTOffset = m_TransitionDSTOffset;
+                            DeSerialize(ref bResults11, Marshal.SizeOf(m_TransitionDSTOffset), m_TransitionDSTOffset.GetType(), ref oTransitionDSTOffset);
+                            m_TransitionDSTOffset = Convert.ToInt32(oTransitionDSTOffset); //cast as the appropriate type
                             bRtn = true;
                             break;
                         case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_JOIN_BUTTON_STATE:
                             sDebug = "OSGIP_HUB_STATUS_JOIN_BUTTON_STATE";
                             byte[] bResults12 = (byte[])oData;   //serialized object
-                            object _L_o12 = m_GatewayState;
-                            DeSerialize(ref bResults12, Marshal.SizeOf(m_GatewayState), m_GatewayState.GetType(), ref _L_o12);
-                            m_GatewayState = Convert.ToByte(_L_o12); //cast as the appropriate type
+                            object oGatewayState = m_GatewayState;
+                            DeSerialize(ref bResults12, Marshal.SizeOf(m_GatewayState), m_GatewayState.GetType(), ref oGatewayState);
+                            m_GatewayState = Convert.ToByte(oGatewayState); //cast as the appropriate type
                             break;
                         default:
                             break;

@@ -107,9 +107,9 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     // The transaction ID, 0xF000, is not in the audit enum, so it is handled
                     // before the switch.
                     byte[] bResults = (byte[])oData;   //serialized object
-                    object _L_o = TransactionID;
-                    DeSerialize(ref bResults, Marshal.SizeOf(TransactionID), TransactionID.GetType(), ref _L_o);
-                    TransactionID = Convert.ToUInt32(_L_o); //cast as the appropriate type
+                    object oTransactionID = TransactionID;
+                    DeSerialize(ref bResults, Marshal.SizeOf(TransactionID), TransactionID.GetType(), ref oTransactionID);
+                    TransactionID = Convert.ToUInt32(oTransactionID); //cast as the appropriate type
                     bRtn = true;
                 }
                 else
@@ -118,9 +118,9 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     {
                         case eLockAuditAttributes.OSGIP_LOCK_AUDIT_COUNT:
                             byte[] bResults3 = (byte[])oData;   //serialized object
-                            object _L_o3 = LockAuditCount;
-                            DeSerialize(ref bResults3, Marshal.SizeOf(LockAuditCount), LockAuditCount.GetType(), ref _L_o3);
-                            LockAuditCount = Convert.ToUInt16(_L_o3); //cast as the appropriate type
+                            object oLockAuditCount = LockAuditCount;
+                            DeSerialize(ref bResults3, Marshal.SizeOf(LockAuditCount), LockAuditCount.GetType(), ref oLockAuditCount);
+                            LockAuditCount = Convert.ToUInt16(oLockAuditCount); //cast as the appropriate type
                             break;
                         case eLockAuditAttributes.OSGIP_LOCK_AUDIT_DATA:
                             // Stored by reference as received. Its length is not compared with
@@ -129,11 +129,11 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                             break;
                         case eLockAuditAttributes.OSGIP_LOCK_AUDIT_BLOB_CRC32:
                             byte[] bResults2 = (byte[])oData;   //serialized object
-                            object _L_o2 = m_BlobCRC32;
-                            DeSerialize(ref bResults2, Marshal.SizeOf(m_BlobCRC32), m_BlobCRC32.GetType(), ref _L_o2);
+                            object oBlobCRC32 = m_BlobCRC32;
+                            DeSerialize(ref bResults2, Marshal.SizeOf(m_BlobCRC32), m_BlobCRC32.GetType(), ref oBlobCRC32);
                             // Stored as received. Nothing in this class computes it from
                             // LockAuditData or compares the two.
-                            m_BlobCRC32 = Convert.ToUInt32(_L_o2); //cast as the appropriate type
+                            m_BlobCRC32 = Convert.ToUInt32(oBlobCRC32); //cast as the appropriate type
                             break;
                         default:
                             // Unknown IDs are ignored and still return true, whereas
