@@ -311,9 +311,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                             break;
                         case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_GATEWAY_MAC:
                             sDebug = "OSGIP_HUB_STATUS_GATEWAY_MAC";
-                            byte[] bMACAddress = (Byte[])oData;
-                            object _L_o = bMACAddress;
-                            StatusGatewayMAC = (byte[])_L_o;
+                            StatusGatewayMAC = (Byte[])oData;
                             break;
                         case eGatewayRouterStatusAttributes.OSGIP_HUB_STATUS_NODE_ID:
                             sDebug = "OSGIP_HUB_STATUS_NODE_ID";
