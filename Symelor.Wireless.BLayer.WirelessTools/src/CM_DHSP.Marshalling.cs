@@ -323,8 +323,8 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 
                 // The union's size is reported separately so it can be compared with the
                 // MHAL_DHSP_MSG length that follows.
-                int aa = Marshal.SizeOf(MyMHAL_DHSP_MSG_UNION);
-                MYPASS += "Size of MHAL_DHSP_MSG_UNION=" + aa.ToString() + "\n";
+                int unionSize = Marshal.SizeOf(MyMHAL_DHSP_MSG_UNION);
+                MYPASS += "Size of MHAL_DHSP_MSG_UNION=" + unionSize.ToString() + "\n";
                 MyByteArray = Serialize(MyMHAL_DHSP_MSG, Marshal.SizeOf(MyMHAL_DHSP_MSG));
                 MYPASS += "MHAL_DHSP_MSG Serialized OK Length =" + MyByteArray.Length.ToString() + "\n";
 
