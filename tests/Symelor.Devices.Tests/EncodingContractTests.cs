@@ -7,7 +7,7 @@ using Xunit;
 
 namespace Symelor.Devices.Tests
 {
-    /// <summary>012: the encoder state enums and the request contracts as the client service fills them.</summary>
+    /// <summary>Symelor.Lodging.Common.Encoding: the encoder state enums and the request contracts as the client service fills them.</summary>
     public class EncodingContractTests
     {
         [Fact]

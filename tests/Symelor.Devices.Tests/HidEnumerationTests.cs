@@ -8,7 +8,7 @@ using Xunit;
 namespace Symelor.Devices.Tests
 {
     /// <summary>
-    /// 017: HIDManager's enumeration and connection, through the stand-in entry points. The devices
+    /// usblib.HID: HIDManager's enumeration and connection, through the stand-in entry points. The devices
     /// here carry other IDs than the encoder's, so USBEncoderLib (alive in this process once its
     /// tests ran) leaves them alone.
     /// </summary>

@@ -16,7 +16,7 @@ using Xunit;
 
 namespace Symelor.Devices.Tests
 {
-    /// <summary>013: the hub response envelope, the token request and the action helper.</summary>
+    /// <summary>Symelor.Lodging.Common.SignalR: the hub response envelope, the token request and the action helper.</summary>
     public class SignalRHelperTests
     {
         private static readonly ILogger Logger = LogManager.GetLogger<SignalRHelperTests>();

@@ -11,7 +11,7 @@ namespace Symelor.Devices.Tests
 {
     /// <summary>
     /// One stand-in encoder on the stand-in bus and USBEncoderLib (a process-wide singleton)
-    /// listening to it, shared by the 016 tests.
+    /// listening to it, shared by the USB device library tests.
     /// </summary>
     public sealed class UsbEncoderFixture : IDisposable
     {
@@ -81,7 +81,7 @@ namespace Symelor.Devices.Tests
         }
     }
 
-    /// <summary>016: USBEncoderLib's handshake state machine, fed report bytes by a stand-in encoder.</summary>
+    /// <summary>Symelor.Framework.USBDevices.Lib: USBEncoderLib's handshake state machine, fed report bytes by a stand-in encoder.</summary>
     public class UsbEncoderLibTests : IClassFixture<UsbEncoderFixture>
     {
         private readonly UsbEncoderFixture _f;

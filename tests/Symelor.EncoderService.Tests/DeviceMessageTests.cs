@@ -7,7 +7,7 @@ using Xunit;
 
 namespace Symelor.EncoderService.Tests
 {
-    /// <summary>011: the encoder message builders and parsers, over 018's serialization.</summary>
+    /// <summary>Symelor.Framework.DeviceMessage.Lib: the encoder message builders and parsers, over the wireless library's serialization.</summary>
     public class DeviceMessageTests
     {
         private const string Mac = "0A:1B:2C:3D:4E:5F";

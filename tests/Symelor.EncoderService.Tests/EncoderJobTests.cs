@@ -7,7 +7,7 @@ using Xunit;
 namespace Symelor.EncoderService.Tests
 {
     /// <summary>
-    /// 007: each job of the encoder client service, ordered from the stand-in hub and carried out
+    /// Each job of the encoder client service, ordered from the stand-in hub and carried out
     /// by the service's own hub handlers against the stand-in encoder.
     /// </summary>
     public class EncoderJobTests : IClassFixture<ServiceHostFixture>
@@ -44,7 +44,7 @@ namespace Symelor.EncoderService.Tests
             var client = Hub.Clients.First();
             Assert.Equal("Usb" + Mac, client.Headers["MacAddress"]);
             Assert.StartsWith("CalletoClient;", client.Headers["renrara-API-Version"]);
-            // TokenManager fetched a token from the web API's token endpoint (013's GetToken).
+            // TokenManager fetched a token from the web API's token endpoint (the SignalR helpers' GetToken).
             Assert.StartsWith("Bearer standin-", client.Headers["Authorization"]);
             Assert.Contains(Hub.Calls, c => c.Method == "RegisterMacAddress" && (string)c.Args[0] == "Usb" + Mac);
         }

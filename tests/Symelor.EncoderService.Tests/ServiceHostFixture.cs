@@ -12,7 +12,7 @@ namespace Symelor.EncoderService.Tests
 {
     /// <summary>
     /// The stand-in hub (in this process) and the encoder client service started from its own
-    /// program (a copy of 007's output with the hub's port in its config), with the stand-in
+    /// program (a copy of the service's build output with the hub's port in its config), with the stand-in
     /// encoder behind the HID replacement, steered through its control file.
     /// </summary>
     public sealed class ServiceHostFixture : IDisposable
@@ -125,7 +125,7 @@ namespace Symelor.EncoderService.Tests
             add.SetAttributeValue("value", value);
         }
 
-        /// <summary>007's build output beside this test's (same configuration).</summary>
+        /// <summary>The encoder client service's build output beside this test's (same configuration).</summary>
         private static string ServiceOutput()
         {
             var here = Path.GetDirectoryName(typeof(ServiceHostFixture).Assembly.Location);
