@@ -229,7 +229,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             try
             {
 
-                if (ID == 0xF000)
+                if (ID == (ushort)eGlobalAttributes.ESGIP_TRANS_ID)
                 {
                     Byte[] Data = ((Byte[])(oData));
                     object o = TransactionID;
@@ -240,7 +240,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     Ret = true;
                 }
                 //new index
-                else if (ID == 0xF0FF)
+                else if (ID == (ushort)eGlobalAttributes.ESGIP_MSG_EOS)
                 {
                     // Marks the start of a new index. It stores the previous record the same way a
                     // CTRL_TYPE attribute does.

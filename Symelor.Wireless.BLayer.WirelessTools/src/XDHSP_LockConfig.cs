@@ -127,7 +127,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             try
             {
                 // Convert Transaction ID
-                if (0xF000 == ID)
+                if ((ushort)eGlobalAttributes.ESGIP_TRANS_ID == ID)
                 {
                     byte[] btTransData = (byte[])oData;
                     object oTransactionID = TransactionID;

@@ -371,7 +371,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             {
                 // 0xF000 carries the transaction ID and is handled before the switch, because it
                 // is not a member of the lock attribute enum.
-                if (0xF000 == ID)
+                if ((ushort)eGlobalAttributes.ESGIP_TRANS_ID == ID)
                 {
                     byte[] Data = (byte[])oData;
                     object oTemp =TransactionID;
@@ -379,7 +379,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     TransactionID = Convert.ToUInt32(oTemp);
                     bStatus = true;
                 }
-                else if (0xF0FF == ID)
+                else if ((ushort)eGlobalAttributes.ESGIP_MSG_EOS == ID)
                 {
                     //payload length need to deserialze it this time, property setting will be done at the end.
                     if (iIndex > 1)

@@ -99,7 +99,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             {
                 // The transaction ID uses 0xF000, outside the RF state enum, so it is decoded
                 // before the switch.
-                if (0xF000 == ID)
+                if ((ushort)eGlobalAttributes.ESGIP_TRANS_ID == ID)
                 {
                     byte[] Data = (byte[])oData;
                     object oTemp = TransactionID;

@@ -272,7 +272,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             {
                 // 0xF000 is the transaction ID attribute, the same ID as
                 // eTransactionResponse.ESGIP_TRANSID.
-                if (ID == 0xF000)
+                if (ID == (ushort)eGlobalAttributes.ESGIP_TRANS_ID)
                 {
                     byte[] Data = (byte[])oData;
                     object oTmp = this.TransactionID;
@@ -280,7 +280,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     this.TransactionID = Convert.ToUInt32(oTmp);
                     bRet = true;
                 }
-                else if (ID == 0xF0FF)
+                else if (ID == (ushort)eGlobalAttributes.ESGIP_MSG_EOS)
                 {
                     // Commits the last record. iIndex is 1 here only when the message held no
                     // record.

@@ -80,7 +80,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             {
                 // 0xF000 is the transaction ID attribute, the same ID as
                 // eTransactionResponse.ESGIP_TRANSID.
-                if (ID == 0xF000)
+                if (ID == (ushort)eGlobalAttributes.ESGIP_TRANS_ID)
                 {
                     Byte[] Data = (byte[])oData;
                     object oTmp = this.TransactionID;

@@ -668,7 +668,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 				Object objValue = null;
 
 				//< command response and manufactory specific
-				if(0xf000 == ID) 
+				if((ushort)eGlobalAttributes.ESGIP_TRANS_ID == ID) 
 				{
 					byte[] kk=(byte[]) oData;
 					//< pass in an object in order to ensure the object type unboxed is compatible with the background object type

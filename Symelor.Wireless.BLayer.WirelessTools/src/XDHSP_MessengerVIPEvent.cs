@@ -351,7 +351,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             {
                 // 0xF000 is the transaction ID. It is not in eZigbeeVIPEventAttributes, so after
                 // this block the switch falls through to default.
-                if (0xF000 == ID)
+                if ((ushort)eGlobalAttributes.ESGIP_TRANS_ID == ID)
                 {
                     byte[] bData = (byte[])oData;
                     object objValue = TransactionID;

@@ -106,7 +106,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             bool bRet = true;
             try
             {
-                if (ID == 0xF000)
+                if (ID == (ushort)eGlobalAttributes.ESGIP_TRANS_ID)
                 {
                     Byte[] Data = (byte[])oData;
                     object oTmp = this.TransactionID;

@@ -104,7 +104,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             {
                 // 0xF000 is the transaction ID. Other IDs outside the enum are ignored and return
                 // true.
-                if (ID == 0xF000)
+                if (ID == (ushort)eGlobalAttributes.ESGIP_TRANS_ID)
                 {
                     Byte[] Data = (byte[])oData;
                     object oTmp = this.TransactionID;

@@ -239,7 +239,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             bool bResult = true;
             try
             {
-                if (0xF000 == ID)
+                if ((ushort)eGlobalAttributes.ESGIP_TRANS_ID == ID)
                 {
                     byte[] dat = (byte[])oData;
                     object datout = TransactionID;
@@ -249,7 +249,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 
                     bResult = true;
                 }
-                else if (0xF0FF == ID)
+                else if ((ushort)eGlobalAttributes.ESGIP_MSG_EOS == ID)
                 {
                     // Saves the last row. iIndex is 1 here only when the message held no row.
                     if (iIndex > 1)

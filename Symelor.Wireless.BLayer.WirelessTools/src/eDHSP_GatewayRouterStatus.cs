@@ -264,7 +264,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             {
                 // 0xF000 carries the transaction ID. It is not a member of the status attribute
                 // enum, so it is checked before the switch.
-                if (ID == 0xF000)
+                if (ID == (UInt16)eMessage_eDHSP.OSGIP_DHSP_TRANSID)
                 {
                     //Handle Transaction ID
                     sDebug = "ESGIP_TRANS_ID";
@@ -274,7 +274,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     TransactionID = Convert.ToUInt32(oTransactionID); //cast as the appropriate type
                     bRtn = true;
                 }
-                else if (0xF0FF == ID)
+                else if ((ushort)eGlobalAttributes.ESGIP_MSG_EOS == ID)
                 {
                     sDebug = "ESGIP_MSG_EOS";
 

@@ -102,7 +102,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             try
             {
                 //Indicate this is an ESGIP class id
-                if (0xF000 == ID)
+                if ((UInt16)eMessage_eDHSP.OSGIP_DHSP_TRANSID == ID)
                 {
                     // The transaction ID, 0xF000, is not in the audit enum, so it is handled
                     // before the switch.

@@ -126,7 +126,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 
                 // 0xF000 carries the transaction ID, not a lock attribute, so it is handled before
                 // the cast to the attribute enum.
-                if ((UInt16)0xf000 == ID)
+                if ((UInt16)eMessage_eDHSP.OSGIP_DHSP_TRANSID == ID)
                 {
                     // ZIGBEE Transaction ID.
                     Byte[] b = (Byte[])oData;

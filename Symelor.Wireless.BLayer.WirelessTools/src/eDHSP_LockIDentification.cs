@@ -338,7 +338,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             bool bRet = true;
             try
             {
-                if (0xF000 == ID)
+                if ((UInt16)eMessage_eDHSP.OSGIP_DHSP_TRANSID == ID)
                 {
                     // ZIGBEE Transaction ID.
                     Byte[] b = (Byte[])oData;
@@ -347,7 +347,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     TransactionID = Convert.ToUInt32(o);
                     bRet = true;
                 }
-                else if (0xF0FF == ID)
+                else if ((ushort)eGlobalAttributes.ESGIP_MSG_EOS == ID)
                 {
                     // Marker that the last lock's record is complete; iIndex is 1 here only when
                     // the message held no lock.

@@ -103,7 +103,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 
                 // Transaction ID is handled apart from the lock attributes; any other ID than the
                 // two here is ignored and still returns true.
-                if ((UInt16)0xf000 == ID)
+                if ((UInt16)eMessage_eDHSP.OSGIP_DHSP_TRANSID == ID)
                 {
                     // ZIGBEE Transaction ID.
                     Byte[] b = (Byte[])oData;

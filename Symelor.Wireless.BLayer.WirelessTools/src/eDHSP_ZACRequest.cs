@@ -90,7 +90,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             {
                 // 0xF000 is not an enum member. It carries the transaction ID, read with the width
                 // of TransactionID's own type.
-                if (0xF000 == ID)
+                if ((UInt16)eMessage_eDHSP.OSGIP_DHSP_TRANSID == ID)
                 {
                     byte[] TRANSbyteArray = new byte[0];
                     TRANSbyteArray = (byte[])oData;

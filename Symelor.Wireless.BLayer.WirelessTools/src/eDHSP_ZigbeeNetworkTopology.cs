@@ -277,7 +277,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 
             try
             {
-                if (0xF000 == ID)
+                if ((UInt16)eMessage_eDHSP.OSGIP_DHSP_TRANSID == ID)
                 {
                     byte[] iData = (byte[])oData;
                     object aTrnsID = TransactionID;
@@ -289,7 +289,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     bSt = true;
 
                 }
-                else if (0xF0FF == ID)
+                else if ((ushort)eGlobalAttributes.ESGIP_MSG_EOS == ID)
                 {
                     //gateway will send word type attributs, when we receive this attribut, we know we will receive new controller topology information
                     if (iIndex > 1)

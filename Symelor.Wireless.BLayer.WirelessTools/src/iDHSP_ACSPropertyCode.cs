@@ -60,7 +60,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             {
                 // Transaction ID of a manufacturer-specific status, handled before the enum cast
                 // because 0xF000 is not an attribute member.
-                if (0xF000 == ID)//MFG specific Command - Status - TransactionID
+                if ((int)eAttributeTypes.ATTRIBUTE_TRANSACTION_ID == ID)//MFG specific Command - Status - TransactionID
                 {
 
                     var oDataByteArray = (Byte[])oData;

@@ -91,7 +91,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             {
                 if (!Object.Equals(oData, null))
                 {
-                    if (0xF000 == ID)
+                    if ((int)eAttributeTypes.ATTRIBUTE_TRANSACTION_ID == ID)
                     {
                         byte[] tcom = (byte[])oData;
                         object ocom = TransactionID;

@@ -160,7 +160,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             try
             {
                 // Read in transaction ID
-                if (0xF000 == ID)
+                if ((int)eAttributeTypes.ATTRIBUTE_TRANSACTION_ID == ID)
                 {
                     byte[] a = (byte[])oData;
                     object o = TransactionID;

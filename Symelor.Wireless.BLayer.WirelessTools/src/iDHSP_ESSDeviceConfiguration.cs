@@ -98,7 +98,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 
             try
             {
-                if (0xF000 == ID)
+                if ((int)eAttributeTypes.ATTRIBUTE_TRANSACTION_ID == ID)
                 {                                                           // Try the TransactionID
                     byte[] baData = (byte[])oData;
                     object oTemp = new object();

@@ -123,7 +123,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             bool bResult = false;
             try
             {
-                if (0xF000 == ID)
+                if ((int)eAttributeTypes.ATTRIBUTE_TRANSACTION_ID == ID)
                 {                                                           // Try the TransactionID
                     byte[] baData = (byte[])oData;
                     object oTemp = new object();

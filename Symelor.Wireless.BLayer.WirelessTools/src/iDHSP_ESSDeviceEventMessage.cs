@@ -100,7 +100,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             {
                 // The transaction ID arrives as raw bytes sized to a UInt32, four bytes, and is
                 // decoded through the base DeSerialize, not as a string.
-                if (0xF000 == ID)
+                if ((int)eAttributeTypes.ATTRIBUTE_TRANSACTION_ID == ID)
                 {                                                           // Try the TransactionID
                     byte[] baData = (byte[])oData;
                     object oTemp = new object();

@@ -119,7 +119,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             {
                 // ID 0xF000 carries the transaction ID, not an encoder attribute. It is checked
                 // before the switch because it is not part of eEncoderIdentificationAttributes.
-                if (0xF000 == ID)
+                if ((int)eAttributeTypes.ATTRIBUTE_TRANSACTION_ID == ID)
                 {
                     byte[] BytesData = (byte[])oData;
                     object obj = TransactionID;

@@ -107,7 +107,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                 // 0xF000 carries the transaction ID of a manufacturer-specific status. It is
                 // checked before the cast because it is not a member of
                 // eMiscellaneousControlAttributes.
-                if (0xF000 == ID)//MFG specific Command - Status - TransactionID
+                if ((int)eAttributeTypes.ATTRIBUTE_TRANSACTION_ID == ID)//MFG specific Command - Status - TransactionID
                 {
 
                     var oDataByteArray = (Byte[])oData;

@@ -290,7 +290,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     result = true;
 
                 }
-                else if (0xF0FF != ID)
+                else if ((ushort)eGlobalAttributes.ESGIP_MSG_EOS != ID)
                 {
                     switch ((eReadMIFAREResultAttributes)ID)
                     {

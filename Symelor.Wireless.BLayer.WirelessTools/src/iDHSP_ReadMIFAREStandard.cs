@@ -221,7 +221,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             bool bResult = false;
             try
             {
-                if (0xf000 == ID) //0xf000 = Transacion ID
+                if ((int)eAttributeTypes.ATTRIBUTE_TRANSACTION_ID == ID) //0xf000 = Transacion ID
                 {
                     byte[] byTransactionID = (byte[])oData;
                     object oValue = TransactionID;

@@ -324,7 +324,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                 m_WriteBlockData = null;
                 // The transaction ID arrives as raw bytes and is decoded at the size of the uint
                 // field, 4 bytes.
-                if (0xf000 == ID) //0xf000 = Transacion ID
+                if ((int)eAttributeTypes.ATTRIBUTE_TRANSACTION_ID == ID) //0xf000 = Transacion ID
                 {
                     byte[] byTransactionID = (byte[])oData;
                     object oValue = TransactionID;
@@ -332,7 +332,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     TransactionID = Convert.ToUInt32(oValue);
                     bResult = true;
                 }
-                else if(0xf0ff == ID)
+                else if((ushort)eGlobalAttributes.ESGIP_MSG_EOS == ID)
                 {
                     // The 0xf0ff item-boundary marker snapshots the current fields only past index
                     // 1, and reports false because bResult is not set.

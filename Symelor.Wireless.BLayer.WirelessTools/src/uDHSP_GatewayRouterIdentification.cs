@@ -373,7 +373,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     this.TransactionID = Convert.ToUInt32(dValue);
                     bRet = true;
                 }
-                else if (0xF0FF == ID)
+                else if ((ushort)eGlobalAttributes.ESGIP_MSG_EOS == ID)
                 {
                     // Stores the last controller; iIndex is 1 here only when the message held none.
                     if (iIndex > 1)

@@ -274,7 +274,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                     ArrayIndex++;
                     // 0xF001 carries the CRC32 of the message; it is checked here and never passed
                     // to MapFromAttributs.
-                    if (0xF001 == wAttr)
+                    if ((ushort)eGlobalAttributes.ESGIP_CRC32 == wAttr)
                     {
                         UInt32 CRC = 0;
                         try
@@ -443,7 +443,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             {
                 // 0xF000 carries the transaction id; its first four bytes are decoded as an
                 // unsigned int.
-                if (0xF000 == ID)
+                if ((ushort)eGlobalAttributes.ESGIP_TRANS_ID == ID)
                 {
                     byte[] Buf = (byte[])oData;
 
