@@ -1,519 +1,334 @@
-Option Explicit On
-Option Infer On
+Imports System.ComponentModel.DataAnnotations
+Imports System.Security
 
-Imports System.Collections.ObjectModel
-Imports System.ComponentModel
-Imports System.Runtime.CompilerServices
-Imports Valvivio.HelperClasses
+Public Class Input
+    Inherits Valvivio.TogglableDevice
 
-Public Class InputList
-    Inherits MTObservableCollection(Of Input)
-
-    Private parent As Object
-    Private deletedItems As New List(Of Input)
-    Private _CommsInputRows As New List(Of DataRow)
-    Private _getCommsPackages As Boolean = False
-    Private _getCommsAssTZPackages As Boolean = False
-    Public Event ItemChanged(sender As Object)
-
+#Region " Events "
 
     ''' <summary>
-    ''' A newly created list sets both flags, so the first Save queues packages for every input.
+    ''' Shared event args are built once and reused for every AssignedOutput change notification.
     ''' </summary>
-    Protected Friend Sub New(acu As ACU, newInputs As ObservableCollection(Of Input))
-        MyBase.New(newInputs)
-        parent = acu
-        _getCommsPackages = True
-        _getCommsAssTZPackages = True
+    Protected Shared ReadOnly AssignedOutputEventArgs As New System.ComponentModel.PropertyChangedEventArgs("AssignedOutput")
 
-        For Each item In Items
-            AddHandler item.PropertyChanged, AddressOf ItemWasChanged
-        Next
+    Protected Shared ReadOnly ModeEventArgs As New System.ComponentModel.PropertyChangedEventArgs("Mode")
 
-        ' New rows that reach the shared input table after load are added to this list by
-        ' RowChanged.
-        AddHandler DAL.Input.RowChanged, AddressOf RowChanged
+#End Region
 
+#Region " Fields "
+
+    ' this is populated by the code in the AssignedOutput Property and also set when the SystemTransaction is saved
+    Private _assignedOutput As AuxiliaryOutput
+
+    Private _savedSystemTransaction As SystemTransaction = Nothing
+
+    ''' <summary>
+    ''' Kept per instance so the Mode setter can validate without building a new context on each
+    ''' assignment.
+    ''' </summary>
+    Private ModeValidationContext = New ValidationContext(Me) With {.MemberName = "Mode"}
+
+#End Region
+
+#Region " Constructors "
+
+    Protected Friend Sub New(row As DataRow, parent As ACU)
+        MyBase.New(row, parent)
     End Sub
 
     ''' <summary>
-    ''' A list loaded from the database starts with both flags off, so nothing is queued until
-    ''' an item is edited.
+    ''' Creates a new Input object with the specified parent.
     ''' </summary>
-    Protected Friend Sub New(panel As ACU)
-        MyBase.New(DAL.Input.GetInputs(panel))
-        parent = panel
-
-        For Each item In Items
-            AddHandler item.PropertyChanged, AddressOf ItemWasChanged
-        Next
-
-        AddHandler DAL.Input.RowChanged, AddressOf RowChanged
-
+    Protected Friend Sub New(parent As ACU, number As UInteger)
+        MyBase.New(DAL.Input.Create, parent, number)
+        ' D2 pads to at least two digits: number 7 gives "… # 07", and 123 stays "123".
+        _row("Name") = $"{GetResource("Input")} # {number:D2}"
+        _row("Panel_ID") = parent.Id
+        ' New inputs start in TimeZoneToInput mode, so the Mode rules pass without further setup.
+        _row("Mode") = Enums.InputTimeZoneMode.TimeZoneToInput
     End Sub
 
-    ''' <summary>
-    ''' This shadows the base Add, because the input count is fixed when the list is created.
-    ''' </summary>
-    Public Overloads Sub Add(item As Input)
-        Throw New InvalidOperationException("Cannot add inputs to an ACU")
-    End Sub
+#End Region
 
-    Public Overloads Function Remove(item As Input)
-        Throw New InvalidOperationException("Cannot remove inputs from an ACU")
-    End Function
+#Region " Properties "
 
-    ''' <summary>
-    ''' Deleted inputs are saved first. Packages and remaining inputs go into the same
-    ''' transaction, so a rollback undoes all of them together.
-    ''' </summary>
-    Protected Friend Sub Save(transaction As DbTransaction)
-
-        For Each deletedInput In deletedItems
-            deletedInput.Delete()
-            deletedInput.Save(transaction)
-        Next
-
-        ' A disabled panel gets no new packages. CA8WLS and CA150WLN panels never get input
-        ' packages.
-        If Not Equals(CType(parent, Panel).Status, Enums.PanelStatus.Disabled) Then
-            If (TryCast(parent, Panel)).PanelType <> Enums.PanelType.CA8WLS AndAlso (TryCast(parent, Panel)).PanelType <> Enums.PanelType.CA150WLN Then
-                ' KC2A, KC4A and KC8A panels get one package per modified input. Either flag
-                ' is enough to trigger this.
-                If (TryCast(parent, Panel)).PanelType = Enums.PanelType.KC2A OrElse (TryCast(parent, Panel)).PanelType = Enums.PanelType.KC4A OrElse (TryCast(parent, Panel)).PanelType = Enums.PanelType.KC8A Then
-                    If _getCommsAssTZPackages OrElse _getCommsPackages Then
-                        For Each itemModified In Items.Where(Function(i) i.WasModified)
-                            _CommsInputRows.Add(Comms.CreateSolusInputPackageRow(itemModified))
-                        Next
-                    End If
-
-                Else
-                    If _getCommsAssTZPackages Then
-                        ' This replaces the list rather than appending, so it must run before
-                        ' the auxiliary rows below are added, or they would be lost.
-                        _CommsInputRows = Comms.CreateAssignTZToInputsPackageRows(CType(parent, ACU))
-                    End If
-
-                    If _getCommsPackages Then
-                        For Each aux As DataRow In Comms.CreateAuxInputPackageRow(CType(parent, Panel))
-                            _CommsInputRows.Add(aux)
-                        Next
-                    End If
-                End If
+    Public Property AssignedOutput As AuxiliaryOutput
+        Get
+            ' Resolved lazily and cached. RejectChanges clears the cache so the next read resolves
+            ' the ID again.
+            If _assignedOutput Is Nothing AndAlso Not IsDBNull(_row("AssignedOutput_ID")) Then
+                ' First throws InvalidOperationException if the parent panel has no auxiliary
+                ' output with the stored ID.
+                _assignedOutput = Me.Parent.AuxiliaryOutputs.First(Function(x) Equals(x.Id, _row("AssignedOutput_ID")))
             End If
-        End If
-
-        ' These rows persist until AcceptChanges or RejectChanges clears them.
-        For Each row In _CommsInputRows
-            DAL.ServerPackage.Add(row)
-            DAL.ServerPackage.Save(row, transaction)
-        Next
-
-        For Each item In Items
-            item.Save(transaction)
-        Next
-
-    End Sub
-
-    ''' <summary>
-    ''' Call this only after the transaction commits. Clearing the flags and package rows means
-    ''' the next Save sends only later edits.
-    ''' </summary>
-    Friend Sub AcceptChanges()
-
-        For Each inputItem In deletedItems
-            inputItem.AcceptChanges()
-        Next
-
-        For Each inputItem In Items
-            inputItem.AcceptChanges()
-        Next
-
-        ' Package rows are accepted together with the items so both match the committed state.
-        For Each row In _CommsInputRows
-            DAL.ServerPackage.AcceptChanges(row)
-        Next
-
-        _getCommsPackages = False
-        _getCommsAssTZPackages = False
-        _CommsInputRows.Clear()
-        deletedItems.Clear()
-
-    End Sub
-
-    ''' <summary>
-    ''' GetType equality means the parent must be exactly an ACU, not a subclass. Items move to
-    ''' deletedItems so Save deletes their rows and RejectChanges can restore them.
-    ''' </summary>
-    Friend Sub DeleteAllItems()
-        Dim _Inputs As New List(Of DataRow)
-        Dim _AssignedInputs As New List(Of DataRow)
-
-        If parent.GetType = GetType(ACU) Then
-            For Each inp As Input In Items
-                inp.Delete()
-                deletedItems.Add(inp)
-            Next
-            ' ClearItems empties the list without going through the Remove overload, which
-            ' throws.
-            ClearItems()
-        Else
-            Throw New InvalidOperationException("Cannot remove input from an ACU")
-        End If
-
-    End Sub
-
-    ''' <summary>
-    ''' Unless keepChanges is set, pending edits are discarded before reloading. Reloaded rows
-    ''' reach the list through RowChanged.
-    ''' </summary>
-    Friend Sub Refresh(Optional keepChanges As Boolean = False, Optional modifiedGuids As List(Of Guid) = Nothing)
-        If Not keepChanges Then RejectChanges()
-
-        DAL.Input.Populate(CType(parent, ACU).ID, keepChanges, modifiedGuids)
-    End Sub
-
-    Friend Sub CheckForChanges(maxRowVersion As Long)
-        For Each inputItem In Items
-            inputItem.CheckForChanges(maxRowVersion)
-        Next
-    End Sub
-
-    ''' <summary>
-    ''' Inputs are numbered from 1. For example, numInputs = 8 gives inputs 1 to 8, and 0 or
-    ''' less gives an empty list.
-    ''' </summary>
-    Public Shared Function Create(acu As ACU, numInputs As Integer) As InputList
-
-        Dim newInputs As New ObservableCollection(Of Input)
-
-        For i = 1 To numInputs
-            Dim newInput As New Input(acu, CUInt(i))
-            newInputs.Add(newInput)
-
-        Next
-
-        Return New InputList(acu, newInputs)
-    End Function
-
-    Public Sub RejectChanges()
-
-        For Each deletedInput In deletedItems
-            ' This goes through the base collection because this class's own Add always
-            ' throws. Restored inputs are appended, so their order can differ from before the
-            ' delete.
-            CType(Me, Collection(Of Input)).Add(deletedInput)
-        Next
-
-        For Each inputItem In Items
-            inputItem.RejectChanges()
-        Next
-
-        For Each row In _CommsInputRows
-            DAL.ServerPackage.RejectChanges(row)
-        Next
-
-        _getCommsPackages = False
-        _getCommsAssTZPackages = False
-        _CommsInputRows.Clear()
-        deletedItems.Clear()
-
-    End Sub
-
-    Private Sub ItemWasChanged(sender As Object, e As PropertyChangedEventArgs)
-        ' Contains is a substring match, so any property whose name includes "Status" is
-        ' skipped, along with the other listed names.
-        If Not e.PropertyName.Contains("Status") And _
-           Not e.PropertyName.Contains("ActiveCardCount") And _
-           Not e.PropertyName.Contains("InactiveCardCount") AndAlso _
-           Not e.PropertyName.Contains("LastRefreshed") AndAlso _
-           Not e.PropertyName.Contains("SignalStrength") AndAlso _
-           Not e.PropertyName.Contains("LockDownStatus") AndAlso _
-           Not e.PropertyName.Contains("NetworkStatus") AndAlso _
-           Not e.PropertyName.Contains("Dirty") AndAlso _
-           Not e.PropertyName.Contains("SignalStrengthDecibels") AndAlso _
-           Not e.PropertyName.Contains("BatteryStatus") AndAlso _
-           Not e.PropertyName.Contains("BatteryVoltage") Then
-            RaiseEvent ItemChanged(sender)
-            ' An edit to AssignedTimeZone or Mode queues time-zone assignment packages. Any
-            ' other edit that gets past the filter queues the general input packages.
-            If e.PropertyName = "AssignedTimeZone" Or e.PropertyName = "Mode" Then
-                _getCommsAssTZPackages = True
+            Return _assignedOutput
+        End Get
+        Set(value As AuxiliaryOutput)
+            ' The getter runs before the field is replaced, so the history records the old output,
+            ' not the new one.
+            _propertyHistory.Add("AssignedOutput", AssignedOutput, Me, False, "", True, Nothing)
+            _assignedOutput = value
+            If _assignedOutput Is Nothing Then
+                _row("AssignedOutput_ID") = DBNull.Value
             Else
-                _getCommsPackages = True
+                _row("AssignedOutput_ID") = _assignedOutput.Id
             End If
+            OnPropertyChanged(AssignedOutputEventArgs)
+        End Set
+    End Property
 
-        End If
+    <Required(ErrorMessageResourceType:=GetType(My.Resources.DataValidation), ErrorMessageResourceName:="RequiredTimeZoneMode")>
+    <EnumDataType(GetType(Enums.InputTimeZoneMode), ErrorMessageResourceType:=GetType(My.Resources.DataValidation), ErrorMessageResourceName:="RequiredTimeZoneMode")>
+    Public Property Mode As Enums.InputTimeZoneMode
+        Get
+            ' A deleted or null row reads as 0, so a deleted point can still be displayed without
+            ' a row-state exception.
+            Return If(_row.RowState <> DataRowState.Deleted AndAlso Not IsDBNull(_row("Mode")), _row("Mode"), 0)
+        End Get
+        Set(Value As Enums.InputTimeZoneMode)
+            ' Validation runs first. An invalid value throws ValidationException before any
+            ' history entry or row change.
+            Validator.ValidateProperty(Value, ModeValidationContext)
+            _propertyHistory.Add("Mode", Mode, Me, False, "", True, Nothing)
+            _row("Mode") = Value
+            OnPropertyChanged(ModeEventArgs)
+        End Set
+    End Property
 
+#End Region
+
+#Region " Navigational properties "
+
+    Public Overloads ReadOnly Property Parent As Valvivio.ACU
+        Get
+            Return DirectCast(MyBase.Parent, Valvivio.ACU)
+        End Get
+    End Property
+
+#End Region
+
+#Region " Methods "
+
+    Default Public Overrides ReadOnly Property Item(ByVal propertyName As String) As String
+        Get
+            Dim result As String = String.Empty
+            Select Case propertyName
+                ' These members have no rules of their own and skip the base checks.
+                Case "AssignedOutput", "Parent"
+                    'do nothing
+                Case "Mode"
+                    Try
+                        ' This rule returns at once, so the attribute checks below do not run when
+                        ' it applies.
+                        If Mode = Enums.InputTimeZoneMode.InputToTimeZone And AssignedTimeZone = TimeZone.NotApplicable Then
+                            Return GetDataValidationResource("InputToScheduleNA")
+                        Else
+                            'Don't forget about inherited validation
+                            Dim results As New List(Of ValidationResult)
+                            Dim vc As New ValidationContext(Me) With {.MemberName = propertyName}
+                            ' An ArgumentException raised here is caught below and leaves the
+                            ' result empty.
+                            Validator.TryValidateProperty(ComponentModel.TypeDescriptor.GetProperties(Me)(propertyName).GetValue(Me), vc, results)
+                            If results.Count > 0 Then
+                                Dim sb As New System.Text.StringBuilder
+                                For Each vr In results
+                                    sb.AppendLine(vr.ErrorMessage)
+                                Next
+                                result = sb.ToString
+                            End If
+                        End If
+                    Catch ex As ArgumentException
+                    End Try
+                Case Else
+                    result = MyBase.Item(propertyName)
+            End Select
+            Return result
+        End Get
+    End Property
+
+    Protected Overrides Sub PreSave()
+        MyBase.PreSave()
+        DAL.Input.Add(_row)
     End Sub
 
-    Private Sub RowChanged(sender As Object, e As DataRowChangeEventArgs)
-        Dim parentAcu As ACU
-        parentAcu = TryCast(parent, ACU)
-
-        If parentAcu IsNot Nothing Then
-
-            ' Only rows that have just been added and already accepted, belong to this panel
-            ' and have an ID not already in the list are wrapped. This stops a repopulate from
-            ' adding the same input twice.
-            If e.Action = DataRowAction.Add AndAlso _
-               e.Row.RowState = DataRowState.Unchanged AndAlso _
-               Equals(e.Row("Panel_ID"), parentAcu.ID) AndAlso _
-               Me.FirstOrDefault(Function(x) Equals(x.ID, e.Row("ID"))) Is Nothing Then
-                Dim newItem As New Input(e.Row, parentAcu)
-                AddHandler newItem.PropertyChanged, AddressOf ItemWasChanged
-                MyBase.Add(newItem)
-            End If
-
-        End If
-
-    End Sub
-
-End Class
-
-
-Public Class IOCBList
-    Inherits MTObservableCollection(Of IOCB)
-
-    Private parent As Object
-    Private _iocbType As Enums.IOCBType
-    Private _CommsIOCBRows As New List(Of DataRow)
-    Private _getCommsPackages As Boolean = False
-    Private _getCommsAssTZPackages As Boolean = False
-    Public Event ItemChanged(sender As Object)
-
-    Protected Friend Sub New(acu As ACU, type As Enums.IOCBType, newIOCBs As IEnumerable(Of IOCB))
-        MyBase.New(newIOCBs)
-        parent = acu
-        _iocbType = type
-        _getCommsPackages = True
-        _getCommsAssTZPackages = True
-
-        For Each item In Items
-            AddHandler item.PropertyChanged, AddressOf ItemWasChanged
-        Next
-
-        AddHandler DAL.IOCB.RowChanged, AddressOf RowChanged
-
-    End Sub
-
-    Protected Friend Sub New(panel As Panel, type As Enums.IOCBType)
-        MyBase.New(DAL.IOCB.GetIOCBs(panel, type))
-        parent = panel
-        _iocbType = type
-
-        For Each item In Items
-            AddHandler item.PropertyChanged, AddressOf ItemWasChanged
-        Next
-
-        AddHandler DAL.IOCB.RowChanged, AddressOf RowChanged
-
-    End Sub
-
-    ' List of deleted IOCBs
-    Private deletedItems As New List(Of IOCB)
-
-    Public Overloads Sub Add(item As Object)
-        Throw New InvalidOperationException("Cannot add IOCB to an ACU")
-    End Sub
-
-    Public Overloads Sub Add(item As IOCB)
-        Throw New InvalidOperationException("Cannot add IOCB to an ACU")
-    End Sub
-
-    Public Overloads Function Remove(item As IOCB) As Boolean
-        Throw New InvalidOperationException("Cannot remove IOCB from an ACU")
-    End Function
-
-    Friend Overloads Sub Delete(item As Object)
-        Throw New InvalidOperationException("Cannot remove IOCB from an ACU")
+    Protected Friend Overrides Sub Delete()
+        DAL.Input.Delete(_row)
+        MyBase.Delete()
     End Sub
 
     ''' <summary>
-    ''' Saves all changes to the DB
+    ''' Saves changes to the database
     ''' </summary>
-    Protected Friend Sub Save(transaction As DbTransaction)
+    Protected Friend Overloads Sub Save(transaction As DbTransaction)
+        ' The row state picks the audit type: detached means never added (Created), deleted means
+        ' Deleted, anything else is Updated.
+        Dim objType As Enums.SystemTransactionType = Nothing
 
-        ' Delete all items in the deleted list
-        For Each deletedItem In deletedItems
-            deletedItem.Delete()
-
-            deletedItem.Save(transaction)
-        Next
-
-        ' Unlike inputs, boards are saved before their packages are built.
-        For Each item In Items
-            item.Save(transaction)
-        Next
-
-        ' 20170503 if the status is disabled stop everything
-        If Not Equals(CType(parent, Panel).Status, Enums.PanelStatus.Disabled) Then
-            ' KC panels are checked first, so the CA8WLS and CA150WLN exclusion below applies
-            ' only to the other panel types.
-            If (TryCast(parent, Panel)).PanelType = Enums.PanelType.KC2A OrElse (TryCast(parent, Panel)).PanelType = Enums.PanelType.KC4A OrElse (TryCast(parent, Panel)).PanelType = Enums.PanelType.KC8A Then
-                If _getCommsAssTZPackages OrElse _getCommsPackages Then
-                    ' Only boards that match this list's own type and were modified produce a
-                    ' package.
-                    If _iocbType = Enums.IOCBType.Input Then
-                        For Each itemModified In Items.Where(Function(i) i.Type = Enums.IOCBType.Input AndAlso i.WasModified)
-                            _CommsIOCBRows.Add(Comms.CreateSolusIOCBInputPackageRow(itemModified))
-                        Next
-                    ElseIf _iocbType = Enums.IOCBType.Output Then
-                        For Each itemModified In Items.Where(Function(i) i.Type = Enums.IOCBType.Output AndAlso i.WasModified)
-                            _CommsIOCBRows.Add(Comms.CreateSolusIOCBOutputPackageRow(itemModified))
-                        Next
-                    End If
-
-                End If
-
-            ElseIf TryCast(parent, Panel).PanelType <> Enums.PanelType.CA8WLS AndAlso TryCast(parent, Panel).PanelType <> Enums.PanelType.CA150WLN Then
-
-                If _getCommsAssTZPackages Then
-                    _CommsIOCBRows = Comms.CreateAssignTZToIOCBPackageRows(CType(parent, ACU))
-                End If
-                If _getCommsPackages Then
-                    ' Union keeps the time-zone rows from above and appends the timer rows,
-                    ' dropping any row reference that appears twice.
-                    _CommsIOCBRows = _CommsIOCBRows.Union(Comms.CreateIOCBTimerPackageRow(CType(parent, ACU))).ToList()
-                End If
+        If Me.WasModified Then
+            If _row.RowState = DataRowState.Detached Then
+                objType = Enums.SystemTransactionType.Created
+            ElseIf _row.RowState = DataRowState.Deleted Then
+                objType = Enums.SystemTransactionType.Deleted
+            Else
+                objType = Enums.SystemTransactionType.Updated
             End If
+
+            ' PreSave adds the row through DAL.Input.Add. That is needed for created and updated
+            ' rows but not for deleted ones.
+            If _row.RowState <> DataRowState.Deleted Then PreSave()
+
+            DAL.Input.Save(_row, transaction)
+
+            'save row version
+            Me.SaveStatusRow(transaction)
+
+            ' A system transaction left pending by an earlier save that was never accepted is
+            ' rolled back. This leaves only one audit entry per pending change set.
+            If _savedSystemTransaction IsNot Nothing Then _savedSystemTransaction.RejectChanges()
+
+            If _propertyHistory.Count > 0 Then
+                Dim o As New List(Of Object) From {Me}
+                ' The panel's parent must be a Site, or the cast throws InvalidCastException
+                ' before the audit is written.
+                _savedSystemTransaction = PropertyHistory.CreateSystemTransaction(objType, o, _propertyHistory, DirectCast(Me.Parent.Parent, Site), "", "")
+                _savedSystemTransaction.Save(transaction)
+            End If
+
         End If
 
-        For Each row In _CommsIOCBRows
-            DAL.ServerPackage.Add(row)
-            DAL.ServerPackage.Save(row, transaction)
-        Next
-
     End Sub
 
-    Friend Sub AcceptChanges()
+    ''' <summary>
+    ''' Checks for changes from the dts - and merges those changes with any local ones (possible conflict - disregarded for now)
+    ''' </summary>
+    ''' <remarks>The original value stored in OriginalRowVersion is the 'last known external change'.</remarks>
+    Protected Friend Overrides Sub CheckForChanges(maxRowVersion As Int64)
+        MyBase.CheckForChanges(maxRowVersion)
 
-        ' Accept changes for items in deleted list
-        For Each deletedItem In deletedItems
-            deletedItem.AcceptChanges()
-        Next
-
-        ' Accept changes for items in list
-        For Each item In Items
-            item.AcceptChanges()
-        Next
-
-        deletedItems.Clear()
-
-        For Each row In _CommsIOCBRows
-            DAL.ServerPackage.AcceptChanges(row)
-        Next
-
-        _CommsIOCBRows.Clear()
-        _getCommsPackages = False
-        _getCommsAssTZPackages = False
-
+        ' Listeners are notified only when the stored original row version is newer than the given
+        ' maximum.
+        If Me.OriginalRowVersion > maxRowVersion Then
+            Me.RaisePropertyChangedEvents()
+        End If
     End Sub
 
-    Public Sub Refresh(Optional keepChanges As Boolean = False, Optional modifiedGuids As List(Of Guid) = Nothing)
-        If Not keepChanges Then RejectChanges()
-
-        ' The board type is passed as its integer value so only that type is reloaded.
-        DAL.IOCB.Populate(CType(parent, ACU).ID, CInt(_iocbType), keepChanges, modifiedGuids)
+    Friend Overrides Sub AcceptChanges()
+        MyBase.AcceptChanges()
+        ' A detached row was never added to the table, so there is nothing to accept in the data
+        ' layer.
+        If _row.RowState <> DataRowState.Detached Then
+            DAL.Input.AcceptChanges({_row})
+        End If
+        ' Clearing the history stops the next save from recording these changes a second time.
+        _propertyHistory.Clear()
+        If _savedSystemTransaction IsNot Nothing Then
+            _savedSystemTransaction.AcceptChanges()
+            _savedSystemTransaction = Nothing
+        End If
     End Sub
 
-    Friend Sub CheckForChanges(maxRowVersion As Long)
-        For Each iocbItem In Items
-            iocbItem.CheckForChanges(maxRowVersion)
-        Next
+    Public Overrides Sub RejectChanges()
+        MyBase.RejectChanges()
+        'because it's so cheap to do, always set the private variable to null, 
+        '  then call the overridable RaisePropertyChangedEvent method which will 
+        '  hide the cost of rebuilding object properties if necessary.
+        _assignedOutput = Nothing
+        ' If the property is accessed by the UI framework, it will automatically find the new value.
+        If _row.RowState <> DataRowState.Detached AndAlso _row.HasVersion(DataRowVersion.Original) Then RaisePropertyChangedEvents()
+        ' The history and any pending audit are dropped together with the row changes, so no audit
+        ' entry survives for values that were rolled back.
+        _propertyHistory.Clear()
+        If _savedSystemTransaction IsNot Nothing Then
+            _savedSystemTransaction.RejectChanges()
+            _savedSystemTransaction = Nothing
+        End If
     End Sub
 
-    Friend Sub DeleteAllItems()
-        Dim _AssignedIOCBs As New List(Of DataRow)
-        If parent.GetType = GetType(ACU) Then
+    Protected Overrides Sub RaisePropertyChangedEvents()
+        MyBase.RaisePropertyChangedEvents()
+        OnPropertyChanged(AssignedOutputEventArgs)
+        OnPropertyChanged(ModeEventArgs)
+    End Sub
 
-            For Each iocbItem In Items
-                iocbItem.Delete()
-                deletedItems.Add(iocbItem)
-            Next
-            ClearItems()
+    Public Function Shunt() As Guid
+        ' Nothing for a Guid is Guid.Empty. That is what callers get when no package is sent.
+        Dim kg As Guid = Nothing
+        ' The offline check comes before the permission check, so an offline call returns
+        ' Guid.Empty with no exception and no audit entry.
+        If Not DAL.DbExtensions.DatabaseState.CanConnect Then Return kg
+        ' The role needed depends on the current state: an armed input needs CanDisarm, anything
+        ' else needs CanArm. The principal must also be a ValvivioPrincipal.
+        If CType(Me.ArmedStatus, Enums.ArmedStatus) = Enums.ArmedStatus.Armed Then
+            'we are going to disarm
+            If Not TypeOf System.Threading.Thread.CurrentPrincipal Is Valvivio.ValvivioPrincipal OrElse Not System.Threading.Thread.CurrentPrincipal.IsInRole("CanDisarm") Then Throw New System.Security.SecurityException(GetResource("CanDisarm"))
         Else
-            Throw New InvalidOperationException("Cannot remove IOCB from an ACU")
+            'we are going to arm
+            If Not TypeOf System.Threading.Thread.CurrentPrincipal Is Valvivio.ValvivioPrincipal OrElse Not System.Threading.Thread.CurrentPrincipal.IsInRole("CanArm") Then Throw New System.Security.SecurityException(GetResource("CanArm"))
         End If
-
-    End Sub
-
-    Public Shared Function Create(acu As ACU, type As Enums.IOCBType) As IOCBList
-
-        Dim newIOCBs As New List(Of IOCB)
-        ' KC2A, KC4A and KC8A panels get 16 boards. Every other panel type gets 64.
-        Dim numIOCBs As Integer = 64
-        If acu.PanelType = Enums.PanelType.KC2A Or _
-            acu.PanelType = Enums.PanelType.KC4A Or _
-            acu.PanelType = Enums.PanelType.KC8A Then
-            numIOCBs = 16
+        kg = CreateInputShuntPackage(Me)
+        ' The audit type follows the same armed test as the permission check: armed is recorded as
+        ' Disarmed, otherwise as Armed.
+        If CType(Me.ArmedStatus, Enums.ArmedStatus) = Enums.ArmedStatus.Armed Then
+            'we are going to disarm
+            Dim st As New SystemTransaction(Enums.SystemTransactionType.Disarmed, "Toggle Shunt Attempted", New List(Of Object) From {Me}, DirectCast(Me.Parent.Parent, Site), "", Nothing)
+            st.Save()
+        Else
+            'we are arming
+            Dim st As New SystemTransaction(Enums.SystemTransactionType.Armed, "Toggle Shunt Attempted", New List(Of Object) From {Me}, DirectCast(Me.Parent.Parent, Site), "", Nothing)
+            st.Save()
         End If
-
-        For i = 1 To numIOCBs
-            Dim newIOCB As New IOCB(acu, CUInt(i), type)
-            newIOCBs.Add(newIOCB)
-        Next
-
-        Return New IOCBList(acu, type, newIOCBs)
+        Return kg
     End Function
 
-    Public Sub RejectChanges()
-
-        For Each deletedItem In deletedItems
-            CType(Me, Collection(Of IOCB)).Add(deletedItem)
-        Next
-        deletedItems.Clear()
-        For Each iocbItem In Items
-            iocbItem.RejectChanges()
-        Next
-
-        For Each row In _CommsIOCBRows
-            DAL.ServerPackage.RejectChanges(row)
-        Next
-
-        _CommsIOCBRows.Clear()
-        _getCommsPackages = False
-        _getCommsAssTZPackages = False
-
-    End Sub
-
-    Private Sub ItemWasChanged(sender As Object, e As PropertyChangedEventArgs)
-        If Not e.PropertyName.Contains("Status") And _
-           Not e.PropertyName.Contains("ActiveCardCount") And _
-           Not e.PropertyName.Contains("InactiveCardCount") AndAlso _
-           Not e.PropertyName.Contains("LastRefreshed") AndAlso _
-           Not e.PropertyName.Contains("SignalStrength") AndAlso _
-           Not e.PropertyName.Contains("LockDownStatus") AndAlso _
-           Not e.PropertyName.Contains("NetworkStatus") AndAlso _
-           Not e.PropertyName.Contains("Dirty") AndAlso _
-           Not e.PropertyName.Contains("SignalStrengthDecibels") AndAlso _
-           Not e.PropertyName.Contains("BatteryStatus") AndAlso _
-           Not e.PropertyName.Contains("BatteryVoltage") Then
-            RaiseEvent ItemChanged(sender)
-            ' Only Timer and AssignedTimeZone set a flag. Other edits still raise ItemChanged
-            ' but queue no packages on their own.
-            If e.PropertyName = "Timer" Then
-                _getCommsPackages = True
-            ElseIf e.PropertyName = "AssignedTimeZone" Then
-                _getCommsAssTZPackages = True
+    Public Function RevertToTimeZoneAssigned() As Guid
+        Dim kg As Guid = Nothing
+        If Not DAL.DbExtensions.DatabaseState.CanConnect Then Return kg
+        If Not TypeOf System.Threading.Thread.CurrentPrincipal Is ValvivioPrincipal OrElse Not System.Threading.Thread.CurrentPrincipal.IsInRole("CanRevertToSchedule") Then Throw New SecurityException(GetResource("RevertToSchedule"))
+        ' With no schedule, only a disarmed input gets a package, recorded as Armed. An armed
+        ' input with no schedule gets nothing and Guid.Empty is returned.
+        If Object.Equals(AssignedTimeZone, TimeZone.NotApplicable) And CInt(Me.ArmedStatus) = Enums.ArmedStatus.Disarmed Then
+            kg = CreateInputShuntPackage(Me)
+            Dim st As New SystemTransaction(Enums.SystemTransactionType.Armed, "Revert To Assigned Schedule Attempted", New List(Of Object) From {Me}, DirectCast(Me.Parent.Parent, Site), "", Nothing)
+            st.Save()
+        Else
+            ' Find returns Nothing when the panel has no status for the assigned schedule. Then no
+            ' package is sent and Guid.Empty is returned.
+            Dim tzs As Valvivio.TimeZoneStatus = Me.Parent.TimeZonesStatus.ToList.Find(Function(tz As Valvivio.TimeZoneStatus) tz.TimeZoneSetting.TimeZone.Id = Me.AssignedTimeZone.Id)
+            If tzs IsNot Nothing Then
+                ' An active schedule status with an armed input leads to a disarm. An inactive one
+                ' with a disarmed input leads to an arm. Any other combination already matches the
+                ' schedule, so nothing is sent.
+                If tzs.Status And CInt(Me.ArmedStatus) = Valvivio.Enums.ArmedStatus.Armed Then
+                    'need to disarm
+                    kg = CreateInputShuntPackage(Me)
+                    Dim st As New SystemTransaction(Enums.SystemTransactionType.Disarmed, "Revert To Assigned Schedule Attempted", New List(Of Object) From {Me}, DirectCast(Me.Parent.Parent, Site), "", Nothing)
+                    st.Save()
+                ElseIf Not tzs.Status And CInt(Me.ArmedStatus) = Valvivio.Enums.ArmedStatus.Disarmed Then
+                    'need to arm
+                    kg = CreateInputShuntPackage(Me)
+                    Dim st As New SystemTransaction(Enums.SystemTransactionType.Armed, "Revert To Assigned Schedule Attempted", New List(Of Object) From {Me}, DirectCast(Me.Parent.Parent, Site), "", Nothing)
+                    st.Save()
+                End If
             End If
+        End If
+        Return kg
+    End Function
+
+    Public Overrides Function Validate(ByVal validationErrors As List(Of ValvivioValidationError)) As Boolean
+        ' Unmodified objects add no errors. The result still reflects any errors already in the
+        ' shared list.
+        If Me.WasModified Then
+            MyBase.Validate(validationErrors)
+            ' Going through Item means the InputToScheduleNA rule is applied here as well as the
+            ' attribute rules.
+            Dim ve As String = Me.Item("Mode")
+            If Not String.IsNullOrEmpty(ve) Then validationErrors.Add(New ValvivioValidationError(Me, {"Mode"}, ve))
 
         End If
-    End Sub
 
-    Private Sub RowChanged(sender As Object, e As DataRowChangeEventArgs)
+        Return validationErrors.Count = 0
+    End Function
 
-        ' Inputs and outputs share the DAL.IOCB table, so the Type check keeps each list to
-        ' its own board type.
-        If e.Action = DataRowAction.Add AndAlso _
-           e.Row.RowState = DataRowState.Unchanged AndAlso _
-            Equals(e.Row("Panel_ID"), CType(parent, Object).ID) AndAlso _
-            e.Row("Type") = _iocbType AndAlso _
-            Me.FirstOrDefault(Function(x) Equals(x.ID, e.Row("ID"))) Is Nothing Then
-            Dim newItem As New IOCB(e.Row, CType(parent, ACU))
-            AddHandler newItem.PropertyChanged, AddressOf ItemWasChanged
-            MyBase.Add(newItem)
-        End If
-    End Sub
+#End Region
 
 End Class
