@@ -1,11 +1,11 @@
-// Stand-in for the ID-scanner SDK (outside code that can't be had): the members 001's
+// Stand-in for the ID-scanner SDK (outside code that can't be had): the members Aurora's
 // ThirdParty/CSSN classes call. It is a plain "no scanner attached" device: library starts,
 // scans and data reads answer with the SDK's invalid-scanner / failure codes and empty text.
 namespace NetScanW
 {
     internal static class Codes
     {
-        // SLIB_ERR_INVALID_SCANNER in 001's CSSN module: failures are below 1.
+        // SLIB_ERR_INVALID_SCANNER in Aurora's CSSN module: failures are below 1.
         internal const int InvalidScanner = -1;
     }
 

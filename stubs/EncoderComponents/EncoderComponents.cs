@@ -1,5 +1,5 @@
 // Stand-in for the MSR206 magnetic-stripe encoder library (outside code that can't be had):
-// only the members 001's MagneticCardEncodingVM calls. It is a plain "no encoder attached"
+// only the members Aurora's MagneticCardEncodingVM calls. It is a plain "no encoder attached"
 // device: Open fails, so no write or erase is ever armed and CardSwiped is never raised.
 // The port settings are kept for the running session.
 using System;

@@ -1,4 +1,4 @@
-// Stand-in for Telerik UI for WPF: maps the XAML namespace that 001's XAML uses onto this assembly.
+// Stand-in for Telerik UI for WPF: maps the XAML namespace that Aurora's XAML uses onto this assembly.
 using System.Windows;
 using System.Windows.Markup;
 

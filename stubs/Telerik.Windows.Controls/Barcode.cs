@@ -1,5 +1,5 @@
-// Stand-in for Telerik UI for WPF barcodes (001's card templates): BarcodeBase and the RadBarcode
-// symbologies, each a control that shows its Text (no bars are drawn), with the members 001 sets
+// Stand-in for Telerik UI for WPF barcodes (Aurora's card templates): BarcodeBase and the RadBarcode
+// symbologies, each a control that shows its Text (no bars are drawn), with the members Aurora sets
 // (ShowChecksum, RenderChecksum, RestrictAspectRatio; PDF417 EncodingMode; QR Mode and Version).
 using System.Windows;
 using System.Windows.Controls;

@@ -1,5 +1,5 @@
 // Stand-in for Telerik UI for WPF's docking (RadDocking, RadSplitContainer, RadPaneGroup and the
-// Telerik.Windows.Controls.Docking helpers), with the members 001's status area (StatusDock,
+// Telerik.Windows.Controls.Docking helpers), with the members Aurora's status area (StatusDock,
 // LayoutSerializer) and map editor call. No floating windows or drag-and-drop compass: the
 // docking lays its split containers out side by side, each split container stacks its items,
 // and a pane group shows its panes as tabs.

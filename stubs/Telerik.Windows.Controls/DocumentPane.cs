@@ -1,5 +1,5 @@
 // Stand-in for Telerik UI for WPF: the document panes of the docking XAML namespace
-// (http://schemas.telerik.com/2008/xaml/presentation/docking) that 001's UserPreferencesSetup
+// (http://schemas.telerik.com/2008/xaml/presentation/docking) that Aurora's UserPreferencesSetup
 // uses: a DocumentPaneGroup holding DocumentPanes, each a tab control of DocumentTabItems.
 using System.Windows.Controls;
 using System.Windows.Markup;

@@ -1,6 +1,6 @@
 // Stand-in for Telerik UI for WPF: RadButton (a plain WPF Button), and RadGlyph, the markup
 // extension that draws a glyph as an image ({telerik:RadGlyph Glyph={x:Static telerik:FontGlyph.ADD},
-// Foreground=White}). The glyphs are drawn from the system's UI font; FontGlyph holds the ones 001 uses.
+// Foreground=White}). The glyphs are drawn from the system's UI font; FontGlyph holds the ones Aurora uses.
 using System;
 using System.Globalization;
 using System.Windows;

@@ -1,4 +1,4 @@
-// Stand-in for Telerik UI for WPF: column options that 001's OptionalFieldSetup sets in XAML.
+// Stand-in for Telerik UI for WPF: column options that Aurora's OptionalFieldSetup sets in XAML.
 // IsResizable and IsSortable hand on to DataGridColumn's CanUserResize and CanUserSort; the
 // others are kept for the column. GetBindingExpression as on a FrameworkElement.
 using System.Windows;

@@ -1,5 +1,5 @@
 // Stand-in for Telerik UI for WPF: RadGridView's column types on WPF's DataGrid columns, with the
-// members 001's XAML and code use (DataMemberBinding, HeaderCellStyle, IsFilterable, SortingState, Style).
+// members Aurora's XAML and code use (DataMemberBinding, HeaderCellStyle, IsFilterable, SortingState, Style).
 using System.ComponentModel;
 using System.Windows;
 using System.Windows.Controls;

@@ -1,4 +1,4 @@
-// Stand-in for Telerik UI for WPF: the rest of RadGridView's surface that 001's setup screens use
+// Stand-in for Telerik UI for WPF: the rest of RadGridView's surface that Aurora's setup screens use
 // (row and cell containers, check box and combo box columns, column visibility, filter and sort
 // descriptors, the Sorting event), built on WPF's DataGrid; also RadComboBox and RadTabControl.
 using System;

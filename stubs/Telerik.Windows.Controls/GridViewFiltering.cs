@@ -1,4 +1,4 @@
-// Stand-in for Telerik UI for WPF: RadGridView's Filtered event (001's bulk update pages recount
+// Stand-in for Telerik UI for WPF: RadGridView's Filtered event (Aurora's bulk update pages recount
 // the rows shown), raised whenever the grid's FilterDescriptors change.
 using System;
 using System.Collections.Specialized;

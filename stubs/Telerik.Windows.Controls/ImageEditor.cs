@@ -1,5 +1,5 @@
 // Stand-in for Telerik UI for WPF's image editor (RadImageEditorUI / RadImageEditor) with the
-// members 001's ImageEditorUI, SaveImageOverrideCommand and OpenImageOverrideCommand call, on
+// members Aurora's ImageEditorUI, SaveImageOverrideCommand and OpenImageOverrideCommand call, on
 // WPF's own imaging: a RadBitmap wraps a BitmapSource, format providers use WPF's encoders, the
 // editor shows the image, keeps its history event and runs a crop tool as a centred crop.
 using System;

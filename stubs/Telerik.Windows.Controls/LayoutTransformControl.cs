@@ -1,5 +1,5 @@
 // Stand-in for Telerik UI for WPF: LayoutTransformControl, a content control whose LayoutTransform
-// (WPF's own) turns its content (001's ForcedWorkingSites rotates its button captions).
+// (WPF's own) turns its content (Aurora's ForcedWorkingSites rotates its button captions).
 using System.Windows.Controls;
 
 namespace Telerik.Windows.Controls

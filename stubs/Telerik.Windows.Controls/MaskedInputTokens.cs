@@ -1,5 +1,5 @@
 // Stand-in for Telerik UI for WPF: the custom mask token contract of the masked inputs
-// (ITokenValidationRule and TokenTypes), with the members 001's HexToken implements.
+// (ITokenValidationRule and TokenTypes), with the members Aurora's HexToken implements.
 namespace Telerik.Windows.Controls.MaskedInput.Tokens
 {
     public enum TokenTypes

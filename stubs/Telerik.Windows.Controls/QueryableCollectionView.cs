@@ -1,5 +1,5 @@
 // Stand-in for Telerik UI for WPF: QueryableCollectionView, a disposable collection view over any
-// sequence (001's PersonPage pages through the people grid with it), on WPF's ListCollectionView.
+// sequence (Aurora's PersonPage pages through the people grid with it), on WPF's ListCollectionView.
 using System;
 using System.Collections;
 using System.Collections.Generic;

@@ -1,5 +1,5 @@
 // Stand-in for Telerik UI for WPF: RadColorPicker, a list of the named WPF colours with the members
-// 001 calls (SelectedColor, SelectedColorChanged).
+// Aurora calls (SelectedColor, SelectedColorChanged).
 using System;
 using System.Linq;
 using System.Reflection;

@@ -1,5 +1,5 @@
 // Stand-in for Telerik UI for WPF: RadDateTimePicker and RadTimePicker, a WPF DatePicker and a
-// time text box side by side, with the members 001 calls (SelectedValue, SelectedDate, SelectedTime,
+// time text box side by side, with the members Aurora calls (SelectedValue, SelectedDate, SelectedTime,
 // Culture, InputMode, SelectionChanged).
 using System;
 using System.Globalization;

@@ -1,4 +1,4 @@
-// Stand-in for Telerik UI for WPF: RadGridView on WPF's DataGrid, with the members 001 calls.
+// Stand-in for Telerik UI for WPF: RadGridView on WPF's DataGrid, with the members Aurora calls.
 using System;
 using System.Collections;
 using System.Windows;

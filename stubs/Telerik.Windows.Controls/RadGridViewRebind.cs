@@ -1,4 +1,4 @@
-// Stand-in for Telerik UI for WPF: RadGridView.Rebind, which 001's HelperFunctions calls after
+// Stand-in for Telerik UI for WPF: RadGridView.Rebind, which Aurora's HelperFunctions calls after
 // the bound data changed outside the grid.
 namespace Telerik.Windows.Controls
 {

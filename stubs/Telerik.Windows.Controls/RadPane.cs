@@ -1,4 +1,4 @@
-// Stand-in for Telerik UI for WPF (docking, used by 001's status widgets): RadPane, a titled
+// Stand-in for Telerik UI for WPF (docking, used by Aurora's status widgets): RadPane, a titled
 // pane on WPF's HeaderedContentControl. Title (with TitleTemplate) is what the pane shows as its
 // caption; IsHidden hides it; RemoveFromParent takes it out of the panel or items control that
 // holds it.

@@ -1,4 +1,4 @@
-// Stand-in for Telerik UI for WPF: RadScheduleView and its appointment model, with the members 001's
+// Stand-in for Telerik UI for WPF: RadScheduleView and its appointment model, with the members Aurora's
 // time-zone calendar calls. The view lists the appointments of AppointmentsSource (selection sets
 // SelectedAppointment/SelectedAppointments); Delete asks the host through ShowDialog with a
 // ConfirmDialogViewModel and raises AppointmentDeleted, as the real control does.

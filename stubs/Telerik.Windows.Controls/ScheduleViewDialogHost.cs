@@ -1,6 +1,6 @@
 // Stand-in for Telerik UI for WPF: the ScheduleView dialog host contract (a factory creates a host
 // that shows a dialog and raises Closed), SchedulerDialog and WindowClosedEventArgs, with the
-// members 001's SchedulerWindowFactory implements and calls.
+// members Aurora's SchedulerWindowFactory implements and calls.
 using System;
 using System.Windows;
 using System.Windows.Controls;

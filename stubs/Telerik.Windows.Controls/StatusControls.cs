@@ -1,4 +1,4 @@
-// Stand-in for Telerik UI for WPF (001's status screens): RadBusyIndicator, a content control
+// Stand-in for Telerik UI for WPF (Aurora's status screens): RadBusyIndicator, a content control
 // that shows BusyContent over its content while IsBusy; LocalizationManager.GetString and the
 // {telerik:Localization Key=...} markup extension, which give the text of a key (the key itself,
 // as no Telerik string table is loaded).

@@ -1,5 +1,5 @@
 // Stand-in for Telerik UI for WPF: ViewModelBase (property change notification) and DropPosition,
-// with the members 001's DropIndicationDetails calls.
+// with the members Aurora's DropIndicationDetails calls.
 using System.ComponentModel;
 
 namespace Telerik.Windows.Controls

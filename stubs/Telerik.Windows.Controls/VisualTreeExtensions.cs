@@ -1,6 +1,6 @@
 // Stand-in for Telerik UI for WPF: the visual-tree helpers GetVisualParent<T> (nearest visual
 // ancestor of a type) and FindChildByType<T> (first visual descendant of a type, depth first),
-// which 001's PersonPage and HardwareSetup (ao) call.
+// which Aurora's PersonPage and HardwareSetup (ao) call.
 using System.Windows;
 using System.Windows.Media;
 
