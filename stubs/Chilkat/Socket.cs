@@ -1,5 +1,5 @@
 // Stand-in for Chilkat.Socket (the Chilkat socket component, which no registry serves).
-// Only the members that the comms services of parts 002, 003 and 005 call; each hands
+// Only the members that the Comms, GalriVex and AuroraIntrusionComms services call; each hands
 // on to System.Net.Sockets. No unlock code can be had here, so UnlockComponent refuses.
 using System;
 using System.IO;

@@ -1,5 +1,5 @@
 // Stand-in for Comm64.Comm (a serial-port component, which no registry serves).
-// Only the members that parts 002 and 004 call; each hands on to System.IO.Ports.
+// Only the members that the Comms and JallaTra parts call; each hands on to System.IO.Ports.
 using System;
 using System.IO.Ports;
 

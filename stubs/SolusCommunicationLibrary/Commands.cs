@@ -1,4 +1,4 @@
-// Stand-in for SolusCommunicationLibrary: the KC panel commands that 006's Comms builds and
+// Stand-in for SolusCommunicationLibrary: the KC panel commands that Valvivio's Comms class builds and
 // serializes into server packages. The panels' own wire format is not known here; a command
 // serializes plainly as its command type (2 bytes, little-endian), the panel's MAC address (text), then its fields in
 // declaration order (numbers little-endian, text as a length byte and ASCII).

@@ -132,7 +132,7 @@ namespace Symelor.Stubs.EncoderHub
             Console.WriteLine("[hub] sent as process {0}; the answer comes back as OnClientResponse with that process", process);
         }
 
-        /// <summary>An encode request as the lodging server sends it (JSON of 012's EncoderEncodeKeyRequest).</summary>
+        /// <summary>An encode request as the lodging server sends it (JSON of the EncoderEncodeKeyRequest of Symelor.Lodging.Common.Encoding).</summary>
         public static string EncodeKeyRequest(string mac, string transactionId, string cardSize, string payloadHex, string uidHex)
         {
             var size = ParseCardSize(cardSize);
@@ -151,7 +151,7 @@ namespace Symelor.Stubs.EncoderHub
 
         /// <summary>
         /// A configuration request; without a payload the encoder configuration message is built
-        /// with 011's helper (loopback addresses).
+        /// with the helper of Symelor.Framework.DeviceMessage.Lib (loopback addresses).
         /// </summary>
         public static string ConfigureRequest(string mac, string transactionId, string payloadHex)
         {

@@ -1,4 +1,4 @@
-// Stand-in (stubs/Symelor.Stubs.Hid): replacement for the hid.dll, setupapi.dll and kernel32 entry points of 017's NativeMethods.
+// Stand-in (stubs/Symelor.Stubs.Hid): replacement for the hid.dll, setupapi.dll and kernel32 entry points of usblib.HID's NativeMethods.
 using Microsoft.Win32.SafeHandles;
 using System;
 using System.Collections.Generic;

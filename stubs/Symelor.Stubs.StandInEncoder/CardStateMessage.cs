@@ -5,9 +5,9 @@ namespace Symelor.Stubs.StandInEncoder
 {
     /// <summary>
     /// The miscellaneous control message as the encoder sends it back after a card presence or
-    /// removal wait. 018's class reads the card attributes (detected, type, UID, Plus) but, being
-    /// the server's side, writes only the request attributes; the encoder's side writes these
-    /// too. Framing and serialization stay 018's.
+    /// removal wait. The WirelessTools class reads the card attributes (detected, type, UID, Plus)
+    /// but, being the server's side, writes only the request attributes; the encoder's side writes
+    /// these too. Framing and serialization stay those of WirelessTools.
     /// </summary>
     internal sealed class CardStateMessage : iDHSP_MiscellaneousControl
     {

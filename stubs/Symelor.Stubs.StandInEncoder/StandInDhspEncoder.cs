@@ -1,4 +1,4 @@
-// Stand-in (stubs/Symelor.Stubs.StandInEncoder): a plain stand-in for the USB card encoder, answering DHSP through 018.
+// Stand-in (stubs/Symelor.Stubs.StandInEncoder): a plain stand-in for the USB card encoder, answering DHSP through WirelessTools.
 using System;
 using System.Collections.Concurrent;
 using System.Collections.Generic;
@@ -16,8 +16,8 @@ namespace Symelor.Stubs.StandInEncoder
     /// <summary>
     /// A plain stand-in for the Symelor USB card encoder. It sits on the stand-in USB bus behind
     /// the HID entry-point replacement, speaks the USB handshake (StandInUsbEncoderPort), reads the
-    /// DHSP messages the client service sends with 018's M_iDHSP and answers them, built and
-    /// serialized with 018's message classes:
+    /// DHSP messages the client service sends with the WirelessTools M_iDHSP and answers them, built
+    /// and serialized with the WirelessTools message classes:
     ///   request identify (miscellaneous)  -> encoder identification
     ///   card presence detection           -> miscellaneous with the card's UID, type and Plus flag
     ///                                        (no card: no answer, the service times out)
