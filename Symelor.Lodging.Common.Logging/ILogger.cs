@@ -3,8 +3,10 @@ using System;
 namespace Symelor.Lodging.Common.Logging
 {
     /// <summary>
-    /// The logger the Symelor lodging parts write through (013, 016, 011, 007). Only the members
-    /// those parts call are declared; the writing is handed on to log4net.
+    /// The logger the Symelor lodging parts write through (Symelor.Lodging.Common.SignalR,
+    /// Symelor.Framework.USBDevices.Lib, Symelor.Framework.DeviceMessage.Lib and
+    /// Symelor.Lodging.Device.ClientService). Only the members those parts call are declared; the
+    /// writing is handed on to log4net.
     /// </summary>
     public interface ILogger
     {
