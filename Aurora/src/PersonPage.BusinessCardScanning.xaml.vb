@@ -206,12 +206,12 @@ Partial Public Class PersonPage
             If oCred IsNot Nothing Then
                 oCred.RejectChanges()
             End If
-            MessageBox.Show($"({fCredNumber}) {CType(Valvivio.ResourceTools.LocalizationExtension.GetResource("AddCredentialFailed", Nothing), Object)}{ex.Message}")
+            MessageBox.Show($"({fCredNumber}) {Valvivio.ResourceTools.LocalizationExtension.GetResource("AddCredentialFailed", Nothing)}{ex.Message}")
         Catch ex As Exception
             If oCred IsNot Nothing Then
                 oCred.RejectChanges()
             End If
-            MessageBox.Show($"{CType(Valvivio.ResourceTools.LocalizationExtension.GetResource("AddCredentialFailed", Nothing), Object)}{ex.Message}", CType(Valvivio.ResourceTools.LocalizationExtension.GetResource("ErrorPrompt", Nothing), String), MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show($"{Valvivio.ResourceTools.LocalizationExtension.GetResource("AddCredentialFailed", Nothing)}{ex.Message}", CType(Valvivio.ResourceTools.LocalizationExtension.GetResource("ErrorPrompt", Nothing), String), MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
     End Sub
 

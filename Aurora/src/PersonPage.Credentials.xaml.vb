@@ -375,7 +375,7 @@ Partial Public Class PersonPage
                 MessageBox.Show(message, caption, MessageBoxButton.OK, MessageBoxImage.Error)
 
             Catch ex As ValidationException
-                Dim caption As String = CStr(LocalizationExtension.GetEnumResource("Credential", Nothing))
+                Dim caption As String = LocalizationExtension.GetEnumResource("Credential", Nothing)
                 Dim message As String = ex.Message
                 MessageBox.Show(message, caption, MessageBoxButton.OK, MessageBoxImage.Error)
 
@@ -438,7 +438,7 @@ Partial Public Class PersonPage
                 End If
                 _addingCredential = False
             Catch ex As ValidationException
-                Dim caption As String = CStr(LocalizationExtension.GetEnumResource("Credential", Nothing))
+                Dim caption As String = LocalizationExtension.GetEnumResource("Credential", Nothing)
                 Dim message As String = ex.Message
                 MessageBox.Show(message, caption, MessageBoxButton.OK, MessageBoxImage.Error)
             Catch ex As SecurityException

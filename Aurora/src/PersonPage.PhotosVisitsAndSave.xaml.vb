@@ -54,7 +54,7 @@ Partial Public Class PersonPage
 
         Dim win = New ValvivioDialogWindow With {
             .Content = imageEditor,
-            .ResizeMode = ResizeMode.NoResize, .Title = CStr(GetResource("ImageEditor", Nothing)), .WindowStartupLocation = WindowStartupLocation.CenterScreen}
+            .ResizeMode = ResizeMode.NoResize, .Title = GetResource("ImageEditor", Nothing), .WindowStartupLocation = WindowStartupLocation.CenterScreen}
         win.ShowDialog()
         If Not _person.Photos Is Nothing Then
             ' A changed count means the editor added a photo, which goes at the end. For
@@ -72,7 +72,7 @@ Partial Public Class PersonPage
             ' the selection.
             Dim nextIndex As Integer = PhotoSelector.SelectedIndex
             If nextIndex >= 0 Then
-                Dim result As MessageBoxResult = MessageBox.Show(CStr(GetResource("ConfirmPersonPhotoDeletion", Nothing)), Title, MessageBoxButton.YesNo, MessageBoxImage.Exclamation)
+                Dim result As MessageBoxResult = MessageBox.Show(GetResource("ConfirmPersonPhotoDeletion", Nothing), Title, MessageBoxButton.YesNo, MessageBoxImage.Exclamation)
                 If result = Windows.MessageBoxResult.Yes Then
                     _person.Photos.Remove(PhotoSelector.SelectedItem)
                     ' Deleting the last photo steps back one place. With 3 photos, deleting
@@ -90,9 +90,9 @@ Partial Public Class PersonPage
                 End If
             End If
         Catch ex As Exception
-            Dim ErrorMessage As String = CStr(GetResource("ErrorDeletingPhoto", Nothing))
+            Dim ErrorMessage As String = GetResource("ErrorDeletingPhoto", Nothing)
             ErrorManagement.LogError($"Delete Error{Environment.NewLine}{ex.ToString}{Environment.NewLine}{ex.StackTrace}")
-            MessageBox.Show(ErrorMessage, CStr(GetResource("DeletePhoto", Nothing)), MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(ErrorMessage, GetResource("DeletePhoto", Nothing), MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
     End Sub
 
@@ -114,7 +114,7 @@ Partial Public Class PersonPage
         imageEditor.ExistingImageExtension = EXT.ToString
         Dim win = New ValvivioDialogWindow With {
             .Content = imageEditor,
-            .ResizeMode = ResizeMode.NoResize, .Title = CStr(GetResource("ImageEditor", Nothing)), .WindowStartupLocation = WindowStartupLocation.CenterScreen
+            .ResizeMode = ResizeMode.NoResize, .Title = GetResource("ImageEditor", Nothing), .WindowStartupLocation = WindowStartupLocation.CenterScreen
         }
         win.ShowDialog()
         ' IsEditing is reset after the dialog closes so the editor does not stay in edit mode
@@ -175,7 +175,7 @@ Partial Public Class PersonPage
         ' Connection is checked before scheduling. A connection lost during the call is still
         ' caught below with the same message.
         If Not Valvivio.DAL.DbExtensions.DatabaseState.CanConnect Then
-            MessageBox.Show(CStr(GetResource("DatabaseConnectionAddFail", Nothing)), CStr(GetResource("DatabaseConnectionLost", Nothing)), MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(GetResource("DatabaseConnectionAddFail", Nothing), GetResource("DatabaseConnectionLost", Nothing), MessageBoxButton.OK, MessageBoxImage.Error)
             Exit Sub
         End If
         If _person IsNot Nothing Then
@@ -185,7 +185,7 @@ Partial Public Class PersonPage
                     ScheduledVisitsGridView.SelectedItem = newVisit
                 End If
             Catch ex As ValvivioDatabaseConnectionLostException
-                MessageBox.Show(CStr(GetResource("DatabaseConnectionAddFail", Nothing)), CStr(GetResource("DatabaseConnectionLost", Nothing)), MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show(GetResource("DatabaseConnectionAddFail", Nothing), GetResource("DatabaseConnectionLost", Nothing), MessageBoxButton.OK, MessageBoxImage.Error)
             Catch ex As Security.SecurityException
                 MessageBox.Show(ex.Message)
             End Try
@@ -384,8 +384,8 @@ Partial Public Class PersonPage
             Next
             success = True
         Catch ex As ValvivioConcurrencyException
-            Dim caption = CStr(GetResource("ConcurrencyExceptionTitle", Nothing))
-            Dim message = CStr(GetResource("ConcurrencyExceptionMessage", Nothing))
+            Dim caption = GetResource("ConcurrencyExceptionTitle", Nothing)
+            Dim message = GetResource("ConcurrencyExceptionMessage", Nothing)
             If MessageBox.Show(message, caption, MessageBoxButton.YesNo, MessageBoxImage.Exclamation) = System.Windows.MessageBoxResult.No Then
                 ' Answering No reloads with False and returns False. Answering Yes reloads
                 ' with True and retries, so repeated conflicts ask again each time.
@@ -396,13 +396,13 @@ Partial Public Class PersonPage
                 success = WorkerSave()
             End If
         Catch ex As ValvivioDatabaseConnectionLostException
-            MessageBox.Show(CStr(GetResource("DatabaseConnectionSaveFail", Nothing)), CStr(GetResource("DatabaseConnectionLost", Nothing)), MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(GetResource("DatabaseConnectionSaveFail", Nothing), GetResource("DatabaseConnectionLost", Nothing), MessageBoxButton.OK, MessageBoxImage.Error)
         Catch ex As Security.SecurityException
-            MessageBox.Show(ex.Message, CStr(GetResource("NoFeaturePermission", Nothing)), MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(ex.Message, GetResource("NoFeaturePermission", Nothing), MessageBoxButton.OK, MessageBoxImage.Error)
         Catch ex As Exception
-            Dim ErrorMessage As String = CStr(GetResource("SaveError", Nothing))
+            Dim ErrorMessage As String = GetResource("SaveError", Nothing)
             ErrorManagement.LogError($"Save Error{Environment.NewLine}{ex.ToString}{Environment.NewLine}{ex.StackTrace}")
-            MessageBox.Show(ErrorMessage, CStr(GetResource("Person", Nothing)), MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(ErrorMessage, GetResource("Person", Nothing), MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
         Return success
     End Function
@@ -417,7 +417,7 @@ Partial Public Class PersonPage
         Dim errs As New List(Of ValvivioValidationError)
         ' With no connection, nothing is validated and False is returned.
         If Not Valvivio.DAL.DbExtensions.DatabaseState.CanConnect Then
-            MessageBox.Show(CStr(GetResource("DatabaseConnectionSaveFail", Nothing)), CStr(GetResource("DatabaseConnectionLost", Nothing)), MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(GetResource("DatabaseConnectionSaveFail", Nothing), GetResource("DatabaseConnectionLost", Nothing), MessageBoxButton.OK, MessageBoxImage.Error)
             Return success
         End If
 
@@ -479,7 +479,7 @@ Partial Public Class PersonPage
                     End If
                 Next
 
-                MessageBox.Show(builder.ToString(), CStr(GetResource("Person", Nothing)), MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show(builder.ToString(), GetResource("Person", Nothing), MessageBoxButton.OK, MessageBoxImage.Error)
             End If
         End If
 
