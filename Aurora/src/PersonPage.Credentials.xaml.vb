@@ -226,8 +226,7 @@ Partial Public Class PersonPage
         ' or adding.
         If Not DbExtensions.DatabaseState.CanConnect Then
             MessageBox.Show(CStr(LocalizationExtension.GetResource("DatabaseConnectionAddFail", Nothing)), CStr(LocalizationExtension.GetResource("DatabaseConnectionLost", Nothing)), MessageBoxButton.OK, MessageBoxImage.Error)
-            Dim cred As Credential = Nothing
-            Return cred
+            Return Nothing
         End If
 
         Dim _currentErrors As New List(Of String)
@@ -376,8 +375,7 @@ Partial Public Class PersonPage
 
             Catch ex As ValidationException
                 Dim caption As String = LocalizationExtension.GetEnumResource("Credential", Nothing)
-                Dim message As String = ex.Message
-                MessageBox.Show(message, caption, MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show(ex.Message, caption, MessageBoxButton.OK, MessageBoxImage.Error)
 
             Catch ex As ValvivioDatabaseConnectionLostException
                 MessageBox.Show(CStr(LocalizationExtension.GetResource("DatabaseConnectionAddFail", Nothing)), CStr(LocalizationExtension.GetResource("DatabaseConnectionLost", Nothing)), MessageBoxButton.OK, MessageBoxImage.Error)
@@ -439,8 +437,7 @@ Partial Public Class PersonPage
                 _addingCredential = False
             Catch ex As ValidationException
                 Dim caption As String = LocalizationExtension.GetEnumResource("Credential", Nothing)
-                Dim message As String = ex.Message
-                MessageBox.Show(message, caption, MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show(ex.Message, caption, MessageBoxButton.OK, MessageBoxImage.Error)
             Catch ex As SecurityException
                 Dim caption As String = CStr(LocalizationExtension.GetResource("Credential", Nothing))
                 Dim message As String = String.Format(LocalizationExtension.GetResource("NoPermissionToAdd", Nothing), caption)

@@ -411,8 +411,7 @@ Partial Public Class PersonPage
                     MessageBox.Show(ex.Message, AssemblyProduct, MessageBoxButton.OK, MessageBoxImage.Error)
                     Exit Sub
                 Catch ex As Exception
-                    Dim Message = GetResource("MobileBLEFileError", Nothing)
-                    MessageBox.Show(Message, AssemblyProduct, MessageBoxButton.OK, MessageBoxImage.Error)
+                    MessageBox.Show(GetResource("MobileBLEFileError", Nothing), AssemblyProduct, MessageBoxButton.OK, MessageBoxImage.Error)
                     Exit Sub
                 End Try
 
