@@ -33,7 +33,7 @@ Partial Public Class PersonPage
             Exit Sub
         End If
         ' Counts the images this scan appended to _person.Photos.
-        Dim readerHandle As Integer = 0
+        Dim imagesAdded As Integer = 0
         If (Not _person Is Nothing) Then
             Try
                 Using reader As New SS800NR
@@ -42,13 +42,13 @@ Partial Public Class PersonPage
                             reader.Scan()
                             If Not reader.ScannedImage Is Nothing Then
                                 _person.Photos.Add(New ValvivioImage(_person, reader.ScannedImage, ImageType.Card, ImageExtension.Jpg))
-                                readerHandle += 1
+                                imagesAdded += 1
                             End If
-                            If readerHandle > 0 Then
+                            If imagesAdded > 0 Then
                                 ' Passes the index of the first image added by this scan. For
                                 ' example, with 3 photos before and 1 added, Count is 4 and 4 - 1
                                 ' = 3.
-                                RefreshPhotoBinding(_person.Photos.Count - readerHandle)
+                                RefreshPhotoBinding(_person.Photos.Count - imagesAdded)
                             End If
                             ' The name fields are overwritten on every successful Scan, even when
                             ' no image came back, with whatever the reader returned.
@@ -98,7 +98,7 @@ Partial Public Class PersonPage
     End Sub
 
     Private Sub ScanImageOnly()
-        Dim readerHandle As Integer = 0
+        Dim imagesAdded As Integer = 0
         If Not SoftwareRegistration.IsLicensedFor(LicenseType.BusinessCardReader) Then
             MessageBox.Show(CType(Valvivio.ResourceTools.LocalizationExtension.GetResource("NoCardScanningLicenseAvailable", "BaseDataValidation"), String), FileAttributes.AssemblyTitle, MessageBoxButton.OK, MessageBoxImage.Error)
             Exit Sub
@@ -114,14 +114,14 @@ Partial Public Class PersonPage
                                 ' present the index passed below points at the photo. This variant
                                 ' leaves names and optional fields unchanged.
                                 _person.Photos.Add(New ValvivioImage(_person, reader.ScannedPhoto, ImageType.Photo, ImageExtension.Jpg))
-                                readerHandle += 1
+                                imagesAdded += 1
                             End If
                             If Not reader.ScannedImage Is Nothing Then
                                 _person.Photos.Add(New ValvivioImage(_person, reader.ScannedImage, ImageType.Card, ImageExtension.Jpg))
-                                readerHandle += 1
+                                imagesAdded += 1
                             End If
-                            If readerHandle > 0 Then
-                                RefreshPhotoBinding(_person.Photos.Count - readerHandle)
+                            If imagesAdded > 0 Then
+                                RefreshPhotoBinding(_person.Photos.Count - imagesAdded)
                             End If
 
                         Catch ex As Exception

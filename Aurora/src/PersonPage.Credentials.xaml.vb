@@ -324,9 +324,9 @@ Partial Public Class PersonPage
             Try
                 ' A description adds a suffix. For example, number 1234 with description "Lobby"
                 ' shows "1234 - Lobby", and with no description just "1234".
-                Dim p1 As String = String.Format(If(SelectedCredential.Name Is Nothing, "{0}", "{0} - {1}"), SelectedCredential.CardNumber, SelectedCredential.Name)
+                Dim credentialName As String = String.Format(If(SelectedCredential.Name Is Nothing, "{0}", "{0} - {1}"), SelectedCredential.CardNumber, SelectedCredential.Name)
 
-                If HelperFunctions.ConfirmDelete(Utils.GetResource("Credential"), p1, Nothing, True) Then
+                If HelperFunctions.ConfirmDelete(Utils.GetResource("Credential"), credentialName, Nothing, True) Then
 
                     ' The flag stops the setter validating the credential being removed and
                     ' suppresses the "deleted by another user" message.

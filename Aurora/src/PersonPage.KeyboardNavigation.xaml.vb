@@ -125,7 +125,7 @@ Partial Public Class PersonPage
                     Dim CardPIN As TextBox = CredentialsTab.FindName("CardPin")
                     Dim MaskedPinNumber As PasswordBox = CredentialsTab.FindName("MaskedPINNumber")
                     Dim CredentialDescription As TextBox = CredentialsTab.FindName("CredentialDescription")
-                    Dim GridPresenter As Telerik.Windows.Controls.RadSplitButton = CredentialsTab.FindName("CloneCredential")
+                    Dim CloneCred As Telerik.Windows.Controls.RadSplitButton = CredentialsTab.FindName("CloneCredential")
                     Dim PreviousCredential As Button = CredentialsTab.FindName("PreviousCredential")
                     Dim CredentialPaging As ComboBox = CredentialsTab.FindName("CredentialPageSelector")
                     Dim NextCredential As Button = CredentialsTab.FindName("NextCredential")
@@ -174,7 +174,7 @@ Partial Public Class PersonPage
                     Next
 
                     With CredOrderedList
-                        .Add(GridPresenter)
+                        .Add(CloneCred)
                         .Add(PreviousCredential)
                         .Add(CredentialPaging)
                         .Add(NextCredential)
@@ -257,8 +257,8 @@ Partial Public Class PersonPage
                             ' otherwise, and ContentTemplate then throws.
                             Dim contpres As ContentPresenter = CommonOptionalFieldsItemsControl.ItemContainerGenerator.ContainerFromIndex(0)
                             Dim datatemp As DataTemplate = contpres.ContentTemplate
-                            Dim firstrun As UIElement = datatemp.FindName("OptionalFieldTextBox", contpres)
-                            DelayedFocus(firstrun)
+                            Dim firstFieldTextBox As UIElement = datatemp.FindName("OptionalFieldTextBox", contpres)
+                            DelayedFocus(firstFieldTextBox)
                             e.Handled = True
                         ElseIf CommonOptionalFieldsItemsControl.ItemContainerGenerator.ContainerFromIndex(0).FindChildByType(Of TextBox).IsFocused Then
                             If Keyboard.Modifiers <> Nothing Then

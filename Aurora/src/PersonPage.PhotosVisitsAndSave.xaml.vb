@@ -124,9 +124,9 @@ Partial Public Class PersonPage
         ' edited image shows without reselecting it.
         PhotoSelector.Items.Refresh()
         RefreshPhotoBinding(imageEditor.ImageIndex)
-        Dim b As BindingExpression = DisplayPhoto.GetBindingExpression(System.Windows.Controls.Image.SourceProperty)
-        If b IsNot Nothing Then
-            b.UpdateTarget()
+        Dim photoExpression As BindingExpression = DisplayPhoto.GetBindingExpression(System.Windows.Controls.Image.SourceProperty)
+        If photoExpression IsNot Nothing Then
+            photoExpression.UpdateTarget()
         End If
     End Sub
 
@@ -498,9 +498,9 @@ Partial Public Class PersonPage
             _person.Refresh(True)
             PhotoSelector.Items.Refresh()
 
-            Dim b As BindingExpression = DisplayPhoto.GetBindingExpression(System.Windows.Controls.Image.SourceProperty)
-            If b IsNot Nothing Then
-                b.UpdateTarget()
+            Dim photoExpression As BindingExpression = DisplayPhoto.GetBindingExpression(System.Windows.Controls.Image.SourceProperty)
+            If photoExpression IsNot Nothing Then
+                photoExpression.UpdateTarget()
             End If
         End If
     End Sub

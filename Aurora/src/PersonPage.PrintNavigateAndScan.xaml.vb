@@ -95,28 +95,28 @@ Partial Public Class PersonPage
     End Sub
 
     Private Sub PrintCredential_Executed(sender As Object, e As ExecutedRoutedEventArgs)
-        Dim v As Visit = Nothing
-        Dim a As Person = Nothing
+        Dim visit As Visit = Nothing
+        Dim attendee As Person = Nothing
         ' A parameter of any other type leaves both values Nothing, which gives the select-person
         ' message.
         Dim apvp As AttendeeVisitPrintInfo = TryCast(e.Parameter, AttendeeVisitPrintInfo)
         If apvp IsNot Nothing Then
-            a = apvp.Attendee
-            v = apvp.Visit
+            attendee = apvp.Attendee
+            visit = apvp.Visit
         End If
         ' The checks run in this order: person, then unsaved changes, then visit.
-        If a Is Nothing Then
+        If attendee Is Nothing Then
             HelperFunctions.DisplayErrorMessage(CStr(LocalizationExtension.GetResource("PleaseSelectPerson", Nothing)), CStr(LocalizationExtension.GetResource("PrintVisitor", Nothing)))
-        ElseIf a.WasModified Then
+        ElseIf attendee.WasModified Then
             HelperFunctions.DisplayErrorMessage(CStr(LocalizationExtension.GetResource("SaveRequiredBeforePrint", Nothing)), CStr(LocalizationExtension.GetResource("PrintVisitor", Nothing)))
-        ElseIf v Is Nothing Then
+        ElseIf visit Is Nothing Then
             HelperFunctions.DisplayErrorMessage(CStr(LocalizationExtension.GetResource("MustSelectAVisit", Nothing)), CStr(LocalizationExtension.GetResource("PrintVisitor", Nothing)))
         Else
             Dim sdw = New ValvivioDialogWindow()
             If stylesDictionary.Source Is Nothing Then
                 stylesDictionary.Source = New Uri("pack://application:,,,/Resources/ValvivioDialogStyles.xaml")
             End If
-            Dim model As New CardPrintPreviewViewModel(a, v)
+            Dim model As New CardPrintPreviewViewModel(attendee, visit)
             sdw.DataContext = model
             sdw.Title = CStr(LocalizationExtension.GetResource("PrintCredential", Nothing))
             sdw.Style = DirectCast(stylesDictionary("CardPrintPreview"), Style)
@@ -186,7 +186,7 @@ Partial Public Class PersonPage
 
     Friend Function ConfirmExit() As Boolean
         If _person Is Nothing Then Return True ' Nothing to save
-        Dim previewsSaved As New List(Of String)
+        Dim cardNumberErrors As New List(Of String)
         Dim credentialsModified As Boolean = False
         If _person.Credentials IsNot Nothing Then
             For Each c As Credential In _person.Credentials
@@ -200,7 +200,7 @@ Partial Public Class PersonPage
         ' The prompt appears when the person was modified, when there are errors, or when a
         ' credential was modified and ValidateCardNumber returns False. ValidateCardNumber is only
         ' called when some credential was modified.
-        If Not (Not _person.WasModified AndAlso (Not credentialsModified OrElse ValidateCardNumber(previewsSaved))) OrElse PersonHasErrors Then
+        If Not (Not _person.WasModified AndAlso (Not credentialsModified OrElse ValidateCardNumber(cardNumberErrors))) OrElse PersonHasErrors Then
             Dim title As String = CStr(LocalizationExtension.GetResource("ConfirmExit", Nothing))
             Dim message As String = String.Format(LocalizationExtension.GetResource("SaveChangesToQuestion", Nothing), _person.Name)
             Dim result As MessageBoxResult = MessageBox.Show(message, title, MessageBoxButton.YesNoCancel, MessageBoxImage.Exclamation)

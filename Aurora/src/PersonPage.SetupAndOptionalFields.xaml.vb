@@ -337,10 +337,10 @@ Partial Public Class PersonPage
         Visits.GetBindingExpression(UIElement.VisibilityProperty).UpdateTarget()
         ScheduleVisit.GetBindingExpression(UIElement.VisibilityProperty).UpdateTarget()
 
-        Dim gridView = TryCast(ScheduledVisitsGridView.ItemsSource, IEnumerable)
+        Dim scheduledVisits = TryCast(ScheduledVisitsGridView.ItemsSource, IEnumerable)
 
-        If gridView IsNot Nothing Then
-            For Each item As Object In gridView
+        If scheduledVisits IsNot Nothing Then
+            For Each item As Object In scheduledVisits
                 Dim row = TryCast(ScheduledVisitsGridView.ItemContainerGenerator.ContainerFromItem(item), GridViewRow)
                 If row IsNot Nothing Then
                     Dim schedVisitSplitButton As RadSplitButton = row.FindChildByType(Of RadSplitButton)()
