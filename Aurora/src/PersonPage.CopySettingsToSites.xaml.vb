@@ -250,7 +250,7 @@ Partial Public Class PersonPage
     ''' The credential site view models by their site's ID, read from the shared list, so the
     ''' settings copied to a site reach that site's view model.
     ''' </summary>
-    Private ReadOnly Property _personSiteVMsByID As Dictionary(Of Guid, CredentialSiteViewModel)
+    Private ReadOnly Property _credentialSiteVMsBySiteID As Dictionary(Of Guid, CredentialSiteViewModel)
         Get
             Return _credentialsiteVMs.ToDictionary(Function(vm) vm.Site.ID)
         End Get
@@ -289,13 +289,13 @@ Partial Public Class PersonPage
                 ' Otherwise it falls back to the settings already on the credential.
                 If newSettings IsNot Nothing AndAlso TypeOf newSettings Is List(Of CredentialSettingsBySite) Then
                     For Each setting In newSettings
-                        ' Every returned site must have an entry in _personSiteVMsByID, keyed by
+                        ' Every returned site must have an entry in _credentialSiteVMsBySiteID, keyed by
                         ' the site ID, or the indexer throws.
-                        Dispatcher.Invoke(Sub() _personSiteVMsByID(setting.Site.ID).CredentialSettingsBySite = setting)
+                        Dispatcher.Invoke(Sub() _credentialSiteVMsBySiteID(setting.Site.ID).CredentialSettingsBySite = setting)
                     Next
                 Else
                     For Each setting In credSiteSettings.Credential.SettingsBySite
-                        Dispatcher.Invoke(Sub() _personSiteVMsByID(setting.Site.ID).CredentialSettingsBySite = setting)
+                        Dispatcher.Invoke(Sub() _credentialSiteVMsBySiteID(setting.Site.ID).CredentialSettingsBySite = setting)
                     Next
 
                 End If
