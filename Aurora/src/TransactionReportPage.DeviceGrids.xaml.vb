@@ -121,8 +121,8 @@ Partial Public Class TransactionReportPage
         If CurrentReport.DeviceFilters Is Nothing Then Exit Sub
         If UpdatingAuxiliaryOutputs Then Exit Sub
 
-        For Each inputs As DataRowView In e.RemovedItems
-            Dim id = CType(inputs.Item("ID"), Guid)
+        For Each auxiliaryOutput As DataRowView In e.RemovedItems
+            Dim id = CType(auxiliaryOutput.Item("ID"), Guid)
             Dim filter = CurrentReport.DeviceFilters.ToList.Find(Function(x) x.Filter_ID = id)
 
             If filter IsNot Nothing Then
@@ -130,8 +130,8 @@ Partial Public Class TransactionReportPage
             End If
         Next
 
-        For Each inputs As DataRowView In e.AddedItems
-            Dim id = CType(inputs.Item("ID"), Guid)
+        For Each auxiliaryOutput As DataRowView In e.AddedItems
+            Dim id = CType(auxiliaryOutput.Item("ID"), Guid)
             Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = id)
 
             If index = -1 Then

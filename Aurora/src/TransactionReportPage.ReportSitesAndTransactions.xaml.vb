@@ -161,8 +161,8 @@ Partial Public Class TransactionReportPage
         Next
 
         For Each [Option] As OptionalField In e.AddedItems
-            Dim Filter = CurrentReport.IncludedCommonOptionalFields.ToList.FindIndex(Function(x) x.Filter_ID = [Option].ID)
-            If Filter = -1 Then
+            Dim FilterIndex = CurrentReport.IncludedCommonOptionalFields.ToList.FindIndex(Function(x) x.Filter_ID = [Option].ID)
+            If FilterIndex = -1 Then
                 Try
                     ' If Create rejects the field, the row is deselected so the grid keeps
                     ' matching the report. That removal raises this event again, but no filter is
@@ -188,8 +188,8 @@ Partial Public Class TransactionReportPage
 
         If CurrentReport.IncludedCommonOptionalFields.Count > 0 Then
             For Each item As OptionalField In CommonOptionalFieldsGridView.Items
-                Dim Filter = CurrentReport.IncludedCommonOptionalFields.ToList.FindIndex(Function(x) x.Filter_ID = item.ID)
-                If Filter > -1 Then
+                Dim FilterIndex = CurrentReport.IncludedCommonOptionalFields.ToList.FindIndex(Function(x) x.Filter_ID = item.ID)
+                If FilterIndex > -1 Then
                     CommonOptionalFieldsGridView.SelectedItems.Add(item)
                 End If
             Next
@@ -225,13 +225,13 @@ Partial Public Class TransactionReportPage
         If CurrentReport.SiteFilters.Count = 0 Then Return
 
         Using New WaitCursor
-            Dim selectedDevices As New List(Of Guid)
+            Dim selectedSiteIDs As New List(Of Guid)
             ' The list holds the site IDs taken from the site filters.
             For Each filter As TransactionReportFilter In CurrentReport.SiteFilters
-                selectedDevices.Add(filter.Filter_ID)
+                selectedSiteIDs.Add(filter.Filter_ID)
             Next
 
-            Dim ds As DataSet = TransactionReport.GetDevices(selectedDevices)
+            Dim ds As DataSet = TransactionReport.GetDevices(selectedSiteIDs)
             ' Clearing the source first makes each grid rebind even if GetDevices returns the same
             ' table object.
             PanelGridView.ItemsSource = Nothing
@@ -288,8 +288,8 @@ Partial Public Class TransactionReportPage
 
         If CurrentReport.SiteFilters.Count > 0 Then
             For Each item As Site In SiteGridView.Items
-                Dim Filter = CurrentReport.SiteFilters.ToList.FindIndex(Function(x) x.Filter_ID = item.ID)
-                If Filter > -1 Then
+                Dim FilterIndex = CurrentReport.SiteFilters.ToList.FindIndex(Function(x) x.Filter_ID = item.ID)
+                If FilterIndex > -1 Then
                     SiteGridView.SelectedItems.Add(item)
                 End If
             Next
