@@ -107,7 +107,7 @@ Partial Public Class TransactionReportPage
 
             Dim index As Integer = CurrentReport.DeviceFilters.ToList().FindIndex(Function(f) f.Filter_ID = id)
 
-            ' Filters are keyed by DeviceId, so an ID that already has a filter is not added
+            ' Filters are keyed by Filter_ID, so an ID that already has a filter is not added
             ' again.
             If index = -1 Then
 
@@ -234,7 +234,7 @@ Partial Public Class TransactionReportPage
 
     End Sub
     ''' <summary>
-    ''' Schedule selections are kept in ScheduleFilters, matched by DeviceId.
+    ''' Schedule selections are kept in ScheduleFilters, matched by Filter_ID.
     ''' </summary>
     Private Sub ScheduleGridView_SelectionChanged(sender As Object, e As SelectionChangeEventArgs) Handles ScheduleGridView.SelectionChanged
 

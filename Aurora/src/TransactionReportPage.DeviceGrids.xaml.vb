@@ -13,7 +13,7 @@ Partial Public Class TransactionReportPage
 
     ''' <summary>
     ''' Makes the door list's selection match the report's device filters. A row is selected when
-    ''' some filter's Value equals the row's ID.
+    ''' some filter's Filter_ID equals the row's ID.
     ''' </summary>
     Private Sub UpdateEPlexDoorGridView()
         If EPlexDoorGridView Is Nothing Then Exit Sub
@@ -31,7 +31,7 @@ Partial Public Class TransactionReportPage
                 ' The ID column must hold a Guid. DBNull or any other type makes this cast throw.
                 Dim ID = CType(ePlexDoor.Item("ID"), Guid)
 
-                ' Only Value is compared, not the filter type, so any filter with this ID selects
+                ' Only Filter_ID is compared, not the filter type, so any filter with this ID selects
                 ' the row whatever list created it.
                 Dim index = CurrentReport.DeviceFilters.ToList.FindIndex(Function(x) x.Filter_ID = ID)
                 If index >= 0 Then             'If filter exists
@@ -69,7 +69,7 @@ Partial Public Class TransactionReportPage
         ' Removals run before additions. An ID found in both ends up with a filter.
         For Each bestDoor As DataRowView In e.RemovedItems
             Dim id = CType(bestDoor.Item("ID"), Guid)
-            ' Find returns the first match only. If two filters share this Value, one is still
+            ' Find returns the first match only. If two filters share this Filter_ID, one is still
             ' left after the removal.
             Dim filter = CurrentReport.DeviceFilters.ToList.Find(Function(x) x.Filter_ID = id)
 
@@ -200,7 +200,7 @@ Partial Public Class TransactionReportPage
 
         InputGridView.UnselectAll()
         ' As with the other lists, a filter created from any list can select an input row if its
-        ' Value equals the row's ID.
+        ' Filter_ID equals the row's ID.
         If CurrentReport.DeviceFilters.Count > 0 AndAlso InputGridView.Items.Count > 0 Then
             For Each inputs As DataRowView In InputGridView.Items
                 Dim ID = CType(inputs.Item("ID"), Guid)

@@ -189,7 +189,7 @@ Partial Public Class TransactionReportPage
             Dim Grabbed = TryCast(Item, Person)
 
             If Grabbed IsNot Nothing Then
-                ' Filters are unique per ObjectID. A person already in the report is skipped
+                ' Filters are unique per Filter_ID. A person already in the report is skipped
                 ' rather than added twice.
                 Dim FilterIndex As Integer = CurrentReport.PeopleFilters.ToList.FindIndex(Function(f) f.Filter_ID = Grabbed.ID)
 
@@ -274,7 +274,7 @@ Partial Public Class TransactionReportPage
 
         For Each ToCheck In e.RemovedItems
             ' Rows in this grid must have a Guid "ID" column. That ID is stored as the filter's
-            ' ObjectID.
+            ' Filter_ID.
             Dim ToRemove = CType(ToCheck("ID"), Guid)
 
             FilterCheck = CurrentReport.CredentialFilters.ToList.Find(Function(f) f.Filter_ID = ToRemove)
@@ -510,7 +510,7 @@ Partial Public Class TransactionReportPage
 
     ''' <summary>
     ''' This is the same resync as the panel grid. DeviceFilters holds panels, doors, readers and
-    ''' EPlex doors together, and only ObjectID is compared, so a row is selected whenever any
+    ''' EPlex doors together, and only Filter_ID is compared, so a row is selected whenever any
     ''' filter has its ID.
     ''' </summary>
     Private Sub UpdateDoorGridView()
