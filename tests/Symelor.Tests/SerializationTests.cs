@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using Newtonsoft.Json;
 using Symelor.Serialization.Attributes;
 using Symelor.Serialization.Helper;
 using Xunit;
@@ -40,6 +41,14 @@ namespace Symelor.Tests
             var back = HelperJson.ToObject<Row>(json);
             Assert.Equal("204", back.Room);
             Assert.Equal(new DateTime(2026, 1, 2), back.Arrival);
+        }
+
+        [Fact]
+        public void UntypedJsonReadsOnlyTheProgramsOwnTypes()
+        {
+            var back = HelperJson.ToObject(HelperJson.ToJson(new Row { Room = "204" }));
+            Assert.Equal("204", Assert.IsType<Row>(back).Room);
+            Assert.ThrowsAny<JsonException>(() => HelperJson.ToObject("{\"$type\":\"System.Text.StringBuilder, mscorlib\"}"));
         }
 
         [Fact]

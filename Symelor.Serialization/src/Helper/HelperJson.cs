@@ -1,5 +1,7 @@
 using Newtonsoft.Json;
+using Newtonsoft.Json.Serialization;
 using System;
+using System.Linq;
 using System.Xml;
 
 namespace Symelor.Serialization.Helper
@@ -67,7 +69,8 @@ namespace Symelor.Serialization.Helper
         {
             var jsonSetting = new JsonSerializerSettings()
             {
-                TypeNameHandling = TypeNameHandling.All
+                TypeNameHandling = TypeNameHandling.All,
+                SerializationBinder = new OwnTypesBinder()
             };
             return JsonConvert.DeserializeObject(jsonString, jsonSetting);
         }
@@ -80,5 +83,40 @@ namespace Symelor.Serialization.Helper
             return JsonConvert.SerializeXmlNode(xmlDocument);
         }
         #endregion
+
+        /// <summary>
+        /// Binds a type name read from the JSON only to the program's own types (namespace Symelor), value
+        /// types, strings, and arrays or System.Collections.Generic collections of these, the names ToJson
+        /// writes for the program's objects; any other type named is refused, so the JSON cannot create it.
+        /// </summary>
+        private sealed class OwnTypesBinder : DefaultSerializationBinder
+        {
+            public override Type BindToType(string assemblyName, string typeName)
+            {
+                var type = base.BindToType(assemblyName, typeName);
+                if (!IsOwnType(type))
+                {
+                    throw new JsonSerializationException("Type " + type.FullName + " is not allowed in the JSON.");
+                }
+
+                return type;
+            }
+
+            private static bool IsOwnType(Type type)
+            {
+                if (type.IsArray)
+                {
+                    return IsOwnType(type.GetElementType());
+                }
+
+                if (type.IsGenericType && !type.GetGenericArguments().All(IsOwnType))
+                {
+                    return false;
+                }
+
+                return type.IsValueType || type == typeof(string) || type.Namespace == "System.Collections.Generic"
+                    || (type.Namespace ?? string.Empty).StartsWith("Symelor", StringComparison.Ordinal);
+            }
+        }
     }
 }
