@@ -52,6 +52,14 @@ namespace Symelor.Tests
         }
 
         [Fact]
+        public void JsonForAnObjectTargetReadsOnlyTheProgramsOwnTypes()
+        {
+            var back = HelperJson.ToObject<object>(HelperJson.ToJson(new Row { Room = "204" }));
+            Assert.Equal("204", Assert.IsType<Row>(back).Room);
+            Assert.ThrowsAny<JsonException>(() => HelperJson.ToObject<object>("{\"$type\":\"System.Text.StringBuilder, mscorlib\"}"));
+        }
+
+        [Fact]
         public void XmlRoundTrips()
         {
             var xml = HelperXml.ToXmlString<Row>(new Row { Room = "305" });

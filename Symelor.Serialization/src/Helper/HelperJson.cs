@@ -57,7 +57,8 @@ namespace Symelor.Serialization.Helper
         {
             var jsonSetting = new JsonSerializerSettings()
             {
-                TypeNameHandling = TypeNameHandling.All
+                TypeNameHandling = TypeNameHandling.All,
+                SerializationBinder = new OwnTypesBinder()
             };
             return JsonConvert.DeserializeObject<T>(jsonString, jsonSetting);
         }
