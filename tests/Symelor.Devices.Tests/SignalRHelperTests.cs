@@ -88,6 +88,25 @@ namespace Symelor.Devices.Tests
         }
 
         [Fact]
+        public async Task OverlappingPostsEachCarryTheirOwnToken()
+        {
+            using (var server = new OneShotHttpServer(200, "{}", 2))
+            {
+                var helper = new SignalRClientHelper(Logger, server.BaseUrl);
+                var held = new HeldRequest();
+                // The first post is held while its body is written; the second runs meanwhile.
+                var first = Task.Run(() => helper.PostAsync(held, "first", "token-a"));
+                Assert.True(held.Entered.Wait(5000));
+                await helper.PostAsync(new HubClientInformation(), "second", "token-b");
+                held.Release.Set();
+                await first;
+
+                Assert.Equal("Bearer token-a", server.Authorizations["/first"]);
+                Assert.Equal("Bearer token-b", server.Authorizations["/second"]);
+            }
+        }
+
+        [Fact]
         public void ATokenCloseToItsExpiryIsNoLongerValid()
         {
             Assert.False(new TokenReponse { Expires = DateTime.UtcNow.AddSeconds(30) }.IsTokenValid);
@@ -111,13 +130,33 @@ namespace Symelor.Devices.Tests
             await helper.ExecuteAction(() => Task.CompletedTask, null);
         }
 
-        /// <summary>Answers one HTTP request on a loopback port and records it.</summary>
+        /// <summary>A request whose body is written only once the test releases it.</summary>
+        private sealed class HeldRequest
+        {
+            public readonly ManualResetEventSlim Entered = new ManualResetEventSlim();
+            public readonly ManualResetEventSlim Release = new ManualResetEventSlim();
+
+            public string Name
+            {
+                get
+                {
+                    Entered.Set();
+                    Release.Wait(5000);
+                    return "held";
+                }
+            }
+        }
+
+        /// <summary>
+        /// Answers one HTTP request (or the number given) on a loopback port and records it: the last
+        /// one's method, path and body, and each path's Authorization header.
+        /// </summary>
         private sealed class OneShotHttpServer : IDisposable
         {
             private readonly HttpListener _listener = new HttpListener();
             private readonly Task _serving;
 
-            public OneShotHttpServer(int status, string json)
+            public OneShotHttpServer(int status, string json, int requests = 1)
             {
                 var probe = new TcpListener(IPAddress.Loopback, 0);
                 probe.Start();
@@ -129,24 +168,29 @@ namespace Symelor.Devices.Tests
                 _listener.Start();
                 _serving = Task.Run(() =>
                 {
-                    var context = _listener.GetContext();
-                    Method = context.Request.HttpMethod;
-                    Path = context.Request.Url.AbsolutePath;
-                    using (var reader = new StreamReader(context.Request.InputStream, Encoding.UTF8))
+                    for (var i = 0; i < requests; i++)
                     {
-                        Body = reader.ReadToEnd();
-                    }
+                        var context = _listener.GetContext();
+                        Method = context.Request.HttpMethod;
+                        Path = context.Request.Url.AbsolutePath;
+                        Authorizations[Path] = context.Request.Headers["Authorization"];
+                        using (var reader = new StreamReader(context.Request.InputStream, Encoding.UTF8))
+                        {
+                            Body = reader.ReadToEnd();
+                        }
 
-                    var bytes = Encoding.UTF8.GetBytes(json);
-                    context.Response.StatusCode = status;
-                    context.Response.ContentType = "application/json";
-                    context.Response.ContentLength64 = bytes.Length;
-                    context.Response.OutputStream.Write(bytes, 0, bytes.Length);
-                    context.Response.Close();
+                        var bytes = Encoding.UTF8.GetBytes(json);
+                        context.Response.StatusCode = status;
+                        context.Response.ContentType = "application/json";
+                        context.Response.ContentLength64 = bytes.Length;
+                        context.Response.OutputStream.Write(bytes, 0, bytes.Length);
+                        context.Response.Close();
+                    }
                 });
             }
 
             public string BaseUrl { get; }
+            public Dictionary<string, string> Authorizations { get; } = new Dictionary<string, string>();
             public string Method { get; private set; }
             public string Path { get; private set; }
             public string Body { get; private set; }

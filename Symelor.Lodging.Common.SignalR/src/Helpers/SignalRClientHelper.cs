@@ -4,6 +4,7 @@ using Newtonsoft.Json;
 using System;
 using System.Collections.Generic;
 using System.Net.Http;
+using System.Net.Http.Formatting;
 using System.Net.Http.Headers;
 using System.Text;
 using System.Threading.Tasks;
@@ -183,9 +184,9 @@ namespace Symelor.Lodging.Common.SignalR.Helpers
                     apiUrl = apiUrl.Substring(1, apiUrl.Length - 1);
                 }
 
-                // The header is set on the shared client, so overlapping calls on one instance
-                // with different tokens can send each other's token.
-                _httpClient.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", token);
+                // The header goes on this request alone, not on the shared client, so overlapping
+                // calls on one instance with different tokens each send their own token.
+                var authorization = new AuthenticationHeaderValue("Bearer", token);
 
                 // Sends dates in ISO 8601 form and indents the JSON body.
                 var settings = new JsonSerializerSettings()
@@ -196,7 +197,7 @@ namespace Symelor.Lodging.Common.SignalR.Helpers
 
                 var contents = JsonConvert.SerializeObject(request, settings);
 
-                var response = await _httpClient.PostAsync(apiUrl, new StringContent(contents, System.Text.Encoding.UTF8, "application/json")).ConfigureAwait(false);
+                var response = await _httpClient.SendAsync(new HttpRequestMessage(HttpMethod.Post, apiUrl) { Content = new StringContent(contents, System.Text.Encoding.UTF8, "application/json"), Headers = { Authorization = authorization } }).ConfigureAwait(false);
 
                 if (!response.IsSuccessStatusCode)
                 {
@@ -233,11 +234,11 @@ namespace Symelor.Lodging.Common.SignalR.Helpers
                     apiUrl = apiUrl.Substring(1, apiUrl.Length - 1);
                 }
 
-                _httpClient.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", token);
+                var authorization = new AuthenticationHeaderValue("Bearer", token);
 
                 // Uses the formatter's default JSON serialization rather than the settings used in
                 // the non-generic PostAsync.
-                var response = await _httpClient.PostAsJsonAsync(apiUrl, request);
+                var response = await _httpClient.SendAsync(new HttpRequestMessage(HttpMethod.Post, apiUrl) { Content = new ObjectContent<TRequest>(request, new JsonMediaTypeFormatter()), Headers = { Authorization = authorization } });
 
                 if (!response.IsSuccessStatusCode)
                 {
@@ -273,7 +274,7 @@ namespace Symelor.Lodging.Common.SignalR.Helpers
                     apiUrl = apiUrl.Substring(1, apiUrl.Length - 1);
                 }
 
-                _httpClient.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", token);
+                var authorization = new AuthenticationHeaderValue("Bearer", token);
 
                 // The query is built on the absolute URI, so parameters already present in apiUrl
                 // are kept and then merged with the given ones.
@@ -289,7 +290,7 @@ namespace Symelor.Lodging.Common.SignalR.Helpers
 
                 builder.Query = query.ToString();
 
-                var response = await _httpClient.GetAsync(builder.Uri);
+                var response = await _httpClient.SendAsync(new HttpRequestMessage(HttpMethod.Get, builder.Uri) { Headers = { Authorization = authorization } });
 
                 if (!response.IsSuccessStatusCode)
                 {
@@ -318,8 +319,8 @@ namespace Symelor.Lodging.Common.SignalR.Helpers
                     apiUrl = apiUrl.Substring(1, apiUrl.Length - 1);
                 }
 
-                _httpClient.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", token);
-                var response = await _httpClient.GetAsync(apiUrl);
+                var authorization = new AuthenticationHeaderValue("Bearer", token);
+                var response = await _httpClient.SendAsync(new HttpRequestMessage(HttpMethod.Get, apiUrl) { Headers = { Authorization = authorization } });
 
                 if (!response.IsSuccessStatusCode)
                 {
@@ -350,8 +351,8 @@ namespace Symelor.Lodging.Common.SignalR.Helpers
                     apiUrl = apiUrl.Substring(1, apiUrl.Length - 1);
                 }
 
-                _httpClient.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", token);
-                var response = await _httpClient.PutAsJsonAsync(apiUrl, request);
+                var authorization = new AuthenticationHeaderValue("Bearer", token);
+                var response = await _httpClient.SendAsync(new HttpRequestMessage(HttpMethod.Put, apiUrl) { Content = new ObjectContent<TRequest>(request, new JsonMediaTypeFormatter()), Headers = { Authorization = authorization } });
 
                 if (!response.IsSuccessStatusCode)
                 {
@@ -380,7 +381,7 @@ namespace Symelor.Lodging.Common.SignalR.Helpers
                     apiUrl = apiUrl.Substring(1, apiUrl.Length - 1);
                 }
 
-                _httpClient.DefaultRequestHeaders.Authorization = new AuthenticationHeaderValue("Bearer", token);
+                var authorization = new AuthenticationHeaderValue("Bearer", token);
 
                 var settings = new JsonSerializerSettings()
                 {
@@ -391,7 +392,7 @@ namespace Symelor.Lodging.Common.SignalR.Helpers
                 HelperJson.ToJsonString(request);
                 var contents = JsonConvert.SerializeObject(request, settings);
 
-                var response = await _httpClient.PutAsync(apiUrl, new StringContent(contents, System.Text.Encoding.UTF8, "application/json")).ConfigureAwait(false);
+                var response = await _httpClient.SendAsync(new HttpRequestMessage(HttpMethod.Put, apiUrl) { Content = new StringContent(contents, System.Text.Encoding.UTF8, "application/json"), Headers = { Authorization = authorization } }).ConfigureAwait(false);
 
                 if (!response.IsSuccessStatusCode)
                 {
