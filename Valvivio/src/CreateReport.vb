@@ -386,6 +386,8 @@ Public Class CreateReport
     End Function
 
     Public Shared Function GetVisitors(siteIDs As List(Of Guid), noSite As Boolean, visitStatus As VisitStatus, useDates As Boolean, startDate As Date, endDate As Date) As List(Of Person)
+        If Not (TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("CanRunReports") AndAlso TryCast(Thread.CurrentPrincipal, ValvivioPrincipal).IsInRole("View-People")) Then Throw New SecurityException
+
         Return New List(Of Person)(PersonPool.GetPeople(DAL.CreateReport.GetVisitors(siteIDs, noSite, visitStatus, useDates, startDate, endDate)))
     End Function
 
