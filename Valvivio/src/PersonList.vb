@@ -941,6 +941,12 @@ Public Class PersonList
         End If
 
         Dim principal As ValvivioPrincipal = Thread.CurrentPrincipal
+        If principal Is Nothing Then
+            Throw New SecurityException
+        End If
+        If Not principal.IsInRole("Add-People") Then
+            Throw New SecurityException
+        End If
         Dim machineName As String = Environment.MachineName
         Dim logLevel As LoggingLevel = ApplicationSettings.LoggingLevel
         Dim result As Boolean = False

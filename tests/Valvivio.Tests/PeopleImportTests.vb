@@ -1,0 +1,20 @@
+Imports System.Security
+Imports System.Threading
+
+''' <summary>Saving imported people.</summary>
+Public Class PeopleImportTests
+
+    <Fact>
+    Public Sub ThePeopleListRefusesAnImportWithNoSignedInUser()
+        Dim previous = Thread.CurrentPrincipal
+        AppDomain.CurrentDomain.SetPrincipalPolicy(Principal.PrincipalPolicy.NoPrincipal)
+        Thread.CurrentPrincipal = Nothing
+        Try
+            Assert.Throws(Of SecurityException)(Function() PersonList.Save(New List(Of ImportPerson), New List(Of Site)))
+        Finally
+            AppDomain.CurrentDomain.SetPrincipalPolicy(Principal.PrincipalPolicy.UnauthenticatedPrincipal)
+            Thread.CurrentPrincipal = previous
+        End Try
+    End Sub
+
+End Class
