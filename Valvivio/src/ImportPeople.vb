@@ -17,6 +17,12 @@ Public Class ImportPeople
 		End If
 
 		Dim currentUser As ValvivioPrincipal = CType(System.Threading.Thread.CurrentPrincipal, ValvivioPrincipal)
+		If currentUser Is Nothing Then
+			Throw New Security.SecurityException
+		End If
+		If Not currentUser.IsInRole("Add-People") Then
+			Throw New Security.SecurityException
+		End If
 		Dim machineName As String = Environment.MachineName
 		Dim loggingLevel As Enums.LoggingLevel = ApplicationSettings.LoggingLevel
 

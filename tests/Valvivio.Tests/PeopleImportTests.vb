@@ -17,4 +17,17 @@ Public Class PeopleImportTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub TheImportRefusesAnImportWithNoSignedInUser()
+        Dim previous = Thread.CurrentPrincipal
+        AppDomain.CurrentDomain.SetPrincipalPolicy(Principal.PrincipalPolicy.NoPrincipal)
+        Thread.CurrentPrincipal = Nothing
+        Try
+            Assert.Throws(Of SecurityException)(Function() ImportPeople.Save(New List(Of ImportPerson), New List(Of Site)))
+        Finally
+            AppDomain.CurrentDomain.SetPrincipalPolicy(Principal.PrincipalPolicy.UnauthenticatedPrincipal)
+            Thread.CurrentPrincipal = previous
+        End Try
+    End Sub
+
 End Class
