@@ -120,8 +120,9 @@ Partial Friend Class ValvivioBrivoNo
                 adapter.SelectCommand = command
                 Dim dt_Door_TimeZones As New DataTable
                 adapter.Fill(dt_Door_TimeZones)
-                ' Door numbers index this string from 1.
-                Dim TZsDoorMode As String = New String(Chr(0), 9) 'Change the number of TimeZone entries here.
+                ' Door numbers 1 to 8 index this string from 1; with the shunt character in front
+                ' it fills the 9-byte block.
+                Dim TZsDoorMode As String = New String(Chr(0), 8) 'Change the number of TimeZone entries here.
                 TZsSHUNTTIMER = New String("0", 8)
                 For Each dr As DataRow In dt_Door_TimeZones.Rows
                     If IsDBNull(dr("TimeZone_Number")) Then

@@ -129,9 +129,10 @@ Partial Friend Class Service1
             Dim DoorTimeZoneTable As New DataTable
             adapter.Fill(DoorTimeZoneTable)
 
-            ' The door buffer has 9 positions and starts at 0, so doors without a row or with an
-            ' unmapped ID send 0.
-            TimeZones = New String(Chr(0), 9)
+            ' The door buffer has 8 positions, one per door, and starts at 0, so doors without a
+            ' row or with an unmapped ID send 0. With the shunt byte in front it fills the 9-byte
+            ' block.
+            TimeZones = New String(Chr(0), 8)
             ShuntString = New String("0"c, 8)
             For Each row In DoorTimeZoneTable.Rows
 
