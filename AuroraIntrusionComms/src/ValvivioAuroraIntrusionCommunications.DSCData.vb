@@ -566,9 +566,21 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
                                 UpdateStatus(843, ICUL(0).ID, 12, 1)
                             Case DSCRespond900
                                 ' The reply is DSCPoll200, then the partition digit from this
-                                ' message, then a fixed digit string, sent back through CommPrint.
+                                ' message, then the panel's master code (user 40's PIN, which its
+                                ' packages carry), padded to four digits and followed by "00" as
+                                ' the packages send it, sent back through CommPrint. A panel with
+                                ' no stored master PIN keeps the default 1234.
                                 part = CInt(Mid$(DSCMsg, 1, 1))
-                                CommPrint(DSCPoll200 & part & "123400")
+                                Dim MasterPIN As String = "1234"
+                                Using connection As DbConnection = DAL.Common.GetNewConnection()
+                                    Using command As DbCommand = DAL.Common.GetNewCommand("SELECT PIN FROM IntrusionUser WHERE Panel_ID = @Panel_ID AND Number = 40 AND Deleted = 0 ", connection)
+                                        command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, ICUL(0).ID))
+                                        connection.Open()
+                                        Dim StoredPIN As Object = command.ExecuteScalar()
+                                        If StoredPIN IsNot Nothing AndAlso Not IsDBNull(StoredPIN) AndAlso StoredPIN.ToString() <> "" Then MasterPIN = StoredPIN.ToString()
+                                    End Using
+                                End Using
+                                CommPrint(DSCPoll200 & part & MasterPIN.PadLeft(4, "0"c) & "00")
                             Case DSCRespond901
                                 ' Setting the heartbeat here again has no further effect, because
                                 ' every valid message already updates it above.
