@@ -90,11 +90,11 @@ Public Class AuroraMapViewModel
     Public Event PropertyChanged(ByVal sender As Object, ByVal e As PropertyChangedEventArgs) Implements INotifyPropertyChanged.PropertyChanged
 
     ''' <summary>
-    ''' The field is assigned directly, bypassing the Template setter. No handlers are attached and
-    ''' no notifications are raised until Template is set through the property.
+    ''' The map is set through the Template setter, so the handlers on it and its map are attached
+    ''' from the start.
     ''' </summary>
     Public Sub New(ByVal map As AuroraMap)
-        Me._auroraMapTemplate = map
+        Me.Template = map
     End Sub
 
     Public Property MapHeight As Double
