@@ -113,7 +113,7 @@ Friend Class BarcodeOptionsViewModel
                 End If
 
                 ' Mode and version are fixed for every QR code built here.
-                _barcodeQR.Mode = Modes.CodeMode.Kanji
+                _barcodeQR.Mode = Modes.CodeMode.Byte
                 _barcodeQR.Version = 10
                 _barcodeQR.Text = sb.ToString().Trim()
             End If
