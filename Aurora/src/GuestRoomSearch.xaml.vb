@@ -398,7 +398,9 @@ Public Class GuestRoomSearch
               Else
                 MessageBox.Show(ResourceTools.LocalizationExtension.GetResource("ExistingGuestNotFoundProblem", Nothing), ResourceTools.LocalizationExtension.GetResource("Error", Nothing), MessageBoxButton.OK, MessageBoxImage.Exclamation)
                 ' Setting assignedPerson to Nothing suppresses the GuestCreated event below.
-                assignedPerson.RejectChanges()
+                If newGuest Then
+                  assignedPerson.RejectChanges()
+                End If
                 assignedPerson = Nothing
               End If
             Else
