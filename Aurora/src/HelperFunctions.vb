@@ -21,8 +21,8 @@ Friend Module HelperFunctions
             Dim child As DependencyObject = Media.VisualTreeHelper.GetChild(parent, i)
             Dim childType As T = TryCast(child, T)
 
-            ' The search only goes into children that are not of type T. A T whose name doesn't
-            ' match is passed over together with its descendants.
+            ' The search goes into children that are not of type T, and into a T whose name
+            ' doesn't match.
             If childType Is Nothing Then
                 foundChild = FindChildByName(Of T)(child, childName)
                 If foundChild IsNot Nothing Then
@@ -32,6 +32,10 @@ Friend Module HelperFunctions
                 Dim element As FrameworkElement = TryCast(child, FrameworkElement)
                 If element IsNot Nothing AndAlso element.Name = childName Then
                     foundChild = DirectCast(child, T)
+                    Exit For
+                End If
+                foundChild = FindChildByName(Of T)(child, childName)
+                If foundChild IsNot Nothing Then
                     Exit For
                 End If
             Else
