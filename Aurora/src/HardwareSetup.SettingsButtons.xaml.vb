@@ -108,10 +108,10 @@ Partial Public Class HardwareSetup
     End Sub
 
     Private Sub PanelSettingsBtn_Click(sender As Object, e As System.Windows.RoutedEventArgs)
-        ' Unlike the other handlers, this cast uses CType rather than TryCast. A DataContext of any other type
-        ' throws InvalidCastException, and a DataContext of Nothing gives a Nothing viewmodel, so the
+        ' As in the other handlers, TryCast gives Nothing when the DataContext is not an
+        ' ACUViewModel, for example the page's SiteViewModel before an ACU is chosen, so the
         ' handler returns.
-        Dim viewmodel As ACUViewModel = CType(CType(sender, FrameworkElement).DataContext, ACUViewModel)
+        Dim viewmodel As ACUViewModel = TryCast(DirectCast(sender, FrameworkElement).DataContext, ACUViewModel)
         If viewmodel Is Nothing Then Return
 
         If viewmodel.ACU IsNot Nothing AndAlso viewmodel.Panel IsNot Nothing Then
