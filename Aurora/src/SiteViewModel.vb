@@ -106,10 +106,10 @@ Class SiteViewModel
 	''' <value>The panels.</value>
 	Public ReadOnly Property Panels As MTObservableCollection(Of Panel)
 		Get
-			' The first read of Panels subscribes once to the site's panel collection. This keeps
-			' the cached ACU, ICU, partition and area lists in step with adds and removes. SetSite
-			' removes the handler and clears the flag before switching sites.
-			If _listeningForPanelChanges = False Then
+			' The first read of Panels with a site set subscribes once to the site's panel
+			' collection. This keeps the cached ACU, ICU, partition and area lists in step with adds
+			' and removes. SetSite removes the handler and clears the flag before switching sites.
+			If _listeningForPanelChanges = False AndAlso _site IsNot Nothing Then
 				_listeningForPanelChanges = True
 				AddHandler CType(_site.Panels, MTObservableCollection(Of Panel)).CollectionChanged, AddressOf PanelsCollectionChanged
 			End If
@@ -179,7 +179,7 @@ Class SiteViewModel
 	Public ReadOnly Property ICUs As MTObservableCollection(Of ICU)
 		Get
 			' Built from Panels on first read, which also starts listening for panel changes.
-			If _icus Is Nothing Then
+			If _site IsNot Nothing AndAlso _icus Is Nothing Then
 				Dim icuPanels = From p In Me.Panels Where p.GetType Is GetType(ICU) Select CType(p, ICU)
 				_icus = New MTObservableCollection(Of ICU)(icuPanels)
 			End If
