@@ -359,6 +359,7 @@ Partial Public Class TransactionReportPage
             Criteria.PINNumber = PINNumberFilter.Text.Trim
             Criteria.GroupName = GroupNameFilter.Text.Trim
             Criteria.OwnerName = PersonNameFilter.Text.Trim
+            If SelectedSite <> Guid.Empty Then Criteria.SiteIDs.Add(SelectedSite)
 
             SearchedReportCredentials = Criteria.Search()
         End Using
