@@ -92,7 +92,9 @@ Public Class ViewFilterSetup
 
         If viewFilter IsNot Nothing AndAlso CType(DataContext, ViewFilter).Sound IsNot Nothing Then
             Try
+                RemoveHandler Sound.SoundStopped, AddressOf SoundStopped
                 RemoveHandler Sound.SoundStarted, AddressOf SoundStopped
+                AddHandler Sound.SoundStopped, AddressOf SoundStopped
                 AddHandler Sound.SoundStarted, AddressOf SoundStopped
                 ' If Play throws, the button swap below never runs, so Play stays visible while
                 ' the error is shown.
