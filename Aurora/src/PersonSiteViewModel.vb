@@ -135,12 +135,6 @@ Public Class PersonSiteViewModel
 
     Private Sub Person_PropertyChanged(sender As Object, e As ComponentModel.PropertyChangedEventArgs)
         If e.PropertyName.ToLower = "EnrolledSites".ToLower Then
-            If _fieldVMs IsNot Nothing Then
-                For Each item In _fieldVMs
-                    item.RefreshVMPersonOptionalFieldValue()
-                Next
-            End If
-
             ' The snapshot is taken under a lock on EnrolledSites, but a writer that does not
             ' take that lock can still change the list mid-copy, and ToList then throws
             ' InvalidOperationException.
@@ -171,6 +165,12 @@ Public Class PersonSiteViewModel
                     End Try
                 End While
             End Try
+
+            If _fieldVMs IsNot Nothing Then
+                For Each item In _fieldVMs
+                    item.RefreshVMPersonOptionalFieldValue()
+                Next
+            End If
 
             RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs("IsEnrolledInSite"))
             RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs("Settings"))
