@@ -1009,10 +1009,8 @@ Class SiteViewModel
 										Case PanelType.DMPXR100
 											text += LocalizationExtension.GetEnumResource("DMPXR550", Nothing)
 									End Select
-									' PanelsCollectionChanged adds a new ICU to _icus without a
-									' null check. So an intrusion panel is only offered for
-									' creation once the ICUs list has been built; otherwise this
-									' branch does nothing.
+									' An intrusion panel is only offered for creation once the
+									' ICUs list has been built; otherwise this branch does nothing.
 									If _icus IsNot Nothing Then
 										If MessageBox.Show(text, _
 										title, _
@@ -1299,9 +1297,13 @@ Class SiteViewModel
 					Dim p As Panel = CType(e.NewItems(i), Panel)
 					' TypeOf also matches subtypes of ACU and ICU.
 					If TypeOf (p) Is ACU Then
-						_acus.Add(CType(p, ACU))
+						If _acus IsNot Nothing Then
+							_acus.Add(CType(p, ACU))
+						End If
 					ElseIf TypeOf (p) Is ICU Then
-						_icus.Add(CType(p, ICU))
+						If _icus IsNot Nothing Then
+							_icus.Add(CType(p, ICU))
+						End If
 						If _partitions IsNot Nothing Then
 							For Each item As IntrusionPartition In CType(p, ICU).Partitions
 								_partitions.Add(item)
@@ -1318,7 +1320,9 @@ Class SiteViewModel
 				For i As Integer = 0 To e.OldItems.Count - 1
 					Dim p As Panel = CType(e.OldItems(i), Panel)
 					If TypeOf (p) Is ACU Then
-						_acus.Remove(CType(p, ACU))
+						If _acus IsNot Nothing Then
+							_acus.Remove(CType(p, ACU))
+						End If
 					ElseIf TypeOf (p) Is ICU Then
 						If _partitions IsNot Nothing Then
 							For Each pa In CType(p, ICU).Partitions
@@ -1330,7 +1334,9 @@ Class SiteViewModel
 								_areas.Remove(ar)
 							Next
 						End If
-						_icus.Remove(CType(p, ICU))
+						If _icus IsNot Nothing Then
+							_icus.Remove(CType(p, ICU))
+						End If
 					End If
 				Next
 		End Select
