@@ -21,7 +21,6 @@ namespace Symelor.Framework.DeviceMessage.Lib
         private static SymelorEncoderMessagesHelper m_instance = null;
         private static readonly object padlock = new object();
 
-        private M_iDHSP _iDHSPMetaClass;
         private ILogger _logger;
 
         public static SymelorEncoderMessagesHelper Instance
@@ -66,11 +65,8 @@ namespace Symelor.Framework.DeviceMessage.Lib
                 if (Equals(messageData, null))
                     throw new ArgumentNullException(nameof(messageData));
 
-                // This is the only builder that keeps its message in a shared field. Concurrent
-                // calls on the singleton can overwrite each other's message between building it
-                // and serializing it.
-                _iDHSPMetaClass = new M_iDHSP(eEncoderMessageClass.EncoderConfiguration);
-                var ec = (iDHSP_EncoderConfiguration)_iDHSPMetaClass.GetMessage();
+                M_iDHSP DHSPMetaClass = new M_iDHSP(eEncoderMessageClass.EncoderConfiguration);
+                var ec = (iDHSP_EncoderConfiguration)DHSPMetaClass.GetMessage();
 
                 ec.ProtocolVersion = 0;
                 ec.Priority = 0;
@@ -113,7 +109,7 @@ namespace Symelor.Framework.DeviceMessage.Lib
                 ec.SecurityOptions = messageData.SecurityOptions;
 
                 // serialize the class for return
-                bytReturnVal = _iDHSPMetaClass.Serialize(bNeedsTransform);
+                bytReturnVal = DHSPMetaClass.Serialize(bNeedsTransform);
             }
             catch (Exception ex)
             {

@@ -151,6 +151,25 @@ namespace Symelor.EncoderService.Tests
         }
 
         [Fact]
+        public void ConfigurationsBuiltAtOnceEachKeepTheirOwnEncoder()
+        {
+            var macs = new[] { "0A:00:00:00:00:01", "0A:00:00:00:00:02" };
+            var wrong = 0;
+            System.Threading.Tasks.Parallel.For(0, 2000, i =>
+            {
+                var bytes = Helper.BuildDeviceConfigurationMessage(new SymelorEncoderMessageData
+                {
+                    MACAddress = macs[i % 2], TransactionID = "4", ServerStaticIP = "10.0.0.2", DefaultGatewayIP = "10.0.0.1",
+                    SubnetMask = "255.255.255.0", DeviceStaticIP = "10.0.0.9", LocalDNSIP = "10.0.0.1"
+                });
+                var meta = new M_iDHSP();
+                if (!meta.DeSerialize(bytes, true) || ((iDHSP)meta.GetMessage()).EncoderUniqueID[5] != i % 2 + 1)
+                    System.Threading.Interlocked.Increment(ref wrong);
+            });
+            Assert.Equal(0, wrong);
+        }
+
+        [Fact]
         public void BuildersGiveNullOnBadInputAndIdentifyRethrows()
         {
             uint sequence;
