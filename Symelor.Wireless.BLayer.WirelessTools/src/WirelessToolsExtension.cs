@@ -381,7 +381,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
         [StringValue("A requests for Cancel Access Code for a specific combination of SiteID, DoorID and DeviceID (which one is the best???) in eCodeWireless system.  Only stores the reference to a site/door association in the table Device without ")]
         RequestCancelCode = 77,
         [StringValue("A request for cancelling a 950 temporary card in all specified devices")]
-        RequestCancelTemporaryCard = 77,
+        RequestCancelTemporaryCard = 85,
         [StringValue("Gateway Connection Status online/offline")]
         GatewayConnectionStatus = 78,
         [StringValue("Lock Connection Status online/offline")]

@@ -41,6 +41,13 @@ namespace Symelor.Wireless.Tests
         }
 
         [Fact]
+        public void CancelCodeAndCancelTemporaryCard_AreTwoCommands()
+        {
+            Assert.Equal("RequestCancelCode", eWirelessCommandType.RequestCancelCode.ToString());
+            Assert.Equal("RequestCancelTemporaryCard", eWirelessCommandType.RequestCancelTemporaryCard.ToString());
+        }
+
+        [Fact]
         public void KeyBuffer_OfWrongLength_IsRefused()
         {
             var msg = new CM_DHSP();
