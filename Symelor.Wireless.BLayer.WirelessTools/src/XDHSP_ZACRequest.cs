@@ -49,11 +49,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 
         public UInt32 LockZACID
         {
-            // Reads the hexadecimal digits of the stored value as a decimal number. For example,
-            // 0x1234 gives "1234" and returns 1234. If the stored value contains a digit a–f,
-            // Convert.ToUInt32 throws FormatException. Eight decimal digits always fit in a
-            // UInt32.
-            get { return Convert.ToUInt32(string.Format("{0:x}",this.m_LockZACID)); } 
+            get { return this.m_LockZACID; } 
             set { this.m_LockZACID = value; }
         }
 
@@ -177,8 +173,6 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                 {
                     case (UInt16)eZACRequestAttributes.ESGIP_LOCK_STATUS_LOCK_ID:
                         {
-                            // The raw field is sent here, while the ZAC code below goes through
-                            // the LockZACID getter.
                             oData = m_LockID;
                             AType = eAttributeTypes.ZCL_INT16U_ATTRIBUTE_TYPE;
                         } break;
@@ -189,8 +183,6 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                         } break;
                     case (UInt16)eZACRequestAttributes.ESGIP_LOCK_ZAC_CODE:
                         {
-                            // Sent after the getter's conversion, so a received 0x1234 is sent
-                            // back out as 1234 (0x04D2).
                             oData = LockZACID;
                             AType = eAttributeTypes.ZCL_INT32U_ATTRIBUTE_TYPE;
                         } break;

@@ -22,6 +22,14 @@ namespace Symelor.Wireless.Tests
         }
 
         [Fact]
+        public void ZacRequest_KeepsTheZacCodeAsReceived()
+        {
+            var zac = new M_XDHSP(eMessageClass.ZacRequest);
+            ((XDHSP_ZACRequest)zac.GetMessage()).LockZACID = 0x00A1B2C3;
+            Assert.Equal(0x00A1B2C3u, RoundTrip<XDHSP_ZACRequest>(zac).LockZACID);
+        }
+
+        [Fact]
         public void FirmwareDownloadCompleted_SendsOnlyTheUpdateTypeAndTransactionID()
         {
             var fw = (XDHSP_FirmwareUpgrade)new M_XDHSP(eMessageClass.ZigbeeFirmwareMiscControl).GetMessage();
