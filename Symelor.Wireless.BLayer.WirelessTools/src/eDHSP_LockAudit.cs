@@ -51,6 +51,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             set
             {
                 m_LockAuditData = value;
+                m_BlobCRC32 = (value == null) ? 0 : CRCFirmware32.computeCRC32(0, ref value);
             }
         }
 
@@ -131,8 +132,8 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                             byte[] bResults2 = (byte[])oData;   //serialized object
                             object oBlobCRC32 = m_BlobCRC32;
                             DeSerialize(ref bResults2, Marshal.SizeOf(m_BlobCRC32), m_BlobCRC32.GetType(), ref oBlobCRC32);
-                            // Stored as received. Nothing in this class computes it from
-                            // LockAuditData or compares the two.
+                            // Stored as received, in place of the CRC the LockAuditData setter
+                            // computed. Nothing in this class compares the two.
                             m_BlobCRC32 = Convert.ToUInt32(oBlobCRC32); //cast as the appropriate type
                             break;
                         default:

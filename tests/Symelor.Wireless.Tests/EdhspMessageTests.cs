@@ -1,3 +1,4 @@
+using System;
 using Symelor.Wireless.BLayer.WirelessTools;
 using Xunit;
 
@@ -84,6 +85,18 @@ namespace Symelor.Wireless.Tests
                 Assert.Equal(7, back[0].m_NodeID);
                 Assert.Equal(0x12, back[0].m_LockType);
             }
+        }
+
+        [Fact]
+        public void LockAudit_SendsTheCrcOfItsData()
+        {
+            var sent = new M_eDHSP(eMessageClass.LockAudit);
+            byte[] data = { 1, 2, 3, 4, 5 };
+            ((eDHSP_LockAudit)sent.GetMessage()).LockAuditData = data;
+
+            // The CRC record is the last one before the closing 0xF0FF record and the frame's CRC.
+            byte[] frame = sent.Serialize(false);
+            Assert.Equal(CRCFirmware32.computeCRC32(0, ref data), BitConverter.ToUInt32(frame, frame.Length - 11));
         }
 
         [Fact]
