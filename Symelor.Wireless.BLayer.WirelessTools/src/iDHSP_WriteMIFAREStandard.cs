@@ -43,6 +43,11 @@ namespace Symelor.Wireless.BLayer.WirelessTools
         /// </summary>
         private bool m_bUseKeyAuto;
 
+        /// <summary>
+        /// Item whose attributes the fields hold while a message is read; 0 before the first.
+        /// </summary>
+        private ushort m_ReadItemIndex;
+
         public byte[] KeyA
         {
             get
@@ -315,13 +320,6 @@ namespace Symelor.Wireless.BLayer.WirelessTools
             bool bResult = false;
             try
             {
-                // Every call clears the three arrays before the switch, so an array set by an
-                // earlier attribute is gone by the time the next attribute's AddToList copies the
-                // fields. Each list item therefore carries only the value of the attribute that
-                // triggered it.
-                m_KeyA = null;
-                m_KeyB = null;
-                m_WriteBlockData = null;
                 // The transaction ID arrives as raw bytes and is decoded at the size of the uint
                 // field, 4 bytes.
                 if ((int)eAttributeTypes.ATTRIBUTE_TRANSACTION_ID == ID) //0xf000 = Transacion ID
@@ -343,6 +341,19 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                 }
                 else
                 {
+                    // Items are numbered from 1. The first attribute of the next item adds the
+                    // item read so far to the list and clears the fields, so each list item
+                    // carries the keys, block data and flags of its own item.
+                    if (m_ReadItemIndex != 0 && iIndex != m_ReadItemIndex)
+                    {
+                        AddToList();
+                        m_KeyA = null;
+                        m_KeyB = null;
+                        m_WriteBlockData = null;
+                        m_WriteEnd = false;
+                        m_bUseKeyAuto = false;
+                    }
+                    m_ReadItemIndex = iIndex;
                     switch ((eiDHSP_WriteMIFAREStandardAttributes)ID)
                     {
                         case eiDHSP_WriteMIFAREStandardAttributes.OSGIP_WRITE_MIFARE_STANDARD_KEY_A:
@@ -350,49 +361,25 @@ namespace Symelor.Wireless.BLayer.WirelessTools
                             // key keeps whatever length arrived.
                             m_KeyA = new byte[6];
                             m_KeyA = (byte[])oData;
-                            // At index 0 the value is only held in the fields, not added to the
-                            // list; from index 1 on each attribute adds a list item.
-                            if(iIndex > 0)
-                            {
-                                AddToList();
-                            }
                             bResult = true;
                             break;
                         case eiDHSP_WriteMIFAREStandardAttributes.OSGIP_WRITE_MIFARE_STANDARD_KEY_B:
                             m_KeyB = new byte[6];
                             m_KeyB = (byte[])oData;
-                            if (iIndex > 0)
-                            {
-                                AddToList();
-                            }
                             bResult = true;
                             break;
                         case eiDHSP_WriteMIFAREStandardAttributes.OSGIP_WRITE_MIFARE_STANDARD_WRITE_BLOCK_DATA:
                             byte[] byTemp = (byte[])oData;
                             m_WriteBlockData = new byte[byTemp.Length];
                             m_WriteBlockData = byTemp;
-                            if (iIndex > 0)
-                            {
-                                AddToList();
-                            }
                             bResult = true;
                             break;
                         case eiDHSP_WriteMIFAREStandardAttributes.OSGIP_WRITE_MIFARE_WRITE_END:
-                            // WriteEnd and KeyAuto are only ever set to true here, never reset, so
-                            // once seen they are copied into every later item.
                             m_WriteEnd = true;
-                            if (iIndex > 0)
-                            {
-                                AddToList();
-                            }
                             bResult = true;
                             break;
                         case eiDHSP_WriteMIFAREStandardAttributes.OSGIP_WRITE_MIFARE_STANDARD_WRITE_KEYAUTO:
                             m_bUseKeyAuto = true;
-                            if (iIndex > 0)
-                            {
-                                AddToList();
-                            }
                             bResult = true;
                             break;
                     }

@@ -100,6 +100,27 @@ namespace Symelor.Wireless.Tests
         }
 
         [Fact]
+        public void WriteMifareStandard_KeepsEachBlockWithItsKeyAndFlags()
+        {
+            var sent = new M_iDHSP(eEncoderMessageClass.WriteMIFAREStandard);
+            var write = (iDHSP_WriteMIFAREStandard)sent.GetMessage();
+            write.WriteEnd = true;
+            write.AddToList();
+            write.AddToList(new iDHSP_WriteMIFAREStandard.BlockInfo { m_KeyA = new byte[] { 1, 2, 3, 4, 5, 6 }, m_WriteBlockData = new byte[] { 4, 9 } });
+            write.AddToList(new iDHSP_WriteMIFAREStandard.BlockInfo { m_WriteBlockData = new byte[] { 5, 8 } });
+
+            var received = new M_iDHSP();
+            Assert.True(received.DeSerialize(sent.Serialize(false), false));
+            var blocks = ((iDHSP_WriteMIFAREStandard)received.GetMessage()).GetBlockList();
+            Assert.Equal(3, blocks.Count);
+            Assert.True(blocks[0].m_WriteEnd);
+            Assert.Equal(new byte[] { 1, 2, 3, 4, 5, 6 }, blocks[1].m_KeyA);
+            Assert.Equal(new byte[] { 4, 9 }, blocks[1].m_WriteBlockData);
+            Assert.False(blocks[2].m_WriteEnd);
+            Assert.Null(blocks[2].m_KeyA);
+        }
+
+        [Fact]
         public void EncoderIdentification_VersionWithoutAZeroDigitReadsAsItsHexText()
         {
             var sent = new M_iDHSP(eEncoderMessageClass.EncoderIdentify);
