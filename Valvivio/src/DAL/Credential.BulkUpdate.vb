@@ -233,10 +233,11 @@ Partial Friend Class Credential
                             End Select
 
                             Using updateCredentialCommand
-                                ' The parameters are added only when there are groups. The inner
-                                ' loop below is their only reader, and it runs zero times
-                                ' otherwise.
-                                If DirectCast(CredentialUpdateSetting, CredentialGroupsUpdateSetting).GroupIDs.Count > 0 Then
+                                ' The parameters are added only when there are groups and an
+                                ' earlier group setting has not added them to this shared command
+                                ' already. The inner loop below is their only reader, and it runs
+                                ' zero times otherwise.
+                                If DirectCast(CredentialUpdateSetting, CredentialGroupsUpdateSetting).GroupIDs.Count > 0 AndAlso Not updateCredentialCommand.Parameters.Contains("@Credential_ID") Then
                                     updateCredentialCommand.Parameters.Add(Common.CreateParameter("@Credential_ID", DbDataType.UniqueIdentifier, 16, "Credential_ID", DataRowVersion.Current, False, ParameterDirection.Input))
                                     updateCredentialCommand.Parameters.Add(Common.CreateParameter("@Site_ID", DbDataType.UniqueIdentifier, 16, "Site_ID", DataRowVersion.Current, False, ParameterDirection.Input))
                                     updateCredentialCommand.Parameters.Add(Common.CreateParameter("@Group_ID", DbDataType.UniqueIdentifier, 16, "Group_ID", DataRowVersion.Current, False, ParameterDirection.Input))
