@@ -113,6 +113,10 @@ Namespace DAL
             If row.RowState = DataRowState.Detached AndAlso Not row.HasVersion(DataRowVersion.Original) Then
                 ds.Tables(tableName).Rows.Add(row)
             End If
+            ' The shared commands are built once, so the Assigned and Removed times are set for
+            ' each save.
+            theAdapter.InsertCommand.Parameters("@Assigned").Value = Now.ToUniversalTime()
+            theAdapter.DeleteCommand.Parameters("@Removed").Value = Now.ToUniversalTime()
             DAL.Common.Save(row, theAdapter, transaction)
         End Sub
 
