@@ -237,10 +237,11 @@ Namespace DAL
                 End If
             Next
 
-            ' With preserveChanges False, fetched values overwrite local values of rows with the
-            ' same key. Columns absent from the local schema are dropped.
+            ' Unless keepChanges and wasModified are both set, fetched values overwrite local values
+            ' of rows with the same key; with both set, uncommitted edits and deletions are kept.
+            ' Columns absent from the local schema are dropped.
             SyncLock ds.Tables(tableName)
-                ds.Tables(tableName).Merge(newTable, False, MissingSchemaAction.Ignore)
+                ds.Tables(tableName).Merge(newTable, keepChanges And wasModified, MissingSchemaAction.Ignore)
             End SyncLock
 
             ' Raised after the merge, so handlers already find the new rows in the table.
