@@ -271,9 +271,10 @@ Friend Class JoinTransactionSettingsEmailActions
     Friend Shared Sub AcceptChanges(transactionSettingsID As Guid)
 
         ' Every row for this transactionSettingsID has its changes accepted, whatever its
-        ' EmailAction_ID.
-        Dim childRows = From row In Common.ds.Tables(tableName)
-                        Where row("TransactionSettings_ID").Equals(transactionSettingsID)
+        ' EmailAction_ID. A deleted row is matched on its original value, and the rows are copied
+        ' first because accepting a deletion removes the row from the table.
+        Dim childRows = (From row In Common.ds.Tables(tableName)
+                         Where row("TransactionSettings_ID", If(row.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)).Equals(transactionSettingsID)).ToArray
 
         For Each row In childRows
             Common.AcceptChanges(row)
@@ -299,7 +300,7 @@ Friend Class JoinTransactionSettingsEmailActions
     ''' <remarks></remarks>
     Public Shared Function Find(transactionSettingsID As Guid) As IEnumerable(Of DataRow)
         ' This query is deferred, so it reads the table when enumerated, not when Find returns.
-        Return From row As DataRow In Common.ds.Tables(tableName).AsEnumerable() Where CType(row("TransactionSettings_ID"), System.Guid) = transactionSettingsID
+        Return From row As DataRow In Common.ds.Tables(tableName).AsEnumerable() Where row.RowState <> DataRowState.Deleted AndAlso CType(row("TransactionSettings_ID"), System.Guid) = transactionSettingsID
     End Function
 
 #End Region
