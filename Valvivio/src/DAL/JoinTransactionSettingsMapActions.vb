@@ -192,7 +192,7 @@ Friend Class JoinTransactionSettingsMapActions
 
 	Friend Shared Sub AcceptChanges(ByVal transactionSettingsID As System.Guid)
 		
-		Dim rows As IEnumerable(Of DataRow) = From row As DataRow In ds.Tables(tableName) Where row("TransactionSettings_ID").Equals(transactionSettingsID)
+		Dim rows As IEnumerable(Of DataRow) = (From row As DataRow In ds.Tables(tableName) Where row("TransactionSettings_ID", If(row.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)).Equals(transactionSettingsID)).ToArray
 
 		For Each dataRow As DataRow In rows
 			Common.AcceptChanges(dataRow)
@@ -207,7 +207,7 @@ Friend Class JoinTransactionSettingsMapActions
 	Public Shared Function Find(ByVal transactionSettingsID As System.Guid) As IEnumerable(Of DataRow)
 
 		' Deferred, so the result reflects the table when enumerated.
-		Return From row As DataRow In ds.Tables(tableName).Rows.Cast(Of Object) Where CType(row("TransactionSettings_ID"), System.Guid) = transactionSettingsID
+		Return From row As DataRow In ds.Tables(tableName).Rows.Cast(Of Object) Where row.RowState <> DataRowState.Deleted AndAlso CType(row("TransactionSettings_ID"), System.Guid) = transactionSettingsID
 
 	End Function
 	

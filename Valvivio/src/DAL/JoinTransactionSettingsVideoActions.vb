@@ -188,7 +188,7 @@ Friend Class JoinTransactionSettingsVideoActions
         Dim rows As IEnumerator(Of DataRow) = Nothing
 
         Try
-            query = From row In ds.Tables(tableName).AsEnumerable Where row("TransactionSettings_ID").Equals(transactionSettingsID)
+            query = (From row In ds.Tables(tableName).AsEnumerable Where row("TransactionSettings_ID", If(row.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)).Equals(transactionSettingsID)).ToArray
             rows = query.GetEnumerator
             While rows.MoveNext
                 Common.AcceptChanges(rows.Current)
@@ -207,7 +207,7 @@ Friend Class JoinTransactionSettingsVideoActions
         Return ds.Tables(tableName).Rows.Find(New Object() {transactionSettingsID, videoActionID})
     End Function
     Public Shared Function Find(transactionSettingsID As Guid) As IEnumerable(Of DataRow)
-        Return From row As DataRow In ds.Tables(tableName).Rows Where CType(row("TransactionSettings_ID"), Guid) = transactionSettingsID
+        Return From row As DataRow In ds.Tables(tableName).Rows Where row.RowState <> DataRowState.Deleted AndAlso CType(row("TransactionSettings_ID"), Guid) = transactionSettingsID
     End Function
 
     Public Shared Sub RemoveRowFromMemory(transactionSettingsID As Guid, videoActionID As Guid)

@@ -217,7 +217,7 @@ Friend Class JoinTransactionSettingsViewFilters
     End Sub
 
     Friend Shared Sub AcceptChanges(transactionSettingsID As Guid)
-        For Each row In Common.ds.Tables(tableName).AsEnumerable.Where(Function(r) r("TransactionSettings_ID").Equals(transactionSettingsID))
+        For Each row In Common.ds.Tables(tableName).AsEnumerable.Where(Function(r) r("TransactionSettings_ID", If(r.RowState = DataRowState.Deleted, DataRowVersion.Original, DataRowVersion.Current)).Equals(transactionSettingsID)).ToArray
             Common.AcceptChanges(row)
         Next
     End Sub
@@ -228,7 +228,7 @@ Friend Class JoinTransactionSettingsViewFilters
 
     Public Shared Function Find(transactionSettingsID As Guid) As IEnumerable(Of DataRow)
         Return From row As DataRow In Common.ds.Tables(tableName).Rows
-               Where DirectCast(row("TransactionSettings_ID"), System.Guid) = transactionSettingsID
+               Where row.RowState <> DataRowState.Deleted AndAlso DirectCast(row("TransactionSettings_ID"), System.Guid) = transactionSettingsID
     End Function
 
 
