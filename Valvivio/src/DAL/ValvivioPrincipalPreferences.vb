@@ -87,7 +87,7 @@ Namespace DAL
             'Definition of the DbCommand for DELETE statement
             Dim deleteCommand As DbCommand = GetNewCommand()
             deleteCommand.CommandText = _
-                "DELETE FROM ValvivioPrincipalPreferences WHERE ValvivioPrincipal_ID = @ValvivioPrincipal_ID"
+                "DELETE FROM ValvivioPrincipalPreferences WHERE ValvivioPrincipal_ID = @Original_ValvivioPrincipal_ID"
             deleteCommand.Parameters.Add(CreateParameter( _
                 "@Original_ValvivioPrincipal_ID", DbDataType.UniqueIdentifier, 16, _
                 "ValvivioPrincipal_ID", DataRowVersion.Original, True, _
