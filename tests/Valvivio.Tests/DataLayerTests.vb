@@ -35,6 +35,14 @@ Public Class DataLayerTests
     End Sub
 
     <Fact>
+    Public Sub CertificateUpdateCommandTakesThePrivateKeyAsABlob()
+        Dim update = GetType(Valvivio.DAL.X509Certificate).GetMethod("GetUpdateCommand", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        Dim privateKey = CType(CType(update.Invoke(Nothing, Nothing), SqlCommand).Parameters("@PrivateKey"), SqlParameter)
+        Assert.Equal(SqlDbType.VarBinary, privateKey.SqlDbType)
+        Assert.Equal("PrivateKey", privateKey.SourceColumn)
+    End Sub
+
+    <Fact>
     Public Sub MaxRowVersionIsTheHighestLoadedVersion()
         Dim table As New DataTable
         table.Columns.Add("RowVersion", GetType(Byte()))

@@ -92,7 +92,7 @@ Namespace DAL
 
 			cmd.Parameters.Add(CreateParameter("@CommonName", Enums.DbDataType.NVarChar, 255, "CommonName", DataRowVersion.Original))
 			cmd.Parameters.Add(CreateParameter("@RowVersion", Enums.DbDataType.Image, 8, "RowVersion", DataRowVersion.Original))
-			cmd.Parameters.Add(CreateParameter("@PrivateKey", Enums.DbDataType.Long, CInt("PrivateKey")))
+			cmd.Parameters.Add(CreateParameter("@PrivateKey", Enums.DbDataType.Image, -1, "PrivateKey", DataRowVersion.Current))
 
 			Return cmd
 
