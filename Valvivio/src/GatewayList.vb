@@ -13,6 +13,10 @@ Public Class GatewayList
 
 	Private _refreshTimer As Timers.Timer
 
+	Private _stillRefreshing As Boolean = False
+
+	Private ReadOnly _refreshLock As New Object
+
 #End Region
 
 #Region " Properties "
@@ -21,7 +25,7 @@ Public Class GatewayList
 		Get
 			Dim modified As Boolean = False
 
-			For Each x In Items
+			For Each x In Items.ToList
 				If x.WasModified Then
 					modified = True
 					Exit For
@@ -103,7 +107,7 @@ Public Class GatewayList
 		For Each x In _removedItems
 			x.AcceptChanges()
 		Next
-		For Each x In Items
+		For Each x In Items.ToList
 			x.AcceptChanges()
 		Next
 
@@ -123,11 +127,11 @@ Public Class GatewayList
 			MyBase.Add(x)
 		Next
 
-		For Each x In Items
+		For Each x In Items.ToList
 			x.RejectChanges()
 		Next
 
-		For Each x In Items
+		For Each x In Items.ToList
 			x.SystemLoggingReject()
 		Next
 
@@ -150,7 +154,7 @@ Public Class GatewayList
 			Exit Sub
 		End If
 
-		For Each x In Items
+		For Each x In Items.ToList
 			x.IsRefreshing = True
 		Next
 
@@ -158,7 +162,7 @@ Public Class GatewayList
 		' edits when keepChanges is set.
 		Dim modifiedItems As List(Of Guid) = New List(Of Guid)
 		If keepChanges Then
-			For Each x In Items
+			For Each x In Items.ToList
 				If x.WasModified Then
 					modifiedItems.Add(x.ID)
 				End If
@@ -170,7 +174,7 @@ Public Class GatewayList
 
 		DAL.Gateway.Populate(keepChanges, modifiedItems)
 
-		For Each x In Items
+		For Each x In Items.ToList
 			x.Routers.Refresh(keepChanges)
 			x.CheckForChanges(maxVersion)
 			x.IsRefreshing = False
@@ -189,7 +193,7 @@ Public Class GatewayList
 		' lost.
 		If validationErrors Is Nothing Then validationErrors = New List(Of ValvivioValidationError)
 
-		For Each x In Items
+		For Each x In Items.ToList
 			x.Validate(validationErrors)
 		Next
 
@@ -200,17 +204,30 @@ Public Class GatewayList
 #End Region
 
 	Private Sub AutoRefresh(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
-		' Timed refreshes keep local edits.
-		Me.Refresh(True)
+		' Elapsed runs on the thread pool and can fire again before the previous refresh ends, so
+		' that tick is skipped.
+		SyncLock _refreshLock
+			If _stillRefreshing Then
+				Exit Sub
+			Else
+				_stillRefreshing = True
+			End If
+		End SyncLock
+		Try
+			' Timed refreshes keep local edits.
+			Me.Refresh(True)
 
-		Me.RefreshTimer.Interval = ApplicationSettings.RefreshTime
+			Me.RefreshTimer.Interval = ApplicationSettings.RefreshTime
+		Finally
+			_stillRefreshing = False
+		End Try
 
 	End Sub
 
 	Private Sub GatewayAdded(ByVal row As DataRow)
 
 		' Skips the row when a gateway with this ID is already in the list.
-		If Items.FirstOrDefault(Function(x) x.ID = row("ID")) IsNot Nothing Then
+		If Items.ToList.FirstOrDefault(Function(x) x.ID = row("ID")) IsNot Nothing Then
 			Exit Sub
 		End If
 
