@@ -280,9 +280,10 @@ Public Class PriorityList
 #Region " Private Methods "
 
     Private Sub RowAddedEventHandler(row As DataRow, e As EventArgs)
+        ' Rows of other sites are ignored.
         ' A row whose ID is already present is skipped, so the same priority is never listed
         ' twice.
-        If Items.FirstOrDefault(Function(x) x.ID = CType(row("ID"), Guid)) Is Nothing Then
+        If CType(row("Site_ID"), Guid) = parent.ID AndAlso Items.FirstOrDefault(Function(x) x.ID = CType(row("ID"), Guid)) Is Nothing Then
             MyBase.Add(New Priority(row, parent))
         End If
     End Sub
