@@ -128,7 +128,7 @@ Public Class TimeZoneList
                 Throw New System.Security.SecurityException
             End If
 
-            Dim addedIndex = _deletedItems.IndexOf(tz)
+            Dim addedIndex = _addedItems.IndexOf(tz)
             If addedIndex >= 0 Then
                 _addedItems.RemoveAt(addedIndex)
             Else
@@ -456,7 +456,9 @@ Public Class TimeZoneList
 
         Else
             'Rejecting Added
-            For Each zone In _addedItems
+            ' Iterates a snapshot because MyBase.Remove goes through RemoveItem, which drops the
+            ' schedule from _addedItems.
+            For Each zone In _addedItems.ToList
                 MyBase.Remove(zone)
             Next
             'Rejecting Deleted
