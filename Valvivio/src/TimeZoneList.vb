@@ -462,8 +462,8 @@ Public Class TimeZoneList
                 MyBase.Remove(zone)
             Next
             'Rejecting Deleted
-            For Each item As KeyValuePair(Of TimeZone, DataRow) In _deletedRows
-                MyBase.InsertItem(Items.Count, item.Key)
+            For Each zone In _deletedItems
+                MyBase.InsertItem(Items.Count, zone)
             Next
 
             ' Iterates a snapshot because rejecting a schedule can raise TimeZoneRejected,
