@@ -141,9 +141,9 @@ Partial Class ValvivioBrivoNo
             WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Access Control Unit Name")
         End If
 
-        ' Types 0 to 3 take the door branch. Every other accepted type, including 4 and 5, takes
+        ' Types 0 to 3, 10 and 12 take the door branch. The other accepted types, 4 and 5, take
         ' the floor branch at the Else.
-        If Panel_Type <= 3 Then
+        If Panel_Type <= 3 OrElse Panel_Type = SETPANEL_ACUNAME OrElse Panel_Type = SETPANEL_DOORNAMES Then
             ' *************************************************************************************
             ' Retrieve Door Names
             ' *************************************************************************************

@@ -141,7 +141,7 @@ Partial Friend Class Service1
         End If
 
         'Doors/Readers name
-        If Panel_Type <= 3 Then ' ACU and Door/Reader Name
+        If Panel_Type <= 3 OrElse Panel_Type = SETPANEL_ACUNAME OrElse Panel_Type = SETPANEL_DOORNAMES Then ' ACU and Door/Reader Name
 
 
             ' The buffers are cleared before each block so that the ArrayData <> Nothing test and
