@@ -50,6 +50,7 @@ Partial Friend Class ValvivioBrivoNo
                 DeviceName = Nothing
                 Person_ID = Nothing
                 credID = Nothing
+                commandid = Nothing
 
                 'break up the transaction and store it in object
                 strTransactionPkg = Left(DataPkg, Panel.TransactionLength)
