@@ -215,9 +215,11 @@ LoadACUList_Error:
 
             Dim SQL As New Text.StringBuilder
             SQL.Append("DECLARE @PanelIDs IDsTable;")
-            For Each Row As IPListType In IPList
-                SQL.Append(String.Format("INSERT INTO @PanelIDs (ID) VALUES ('{0}');", Row.Master_ID))
-            Next
+            SyncLock IPList
+                For Each Row As IPListType In IPList
+                    SQL.Append(String.Format("INSERT INTO @PanelIDs (ID) VALUES ('{0}');", Row.Master_ID))
+                Next
+            End SyncLock
 
             Dim dt As New DataTable
             SQL.Append("EXEC [sp_UpdateReversePanelsNotCommunicatingErrorCount] @PanelIDs = @PanelIDs, @CommsID = @CommsID;")

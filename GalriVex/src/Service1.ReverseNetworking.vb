@@ -322,21 +322,23 @@ Partial Friend Class Service1
                     With conditionTable.Rows(0)
                         ' Only one entry is kept per address and port. A second accept from the
                         ' same pair is not added.
-                        If IPList.ToList.FindIndex(Function(x) x.ACUIP = Socket.RemoteIpAddress AndAlso x.ACUPort = Socket.RemotePort) = -1 Then
-                            Dim item As New IPListType()
-                            item.ACUIP = Socket.RemoteIpAddress
-                            item.ACUPort = Socket.RemotePort
-                            item.Site_ID = .Item("Site_ID")
-                            item.ACUSocket = Socket
-                            ' Hand this thread's encryption state to the list entry, because the
-                            ' Process thread starts with empty thread-static fields.
-                            item.IPencHandle = encHandle
-                            item.decryptVector = ThreadDecryptVector
-                            item.encryptVector = ThreadEncryptVector
-                            item.MasterSerial = ReturnedACUSerialNumber
-                            item.Master_ID = .Item("ID")
-                            IPList.Add(item)
-                        End If
+                        SyncLock IPList
+                            If IPList.ToList.FindIndex(Function(x) x.ACUIP = Socket.RemoteIpAddress AndAlso x.ACUPort = Socket.RemotePort) = -1 Then
+                                Dim item As New IPListType()
+                                item.ACUIP = Socket.RemoteIpAddress
+                                item.ACUPort = Socket.RemotePort
+                                item.Site_ID = .Item("Site_ID")
+                                item.ACUSocket = Socket
+                                ' Hand this thread's encryption state to the list entry, because the
+                                ' Process thread starts with empty thread-static fields.
+                                item.IPencHandle = encHandle
+                                item.decryptVector = ThreadDecryptVector
+                                item.encryptVector = ThreadEncryptVector
+                                item.MasterSerial = ReturnedACUSerialNumber
+                                item.Master_ID = .Item("ID")
+                                IPList.Add(item)
+                            End If
+                        End SyncLock
 
                     End With
                 Else
@@ -505,11 +507,13 @@ err_GsGetReverseACUSerialNumber:
 
                 ' Start one thread per "ip:port" key. Process removes its key when the socket
                 ' drops, so a later connection from the same address and port gets a new thread.
-                For Each item In IPList.Where(Function(x) Not CurrentIPThreads.Contains($"{x.ACUIP}:{x.ACUPort}"))
-                    CurrentIPThreads.Add($"{item.ACUIP}:{item.ACUPort}")
-                    Dim t As New Thread(Sub() Process(item))
-                    t.Start()
-                Next
+                SyncLock IPList
+                    For Each item In IPList.Where(Function(x) Not CurrentIPThreads.Contains($"{x.ACUIP}:{x.ACUPort}"))
+                        CurrentIPThreads.Add($"{item.ACUIP}:{item.ACUPort}")
+                        Dim t As New Thread(Sub() Process(item))
+                        t.Start()
+                    Next
+                End SyncLock
 
                 PanelStatusNotCommunicating()
                 JallaTra.Comms.DeleteFailedServerPackages()
@@ -580,12 +584,14 @@ err_GsGetReverseACUSerialNumber:
                     ' Free both the thread key and the list entry so a reconnecting panel is
                     ' picked up fresh by MainLoop.
                     EventLog1.WriteEntry($"IP No Longer Connected: {ipItem.ACUIP}:{ipItem.ACUPort}")
-                    If CurrentIPThreads.Contains($"{ipItem.ACUIP}:{ipItem.ACUPort}") Then
-                        CurrentIPThreads.Remove($"{ipItem.ACUIP}:{ipItem.ACUPort}")
-                    End If
+                    SyncLock IPList
+                        If CurrentIPThreads.Contains($"{ipItem.ACUIP}:{ipItem.ACUPort}") Then
+                            CurrentIPThreads.Remove($"{ipItem.ACUIP}:{ipItem.ACUPort}")
+                        End If
 
-                    Dim index As Integer = IPList.ToList.FindIndex(Function(x) x.ACUIP = ipItem.ACUIP AndAlso x.ACUPort = ipItem.ACUPort)
-                    If index >= 0 Then IPList.RemoveAt(index)
+                        Dim index As Integer = IPList.ToList.FindIndex(Function(x) x.ACUIP = ipItem.ACUIP AndAlso x.ACUPort = ipItem.ACUPort)
+                        If index >= 0 Then IPList.RemoveAt(index)
+                    End SyncLock
                     Socket.Dispose()
                     Exit Sub
                 End If
