@@ -521,7 +521,7 @@ Class PackagesComm
                 Exit For
             End If
         Next
-        ReceiveDataPkg = True
+        Return ReceiveDataPkg
     End Function
     Public Shared Sub VerifyData(ByRef PkgData As String, ByRef PkgChkSum As Integer, ByRef OpCode As OptCodes, ByRef DataErr As Boolean)
         Dim Len1 As Integer

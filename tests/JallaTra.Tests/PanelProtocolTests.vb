@@ -107,6 +107,37 @@ Public Class PanelProtocolTests
         Assert.Equal(3, (received.Length - received.Replace(frame, "").Length) \ frame.Length)
     End Sub
 
+    ''' <summary>A panel on a local port that sends reply and then closes the link.</summary>
+    Private Shared Function ReceiveFromPanel(reply As String, ByRef data As String) As Boolean
+        Dim panel As New TcpListener(IPAddress.Loopback, 0)
+        panel.Start()
+        Try
+            JallaTra.SharedValues.usingnic = True
+            JallaTra.SharedValues.reverseNetworking = False
+            JallaTra.SharedValues.Socket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp) With {.ReceiveTimeout = 3000}
+            JallaTra.SharedValues.Socket.Connect("127.0.0.1", CType(panel.LocalEndpoint, IPEndPoint).Port)
+            Using side = panel.AcceptSocket()
+                side.Send(reply.Select(Function(c) CByte(AscW(c))).ToArray())
+                side.Shutdown(SocketShutdown.Send)
+                Dim chk As Integer
+                Dim got As Boolean = JallaTra.PackagesComm.ReceiveDataPkg(data, chk)
+                JallaTra.SharedValues.Socket.Close()
+                Return got
+            End Using
+        Finally
+            panel.Stop()
+        End Try
+    End Function
+
+    <Fact>
+    Public Sub ReplyCutBeforeItsEndIsNotReceived()
+        Dim frame As String = JallaTra.PackagesComm.GsAssembleDataPackage(OptCodes.Panel_Status, "ABCDEFG", "")
+        Dim data As String = Nothing
+        Assert.True(ReceiveFromPanel(frame, data))
+        Assert.Equal(frame, data)
+        Assert.False(ReceiveFromPanel(frame.Substring(0, frame.Length - 3), data))
+    End Sub
+
     <Fact>
     Public Sub TransactionRecordIsParsed()
         ' Door 3, type 2, card 8 bytes, 13:45:30 on 24.12.(20)26 in BCD, then the credential ID.
