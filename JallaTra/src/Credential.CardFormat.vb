@@ -284,7 +284,7 @@ ClearGroupArray:
                 adapter.Fill(Value)
 
                 'get a counter for how many groups
-                data += ChrW(Value.Rows.Count)
+                data += ChrW(Value.Rows.Count + If(TempGroup <> 0 AndAlso Value.Select("Number = " & TempGroup).Length = 0, 1, 0))
 
                 'Work out the bytes for the groups
                 Dim Group0 As Long = 0
@@ -351,7 +351,7 @@ ClearGroupArray:
                 'CARDS (EVEN IF DELETED) AND USED IN CURRENT CARD. THEREFORE HANGING AROUND WITH
                 'UNKNOWN GROUP. PIC MARK CODE DOES NOT WORK LIKE THIS NOW.
 
-                For i = Value.Rows.Count To 39
+                For i = GroupCounter To 39
                     data += ChrW(0)
                 Next
 
