@@ -269,8 +269,8 @@ Partial Friend Class Credential
                 Dim resultsTable As New DataTable
                 adapter.Fill(resultsTable)
 
-                ' Number of site groups, 0 to 30 because of TOP 30.
-                CreatedString &= ChrW(resultsTable.Rows.Count)
+                ' Number of groups including the temporary group, 0 to 30 like the slots below.
+                CreatedString &= ChrW(Math.Min(30, resultsTable.Rows.Count + If(GroupNumber <> 0 AndAlso resultsTable.Select("Number = " & GroupNumber).Length = 0, 1, 0)))
 
                 ' Three big-endian bytes from six hex digits. For example, PIN 1234 is "0004D2",
                 ' giving 0, 4 and &HD2.
