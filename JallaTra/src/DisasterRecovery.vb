@@ -106,8 +106,8 @@ Partial Friend Class DisasterRecovery
             WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Access Control Unit Name")
         End If
 
-        ' Types 0 to 3 take the door branch. Types 4, 5 and 10 take the floor branch below.
-        If Panel_Type <= 3 Then 'Only Read for Doors
+        ' Types 0 to 3 and 10 take the door branch. Types 4 and 5 take the floor branch below.
+        If Panel_Type <= 3 OrElse Panel_Type = 10 Then 'Only Read for Doors
             timedata = Nothing
             strStatus = Nothing
             dBank = Nothing
@@ -938,8 +938,8 @@ Partial Friend Class DisasterRecovery
             dBank = Nothing
             counter = 1
 
-            ' Within the door branch only types 0 and 1 have more than two doors, so only they
-            ' read IOCB data.
+            ' Within the door branch types 0, 1 and 10 have more than two doors, and of them only
+            ' 0 and 1 read IOCB data.
             If MaxDoors > 2 AndAlso Panel_Type <> 10 AndAlso Panel_Type <> 12 Then
 
                 'IOCB Timer
