@@ -57,7 +57,7 @@ Partial Friend Class Service1
                 NumOfAuxOutputs = 1
 
             ' Lift and elevator models leave NumOfDoors at 0, and they take the elevator branch
-            ' because their type is above 3.
+            ' because their type is above 3 and neither 10 nor 12.
             Case 4  ' Aurora Lift
                 NumOfReaders = 2
                 NumOfIOCBs = SETPANEL_TZ
