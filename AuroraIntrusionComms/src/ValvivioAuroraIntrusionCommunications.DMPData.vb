@@ -16,8 +16,7 @@ Partial Class ValvivioAuroraIntrusionCommunications
     ''' </summary>
     Public Sub ProcessDataDMP(ByVal tmpdataarray() As String)
         ' An exception in one event piece is logged and only that piece is skipped. Any other
-        ' exception in an entry is swallowed here. Nothing is logged, and the remaining entries
-        ' of the array are not processed.
+        ' exception in an entry is logged and only that entry is skipped.
         Try
             Dim i As Long
             Dim strIntCode As String
@@ -26,6 +25,7 @@ Partial Class ValvivioAuroraIntrusionCommunications
             ' account number.
             Dim tmpSiteID As String = ICUL(0).Site_ID.ToString
             For i = 0 To UBound(tmpdataarray)
+                Try
 
                 ' Blank or whitespace-only entries are skipped.
                 If Trim(tmpdataarray(i)) <> "" Then
@@ -45,12 +45,12 @@ Partial Class ValvivioAuroraIntrusionCommunications
                                 ' entry is skipped and the next transaction number is left
                                 ' unchanged.
                                 If Mid(tmpdatastring, 12, 5) <> "-----" Then
-                                    ' A non-numeric value here throws into the outer Catch. The EM
-                                    ' branch instead guards the same parse with its own Try.
+                                    ' A non-numeric value here is logged and skips this entry. The
+                                    ' EM branch instead guards the same parse with its own Try.
                                     DMPNextTransNumber = CInt(Mid(tmpdatastring, 12, 5))
                                     ' Drops the first 23 characters so that the split below starts
                                     ' at the first event. A string shorter than 23 characters
-                                    ' throws here, and the outer Catch ends the whole batch.
+                                    ' throws here, and only this entry is skipped.
                                     tmpdatastring = tmpdatastring.Remove(0, 23)
                                     ' Each event starts after "<AccountNumber> /", so piece 0 is
                                     ' whatever came before the first separator. A piece whose
@@ -465,6 +465,9 @@ Partial Class ValvivioAuroraIntrusionCommunications
                         End Select
                     End If
                 End If
+                Catch ex As Exception
+                    EventLog1.WriteEntry("DMP message could not be processed: " & ex.Message, EventLogEntryType.Error)
+                End Try
             Next
         Catch ex As Exception
         End Try

@@ -95,6 +95,14 @@ Public Class PanelProtocolTests
     End Sub
 
     <Fact>
+    Public Sub DmpBadTransactionNumberDoesNotDropTheRestOfTheBatch()
+        SetPanel(11, "  123")
+        Field("DMPNextTransNumber").SetValue(Nothing, -1)
+        Run("ProcessDataDMP", New Object() {New String() {"@  123  +EIABCDE", "@  123  +EI00041"}})
+        Assert.Equal(41, Field("DMPNextTransNumber").GetValue(Nothing))
+    End Sub
+
+    <Fact>
     Public Sub DmpPollAsksForTheNextEvent()
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
