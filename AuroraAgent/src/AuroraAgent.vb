@@ -304,6 +304,8 @@ Class AuroraAgent
 
                 If WindowsApi.CreateProcessAsUser(sessionToken, Nothing, commandBuilder, IntPtr.Zero, IntPtr.Zero, False, 0, IntPtr.Zero, Nothing, startupInfo, processInfo) Then
                     AuroraAgentEventLog.WriteEntry($"Successfully executed: {CommandLine}")
+                    WindowsApi.CloseHandle(processInfo.hProcess)
+                    WindowsApi.CloseHandle(processInfo.hThread)
                 Else
                     Dim errorMessage As String = New Win32Exception(Runtime.InteropServices.Marshal.GetLastWin32Error()).Message
                     AuroraAgentEventLog.WriteEntry($"Failed to execute: {CommandLine}{Environment.NewLine}Error message: {errorMessage}")
