@@ -871,4 +871,23 @@ Imports System.Threading
     End Sub
 #End Region
 
+#Region " Dispose "
+
+    ''' <summary>
+    ''' A discarded site releases its event settings list, whose timer and shared DAL handlers
+    ''' would otherwise keep it alive and refreshing.
+    ''' </summary>
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If Not Me.disposedValue Then
+            If disposing Then
+                If _transactionSettings IsNot Nothing Then
+                    _transactionSettings.Dispose()
+                    _transactionSettings = Nothing
+                End If
+            End If
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+#End Region
+
 End Class

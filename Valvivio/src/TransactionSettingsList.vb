@@ -7,6 +7,7 @@ Imports System.Threading
 ''' </summary>
 Public Class TransactionSettingsList
     Inherits HelperClasses.MTObservableCollection(Of TransactionSettings)
+    Implements IDisposable
 
 #Region "Fields and Properties"
 
@@ -171,6 +172,36 @@ Public Class TransactionSettingsList
             RefreshTimer.Interval = ApplicationSettings.RefreshTime
             RefreshTimer.Start()
         End Try
+    End Sub
+
+#End Region
+
+#Region "IDisposable Support"
+
+    Private disposedValue As Boolean
+
+    ''' <summary>
+    ''' Stops the refresh and drops the shared DAL handlers, so a discarded list is no longer kept
+    ''' alive or refreshed.
+    ''' </summary>
+    Protected Overridable Sub Dispose(disposing As Boolean)
+        If Not disposedValue Then
+            If disposing Then
+                If _refreshTimer IsNot Nothing Then
+                    _refreshTimer.Stop()
+                    RemoveHandler _refreshTimer.Elapsed, AddressOf AutoRefresh
+                    _refreshTimer.Dispose()
+                End If
+                RemoveHandler DAL.TransactionSettings.RowDeletedEvent, AddressOf RowDeletedEventHandler
+                RemoveHandler DAL.TransactionSettings.RowAddedEvent, AddressOf RowAddedEventHandler
+            End If
+        End If
+        disposedValue = True
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Dispose(True)
+        GC.SuppressFinalize(Me)
     End Sub
 
 #End Region
