@@ -188,10 +188,15 @@ Partial Class ValvivioBrivoNo
 
                     ' The panel's wall-clock time is Now shifted by the difference between Now
                     ' converted to Panel_TimeZone and Now. For a panel one hour behind the server,
-                    ' one hour is subtracted. A time zone id not registered on this machine makes
-                    ' FindSystemTimeZoneById throw.
+                    ' one hour is subtracted. A time zone id not registered on this machine leaves
+                    ' Now unshifted.
                     If Not Panel_TimeZone = TimeZoneInfo.Local.Id Then
-                        Dim centralTimeZone As TimeZoneInfo = TimeZoneInfo.FindSystemTimeZoneById(Panel_TimeZone)
+                        Dim centralTimeZone As TimeZoneInfo = Nothing
+                        Try
+                            centralTimeZone = TimeZoneInfo.FindSystemTimeZoneById(Panel_TimeZone)
+                        Catch ex As TimeZoneNotFoundException
+                        Catch ex As InvalidTimeZoneException
+                        End Try
                         If Not centralTimeZone Is Nothing Then
                             Dim LocalDateTimeCentral As DateTime = TimeZoneInfo.ConvertTime(Now, centralTimeZone)
                             LocalDateTime = LocalDateTime.Add(LocalDateTimeCentral.Subtract(Now))

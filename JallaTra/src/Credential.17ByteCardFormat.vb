@@ -197,7 +197,12 @@ Partial Friend Class Credential
                     ' UTC+2, this gives now plus two hours.
                     Dim AdjustedDateTime As DateTime = DateTime.Now()
                     If Panel_TimeZone <> TimeZoneInfo.Local.Id Then
-                        Dim cardTimeZone As TimeZoneInfo = TimeZoneInfo.FindSystemTimeZoneById(Panel_TimeZone)
+                        Dim cardTimeZone As TimeZoneInfo = Nothing
+                        Try
+                            cardTimeZone = TimeZoneInfo.FindSystemTimeZoneById(Panel_TimeZone)
+                        Catch ex As TimeZoneNotFoundException
+                        Catch ex As InvalidTimeZoneException
+                        End Try
                         If Not cardTimeZone Is Nothing Then
                             Dim cardTime As DateTime = TimeZoneInfo.ConvertTime(Now, cardTimeZone)
                             AdjustedDateTime = AdjustedDateTime.Add(cardTime.Subtract(Now))

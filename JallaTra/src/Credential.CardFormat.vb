@@ -190,7 +190,12 @@ Partial Friend Class Credential
                     ' panel two hours ahead, it is now plus two hours.
                     Dim Panel_Time As Date = Date.Now
                     If Not Panel_TimeZone = TimeZoneInfo.Local.Id Then
-                        Dim Panel_TimeZone_Info As TimeZoneInfo = TimeZoneInfo.FindSystemTimeZoneById(Panel_TimeZone)
+                        Dim Panel_TimeZone_Info As TimeZoneInfo = Nothing
+                        Try
+                            Panel_TimeZone_Info = TimeZoneInfo.FindSystemTimeZoneById(Panel_TimeZone)
+                        Catch ex As TimeZoneNotFoundException
+                        Catch ex As InvalidTimeZoneException
+                        End Try
                         If Not (Panel_TimeZone_Info Is Nothing) Then
                             Dim TZ_Time As Date = TimeZoneInfo.ConvertTime(Now, Panel_TimeZone_Info)
                             Panel_Time += TZ_Time.Subtract(Now)
