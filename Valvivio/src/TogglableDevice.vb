@@ -162,7 +162,8 @@ Public MustInherit Class TogglableDevice
                         ' Each listed property is validated on its own through its data
                         ' annotations. Several messages are joined one per line.
                         Dim Context As New ValidationContext(Me, Nothing, Nothing) With {.MemberName = propertyName}
-                        Validator.TryValidateProperty(Me, Context, results)
+                        Dim prop As PropertyDescriptor = TypeDescriptor.GetProperties(Me)(propertyName)
+                        Validator.TryValidateProperty(If(prop IsNot Nothing, prop.GetValue(Me), Nothing), Context, results)
                         If results.Count > 0 Then
                             Dim Errors As New StringBuilder
                             For Each entry In results
