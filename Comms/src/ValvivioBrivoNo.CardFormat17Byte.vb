@@ -168,10 +168,14 @@ Partial Friend Class ValvivioBrivoNo
                 Dim dtNow As Date = System.DateTime.Now
                 Dim TimeZonePanel As TimeZoneInfo
                 ' Shifts the local clock by the offset between the panel's zone and this machine's
-                ' zone, so expiry is judged in panel time. FindSystemTimeZoneById throws when the
-                ' id is unknown to Windows.
+                ' zone, so expiry is judged in panel time. An id unknown to this machine leaves the
+                ' local clock unshifted.
                 If Panel_TimeZone <> TimeZoneInfo.Local.Id Then
-                    TimeZonePanel = TimeZoneInfo.FindSystemTimeZoneById(Panel_TimeZone)
+                    Try
+                        TimeZonePanel = TimeZoneInfo.FindSystemTimeZoneById(Panel_TimeZone)
+                    Catch ex As TimeZoneNotFoundException
+                    Catch ex As InvalidTimeZoneException
+                    End Try
                     If TimeZonePanel IsNot Nothing Then
                         Dim dtsys As DateTime = TimeZoneInfo.ConvertTime(Now, TimeZonePanel)
                         dtNow = dtNow.Add(dtsys.Subtract(Now))
