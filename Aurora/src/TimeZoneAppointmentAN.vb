@@ -396,7 +396,7 @@ Friend Class TimeZoneAppointment
         If other Is Nothing Then
             Return MyBase.Equals(other)
         Else
-            Return Me.StartTime = other.StartTime Or Me.EndTime = other.EndTime
+            Return Me.StartTime = other.StartTime And Me.EndTime = other.EndTime
         End If
 
     End Function
@@ -412,9 +412,9 @@ Friend Class TimeZoneAppointment
                 Dim TS_otherStart As TimeSpan = New TimeSpan(Me.StartTime.DayOfWeek, Me.StartTime.Hour, Me.StartTime.Minute, 0)
                 Dim TS_otherEnd As TimeSpan = New TimeSpan(Me.EndTime.DayOfWeek, Me.EndTime.Hour, Me.EndTime.Minute, 0)
 
-                Return TS_otherStart = CType(other, TimePeriod).StartTime Or TS_otherEnd = CType(other, TimePeriod).EndTime
+                Return TS_otherStart = CType(other, TimePeriod).StartTime And TS_otherEnd = CType(other, TimePeriod).EndTime
             ElseIf TypeOf other Is TimeZoneAppointment Then
-                Return (Me.StartTime = other.StartTime) Or (Me.EndTime = other.EndTime)
+                Return (Me.StartTime = other.StartTime) And (Me.EndTime = other.EndTime)
             Else
                 Return False
             End If
