@@ -149,7 +149,7 @@ Class SiteViewModel
 				Next
 				Return _partitions
 			End If
-			Return Nothing
+			Return _partitions
 		End Get
 	End Property
 
@@ -168,7 +168,7 @@ Class SiteViewModel
 				Next
 				Return _areas
 			End If
-			Return Nothing
+			Return _areas
 		End Get
 	End Property
 
@@ -483,8 +483,8 @@ Class SiteViewModel
 			End If
 			_listeningForPanelChanges = False
 		End If
-		' The cached user, ACU and ICU lists are emptied so that their next read is rebuilt from
-		' the new site. loadSiteUsers refills _siteUsers only when it is empty.
+		' The cached user, ACU, ICU, partition and area lists are emptied so that their next read is
+		' rebuilt from the new site. loadSiteUsers refills _siteUsers only when it is empty.
 		If _siteUsers IsNot Nothing Then
 			_siteUsers.Clear()
 		End If
@@ -497,6 +497,8 @@ Class SiteViewModel
 			_icus.Clear()
 			_icus = Nothing
 		End If
+		_partitions = Nothing
+		_areas = Nothing
 
 
 		_site = site
