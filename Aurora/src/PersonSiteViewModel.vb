@@ -350,6 +350,10 @@ Public Class PersonSiteOptionalFieldViewModel
         If pof IsNot Nothing Then
             _personOptionalField = pof
             AddHandler _personOptionalField.PropertyChanged, AddressOf PersonOptionalFieldValueChangedHandler
+        Else
+            ' A person removed from the site has no value object any more, so the old one is
+            ' dropped rather than kept showing and taking writes.
+            _personOptionalField = Nothing
         End If
         If _parent.Settings IsNot Nothing Then ' This will be set when the "site assignment" is set. If the Person has not been set yet, then this will be nothing
             AddHandler _parent.Settings.SiteFields.CollectionChanged, AddressOf PersonSettingsBySiteOptionalFieldListChangedHandler
