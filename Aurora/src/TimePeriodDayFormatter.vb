@@ -66,8 +66,8 @@ Friend Class TimePeriodTimeFormatter
     End Function
 
     ''' <summary>
-    ''' Uses the same weekday mapping as TimePeriodDayFormatter and returns midnight of that
-    ''' day, so the parsed time is not part of the result.
+    ''' Uses the same weekday mapping as TimePeriodDayFormatter and returns that day at the
+    ''' parsed time.
     ''' </summary>
     Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.ConvertBack
         Dim myDate As DateTime
@@ -81,6 +81,6 @@ Friend Class TimePeriodTimeFormatter
             diff = (DateAndTime.Now.DayOfWeek - myDate.DayOfWeek) * -1
             DayOfMonth = DayOfMonth.AddDays(diff)
         End If
-        Return DayOfMonth
+        Return DayOfMonth.Add(myDate.TimeOfDay)
     End Function
 End Class
