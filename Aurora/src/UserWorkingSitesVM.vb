@@ -467,6 +467,11 @@ Class UserWorkingSitesVM
 			'reset associatedUser
 			If _associatedUser IsNot Nothing Then
 				RemoveHandler _associatedUser.EnrolledSites.CollectionChanged, AddressOf EnrolledSitesCollectionChanged
+				' The forced list and its view hold the previous operator's enrolled sites; they are
+				' dropped so the next read of WorkingSitesCollection builds them for this operator.
+				RemoveHandler _associatedUser.EnrolledSites.CollectionChanged, AddressOf WorkingSitesCollectionChanged
+				_workingSitesCollection = Nothing
+				_forcedWorkingSitesView = Nothing
 			End If
 			' The current principal must be a ValvivioPrincipal here; otherwise the implicit
 			' conversion fails.
@@ -511,6 +516,7 @@ Class UserWorkingSitesVM
 			RaisePropertyChangedEvent(Me, New System.ComponentModel.PropertyChangedEventArgs("UserLoggedInVisibility"))
 			RaisePropertyChangedEvent(Me, New System.ComponentModel.PropertyChangedEventArgs("InvertedUserLoggedInVisibility"))
 			RaisePropertyChangedEvent(Me, New System.ComponentModel.PropertyChangedEventArgs("EnrollNewPeopleInAllSites"))
+			RaisePropertyChangedEvent(Me, New System.ComponentModel.PropertyChangedEventArgs("WorkingSitesCollection"))
 			' Site additions and removals on the principal's enrolled sites are mirrored into the
 			' lists.
 			AddHandler _associatedUser.EnrolledSites.CollectionChanged, AddressOf EnrolledSitesCollectionChanged
