@@ -283,11 +283,13 @@ Partial Friend Class ValvivioBrivoNo
                             " INNER JOIN Reader ON Present3.ID = Reader.Present3_ID" + _
                             " INNER JOIN Present3Groups On Present3.ID = Present3Groups.Present3_ID" + _
                             " INNER JOIN [Group] ON [Group].ID = Present3Groups.Group_ID" + _
-                            " WHERE Reader.Panel_ID = @Panel_ID "
+                            " WHERE Reader.Panel_ID = @Panel_ID AND Reader.ID = @Reader_ID "
                     command = DAL.Common.GetNewCommand(sqlQ, DAL.Common.GetNewConnection())
                     command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Panel_ID", DbDataType.UniqueIdentifier, 16, Panel_ID))
+                    command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Reader_ID", DbDataType.UniqueIdentifier, 16, rowPRes!ID))
                     adapter.SelectCommand = command
                     Dim rsG1 As New DataTable
+                    t1 = 0 : t2 = 0 : t3 = 0 : t4 = 0
                     adapter.Fill(rsG1)
                     For Each rowG1 As DataRow In rsG1.Rows
                         Select Case rowG1!Type
