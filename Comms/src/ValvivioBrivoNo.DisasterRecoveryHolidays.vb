@@ -39,17 +39,17 @@ Partial Class ValvivioBrivoNo
 
             ' delete/recreate here
             Using cn As DbConnection = Common.GetNewConnection()
+                cn.Open()
+                Using tr As DbTransaction = cn.BeginTransaction()
                 ' This is a soft delete of every holiday linked to the site, done before any
-                ' record is parsed. It and each later insert run on their own connection with no
-                ' transaction, so an exception partway leaves the old holidays marked deleted and
-                ' only the rows inserted so far.
+                ' record is parsed. It, each later insert and the block holidays run in one
+                ' transaction, so an exception partway rolls all of them back and the old
+                ' holidays stay as they were.
                 Using cmd As DbCommand = Common.GetNewCommand("UPDATE Holiday SET Holiday.Deleted = 1 FROM Holiday INNER JOIN SiteHolidays ON SiteHolidays.Holiday_ID = Holiday.ID  WHERE SiteHolidays.Site_ID = @Site_ID", cn)
+                    cmd.Transaction = tr
                     cmd.Parameters.Add(Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
-                    cn.Open()
                     cmd.ExecuteNonQuery()
-                    cn.Close()
                 End Using
-            End Using
 
             ' This counter continues into DRBlockHolidays. For example, 3 single holidays leave it
             ' at 4, and the first block is named "Site Holiday #4".
@@ -96,13 +96,12 @@ Partial Class ValvivioBrivoNo
                 ' The same Guid keys the Holiday row and its SiteHolidays link row.
                 Dim HolidayGuid As Guid = Guid.NewGuid()
 
-                Using cn As DbConnection = Common.GetNewConnection
-
                     Using cmd As DbCommand = Common.GetNewCommand("INSERT INTO Holiday(ID, IsMaster, Name, HolidayDate, " &
                                                                     "RecurrenceMode, RecurrenceMonth, RecurrenceWeek, RecurrenceDay, " &
                                                                     "SecurityLevel, LastUpdate, LastUpdateBy, Deleted) " &
                                                                     "VALUES (@Holiday_ID, @IsMaster, @Name, @HolidayDate, " &
                                                                     "@RecurrenceMode, NULL, NULL, NULL, @SecurityLevel, @LastUpdate, @LastUpdateBy, @Deleted)", cn)
+                        cmd.Transaction = tr
 
                         cmd.Parameters.Add(Common.CreateParameterWithValue("@Holiday_ID", DbDataType.UniqueIdentifier, 16, HolidayGuid))
                         cmd.Parameters.Add(Common.CreateParameterWithValue("@IsMaster", DbDataType.Bit, 1, 0))
@@ -118,21 +117,16 @@ Partial Class ValvivioBrivoNo
                         cmd.Parameters.Add(Common.CreateParameterWithValue("@LastUpdateBy", DbDataType.UniqueIdentifier, 16, New Guid("AFCBA8CA-6327-4E6B-b7a5-dc04c7df884b")))
                         cmd.Parameters.Add(Common.CreateParameterWithValue("@Deleted", DbDataType.Bit, 1, 0))
 
-                        cn.Open()
                         cmd.ExecuteNonQuery()
-                        cn.Close()
 
                     End Using
 
-                End Using
-
-
-                Using cn As DbConnection = Common.GetNewConnection
 
                     Using cmd As DbCommand = Common.GetNewCommand("INSERT INTO SiteHolidays(Site_ID, Holiday_ID, HolidayType, " &
                                                                    "SecurityLevel, LastUpdate, LastUpdateBy) " &
                                                                    "VALUES (@Site_ID, @Holiday_ID, @HolidayType, " &
                                                                    "@SecurityLevel, @LastUpdate, @LastUpdateBy)", cn)
+                        cmd.Transaction = tr
 
                         cmd.Parameters.Add(Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
                         cmd.Parameters.Add(Common.CreateParameterWithValue("@Holiday_ID", DbDataType.UniqueIdentifier, 16, HolidayGuid))
@@ -141,13 +135,9 @@ Partial Class ValvivioBrivoNo
                         cmd.Parameters.Add(Common.CreateParameterWithValue("@LastUpdate", DbDataType.DateTime, 8, Format(DateTime.UtcNow, "yyyy-MM-dd HH:mm:ss")))
                         cmd.Parameters.Add(Common.CreateParameterWithValue("@LastUpdateBy", DbDataType.UniqueIdentifier, 16, New Guid("AFCBA8CA-6327-4E6B-b7a5-dc04c7df884b")))
 
-                        cn.Open()
                         cmd.ExecuteNonQuery()
-                        cn.Close()
 
                     End Using
-
-                End Using
 
                 RecordCounter = RecordCounter + 1
 
@@ -155,9 +145,12 @@ Partial Class ValvivioBrivoNo
 
             ' Part 2 is to determine if the holidays entered are set to be blocks
             WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Holidays")
-            ' Block recovery runs only after a successful single-holiday read. A failure there
-            ' does not undo the rows already written.
-            DRBlockHolidays(Site_ID, SerialNumber, RecordCounter)
+            ' Block recovery runs only after a successful single-holiday read, in the same
+            ' transaction, so an exception there also undoes the rows written above.
+            DRBlockHolidays(Site_ID, SerialNumber, RecordCounter, tr)
+                tr.Commit()
+                End Using
+            End Using
         Else
             WriteSystemLog(Site_ID.ToString, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Holidays")
         End If
@@ -165,11 +158,12 @@ Partial Class ValvivioBrivoNo
 
     ''' <summary>
     ''' Recovers multi-day holiday blocks. It adds Holiday and SiteHolidays rows and deletes nothing
-    ''' itself, relying on DRHolidays having already marked the old ones deleted.
+    ''' itself, relying on DRHolidays having already marked the old ones deleted in the transaction tr.
     ''' </summary>
     Private Sub DRBlockHolidays(ByVal Site_ID As Guid,
                                           ByVal SerialNumber As String,
-                                          ByVal NumberOfHolidays As Integer)
+                                          ByVal NumberOfHolidays As Integer,
+                                          ByVal tr As DbTransaction)
 
         Dim sDataReceived As String = String.Empty
         Dim sPanelNumberString As String = String.Empty
@@ -215,13 +209,12 @@ Partial Class ValvivioBrivoNo
 
                 Dim BlockHolidayGuid As Guid = Guid.NewGuid()
 
-                Using cn As DbConnection = Common.GetNewConnection
-
                     Using cmd As DbCommand = Common.GetNewCommand("INSERT INTO Holiday(ID, IsMaster, Name, HolidayDate, HolidayEndDate, " &
                                                                     "RecurrenceMode, RecurrenceMonth, RecurrenceWeek, RecurrenceDay, " &
                                                                     "SecurityLevel, LastUpdate, LastUpdateBy, Deleted) " &
                                                                     "VALUES (@Holiday_ID, @IsMaster, @Name, @HolidayDate, @HolidayEndDate, " &
-                                                                    "@RecurrenceMode, NULL, NULL, NULL, @SecurityLevel, @LastUpdate, @LastUpdateBy, @Deleted)", cn)
+                                                                    "@RecurrenceMode, NULL, NULL, NULL, @SecurityLevel, @LastUpdate, @LastUpdateBy, @Deleted)", tr.Connection)
+                        cmd.Transaction = tr
 
                         cmd.Parameters.Add(Common.CreateParameterWithValue("@Holiday_ID", DbDataType.UniqueIdentifier, 16, BlockHolidayGuid))
                         cmd.Parameters.Add(Common.CreateParameterWithValue("@IsMaster", DbDataType.Bit, 1, 0))
@@ -236,20 +229,15 @@ Partial Class ValvivioBrivoNo
                         cmd.Parameters.Add(Common.CreateParameterWithValue("@LastUpdateBy", DbDataType.UniqueIdentifier, 16, New Guid("AFCBA8CA-6327-4E6B-b7a5-dc04c7df884b")))
                         cmd.Parameters.Add(Common.CreateParameterWithValue("@Deleted", DbDataType.Bit, 1, 0))
 
-                        cn.Open()
                         cmd.ExecuteNonQuery()
-                        cn.Close()
 
                     End Using
-
-                End Using
-
-                Using cn As DbConnection = Common.GetNewConnection
 
                     Using cmd As DbCommand = Common.GetNewCommand("INSERT INTO SiteHolidays(Site_ID, Holiday_ID, HolidayType, " &
                                                                    "SecurityLevel, LastUpdate, LastUpdateBy) " &
                                                                    "VALUES (@Site_ID, @Holiday_ID, @HolidayType, " &
-                                                                   "@SecurityLevel, @LastUpdate, @LastUpdateBy)", cn)
+                                                                   "@SecurityLevel, @LastUpdate, @LastUpdateBy)", tr.Connection)
+                        cmd.Transaction = tr
 
                         cmd.Parameters.Add(Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
                         cmd.Parameters.Add(Common.CreateParameterWithValue("@Holiday_ID", DbDataType.UniqueIdentifier, 16, BlockHolidayGuid))
@@ -258,13 +246,9 @@ Partial Class ValvivioBrivoNo
                         cmd.Parameters.Add(Common.CreateParameterWithValue("@LastUpdate", DbDataType.DateTime, 8, Format(DateTime.UtcNow, "yyyy-MM-dd HH:mm:ss")))
                         cmd.Parameters.Add(Common.CreateParameterWithValue("@LastUpdateBy", DbDataType.UniqueIdentifier, 16, New Guid("AFCBA8CA-6327-4E6B-b7a5-dc04c7df884b")))
 
-                        cn.Open()
                         cmd.ExecuteNonQuery()
-                        cn.Close()
 
                     End Using
-
-                End Using
 
                 ' NumberOfHolidays is passed ByVal, so this only numbers the names here and does
                 ' not change the caller's counter.
