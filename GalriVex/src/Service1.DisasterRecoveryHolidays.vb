@@ -29,18 +29,18 @@ Partial Class Service1
             ' table is written back. It must run before the inserts below, or the new rows would
             ' be marked deleted too.
             Using deleteHolidays = GetNewConnection()
+                deleteHolidays.Open()
+                Using holidaysTransaction = deleteHolidays.BeginTransaction()
                 Using com = GetNewCommand("UPDATE Holiday SET Holiday.Deleted = 1 " &
                                           "FROM Holiday " &
                                           "INNER JOIN SiteHolidays " &
                                           "ON SiteHolidays.Holiday_ID = Holiday.ID " &
                                           " WHERE SiteHolidays.Site_ID = @Site_ID", deleteHolidays)
+                    com.Transaction = holidaysTransaction
                     com.Parameters.Add(CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
 
-                    deleteHolidays.Open()
                     com.ExecuteNonQuery()
-                    deleteHolidays.Close()
                 End Using
-            End Using
 
             ' The running number is passed on to DRBlockHolidays so names never repeat. For
             ' example, three single-day records are named #1 to #3, and the first block holiday
@@ -79,20 +79,20 @@ Partial Class Service1
                 ' The raw type byte is stored minus one, so 1 becomes HolidayType 0.
                 Holidaytype = AscB(Mid(RxData, i + 3, 1)) - 1
 
-                ' An impossible day or month throws here. That ends the method with earlier
-                ' records written and the old holidays already marked deleted.
+                ' An impossible day or month throws here. That ends the method, and the delete and
+                ' the records written so far are rolled back with the transaction.
                 Dim HolidayDate As New DateTime(YEAR, Month, Day, 0, 0, 0)
 
                 ' This one ID ties the Holiday row to its SiteHolidays row.
                 Dim holidayID As Guid = Guid.NewGuid()
 
-                ' The Holiday row goes in before its link row, which refers to it by ID. Each
-                ' statement uses its own connection, so the two inserts are not atomic together.
-                Using createMasterHoliday = GetNewConnection()
+                ' The Holiday row goes in before its link row, which refers to it by ID. Both
+                ' inserts run in the transaction of the delete above.
                     Using com = GetNewCommand("INSERT INTO Holiday(ID, IsMaster, Name, HolidayDate, RecurrenceMode, RecurrenceMonth, " &
                                               "RecurrenceWeek, RecurrenceDay, SecurityLevel, LastUpdate, LastUpdateBy, Deleted) VALUES " &
                                               "(@Holiday_ID, @IsMaster, @Name, @HolidayDate, @RecurrenceMode, NULL, " &
-                                              "NULL, NULL, @SecurityLevel, @LastUpdate, @LastUpdateBy, @Deleted)", createMasterHoliday)
+                                              "NULL, NULL, @SecurityLevel, @LastUpdate, @LastUpdateBy, @Deleted)", deleteHolidays)
+                        com.Transaction = holidaysTransaction
 
                         com.Parameters.Add(CreateParameterWithValue("@Holiday_ID", DbDataType.UniqueIdentifier, 16, holidayID))
                         com.Parameters.Add(CreateParameterWithValue("@IsMaster", DbDataType.Bit, 1, 0))
@@ -107,15 +107,12 @@ Partial Class Service1
                         com.Parameters.Add(CreateParameterWithValue("@LastUpdateBy", DbDataType.UniqueIdentifier, 16, New Guid("afcba8ca-6327-4e6b-b7a5-dc04c7df884b")))
                         com.Parameters.Add(CreateParameterWithValue("@Deleted", DbDataType.Bit, 1, 0))
 
-                        createMasterHoliday.Open()
                         com.ExecuteNonQuery()
-                        createMasterHoliday.Close()
                     End Using
-                End Using
 
-                Using linkHoliday = GetNewConnection()
                     Using com = GetNewCommand("INSERT INTO SiteHolidays(Site_ID, Holiday_ID, HolidayType, SecurityLevel, LastUpdate, LastUpdateBy) VALUES " &
-                                              "(@Site_ID, @Holiday_ID, @HolidayType, @SecurityLevel, @LastUpdate, @LastUpdateBy)", linkHoliday)
+                                              "(@Site_ID, @Holiday_ID, @HolidayType, @SecurityLevel, @LastUpdate, @LastUpdateBy)", deleteHolidays)
+                        com.Transaction = holidaysTransaction
 
 
                         com.Parameters.Add(CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
@@ -125,11 +122,8 @@ Partial Class Service1
                         com.Parameters.Add(CreateParameterWithValue("@LastUpdate", DbDataType.DateTime, 8, Format(DateTime.UtcNow, "yyyy-MM-dd HH:mm:ss")))
                         com.Parameters.Add(CreateParameterWithValue("@LastUpdateBy", DbDataType.UniqueIdentifier, 16, New Guid("afcba8ca-6327-4e6b-b7a5-dc04c7df884b")))
 
-                        linkHoliday.Open()
                         com.ExecuteNonQuery()
-                        linkHoliday.Close()
                     End Using
-                End Using
 
                 HolidayNumber += 1
 
@@ -138,8 +132,11 @@ Partial Class Service1
             WriteSystemLog(Site_ID, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Holidays")
 
             ' Block holidays are read only when the single-day read succeeded. They continue the
-            ' name numbering from there.
-            DRBlockHolidays(Site_ID, SerialNumber, HolidayNumber)
+            ' name numbering from there, in the same transaction.
+            DRBlockHolidays(Site_ID, SerialNumber, HolidayNumber, holidaysTransaction)
+                holidaysTransaction.Commit()
+                End Using
+            End Using
 
         Else
             WriteSystemLog(Site_ID, SystemTransactionType.Failed, "Disaster Recovery: Retrieve Holidays")
@@ -150,7 +147,7 @@ Partial Class Service1
     ''' Reads the block holiday table (&amp;H100 bytes at &amp;H1E00) in 8-byte records. Only the
     ''' first five bytes of each record are used.
     ''' </summary>
-    Private Sub DRBlockHolidays(Site_ID As Guid, SerialNumber As String, NumberOfHolidays As Integer)
+    Private Sub DRBlockHolidays(Site_ID As Guid, SerialNumber As String, NumberOfHolidays As Integer, holidaysTransaction As Data.Common.DbTransaction)
         Dim RxData As String = String.Empty
         Dim ChkSum As String = String.Empty
         Dim HD, HM, HY As Integer
@@ -198,11 +195,11 @@ Partial Class Service1
 
                 Dim holidayID As Guid = Guid.NewGuid()
 
-                Using CreateHoliday = GetNewConnection()
                     Using com = GetNewCommand("INSERT INTO Holiday(ID, IsMaster, Name, HolidayDate, HolidayEndDate, RecurrenceMode, RecurrenceMonth, " &
                                               "RecurrenceWeek, RecurrenceDay, SecurityLevel, LastUpdate, LastUpdateBy, Deleted) VALUES " &
                                               "(@Holiday_ID, @IsMaster, @Name, @HolidayDate, @HolidayEndDate, @RecurrenceMode, NULL, " &
-                                              "NULL, NULL, @SecurityLevel, @LastUpdate, @LastUpdateBy, @Deleted)", CreateHoliday)
+                                              "NULL, NULL, @SecurityLevel, @LastUpdate, @LastUpdateBy, @Deleted)", holidaysTransaction.Connection)
+                        com.Transaction = holidaysTransaction
 
                         com.Parameters.Add(CreateParameterWithValue("@Holiday_ID", DbDataType.UniqueIdentifier, 16, holidayID))
                         com.Parameters.Add(CreateParameterWithValue("@IsMaster", DbDataType.Bit, 1, 0))
@@ -218,15 +215,12 @@ Partial Class Service1
                         com.Parameters.Add(CreateParameterWithValue("@LastUpdateBy", DbDataType.UniqueIdentifier, 16, New Guid("afcba8ca-6327-4e6b-b7a5-dc04c7df884b")))
                         com.Parameters.Add(CreateParameterWithValue("@Deleted", DbDataType.Bit, 1, 0))
 
-                        CreateHoliday.Open()
                         com.ExecuteNonQuery()
-                        CreateHoliday.Close()
                     End Using
-                End Using
 
-                Using LinkingHoliday = GetNewConnection()
                     Using com = GetNewCommand("INSERT INTO SiteHolidays(Site_ID, Holiday_ID, HolidayType, SecurityLevel, LastUpdate, LastUpdateBy) VALUES " &
-                                              "(@Site_ID, @Holiday_ID, @HolidayType, @SecurityLevel, @LastUpdate, @LastUpdateBy)", LinkingHoliday)
+                                              "(@Site_ID, @Holiday_ID, @HolidayType, @SecurityLevel, @LastUpdate, @LastUpdateBy)", holidaysTransaction.Connection)
+                        com.Transaction = holidaysTransaction
 
                         com.Parameters.Add(CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
                         com.Parameters.Add(CreateParameterWithValue("@Holiday_ID", DbDataType.UniqueIdentifier, 16, holidayID))
@@ -235,11 +229,8 @@ Partial Class Service1
                         com.Parameters.Add(CreateParameterWithValue("@LastUpdate", DbDataType.DateTime, 8, Format(DateTime.UtcNow, "yyyy-MM-dd HH:mm:ss")))
                         com.Parameters.Add(CreateParameterWithValue("@LastUpdateBy", DbDataType.UniqueIdentifier, 16, New Guid("afcba8ca-6327-4e6b-b7a5-dc04c7df884b")))
 
-                        LinkingHoliday.Open()
                         com.ExecuteNonQuery()
-                        LinkingHoliday.Close()
                     End Using
-                End Using
 
                 ' This keeps block names in sequence after the single-day holidays.
                 NumberOfHolidays += 1

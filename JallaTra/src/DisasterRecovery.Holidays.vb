@@ -32,19 +32,20 @@ Partial Class DisasterRecovery
 
             ' Existing site holidays are only flagged Deleted, not removed, so their SiteHolidays
             ' links stay. This runs only after a successful poll, so a failed read never wipes the
-            ' current holidays.
+            ' current holidays. The flag and the inserts below run in one transaction, so an
+            ' exception partway rolls them all back.
             Using DBC = Common.GetNewConnection
+                DBC.Open()
+                Using DBTrans = DBC.BeginTransaction()
                 Using DBCmd = Common.GetNewCommand("UPDATE Holiday SET Holiday.Deleted = 1 FROM Holiday INNER JOIN SiteHolidays ON SiteHolidays.Holiday_ID = Holiday.ID " & _
                 " WHERE SiteHolidays.Site_ID = @Site_ID", DBC)
+                    DBCmd.Transaction = DBTrans
 
                     DBCmd.Parameters.Add(Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
 
-                    DBC.Open()
                     DBCmd.ExecuteNonQuery()
-                    DBC.Close()
 
                 End Using
-            End Using
 
             ' Numbers the recreated holidays in table order: "Site Holiday #1", "#2", and so on.
             Dim Counter As Integer = 1
@@ -96,10 +97,10 @@ Partial Class DisasterRecovery
                 HolID = Guid.NewGuid
 
                 ' The Holiday row is inserted first so the SiteHolidays row can refer to HolID.
-                ' Each statement uses its own connection and commits on its own.
-                Using DBC = Common.GetNewConnection
+                ' Both statements run in the transaction of the flag above.
                     Using DBCmd = Common.GetNewCommand("INSERT INTO Holiday(ID, IsMaster, Name, HolidayDate, RecurrenceMode, RecurrenceMonth, RecurrenceWeek, RecurrenceDay, SecurityLevel, LastUpdate, LastUpdateBy, Deleted) " & _
                     "VALUES (@Holiday_ID, @IsMaster, @Name, @HolidayDate, @RecurrenceMode, NULL, NULL, NULL, @SecurityLevel, @LastUpdate, @LastUpdateBy, @Deleted)", DBC)
+                        DBCmd.Transaction = DBTrans
 
                         DBCmd.Parameters.Add(Common.CreateParameterWithValue("@Holiday_ID", DbDataType.UniqueIdentifier, 16, HolID))
                         DBCmd.Parameters.Add(Common.CreateParameterWithValue("@IsMaster", DbDataType.Bit, 1, 0))
@@ -111,16 +112,13 @@ Partial Class DisasterRecovery
                         DBCmd.Parameters.Add(Common.CreateParameterWithValue("@LastUpdateBy", DbDataType.UniqueIdentifier, 16, New Guid("afcba8ca-6327-4e6b-b7a5-dc04c7df884b")))
                         DBCmd.Parameters.Add(Common.CreateParameterWithValue("@Deleted", DbDataType.Bit, 1, 0))
 
-                        DBC.Open()
                         DBCmd.ExecuteNonQuery()
-                        DBC.Close()
 
                     End Using
-                End Using
 
-                Using DBC = Common.GetNewConnection
                     Using DBCmd = Common.GetNewCommand("INSERT INTO SiteHolidays(Site_ID, Holiday_ID, HolidayType, SecurityLevel, LastUpdate, LastUpdateBy) " & _
                       "VALUES (@Site_ID, @Holiday_ID, @HolidayType, @SecurityLevel, @LastUpdate, @LastUpdateBy)", DBC)
+                        DBCmd.Transaction = DBTrans
 
                         DBCmd.Parameters.Add(Common.CreateParameterWithValue("@Site_ID", DbDataType.UniqueIdentifier, 16, Site_ID))
                         DBCmd.Parameters.Add(Common.CreateParameterWithValue("@Holiday_ID", DbDataType.UniqueIdentifier, 16, HolID))
@@ -129,16 +127,16 @@ Partial Class DisasterRecovery
                         DBCmd.Parameters.Add(Common.CreateParameterWithValue("@LastUpdate", DbDataType.DateTime, 8, Format(DateTime.UtcNow, "yyyy-MM-dd HH:mm:ss")))
                         DBCmd.Parameters.Add(Common.CreateParameterWithValue("@LastUpdateBy", DbDataType.UniqueIdentifier, 16, New Guid("afcba8ca-6327-4e6b-b7a5-dc04c7df884b")))
 
-                        DBC.Open()
                         DBCmd.ExecuteNonQuery()
-                        DBC.Close()
 
                     End Using
-                End Using
 
                 Counter = Counter + 1
 
             Next i
+                DBTrans.Commit()
+                End Using
+            End Using
 
             Call WriteSystemLog(Site_ID.ToString, SystemTransactionType.Finished, "Disaster Recovery: Retrieve Holidays")
 
