@@ -51,6 +51,7 @@ Partial Friend Class ValvivioBrivoNo
                 Person_ID = Nothing
                 credID = Nothing
                 commandid = Nothing
+                Partition = Nothing
 
                 'break up the transaction and store it in object
                 strTransactionPkg = Left(DataPkg, Panel.TransactionLength)
