@@ -16,8 +16,8 @@ Partial Friend Class ValvivioBrivoNo
 
     '---------------------------------------------------------------------------
     Sub SetUploadReaders(ByVal Site_ID As System.Guid, ByVal Panel_ID As System.Guid, ByVal ACUType As Integer)
-        ' Any runtime error jumps to ErrHandler, which ends the sub at once. Packages created
-        ' before the failing step stay created, and the rest are skipped.
+        ' Any runtime error jumps to ErrHandler, which raises it again to the caller. Packages
+        ' created before the failing step stay created, and the rest are skipped.
         On Error GoTo ErrHandler
         Dim MsgBase As String
         Dim sqlQ As String
@@ -494,6 +494,9 @@ Partial Friend Class ValvivioBrivoNo
 
         End Select
 ErrHandler:
+        If Err.Number <> 0 Then
+            Err.Raise(Err.Number, Err.Source, Err.Description)
+        End If
     End Sub
 
 #End Region

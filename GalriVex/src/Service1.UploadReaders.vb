@@ -18,8 +18,8 @@ Partial Friend Class Service1
     Public Sub SetUploadReaders(ByVal Site_ID As Guid, Panel_ID As Guid, ACUType As Integer)
 
         Dim strMessage As String
-        ' Any runtime error jumps to ERROR_HANDLER and leaves the method silently. Packets created
-        ' before the error remain; later ones are not made.
+        ' Any runtime error jumps to ERROR_HANDLER, which raises it again to the caller. Packets
+        ' created before the error remain; later ones are not made.
         On Error GoTo ERROR_HANDLER
 
         Dim intUploadType As Integer
@@ -545,6 +545,9 @@ Partial Friend Class Service1
         Exit Sub
 
 ERROR_HANDLER:
+        If Err.Number <> 0 Then
+            Err.Raise(Err.Number, Err.Source, Err.Description)
+        End If
         Exit Sub
     End Sub
 

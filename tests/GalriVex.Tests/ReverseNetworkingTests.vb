@@ -43,6 +43,14 @@ Public Class ReverseNetworkingTests
     End Sub
 
     <Fact>
+    Public Sub ReaderUploadPassesADatabaseFailureToItsCaller()
+        ' The door query cannot reach a database here, so the upload fails at its first step; the
+        ' caller, which logs such failures, must see the error.
+        Dim service As New Service1()
+        Assert.ThrowsAny(Of Exception)(Sub() service.SetUploadReaders(Guid.NewGuid(), Guid.NewGuid(), 0))
+    End Sub
+
+    <Fact>
     Public Sub FailedPackageCleanupReportsAnUnreachableDatabaseAndCarriesOn()
         Dim console = New StringWriter()
         Dim previous = System.Console.Out
