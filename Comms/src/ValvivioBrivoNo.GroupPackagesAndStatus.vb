@@ -429,7 +429,7 @@ L1:
         Next x
 
         ' Eight doors at two characters each fill exactly 16.
-        tmpsvranswer = Padblank(tmpsvranswer, 16)
+        tmpsvranswer = Padblank(16, tmpsvranswer)
 
     End Function
 

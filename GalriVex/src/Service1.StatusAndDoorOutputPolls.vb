@@ -308,7 +308,7 @@ FatalErr:
                 tmpsvranswer = tmpsvranswer & "LK"
             End If
         Next
-        tmpsvranswer = Padblank(tmpsvranswer, 16)
+        tmpsvranswer = Padblank(16, tmpsvranswer)
 
         PollDoorStatus = err
         Exit Function

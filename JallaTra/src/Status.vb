@@ -276,7 +276,7 @@ Friend Class Status
 
                     Next
 
-                    Answer = Utils.Padblank(Answer, 16)
+                    Answer = Utils.Padblank(16, Answer)
 
                     Return True
                 End If

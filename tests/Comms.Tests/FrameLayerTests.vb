@@ -83,6 +83,21 @@ Public Class FrameLayerTests
     End Sub
 
     <Fact>
+    Public Sub PollDoorStatusSendsOnceAndPadsTheDoorStates()
+        ' Door 1 byte 129 (bit 7 set) is unlocked, door 2 byte 4 is locked; the text is padded to
+        ' 16 with spaces.
+        Using panel As New LoopbackPanel(LoopbackPanel.Frame(ChrW(129) & ChrW(4)))
+            Dim service As New ValvivioBrivoNo()
+            panel.Attach(GetType(ValvivioBrivoNo))
+            Dim answer As String = Nothing
+            service.PollDoorStatus("ABC1234", Nothing, 100, 8, 0, 0, answer)
+            Assert.Equal("UKLK" & Space(12), answer)
+            panel.SentText()
+            Assert.Equal(1, panel.FramesReceived)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub GetTransFetchesWaitingTransactionsAndAcknowledgesThem()
         ' The panel reports a waiting transaction, sends it on request, takes the ack (no answer)
         ' and then reports nothing waiting.
