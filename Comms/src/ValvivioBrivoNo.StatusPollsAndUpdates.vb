@@ -151,7 +151,7 @@ Partial Friend Class ValvivioBrivoNo
                         tmpsvranswer = tmpsvranswer & "2"
                 End Select
             Next
-            tmpsvranswer = Padblank(tmpsvranswer, 8)
+            tmpsvranswer = Padblank(8, tmpsvranswer)
         End If
         PollreaderaccessStatus = tmptransmitresult
     End Function

@@ -439,7 +439,7 @@ Partial Friend Class Service1
 
             ' Padblank is given width 8, covering replies shorter than eight bytes or ones with
             ' skipped values.
-            tmpsvranswer = Padblank(tmpsvranswer, 8)
+            tmpsvranswer = Padblank(8, tmpsvranswer)
 
         End If
 

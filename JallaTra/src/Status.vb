@@ -734,7 +734,7 @@ Friend Class Status
 
             Next
 
-            Answer = Utils.Padblank(Answer, 8)
+            Answer = Utils.Padblank(8, Answer)
 
         End If
 

@@ -98,6 +98,18 @@ Public Class FrameLayerTests
     End Sub
 
     <Fact>
+    Public Sub ReaderAccessPollPadsTheReaderStates()
+        ' Bytes 2, 0 and 3 are relay locked out, off and reader defective.
+        Using panel As New LoopbackPanel(LoopbackPanel.Frame(ChrW(2) & ChrW(0) & ChrW(3)))
+            Dim service As New ValvivioBrivoNo()
+            panel.Attach(GetType(ValvivioBrivoNo))
+            Dim answer As String = Nothing
+            service.PollreaderaccessStatus("ABC1234", Nothing, 100, 8, 0, 0, answer)
+            Assert.Equal("102" & Space(5), answer)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub GetTransFetchesWaitingTransactionsAndAcknowledgesThem()
         ' The panel reports a waiting transaction, sends it on request, takes the ack (no answer)
         ' and then reports nothing waiting.
