@@ -90,7 +90,7 @@ Partial Class ValvivioBrivoNo
                 RelayNumber = AscB(Mid(sDataReceived, (i + 3), 1)) - 1
 
                 ' New Date throws for an impossible day or month, such as 30 February. Nothing
-                ' here catches it, so later records are not written.
+                ' here catches it, so the transaction rolls back and no record is written.
                 Dim d As Date = New Date(iYear, iMonth, iDay, 0, 0, 0)
 
                 ' The same Guid keys the Holiday row and its SiteHolidays link row.
