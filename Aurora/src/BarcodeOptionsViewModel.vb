@@ -432,10 +432,10 @@ Friend Class BarcodeOptionsViewModel
             Message = CStr(LocalizationExtension.GetResource("BarcodeTypeMissing", Nothing))
             canClose = False
             'IAA - 4215 - Inadvertent requirement change to now require the optional field if not Site optional field
-        ElseIf (Barcode IsNot Nothing AndAlso String.IsNullOrWhiteSpace(Barcode.OptionalFieldIDs)) OrElse (BarcodePDF417 IsNot Nothing AndAlso String.IsNullOrWhiteSpace(BarcodePDF417.Text)) OrElse (BarcodeQR IsNot Nothing AndAlso String.IsNullOrWhiteSpace(BarcodeQR.Text)) Then
+        ElseIf (Barcode IsNot Nothing AndAlso String.IsNullOrWhiteSpace(Barcode.OptionalFieldIDs)) OrElse (BarcodePDF417 IsNot Nothing AndAlso BarcodePDF417.Text.EndsWith("~")) OrElse (BarcodeQR IsNot Nothing AndAlso BarcodeQR.Text.EndsWith("~")) Then
 
             ' The linear check is on OptionalFieldIDs, which has no prefix. The PDF417 and QR
-            ' checks are on Text, which always begins with the flag and tilde.
+            ' Text always begins with the flag and tilde, so no field is selected when it ends there.
             Message = CStr(LocalizationExtension.GetResource("BarcodeOptionalFieldMissing", Nothing))
             canClose = False
             'IAA - 4215 - End of change
