@@ -1165,6 +1165,10 @@ Public Class DisplayDVRHelper
             End If
 
             exePath = INSTALL_PATH
+            If String.IsNullOrWhiteSpace(exePath) Then
+                DisplayErrorMessage(String.Format(GetResource("CannotFindVideoDevice"), videoDeviceToDisplay.Name), GetResource("ViewVideo"))
+                Exit Sub
+            End If
             programArguments = $"-s{videoDeviceToDisplay.Host} -u{userName} -p{password}"
             If playbackStartTime = Nothing Then
                 programArguments &= $" -mlive"
