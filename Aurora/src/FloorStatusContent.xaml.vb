@@ -159,17 +159,17 @@ Partial Public Class FloorStatusContent
     Private Sub ArmCommand_Executed(sender As Object, e As ExecutedRoutedEventArgs)
 
         ' Arm and Disarm both go through ToggleDevice, which toggles the current state rather than
-        ' setting one. Only the roles checked in their CanExecute handlers differ.
+        ' setting one, so Arm is allowed only while the floor is not armed and Disarm only while it is.
         ToggleDevice(sender, e)
 
     End Sub
 
     ''' <summary>
-    ''' A device whose ArmedStatus is NotSet cannot be armed, whatever the user's role.
+    ''' A device whose ArmedStatus is NotSet or Armed cannot be armed, whatever the user's role.
     ''' </summary>
     Private Sub ArmCommand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
 
-        If Threading.Thread.CurrentPrincipal.IsInRole("CanArm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, ArmedStatus.Unknown) Then
+        If Threading.Thread.CurrentPrincipal.IsInRole("CanArm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, ArmedStatus.Unknown) AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, ArmedStatus.Armed) Then
             e.CanExecute = True
         Else
             e.CanExecute = False
@@ -185,7 +185,7 @@ Partial Public Class FloorStatusContent
 
     Private Sub DisarmCommand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
 
-        If Threading.Thread.CurrentPrincipal.IsInRole("CanDisarm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, ArmedStatus.Unknown) Then
+        If Threading.Thread.CurrentPrincipal.IsInRole("CanDisarm") AndAlso Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, ArmedStatus.Armed) Then
             e.CanExecute = True
         Else
             e.CanExecute = False
