@@ -189,14 +189,14 @@ Public Class IOCBOutputStatusContent
 
    Private Sub ArmCommand_Executed(ByVal sender As System.Object, ByVal e As System.Windows.Input.ExecutedRoutedEventArgs)
       ' Arm and Disarm both call ToggleDevice, which flips the current armed state. Neither
-      ' command sets a fixed state.
+      ' command sets a fixed state, so each is allowed only from the state it leaves.
       ToggleDevice(sender, e)
    End Sub
 
    Private Sub ArmCommand_CanExecute(ByVal sender As System.Object, ByVal e As System.Windows.Input.CanExecuteRoutedEventArgs)
       ' Arm is allowed only for principals in the "CanArm" role. It is also disabled while the
-      ' output's armed status is Undefined.
-      If Thread.CurrentPrincipal.IsInRole("CanArm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Unknown) Then
+      ' output's armed status is Undefined or Armed.
+      If Thread.CurrentPrincipal.IsInRole("CanArm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Unknown) AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Armed) Then
          e.CanExecute = True
       Else
          e.CanExecute = False
@@ -208,7 +208,7 @@ Public Class IOCBOutputStatusContent
    End Sub
 
    Private Sub DisarmCommand_CanExecute(ByVal sender As System.Object, ByVal e As System.Windows.Input.CanExecuteRoutedEventArgs)
-      If Thread.CurrentPrincipal.IsInRole("CanDisarm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Unknown) Then
+      If Thread.CurrentPrincipal.IsInRole("CanDisarm") AndAlso Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Armed) Then
          e.CanExecute = True
       Else
          e.CanExecute = False
