@@ -103,16 +103,16 @@ Public Class InputStatusContent
 
     ''' <summary>
     ''' Arm and Disarm both call the same toggle, so the device's current state decides the
-    ''' direction; only the role checked in CanExecute differs.
+    ''' direction; CanExecute allows Arm only while the input is not armed and Disarm only while it is.
     ''' </summary>
     Private Sub ArmCommand_Executed(sender As Object, e As ExecutedRoutedEventArgs)
         ToggleDevice(sender, e)
     End Sub
 
     Private Sub ArmCommand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
-        ' Enabled only for users in the CanArm role, and never while the input is Secure. The
+        ' Enabled only for users in the CanArm role, and never while the input is Secure or Armed. The
         ' command source's DataContext must be a TogglableDevice.
-        If Thread.CurrentPrincipal.IsInRole("CanArm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Secure) Then
+        If Thread.CurrentPrincipal.IsInRole("CanArm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Secure) AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Armed) Then
             e.CanExecute = True
         Else
             e.CanExecute = False
@@ -124,7 +124,7 @@ Public Class InputStatusContent
     End Sub
 
     Private Sub DisarmCommand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
-        If Thread.CurrentPrincipal.IsInRole("CanDisarm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Secure) Then
+        If Thread.CurrentPrincipal.IsInRole("CanDisarm") AndAlso Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Armed) Then
             e.CanExecute = True
         Else
             e.CanExecute = False
