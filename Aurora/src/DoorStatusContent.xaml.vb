@@ -125,14 +125,15 @@ Public Class DoorStatusContent
 
     Public Shared ArmCommand As New System.Windows.Input.RoutedCommand()
     ''' <summary>
-    ''' Arm and Disarm both run the same toggle. Only their CanExecute roles differ.
+    ''' Arm and Disarm both run the same toggle, so CanExecute allows Arm only while the door is not
+    ''' armed and Disarm only while it is.
     ''' </summary>
     Private Sub ArmCommand_Executed(sender As Object, e As System.Windows.Input.ExecutedRoutedEventArgs)
         ToggleDevice(sender, e)
     End Sub
 
     Private Sub ArmCommand_CanExecute(sender As Object, e As System.Windows.Input.CanExecuteRoutedEventArgs)
-        If Threading.Thread.CurrentPrincipal.IsInRole("CanArm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Unknown) Then
+        If Threading.Thread.CurrentPrincipal.IsInRole("CanArm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Unknown) AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Armed) Then
             e.CanExecute = True
         Else
             e.CanExecute = False
@@ -145,7 +146,7 @@ Public Class DoorStatusContent
     End Sub
 
     Private Sub DisarmCommand_CanExecute(sender As Object, e As System.Windows.Input.CanExecuteRoutedEventArgs)
-        If Threading.Thread.CurrentPrincipal.IsInRole("CanDisarm") AndAlso Not Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Unknown) Then
+        If Threading.Thread.CurrentPrincipal.IsInRole("CanDisarm") AndAlso Object.Equals(CType(e.OriginalSource.DataContext, TogglableDevice).ArmedStatus, Enums.ArmedStatus.Armed) Then
             e.CanExecute = True
         Else
             e.CanExecute = False

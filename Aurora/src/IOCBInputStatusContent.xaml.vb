@@ -92,7 +92,8 @@ Partial Public Class IOCBInputStatusContent
 
 #Region "Commands"
     ''' <summary>
-    ''' Arm and Disarm both toggle the current state; which command was used is not passed on.
+    ''' Arm and Disarm both toggle the current state; which command was used is not passed on, so
+    ''' CanExecute allows Arm only while the input is not armed and Disarm only while it is.
     ''' </summary>
     Private Sub ArmCommand_Executed(ByVal sender As Object, ByVal e As System.Windows.Input.ExecutedRoutedEventArgs)
         ToggleDevice(sender, e)
@@ -106,8 +107,8 @@ Partial Public Class IOCBInputStatusContent
         End If
 
         Dim td As TogglableDevice = e.OriginalSource.DataContext
-        ' Inputs whose status is NA can be neither armed nor disarmed.
-        If Not object.Equals(td.ArmedStatus, Enums.ArmedStatus.Unknown) Then
+        ' Inputs whose status is NA can be neither armed nor disarmed, and an armed input is not armed again.
+        If Not object.Equals(td.ArmedStatus, Enums.ArmedStatus.Unknown) AndAlso Not object.Equals(td.ArmedStatus, Enums.ArmedStatus.Armed) Then
             e.CanExecute = True
         Else
             e.CanExecute = False
@@ -123,7 +124,7 @@ Partial Public Class IOCBInputStatusContent
         End If
 
         Dim td As TogglableDevice = e.OriginalSource.DataContext
-        If Not object.Equals(td.ArmedStatus, Enums.ArmedStatus.Unknown) Then
+        If object.Equals(td.ArmedStatus, Enums.ArmedStatus.Armed) Then
             e.CanExecute = True
         Else
             e.CanExecute = False
