@@ -370,11 +370,17 @@ Public Class GuestRoomSearch
                       'credential
                     Case MessageBoxResult.Cancel
                       'We were asked not to proceed with anything
+                      If newGuest Then
+                        assignedPerson.RejectChanges()
+                      End If
                       Return
                     Case Else
                       'We were asked not to proceed with this and to
                       'display a form for viewing this guest and their
                       'existing credential.
+                      If newGuest Then
+                        assignedPerson.RejectChanges()
+                      End If
 
                       '  Notify the parent that a guest already has this card and 
                       '  the card has been provided.
