@@ -310,9 +310,9 @@ Namespace DAL
             Return ret
         End Function
 
-        Public Shared Function Find(ByVal transactionSettingsID As Guid, ByVal deviceID As Guid) As DataRow
+        Public Shared Function Find(ByVal transactionSettingsID As Guid, ByVal deviceID As Guid, ByVal transactionType As Integer) As DataRow
             ' Returns Nothing when no row has this key.
-            Return ds.Tables(tableName).Rows.Find(New Object() {transactionSettingsID, deviceID})
+            Return ds.Tables(tableName).Rows.Find(New Object() {transactionSettingsID, deviceID, transactionType})
         End Function
 
         Public Shared Overloads Sub Save(ByVal row As DataRow, ByVal transaction As DbTransaction)
