@@ -175,9 +175,9 @@ Friend Class LoggingFilter
 			Return Nothing
 		End If
 		' The table is shared by all transaction settings. If it holds rows only for other
-		' settings, the query below returns Nothing rather than a new filter.
+		' settings, a new filter is returned as for an empty table.
 		If Common.ds.Tables(tableName).Rows.Count = 0 Then Return New Valvivio.LoggingFilter(transactionSettings)
-		Return (From row As DataRow In Common.ds.Tables(tableName) Where Object.Equals(row("TransactionSettings_ID"), transactionSettings.ID) Select New Valvivio.LoggingFilter(row, transactionSettings)).ElementAtOrDefault(0)
+		Return If((From row As DataRow In Common.ds.Tables(tableName) Where Object.Equals(row("TransactionSettings_ID"), transactionSettings.ID) Select New Valvivio.LoggingFilter(row, transactionSettings)).ElementAtOrDefault(0), New Valvivio.LoggingFilter(transactionSettings))
 	End Function
 
 	''' <summary>
