@@ -188,6 +188,8 @@ Namespace DAL
         Public Shared Sub SaveEmptyPreferences(ByVal row As DataRow, ByVal transaction As DbTransaction)
             ' The changes are accepted after Update no matter what state the row was in.
             Dim localTransaction As Boolean = True
+            ' An unchanged row is marked modified so that Update runs the clearing update for it.
+            If row.RowState = DataRowState.Unchanged Then row.SetModified()
             Using updateCommand As DbCommand = GetNewCommand("UPDATE ValvivioPrincipalPreferences SET [PreferencesXML] = null, [StatusLayoutXML] = null, [RememberedPreferencesXML] = null WHERE ValvivioPrincipal_ID = @ValvivioPrincipal_ID", transaction.Connection)
                 Using insertCommand As DbCommand = GetNewCommand("INSERT INTO ValvivioPrincipalPreferences ([ValvivioPrincipal_ID]) VALUES (@ValvivioPrincipal_ID)", transaction.Connection)
                     Using deleteCommand As DbCommand = GetNewCommand("DELETE FROM ValvivioPrincipalPreferences WHERE ValvivioPrincipal_ID = @ValvivioPrincipal_ID", transaction.Connection)
@@ -204,9 +206,8 @@ Namespace DAL
                         Using adapter As DbDataAdapter = GetNewDataAdapter()
                             adapter.UpdateCommand = updateCommand
                             adapter.InsertCommand = insertCommand
-                            ' This is always True here, and the row is never edited in this
-                            ' method. An Unchanged row therefore sends nothing to the database,
-                            ' because Update only runs commands for Added or Modified rows.
+                            ' This is always True here. Update only runs commands for Added or
+                            ' Modified rows, which is why an Unchanged row was marked above.
                             adapter.AcceptChangesDuringUpdate = localTransaction
                             ' Passing a one-row array limits the save to this user's row, even
                             ' though the shared table may hold rows for other users.
