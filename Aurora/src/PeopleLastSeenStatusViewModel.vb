@@ -4,10 +4,10 @@ Imports System.Windows.Threading
 
 ''' <summary>
 ''' Loads people seen at the current user's sites since a chosen number of days back. It reloads
-''' every 5 seconds and whenever the filter or day count changes.
+''' every 5 seconds, until it is disposed, and whenever the filter or day count changes.
 ''' </summary>
 Friend Class PeopleLastSeenStatusViewModel
-    Implements INotifyPropertyChanged
+    Implements INotifyPropertyChanged, IDisposable
 
     Property Title As Object
 
@@ -91,6 +91,14 @@ Friend Class PeopleLastSeenStatusViewModel
 
     Public Sub Refresh()
         RefreshPeopleLastSeen()
+    End Sub
+
+    ''' <summary>
+    ''' Stops the 5-second reload. The pane calls this when it is closed, as a closed pane is
+    ''' never shown again.
+    ''' </summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        RefreshTimer.Stop()
     End Sub
 
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged

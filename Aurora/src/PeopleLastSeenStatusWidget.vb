@@ -27,4 +27,13 @@ Friend Class PeopleLastSeenStatusWidget
         CType(MyBase.Content, UserControl).DataContext = Me._vm
     End Sub
     Dim _vm As PeopleLastSeenStatusViewModel
+
+    ''' <summary>
+    ''' The view model's timer would keep it reloading after the pane is closed, so it is disposed
+    ''' with the pane.
+    ''' </summary>
+    Protected Overrides Sub Dispose(disposing As Boolean)
+        If disposing Then Me._vm.Dispose()
+        MyBase.Dispose(disposing)
+    End Sub
 End Class
