@@ -115,7 +115,7 @@ Class PackagesComm
         ByteLen = PKgLen Mod 256
         ByteLen2 = (PKgLen \ 256) Mod 256
 
-        Package = Chr(16) + Chr(&H2) + SNum + Chr(22) + ChrW(MemLoc1) + ChrW(MemLoc2) + ChrW(ByteLen) + ChrW(ByteLen2) + Chr(3)
+        Package = Chr(16) + Chr(&H2) + SNum + Chr(22) + ChrW(MemLoc1) + ChrW(MemLoc2) + ChrW(ByteLen) + ChrW(ByteLen2) + Chr(3) + Package
         ChkSum = ChkSum + 16 + 2 + 22 + MemLoc1 + MemLoc2 + ByteLen + ByteLen2 + 3
         For temp = 1 To 7
             ChkSum = ChkSum + AscB(Mid(SNum, temp, 1))

@@ -46,6 +46,14 @@ Public Class PanelProtocolTests
         Assert.Equal(Chr(16) & Chr(2) & "000000/" & ChrW(144) & Chr(16) & Chr(3) & Chr(12) & Chr(0) & Chr(16) & Chr(16) & Chr(2), frame)
     End Sub
 
+    <Fact>
+    Public Sub GroupFrameCarriesItsData()
+        Dim frame As String = "xyz"
+        Dim len As Integer = 3, sum As Long = AscW("x"c) + AscW("y"c) + AscW("z"c)
+        JallaTra.PackagesComm.MakeGroupPackage("ABCDEFG", frame, len, sum, 8192)
+        Assert.Equal(Chr(16) & Chr(2) & "ABCDEFG" & Chr(22) & ChrW(0) & ChrW(32) & ChrW(3) & ChrW(0) & Chr(3) & "xyz" & Chr(16) & Chr(3) & ChrW(20) & ChrW(0), frame.Substring(0, 22))
+    End Sub
+
     ''' <summary>
     ''' A panel on a local port that answers each frame (ending DLE ETX) with the next of replies
     ''' ("Y" acknowledges, "N" refuses) and records what it receives.
