@@ -159,8 +159,8 @@ Partial Class ValvivioBrivoNo
             WriteSystemLog(Site_ID.ToString, SystemTransactionType.Attempt, "Disaster Recovery: Retrieve Door Name")
 
 
-            ' There are eight slots whatever the door count. The door update calls TrimEnd on each
-            ' entry up to _NoDoors, so each of those slots needs a value from this read.
+            ' There are eight slots whatever the door count. A slot this read leaves empty is saved
+            ' as an empty name by the door update.
             Dim DoorNames(7) As String      'Save the door name to DoorName array
 
             outputhex = PollEpromStatus(SerialNumber, outputhexstring, 2560, (_NoDoors * SETPANEL_READERNAMES), 0, 0, outputstring)
@@ -422,7 +422,7 @@ Partial Class ValvivioBrivoNo
 
                 query = query & "WHERE Panel_ID = '" & Panel_ID.ToString & "' AND Number = '" & TempCounter & "' "
                 command = DAL.Common.GetNewCommand(query, DAL.Common.GetNewConnection)
-                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Name", DbDataType.NVarChar, DOORALARM_STATUS, DoorNames(TempCounter - 1).TrimEnd))
+                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Name", DbDataType.NVarChar, DOORALARM_STATUS, If(DoorNames(TempCounter - 1), "").TrimEnd))
                 command.Connection.Open()
                 command.ExecuteNonQuery()
                 command.Connection.Close()

@@ -398,7 +398,7 @@ Partial Friend Class Service1
                 SQL = SQL & "WHERE Panel_ID = '" & Panel_ID.ToString() & "' AND Number = '" & iCount & "' "
 
                 command = DAL.Common.GetNewCommand(SQL, DAL.Common.GetNewConnection())
-                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Name", DbDataType.NVarChar, DOORALARM_STATUS, ArrayDoorName(iCount - 1).TrimEnd))
+                command.Parameters.Add(DAL.Common.CreateParameterWithValue("@Name", DbDataType.NVarChar, DOORALARM_STATUS, If(ArrayDoorName(iCount - 1), "").TrimEnd))
                 command.Connection.Open()
                 command.ExecuteNonQuery()
                 command.Connection.Close()

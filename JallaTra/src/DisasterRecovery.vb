@@ -284,7 +284,7 @@ Partial Friend Class DisasterRecovery
                 sql = sql & "WHERE Panel_ID = '" & Panel_ID.ToString & "' AND Number = '" & i & "' "
 
                 Using cmd As DbCommand = GetNewCommand(sql, GetNewConnection)
-                    cmd.Parameters.Add(CreateParameterWithValue("@Name", DbDataType.NVarChar, 50, DoorName(i - 1).TrimEnd()))
+                    cmd.Parameters.Add(CreateParameterWithValue("@Name", DbDataType.NVarChar, 50, If(DoorName(i - 1), "").TrimEnd()))
 
                     cmd.Connection.Open()
                     cmd.ExecuteNonQuery()
