@@ -12,8 +12,8 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
     Inherits System.ServiceProcess.ServiceBase
 
     Public Sub ProcessAlarmTransactions()
-        ' Any error skips the rest of the poll silently. That includes the DeviceStatus update, so
-        ' the count change is lost for that poll.
+        ' Any error skips the rest of the poll and is logged. That includes the DeviceStatus
+        ' update, so the count change is lost for that poll.
         On Error GoTo procerr
         OpenNICPort(ICUL(0))
 
@@ -121,6 +121,7 @@ Partial Friend Class ValvivioAuroraIntrusionCommunications
 
 
 procerr:
+        EventLog1.WriteEntry("ProcessAlarmTransactions failed: " & Err.Description, EventLogEntryType.Error)
         Exit Sub
 
     End Sub
