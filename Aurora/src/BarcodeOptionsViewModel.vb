@@ -355,12 +355,12 @@ Friend Class BarcodeOptionsViewModel
 
     Public Property Height As Double
         Get
-            ' _height is in inches. In inches, 2 reads back as 2. In LB, 2 inches reads as 2 /
+            ' _height is in inches. In inches, 2 reads back as 2. In millimetres, 2 inches reads as 2 /
             ' 0.03937, which is about 50.8.
             Return _height / unitModifier
         End Get
         Set(value As Double)
-            ' This converts the entered value to inches, so 50 in LB stores 50 × 0.03937 = 1.9685.
+            ' This converts the entered value to inches, so 50 in millimetres stores 50 × 0.03937 = 1.9685.
             _height = value * unitModifier
         End Set
     End Property
