@@ -317,11 +317,11 @@ Public Class AuxiliaryOutput
         ' Otherwise nothing is sent.
         If (statusOfTimeZone.Status = True) AndAlso (Me.ArmedStatus <> Enums.ArmedStatus.Armed) Then
           flipRelayID = Comms.CreateAuxOutputFlipRelayPackage(Me)
-          Dim st As New SystemTransaction(Enums.SystemTransactionType.Disarmed, "Revert To Assigned Schedule Attempted", New List(Of Object) From {Me}, CType(Parent.Parent, Site), "", Nothing)
+          Dim st As New SystemTransaction(Enums.SystemTransactionType.Armed, "Revert To Assigned Schedule Attempted", New List(Of Object) From {Me}, CType(Parent.Parent, Site), "", Nothing)
           st.Save()
         ElseIf (statusOfTimeZone.Status = False) AndAlso (Me.ArmedStatus <> Enums.ArmedStatus.Disarmed) Then
           flipRelayID = Comms.CreateAuxOutputFlipRelayPackage(Me)
-          Dim st As New SystemTransaction(Enums.SystemTransactionType.Armed, "Revert To Assigned Schedule Attempted", New List(Of Object) From {Me}, CType(Parent.Parent, Site), "", Nothing)
+          Dim st As New SystemTransaction(Enums.SystemTransactionType.Disarmed, "Revert To Assigned Schedule Attempted", New List(Of Object) From {Me}, CType(Parent.Parent, Site), "", Nothing)
           st.Save()
         End If
 
