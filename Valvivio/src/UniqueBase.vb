@@ -116,9 +116,9 @@ Public MustInherit Class UniqueBase
     Private SecurityLevelValidationContext As Object = New ValidationContext(Me, Nothing, Nothing) With {.MemberName = "SecurityLevel"}
 #Region "PreSave"
     Friend Overridable Sub PreSave()
-        ' Only added, modified or deleted rows get stamped. Unchanged rows keep their stored audit
-        ' values.
-        If _row.RowState <> DataRowState.Unchanged Then
+        ' Only added or modified rows get stamped. Unchanged rows keep their stored audit values,
+        ' and a deleted row can be neither read nor written.
+        If _row.RowState <> DataRowState.Unchanged AndAlso _row.RowState <> DataRowState.Deleted Then
             If _row("SecurityLevel") Is DBNull.Value Then
                 _row("SecurityLevel") = 0
             End If
