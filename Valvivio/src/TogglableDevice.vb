@@ -138,11 +138,12 @@ Public MustInherit Class TogglableDevice
     End Property
     Public ReadOnly Property TimedUnlockUntil As Date
         Get
-            ' The raw UTC value, or Nothing when DBNull, is cached for RefreshStatus. Unlike
-            ' the other status getters, this one has no guard for a missing or deleted status
-            ' row.
-            _timedUnlock = CDate(If(IsDBNull(StatusRow("TimedUnlock")), Nothing, StatusRow("TimedUnlock")))
-            If Not IsDBNull(StatusRow("TimedUnlock")) Then Return Utils.ConvertDateFromUTCDate(DirectCast(StatusRow("TimedUnlock"), Date))
+            ' The raw UTC value, or Nothing when DBNull, is cached for RefreshStatus. With no
+            ' status row, or a deleted one, Nothing is returned and the cache is left unchanged.
+            If StatusRow IsNot Nothing AndAlso StatusRow.RowState <> DataRowState.Deleted Then
+                _timedUnlock = CDate(If(IsDBNull(StatusRow("TimedUnlock")), Nothing, StatusRow("TimedUnlock")))
+                If Not IsDBNull(StatusRow("TimedUnlock")) Then Return Utils.ConvertDateFromUTCDate(DirectCast(StatusRow("TimedUnlock"), Date))
+            End If
             Return Nothing
         End Get
     End Property

@@ -1,4 +1,4 @@
-''' <summary>A record whose row was deleted before it is saved.</summary>
+''' <summary>A record whose row was deleted before it is saved or its status read.</summary>
 Public Class DeletedRecordTests
 
     Private Shared Function StoredRow() As DataRow
@@ -19,6 +19,15 @@ Public Class DeletedRecordTests
         credential.PreSave()
 
         Assert.Equal(DataRowState.Deleted, row.RowState)
+    End Sub
+
+    <Fact>
+    Public Sub ADeletedOutputReadsNoTimedUnlock()
+        Dim row As DataRow = StoredRow()
+        Dim output As New AuxiliaryOutput(row, Nothing)
+        row.Delete()
+
+        Assert.Equal(Date.MinValue, output.TimedUnlockUntil)
     End Sub
 
 End Class
