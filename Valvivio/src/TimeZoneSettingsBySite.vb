@@ -109,8 +109,9 @@ Public Class TimeZoneSettingsBySite : Inherits Base
         _tz = timeZone
         AddHandler _tz.PropertyChanged, AddressOf TimeZonePropertyChanged
         AddHandler _tz.Schedules.CollectionChanged, AddressOf TimeZoneSchedulesChanged
-        ' A value of -1 marks the link as unnumbered until PreSave assigns the next free number.
-        _row("TimeZoneNumber") = -1
+        ' The link keeps the number passed in. PreSave assigns the next free number only to a link
+        ' left unnumbered (-1), as a refresh that keeps changes leaves an unsaved one.
+        _row("TimeZoneNumber") = number
 
         _tzID = timeZone.ID
         _siteID = site.ID
