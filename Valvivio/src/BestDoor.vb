@@ -664,7 +664,7 @@ Public Class BestDoor
 				'This is probably a big temporary kludge because this property does not have validation set. 
 			End Try
 
-			If (Not String.IsNullOrEmpty(returnValue)) Then
+			If (String.IsNullOrEmpty(returnValue)) Then
 				Dim dummy = propertyName
 				returnValue = MyBase.Item(propertyName)
 			End If
