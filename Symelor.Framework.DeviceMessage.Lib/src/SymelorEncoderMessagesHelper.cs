@@ -82,20 +82,20 @@ namespace Symelor.Framework.DeviceMessage.Lib
                 ec.TotalMsgLen = 0;
                 ec.ACSServerName = messageData.ServerName;
                 var ipAddress = IPAddress.Parse(messageData.ServerStaticIP);
-                // The server IP is taken from IPAddress.GetHashCode(), cast to uint, and then
-                // byte-reversed by EncoderTools. For IPv4 the hash is the address value. An IPv6
-                // string still parses, but it gives a hash rather than an address. An invalid
-                // string throws and is caught below, so the method returns null.
-                ec.ACSServerStaticIP = ReverseBytes((uint)ipAddress.GetHashCode());
+                // The server IP is taken from the address bytes, read as a uint, and then
+                // byte-reversed by EncoderTools. The field holds 4 bytes, so an IPv6 string still
+                // parses but only its first 4 bytes are taken. An invalid string throws and is
+                // caught below, so the method returns null.
+                ec.ACSServerStaticIP = ReverseBytes(BitConverter.ToUInt32(ipAddress.GetAddressBytes(), 0));
                 ipAddress = IPAddress.Parse(messageData.DefaultGatewayIP);
-                ec.DefaultGatewayIP = ReverseBytes((uint)ipAddress.GetHashCode());
+                ec.DefaultGatewayIP = ReverseBytes(BitConverter.ToUInt32(ipAddress.GetAddressBytes(), 0));
                 ipAddress = IPAddress.Parse(messageData.SubnetMask);
-                ec.SubnetMask = ReverseBytes((uint)ipAddress.GetHashCode());
+                ec.SubnetMask = ReverseBytes(BitConverter.ToUInt32(ipAddress.GetAddressBytes(), 0));
 
                 ipAddress = IPAddress.Parse(messageData.DeviceStaticIP);
-                ec.EncoderStaticIP = ReverseBytes((uint)ipAddress.GetHashCode());
+                ec.EncoderStaticIP = ReverseBytes(BitConverter.ToUInt32(ipAddress.GetAddressBytes(), 0));
                 ipAddress = IPAddress.Parse(messageData.LocalDNSIP);
-                ec.LocalDNSIP = ReverseBytes((uint)ipAddress.GetHashCode());
+                ec.LocalDNSIP = ReverseBytes(BitConverter.ToUInt32(ipAddress.GetAddressBytes(), 0));
 
                 ec.ServerPort = messageData.ServerPort;
                 // Convert.ToByte throws for values outside 0 to 255. This fails the whole message,

@@ -170,6 +170,20 @@ namespace Symelor.EncoderService.Tests
         }
 
         [Fact]
+        public void AConfigurationCarriesTheGivenAddresses()
+        {
+            var meta = new M_iDHSP();
+            Assert.True(meta.DeSerialize(Helper.BuildDeviceConfigurationMessage(new SymelorEncoderMessageData
+            {
+                MACAddress = Mac, TransactionID = "4", ServerStaticIP = "10.0.0.2", DefaultGatewayIP = "10.0.0.1",
+                SubnetMask = "255.255.255.0", DeviceStaticIP = "10.0.0.9", LocalDNSIP = "10.0.0.3"
+            }), true));
+            var ec = (iDHSP_EncoderConfiguration)meta.GetMessage();
+            Assert.Equal(new uint[] { 0x0A000002, 0x0A000001, 0xFFFFFF00, 0x0A000009, 0x0A000003 },
+                new[] { ec.ACSServerStaticIP, ec.DefaultGatewayIP, ec.SubnetMask, ec.EncoderStaticIP, ec.LocalDNSIP });
+        }
+
+        [Fact]
         public void BuildersGiveNullOnBadInputAndIdentifyRethrows()
         {
             uint sequence;
