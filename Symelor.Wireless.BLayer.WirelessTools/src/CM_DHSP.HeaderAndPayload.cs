@@ -820,7 +820,7 @@ namespace Symelor.Wireless.BLayer.WirelessTools
 				if (DHSPMsg.MHAL_msgType == eMHAL_MSG_TYPE.MHAL_MSG_CLASS_DEVICE_ASSIGN)
 				{
 					byte bData = DHSPMsg.MHAL_msg.msg.MHAL_msg.deviceAssign.flags;
-					byte DEV_LEAVE_NETWORK = 0; //the message is only sent if the leave network
+					byte DEV_LEAVE_NETWORK = (byte)eDeviceAssocFlag.MHAL_DEVICE_OFFLINE_FLAG; //a device that left the network is marked offline
 					return ((bData & DEV_LEAVE_NETWORK) > 0);
 				}
 				else

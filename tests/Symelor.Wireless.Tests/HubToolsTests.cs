@@ -41,6 +41,20 @@ namespace Symelor.Wireless.Tests
         }
 
         [Fact]
+        public void DeviceAssign_WithTheOfflineFlag_IsADeviceLeave()
+        {
+            var sent = new CM_DHSP();
+            sent.eMessageType = eMHAL_MSG_TYPE.MHAL_MSG_CLASS_DEVICE_ASSIGN;
+            sent.DeviceJoiningFlag = (byte)eDeviceAssocFlag.MHAL_DEVICE_OFFLINE_FLAG;
+            Assert.Equal(eCM_DHSP_ErrorCodes.DHSP_VALID, sent.Serialize());
+
+            var received = new CM_DHSP { BinPayload = sent.BinPayload };
+            Assert.Equal(eCM_DHSP_ErrorCodes.DHSP_VALID, received.DeSerialize());
+            Assert.True(received.DeviceAssignIsDeviceLeave);
+            Assert.False(received.DeviceAssignIsDeviceJoin);
+        }
+
+        [Fact]
         public void CancelCodeAndCancelTemporaryCard_AreTwoCommands()
         {
             Assert.Equal("RequestCancelCode", eWirelessCommandType.RequestCancelCode.ToString());
